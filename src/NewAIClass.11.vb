@@ -1,6 +1,5 @@
 Partial Public Class NewAIClass
 
-    Public Const ROLEARMOUR As Integer = 10
 
     Public Function AutoFindLocationForLocType(ByVal loctyp As Integer) As Coordinate
         Dim maxx As Integer

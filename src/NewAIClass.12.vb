@@ -1,6 +1,5 @@
 Partial Public Class NewAIClass
 
-    Public Const ROLEARMOUR As Integer = 10
 
     ''' <summary>
     ''' Averages the road move cost over the group's non-HQ units in theater 0, adding 10 per unit

@@ -2,7 +2,6 @@ Partial Public Class NewAIClass
 
 
 
-    Public Const ROLEARMOUR = 10
 
 
 

@@ -6,7 +6,6 @@ Partial Public Class NewAIClass
 
 
 
-    Public Const ROLEARMOUR As Integer = 10
 
 
     ''' <summary>

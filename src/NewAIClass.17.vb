@@ -3,7 +3,6 @@ Option Explicit On
 
 Partial Public Class NewAIClass
 
-    Public Const ROLEARMOUR As Integer = 10
 
 
     Public Function GetRandomAreaNeighbour(nr As Integer, Optional ByVal not1 As Integer = -1, Optional ByVal not2 As Integer = -1, Optional ByVal not3 As Integer = -1, Optional ByVal not4 As Integer = -1, Optional ByVal not5 As Integer = -1, Optional ByVal grp As Integer = -1, Optional ByVal allowsame As Boolean = False, Optional ByVal tAreaGroup As Integer = -1) As Integer

@@ -4,7 +4,6 @@ Partial Public Class NewAIClass
 
 
 
-    Public Const ROLEARMOUR As Integer = 10
 
     Public Sub AddVirtualUnits(ByVal area As Integer, ByVal power As Integer, ByVal tlog As Boolean)
         Dim TempRegime As Integer

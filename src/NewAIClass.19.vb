@@ -6,7 +6,6 @@ Imports System.Math
 
 Partial Public Class NewAIClass
 
-    Public Const ROLEARMOUR As Integer = 10
 
     ''' <summary>
     ''' Builds a weighted lottery over the active entries of tlist and returns the entries whose

@@ -5,7 +5,6 @@ Option Explicit On
 Partial Public Class NewAIClass
 
 
-    Public Const ROLEARMOUR = 10
 
 
     Public Function GetSameTargetAsOtherUnit(ByVal unitslot As Integer, ByVal unr As Integer) As Integer

@@ -4,7 +4,6 @@ Partial Public Class NewAIClass
 
 
 
-   Public Const ROLEARMOUR As Integer = 10
 
    ''' <summary>
    ''' The parameter hides the field of the same name inside this function.

@@ -4,7 +4,6 @@ Imports VB = Microsoft.VisualBasic
 Partial Public Class NewAIClass
 
 
-    Public Const ROLEARMOUR As Integer = 10
 
 
     ''' <summary>

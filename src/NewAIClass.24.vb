@@ -5,7 +5,6 @@ Imports Microsoft.VisualBasic.ControlChars
 Imports System.Math
 Partial Public Class NewAIClass
 
-    Public Const ROLEARMOUR As Integer = 10, ROLESTRATEGICBOMBER As Integer = 15
 
     Function GetCounterMoveScore(ByRef tempMove As SimpleList, ByVal makelog As Boolean) As Integer
         Dim i As Integer, c As Integer, n As Integer, x As Integer, xpos As Integer, ypos As Integer

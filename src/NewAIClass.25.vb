@@ -1,5 +1,4 @@
 Partial Public Class NewAIClass
-    Public Const ROLEARMOUR As Integer = 10
 
 
     Function GetCounterAttackScore(ByRef tempMove As SimpleList, makelog As Boolean) As Integer

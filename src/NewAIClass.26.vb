@@ -4,7 +4,6 @@ Partial Public Class NewAIClass
     ''' <summary>
     ''' Used as a factor of 10 in several formulas, so changing it changes all of them.
     ''' </summary>
-    Public Const ROLEARMOUR As Integer = 10
 
     ''' <summary>
     ''' Sums marker advance rewards over four marker lists, defend and fallback garrison bonuses and

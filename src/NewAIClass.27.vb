@@ -1,6 +1,5 @@
 Partial Public Class NewAIClass
 
-    Public Const ROLEARMOUR = 10
 
     ''' <summary>
     ''' Adds move-marker and entrenchment-marker scores to pts and returns the total. Narrow AI

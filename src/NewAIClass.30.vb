@@ -9,7 +9,6 @@ Partial Public Class NewAIClass
     ''' second enemy prediction. ROLETRANSPORTER (16) is the widest scan radius. Changing any of
     ''' them changes AI behaviour as well as roles.
     ''' </summary>
-    Public Const ROLEARMOUR As Integer = 10
 
     ''' <summary>
     ''' The returned Coordinate is not a position. x holds the stack points of joining units plus

@@ -3,7 +3,6 @@ Partial Public Class NewAIClass
     ''' <summary>
     ''' Used as the base in the enemy proximity bonus.
     ''' </summary>
-    Public Const ROLEARMOUR = 10
 
 
     ''' <summary>

@@ -1,6 +1,5 @@
 Option Strict Off
 Partial Public Class NewAIClass
-    Public Const ROLEARMOUR As Integer = 10
 
 
     ''' <summary>

@@ -4,7 +4,6 @@ Option Explicit On
 Partial Public Class NewAIClass
     Private Const STRATEGY_MOVEDIVIDER As Integer = 20 'devided by this is the group size: for larger groups=less divide of the AE's
     Private Const STRATEGY_MINIMUMEPATURN As Integer = 50 'the minimum Ep a unit has to have before usaged for an aoperation
-    Public Const ROLEARMOUR As Integer = 10
     ''' <summary>
     ''' Per AI group this finds strength, air strength, bottleneck, old defend area, engineer flag,
     ''' start area and move costs to every area centre. It then weighs enemy strength and supply per

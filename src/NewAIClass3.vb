@@ -2,7 +2,6 @@ Imports System.IO
 
 Partial Public Class NewAIClass
 
-    Public Const ROLEARMOUR As Integer = 10
 
     Sub WriteLog(name As String)
         Dim a As Integer

@@ -3,7 +3,6 @@ Option Explicit On
 Partial Public Class NewAIClass
 	
 	
-	Public Const ROLEARMOUR As Integer = 10
 	
 	Public Sub MoveAndAttackCorps()
 		
