@@ -474,7 +474,7 @@ nextdir1:
 
     End Sub
     Public Sub ExpandAsSimplifiedSupplyRouteMatrixByID(ByVal MoveType As Integer, ByRef ownerMatrix As AIMatrix, ByVal OWNER As Integer, ByVal MustHaveID As Integer, ByVal id As AIMatrix)
-        Dim moveCost, topMovedCount As Integer
+        Dim moveCost, topMovedCount, dir As Integer
 
         With ai.game.Data.MapObj(0)
             Dim test As Boolean

@@ -321,6 +321,7 @@ Partial Public Class AITheater
         End If
 
         Dim bridgeBlown As Boolean = False
+        Dim dir As Integer
         ' A bridge is blown only on a river segment with positive force. It also needs that force
         ' to be within a limit that grows with average strength, or enemy ownership of the far
         ' hex.

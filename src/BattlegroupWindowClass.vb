@@ -574,7 +574,7 @@ Public Class BattlegroupWindowClass
                         Dim code As Integer = game.Data.PeopleObj(sfprid).tv0
                         Dim tnr3 As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 306))
                         Dim art As Integer = CInt(Val(game.Data.StringListObj(tnr3).GetData(0, code, 1)))
-                        Dim bm1 As Bitmap = game.CustomBitmapObj.DrawSFTypeGraphic(sfty, False, art, game.Data.Turn)
+                        Dim bm1 As Bitmap = game.CustomBitmapObj.DrawSFTypeGraphic(sfty, False, art, game.Data.Turn, -1, 0)
 
                         If IsNothing(bm1) = False Then
                             Symbolsize = New Rectangle(0, 0, bm1.Width, bm1.Height)
@@ -719,7 +719,7 @@ Public Class BattlegroupWindowClass
                         Dim code As Integer = game.Data.PeopleObj(sfprid).tv0
                         Dim tnr3 As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 306))
                         Dim art As Integer = CInt(Val(game.Data.StringListObj(tnr3).GetData(0, code, 1)))
-                        Dim bm1 As Bitmap = game.CustomBitmapObj.DrawSFTypeGraphic(sourcetype, False, art, game.Data.Turn)
+                        Dim bm1 As Bitmap = game.CustomBitmapObj.DrawSFTypeGraphic(sourcetype, False, art, game.Data.Turn, -1, 0)
 
                         If IsNothing(bm1) = False Then
                             Symbolsize = New Rectangle(0, 0, bm1.Width, bm1.Height)
@@ -943,7 +943,7 @@ Public Class BattlegroupWindowClass
                         Dim code As Integer = game.Data.PeopleObj(sfprid).tv0
                         Dim tnr3 As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 306))
                         Dim art As Integer = CInt(Val(game.Data.StringListObj(tnr3).GetData(0, code, 1)))
-                        Dim bm1 As Bitmap = game.CustomBitmapObj.DrawSFTypeGraphic(sfty, False, art, game.Data.Turn)
+                        Dim bm1 As Bitmap = game.CustomBitmapObj.DrawSFTypeGraphic(sfty, False, art, game.Data.Turn, -1, 0)
 
                         If IsNothing(bm1) = False Then
                             Symbolsize = New Rectangle(0, 0, bm1.Width, bm1.Height)

@@ -12,7 +12,6 @@ Imports WindowsApplication1.OpenPopupClass
 Imports WindowsApplication1.ConstantsRulesClass
 Imports WindowsApplication1.AIClass
 Imports WindowsApplication1.DataClass
-Imports SharpDX.Direct2D1
 Imports WindowsApplication1.Drawing2D
 Imports WindowsApplication1.BitmapEffects2
 Imports WindowsApplication1.AITaskFilterClasses

@@ -124,9 +124,9 @@ Partial Public Class EventRelatedClass
         lCH2 = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(xstr, 143, 0, 0)) 'WeaponArmorTech
 
         REGIMEID = game.Data.RegimeObj(game.Data.Turn).id
-        game.Data.StringListObj.Item(cleselR3).SetData(0, "REGID", 1, REGIMEID, True)
-        game.Data.StringListObj.Item(cleselR3).SetData(0, "REGIMEID", 1, REGIMEID, True)
-        game.Data.StringListObj.Item(cleselR3).SetData(0, "ROUND", 1, game.Data.Round, True)
+        game.Data.StringListObj(cleselR3).SetData(0, "REGID", 1, REGIMEID, True)
+        game.Data.StringListObj(cleselR3).SetData(0, "REGIMEID", 1, REGIMEID, True)
+        game.Data.StringListObj(cleselR3).SetData(0, "ROUND", 1, game.Data.Round, True)
 
         cld10 = CInt(Val(CheckUDSKey("SFNR", "", 0, 0)))
 
@@ -183,7 +183,7 @@ Partial Public Class EventRelatedClass
         PopupNr = CheckGetEventByLib("SE_Present", 848, 0, 0)
 
         ' Column 14 of the weapon row must match exactly for a candidate to be listed.
-        maxneeded = CInt(Val(game.Data.StringListObj.Item(cld14).GetData(0, woid, 14)))
+        maxneeded = CInt(Val(game.Data.StringListObj(cld14).GetData(0, woid, 14)))
 
         Dim UnitX As Integer = game.Data.UnitObj(HUnr).X
         Dim UnitY As Integer = game.Data.UnitObj(HUnr).Y

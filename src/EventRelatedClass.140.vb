@@ -252,7 +252,7 @@ Partial Public Class EventRelatedClass
         ExecCallFunctionByLibrary("SE_IO", "AddPicture", 0, 0, "")
     End Sub
 
-    Public Sub IO_AddTemporaryPic(x As Integer, y As Integer, w As Integer, h As Integer, filename As String, tcolor As Color, trotation As Integer)
+    Public Sub IO_AddTemporaryPic(x As Integer, y As Integer, w As Integer, h As Integer, filename As String, tcolor As Color, Optional trotation As Integer = 0)
         Dim s As Integer
         s = CheckStringlistID("SE_IO", 158, 0, 0)
         ExecKey(s, "X", CStr(x), "", "")

@@ -11,7 +11,7 @@ Partial Public Class EventRelatedClass
     ''' roll, XP or floor. parentXpGainSetting carries the outer call's XP flag into that inner
     ''' call.
     ''' </summary>
-    Function CheckHardcoded_SkillRoll(ByVal charId As Integer, ByVal skillId As Integer, ByVal unused_logAttempt As Boolean, ByVal unused_logChance As Integer, ByVal xpAwardGiven As Boolean, Optional ByVal IterationCall As Boolean = False, Optional ByVal IgnoreAdvisor As Boolean = False, Optional ByVal fixedAverageRolls As Boolean = False, Optional ByVal justGetSkillLevel As Boolean = False, Optional ByVal parentXpGainSetting As Boolean = False) As Integer
+    Function CheckHardcoded_SkillRoll(ByVal charId As Integer, ByVal skillId As Integer, Optional ByVal unused_logAttempt As Boolean = False, Optional ByVal unused_logChance As Integer = 0, Optional ByVal xpAwardGiven As Boolean = False, Optional ByVal IterationCall As Boolean = False, Optional ByVal IgnoreAdvisor As Boolean = False, Optional ByVal fixedAverageRolls As Boolean = False, Optional ByVal justGetSkillLevel As Boolean = False, Optional ByVal parentXpGainSetting As Boolean = False) As Integer
         Dim allLeaderstringListLoc As Integer
         Dim leaderSkillsStringList As Integer
         Dim aiLeader As Boolean

@@ -555,7 +555,7 @@ Partial Public Class EventRelatedClass
         Next
         Return bestnr
     End Function
-    Public Function CheckStringlistID(ByVal libName As String, ByVal id As Integer, ByVal dat3 As Integer, ByVal dat4 As Integer) As Integer
+    Public Function CheckStringlistID(ByVal libName As String, ByVal id As Integer, Optional ByVal dat3 As Integer = 0, Optional ByVal dat4 As Integer = 0) As Integer
         Dim tempStr As Integer
         Dim tempLib As Integer
         ' Before round 1, or when Product is below 7, every call scans all string lists and marks

@@ -64,7 +64,7 @@ Partial Public Class EventRelatedClass
     ''' <summary>
     ''' Searches the script inputs without regard to case. The first matching key wins.
     ''' </summary>
-    Public Function CheckUDSKey(keyname As String, something2 As String, col As Integer, y2 As Integer) As String
+    Public Function CheckUDSKey(keyname As String, Optional something2 As String = "", Optional col As Integer = 0, Optional y2 As Integer = 0) As String
         Dim i As Integer
         If game.EditObj.UDSinputCounter > -1 Then
             i = i

@@ -51,7 +51,7 @@ Partial Public Class EventRelatedClass
         Return -1
 
     End Function
-    Public Function CheckGetEventByLib(libName As String, id As Integer, dat3 As Integer, y2 As Integer) As Integer
+    Public Function CheckGetEventByLib(libName As String, id As Integer, Optional dat3 As Integer = 0, Optional y2 As Integer = 0) As Integer
 
         For i = 0 To game.Data.EventCounter
             If game.Data.EventObj(i).LibId.libSlot > -1 Then

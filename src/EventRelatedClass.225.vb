@@ -485,7 +485,7 @@ Partial Public Class EventRelatedClass
     ''' Draws the letter header with the subject line and, when a sender is found, portrait, name,
     ''' place and role. It returns the subject height for callers to add to their text position.
     ''' </summary>
-    Public Function Helper_TextIntro(tsubject As String, instanceType As Integer, instanceId As Integer, Optional smallerMode As Integer = 0) As Integer
+    Public Function Helper_TextIntro(tsubject As String, Optional instanceType As Integer = 0, Optional instanceId As Integer = 0, Optional smallerMode As Integer = 0) As Integer
 
         'For all History and Current events.
 

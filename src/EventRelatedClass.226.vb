@@ -1,6 +1,6 @@
 Partial Public Class EventRelatedClass
 
-    Public Function Helper_TextExtro(instanceType As Integer, instanceId As Integer) As String
+    Public Function Helper_TextExtro(Optional instanceType As Integer = 0, Optional instanceId As Integer = 0) As String
         Dim scenar As String = "SE_Data"
         Dim slot184 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(scenar, 184, 0, 0))
         Dim slot196 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(scenar, 196, 0, 0))
@@ -131,7 +131,7 @@ Partial Public Class EventRelatedClass
         Return count
     End Function
 
-    Public Function Helper_GetCharacterId(regimeId As Integer, jobTypeId As Integer, jobSpecificId As Integer, locationSpecificId As Integer, Optional ByVal charStringListSlot As Integer = -1) As Integer
+    Public Function Helper_GetCharacterId(regimeId As Integer, jobTypeId As Integer, Optional jobSpecificId As Integer = 0, Optional locationSpecificId As Integer = 0, Optional ByVal charStringListSlot As Integer = -1) As Integer
         Dim scenar As String = "SE_Data"
 
         ' Commander jobs need a concrete unit. For the other job types, a jobSpecificId of -1

@@ -292,7 +292,7 @@ Partial Public Class EventRelatedClass
         Return False
     End Function
     'a reset tool for when a leader has died or has been moved to the reserve.
-    Public Sub HelperResetAdvisorFor(ByVal leaderId As Integer, ByVal killAdvisor As Boolean, ByVal regimeId As Integer)
+    Public Sub HelperResetAdvisorFor(ByVal leaderId As Integer, Optional ByVal killAdvisor As Boolean = False, Optional ByVal regimeId As Integer = -1)
         Dim dataLib As String = "SE_Data"
         Dim StringListID_Regime As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLib, 196, 0, 0))
         Dim StringListID_RegimeMultiPosition As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLib, 200, 0, 0))

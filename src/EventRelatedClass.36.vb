@@ -55,7 +55,7 @@ Partial Public Class EventRelatedClass
         End If
     End Sub
 
-    Sub ExecChangeUnitStat(ByVal dat1 As Integer, ByVal statNr As Integer, ByVal tValue As Integer, ByVal dat4 As Integer, ByVal datastring As String)
+    Sub ExecChangeUnitStat(ByVal dat1 As Integer, ByVal statNr As Integer, ByVal tValue As Integer, ByVal dat4 As Integer, Optional ByVal datastring As String = "")
         Dim sfNr As Integer
 
         Select Case dat1

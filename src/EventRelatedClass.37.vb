@@ -318,23 +318,23 @@ Partial Public Class EventRelatedClass
             prevPB = pbName
         End If
         If IsNothing(img) = False Then
-            im = XImage.FromGdiPlusImage(img)
+            Dim imgMs As New System.IO.MemoryStream : img.Save(imgMs, System.Drawing.Imaging.ImageFormat.Png) : imgMs.Position = 0 : im = XImage.FromStream(imgMs)
             gb.DrawImage(im, 0, 0, page.Width.Point, page.Height.Point)
         End If
         pageNr = 1
 
         Dim Format As New XPdfFontOptions(PdfFontEncoding.Unicode, PdfFontEmbedding.Default)
-        Brush = New XSolidBrush(Color.Gray)
-        emptyPen = New Drawing.XPen(Color.LightGray)
+        Brush = New XSolidBrush(XColor.FromArgb(Color.Gray.ToArgb()))
+        emptyPen = New Drawing.XPen(XColor.FromArgb(Color.LightGray.ToArgb()))
         ' Double frame inset from the page edge. On an A4 page of 595 x 842 points, the outer
         ' frame is at (40, 60) with size 515 x 722, and the inner one at (42, 62) with size 511 x
         ' 718. Every new page below repeats this frame together with the title and page number.
-        gb.DrawRectangle(emptyPen, New Rectangle(LeftMargin - 20, TopMargin - 20, page.Width - (LeftMargin - 20) * 2, page.Height - (TopMargin - 20) * 2))
-        gb.DrawRectangle(emptyPen, New Rectangle(LeftMargin - 18, TopMargin - 18, page.Width - (LeftMargin - 18) * 2, page.Height - (TopMargin - 18) * 2))
+        gb.DrawRectangle(emptyPen, New XRect(LeftMargin - 20, TopMargin - 20, page.Width - (LeftMargin - 20) * 2, page.Height - (TopMargin - 20) * 2))
+        gb.DrawRectangle(emptyPen, New XRect(LeftMargin - 18, TopMargin - 18, page.Width - (LeftMargin - 18) * 2, page.Height - (TopMargin - 18) * 2))
 
         fontid = game.AddDynFont("ARIAL.TTF", 10, 0, True)
-        Brush = New XSolidBrush(Color.LightGray)
-        useFont = New XFont(game.DynFont(fontid), Format)
+        Brush = New XSolidBrush(XColor.FromArgb(Color.LightGray.ToArgb()))
+        useFont = New XFont(game.DynFont(fontid).Name, game.DynFont(fontid).Size, CType(game.DynFont(fontid).Style, XFontStyleEx), Format)
         gb.DrawString(useTitle, useFont, Brush, New XRect(0, 40, page.Width, page.Height), XStringFormats.TopCenter)
         gb.DrawString("Page 1", useFont, Brush, New XRect(0, page.Height - 60, page.Width, 20), XStringFormats.BottomCenter)
         ' elementCounter is the last element index. If it is -1, the document is a single page
@@ -361,17 +361,17 @@ Partial Public Class EventRelatedClass
                     prevPB = pbName
                 End If
                 If IsNothing(img) = False Then
-                    im = XImage.FromGdiPlusImage(img)
+                    Dim imgMs As New System.IO.MemoryStream : img.Save(imgMs, System.Drawing.Imaging.ImageFormat.Png) : imgMs.Position = 0 : im = XImage.FromStream(imgMs)
                     gb.DrawImage(im, 0, 0, page.Width.Point, page.Height.Point)
                 End If
 
-                pens = New Drawing.XPen(Color.LightGray)
-                gb.DrawRectangle(pens, New Rectangle(LeftMargin - 20, TopMargin - 20, page.Width - (LeftMargin - 20) * 2, page.Height - (TopMargin - 20) * 2))
-                gb.DrawRectangle(pens, New Rectangle(LeftMargin - 18, TopMargin - 18, page.Width - (LeftMargin - 18) * 2, page.Height - (TopMargin - 18) * 2))
+                pens = New Drawing.XPen(XColor.FromArgb(Color.LightGray.ToArgb()))
+                gb.DrawRectangle(pens, New XRect(LeftMargin - 20, TopMargin - 20, page.Width - (LeftMargin - 20) * 2, page.Height - (TopMargin - 20) * 2))
+                gb.DrawRectangle(pens, New XRect(LeftMargin - 18, TopMargin - 18, page.Width - (LeftMargin - 18) * 2, page.Height - (TopMargin - 18) * 2))
 
                 fontid = game.AddDynFont("ARIAL.TTF", 10, 0, True)
-                Brush = New XSolidBrush(Color.LightGray)
-                useFont = New XFont(game.DynFont(fontid), Format)
+                Brush = New XSolidBrush(XColor.FromArgb(Color.LightGray.ToArgb()))
+                useFont = New XFont(game.DynFont(fontid).Name, game.DynFont(fontid).Size, CType(game.DynFont(fontid).Style, XFontStyleEx), Format)
                 gb.DrawString(useTitle, useFont, Brush, New XRect(0, 40, page.Width, page.Height), XStringFormats.TopCenter)
                 gb.DrawString("Page " & pageNr.ToString, useFont, Brush, New XRect(0, page.Height - 60, page.Width, 20), XStringFormats.BottomCenter)
 
@@ -394,8 +394,8 @@ Partial Public Class EventRelatedClass
                     tmp = New TextAreaClass2(game, CInt(deltaX * ZoomX), CInt(TextAreaHeight * ZoomX / DataObj.element(lp).lineHeight), game.DynFont(fontid), DataObj.element(lp).texty, CInt(DataObj.element(lp).lineHeight * ZoomX), Nothing, -1, -1, True, True, 0, False, DataObj.element(lp).color.R, DataObj.element(lp).color.G, DataObj.element(lp).color.B, DataObj.element(lp).color.A, False, True, False, True, False, False)
 
                     fontid = game.AddDynFont(DataObj.element(lp).fontName, DataObj.element(lp).fontSize, DataObj.element(lp).fontStyle, True)
-                    useFont = New XFont(game.DynFont(fontid), Format)
-                    Brush = New XSolidBrush(DataObj.element(lp).color)
+                    useFont = New XFont(game.DynFont(fontid).Name, game.DynFont(fontid).Size, CType(game.DynFont(fontid).Style, XFontStyleEx), Format)
+                    Brush = New XSolidBrush(XColor.FromArgb(DataObj.element(lp).color.ToArgb()))
 
                     ' ListCount is used as the last line index, so every wrapped line is drawn.
                     For lp2 = 0 To tmp.ListObj(0).ListCount
@@ -410,25 +410,25 @@ Partial Public Class EventRelatedClass
                             ' A text overflow page reuses the current background. It does not read
                             ' a new page-break entry.
                             If IsNothing(img) = False Then
-                                im = PdfSharp.Drawing.XImage.FromGdiPlusImage(img)
+                                Dim imgMs As New System.IO.MemoryStream : img.Save(imgMs, System.Drawing.Imaging.ImageFormat.Png) : imgMs.Position = 0 : im = XImage.FromStream(imgMs)
                                 gb.DrawImage(im, 0, 0, page.Width.Point, page.Height.Point)
                             End If
 
-                            pens = New Drawing.XPen(Color.LightGray)
-                            gb.DrawRectangle(pens, New Rectangle(LeftMargin - 20, TopMargin - 20, page.Width - (LeftMargin - 20) * 2, page.Height - (TopMargin - 20) * 2))
-                            gb.DrawRectangle(pens, New Rectangle(LeftMargin - 18, TopMargin - 18, page.Width - (LeftMargin - 18) * 2, page.Height - (TopMargin - 18) * 2))
+                            pens = New Drawing.XPen(XColor.FromArgb(Color.LightGray.ToArgb()))
+                            gb.DrawRectangle(pens, New XRect(LeftMargin - 20, TopMargin - 20, page.Width - (LeftMargin - 20) * 2, page.Height - (TopMargin - 20) * 2))
+                            gb.DrawRectangle(pens, New XRect(LeftMargin - 18, TopMargin - 18, page.Width - (LeftMargin - 18) * 2, page.Height - (TopMargin - 18) * 2))
 
                             fontid = game.AddDynFont("ARIAL.TTF", 10, 0, True)
-                            Brush = New XSolidBrush(Color.LightGray)
-                            useFont = New XFont(game.DynFont(fontid), Format)
+                            Brush = New XSolidBrush(XColor.FromArgb(Color.LightGray.ToArgb()))
+                            useFont = New XFont(game.DynFont(fontid).Name, game.DynFont(fontid).Size, CType(game.DynFont(fontid).Style, XFontStyleEx), Format)
                             gb.DrawString(useTitle, useFont, Brush, New XRect(0, 40, page.Width, page.Height), XStringFormats.TopCenter)
                             gb.DrawString("Page " & pageNr.ToString, useFont, Brush, New XRect(0, page.Height - 60, page.Width, 20), XStringFormats.BottomCenter)
 
                             ' Drawing the header replaced useFont and Brush, so the element's font
                             ' and colour must be restored before the remaining lines are drawn.
                             fontid = game.AddDynFont(DataObj.element(lp).fontName, DataObj.element(lp).fontSize, DataObj.element(lp).fontStyle, True)
-                            useFont = New XFont(game.DynFont(fontid), Format)
-                            Brush = New XSolidBrush(DataObj.element(lp).color)
+                            useFont = New XFont(game.DynFont(fontid).Name, game.DynFont(fontid).Size, CType(game.DynFont(fontid).Style, XFontStyleEx), Format)
+                            Brush = New XSolidBrush(XColor.FromArgb(DataObj.element(lp).color.ToArgb()))
 
                             PageY = TopMargin
                         End If
@@ -482,23 +482,23 @@ Partial Public Class EventRelatedClass
                         page.Size = PdfSharp.PageSize.A4
                         gb = XGraphics.FromPdfPage(page)
                         If IsNothing(img) = False Then
-                            im = PdfSharp.Drawing.XImage.FromGdiPlusImage(img)
+                            Dim imgMs As New System.IO.MemoryStream : img.Save(imgMs, System.Drawing.Imaging.ImageFormat.Png) : imgMs.Position = 0 : im = XImage.FromStream(imgMs)
                             gb.DrawImage(im, 0, 0, page.Width.Point, page.Height.Point)
                         End If
                         pageNr = pageNr + 1
-                        pens = New Drawing.XPen(Color.LightGray)
-                        gb.DrawRectangle(pens, New Rectangle(LeftMargin - 20, TopMargin - 20, page.Width - (LeftMargin - 20) * 2, page.Height - (TopMargin - 20) * 2))
-                        gb.DrawRectangle(pens, New Rectangle(LeftMargin - 18, TopMargin - 18, page.Width - (LeftMargin - 18) * 2, page.Height - (TopMargin - 18) * 2))
+                        pens = New Drawing.XPen(XColor.FromArgb(Color.LightGray.ToArgb()))
+                        gb.DrawRectangle(pens, New XRect(LeftMargin - 20, TopMargin - 20, page.Width - (LeftMargin - 20) * 2, page.Height - (TopMargin - 20) * 2))
+                        gb.DrawRectangle(pens, New XRect(LeftMargin - 18, TopMargin - 18, page.Width - (LeftMargin - 18) * 2, page.Height - (TopMargin - 18) * 2))
 
                         fontid = game.AddDynFont("ARIAL.TTF", 10, 0, True)
-                        Brush = New XSolidBrush(Color.LightGray)
-                        useFont = New XFont(game.DynFont(fontid), Format)
+                        Brush = New XSolidBrush(XColor.FromArgb(Color.LightGray.ToArgb()))
+                        useFont = New XFont(game.DynFont(fontid).Name, game.DynFont(fontid).Size, CType(game.DynFont(fontid).Style, XFontStyleEx), Format)
                         gb.DrawString(useTitle, useFont, Brush, New XRect(0, 40, page.Width, page.Height), XStringFormats.TopCenter)
                         gb.DrawString("Page " & pageNr.ToString, useFont, Brush, New XRect(0, page.Height - 60, page.Width, 20), XStringFormats.BottomCenter)
                         PageY = TopMargin
                     End If
 
-                    Dim copy2 As PdfSharp.Drawing.XImage = PdfSharp.Drawing.XImage.FromGdiPlusImage(BitmapStore.GetBitmap(PicNr, 0))
+                    Dim copyMs As New System.IO.MemoryStream : BitmapStore.GetBitmap(PicNr, 0).Save(copyMs, System.Drawing.Imaging.ImageFormat.Png) : copyMs.Position = 0 : Dim copy2 As PdfSharp.Drawing.XImage = XImage.FromStream(copyMs)
                     gb.DrawImage(copy2, Left, PageY, copyX, copyY)
 
                     ' Following elements are placed below the picture.

@@ -300,7 +300,7 @@ Partial Public Class EventRelatedClass
 
     End Sub
 
-    Sub ExecLocStats(ByVal r1 As Integer, ByVal r2 As Integer, ByVal r3 As Integer, ByVal r4 As Integer, ByVal datastring As String)
+    Sub ExecLocStats(ByVal r1 As Integer, ByVal r2 As Integer, ByVal r3 As Integer, ByVal r4 As Integer, Optional ByVal datastring As String = "")
 
         ' A negative location index is ignored.
         If r1 < 0 Then

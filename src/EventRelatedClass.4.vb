@@ -65,7 +65,7 @@ Partial Public Class EventRelatedClass
         Return logicString
     End Function
 
-    Function CheckLogicStringStart(dat1 As Integer, dat2 As Integer, logicString As String, nestedCall As Integer, Optional ByRef tempRA As Random = Nothing) As Integer
+    Function CheckLogicStringStart(dat1 As Integer, dat2 As Integer, logicString As String, Optional nestedCall As Integer = 0, Optional ByRef tempRA As Random = Nothing) As Integer
         If IsNothing(logicString) = False Then
             ' A string that is exactly an integer, such as "5" or "-3", is returned as its value.
             ' "05" does not round-trip and is evaluated as logic.

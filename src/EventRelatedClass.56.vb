@@ -153,6 +153,7 @@ Partial Public Class EventRelatedClass
         Dim TempArray_Normal_Short As String, TempArray_Normal_Long As String
         Dim word_BaseWord As String, TempArray_Scale_BaseWord As String, TempArray_Scale_MainFriendly As String
         Dim x99 As Integer
+        Dim int As Integer
 
 
         ' Each pass tries one name, and TrialFailed = True means the pass is accepted and the loop

@@ -192,7 +192,7 @@ Partial Public Class EventRelatedClass
     ''' dat1 is read with Val, so non-numeric text gives 0, which matches no code, and nothing runs.
     ''' The codes do not overlap, so at most one branch executes.
     ''' </summary>
-    Public Sub ExecHardcodedDC(ByVal dat1 As String, ByVal dat2 As String, ByVal dat3 As String, ByVal dat4 As String, ByVal datastring As String)
+    Public Sub ExecHardcodedDC(ByVal dat1 As String, ByVal dat2 As String, ByVal dat3 As String, ByVal dat4 As String, Optional ByVal datastring As String = "")
         'code - dat1
         'parameters - dat2, dat3 and dat4
         Dim errorcode As Integer = Val(dat1)

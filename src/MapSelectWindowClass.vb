@@ -352,7 +352,7 @@ Public Class MapSelectWindowClass
         If game.Data.Round > 0 Then
             ' Once the game is past round 0, the selected hex is repainted with the current
             ' CounterAlpha on each tick.
-            SubPartList(SubpartNr(mapid)).PaintCoordinate(Nothing, game.SelectX, game.SelectY, game.EditObj.CounterAlpha, 255, Nothing)
+            SubPartList(SubpartNr(mapid)).PaintCoordinate(Nothing, game.SelectX, game.SelectY, game.EditObj.MapSelected, game.EditObj.CounterAlpha, Nothing)
             PaintCurrentBitmap(mapid)
             tRet.SetFlag(True)
             Return tRet

@@ -136,14 +136,14 @@ Partial Public Class Pbem3Class
 
     ' This is our central fixed line to the pbem registry server
     ' =========================================================
-    Private ReadOnly _baseUrl As String
+    Public _baseUrl As String
     Private ReadOnly _serverType As Integer
     Private ReadOnly _gameId As Integer
 
     ' -----
     Private _timeoutSeconds_DEFAULT As Integer = 20
     ''' <summary>
-    ''' In seconds, and applied to POST requests only.
+    ''' In seconds, and applied to every GET and POST request.
     ''' </summary>
     Private _timeoutSeconds As Integer = 20
     Private _authToken As String
@@ -232,8 +232,8 @@ Partial Public Class Pbem3Class
     End Sub
 
     Public Sub SetTimeOut(seconds As Integer)
-        ' The value must be positive, because HttpClient rejects a zero or negative Timeout when
-        ' the next POST sets it. It affects POST requests only.
+        ' The value must be positive: every GET and POST request times out after it (a zero
+        ' value cancels the request at once).
         _timeoutSeconds = seconds
         'It is unlikely that we will ever call this, as the library default value works fine for now, but if it should ever chance then I put the function to change it in place. (via a menu for the player? There is nothing stopping us.)
     End Sub
@@ -1993,7 +1993,7 @@ Partial Public Class Pbem3Class
             lastExceptionText = ""
             ' Blocks until the request finishes. Any exception becomes Nothing, with a short
             ' reason in lastExceptionText.
-            Return GetMinimumGameVersionAsync().GetAwaiter().GetResult()
+            Return GetGameVersionAsync().GetAwaiter().GetResult()
         Catch ex As TimeoutException
             lastExceptionText = "Timeout: " & ex.Message
             Return Nothing
@@ -3464,9 +3464,9 @@ Partial Public Class Pbem3Class
     Private Async Function RegisterUserAsync(loginName As String, loginPassword As String, email As String) As Task(Of String)
 
         Dim payload As String =
-        "{""Email"":""" & email & """," &
-        """LoginName"":""" & loginName & """," &
-        """Password"":""" & loginPassword & """," &
+        "{""Email"":" & JsonConvert.ToString(email) & "," &
+        """LoginName"":" & JsonConvert.ToString(loginName) & "," &
+        """Password"":" & JsonConvert.ToString(loginPassword) & "," &
         """AllowNewsLetter"":false}"
 
         Return Await PostJsonStringAsync("/user/serial/registeruser", payload)
@@ -3646,26 +3646,6 @@ Partial Public Class Pbem3Class
 
     End Function
 
-    '############################
-    ' /ws/challenge/accept/igougo
-    ' value: {
-    ' "ChallengeID": "832200",
-    ' "SideNum": "1",
-    ' "Password": "12345",
-    ' "NextTransactionUID": "832200_1_2014-11-13 14:42:10Z"
-    ' }
-    ' RET: Result bool
-    Private Async Function AcceptChallengeAsync(challengeId As Integer, sideNum As Integer, password As String, nextTransactionUid As String) As Task(Of String)
-
-        Dim payload As String = "{""ChallengeID"":" & challengeId.ToString & "," &
-                            """SideNum"":" & sideNum.ToString & "," &
-                            """Password"":""" & password & """," &
-                            """NextTransactionUID"":" & If(String.IsNullOrWhiteSpace(nextTransactionUid), "null", """" & nextTransactionUid & """") & "}"
-
-        Return Await PostJsonStringAsync("challenge/accept/igougo", payload)
-
-    End Function
-
     ' /ws/elos/ratings/list
     ' GET
     ' Application/json
@@ -3673,22 +3653,6 @@ Partial Public Class Pbem3Class
     Private Async Function ListEloRatingsAsync() As Task(Of String)
 
         Return Await GetJsonStringAsync("elos/ratings/list")
-
-    End Function
-
-    '' /ws/challenge/leave
-    '' value: {
-    ''  "ChallengeID":"123456,
-    ''   "SideNum":"2"
-    ''   }
-    '' RET: Result bool
-    Private Async Function LeaveChallengeAsync(challengeId As Integer, sideNum As Integer) As Task(Of String)
-
-        Dim payload As String =
-        "{""ChallengeID"":" & challengeId.ToString & "," &
-        """SideNum"":" & sideNum.ToString & "}"
-
-        Return Await PostJsonStringAsync("challenge/leave", payload)
 
     End Function
 
@@ -3703,7 +3667,7 @@ Partial Public Class Pbem3Class
 
         sb.Append("{")
         sb.Append("""scenariofileB64"":""" & FileToBase64(scenarioFilePath) & """,")
-        sb.Append("""Title"":""" & challengeTitle & """,")
+        sb.Append("""Title"":" & JsonConvert.ToString(challengeTitle) & ",")
 
         If String.IsNullOrWhiteSpace(miscText) Then
             sb.Append("""MiscDataB64"":null,")
@@ -3713,7 +3677,7 @@ Partial Public Class Pbem3Class
 
         sb.Append("""ChallengerSideNum"":" & challengerSideNum.ToString & ",")
         sb.Append("""Ranked"":" & If(ranked, "true", "false") & ",")
-        sb.Append("""ChallengePassword"":""" & challengePassword & """")
+        sb.Append("""ChallengePassword"":" & JsonConvert.ToString(challengePassword))
         sb.Append("}")
 
         Return Await PostJsonStringAsync("/challenge/create", sb.ToString)
@@ -3743,16 +3707,6 @@ Partial Public Class Pbem3Class
         Return Await PostJsonStringAsync("user/serial/authenticate", "{""SerialNum"":""" & serialNumber & """}")
     End Function
 
-    '++++++++++++++++++++++++++++++
-    ' This is an upgraded version of js_Login2_TEST in test_browser
-    ' SNIP START
-    Private Async Function LoginAsync(username As String, password As String, serialNumber As String) As Task(Of String)
-        '====================
-        Return Await PostJsonStringAsync("user/serial/login", "{""SerialNumber"":""" & serialNumber & """,""Username"":""" & username & """,""Password"":""" & password & """}")
-    End Function
-    ' SNIP END
-    '++++++++++++++++++++++++++++++
-
     '############################
 
     Private Async Function ListPublicServerMessagesAsync() As Task(Of String)
@@ -3768,27 +3722,6 @@ Partial Public Class Pbem3Class
     End Function
 
     '############################
-    Private Async Function GetJsonStringAsync(endpoint As String) As Task(Of String)
-
-        PrepareDefaultHeaders()
-
-        Dim url As String = BuildUrl(endpoint)
-
-        ' The Task_ methods print this value in their "Call:" status line.
-        lastUrlCalled = url
-
-        ' The request is logged before sending; the reply is logged separately in
-        ' ReadResponseOrThrowAsync.
-        AppendCommLog("GET", endpoint, url, "REQUEST REQUESTING", "")
-
-        Dim response As HttpResponseMessage = Await _httpClient.GetAsync(url)
-
-        ' A non-success status throws from ReadResponseOrThrowAsync with the body in the message.
-        ' The sync wrapper turns that into Nothing.
-        Return Await ReadResponseOrThrowAsync(response)
-
-    End Function
-
     Private Async Function UNUSED_OLD_PostJsonStringAsync(endpoint As String, jsonPayload As String) As Task(Of String)
 
         PrepareDefaultHeaders()
@@ -3803,76 +3736,6 @@ Partial Public Class Pbem3Class
         Dim response As HttpResponseMessage = Await _httpClient.PostAsync(url, content)
 
         Return Await ReadResponseOrThrowAsync(response)
-
-    End Function
-
-    Private Async Function PostJsonStringAsync(endpoint As String, jsonPayload As String) As Task(Of String)
-
-        Dim token As Threading.CancellationToken = Nothing
-
-        'args: jsonPayload, customToken - this is the auth-token
-        Dim handler As New HttpClientHandler() With {
-        .UseCookies = False
-    }
-
-        Dim content As HttpContent
-
-        ' A new client is created for each POST with cookies disabled, so no session cookie is
-        ' stored or sent. The token travels only in the headers set below.
-        Using client As New HttpClient(handler)
-
-            ' _timeoutSeconds applies only here, to each POST. GET requests use the shared
-            ' _httpClient, which keeps its own Timeout (100 seconds unless changed). Example: 20
-            ' seconds gives a 20,000 ms limit. HttpClient reports a timeout as
-            ' TaskCanceledException, not TimeoutException.
-            client.Timeout = TimeSpan.FromMilliseconds(_timeoutSeconds * 1000)
-
-            Dim req As New HttpRequestMessage(Net.Http.HttpMethod.Post, BuildUrl(endpoint))
-
-            ' The name value pair is {"value", "{json}"}
-            '
-            ' We send payload pretending it is variables (non-brackets)
-            ' We namely use Dictionary because it allows us to replace JsonConvert.SerializeObject and a hashmap in one
-            content = New StringContent(jsonPayload, Encoding.UTF8, "application/x-www-form-urlencoded")
-
-            req.Content = content
-
-            req.Headers.Add("contentType", content.Headers.ContentType.ToString)
-
-            'Let us not have any cookies here, or?
-            req.Headers.Remove("Cookie")
-            ' The same token is sent under two header names and read from VAR_AuthToken. GET
-            ' requests send _authToken as X-AUTH-TOKEN instead.
-            req.Headers.Add("Auth-Token", VAR_AuthToken)
-            req.Headers.Add("x-auth-token", VAR_AuthToken)
-
-            ' Unlike the GET path, there is no status-code check here. The body of any HTTP reply,
-            ' error or not, is returned and left to ParsePbemRootOrThrow.
-            Dim response As HttpResponseMessage = client.SendAsync(req).GetAwaiter.GetResult
-
-            Dim responseString As String = response.Content.ReadAsStringAsync.GetAwaiter.GetResult
-
-            Return responseString
-
-        End Using
-
-        Return ""
-        '======================================
-
-    End Function
-
-    Private Async Function ReadResponseOrThrowAsync(response As HttpResponseMessage) As Task(Of String)
-
-        Dim body As String = Await response.Content.ReadAsStringAsync()
-
-        AppendCommLog(response.RequestMessage.Method.Method, response.RequestMessage.RequestUri.AbsolutePath, response.RequestMessage.RequestUri.ToString, "REQUEST RETURNED", body, CInt(response.StatusCode), response.ReasonPhrase)
-
-        If response.IsSuccessStatusCode = False Then
-            Throw New Exception("PBEM3 HTTP " & CInt(response.StatusCode).ToString & " " & response.ReasonPhrase & ": " & body)
-        End If
-
-        ' Return RAW body. Parsing (and PBEM error detection) happens in ParsePbemRootOrThrow.
-        Return body
 
     End Function
 

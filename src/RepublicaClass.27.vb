@@ -16,7 +16,7 @@ Partial Public Class RepublicaClass
         Dim seVsInternal As Integer
         Dim sePolitics As String = "SE_Politics"
         Dim seSystemChange As Integer
-        Dim currentRegimeId As Integer = game.Data.RegimeObj.item(game.Data.Turn).id
+        Dim currentRegimeId As Integer = game.Data.RegimeObj(game.Data.Turn).id
 
         Dim seChargesF As Integer
         Dim seDevF As Integer
@@ -135,7 +135,7 @@ Partial Public Class RepublicaClass
         Dim charls As Integer
         Dim i As Integer
         Dim sePolitics As String = "SE_Politics"
-        Dim currentRegimeId As Integer = game.Data.RegimeObj.item(game.Data.Turn).id
+        Dim currentRegimeId As Integer = game.Data.RegimeObj(game.Data.Turn).id
 
         Dim m As Integer
         Dim seOldF As Integer
@@ -241,7 +241,7 @@ Partial Public Class RepublicaClass
         Dim b As Integer
         Dim vO As String
         Dim sePolitics As String = "SE_Politics"
-        Dim currentRegimeId As Integer = game.Data.RegimeObj.item(game.Data.Turn).id
+        Dim currentRegimeId As Integer = game.Data.RegimeObj(game.Data.Turn).id
         Dim sysNick As String
         Dim seDevFF As Integer
         Dim valX As Integer
@@ -576,7 +576,7 @@ Partial Public Class RepublicaClass
         Dim vO1 As String
         Dim vO2 As String
         Dim sePolitics As String = "SE_Politics"
-        Dim currentRegimeId As Integer = game.Data.RegimeObj.item(game.Data.Turn).id
+        Dim currentRegimeId As Integer = game.Data.RegimeObj(game.Data.Turn).id
         Dim sysNick As String
         Dim valX As Integer
         Dim seSystemChange As Integer
@@ -878,7 +878,7 @@ Partial Public Class RepublicaClass
         Dim val1 As Integer
 
         valA = TGame.HandyFunctionsObj.GetStringListByID(TGame.EventRelatedObj.CheckStringlistID("SE_Data", 210, 0, 0))
-        factionId = game.Data.RegimeObj.item(game.Data.Turn).id
+        factionId = game.Data.RegimeObj(game.Data.Turn).id
         thingies = Val(game.Data.StringListObj(valA).GetData2(0, factionId, 1, "cooldownPolChangeRound", 2))
         seSystemChange = TGame.HandyFunctionsObj.GetStringListByID(TGame.EventRelatedObj.CheckStringlistID("SE_Politics", 573, 0, 0))
 

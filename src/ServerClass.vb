@@ -5,8 +5,8 @@ Public Class ServerClass
 
     Dim wr As System.Net.HttpWebRequest
     Dim url As String
-    Dim baseurl As String = "defaultURL"
-    Dim exchangebaseurl As String = "defaultExchangeURL"
+    Public baseurl As String = "defaultURL"
+    Public exchangebaseurl As String = "defaultExchangeURL"
     Dim pbempassword As String = "defaultPass"
     Dim debug As Boolean = True
 

@@ -1,0 +1,2 @@
+Public Class CharacterClass
+End Class

@@ -1,0 +1,2 @@
+Public Class FactionClass
+End Class

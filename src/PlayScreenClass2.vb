@@ -1,0 +1,192 @@
+''' <summary>
+''' The play screen of the new interface (screen 11, RuleVar(839) = 1): the standard frame with its
+''' mode tabs, the map (MapWindowClass2) between the top and bottom bars and END TURN. The tabs lead
+''' to the history (16), the vidcom cinematics (22, when RuleVar(971) names their list) and the
+''' management screen (24). END TURN hands
+''' the turn back to the loop (13); in a PBEM game the chat (ChatWindowClass in its end-turn mode)
+''' comes first and its END TURN or BACK decides.
+''' </summary>
+Public Class PlayScreenClass2
+    Inherits ScreenClass
+
+    Dim WMap As Integer
+    ''' <summary>
+    ''' Window id of the end-turn chat, 0 while it is not shown. While shown it takes all input.
+    ''' </summary>
+    Dim WChat As Integer
+
+    Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
+        MyBase.New(tgame, tgame.BACKGROUND1BRADATRO, tformref)
+        Dim g As Graphics
+        Dim but As TextButtonPartClass
+
+        AllowRightMouse = True
+        Game.AIThreadRunning = False
+
+        ' The frame's tabs sit 68 pixels apart from x 312 (MAP, HIS, VID, MNG) between y 36 and 75.
+        g = Graphics.FromImage(OwnBackground)
+        Game.CustomBitmapObj.DrawStandardShadowEmpireFrame(g, 0, 0, False, False)
+        AddMouse(New Rectangle(380, 36, 68, 39), "HIS", "Click to go to HISTORY mode.", 16)
+        If Game.Data.RuleVar(971) > 0 Then AddMouse(New Rectangle(448, 36, 68, 39), "VID", "Click to go to VIDCOM mode.", 22)
+        AddMouse(New Rectangle(516, 36, 68, 39), "MNG", "Click to go to MANAGEMENT SCREEN mode.", 24)
+        but = New TextButtonPartClass("END TURN", 150, "Click to end your turn.", OwnBackground, Game.ScreenWidth - 160, Game.ScreenHeight - 36, False, False, 35, 13, Game.BradatroFont4)
+        DrawSimple(g, but.Paint(), Game.ScreenWidth - 160, Game.ScreenHeight - 36)
+        AddMouse(New Rectangle(Game.ScreenWidth - 160, Game.ScreenHeight - 36, 150, 35), "END TURN", "Click to end your turn.", 13)
+        g.Dispose()
+
+        ' The map fills the space between the 75 pixel top bar and the 37 pixel bottom bar.
+        WMap = AddWindow(New MapWindowClass2(tgame, 112, 0, -2), 0, 75, Game.ScreenWidth, Game.ScreenHeight - 112)
+    End Sub
+
+    ''' <summary>
+    ''' The minimize and quit zones, then the chat while it shows, the tabs and END TURN, then the map.
+    ''' </summary>
+    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
+        Dim sr As New ScreenReturnClass
+        Dim i As Integer
+        Dim wr As WindowReturnClass
+
+        If x > Game.ScreenWidth - 52 And x < Game.ScreenWidth - 28 And y < 25 Then
+            Game.FormRef.WindowState = FormWindowState.Minimized
+        End If
+        If x > Game.ScreenWidth - 28 And x < Game.ScreenWidth - 4 And y < 25 Then
+            If MsgBox("Are you sure you want to exit your current game?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+                Game.Data = New DataClass(25, 25, False)
+                Game.EditObj = New EditClass(Game.AppPath & "editobj.txt")
+                Game.NewAIObj.LastRegime = -1
+                Game.EditObj.ShowInitialMenu = True
+                sr.NewScreen = 1
+                Return sr
+            End If
+        End If
+
+        If WChat > 0 Then
+            i = GetNr(WChat)
+            If x > WindowX(i) And x < WindowX(i) + WindowW(i) And y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
+                Return ChatReturn(WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b))
+            End If
+            Return sr
+        End If
+
+        For i = 0 To MouseCounter
+            If MouseData(i) > 0 And MouseRect(i).Contains(x, y) Then
+                If MouseData(i) = 13 Then Return EndTurn()
+                If MouseData(i) = 24 Then Game.EditObj.se1_ManagementMode = True
+                sr.NewScreen = MouseData(i)
+                Return sr
+            End If
+        Next
+
+        i = GetNr(WMap)
+        If x > WindowX(i) And x < WindowX(i) + WindowW(i) And y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
+            wr = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
+            WindowFlag(i) = wr.Flag
+            Return MapReturn(wr)
+        End If
+        Return sr
+    End Function
+
+    Public Overrides Function HandleKeyPress(ByVal nr As Integer) As ScreenReturnClass
+        Dim i As Integer
+        Dim wr As WindowReturnClass
+
+        If WChat > 0 Then
+            i = GetNr(WChat)
+            Return ChatReturn(WindowList(i).HandleKeyPress(nr, False))
+        End If
+        i = GetNr(WMap)
+        wr = WindowList(i).HandleKeyPress(nr, False)
+        If wr.Flag Then WindowFlag(i) = True
+        Return MapReturn(wr)
+    End Function
+
+    Public Overrides Function HandleTimer() As ScreenReturnClass
+        Dim i As Integer
+        Dim wr As WindowReturnClass
+        Dim sr As New ScreenReturnClass
+
+        If WChat > 0 Then
+            i = GetNr(WChat)
+            wr = WindowList(i).handleTimer()
+            If wr.Flag Then
+                WindowFlag(i) = True
+                sr.flag = True
+            End If
+            Return sr
+        End If
+        i = GetNr(WMap)
+        wr = WindowList(i).handleTimer()
+        If Not wr.Flag And Not wr.alwaysExecuteWR Then Return sr
+        If wr.Flag Then WindowFlag(i) = True
+        Return MapReturn(wr)
+    End Function
+
+    ''' <summary>
+    ''' The map's commands: a new screen (3), a pop-up (5) or its close (6), and a refresh of the map
+    ''' itself (4, 12).
+    ''' </summary>
+    Private Function MapReturn(ByVal wr As WindowReturnClass) As ScreenReturnClass
+        Dim sr As New ScreenReturnClass
+        Dim c As Integer
+        Dim i As Integer
+
+        sr.flag = wr.Flag
+        For c = 0 To wr.Counter
+            If wr.CommandType(c) = 3 Then
+                sr.NewScreen = wr.CommandData(c)
+                Return sr
+            ElseIf wr.CommandType(c) = 5 Then
+                sr.OpenPopUp = True
+                sr.NewScreen = wr.CommandData(c)
+                Return sr
+            ElseIf wr.CommandType(c) = 6 Then
+                sr.ClosePopUp = True
+                Return sr
+            ElseIf wr.CommandType(c) = 4 And wr.CommandData(c) = 12 Then
+                i = GetNr(WMap)
+                WindowList(i).DoRefresh()
+                WindowFlag(i) = True
+                sr.flag = True
+            End If
+        Next
+        Return sr
+    End Function
+
+    ''' <summary>
+    ''' The turn goes back to the loop, in a PBEM game after the chat.
+    ''' </summary>
+    Private Function EndTurn() As ScreenReturnClass
+        Dim sr As New ScreenReturnClass
+
+        If Game.Data.PBEM Then
+            Game.EditObj.QuestionText = "ENDTURN"
+            WChat = AddWindow(New ChatWindowClass(Game), CInt((Game.ScreenWidth - 1200) / 2), CInt((Game.ScreenHeight - 700) / 2), 1200, 700)
+            sr.flag = True
+            Return sr
+        End If
+        sr.NewScreen = 13
+        Return sr
+    End Function
+
+    ''' <summary>
+    ''' The chat closes (6) with EditObj.AnswerChosen 1 for END TURN and 0 for BACK.
+    ''' </summary>
+    Private Function ChatReturn(ByVal wr As WindowReturnClass) As ScreenReturnClass
+        Dim sr As New ScreenReturnClass
+        Dim c As Integer
+
+        If wr.Flag Then WindowFlag(GetNr(WChat)) = True
+        sr.flag = True
+        For c = 0 To wr.Counter
+            If wr.CommandType(c) = 6 Then
+                RemoveWindow(WChat)
+                WChat = 0
+                Game.EditObj.QuestionText = ""
+                FlagAll()
+                If Game.EditObj.AnswerChosen = 1 Then sr.NewScreen = 13
+                Return sr
+            End If
+        Next
+        Return sr
+    End Function
+End Class

@@ -1,0 +1,2 @@
+Public Class Regime
+End Class

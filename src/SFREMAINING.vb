@@ -1,0 +1,2 @@
+Public Class SFREMAINING
+End Class

@@ -1,0 +1,8 @@
+''' <summary>
+''' Generic reply of the PBEM++ service.
+''' </summary>
+Public Enum ServerGenericReplyType
+    None
+    Succes
+    Failure
+End Enum
