@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The history screen of the new interface (screen 16; HistoryScreenClass is its classic look,
-''' screen 6): the map above and the HistoryWindowClass replay panel, 250 pixels high, below it. The
+''' screen 6): the map above and the HistoryWindowClass(2) replay panel, 250 pixels high, below it. The
 ''' panel also lets a single human player watch the AI move, and returns to the play screen or the
 ''' turn loop when done. Its steps ask for the map to be drawn again (4, 12).
 ''' </summary>
@@ -22,7 +22,11 @@ Public Class HistoryScreenClass2
         MyBase.New(tGame, tGame.BACKGROUND1BRADATRO, tformref)
         Dim his As HistoryWindowClass
 
-        his = New HistoryWindowClass(tGame, OwnBackground, 0, Game.ScreenHeight - 250)
+        If tNewGfx Then
+            his = New HistoryWindowClass2(tGame, OwnBackground, 0, Game.ScreenHeight - 250)
+        Else
+            his = New HistoryWindowClass(tGame, OwnBackground, 0, Game.ScreenHeight - 250)
+        End If
         If tNewGfx Then
             WMap = AddWindow(New MapWindowClass2(tGame, 250, 0, -2), 0, 0, Game.ScreenWidth, Game.ScreenHeight - 250)
         Else

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The info bar of the classic play screen (20 high, over the whole width between the map and the
 ''' order bar): the hex under the mouse, or the selected hex when the mouse is off the map, with its
-''' terrain, owner, location and the number of units. PlayScreenClass refreshes it with code 29.
+''' terrain, owner, location and the number of units the regime sees there. PlayScreenClass refreshes it with code 29.
 ''' </summary>
 Public Class InfoWindowClass
     Inherits WindowClass
@@ -23,6 +23,8 @@ Public Class InfoWindowClass
         Dim s As String
         Dim reg As Integer
         Dim loc As Integer
+        Dim i As Integer
+        Dim n As Integer
 
         NewBackGroundAndClearAll(game.ScreenWidth, 20)
         g = Graphics.FromImage(OwnBitmap)
@@ -42,7 +44,11 @@ Public Class InfoWindowClass
                 If reg > -1 And reg <= game.Data.RegimeCounter Then s = s & "   Owner: " & game.Data.RegimeObj(reg).Name
                 loc = game.Data.MapObj(map).HexObj(x, y).Location
                 If loc > -1 And loc <= game.Data.LocCounter Then s = s & "   " & game.Data.LocObj(loc).Name & " (" & game.Data.LocTypeObj(game.Data.LocObj(loc).Type).Name & ")"
-                If game.Data.MapObj(map).HexObj(x, y).UnitCounter > -1 Then s = s & "   Units: " & Trim(Str(game.Data.MapObj(map).HexObj(x, y).UnitCounter + 1))
+                n = 0
+                For i = 0 To game.Data.MapObj(map).HexObj(x, y).UnitCounter
+                    If game.HandyFunctionsObj.CanWeSeeUnit(game.Data.MapObj(map).HexObj(x, y).UnitList(i), game.Data.Turn) > 0 Then n = n + 1
+                Next i
+                If n > 0 Then s = s & "   Units: " & Trim(Str(n))
                 DrawTextColouredBradatro(g, s, game.BradatroFont4, 10, 2, Color.White)
             End If
         End If
