@@ -60,6 +60,7 @@ Partial Public Class CustomBitmapClass
             Exit Function
         End If
         Dim regimeislight As Boolean
+        If OverruleHis = -1 AndAlso game.Data.UnitObj(nr).Historical = -1 Then Return Nothing
         ' regimeislight stays False when OverruleHis is beyond HistoricalUnitCounter.
         If OverruleHis = -1 Then
             If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).GiveHisVarValue(eHistoricalVariable.LightEquipment) > 0 Then
@@ -928,6 +929,7 @@ Partial Public Class CustomBitmapClass
                     green = game.HandyFunctionsObj.GetStartPower(nr)
                     ' With a start power of 0 the current power stands in, so the bar shows full.
                     If green = 0 Then green = blue
+                    If green = 0 Then green = 1
                     Dim percf As Integer = Int(blue / green * 100)
                     red = CInt(CInt(34) - Int(blue / green * 34))
                     If red < 0 Then red = 0

@@ -1130,10 +1130,12 @@ Public Class DC2AIClass
 
     ''' <summary>
     ''' Per hex of the theater: the TempUnitPower of the front's units (regular and artillery) that
-    ''' can reach it this turn by their move cost matrices.
+    ''' can reach it this turn by their move cost matrices, moving in or attacking it from a
+    ''' neighbour hex.
     ''' </summary>
     Public Function SetTroopReach(ByRef theater As AITheater) As AIMatrix
-        Dim i, x, y, unr, unitAP As Integer
+        Dim i, x, y, d, unr, unitAP As Integer
+        Dim reaches As Boolean
         Dim reach As New AIMatrix(Me, theater.Width, theater.Height, theater.Top, theater.Left)
         If Not IsNothing(theater.MoveCostMove) Then
             For i = 0 To Math.Min(theater.front.units.counter, theater.MoveCostMove.GetUpperBound(0))
@@ -1142,7 +1144,11 @@ Public Class DC2AIClass
                     unitAP = game.HandyFunctionsObj.GetLowestAp(unr)
                     For x = 0 To reach.Width
                         For y = 0 To reach.Height
-                            If theater.MoveCostMove(i).Value(x, y) <= unitAP Then reach.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
+                            reaches = (theater.MoveCostMove(i).Value(x, y) <= unitAP)
+                            For d = 0 To 5
+                                If Not reaches AndAlso Not IsNothing(theater.MoveCostAttack(i, d)) Then reaches = (theater.MoveCostAttack(i, d).Value(x, y) <= unitAP)
+                            Next
+                            If reaches Then reach.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
                         Next
                     Next
                 End If
@@ -1155,7 +1161,11 @@ Public Class DC2AIClass
                     unitAP = game.HandyFunctionsObj.GetLowestAp(unr)
                     For x = 0 To reach.Width
                         For y = 0 To reach.Height
-                            If theater.MoveCostArtMove(i).Value(x, y) <= unitAP Then reach.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
+                            reaches = (theater.MoveCostArtMove(i).Value(x, y) <= unitAP)
+                            For d = 0 To 5
+                                If Not reaches AndAlso Not IsNothing(theater.MoveCostArtAttack(i, d)) Then reaches = (theater.MoveCostArtAttack(i, d).Value(x, y) <= unitAP)
+                            Next
+                            If reaches Then reach.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
                         Next
                     Next
                 End If

@@ -331,6 +331,8 @@ Public Class GameClass
         DrawMod.TGame = Me
         FormRef = tformref
         AppPath = AppDomain.CurrentDomain.BaseDirectory
+        ' A host may give the folder without its trailing separator (a test runner does).
+        If Not AppPath.EndsWith("/") And Not AppPath.EndsWith("\") Then AppPath = AppPath & Path.DirectorySeparatorChar
         AppPath_SAVEGAMES = AppPath & "savedgames"
         Try
             If Not Directory.Exists(AppPath_SAVEGAMES) Then Directory.CreateDirectory(AppPath_SAVEGAMES)
@@ -375,6 +377,9 @@ Public Class GameClass
         fIntro = "DejaVu Serif"
         fSymbol = "DejaVu Sans"
         FontCol = New InstalledFontCollection
+        ' PDFsharp finds no fonts of its own off Windows (ExecWritePDF); its package's fail-safe
+        ' resolver then gives it the fonts it ships.
+        If IsNothing(PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver) Then PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver
         BradatroFont1 = New Font(fBradatro, 20, FontStyle.Bold, GraphicsUnit.Pixel)
         BradatroFont2 = New Font(fBradatro, 18, FontStyle.Bold, GraphicsUnit.Pixel)
         BradatroFont3 = New Font(fBradatro, 13, FontStyle.Bold, GraphicsUnit.Pixel)

@@ -183,9 +183,13 @@ Public Class GameLoopScreenClass2
     ''' An AI regime plays its turn after its start-of-turn events. The DC1 AI (UseAI 1) moves in
     ''' Game.aiThread; with one human player and AI moves shown, that player watches it in the
     ''' history screen, which comes back here when the AI is done. The DC2 AI (UseAI 2) runs the AI
-    ''' turn events. The turn counts as played at once, so the next tick closes it.
+    ''' turn events and the SE AI's strategy and economy. The turn counts as played at once, so the
+    ''' next tick closes it.
     ''' </summary>
     Private Function StartAI() As Integer
+        Dim strategic As Shadow_Strategic_AI
+        Dim economic As Shadow_Economic_AI
+
         Game.Data.InTurn = True
         Game.EditObj.TempAIString = "AI " & Game.Data.RegimeObj(Game.Data.Turn).Name & " is thinking and moving"
         Game.EventRelatedObj.DoCheckEvents(4)
@@ -203,6 +207,16 @@ Public Class GameLoopScreenClass2
             End If
         ElseIf Game.Data.UseAI = 2 Then
             Game.EventRelatedObj.DoCheckEvents(6)
+            ' The SE AI: the strategic view (kept in DC2AIObj.se1ai), then the economy of each SHQ:
+            ' Run1 sets up the SHQ areas and key variables, Run2 acts on them.
+            If IsNothing(Game.DC2AIObj) Then Game.DC2AIObj = New DC2AIClass(Game)
+            Game.DC2AIObj.map = Game.Data.MapObj(0)
+            Game.DC2AIObj.SetTempHexNeighbours()
+            strategic = New Shadow_Strategic_AI(Game.DC2AIObj)
+            strategic.GetSHQgroupsAndStagesAndOobAndSHQchanges()
+            economic = New Shadow_Economic_AI(Game.DC2AIObj, strategic)
+            economic.Run1()
+            economic.Run2()
         End If
         Return 0
     End Function
@@ -217,7 +231,12 @@ Public Class GameLoopScreenClass2
             ' The AI's log must be dimensioned before its first AddLog.
             ReDim Game.NewAIObj.LogTxt(1000)
             Game.NewAIObj.InitAI()
-            If Game.AIRunning Then Game.NewAIObj.ExecuteAI()
+            ' InitAI clears AIRunning on every exit; it planned for this regime when LastRegime is
+            ' the regime in turn (a vassal of the regime just played is skipped).
+            If Game.NewAIObj.LastRegime = Game.Data.Turn Then
+                Game.AIRunning = True
+                Game.NewAIObj.ExecuteAI()
+            End If
         Catch ex As Exception
             AIFailed = True
             Game.EditObj.TempAIString = "AI error: " & ex.Message

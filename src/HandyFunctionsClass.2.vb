@@ -1715,11 +1715,11 @@ Partial Public Class HandyFunctionsClass
 
     ''' <summary>
     ''' Production points location loc gives its slot this turn: the type's MaxProd scaled by the
-    ''' structural points left, by the slot's ProdPercent and by the owner's ProdBonus percent.
-    ''' WithRemainder adds the points the slot saved up.
+    ''' structural points left and by the slot's ProdPercent. (The regime's ProdBonus is its AI
+    ''' speed, CheckAISpeed, and plays no part.) WithRemainder adds the points the slot saved up.
     ''' </summary>
     Public Function GetProdPtsForLoc(ByVal loc As Integer, ByVal slot As Integer, Optional ByVal WithRemainder As Boolean = True) As Integer
-        Dim lt, owner As Integer
+        Dim lt As Integer
         Dim pts As Single
         If loc < 0 Or loc > game.Data.LocCounter Then Return 0
         If slot < 0 Or slot > 3 Then Return 0
@@ -1727,8 +1727,6 @@ Partial Public Class HandyFunctionsClass
         pts = game.Data.LocTypeObj(lt).MaxProd
         If game.Data.LocTypeObj(lt).StructuralPts > 0 Then pts = pts * Math.Min(1, game.Data.LocObj(loc).StructuralPts / game.Data.LocTypeObj(lt).StructuralPts)
         pts = pts * game.Data.LocObj(loc).ProdPercent(slot) / 100
-        owner = game.Data.MapObj(game.Data.LocObj(loc).Map).HexObj(game.Data.LocObj(loc).X, game.Data.LocObj(loc).Y).Regime
-        If owner > -1 Then pts = pts * (100 + game.Data.RegimeObj(owner).ProdBonus) / 100
         If WithRemainder Then pts += game.Data.LocObj(loc).ProdPointRemainder(slot)
         Return CInt(Int(pts))
     End Function

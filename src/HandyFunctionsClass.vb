@@ -36,8 +36,8 @@ Partial Public Class HandyFunctionsClass
 
     ''' <summary>
     ''' The hex next to (x, y) in direction dir (1 N, 2 NE, 3 SE, 4 S, 5 SW, 6 NW). onmap is False
-    ''' when that hex lies off the map (x wraps around on a looping map); x and y then hold the
-    ''' unwrapped position.
+    ''' when that hex lies off the map (x wraps around on a looping map); x and y are then 0, a hex
+    ''' of the map, as callers test "onmap = True And matrix(c.x, c.y)" without short-circuit.
     ''' </summary>
     Public Function HexNeighbour(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal dir As Integer) As Coordinate
         Dim tcoord As New Coordinate
@@ -68,18 +68,14 @@ Partial Public Class HandyFunctionsClass
         End Select
         tcoord.map = map
         tcoord.onmap = False
-        If map < 0 Or map > game.Data.MapCounter Or dir < 1 Or dir > 6 Then
-            tcoord.x = nx
-            tcoord.y = ny
-            Return tcoord
-        End If
+        If map < 0 Or map > game.Data.MapCounter Or dir < 1 Or dir > 6 Then Return tcoord
         If game.Data.MapObj(map).MapLoop Then
             If nx < 0 Then nx = nx + game.Data.MapObj(map).MapWidth + 1
             If nx > game.Data.MapObj(map).MapWidth Then nx = nx - (game.Data.MapObj(map).MapWidth + 1)
         End If
-        tcoord.x = nx
-        tcoord.y = ny
         If nx >= 0 And ny >= 0 And nx <= game.Data.MapObj(map).MapWidth And ny <= game.Data.MapObj(map).MapHeight Then
+            tcoord.x = nx
+            tcoord.y = ny
             tcoord.onmap = True
         End If
         Return tcoord
@@ -894,6 +890,8 @@ Partial Public Class HandyFunctionsClass
         RedimTempCameFrom()
         RedimTempValue2(9999)
         RedimTempAttack(True)
+        ' MapWindowClass2 reads it on every right click of a move or fire order.
+        RedimTempValueSpecial(0)
     End Sub
 
     ''' <summary>
@@ -1483,12 +1481,12 @@ Partial Public Class HandyFunctionsClass
 
     ''' <summary>
     ''' Supply the subformation uses this turn: its basic need (Qty * BasicSupplyNeed, at least 1
-    ''' when it has a need) scaled by the unit's SupplyConsume percentage, plus the supply for the
-    ''' combat rounds its unit fought (SupplyForAttack per offensive and SupplyForAttackDef per
-    ''' defensive round).
+    ''' when it has a need), plus the supply for the combat rounds its unit fought (SupplyForAttack
+    ''' per offensive and SupplyForAttackDef per defensive round). The unit's SupplyConsume is the
+    ''' share of this use ApToSf found met, so it does not scale the use.
     ''' </summary>
     Public Function SFSupplyUse(ByVal sfnr As Integer) As Integer
-        Dim unr, i, tp, use, consume, offensive, defensive As Integer
+        Dim unr, i, tp, use, offensive, defensive As Integer
 
         tp = game.Data.SFObj(sfnr).Type
         unr = -1
@@ -1500,22 +1498,20 @@ Partial Public Class HandyFunctionsClass
                 End If
             End If
         Next
-        consume = 100
         If unr > -1 Then
-            consume = game.Data.UnitObj(unr).SupplyConsume
             offensive = game.Data.UnitObj(unr).offensiveCombat
             defensive = game.Data.UnitObj(unr).defensiveCombat
         End If
-        use = CInt(Math.Ceiling(game.Data.SFTypeObj(tp).BasicSupplyNeed * game.Data.SFObj(sfnr).Qty * consume / 100))
-        If game.Data.SFTypeObj(tp).BasicSupplyNeed > 0 And use = 0 And consume > 0 Then use = 1
+        use = game.Data.SFTypeObj(tp).BasicSupplyNeed * game.Data.SFObj(sfnr).Qty
+        If game.Data.SFTypeObj(tp).BasicSupplyNeed > 0 And use = 0 Then use = 1
         use += offensive * game.Data.SFTypeObj(tp).SupplyForAttack * game.Data.SFObj(sfnr).Qty
         use += defensive * game.Data.SFTypeObj(tp).SupplyForAttackDef * game.Data.SFObj(sfnr).Qty
         Return use
     End Function
 
     ''' <summary>
-    ''' Supply the unit uses in a turn at its SupplyConsume percentage, for the subformations of
-    ''' one theater (-1 all); withCombat adds one round of attack supply.
+    ''' Supply the unit uses in a turn (basic need, as SFSupplyUse), for the subformations of one
+    ''' theater (-1 all); withCombat adds one round of attack supply.
     ''' </summary>
     Public Function UnitSupplyUse(ByVal unr As Integer, ByVal withCombat As Boolean, Optional ByVal theater As Integer = -1) As Integer
         Dim i, sfnr, tp, use, total As Integer
@@ -1524,8 +1520,8 @@ Partial Public Class HandyFunctionsClass
             sfnr = game.Data.UnitObj(unr).SFList(i)
             tp = game.Data.SFObj(sfnr).Type
             If theater = -1 Or game.Data.SFTypeObj(tp).Theater = theater Then
-                use = CInt(Math.Ceiling(game.Data.SFTypeObj(tp).BasicSupplyNeed * game.Data.SFObj(sfnr).Qty * game.Data.UnitObj(unr).SupplyConsume / 100))
-                If game.Data.SFTypeObj(tp).BasicSupplyNeed > 0 And use = 0 And game.Data.UnitObj(unr).SupplyConsume > 0 Then use = 1
+                use = game.Data.SFTypeObj(tp).BasicSupplyNeed * game.Data.SFObj(sfnr).Qty
+                If game.Data.SFTypeObj(tp).BasicSupplyNeed > 0 And use = 0 Then use = 1
                 If withCombat Then use += game.Data.SFTypeObj(tp).SupplyForAttack * game.Data.SFObj(sfnr).Qty
                 total += use
             End If
@@ -1563,16 +1559,21 @@ Partial Public Class HandyFunctionsClass
     End Function
 
     ''' <summary>
-    ''' The supply the unit asks for: its turn's use, plus with fillStore what fills its store,
-    ''' less what it holds; with applyRequestPercent scaled by its SOSupReqPercent.
+    ''' The supply the unit asks for: what fills its Supply up to its turn's use plus its store
+    ''' (UnitSupplyStore), and with fillStockpile also the room left in its stockpile
+    ''' (GetMaxStockpile); with applyRequestPercent scaled by its SOSupReqPercent. DoSupplySystem
+    ''' asks with the stockpile and puts into Supply what the need without it covers, the rest
+    ''' into the stockpile.
     ''' </summary>
-    Public Function UnitSupplyNeed(ByVal unr As Integer, ByVal applyRequestPercent As Boolean, ByVal fillStore As Boolean) As Integer
-        Dim need As Integer
+    Public Function UnitSupplyNeed(ByVal unr As Integer, ByVal applyRequestPercent As Boolean, ByVal fillStockpile As Boolean) As Integer
+        Dim need, room As Integer
 
-        need = UnitSupplyUse(unr, False, -1)
-        If fillStore Then need += UnitSupplyStore(unr, -1)
-        need -= game.Data.UnitObj(unr).Supply
+        need = UnitSupplyUse(unr, False, -1) + UnitSupplyStore(unr, -1) - game.Data.UnitObj(unr).Supply
         If need < 0 Then need = 0
+        If fillStockpile Then
+            room = GetMaxStockpile(unr) - game.Data.UnitObj(unr).StockpileCurrent
+            If room > 0 Then need += room
+        End If
         If applyRequestPercent Then need = CInt(need * game.Data.UnitObj(unr).SOSupReqPercent / 100)
         Return need
     End Function
@@ -3669,7 +3670,7 @@ Partial Public Class HandyFunctionsClass
         If x < 0 Or y < 0 Then Exit Sub
         lt = game.Data.MapObj(map).HexObj(x, y).LandscapeType
         spr = game.Data.MapObj(map).HexObj(x, y).SpriteNr
-        If lt < 0 Or spr < 0 Or spr > game.Data.LandscapeTypeObj(lt).BasicSpriteCounter Then Exit Sub
+        If lt < 0 OrElse spr < 0 OrElse spr > game.Data.LandscapeTypeObj(lt).BasicSpriteCounter Then Exit Sub
         grp = game.Data.LandscapeTypeObj(lt).BasicSpriteRandom(spr)
         If grp < 0 Then Exit Sub
         cnt = 0

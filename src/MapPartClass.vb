@@ -215,13 +215,13 @@ Public Class MapPartClass
     ''' <summary>
     ''' The corner moved one row down: the picture moves one row up.
     ''' </summary>
-    Public Sub ShiftUp()
+    Public Overrides Sub ShiftUp()
         Dim tw, th, xs As Integer
         GetSizes(CurrentZoom(), tw, th, xs)
         ShiftPicture(0, -th)
     End Sub
 
-    Public Sub ShiftDown()
+    Public Overrides Sub ShiftDown()
         Dim tw, th, xs As Integer
         GetSizes(CurrentZoom(), tw, th, xs)
         ShiftPicture(0, th)

@@ -4,10 +4,15 @@ Partial Public Class NewAIClass
     ''' Prepares FindBestStrategy: decides whether the side plays as attacker (AIStance 1 attacker,
     ''' 2 defender, 3 a meeting engagement; with 0 or 3 the side with the largest army attacks) and
     ''' gives every per-plan array of GetStrategyScore its size, so the first scoring finds them
-    ''' allocated. CorpsPowerLeft starts at each corps' strength.
+    ''' allocated. CorpsPowerLeft starts at each corps' strength. The scripted AI power on the map
+    ''' (TempTroops, which GetStrategyScore_TroopsPlace places each round) is read once here, with
+    ''' the area owners GetStrategyScore sets: the owner of each area's centre hex. So are the
+    ''' scripted power rewards (RewardPowerOn: the hex's TempPowerAbove and TempPowerMulti) into
+    ''' TempPowerAbove, one entry per hex with Id its area, Data1 the power above which corps
+    ''' there score and Data2 the score per point of power.
     ''' </summary>
     Public Sub SetFindBestStrategyStuff(ByVal alllog As Boolean)
-        Dim i As Integer
+        Dim i, x, y, area As Integer
         Dim stance As Integer
 
         Meeting = False
@@ -42,6 +47,20 @@ Partial Public Class NewAIClass
         ReDim AreaStartEnemy(AreaCount)
         ReDim FriendlySupply(AreaCount)
         ReDim EnemySupply(AreaCount)
+        For i = 1 To AreaCount
+            AreaOwner(i) = game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime
+        Next
+        GetStrategyScore_Prepare_TroopsPlace()
+        TempPowerAbove = New SimpleList
+        For x = 0 To game.Data.MapObj(0).MapWidth
+            For y = 0 To game.Data.MapObj(0).MapHeight
+                If game.Data.MapObj(0).HexObj(x, y).TempPowerAbove > 0 Or game.Data.MapObj(0).HexObj(x, y).TempPowerMulti > 0 Then
+                    area = AreaMatrixNarrow(x, y)
+                    If area < 1 Then area = AreaMatrixWide(x, y)
+                    If area > 0 Then TempPowerAbove.AddBlind(area, 0, game.Data.MapObj(0).HexObj(x, y).TempPowerAbove, game.Data.MapObj(0).HexObj(x, y).TempPowerMulti)
+                End If
+            Next
+        Next
 
         ReDim CorpsAirEffect(GroupCounter)
         ReDim CorpsEntrench(GroupCounter)

@@ -126,7 +126,7 @@ Partial Public Class NewAIClass
                 End If
             Next
 
-        ElseIf game.Data.Round <= 1 Then
+        Else
             ' The arrays are sized by unit count so that 2a can add one group per HQ unit without
             ' resizing.
             ReDim GroupType(game.Data.UnitCounter)
@@ -171,6 +171,13 @@ Partial Public Class NewAIClass
                     histno = game.Data.UnitObj(i).Historical
 
                     GroupCounter += 1
+                    ReDim Preserve GroupType(GroupCounter)
+                    ReDim Preserve GroupHis(GroupCounter)
+                    ReDim Preserve GroupName(GroupCounter)
+                    ReDim Preserve GroupAttack(GroupCounter)
+                    ReDim Preserve GroupDefend(GroupCounter)
+                    ReDim Preserve GroupFallBack(GroupCounter)
+                    ReDim Preserve GroupFollowUp(GroupCounter)
                     GroupType(GroupCounter) = game.Data.HistoricalUnitObj(histno).Type
                     GroupHis(GroupCounter) = histno
                     CorpsTopGroup(GroupCounter) = -1

@@ -138,7 +138,8 @@ Public Class OrderWindowClass
                 AddBut(names, texts, "New HQ", "Raise a new HQ in the selected hex.", 59)
             End If
         End If
-        If game.FormRef.Screeny.WindowPresent(GetType(BigMiniMapWindowClass)) Then
+        ' While the play screen is being built Form1 has no screen yet, and the map is shown.
+        If Not IsNothing(game.FormRef.Screeny) AndAlso game.FormRef.Screeny.WindowPresent(GetType(BigMiniMapWindowClass)) Then
             AddBut(names, texts, "Map", "Back to the map.", 53)
         Else
             AddBut(names, texts, "Big Map", "The whole map at a glance.", 53)

@@ -148,10 +148,10 @@ Public Class PlayMainWindowClass
                     Case endTurnId
                         If game.Data.Round = 0 Then Return wr
                         If MsgBox("Are you sure you want to end your turn?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
-                            ' The turn hand-over loop takes over from here.
+                            ' The turn hand-over loop takes over from here; InTurn stays True, so
+                            ' the loop closes this turn (as PlayScreenClass2's END TURN does).
                             game.EditObj.OrderType = 0
                             game.EditObj.UnitSelected = -1
-                            game.Data.InTurn = False
                             wr.AddCommand(3, 4)
                         End If
                         wr.SetFlag(True)

@@ -197,7 +197,6 @@ Imports System.Runtime.Serialization
             HistoryHis(r) = New MapMatrix2(w, h)
             HistoryDepth(r) = New MapMatrix2(w, h)
         Next
-        sandAI = New SandAIClass(True)
     End Sub
 
     ''' <summary>

@@ -355,7 +355,7 @@ Partial Public Class RepublicaClass
             'Last power cycle/decrease
             If lastSystemChange > 0 And lastSystemChange > game.Data.Round - 20 Then
                 Dim lastChangeCounter As Integer
-                lastChangeCounter = lastSystemChange - game.Data.Round
+                lastChangeCounter = game.Data.Round - lastSystemChange
                 lastOPL = CInt(lastOPL * lastChangeCounter / 20)
                 If lastOPL > 800 Then lastOPL = 800
                 game.Data.StringListObj(revDetailedReportPointer).AddRowWithData(regId.ToString, "42", "Due to recent Political System Change BDL is limited and maximized to: " + lastOPL.ToString + ".", "0", "0")

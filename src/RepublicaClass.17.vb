@@ -254,7 +254,7 @@ Partial Public Class RepublicaClass
         ' This applies only when a system change happened within the last 19 rounds. Such changes
         ' also block the roll further down.
         If lastSystemChange > 0 And lastSystemChange > (game.Data.Round - 20) Then
-            Dim roundsSinceChange As Integer = lastSystemChange - game.Data.Round
+            Dim roundsSinceChange As Integer = game.Data.Round - lastSystemChange
             bdl = CInt((bdl * roundsSinceChange) / 20)
             If bdl > 800 Then bdl = 800
             reportText = "Due to recent Political System Change BDL is limited and maximized to: " & bdl.ToString & "."

@@ -132,6 +132,13 @@ Public Class SimpleEditMapWindowClass
                         game.EditObj.PencilData2 = -1
                         If game.EditObj.PencilType = 3 Or game.EditObj.PencilType = 4 Then game.EditObj.PencilMode2 = 0
                         View()
+                        ' The list's first entry paints until another is chosen: the map's pencil
+                        ' needs a type.
+                        If ListObj.ListCount > -1 Then
+                            game.EditObj.PencilData1 = ListObj.ListData(0)
+                            If game.EditObj.PencilType = 1 Then game.EditObj.PencilData2 = 0
+                            View()
+                        End If
                         Return wr
                     End If
                 Next k

@@ -406,17 +406,11 @@ Public Class WindowClass
     End Sub
 
     ''' <summary>
-    ''' Rebuilds the window's content. The base window repaints its parts.
-    ''' </summary>
-    Public Overridable Sub DoStuff()
-        FlagAll()
-    End Sub
-
-    ''' <summary>
-    ''' Asked by the screen when game data shown in the window has changed.
+    ''' Asked by the screen when game data shown in the window has changed. The base window
+    ''' repaints its parts.
     ''' </summary>
     Public Overridable Sub DoRefresh()
-        DoStuff()
+        FlagAll()
     End Sub
 
     ''' <summary>

@@ -1,17 +1,20 @@
 ' Stand-in for the irrKlang sound engine. One sound started by ISoundEngine.Play2D: it records its
-' volume, position and state (playing, paused, stopped) and produces no audio.
+' file, volume, position and state (playing, paused, stopped) and produces no audio.
 Namespace irrKlang
 
     Public Class ISound
         Private IsPaused As Boolean
         Private IsStopped As Boolean
+        ''' <summary>The file it was started from.</summary>
+        Friend FileName As String
 
         ''' <summary>0 is silent, 1 is full volume.</summary>
         Public Volume As Single = 1
         ''' <summary>Position in milliseconds.</summary>
         Public PlayPosition As UInteger
 
-        Friend Sub New(ByVal startPaused As Boolean)
+        Friend Sub New(ByVal soundFileName As String, ByVal startPaused As Boolean)
+            FileName = soundFileName
             IsPaused = startPaused
         End Sub
 

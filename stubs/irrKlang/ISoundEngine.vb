@@ -15,7 +15,7 @@ Namespace irrKlang
         ''' until it is stopped.
         ''' </summary>
         Public Function Play2D(ByVal soundFileName As String, ByVal playLooped As Boolean, ByVal startPaused As Boolean) As ISound
-            Dim snd As New ISound(startPaused)
+            Dim snd As New ISound(soundFileName, startPaused)
             Dim i As Integer
             ' Stopped sounds leave the list, so it holds only the live ones.
             For i = SoundCounter To 0 Step -1
@@ -25,6 +25,17 @@ Namespace irrKlang
             If SoundCounter > SoundObj.GetUpperBound(0) Then ReDim Preserve SoundObj(SoundCounter)
             SoundObj(SoundCounter) = snd
             Return snd
+        End Function
+
+        ''' <summary>
+        ''' True when a sound started from this file is playing: not stopped and not paused.
+        ''' </summary>
+        Public Function IsCurrentlyPlaying(ByVal soundName As String) As Boolean
+            Dim i As Integer
+            For i = 0 To SoundCounter
+                If SoundObj(i).FileName = soundName And Not SoundObj(i).Finished And Not SoundObj(i).Paused Then Return True
+            Next
+            Return False
         End Function
 
         Public Sub StopAllSounds()

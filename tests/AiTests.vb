@@ -1,0 +1,164 @@
+''' <summary>
+''' The classic AI (job J51, NewAIClass with UseAI 1) on TurnTests' scenario, in regime 1's turn.
+''' </summary>
+Public Class AiTests
+
+    ''' <summary>
+    ''' TurnTests.MakeScenario in regime 1's turn, made a front: map areas in bands of columns
+    ''' (x 0-2, 3-4, 5-7, 8-9), a road along row 4, VP 10 in each city and two more infantry
+    ''' under regime 1's HQ, at (7, 3) and (7, 5). The game folder has its logs folder, which
+    ''' the AI writes to.
+    ''' </summary>
+    Private Shared Function MakeFront() As GameClass
+        Dim g As GameClass = TurnTests.MakeScenario()
+        Dim d As DataClass = g.Data
+        Dim a, x, y, u As Integer
+
+        For a = 0 To 3
+            d.AddArea()
+            d.AreaObj(a).Slot = 0
+            d.AreaObj(a).Code = a + 1
+        Next
+        For x = 0 To 9
+            For y = 0 To 9
+                d.MapObj(0).HexObj(x, y).AreaCode(0) = 1 + CInt(Int(x / 2.5))
+            Next
+        Next
+        For x = 0 To 8
+            d.MapObj(0).HexObj(x, 4).RoadType(g.HandyFunctionsObj.HexFacing(x, 4, 0, x + 1, 4, 0) - 1) = 0
+            d.MapObj(0).HexObj(x + 1, 4).RoadType(g.HandyFunctionsObj.HexFacing(x + 1, 4, 0, x, 4, 0) - 1) = 0
+        Next
+        d.MapObj(0).HexObj(1, 4).VP = 10
+        d.MapObj(0).HexObj(8, 4).VP = 10
+        For y = 3 To 5 Step 2
+            u = SEScenario.AddTroops(g, 1, 7, y, 0, 10)
+            d.UnitObj(u).HQ = 2
+        Next
+        d.Turn = 1
+        IO.Directory.CreateDirectory(g.AppPath & "logs")
+        Return g
+    End Function
+
+    ''' <summary>
+    ''' InitAI as GameLoopScreenClass2's AI thread starts it (AIRunning set, the log dimensioned).
+    ''' </summary>
+    Private Shared Sub InitAI(ByVal g As GameClass)
+        g.AIRunning = True
+        ReDim g.NewAIObj.LogTxt(1000)
+        g.NewAIObj.InitAI()
+    End Sub
+
+    ''' <summary>
+    ''' One AI turn (InitAI, ExecuteAI, CloseAI): regime 1, three times as strong, plans for the
+    ''' enemy city and its three infantry units end their turn nearer to it.
+    ''' </summary>
+    <Fact>
+    Public Sub AiTurnMovesTheUnitsTowardTheEnemy()
+        Dim g As GameClass = MakeFront()
+        Dim u As Integer
+
+        InitAI(g)
+        Assert.Equal(1, g.NewAIObj.LastRegime)
+        g.AIRunning = True
+        g.NewAIObj.ExecuteAI()
+        g.NewAIObj.CloseAI()
+        For u = 3 To 5
+            Assert.True(g.HandyFunctionsObj.Distance(g.Data.UnitObj(u).X, g.Data.UnitObj(u).Y, 0, 1, 4) < 6, "unit " & u.ToString & " at " & g.Data.UnitObj(u).X.ToString & "," & g.Data.UnitObj(u).Y.ToString)
+        Next
+        Assert.False(g.AIRunning)
+    End Sub
+
+    ''' <summary>
+    ''' MakeGroups in later turns: a regime first planned in round 2 (a game loaded then, so no
+    ''' groups are stored yet) gets a group for each of its two HQs, and in round 3 it plans with
+    ''' those stored groups and a group for its new HQ.
+    ''' </summary>
+    <Fact>
+    Public Sub AiGroupsLaterTurnsAndNewHqs()
+        Dim g As GameClass = MakeFront()
+        Dim hq As Integer
+
+        hq = SEScenario.AddTroops(g, 1, 8, 9, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.Round = 2
+        InitAI(g)
+        Assert.Equal(1, g.Data.RegimeObj(1).AIGroupCounter)
+
+        g.Data.Round = 3
+        hq = SEScenario.AddTroops(g, 1, 9, 0, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        InitAI(g)
+        Assert.Equal(1, g.NewAIObj.LastRegime)
+        Assert.True(g.Data.UnitObj(hq).AIGroup > -1)
+    End Sub
+
+    ''' <summary>
+    ''' The area groups the strategy plans by: with 25 areas (2 x 2 hexes; borders without roads,
+    ''' RuleVar 385) the planning starts with two groups of neighbouring areas covering every
+    ''' area, MergeAreaGroups joins them, and InitAI's planning itself ends with one group.
+    ''' </summary>
+    <Fact>
+    Public Sub AreaGroupsCoverEveryAreaAndMergeDownToOne()
+        Dim g As GameClass = MakeFront()
+        Dim ai As NewAIClass = g.NewAIObj
+        Dim a, b, x, y As Integer
+        Dim linked As Boolean
+
+        For x = 0 To 9
+            For y = 0 To 9
+                g.Data.MapObj(0).HexObj(x, y).AreaCode(0) = 1 + x \ 2 + 5 * (y \ 2)
+            Next
+        Next
+        For a = 4 To 24
+            g.Data.AddArea()
+            g.Data.AreaObj(a).Code = a + 1
+        Next
+        g.Data.RuleVar(385) = 1
+        InitAI(g)
+        Assert.Equal(25, ai.AreaCount)
+        Assert.Equal(1, ai.AreaGroupCount)
+
+        ai.SetInitialAreaGroups(False)
+        Assert.Equal(2, ai.AreaGroupCount)
+        For a = 1 To ai.AreaCount
+            Assert.InRange(ai.AreaGroup(a), 1, 2)
+            linked = False
+            For b = 1 To ai.AreaCount
+                If b <> a And ai.AreaGroup(b) = ai.AreaGroup(a) And ai.AreaBorder(a, b) > 0 Then linked = True
+            Next
+            Assert.True(linked, "area " & a.ToString & " has no neighbour in its group")
+        Next
+        ai.MergeAreaGroups()
+        Assert.Equal(1, ai.AreaGroupCount)
+        For a = 1 To ai.AreaCount
+            Assert.Equal(1, ai.AreaGroup(a))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The move matrix of a unit (MakeMoveMatrix, as the corps moves build it): with 20 AP the
+    ''' prediction reaches 2 hexes south and CompleteMoveMatrix carries on to three turns (60 AP),
+    ''' with the route back through the hexes before; the road hex 4 west (20 AP) keeps the
+    ''' prediction's cost and the enemy's hex beyond stays out of reach.
+    ''' </summary>
+    <Fact>
+    Public Sub MoveMatrixReachesThreeTurnsAndStopsAtTheEnemy()
+        Dim g As GameClass = MakeFront()
+        Dim ai As NewAIClass = g.NewAIObj
+        Dim slot As Integer
+
+        InitAI(g)
+        g.Data.SFObj(g.Data.UnitObj(3).SFList(0)).Ap = 20
+        ai.OpGroup = g.Data.UnitObj(3).AIGroup
+        ai.MakeMoveMatrix(False, False)
+        slot = g.Data.UnitObj(3).TempSlot
+        Assert.True(slot > 0)
+        Assert.Equal(20, ai.MoveMatrix(slot, 7, 6))
+        Assert.Equal(40, ai.MoveMatrix(slot, 7, 8))
+        Assert.Equal(50, ai.MoveMatrix(slot, 7, 9))
+        Assert.Equal(8, CInt(ai.MoveMatrixCameFrom(slot, 7, 9).y))
+        Assert.Equal(20, ai.MoveMatrix(slot, 3, 4))
+        Assert.Equal(9999, ai.MoveMatrix(slot, 2, 4))
+    End Sub
+
+End Class

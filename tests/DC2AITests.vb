@@ -1,0 +1,324 @@
+''' <summary>
+''' The DC2 AI helpers on the SEScenario war (see CombatTests.vb): the AIMatrix rules, a theater
+''' plan, the sand-table AI's save and load, and the SE economic AI and advice.
+''' </summary>
+Public Class DC2AITests
+
+    ''' <summary>
+    ''' The AI object as SandAIClass.Init sets it up (the game's single DC2AIObj), for regime 0.
+    ''' </summary>
+    Private Function MakeAI(ByVal g As GameClass) As DC2AIClass
+        Dim sand As New SandAIClass(False)
+        Assert.Same(g.DC2AIObj, sand.ai)
+        Return sand.ai
+    End Function
+
+    <Fact>
+    Public Sub EdgeMatrixMarksTheHexesAroundAnArea()
+        Dim g As GameClass = SEScenario.MakeWar(8, 6)
+        Dim ai As DC2AIClass = MakeAI(g)
+        Dim area As New AIMatrix(ai)
+        Dim edge As AIMatrix
+        area.Value(3, 3) = 1
+        area.Value(3, 4) = 1
+
+        edge = area.DetectAndMakeEdgeMatrix(False)
+
+        ' (3,3) and (3,4) in an odd column: their ring is 3,2 / 4,3 / 4,4 / 4,5 / 3,5 / 2,5 / 2,4 / 2,3.
+        Assert.Equal(0, edge.Value(3, 3))
+        Assert.Equal(0, edge.Value(3, 4))
+        Assert.Equal(1, edge.Value(3, 2))
+        Assert.Equal(1, edge.Value(4, 3))
+        Assert.Equal(1, edge.Value(4, 5))
+        Assert.Equal(1, edge.Value(2, 5))
+        Assert.Equal(1, edge.Value(2, 3))
+        Assert.Equal(0, edge.Value(4, 2))
+        Assert.Equal(0, edge.Value(5, 3))
+        Assert.Equal(0, edge.Value(3, 1))
+    End Sub
+
+    <Fact>
+    Public Sub AveragingSpreadsAValueOverItsNeighbours()
+        Dim g As GameClass = SEScenario.MakeWar(8, 6)
+        Dim ai As DC2AIClass = MakeAI(g)
+        Dim m As New AIMatrix(ai)
+        Dim avg As AIMatrix
+        m.Value(3, 3) = 70
+
+        avg = m.AverageValuesForAnyRegime(1)
+
+        ' Seven hexes within one of the centre: 70 over 7, plus the quarter rounding.
+        Assert.Equal(10, avg.Value(3, 3))
+        Assert.Equal(10, avg.Value(4, 3))
+        Assert.Equal(10, avg.Value(3, 2))
+        Assert.Equal(0, avg.Value(5, 3))
+        Assert.Equal(0, avg.Value(3, 5))
+    End Sub
+
+    ''' <summary>
+    ''' Fronts under half the standard size (VAR_FRONTLINE_MAX_LENGTH x VAR_FRONTLINE_DEPTH / 2)
+    ''' that touch a large front are dropped; a small front standing alone stays.
+    ''' </summary>
+    <Fact>
+    Public Sub SmallFrontNextToALargeOneIsRemoved()
+        Dim g As GameClass = SEScenario.MakeWar(12, 8)
+        Dim ai As DC2AIClass = MakeAI(g)
+        Dim fronts As New AIMatrix(ai)
+        Dim x, y As Integer
+        For x = 0 To 3
+            For y = 0 To 4
+                fronts.Value(x, y) = 1
+            Next
+        Next
+        fronts.Value(4, 0) = 2
+        fronts.Value(4, 1) = 2
+        fronts.Value(10, 7) = 3
+
+        fronts.RemoveSmallestRegularFronts()
+
+        Assert.Equal(1, fronts.Value(0, 0))
+        Assert.Equal(1, fronts.Value(3, 4))
+        Assert.Equal(0, fronts.Value(4, 0))
+        Assert.Equal(0, fronts.Value(4, 1))
+        Assert.Equal(3, fronts.Value(10, 7))
+    End Sub
+
+    ''' <summary>
+    ''' A front heading for a target (FrontType 10): the strategic plan moves each unit, as far as
+    ''' its action points reach, to the hex nearest the target, and ImplementMoveList carries the
+    ''' unit's strength there.
+    ''' </summary>
+    <Fact>
+    Public Sub StrategicPlanMovesTheUnitTowardsItsTarget()
+        Dim g As GameClass = SEScenario.MakeWar(10, 4)
+        Dim ai As DC2AIClass
+        Dim front As AIFront
+        Dim th As AITheater
+        Dim unr, i, power As Integer
+        For i = 0 To 99
+            g.Data.LandscapeTypeObj(0).MoveCost(i) = 30
+        Next
+        g.Data.SFTypeObj(0).PowerPts = 5
+        unr = SEScenario.AddTroops(g, 0, 0, 1, 0, 4)
+        g.Data.RegimeObj(0).AI = True
+        ai = MakeAI(g)
+        ai.SetTemp()
+        ai.frontMatrix = New AIMatrix(ai)
+        front = New AIFront(ai, 10)
+        front.FrontID = 7
+        front.targetX = 4
+        front.targetY = 1
+        front.AddUnit(unr)
+        ai.frontList.AddFront(front, False)
+
+        th = New AITheater(ai, front, ai.frontList)
+        th.InitializeStrategic()
+        th.SetStrategicMove()
+
+        Assert.Equal(0, th.MoveList.Counter)
+        Assert.Equal(g.Data.UnitObj(unr).AIid, th.MoveList.Move(0).UnitAIid)
+        Assert.Equal(1, g.HandyFunctionsObj.Distance(th.MoveList.Move(0).MoveTo.x, th.MoveList.Move(0).MoveTo.y, 0, 4, 1))
+        Assert.True(th.MoveList.Move(0).MoveTo.x <= 3)
+
+        ai.SetTroopsAndAPMatrix(th.allTroops, th.troopsMove, th.Width, th.Height, th.Left, th.Top, Nothing, -1, True, True, Nothing, -1, False)
+        power = th.allTroops.Value(0, 1)
+        Assert.True(power > 0)
+        th.ImplementMoveList()
+        Assert.Equal(0, th.allTroops.Value(0, 1))
+        Assert.Equal(power, th.allTroops.Value(th.MoveList.Move(0).MoveTo.x, th.MoveList.Move(0).MoveTo.y))
+    End Sub
+
+    ''' <summary>
+    ''' The military plan of an attacking front as the AI turn sets it up: the sand table builds the
+    ''' fronts from the HQs (AutoSetup, PrepareExecuteDelegate), the strategic AI is in place, and
+    ''' the front's theater (Initialize, SetAttackMove) attacks the enemy unit facing it; applying
+    ''' the plan (ImplementMoveList) takes that hex.
+    ''' </summary>
+    <Fact>
+    Public Sub AttackingFrontAttacksTheEnemyFacingIt()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim sand As SandAIClass
+        Dim strat As Shadow_Strategic_AI
+        Dim front As AIFront = Nothing
+        Dim th As AITheater
+        Dim hq, unr, i, tx, ty As Integer
+        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQs must not be unit 0.
+        SEScenario.AddTroops(g, 1, 9, 5, 0, 1)
+        ' Two corps HQs, each with a strong unit on the line facing a weak enemy.
+        For i = 0 To 1
+            hq = SEScenario.AddTroops(g, 0, 2, 1 + 3 * i, 0, 1)
+            g.Data.UnitObj(hq).IsHQ = True
+            g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+            unr = SEScenario.AddTroops(g, 0, 4, 1 + 3 * i, 0, 12)
+            g.Data.UnitObj(unr).HQ = hq
+            SEScenario.AddTroops(g, 1, 5, 1 + 3 * i, 0, 1)
+        Next
+        g.Data.SFTypeObj(0).PowerPts = 5
+        g.Data.SFTypeObj(0).AttackPower(0) = 30
+        g.Data.SFTypeObj(0).HitPoints(0) = 30
+        For i = 0 To 99
+            g.Data.LandscapeTypeObj(0).MoveCost(i) = 30
+        Next
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(0).isSupplySource = True
+        g.Data.AddLoc(1, 2, 0)
+        g.Data.MapObj(0).HexObj(1, 2).Location = 0
+        g.Data.RegimeObj(0).AI = True
+        g.HandyFunctionsObj.RedimTempValue(9999)
+        sand = New SandAIClass(False)
+        sand.AutoSetup(5)
+        sand.PrepareExecuteDelegate(True)
+        strat = New Shadow_Strategic_AI(sand.ai)
+        strat.GetSHQgroupsAndStagesAndOobAndSHQchanges()
+        For i = sand.ai.frontList.Counter To 0 Step -1
+            If sand.ai.frontList.Front(i).FrontType = 1 And sand.ai.frontList.Front(i).Stance = 3 Then front = sand.ai.frontList.Front(i)
+        Next
+        Assert.NotNull(front)
+        unr = g.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(0))
+        tx = 5
+        ty = g.Data.UnitObj(unr).Y
+
+        th = New AITheater(sand.ai, front, sand.ai.frontList)
+        th.Initialize(1)
+        th.MoveList = th.SetAttackMove(New PassHexList, New PassHexList, New PassHexList, 100)
+
+        Assert.True(th.MoveList.Counter > -1)
+        Assert.Equal(g.Data.UnitObj(unr).AIid, th.MoveList.Move(0).UnitAIid)
+        Assert.Equal(tx, th.MoveList.Move(0).AttackOn.x)
+        Assert.Equal(ty, th.MoveList.Move(0).AttackOn.y)
+        Assert.Equal(2, th.Owner.Value(th.GetMatrixX(tx), ty - th.Top))
+        th.ImplementMoveList()
+        Assert.Equal(1, th.Owner.Value(th.GetMatrixX(tx), ty - th.Top))
+    End Sub
+
+    ''' <summary>
+    ''' A regime's sand-table AI, set up from its HQ (AutoSetup, then PrepareExecuteDelegate as
+    ''' the AI turn does), goes into the saved game with the regime and comes back the same
+    ''' (DataClass.serialize / deserialize, the BinaryFormatter round trip of a save).
+    ''' </summary>
+    <Fact>
+    Public Sub SandTableSurvivesSaveAndLoad()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim sand As SandAIClass
+        Dim file As String = Path.Combine(Path.GetTempPath(), "tcombat_sand_" & Guid.NewGuid().ToString("N") & ".se1")
+        Dim loaded As DataClass
+        Dim hq, unr, i As Integer
+        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQs must not be unit 0.
+        SEScenario.AddTroops(g, 1, 9, 5, 0, 1)
+        ' Two corps HQs side by side, each with a unit on the line, facing the enemy.
+        For i = 0 To 1
+            hq = SEScenario.AddTroops(g, 0, 2, 1 + 3 * i, 0, 1)
+            g.Data.UnitObj(hq).IsHQ = True
+            g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+            unr = SEScenario.AddTroops(g, 0, 4, 1 + 3 * i, 0, 4)
+            g.Data.UnitObj(unr).HQ = hq
+            SEScenario.AddTroops(g, 1, 6, 1 + 3 * i, 0, 4)
+        Next
+        g.Data.RegimeObj(0).AI = True
+        sand = New SandAIClass(False)
+        sand.AutoSetup(5)
+        sand.PrepareExecuteDelegate(False)
+        g.Data.RegimeObj(0).sandAI = sand
+        Assert.True(sand.sandState.sandAreaCounter > -1)
+        Assert.True(sand.sandState.sandAreaMatrix.Value(4, 1) > 0)
+
+        g.Data.serialize(file)
+        loaded = DataClass.deserialize(file)
+        System.IO.File.Delete(file)
+
+        Assert.True(loaded.RegimeObj(0).sandAI.active)
+        Assert.Equal(sand.sandState.sandAreaCounter, loaded.RegimeObj(0).sandAI.sandState.sandAreaCounter)
+        Assert.Equal(sand.sandState.sandArea(0).id, loaded.RegimeObj(0).sandAI.sandState.sandArea(0).id)
+        Assert.Equal(sand.sandState.sandArea(0).unitCounter, loaded.RegimeObj(0).sandAI.sandState.sandArea(0).unitCounter)
+        Assert.Equal(sand.sandState.sandAreaMatrix.Value(4, 1), loaded.RegimeObj(0).sandAI.sandState.sandAreaMatrix.Value(4, 1))
+        Assert.Equal(sand.subFrontState.sandAreaCounter, loaded.RegimeObj(0).sandAI.subFrontState.sandAreaCounter)
+    End Sub
+
+    ''' <summary>
+    ''' Regime 0 holds zone 1 (its hexes carry the Zones hex variable), whose capital location on
+    ''' (2,2) is the seat of an SHQ (historical type 8) with a unit under it. Returns the SHQ unit.
+    ''' </summary>
+    Private Function MakeZone(ByVal g As GameClass) As Integer
+        Dim shq, unr, x, y, lv, regId As Integer
+        g.Data.AddLibVar(0)
+        g.Data.LibVarObj(0).name = "Zones"
+        g.Data.LibVarObj(0).type = NewEnums.LibVarType.Hex
+        lv = 0
+        For x = 0 To 3
+            For y = 0 To g.Data.MapObj(0).MapHeight
+                g.Data.MapObj(0).HexObj(x, y).SetHexLibVarValue(lv, 1)
+            Next
+        Next
+        g.Data.AddLocType()
+        g.Data.AddLoc(2, 2, 0)
+        g.Data.MapObj(0).HexObj(2, 2).Location = 0
+        SEScenario.AddTroops(g, 1, 9, 5, 0, 1)
+        shq = SEScenario.AddTroops(g, 0, 2, 2, 0, 1)
+        g.Data.UnitObj(shq).IsHQ = True
+        g.Data.UnitObj(shq).Name = "First SHQ"
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(shq).Historical).Type = 8
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(shq).Historical).Name = "First SHQ"
+        g.Data.LocObj(0).HQ = shq
+        unr = SEScenario.AddTroops(g, 0, 3, 2, 0, 5)
+        g.Data.UnitObj(unr).HQ = shq
+        regId = g.Data.RegimeObj(0).id
+        SEScenario.List(g, 123).AddRowWithData("1", "Capital Zone", "", "", "", "", g.Data.LocObj(0).ID.ToString, "", regId.ToString)
+        SEScenario.List(g, 160).AddRowWithData("1", "pop", "500")
+        SEScenario.List(g, 160).AddRowWithData("1", "workers", "200")
+        SEScenario.List(g, 160).AddRowWithData("1", "freeFolk", "300")
+        Return shq
+    End Function
+
+    ''' <summary>
+    ''' An AI regime's turn in the game loop (UseAI 2): after its events the SE AI runs its
+    ''' strategy and the economy of its SHQ (Run1, Run2), which leaves the SHQ's pool targets in the
+    ''' regime keys (SE_Data 210).
+    ''' </summary>
+    <Fact>
+    Public Sub AiTurnRunsTheEconomyOfItsShq()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim shq As Integer = MakeZone(g)
+        Dim shqId As Integer = g.Data.HistoricalUnitObj(g.Data.UnitObj(shq).Historical).ID
+        Dim keys As StringListClass = SEScenario.List(g, 210)
+        Dim scr As GameLoopScreenClass2
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(0).AI = True
+        g.Data.InTurn = False
+        g.HandyFunctionsObj.RedimTempValue(9999)
+        scr = New GameLoopScreenClass2(g, g.FormRef, True)
+
+        scr.HandleTimer()
+
+        Assert.True(g.Data.InTurn)
+        Assert.Same(g.DC2AIObj.se1ai.ai, g.DC2AIObj)
+        Assert.Equal(0, g.DC2AIObj.se1ai.ShqList.Counter)
+        Assert.Equal(shqId, g.DC2AIObj.se1ai.ShqList.Id(0))
+        Assert.True(Val(keys.GetData2(0, g.Data.RegimeObj(0).id, 1, "aiShq" & shqId & "_food", 2)) > 0, "no food target")
+        Assert.True(Val(keys.GetData2(0, g.Data.RegimeObj(0).id, 1, "aiShq" & shqId & "_water", 2)) > 0, "no water target")
+    End Sub
+
+    ''' <summary>
+    ''' Advice for a human regime at the start of its first round: the welcome advice in the
+    ''' advisor list (SE_Data 502) and a news page on its SHQ (SE_Present 79), made with the
+    ''' strategic and economic AI's view of the regime.
+    ''' </summary>
+    <Fact>
+    Public Sub AdviceForAHumanRegime()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim shq As Integer = MakeZone(g)
+        Dim advice As StringListClass = SEScenario.List(g, 502)
+        Dim news As StringListClass = SEScenario.List(g, 79, "SE_Present")
+        g.DC2AIObj = New DC2AIClass(g)
+        g.EditObj.showAdvice = True
+        g.HandyFunctionsObj.RedimTempValue(9999)
+
+        g.EventRelatedObj.Helper_Advice()
+
+        Assert.Equal(0, advice.Length)
+        Assert.Equal("54", advice.Data(0, 0))
+        Assert.Equal("Welcome in Command!", advice.Data(0, 5))
+        Assert.Equal(0, news.Length)
+        Assert.Equal("First SHQ news", news.Data(0, 4))
+    End Sub
+
+End Class

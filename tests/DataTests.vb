@@ -1,0 +1,157 @@
+Public Class DataTests
+
+    Friend Shared Function Game() As GameClass
+        Return TestGame.MakeGame()
+    End Function
+
+    ' A blank 25x25 scenario built through DataClass's own calls (J8, J11): two regimes, one SF
+    ' type and a unit of regime 1 holding one SF of that type on hex (3, 4).
+    Friend Shared Function MakeScenario(g As GameClass) As DataClass
+        Dim d As New DataClass(25, 25, True)
+        Dim u, sf As Integer
+        g.Data = d
+        d.AddRegime()
+        d.AddRegime()
+        d.RegimeObj(0).Name = "Red"
+        d.RegimeObj(1).Name = "Blue"
+        d.AddSFType()
+        d.SFTypeObj(0).Name = "Rifles"
+        u = d.AddUnit(3, 4, 0)
+        d.UnitObj(u).Regime = 1
+        d.UnitObj(u).Name = "1st"
+        sf = d.AddSF(u)
+        d.SFObj(sf).Type = 0
+        d.SFObj(sf).Qty = 5
+        d.MapObj(0).HexObj(3, 4).Regime = 1
+        Return d
+    End Function
+
+    ' J6 + J7: the program's save path (serialize, ZipFile) and load path (Unzip, deserialize).
+    <Fact>
+    Public Sub NewScenarioSavesAsSe1AndLoadsBackEqual()
+        Dim g As GameClass = Game()
+        Dim d As DataClass = MakeScenario(g)
+        Dim file As String = Path.Combine(Path.GetTempPath(), "tdata_roundtrip.se1")
+        Dim l As DataClass
+        Dim head As Byte()
+        d.serialize(file)
+        g.HandyFunctionsObj.ZipFile(file)
+        head = System.IO.File.ReadAllBytes(file)
+        Assert.Equal(AscW("P"), CInt(head(0)))
+        Assert.Equal(AscW("K"), CInt(head(1)))
+        g.HandyFunctionsObj.Unzip(file)
+        l = DataClass.deserialize(file)
+        System.IO.File.Delete(file)
+        Assert.Equal(7, l.Product)
+        Assert.Equal(25, l.MapObj(0).MapWidth)
+        Assert.Equal(25, l.MapObj(0).MapHeight)
+        Assert.Equal(1, l.RegimeCounter)
+        Assert.Equal("Blue", l.RegimeObj(1).Name)
+        Assert.Equal(d.RegimeObj(1).id, l.RegimeObj(1).id)
+        Assert.Equal(0, l.SFTypeCounter)
+        Assert.Equal("Rifles", l.SFTypeObj(0).Name)
+        Assert.Equal(0, l.UnitCounter)
+        Assert.Equal("1st", l.UnitObj(0).Name)
+        Assert.Equal(1, l.UnitObj(0).Regime)
+        Assert.Equal(3, l.UnitObj(0).X)
+        Assert.Equal(4, l.UnitObj(0).Y)
+        Assert.Equal(0, l.UnitObj(0).SFList(0))
+        Assert.Equal(5, l.SFObj(0).Qty)
+        Assert.Equal(0, l.MapObj(0).HexObj(3, 4).UnitList(0))
+        Assert.Equal(1, l.MapObj(0).HexObj(3, 4).Regime)
+    End Sub
+
+    ' J7 refusal: DataClass.New(info, context) refuses a file whose Product is not 7 with a MsgBox
+    ' and End, which would block and then stop the test process, so that call is not reached
+    ' here. What is tested is what decides it: a save without SuperAdminRights stamps Product 7
+    ' (so every file the program writes passes), and with SuperAdminRights the Product of the
+    ' data is kept in the file and the check is passed by on load.
+    <Fact>
+    Public Sub SaveStampsProduct7UnlessSuperAdminWhoLoadsAnyProduct()
+        Dim g As GameClass = Game()
+        Dim d As DataClass = MakeScenario(g)
+        Dim file As String = Path.Combine(Path.GetTempPath(), "tdata_product.se1")
+        Dim l As DataClass
+        d.Product = 6
+        d.serialize(file)
+        Assert.Equal(7, DataClass.deserialize(file).Product)
+        g.SuperAdminRights = True
+        d.Product = 6
+        d.serialize(file)
+        l = DataClass.deserialize(file)
+        System.IO.File.Delete(file)
+        Assert.Equal(6, l.Product)
+        Assert.Equal("Blue", l.RegimeObj(1).Name)
+    End Sub
+
+    ' J11: removing a regime removes its units, and the units, hexes, relations and per-regime hex
+    ' data of the later regimes move down one number.
+    <Fact>
+    Public Sub RemoveRegimeRenumbersWhatLaterRegimesOwn()
+        Dim g As GameClass = Game()
+        Dim d As DataClass = MakeScenario(g)
+        Dim u As Integer
+        d.AddRegime()
+        d.RegimeObj(2).Name = "Green"
+        d.RegimeObj(0).RegimeRel(2) = 1
+        u = d.AddUnit(5, 5, 0)
+        d.UnitObj(u).Regime = 2
+        d.MapObj(0).HexObj(5, 5).Regime = 2
+        d.MapObj(0).HexObj(5, 5).HasSeen(2) = 7
+        d.RemoveRegime(1)
+        Assert.Equal(1, d.RegimeCounter)
+        Assert.Equal("Green", d.RegimeObj(1).Name)
+        Assert.Equal(1, d.RegimeObj(0).RegimeRel(1))
+        Assert.Equal(1, d.RegimeObj(0).RegimeRel.GetUpperBound(0))
+        Assert.Equal(0, d.UnitCounter)
+        Assert.Equal(1, d.UnitObj(0).Regime)
+        Assert.Equal(-1, d.MapObj(0).HexObj(3, 4).UnitCounter)
+        Assert.Equal(-1, d.MapObj(0).HexObj(3, 4).Regime)
+        Assert.Equal(0, d.MapObj(0).HexObj(5, 5).UnitList(0))
+        Assert.Equal(1, d.MapObj(0).HexObj(5, 5).Regime)
+        Assert.Equal(7, d.MapObj(0).HexObj(5, 5).HasSeen(1))
+        Assert.Equal(1, d.MapObj(0).HexObj(5, 5).RegimeCount)
+    End Sub
+
+    ' Removing an SF type removes its SFs from their units and renumbers the SFs of later types.
+    <Fact>
+    Public Sub RemoveSFTypeRemovesItsSFsAndRenumbersLaterTypes()
+        Dim g As GameClass = Game()
+        Dim d As DataClass = MakeScenario(g)
+        Dim sf As Integer
+        d.AddSFType()
+        d.SFTypeObj(1).Name = "Tanks"
+        sf = d.AddSF(0)
+        d.SFObj(sf).Type = 1
+        d.SFObj(sf).Qty = 2
+        d.RemoveSFType(0)
+        Assert.Equal(0, d.SFTypeCounter)
+        Assert.Equal("Tanks", d.SFTypeObj(0).Name)
+        Assert.Equal(0, d.SFCounter)
+        Assert.Equal(0, d.SFObj(0).Type)
+        Assert.Equal(2, d.SFObj(0).Qty)
+        Assert.Equal(0, d.UnitObj(0).SFCount)
+        Assert.Equal(0, d.UnitObj(0).SFList(0))
+    End Sub
+
+    ' Removing a historical unit clears the units that pointed at it and renumbers the others.
+    <Fact>
+    Public Sub RemoveHistoricalUnitFixesUnitReferences()
+        Dim g As GameClass = Game()
+        Dim d As DataClass = MakeScenario(g)
+        Dim u As Integer
+        d.AddHistoricalUnit()
+        d.AddHistoricalUnit()
+        d.HistoricalUnitObj(1).Name = "Second"
+        d.UnitObj(0).Historical = 0
+        u = d.AddUnit(6, 6, 0)
+        d.UnitObj(u).Regime = 1
+        d.UnitObj(u).Historical = 1
+        d.RemoveHistoricalUnit(0)
+        Assert.Equal(0, d.HistoricalUnitCounter)
+        Assert.Equal("Second", d.HistoricalUnitObj(0).Name)
+        Assert.Equal(-1, d.UnitObj(0).Historical)
+        Assert.Equal(0, d.UnitObj(1).Historical)
+    End Sub
+
+End Class

@@ -1,0 +1,436 @@
+''' <summary>
+''' The event-script engine (EventRelatedClass): phases, command lines, execs, functions, files
+''' and the random-planet execs, on events built through DataClass.AddEvent.
+''' </summary>
+Public Class EventTests
+
+    ' TestGame.MakeGame with AppPath ending in a separator, as the program's base directory does
+    ' (xunit's has none), so the files the events write land in its folders.
+    Friend Shared Function Game() As GameClass
+        Dim g As GameClass = TestGame.MakeGame()
+        If Not g.AppPath.EndsWith("/") Then g.AppPath &= "/"
+        Return g
+    End Function
+
+    ' A new event named name with CheckMode mode and Priority prio; returns its slot.
+    Friend Shared Function NewEvent(g As GameClass, name As String, Optional mode As Integer = 0, Optional prio As Integer = 0) As Integer
+        g.Data.AddEvent()
+        g.Data.EventObj(g.Data.EventCounter).Name = name
+        g.Data.EventObj(g.Data.EventCounter).CheckMode = mode
+        g.Data.EventObj(g.Data.EventCounter).Priority = prio
+        Return g.Data.EventCounter
+    End Function
+
+    ' Appends a command line of the given type to event ev.
+    Friend Shared Function Line(g As GameClass, ev As Integer, type As Integer) As CommandClass
+        Dim e As EventClass = g.Data.EventObj(ev)
+        e.CommandCounter += 1
+        ReDim Preserve e.CommandList(e.CommandCounter)
+        e.CommandList(e.CommandCounter) = New CommandClass(0)
+        e.CommandList(e.CommandCounter).type = type
+        Return e.CommandList(e.CommandCounter)
+    End Function
+
+    ' Item itemnr of a line as a plain value: kind 6 input number, 8 text, 1 TempVar(v).
+    Friend Shared Sub Item(c As CommandClass, itemnr As Integer, kind As Integer, v As String)
+        c.Data(itemnr, 0) = "1"
+        c.Data(itemnr, 1) = kind.ToString
+        c.Data(itemnr, 2) = v
+    End Sub
+
+    ' Check: if a op b (numbers) then ... EndCheck.
+    Friend Shared Sub Check(g As GameClass, ev As Integer, a As String, op As Integer, b As String, Optional akind As Integer = 6)
+        Dim c As CommandClass = Line(g, ev, 1)
+        Item(c, 0, akind, a)
+        c.Data(1, 1) = op.ToString
+        Item(c, 2, 6, b)
+    End Sub
+
+    ' SetVar: target kind (1 TempVar, 2 regime slot, 3 game slot, 7 temp string) slot, op, value.
+    Friend Shared Sub SetVar(g As GameClass, ev As Integer, target As Integer, slot As Integer, op As Integer, v As String, Optional vkind As Integer = 6, Optional regSlot As Integer = 0)
+        Dim c As CommandClass = Line(g, ev, 4)
+        c.Data(0, 1) = target.ToString
+        c.Data(0, 2) = slot.ToString
+        c.Data(0, 3) = regSlot.ToString
+        c.Data(1, 1) = op.ToString
+        Item(c, 2, vkind, v)
+    End Sub
+
+    ' Exec code with arguments (text values read as kind 8, numbers as kind 6).
+    Friend Shared Sub Exec(g As GameClass, ev As Integer, code As Integer, ParamArray args() As Object)
+        Dim c As CommandClass = Line(g, ev, 3)
+        Dim i As Integer
+        c.Data(0, 1) = code.ToString
+        For i = 0 To args.GetUpperBound(0)
+            If TypeOf args(i) Is String Then c.Data(0, 4 + i * 3) = "8" Else c.Data(0, 4 + i * 3) = "6"
+            c.Data(0, 5 + i * 3) = args(i).ToString
+        Next
+    End Sub
+
+    ' Item itemnr of a line as a call of check function id with plain arguments.
+    Friend Shared Sub CheckFn(c As CommandClass, itemnr As Integer, id As Integer, ParamArray args() As Object)
+        Dim i As Integer
+        c.Data(itemnr, 0) = "2"
+        c.Data(itemnr, 1) = id.ToString
+        For i = 0 To args.GetUpperBound(0)
+            If TypeOf args(i) Is String Then c.Data(itemnr, 4 + i * 3) = "8" Else c.Data(itemnr, 4 + i * 3) = "6"
+            c.Data(itemnr, 5 + i * 3) = args(i).ToString
+        Next
+    End Sub
+
+    ' A new string list in library slot libSlot (-1 none) with library id libId and the given
+    ' column count; returns its ID.
+    Friend Shared Function NewList(g As GameClass, cols As Integer, Optional libSlot As Integer = -1, Optional libId As Integer = -1) As Integer
+        Dim i As Integer
+        g.Data.AddStringList()
+        With g.Data.StringListObj(g.Data.StringListCounter)
+            For i = 0 To cols - 1
+                .AddCol(.Width, "c" & i)
+            Next
+            .LibId.libSlot = libSlot
+            .LibId.id = libId
+            Return .ID
+        End With
+    End Function
+
+    Friend Shared Function List(g As GameClass, id As Integer) As StringListClass
+        Return g.Data.StringListObj(g.HandyFunctionsObj.GetStringListByID(id))
+    End Function
+
+    Friend Shared Function NewLibrary(g As GameClass, name As String) As Integer
+        g.Data.AddLibrary()
+        g.Data.LibraryObj(g.Data.LibraryCounter).name = name
+        Return g.Data.LibraryCounter
+    End Function
+
+    ' A hex library variable named name in library slot libSlot; returns its slot.
+    Friend Shared Function NewHexVar(g As GameClass, libSlot As Integer, name As String) As Integer
+        g.Data.AddLibVar(libSlot)
+        g.Data.LibVarObj(g.Data.LibVarCounter).name = name
+        g.Data.LibVarObj(g.Data.LibVarCounter).type = NewEnums.LibVarType.Hex
+        Return g.Data.LibVarCounter
+    End Function
+
+    <Fact>
+    Public Sub PhaseRunsItsUnblockedEventsHighestPriorityFirst()
+        Dim g As GameClass = Game()
+        Dim ev As Integer
+        Dim p As Integer
+        g.Data.GameSlot(0) = 0
+        For Each p In New Integer() {2, 9, 3, 1, 5}
+            ev = NewEvent(g, "e" & p, 1, p)
+            SetVar(g, ev, 3, 0, 5, "10")
+            SetVar(g, ev, 3, 0, 2, p.ToString)
+        Next
+        g.Data.EventObj(1).Blocked = True
+        g.Data.EventObj(4).CheckMode = 2
+        ' with rule 948 the phase writes its event log
+        g.Data.RuleVar(948) = 1
+        IO.Directory.CreateDirectory(g.AppPath & "logs")
+        IO.File.Delete(g.AppPath & "logs/EventLog_round0_turn-1_phase1.txt")
+        g.EventRelatedObj.DoCheckEvents(1)
+        Assert.Equal(321, g.Data.GameSlot(0))
+        Assert.Contains("EventNr: 2, name: e3", IO.File.ReadAllText(g.AppPath & "logs/EventLog_round0_turn-1_phase1.txt"))
+        g.Data.RuleVar(948) = 0
+        ' A category filter keeps only the events of that group.
+        g.Data.GameSlot(0) = 0
+        g.Data.EventObj(2).Category = 7
+        g.Data.RuleVar(815) = 7
+        g.EventRelatedObj.DoCheckEvents(1)
+        Assert.Equal(3, g.Data.GameSlot(0))
+    End Sub
+
+    <Fact>
+    Public Sub ChecksCompareWithAllSixOperators()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "ops")
+        Dim op As Integer
+        ' For 3 op 5 and 5 op 5, bit op-1 of game slot 1 / 2 is set when the check passes.
+        For op = 1 To 6
+            Check(g, ev, "3", op, "5")
+            SetVar(g, ev, 3, 1, 2, CStr(2 ^ (op - 1)))
+            Line(g, ev, 2)
+            Check(g, ev, "5", op, "5")
+            SetVar(g, ev, 3, 2, 2, CStr(2 ^ (op - 1)))
+            Line(g, ev, 2)
+        Next
+        ' a failed check skips to its own EndCheck, past nested ones
+        Check(g, ev, "1", 3, "2")
+        Check(g, ev, "1", 3, "1")
+        Line(g, ev, 2)
+        SetVar(g, ev, 3, 1, 2, "1000")
+        Line(g, ev, 2)
+        SetVar(g, ev, 3, 2, 2, "1000")
+        g.Data.GameSlot(1) = 0
+        g.Data.GameSlot(2) = 0
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        ' 3<5, 3<=5, 3<>5 ; 5=5, 5>=5, 5<=5
+        Assert.Equal(2 + 16 + 32, g.Data.GameSlot(1))
+        Assert.Equal(4 + 8 + 16 + 1000, g.Data.GameSlot(2))
+    End Sub
+
+    <Fact>
+    Public Sub SetVarArithmeticOnTempVarsRegimeSlotsAndStrings()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "math")
+        g.Data.AddRegime()
+        g.Data.AddRegime()
+        SetVar(g, ev, 1, 10, 1, "7")     ' t10 = 7
+        SetVar(g, ev, 1, 10, 2, "5")     ' 12
+        SetVar(g, ev, 1, 10, 3, "2")     ' 10
+        SetVar(g, ev, 1, 10, 5, "3")     ' 30
+        SetVar(g, ev, 1, 10, 4, "4")     ' 7
+        SetVar(g, ev, 1, 11, 1, "-7")
+        SetVar(g, ev, 1, 11, 4, "2")     ' floors: -4
+        SetVar(g, ev, 1, 12, 1, "9")
+        SetVar(g, ev, 1, 12, 4, "0")     ' a zero divisor counts as 1
+        SetVar(g, ev, 2, 1, 1, "10", 1, 4) ' regime 1 slot 4 = t10
+        SetVar(g, ev, 2, 1, 5, "6", 6, 4)
+        SetVar(g, ev, 7, 3, 1, "Hello", 8)
+        SetVar(g, ev, 7, 3, 2, " world", 8)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(7, g.Data.TempVar(10))
+        Assert.Equal(-4, g.Data.TempVar(11))
+        Assert.Equal(9, g.Data.TempVar(12))
+        Assert.Equal(42, g.Data.RegimeObj(1).RegimeSlot(4))
+        Assert.Equal("Hello world", g.Data.RealTempString(3))
+    End Sub
+
+    <Fact>
+    Public Sub LoopersNestAndCountBothWays()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "loops")
+        Dim c As CommandClass
+        SetVar(g, ev, 1, 20, 1, "0")
+        c = Line(g, ev, 5)               ' for t1 = 1 to 3
+        c.Data(0, 0) = "1" : Item(c, 1, 6, "1") : Item(c, 2, 6, "3")
+        c = Line(g, ev, 5)               ' for t2 = 4 to 2
+        c.Data(0, 0) = "2" : Item(c, 1, 6, "4") : Item(c, 2, 6, "2")
+        SetVar(g, ev, 1, 20, 2, "1")
+        Line(g, ev, 6)
+        Line(g, ev, 6)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(9, g.Data.TempVar(20))
+    End Sub
+
+    <Fact>
+    Public Sub ExecLineChangesAHexThroughItsArguments()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "slot")
+        Dim c As CommandClass
+        SetVar(g, ev, 1, 30, 1, "4")
+        Exec(g, ev, 20, 3, 2, 5, 0)
+        ' the value comes from TempVar 30
+        c = g.Data.EventObj(ev).CommandList(1)
+        c.Data(0, 13) = "1" : c.Data(0, 14) = "30"
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(4, g.Data.MapObj(0).HexObj(3, 2).AreaCode(5))
+    End Sub
+
+    <Fact>
+    Public Sub CallFunctionPassesAndReturnsTempVars900To999()
+        Dim g As GameClass = Game()
+        Dim main As Integer = NewEvent(g, "main")
+        Dim f As Integer = NewEvent(g, "Doubler")
+        SetVar(g, f, 1, 901, 1, "900", 1)
+        SetVar(g, f, 1, 901, 5, "2")
+        SetVar(g, f, 1, 5, 1, "77")       ' a local of the function
+        SetVar(g, main, 1, 900, 1, "21")
+        SetVar(g, main, 1, 5, 1, "3")
+        Exec(g, main, 162, "doubler")
+        g.EventRelatedObj.DoCheckSpecificEvent(main)
+        Assert.Equal(42, g.Data.TempVar(901))
+        Assert.Equal(3, g.Data.TempVar(5))
+    End Sub
+
+    <Fact>
+    Public Sub LibraryFunctionReadsAndWritesLibraryVariables()
+        Dim g As GameClass = Game()
+        Dim lb As Integer = NewLibrary(g, "Lib")
+        Dim main As Integer = NewEvent(g, "main")
+        Dim f As Integer = NewEvent(g, "Bump")
+        Dim c As CommandClass
+        g.Data.AddLibVar(lb)
+        g.Data.LibVarObj(0).name = "count"
+        g.Data.LibVarObj(0).value = 5
+        g.Data.EventObj(f).LibId.libSlot = lb
+        ' Bump: t901 = LibVarGlobal(Lib, count) + t900; count = t901; note = "done" (a new text variable)
+        c = Line(g, f, 4)
+        c.Data(0, 1) = "1" : c.Data(0, 2) = "901" : c.Data(1, 1) = "1"
+        CheckFn(c, 2, 160, "Lib", "count")
+        SetVar(g, f, 1, 901, 2, "900", 1)
+        Exec(g, f, 237, "Lib", "count", "")
+        c = g.Data.EventObj(f).CommandList(2)
+        c.Data(0, 10) = "1" : c.Data(0, 11) = "901"
+        Exec(g, f, 237, "Lib", "note", "done")
+        SetVar(g, main, 1, 900, 1, "3")
+        Exec(g, main, 233, "LIB", "bump")
+        g.EventRelatedObj.DoCheckSpecificEvent(main)
+        Assert.Equal(8, g.Data.LibVarObj(0).value)
+        Assert.Equal(8, g.Data.TempVar(901))
+        Assert.Equal("note", g.Data.LibVarObj(1).name)
+        Assert.Equal("done", g.Data.LibVarObj(1).GetValue(g.Data, True))
+        Assert.Equal(lb, g.Data.LibVarObj(1).libId.libSlot)
+    End Sub
+
+    <Fact>
+    Public Sub WritePdfWritesTheDocumentUnderDocumentation()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "pdf")
+        Dim file As String = g.AppPath & "documentation/evtest_report.pdf"
+        IO.Directory.CreateDirectory(g.AppPath & "documentation")
+        If IO.File.Exists(file) Then IO.File.Delete(file)
+        Exec(g, ev, 257, "[element][type]text[/type][fontname]Arial[/fontname][fontsize]12[/fontsize][text]Turn 4 report[/text][/element][element][type]pagebreak[/type][/element][element][type]text[/type][text]Second page[/text][/element]", "evtest_report", "Evaluation")
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.True(IO.File.Exists(file))
+        Assert.Equal("evtest_report.pdf", g.EditObj.pdfGenerated)
+        Assert.StartsWith("%PDF", IO.File.ReadAllText(file).Substring(0, 8))
+        Assert.Contains("/Count 2", IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact>
+    Public Sub StringListExportAndImportRoundTripInMetadataOnly()
+        Dim g As GameClass = Game()
+        Dim src As Integer = NewList(g, 3)
+        Dim dst As Integer = NewList(g, 1)
+        Dim ev As Integer = NewEvent(g, "io")
+        Dim c As CommandClass
+        IO.Directory.CreateDirectory(g.AppPath & "metadata")
+        List(g, src).AddRowWithData("1", "alpha", "x y")
+        List(g, src).AddRowWithData("2", "", "7")
+        List(g, dst).AddRowWithData("old")
+        Exec(g, ev, 260, src, "evtest.txt")
+        Exec(g, ev, 260, src, "../evtest_out.txt")
+        c = Line(g, ev, 4)                    ' t1 = ImportStringList(dst, "evtest.txt")
+        c.Data(0, 1) = "1" : c.Data(0, 2) = "1" : c.Data(1, 1) = "1"
+        CheckFn(c, 2, 210, dst, "evtest.txt")
+        c = Line(g, ev, 4)                    ' t2 = ImportStringList(dst, "../evtest.txt")
+        c.Data(0, 1) = "1" : c.Data(0, 2) = "2" : c.Data(1, 1) = "1"
+        CheckFn(c, 2, 210, dst, "../evtest.txt")
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal("1" & vbTab & "alpha" & vbTab & "x y", IO.File.ReadAllLines(g.AppPath & "metadata/evtest.txt")(0))
+        Assert.False(IO.File.Exists(g.AppPath & "evtest_out.txt"))
+        Assert.Equal(1, g.Data.TempVar(1))
+        Assert.Equal(-1, g.Data.TempVar(2))
+        With List(g, dst)
+            Assert.Equal(1, .Length)
+            Assert.Equal(2, .Width)
+            Assert.Equal("alpha", .Data(0, 1))
+            Assert.Equal("", .Data(1, 1))
+            Assert.Equal("7", .Data(1, 2))
+        End With
+    End Sub
+
+    ' The random-planet steps as a script runs them, on a 26x26 map that an earlier step split
+    ' into two tectonic plates (hex variable TectonicPlates, list 85) with land heights in
+    ' AreaCode 1 and the tectonic sub-area, push direction and strength in AreaCode 2 to 4.
+    <Fact>
+    Public Sub RandomPlanetStepsBuildHeightsClimateAndVegetation()
+        Dim g As GameClass = Game()
+        Dim rnd As Integer = NewLibrary(g, "SE_Random")
+        Dim dat As Integer = NewLibrary(g, "SE_Data")
+        Dim setl, sev, rules, ev, x, y, i, plates, heightVar, tempVar, rainVar, top, low As Integer
+        Dim kv() As String
+        ' regimes, turn and AI helper as the loaded random scenario has them
+        g.Data.AddRegime()
+        g.Data.AddRegime()
+        g.Data.Turn = 0
+        g.DC2AIObj = New DC2AIClass(g)
+        For i = 1 To 40
+            g.Data.AddLandscapeType()
+        Next
+        For Each i In New Integer() {84, 85, 86, 102, 104, 110, 111, 119, 290}
+            NewList(g, 12, rnd, i)
+        Next
+        For Each i In New Integer() {156, 242, 367, 369}
+            NewList(g, 12, dat, i)
+        Next
+        plates = NewHexVar(g, rnd, "TectonicPlates")
+        heightVar = NewHexVar(g, rnd, "HeightMap")
+        tempVar = NewHexVar(g, rnd, "TemperatureMap")
+        rainVar = NewHexVar(g, rnd, "RainMap")
+        For Each n As String In New String() {"TemperatureMapWinter", "TemperatureMapSummer", "RainMapWinter", "RainMapSummer", "GeologicalRain", "Salinity"}
+            NewHexVar(g, rnd, n)
+        Next
+        NewHexVar(g, dat, "Special")
+        NewHexVar(g, dat, "snow")
+        NewHexVar(g, dat, "originalLandscape")
+        List(g, CheckListId(g, "SE_Random", 85)).AddRowWithData("1", "400", "2", "0")
+        List(g, CheckListId(g, "SE_Random", 85)).AddRowWithData("2", "400", "5", "0")
+        ' settings: 38 highest altitude, 37 sub-areas, 67 habitat, 122 wind ...
+        setl = NewList(g, 3)
+        For Each kv In New String()() {New String() {"38", "3000"}, New String() {"19", "100"}, New String() {"18", "1000"}, New String() {"78", "100"}, New String() {"37", "6"}, New String() {"41", "50"}, New String() {"79", "2"}, New String() {"122", "1"}, New String() {"15", "100"}, New String() {"54", "100"}, New String() {"67", "3"}}
+            List(g, setl).AddRowWithData(kv(0), "", kv(1))
+        Next
+        ' severity by rain row: dry 4, wet 6; no landscape rules
+        sev = NewList(g, 20)
+        For x = 0 To 48
+            List(g, sev).AddRow(x - 1)
+            For y = 0 To 19
+                List(g, sev).Data(x, y) = If(x < 5, "4", "6")
+            Next
+        Next
+        rules = NewList(g, 5)
+        For x = 0 To 25
+            For y = 0 To 25
+                With g.Data.MapObj(0).HexObj(x, y)
+                    .SetHexLibVarValue(plates, If(x < 13, 1, 2))
+                    .AreaCode(1) = 10 + x * 10
+                    .AreaCode(2) = If(x < 13, 0, 1) + If(y < 13, 0, 2)
+                    .AreaCode(3) = 1 + ((x + y) Mod 6)
+                    .AreaCode(4) = 100
+                End With
+            Next
+        Next
+        ev = NewEvent(g, "mountains")
+        Exec(g, ev, 294, setl)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        top = 0
+        For x = 0 To 25
+            For y = 0 To 25
+                top = Math.Max(top, g.Data.MapObj(0).HexObj(x, y).AreaCode(1))
+            Next
+        Next
+        ' 294 lifts the land (highest 260) towards the highest altitude
+        Assert.True(top > 1000)
+        ev = NewEvent(g, "planet")
+        Exec(g, ev, 293, setl)
+        Exec(g, ev, 292, setl, 30, -20, 3)
+        ' winter, mean and summer temperatures to AreaCode 1 to 3, rain to 4 to 6
+        i = 1
+        For Each n As String In New String() {"TemperatureMapWinter", "TemperatureMap", "TemperatureMapSummer", "RainMapWinter", "RainMap", "RainMapSummer"}
+            Exec(g, ev, 269, "SE_Random", n, i)
+            i += 1
+        Next
+        Exec(g, ev, 295, setl, sev, rules, 0)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        low = 0
+        Dim seen As New List(Of Integer)
+        For x = 0 To 25
+            For y = 0 To 25
+                With g.Data.MapObj(0).HexObj(x, y)
+                    Assert.True(.AreaCode(5) >= 0)
+                    low += .AreaCode(5)
+                    Assert.InRange(.GetHexLibVarValue(rainVar), 0, 1000)
+                    Assert.InRange(.AreaCode(7), 4, 7)
+                    If Not seen.Contains(.AreaCode(7)) Then seen.Add(.AreaCode(7))
+                End With
+            Next
+        Next
+        ' 293 builds the tectonic heights
+        Assert.True(low > 0)
+        ' 292: warm equator, cold poles; the west wind rains out over the land
+        With g.Data.MapObj(0)
+            Assert.True(.HexObj(5, 12).GetHexLibVarValue(tempVar) > .HexObj(5, 0).GetHexLibVarValue(tempVar) + 30)
+            Assert.True(.HexObj(0, 12).GetHexLibVarValue(rainVar) > .HexObj(25, 12).GetHexLibVarValue(rainVar))
+        End With
+        ' 295: the dry and the wet severities of the table reach the map
+        Assert.Contains(4, seen)
+        Assert.Contains(6, seen)
+    End Sub
+
+    Private Shared Function CheckListId(g As GameClass, libName As String, id As Integer) As Integer
+        Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
+    End Function
+
+End Class

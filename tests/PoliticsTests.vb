@@ -1,0 +1,208 @@
+''' <summary>
+''' Politics (RepublicaClass): the turn rules on a small scenario whose SE_Data, SE_Politics and
+''' other library string lists are built in the test.
+''' </summary>
+Public Class PoliticsTests
+
+    ' Every string list id the politics code looks up, made in each library (60 empty columns),
+    ' so a lookup by library and id always finds a list.
+    Private Shared ReadOnly ListIds As Integer() = {79, 84, 86, 123, 143, 144, 145, 146, 147, 148, 149, 156, 158, 160, 168, 169, 184, 185, 188, 189, 191, 196, 197, 198, 199, 200, 201, 202, 203, 210, 211, 252, 253, 254, 255, 260, 261, 262, 263, 264, 265, 266, 275, 277, 278, 288, 289, 292, 300, 306, 308, 340, 345, 359, 372, 376, 377, 387, 388, 398, 400, 402, 408, 501, 549, 550, 555, 558, 559, 572, 573, 574, 593}
+
+    ' Two regimes (ids 1 and 2), round 3, regime 0's turn, with the libraries.
+    Friend Shared Function Scenario() As GameClass
+        Dim g As GameClass = EventTests.Game()
+        Dim lb As Integer
+        g.Data.AddRegime()
+        g.Data.AddRegime()
+        g.Data.Turn = 0
+        g.Data.Round = 3
+        For Each name As String In New String() {"SE_Data", "SE_Politics", "SE_Random", "SE_Present", "SE_IO", "SE_Trade"}
+            lb = EventTests.NewLibrary(g, name)
+            For Each id As Integer In ListIds
+                EventTests.NewList(g, 60, lb, id)
+            Next
+        Next
+        ' the relevance list of messages (rule 971)
+        g.Data.RuleVar(971) = EventTests.NewList(g, 3)
+        ' the SE_IO library's functions that the message builders (IO_Add*) call
+        For Each f As String In New String() {"Clear", "AddPicture", "AddTemporaryPicture", "AddButton", "AddFlag", "AddSpacer", "AddTable", "AddSlider", "AddMatrix", "AddGfxMatrix", "AddSmallGfx", "AddWav"}
+            EventTests.NewEvent(g, f)
+            g.Data.EventObj(g.Data.EventCounter).LibId.libSlot = g.Data.FindLibrary("SE_IO")
+        Next
+        Return g
+    End Function
+
+    ' The list with library id id in library libName.
+    Friend Shared Function SL(g As GameClass, libName As String, id As Integer) As StringListClass
+        Return g.Data.StringListObj(g.HandyFunctionsObj.GetStringListByID(g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)))
+    End Function
+
+    ' Rows (regime id, key, value) of the regime data list SE_Data 210.
+    Private Shared Sub RegVar(g As GameClass, key As String, value As Integer)
+        SL(g, "SE_Data", 210).SetData2(0, "1", 1, key, 2, value.ToString, True)
+    End Sub
+
+    Private Shared Function GetRegVar(g As GameClass, key As String) As String
+        Return SL(g, "SE_Data", 210).GetData2(0, "1", 1, key, 2)
+    End Function
+
+    ' Behind the Republica DLC check (as TestGame starts behind the licence check), with advanced
+    ' politics switched on in the setup list.
+    Private Shared Function PoliticsOn(g As GameClass) As GameClass
+        g.AddDLC(3)
+        SL(g, "SE_Data", 156).AddRowWithData("79", "", "1")
+        Return g
+    End Function
+
+    <Fact>
+    Public Sub LawVoteTakesTheLeadersRequestAndSetsTheAssemblyLimits()
+        Dim g As GameClass = Scenario()
+        RegVar(g, "requestLawEnact", 7)
+        RegVar(g, "adminLevel", 3)
+        RegVar(g, "virtus", 900)
+        ' Without the Republica DLC the laws do not run.
+        g.EventRelatedObj.republicaObj.RunHardcodedLaws(False)
+        Assert.Equal("7", GetRegVar(g, "requestLawEnact"))
+        PoliticsOn(g)
+        g.EventRelatedObj.republicaObj.RunHardcodedLaws(False)
+        Assert.Equal("7", GetRegVar(g, "voteLaw"))
+        Assert.Equal("1", GetRegVar(g, "voteType"))
+        Assert.Equal("0", GetRegVar(g, "requestLawEnact"))
+        Assert.Equal("6", GetRegVar(g, "maxLaws"))      ' 4 + admin level 3 / 2 rounded up
+        Assert.Equal("5", GetRegVar(g, "lawsPace"))
+        ' A computer-run nation enacts it at once: the law row records the round.
+        RegVar(g, "requestLawEnact", 7)
+        g.EventRelatedObj.republicaObj.RunHardcodedLaws(True)
+        With SL(g, "SE_Politics", 573)
+            Assert.Equal(0, .FindRow2(0, "7", 1, "1"))
+            Assert.Equal("1", .Data(0, 2))
+            Assert.Equal("3", .Data(0, 7))
+        End With
+        Assert.Equal("0", GetRegVar(g, "voteLaw"))
+    End Sub
+
+    <Fact>
+    Public Sub LawCostsAreChargedFromTheRegimesFunds()
+        Dim g As GameClass = Scenario()
+        ' law 7 costs BP (type 1, quantity 1: 7 halved to 4%), law 8 PP (type 2, quantity 2: 10%)
+        SL(g, "SE_Politics", 572).AddRowWithData("7", "1", "", "", "", "", "", "", "", "", "", "1", "1")
+        SL(g, "SE_Politics", 572).AddRowWithData("8", "1", "", "", "", "", "", "", "", "", "", "2", "2")
+        SL(g, "SE_Politics", 572).AddRowWithData("9", "1", "", "", "", "", "", "", "", "", "", "1", "1")
+        SL(g, "SE_Politics", 573).AddRowWithData("7", "1", "1")
+        SL(g, "SE_Politics", 573).AddRowWithData("8", "1", "1")
+        SL(g, "SE_Politics", 573).AddRowWithData("9", "1", "0")   ' not enacted
+        SL(g, "SE_Politics", 573).AddRowWithData("9", "2", "1")   ' another regime's
+        RegVar(g, "bp", 1000)
+        RegVar(g, "PPGain", 50)
+        g.Data.RegimeObj(0).ResPts = 100
+        g.EventRelatedObj.republicaObj.ChargeCostsForLaws()
+        ' BP: 4% of 1000 is 40, halved; PP: 10% of 50
+        Assert.Equal("980", GetRegVar(g, "bp"))
+        Assert.Equal("20", GetRegVar(g, "lawcost_bp"))
+        Assert.Equal("5", GetRegVar(g, "lawcost_pp"))
+        Assert.Equal("0", GetRegVar(g, "lawcost_crd"))
+        Assert.Equal(95, g.Data.RegimeObj(0).ResPts)
+        ' one report row per cost kind, and the laws stay in force
+        Assert.Equal(1, SL(g, "SE_Data", 372).GetData2Count(0, "1", 1, "31"))
+        Assert.Equal(1, SL(g, "SE_Data", 372).GetData2Count(0, "1", 1, "32"))
+        Assert.Equal("0", SL(g, "SE_Politics", 573).Data(0, 10))
+    End Sub
+
+    <Fact>
+    Public Sub InternalVotesGoToTheFavouriteOfTheFactionsActiveMembers()
+        Dim g As GameClass = Scenario()
+        Dim log As String = ""
+        ' characters: id, first, last name (3, 4), regime id (5), active (6), faction (13)
+        For Each c As String() In New String()() {New String() {"11", "1", "1"}, New String() {"12", "1", "1"}, New String() {"13", "1", "1"}, New String() {"14", "1", "0"}, New String() {"15", "2", "1"}}
+            SL(g, "SE_Data", 196).AddRowWithData(c(0), "", "", "Char", c(0), c(1), c(2), "", "", "", "", "", "", "5")
+        Next
+        ' 13 is the patron of 11 and 12
+        SL(g, "SE_Politics", 593).AddRowWithData("13", "11", "400", "0")
+        SL(g, "SE_Politics", 593).AddRowWithData("13", "12", "400", "0")
+        ' 11 and 12 vote for 13, 13 for one of them; 14 is inactive, 15 in another regime
+        Assert.Equal(50, g.EventRelatedObj.republicaObj.GetInternalVotes(log, 5, 13).Weight(0))
+        Assert.Equal(2, g.EventRelatedObj.republicaObj.GetInternalVotes(log, 5, 13, True).Weight(0))
+        Assert.Equal(0, g.EventRelatedObj.republicaObj.GetInternalVotes(log, 5, 14, True).Weight(0))
+        Assert.Contains("Char 11 votes for Char 13.", log)
+    End Sub
+
+    ' The coup (OPL) and palace revolution (BDL) pressures of a human regime's turn.
+    <Fact>
+    Public Sub CoupChecksRaisePressureAfterLossesDampedAfterASystemChange()
+        Dim g As GameClass = Scenario()
+        Dim r As Integer
+        g.Data.Round = 50
+        ' national hex count and bureaucracy points 400 until round 48, 300 last round
+        For r = 8 To 49
+            SL(g, "SE_Data", 292).AddRowWithData("National", "0", "SizeHex", r.ToString, If(r = 49, "300", "400"))
+            SL(g, "SE_Data", 292).AddRowWithData("National", "0", "BP", r.ToString, If(r = 49, "300", "400"))
+        Next
+        SL(g, "SE_Data", 388).AddRowWithData("1", "11")      ' a democracy
+        RegVar(g, "virtus", 500)
+        RegVar(g, "coupOPL", 800)
+        RegVar(g, "palaceBDL", 800)
+        g.EventRelatedObj.republicaObj.AdvPol_FactionRelatedStuff()
+        ' a quarter of the land lost: OPL 2500 / 3, BDL 2500 * (666 / 500)^2; both rise at most
+        ' 10% a turn, and below 1000 there is no chance of a coup
+        Assert.Equal("833", GetRegVar(g, "coupOPL"))
+        Assert.Equal("900", GetRegVar(g, "palaceBDL"))
+        Assert.Equal("0", GetRegVar(g, "coupChance"))
+        Assert.Equal("0", GetRegVar(g, "palaceChance"))
+        Assert.Equal("1", GetRegVar(g, "currentDemocracyRounds"))
+        ' five rounds after a system change only 5/20 of the pressure counts, rising at most 100
+        RegVar(g, "coupOPL", 0)
+        RegVar(g, "palaceBDL", 0)
+        RegVar(g, "lastSystemChange", 45)
+        g.EventRelatedObj.republicaObj.AdvPol_FactionRelatedStuff()
+        Assert.Equal("100", GetRegVar(g, "coupOPL"))
+        Assert.Equal("100", GetRegVar(g, "palaceBDL"))
+        Assert.Equal("2", GetRegVar(g, "currentDemocracyRounds"))
+    End Sub
+
+    <Fact>
+    Public Sub CloseTurnSettlesCompuLevelDeadCharactersAndNominalLaws()
+        Dim g As GameClass = Scenario()
+        RegVar(g, "compuMaintenance", 3)
+        RegVar(g, "compuLevel", 0)
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1")    ' a living character
+        SL(g, "SE_Data", 376).AddRowWithData("11", "100902")
+        SL(g, "SE_Data", 376).AddRowWithData("99", "100902")               ' of a dead one
+        ' law rows: law, regime, enacted, ... 9 nominal now, 10 nominal at end of turn
+        SL(g, "SE_Politics", 573).AddRowWithData("7", "1", "1", "", "", "", "", "", "", "0", "1")
+        SL(g, "SE_Politics", 573).AddRowWithData("7", "2", "1", "", "", "", "", "", "", "0", "1")
+        g.EventRelatedObj.republicaObj.Republica_CloseTurnEvents()
+        Assert.Equal("3", GetRegVar(g, "compuLevel"))
+        Assert.Equal("0", GetRegVar(g, "compuMaintenance"))
+        Assert.Equal(0, SL(g, "SE_Data", 376).Length)
+        Assert.Equal("11", SL(g, "SE_Data", 376).Data(0, 0))
+        Assert.Equal("1", SL(g, "SE_Politics", 573).Data(0, 9))
+        Assert.Equal("0", SL(g, "SE_Politics", 573).Data(1, 9))
+    End Sub
+
+    <Fact>
+    Public Sub PendingVotingRightsChangeIsAppliedOnceByTheAdvancedRules()
+        Dim g As GameClass = Scenario()
+        Dim virtus As Integer
+        RegVar(g, "voteChangeType", 1)                  ' population
+        RegVar(g, "voteChangeValue", 1)                 ' gains the vote
+        RegVar(g, "cultureLevel", 4)
+        RegVar(g, "voteLast", 1)                        ' last election in round 1, every 20
+        RegVar(g, "votePeriod", 20)
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "", "", "1")   ' zone 31 of regime 1
+        SL(g, "SE_Data", 160).AddRowWithData("31", "pop", "100")
+        SL(g, "SE_Data", 160).AddRowWithData("31", "popHapiness", "60")
+        g.EventRelatedObj.republicaObj.ExecAdvancedPoliticsRules(0)
+        Assert.Equal("1", GetRegVar(g, "votePop"))
+        Assert.Equal("0", GetRegVar(g, "voteChangeType"))
+        Assert.Equal("0", GetRegVar(g, "voteChangeValue"))
+        Assert.Equal("3", GetRegVar(g, "cooldownPolChangeRound"))
+        ' happiness rises by 5 * culture level percent of the room to 100
+        Assert.Equal("68", SL(g, "SE_Data", 160).GetData2(0, "31", 1, "popHapiness", 2))
+        virtus = CInt(GetRegVar(g, "virtus"))
+        Assert.InRange(virtus, 60, 600)                 ' six ten-sided dice, in tenths
+        ' nothing pending: the happiness stays
+        g.EventRelatedObj.republicaObj.ExecAdvancedPoliticsRules(0)
+        Assert.Equal("68", SL(g, "SE_Data", 160).GetData2(0, "31", 1, "popHapiness", 2))
+    End Sub
+
+End Class
