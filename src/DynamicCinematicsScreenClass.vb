@@ -2,7 +2,7 @@
 ''' Story screen that steps through numbered pages of the cinematics list. Each page is drawn from a
 ''' background and overlays, or from layered vidcom graphics.
 ''' </summary>
-Public Class DynamicCinematicsScreenClass
+Partial Public Class DynamicCinematicsScreenClass
     Inherits ScreenClass
 
 

@@ -4,11 +4,12 @@
 ''' the pop-up, picks the window:
 ''' 0 BigMessageWindowClass (the report at EditObj.FromMessage), 1 MapSelectWindowClass (the target
 ''' hex of a card), 4 OfficerPoolPopupClass, 7 CombatResultWindowClass2 (the battle in TempCombat),
+''' 15 ServerPopupWindowClass (EditObj.ServerCommand run on the PBEM++ server),
 ''' 22 CombatSelectWindowClass (attackers for OrderType 2, 11, 14 or 33), 28 BattlegroupWindowClass
 ''' (order mode 53 on the selected unit), 30 ArtSelectWindowClass (the attack's map choice, with the
 ''' eligible units marked on the map behind it), 36 BattleReportWindowClass for the history's
 ''' EditObj.HisDefBattleReport, 37 BattleReportWindowClass for EditObj.HisAttBattleReport.
-''' Any other value (3 unit choice for a card, 8 combat detail, 14, 15 server, 21 hex order) has no
+''' Any other value (3 unit choice for a card, 8 combat detail, 14, 21 hex order) has no
 ''' window: ATFlexMessageWindowClass shows its title with CLOSE instead, for 8 leading back to the
 ''' battle.
 ''' </summary>
@@ -40,6 +41,8 @@ Public Class MessagePopUpScreenClass2
                 w = New OfficerPoolPopupClass(tGame)
             Case 7
                 w = New CombatResultWindowClass2(tGame, Game.ScreenWidth, Game.ScreenHeight)
+            Case 15
+                w = New ServerPopupWindowClass(tGame)
             Case 22
                 w = New CombatSelectWindowClass(tGame)
             Case 28
@@ -62,8 +65,6 @@ Public Class MessagePopUpScreenClass2
                     Game.EditObj.QuestionText = "SELECT A UNIT"
                 Case 8
                     Game.EditObj.QuestionText = "COMBAT DETAIL"
-                Case 15
-                    Game.EditObj.QuestionText = "SERVER"
                 Case 21
                     Game.EditObj.QuestionText = "ORDER"
                 Case Else

@@ -300,4 +300,65 @@ Public Class GraphicsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub StoryCinematicsPaintsThePagesPictureOverlayAndTextAndAClickPaintsTheNextPage()
+        Dim s As DynamicCinematicsScreenClass
+        Dim sr As ScreenReturnClass
+        Dim shown As Bitmap
+        Dim list, offX, offY As Integer
+        Dim dir As String
+        Dim pic As Bitmap
+        SmallScenario()
+        dir = g.AppPath & "graphics/"
+        Directory.CreateDirectory(dir)
+        pic = New Bitmap(64, 36)
+        Graphics.FromImage(pic).Clear(Color.FromArgb(255, 200, 0, 0))
+        pic.Save(dir & "tgfx_red.png", Imaging.ImageFormat.Png)
+        Graphics.FromImage(pic).Clear(Color.FromArgb(255, 0, 0, 200))
+        pic.Save(dir & "tgfx_blue.png", Imaging.ImageFormat.Png)
+        Graphics.FromImage(pic).Clear(Color.FromArgb(255, 0, 200, 0))
+        pic.Save(dir & "tgfx_green.png", Imaging.ImageFormat.Png)
+        ' Page 1: red background, a green picture box (kind 2) and a text box (kind 7, title and
+        ' text) as Helper_AddCinematic writes them; page 2: a blue background only.
+        g.Data.AddStringList()
+        list = g.Data.StringListCounter
+        For i As Integer = 0 To 10
+            g.Data.StringListObj(list).AddCol(i - 1, "c" & i.ToString)
+        Next
+        g.Data.StringListObj(list).AddRowWithData("1", "", "tgfx_red.png", "1", "0", "0", "1920", "1080", "", "0", "0")
+        g.Data.StringListObj(list).AddRowWithData("1", "", "tgfx_green.png", "2", "100", "100", "200", "50", "", "0", "0")
+        g.Data.StringListObj(list).AddRowWithData("1", "", "", "7", "100", "300", "600", "120", "Leader News", "The fleet has returned.", "0")
+        g.Data.StringListObj(list).AddRowWithData("2", "", "tgfx_blue.png", "1", "0", "0", "1920", "1080", "", "0", "0")
+        g.Data.RuleVar(971) = g.Data.StringListObj(list).ID
+        offX = CInt((g.ScreenWidth - 1024) / 2)
+        offY = CInt((g.ScreenHeight - 768) / 2)
+        Try
+            s = New DynamicCinematicsScreenClass(g, g.FormRef)
+            shown = s.Paint()
+            Assert.Equal(Color.FromArgb(255, 200, 0, 0).ToArgb(), shown.GetPixel(offX + 900, offY + 50).ToArgb())
+            Assert.Equal(Color.FromArgb(255, 0, 200, 0).ToArgb(), shown.GetPixel(offX + 200, offY + 125).ToArgb())
+            Assert.True(LightPixels(shown, New Rectangle(offX + 100, offY + 300, 600, 120)) > 50)
+            sr = s.HandleMouseClick(10, 10, 1)
+            Assert.True(sr.flag)
+            Assert.Equal(0, sr.NewScreen)
+            shown = s.Paint()
+            Assert.Equal(Color.FromArgb(255, 0, 0, 200).ToArgb(), shown.GetPixel(offX + 200, offY + 125).ToArgb())
+            Assert.Equal(0, LightPixels(shown, New Rectangle(offX + 100, offY + 300, 600, 120)))
+        Finally
+            File.Delete(dir & "tgfx_red.png")
+            File.Delete(dir & "tgfx_blue.png")
+            File.Delete(dir & "tgfx_green.png")
+        End Try
+    End Sub
+
+    Private Function LightPixels(ByVal b As Bitmap, ByVal r As Rectangle) As Integer
+        Dim n As Integer
+        For x As Integer = r.X To r.Right - 1
+            For y As Integer = r.Y To r.Bottom - 1
+                If b.GetPixel(x, y).R > 150 And b.GetPixel(x, y).G > 150 Then n += 1
+            Next
+        Next
+        Return n
+    End Function
+
 End Class
