@@ -170,13 +170,7 @@ Public Module BitmapStore
             ReDim Preserve Recolored(Counter)
             ReDim Preserve DeleteFlag(Counter)
         End If
-        FillSlot(nr, LoadImageFile(FullPath(fileName)), tIsBig)
-        tmpFileName(nr) = fileName
-        tmpIsSystem(nr) = tIsSystem
-        tmpIsBig(nr) = tIsBig
-        Recolored(nr) = False
-        DeleteFlag(nr) = False
-        Return nr
+        Return ReloadFile(nr, fileName, tIsSystem, tIsBig)
     End Function
 
     ''' <summary>

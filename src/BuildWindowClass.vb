@@ -113,13 +113,7 @@ Public Class BuildWindowClass
         Dim s As String
         Dim reason As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(1024, 200)
         g = Graphics.FromImage(OwnBitmap)
         DrawMessFrame(OwnBitmap, g, 0, 0, 1024, 200)
@@ -189,7 +183,7 @@ Public Class BuildWindowClass
                         If CanBuild(detailType).Length > 0 Then Return wr
                         r = game.ProcessingObj.Build(Builder(), game.SelectX, game.SelectY, game.EditObj.MapSelected, detailType, game.Data.Turn)
                         If Not r.OK Then
-                            If Not IsNothing(r.ErrorString) Then MsgBox(r.ErrorString, MsgBoxStyle.OkOnly, "Shadow Empire : Planetary Conquest")
+                            If Not IsNothing(r.ErrorString) Then MsgBox(r.ErrorString, MsgBoxStyle.OkOnly)
                         End If
                         detailType = -1
                         View()

@@ -55,13 +55,7 @@ Public Class ChangeModelWindowClass2
         Dim hq As Integer
         Dim reason As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         unr = TheUnit()
         ListObj = New ListClass
         sel = -1

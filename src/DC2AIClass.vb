@@ -173,17 +173,14 @@ Public Class DC2AIClass
     ''' has one.
     ''' </summary>
     Public Function GetGameDataTurn() As Integer
-        If game.Data.RegimeObj(game.Data.Turn).UberRegime > -1 Then Return game.Data.RegimeObj(game.Data.Turn).UberRegime
-        Return game.Data.Turn
+        Return GetRegime(game.Data.Turn)
     End Function
 
     ''' <summary>
     ''' The regime that stands for regime nr in every side comparison (its UberRegime), -1 for none.
     ''' </summary>
     Public Function GetRegime(ByVal nr As Integer) As Integer
-        If nr = -1 Then Return -1
-        If game.Data.RegimeObj(nr).UberRegime > -1 Then Return game.Data.RegimeObj(nr).UberRegime
-        Return nr
+        Return game.HandyFunctionsObj.GetRegime(nr)
     End Function
 
 #End Region
@@ -892,24 +889,14 @@ Public Class DC2AIClass
     ''' Numbers the connected land masses of map 0 1, 2, ... (sea and AI-blocked hexes are 0).
     ''' </summary>
     Public Function SetLandIDMatrix() As AIMatrix
-        Dim x, y, newId As Integer
-        Dim ids As New AIMatrix(Me)
+        Dim x, y As Integer
         Dim land As New AIMatrix(Me)
         For x = 0 To map.MapWidth
             For y = 0 To map.MapHeight
                 If Not game.Data.LandscapeTypeObj(map.HexObj(x, y).LandscapeType).IsSea And game.Data.LandscapeTypeObj(map.HexObj(x, y).LandscapeType).AIBlock < 1 Then land.Value(x, y) = 1
             Next
         Next
-        For x = 0 To map.MapWidth
-            For y = 0 To map.MapHeight
-                If land.Value(x, y) = 1 And ids.Value(x, y) = 0 Then
-                    newId += 1
-                    ids.Value(x, y) = newId
-                    ids.ExpandValueWithoutRegimesWithMaskAndMax(newId, land, 1, 999999)
-                End If
-            Next
-        Next
-        Return ids
+        Return NumberConnectedAreas(land)
     End Function
 
     ''' <summary>
@@ -917,24 +904,14 @@ Public Class DC2AIClass
     ''' map) 1, 2, ...; all other hexes are 0.
     ''' </summary>
     Public Function SetLandIDMatrixAreaCode(ByVal slot As Integer) As AIMatrix
-        Dim x, y, newId As Integer
-        Dim ids As New AIMatrix(Me)
+        Dim x, y As Integer
         Dim land As New AIMatrix(Me)
         For x = 0 To map.MapWidth
             For y = 0 To map.MapHeight
                 If map.HexObj(x, y).AreaCode(slot) > 0 Then land.Value(x, y) = 1
             Next
         Next
-        For x = 0 To map.MapWidth
-            For y = 0 To map.MapHeight
-                If land.Value(x, y) = 1 And ids.Value(x, y) = 0 Then
-                    newId += 1
-                    ids.Value(x, y) = newId
-                    ids.ExpandValueWithoutRegimesWithMaskAndMax(newId, land, 1, 999999)
-                End If
-            Next
-        Next
-        Return ids
+        Return NumberConnectedAreas(land)
     End Function
 
     ''' <summary>
@@ -942,8 +919,7 @@ Public Class DC2AIClass
     ''' sea hexes are left out too.
     ''' </summary>
     Public Function SetSeaIDMatrix(ByVal onlyUnblocked As Boolean) As AIMatrix
-        Dim x, y, newId As Integer
-        Dim ids As New AIMatrix(Me)
+        Dim x, y As Integer
         Dim sea As New AIMatrix(Me)
         For x = 0 To map.MapWidth
             For y = 0 To map.MapHeight
@@ -952,12 +928,22 @@ Public Class DC2AIClass
                 End If
             Next
         Next
+        Return NumberConnectedAreas(sea)
+    End Function
+
+    ''' <summary>
+    ''' Numbers the connected areas of the hexes where mask is 1 (1, 2, ... in scan order); the
+    ''' other hexes are 0.
+    ''' </summary>
+    Private Function NumberConnectedAreas(ByRef mask As AIMatrix) As AIMatrix
+        Dim x, y, newId As Integer
+        Dim ids As New AIMatrix(Me)
         For x = 0 To map.MapWidth
             For y = 0 To map.MapHeight
-                If sea.Value(x, y) = 1 And ids.Value(x, y) = 0 Then
+                If mask.Value(x, y) = 1 And ids.Value(x, y) = 0 Then
                     newId += 1
                     ids.Value(x, y) = newId
-                    ids.ExpandValueWithoutRegimesWithMaskAndMax(newId, sea, 1, 999999)
+                    ids.ExpandValueWithoutRegimesWithMaskAndMax(newId, mask, 1, 999999)
                 End If
             Next
         Next
@@ -1134,45 +1120,35 @@ Public Class DC2AIClass
     ''' neighbour hex.
     ''' </summary>
     Public Function SetTroopReach(ByRef theater As AITheater) As AIMatrix
-        Dim i, x, y, d, unr, unitAP As Integer
-        Dim reaches As Boolean
         Dim reach As New AIMatrix(Me, theater.Width, theater.Height, theater.Top, theater.Left)
-        If Not IsNothing(theater.MoveCostMove) Then
-            For i = 0 To Math.Min(theater.front.units.counter, theater.MoveCostMove.GetUpperBound(0))
-                unr = game.HandyFunctionsObj.GetUnitByAIid(theater.front.units.AIid(i))
-                If unr > -1 And Not IsNothing(theater.MoveCostMove(i)) Then
-                    unitAP = game.HandyFunctionsObj.GetLowestAp(unr)
-                    For x = 0 To reach.Width
-                        For y = 0 To reach.Height
-                            reaches = (theater.MoveCostMove(i).Value(x, y) <= unitAP)
-                            For d = 0 To 5
-                                If Not reaches AndAlso Not IsNothing(theater.MoveCostAttack(i, d)) Then reaches = (theater.MoveCostAttack(i, d).Value(x, y) <= unitAP)
-                            Next
-                            If reaches Then reach.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
-                        Next
-                    Next
-                End If
-            Next
-        End If
-        If Not IsNothing(theater.MoveCostArtMove) Then
-            For i = 0 To Math.Min(theater.front.artUnits.counter, theater.MoveCostArtMove.GetUpperBound(0))
-                unr = game.HandyFunctionsObj.GetUnitByAIid(theater.front.artUnits.AIid(i))
-                If unr > -1 And Not IsNothing(theater.MoveCostArtMove(i)) Then
-                    unitAP = game.HandyFunctionsObj.GetLowestAp(unr)
-                    For x = 0 To reach.Width
-                        For y = 0 To reach.Height
-                            reaches = (theater.MoveCostArtMove(i).Value(x, y) <= unitAP)
-                            For d = 0 To 5
-                                If Not reaches AndAlso Not IsNothing(theater.MoveCostArtAttack(i, d)) Then reaches = (theater.MoveCostArtAttack(i, d).Value(x, y) <= unitAP)
-                            Next
-                            If reaches Then reach.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
-                        Next
-                    Next
-                End If
-            Next
-        End If
+        If Not IsNothing(theater.MoveCostMove) Then AddTroopReach(reach, theater.front.units, theater.MoveCostMove, theater.MoveCostAttack)
+        If Not IsNothing(theater.MoveCostArtMove) Then AddTroopReach(reach, theater.front.artUnits, theater.MoveCostArtMove, theater.MoveCostArtAttack)
         Return reach
     End Function
+
+    ''' <summary>
+    ''' Adds to reach the TempUnitPower of every unit of the list on the hexes its move cost matrix
+    ''' (moveCost, and attackCost per side) lets it reach with its lowest AP, for SetTroopReach.
+    ''' </summary>
+    Private Sub AddTroopReach(ByRef reach As AIMatrix, ByVal units As AIUnitList, ByVal moveCost() As AIMatrix, ByVal attackCost(,) As AIMatrix)
+        Dim i, x, y, d, unr, unitAP As Integer
+        Dim reaches As Boolean
+        For i = 0 To Math.Min(units.counter, moveCost.GetUpperBound(0))
+            unr = game.HandyFunctionsObj.GetUnitByAIid(units.AIid(i))
+            If unr > -1 And Not IsNothing(moveCost(i)) Then
+                unitAP = game.HandyFunctionsObj.GetLowestAp(unr)
+                For x = 0 To reach.Width
+                    For y = 0 To reach.Height
+                        reaches = (moveCost(i).Value(x, y) <= unitAP)
+                        For d = 0 To 5
+                            If Not reaches AndAlso Not IsNothing(attackCost(i, d)) Then reaches = (attackCost(i, d).Value(x, y) <= unitAP)
+                        Next
+                        If reaches Then reach.Value(x, y) += game.Data.UnitObj(unr).TempUnitPower
+                    Next
+                Next
+            End If
+        Next
+    End Sub
 
     ''' <summary>
     ''' How worthwhile it is to advance into each hex of the theater that the AI does not hold
@@ -1210,39 +1186,7 @@ Public Class DC2AIClass
     ''' x1 above -1 only enemy hexes inside x1,y1-x2,y2 press.
     ''' </summary>
     Public Function SetEnemyPressureMatrix(ByRef owner As AIMatrix, ByRef enemyTroops As AIMatrix, ByRef frontline As AIMatrix, ByVal frontID As Integer, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer) As AIMatrix
-        Dim x, y, d, rx, ry, mx, my, touched As Integer
-        Dim coord As Coordinate
-        Dim nx(5), ny(5) As Integer
-        Dim pressure As New AIMatrix(Me, owner.Width, owner.Height, owner.Top, owner.Left)
-        For x = 0 To owner.Width
-            For y = 0 To owner.Height
-                If owner.Value(x, y) = 2 And enemyTroops.Value(x, y) > 0 And (x1 = -1 Or (x >= x1 And x <= x2 And y >= y1 And y <= y2)) Then
-                    rx = GetRealX(x, owner.Left)
-                    ry = y + owner.Top
-                    If rx >= 0 And ry >= 0 And rx <= map.MapWidth And ry <= map.MapHeight Then
-                        touched = 0
-                        For d = 0 To 5
-                            coord = TempHexNeighbour(rx, ry, d)
-                            If coord.onmap Then
-                                mx = GetMatrixX(coord.x, owner.Left)
-                                my = coord.y - owner.Top
-                                If mx >= 0 And my >= 0 And mx <= owner.Width And my <= owner.Height AndAlso owner.Value(mx, my) = 1 Then
-                                    nx(touched) = mx
-                                    ny(touched) = my
-                                    touched += 1
-                                End If
-                            End If
-                        Next
-                        For d = 0 To touched - 1
-                            If frontID < 0 Or IsNothing(frontline) OrElse frontline.Value(nx(d), ny(d)) = frontID Then
-                                pressure.Value(nx(d), ny(d)) += CInt(enemyTroops.Value(x, y) / touched)
-                            End If
-                        Next
-                    End If
-                End If
-            Next
-        Next
-        Return pressure
+        Return SpreadPressure(owner, enemyTroops, 2, 1, frontline, frontID, x1, y1, x2, y2)
     End Function
 
     ''' <summary>
@@ -1283,13 +1227,24 @@ Public Class DC2AIClass
     ''' touches. With x1 above -1 only own hexes inside x1,y1-x2,y2 press.
     ''' </summary>
     Public Function SetFriendlyPressureMatrix(ByRef owner As AIMatrix, ByRef troops As AIMatrix, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer) As AIMatrix
+        Return SpreadPressure(owner, troops, 1, 2, Nothing, -1, x1, y1, x2, y2)
+    End Function
+
+    ''' <summary>
+    ''' The pressure of SetEnemyPressureMatrix (fromSide 2 on toSide 1) and
+    ''' SetFriendlyPressureMatrix (1 on 2): every hex of owner fromSide with troops (inside
+    ''' x1,y1-x2,y2 when x1 is above -1) divides them over the toSide hexes it touches, which get
+    ''' their share when they are of front frontID in frontline (all of them with frontID -1 or no
+    ''' frontline).
+    ''' </summary>
+    Private Function SpreadPressure(ByRef owner As AIMatrix, ByRef troops As AIMatrix, ByVal fromSide As Integer, ByVal toSide As Integer, ByRef frontline As AIMatrix, ByVal frontID As Integer, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer) As AIMatrix
         Dim x, y, d, rx, ry, mx, my, touched As Integer
         Dim coord As Coordinate
         Dim nx(5), ny(5) As Integer
         Dim pressure As New AIMatrix(Me, owner.Width, owner.Height, owner.Top, owner.Left)
         For x = 0 To owner.Width
             For y = 0 To owner.Height
-                If owner.Value(x, y) = 1 And troops.Value(x, y) > 0 And (x1 = -1 Or (x >= x1 And x <= x2 And y >= y1 And y <= y2)) Then
+                If owner.Value(x, y) = fromSide And troops.Value(x, y) > 0 And (x1 = -1 Or (x >= x1 And x <= x2 And y >= y1 And y <= y2)) Then
                     rx = GetRealX(x, owner.Left)
                     ry = y + owner.Top
                     If rx >= 0 And ry >= 0 And rx <= map.MapWidth And ry <= map.MapHeight Then
@@ -1299,7 +1254,7 @@ Public Class DC2AIClass
                             If coord.onmap Then
                                 mx = GetMatrixX(coord.x, owner.Left)
                                 my = coord.y - owner.Top
-                                If mx >= 0 And my >= 0 And mx <= owner.Width And my <= owner.Height AndAlso owner.Value(mx, my) = 2 Then
+                                If mx >= 0 And my >= 0 And mx <= owner.Width And my <= owner.Height AndAlso owner.Value(mx, my) = toSide Then
                                     nx(touched) = mx
                                     ny(touched) = my
                                     touched += 1
@@ -1307,7 +1262,9 @@ Public Class DC2AIClass
                             End If
                         Next
                         For d = 0 To touched - 1
-                            pressure.Value(nx(d), ny(d)) += CInt(troops.Value(x, y) / touched)
+                            If frontID < 0 Or IsNothing(frontline) OrElse frontline.Value(nx(d), ny(d)) = frontID Then
+                                pressure.Value(nx(d), ny(d)) += CInt(troops.Value(x, y) / touched)
+                            End If
                         Next
                     End If
                 End If
@@ -1368,10 +1325,9 @@ Public Class DC2AIClass
     ''' strength per hex.
     ''' </summary>
     Public Function SetFriendlyBottleNeckMatrix(ByRef front As AIFront, ByRef supply As AIMatrix, ByRef owner As AIMatrix, ByVal ownFrontOnly As Boolean, ByVal spread As Integer, ByRef frontArea As AIMatrix) As AIMatrix
-        Dim x, y, rx, ry, starts, cx, cy, d, mx, my, bestX, bestY, bestValue, steps As Integer
+        Dim x, y, rx, ry As Integer
         Dim isStart As Boolean
-        Dim coord As Coordinate
-        Dim counts As New AIMatrix(Me, supply.Width, supply.Height, supply.Top, supply.Left)
+        Dim starts As New AIMatrix(Me, supply.Width, supply.Height, supply.Top, supply.Left)
         For x = 0 To supply.Width
             For y = 0 To supply.Height
                 If owner.Value(x, y) = 1 And supply.Value(x, y) > 0 And supply.Value(x, y) < 9999 Then
@@ -1385,53 +1341,11 @@ Public Class DC2AIClass
                             isStart = (rx >= 0 And ry >= 0 And rx <= map.MapWidth And ry <= map.MapHeight AndAlso frontMatrix.Value(rx, ry) = front.FrontID)
                         End If
                     End If
-                    If isStart Then
-                        starts += 1
-                        ' Follow the route down to its source, always to the neighbour with the
-                        ' lowest lower supply value, counting every hex passed.
-                        cx = x
-                        cy = y
-                        steps = 0
-                        Do
-                            rx = GetRealX(cx, supply.Left)
-                            ry = cy + supply.Top
-                            If rx < 0 Or ry < 0 Or rx > map.MapWidth Or ry > map.MapHeight Then Exit Do
-                            bestValue = supply.Value(cx, cy)
-                            bestX = -1
-                            For d = 0 To 5
-                                coord = TempHexNeighbour(rx, ry, d)
-                                If coord.onmap Then
-                                    mx = GetMatrixX(coord.x, supply.Left)
-                                    my = coord.y - supply.Top
-                                    If mx >= 0 And my >= 0 And mx <= supply.Width And my <= supply.Height Then
-                                        If supply.Value(mx, my) < bestValue Then
-                                            bestValue = supply.Value(mx, my)
-                                            bestX = mx
-                                            bestY = my
-                                        End If
-                                    End If
-                                End If
-                            Next
-                            If bestX = -1 Then Exit Do
-                            counts.Value(bestX, bestY) += 1
-                            cx = bestX
-                            cy = bestY
-                            steps += 1
-                        Loop While bestValue > 0 And steps < 9999
-                    End If
+                    If isStart Then starts.Value(x, y) = 1
                 End If
             Next
         Next
-        ' Route counts become percentages of the routes, then spread at half strength per hex.
-        If starts > 0 Then
-            For x = 0 To counts.Width
-                For y = 0 To counts.Height
-                    counts.Value(x, y) = CInt(Math.Min(100, 100.0 * counts.Value(x, y) / starts))
-                Next
-            Next
-        End If
-        If spread > 0 Then counts.ExpandValueWithoutConditionsHighest(spread, 50, 0)
-        Return counts
+        Return BottleNeckCounts(supply, starts, spread)
     End Function
 
     ''' <summary>
@@ -1440,58 +1354,72 @@ Public Class DC2AIClass
     ''' (enemySupplyIdeal below 9999); with ownFrontOnly only from enemy hexes in front's area.
     ''' </summary>
     Public Function SetEnemyBottleNeckMatrix_DC4version(ByRef front As AIFront, ByRef frontArea As AIMatrix, ByRef enemySupply As AIMatrix, ByRef owner As AIMatrix, ByVal ownFrontOnly As Boolean, ByVal spread As Integer, ByRef enemySupplyIdeal As AIMatrix) As AIMatrix
-        Dim x, y, rx, ry, starts, cx, cy, d, mx, my, bestX, bestY, bestValue, steps As Integer
+        Dim x, y As Integer
         Dim isStart As Boolean
-        Dim coord As Coordinate
-        Dim counts As New AIMatrix(Me, enemySupply.Width, enemySupply.Height, enemySupply.Top, enemySupply.Left)
+        Dim starts As New AIMatrix(Me, enemySupply.Width, enemySupply.Height, enemySupply.Top, enemySupply.Left)
         For x = 0 To enemySupply.Width
             For y = 0 To enemySupply.Height
                 If owner.Value(x, y) = 2 And enemySupply.Value(x, y) > 0 And enemySupply.Value(x, y) < 9999 Then
                     isStart = True
                     If Not IsNothing(enemySupplyIdeal) Then isStart = (enemySupplyIdeal.Value(x, y) < 9999)
                     If isStart And ownFrontOnly And Not IsNothing(front) And Not IsNothing(frontArea) Then isStart = (frontArea.Value(x, y) = front.FrontID)
-                    If isStart Then
-                        starts += 1
-                        ' Follow the route down to its source, always to the neighbour with the
-                        ' lowest lower supply value, counting every hex passed.
-                        cx = x
-                        cy = y
-                        steps = 0
-                        Do
-                            rx = GetRealX(cx, enemySupply.Left)
-                            ry = cy + enemySupply.Top
-                            If rx < 0 Or ry < 0 Or rx > map.MapWidth Or ry > map.MapHeight Then Exit Do
-                            bestValue = enemySupply.Value(cx, cy)
-                            bestX = -1
-                            For d = 0 To 5
-                                coord = TempHexNeighbour(rx, ry, d)
-                                If coord.onmap Then
-                                    mx = GetMatrixX(coord.x, enemySupply.Left)
-                                    my = coord.y - enemySupply.Top
-                                    If mx >= 0 And my >= 0 And mx <= enemySupply.Width And my <= enemySupply.Height Then
-                                        If enemySupply.Value(mx, my) < bestValue Then
-                                            bestValue = enemySupply.Value(mx, my)
-                                            bestX = mx
-                                            bestY = my
-                                        End If
-                                    End If
-                                End If
-                            Next
-                            If bestX = -1 Then Exit Do
-                            counts.Value(bestX, bestY) += 1
-                            cx = bestX
-                            cy = bestY
-                            steps += 1
-                        Loop While bestValue > 0 And steps < 9999
-                    End If
+                    If isStart Then starts.Value(x, y) = 1
                 End If
             Next
         Next
-        ' Route counts become percentages of the routes, then spread at half strength per hex.
-        If starts > 0 Then
+        Return BottleNeckCounts(enemySupply, starts, spread)
+    End Function
+
+    ''' <summary>
+    ''' The bottleneck counts of both bottleneck matrices: from every hex marked 1 in starts the
+    ''' supply route is followed down to its source, always to the neighbour with the lowest lower
+    ''' supply value, and every hex passed counts. The counts become percentages of the routes
+    ''' (0-100), then spread at half strength per hex over spread hexes.
+    ''' </summary>
+    Private Function BottleNeckCounts(ByRef supply As AIMatrix, ByRef starts As AIMatrix, ByVal spread As Integer) As AIMatrix
+        Dim x, y, rx, ry, routes, cx, cy, d, mx, my, bestX, bestY, bestValue, steps As Integer
+        Dim coord As Coordinate
+        Dim counts As New AIMatrix(Me, supply.Width, supply.Height, supply.Top, supply.Left)
+        For x = 0 To supply.Width
+            For y = 0 To supply.Height
+                If starts.Value(x, y) = 1 Then
+                    routes += 1
+                    cx = x
+                    cy = y
+                    steps = 0
+                    Do
+                        rx = GetRealX(cx, supply.Left)
+                        ry = cy + supply.Top
+                        If rx < 0 Or ry < 0 Or rx > map.MapWidth Or ry > map.MapHeight Then Exit Do
+                        bestValue = supply.Value(cx, cy)
+                        bestX = -1
+                        For d = 0 To 5
+                            coord = TempHexNeighbour(rx, ry, d)
+                            If coord.onmap Then
+                                mx = GetMatrixX(coord.x, supply.Left)
+                                my = coord.y - supply.Top
+                                If mx >= 0 And my >= 0 And mx <= supply.Width And my <= supply.Height Then
+                                    If supply.Value(mx, my) < bestValue Then
+                                        bestValue = supply.Value(mx, my)
+                                        bestX = mx
+                                        bestY = my
+                                    End If
+                                End If
+                            End If
+                        Next
+                        If bestX = -1 Then Exit Do
+                        counts.Value(bestX, bestY) += 1
+                        cx = bestX
+                        cy = bestY
+                        steps += 1
+                    Loop While bestValue > 0 And steps < 9999
+                End If
+            Next
+        Next
+        If routes > 0 Then
             For x = 0 To counts.Width
                 For y = 0 To counts.Height
-                    counts.Value(x, y) = CInt(Math.Min(100, 100.0 * counts.Value(x, y) / starts))
+                    counts.Value(x, y) = CInt(Math.Min(100, 100.0 * counts.Value(x, y) / routes))
                 Next
             Next
         End If

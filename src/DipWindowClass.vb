@@ -42,13 +42,7 @@ Public Class DipWindowClass
         Dim s As String
         Dim blocked As Boolean
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         me_ = game.Data.Turn
         ListObj = New ListClass
         sel = -1
@@ -125,7 +119,7 @@ Public Class DipWindowClass
                 Select Case SubPartID(i)
                     Case warId
                         If rel = 0 Then Return wr
-                        If MsgBox("Declare war on " & game.Data.RegimeObj(detailReg).Name & "?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+                        If MsgBox("Declare war on " & game.Data.RegimeObj(detailReg).Name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                             game.ProcessingObj.DeclareWar(me_, detailReg, False, False, True)
                         End If
                     Case peaceId

@@ -58,7 +58,7 @@ Public Class Form3
         Me.ControlBox = False
         Me.FormBorderStyle = FormBorderStyle.FixedSingle
         Me.StartPosition = FormStartPosition.CenterScreen
-        Me.Text = "Shadow Empire : Planetary Conquest"
+        Me.Text = "Choose"
         Me.Controls.Add(Label1)
         Me.Controls.Add(ListBox1)
         Me.Controls.Add(Button1)

@@ -277,7 +277,7 @@ Public Class GameLoopScreenClass2
             Game.FormRef.WindowState = FormWindowState.Minimized
         End If
         If x > Game.ScreenWidth - 28 And x < Game.ScreenWidth - 4 And y < 25 And Not Game.AIThreadRunning Then
-            If MsgBox("Are you sure you want to exit your current game?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+            If MsgBox("Are you sure you want to exit your current game?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 Game.se1Running = False
                 Game.Data = New DataClass(25, 25, False)
                 Game.EditObj = New EditClass(Game.AppPath & "editobj.txt")

@@ -799,11 +799,37 @@ Partial Public Class HandyFunctionsClass
     ''' only looks at subformations of that theater.
     ''' </summary>
     Public Function GetLowestSpeed(ByVal unr As Integer, Optional ByVal lt As Integer = -1, Optional ByVal ReturnSF As Boolean = False, Optional ByVal theater As Integer = -1) As Integer
-        Dim i, sf, tp, mt, cost, highest, slowest, carry As Integer
-        Dim carried As Boolean
+        Dim slowest As Integer
         If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
         If lt = -1 Then lt = CInt(game.Data.RuleVar(38))
         If lt < 0 Or lt > game.Data.LandscapeTypeCounter Then lt = 0
+        slowest = SlowestSF(unr, lt, -1, theater)
+        If slowest = -1 Then Return -1
+        If ReturnSF Then Return slowest
+        Return game.Data.SFObj(slowest).Type
+    End Function
+
+    ''' <summary>
+    ''' As GetLowestSpeed, but measured by what the move types pay on road type rt (-1 is road type
+    ''' 0). Returns the subformation type, -1 when there is none.
+    ''' </summary>
+    Public Function GetLowestSpeedOnRoad(ByVal unr As Integer, Optional ByVal rt As Integer = -1) As Integer
+        Dim slowest As Integer
+        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
+        If rt < 0 Or rt > game.Data.RoadTypeCounter Then rt = 0
+        If game.Data.RoadTypeCounter < 0 Then Return GetLowestSpeed(unr, -1, False, -1)
+        slowest = SlowestSF(unr, -1, rt, -1)
+        If slowest = -1 Then Return -1
+        Return game.Data.SFObj(slowest).Type
+    End Function
+
+    ''' <summary>
+    ''' The subformation of GetLowestSpeed (rt -1, landscape type lt) and GetLowestSpeedOnRoad (road
+    ''' type rt): the one whose move type pays most there, -1 when there is none.
+    ''' </summary>
+    Private Function SlowestSF(ByVal unr As Integer, ByVal lt As Integer, ByVal rt As Integer, ByVal theater As Integer) As Integer
+        Dim i, sf, tp, mt, cost, highest, slowest, carry As Integer
+        Dim carried As Boolean
         carry = GetCarryCapPts(unr, 0)
         carried = False
         If carry > 0 Then
@@ -819,7 +845,9 @@ Partial Public Class HandyFunctionsClass
                     mt = game.Data.SFObj(sf).MoveType
                     If mt = -1 Then mt = game.Data.SFTypeObj(tp).MoveType
                     cost = 0
-                    If mt > -1 And mt <= 99 Then cost = game.Data.LandscapeTypeObj(lt).MoveCost(mt)
+                    If mt > -1 And mt <= 99 Then
+                        If rt > -1 Then cost = game.Data.RoadTypeObj(rt).MoveCostOverrule(mt) Else cost = game.Data.LandscapeTypeObj(lt).MoveCost(mt)
+                    End If
                     If slowest = -1 Or cost > highest Then
                         highest = cost
                         slowest = sf
@@ -827,44 +855,7 @@ Partial Public Class HandyFunctionsClass
                 End If
             End If
         Next
-        If slowest = -1 Then Return -1
-        If ReturnSF Then Return slowest
-        Return game.Data.SFObj(slowest).Type
-    End Function
-
-    ''' <summary>
-    ''' As GetLowestSpeed, but measured by what the move types pay on road type rt (-1 is road type
-    ''' 0). Returns the subformation type, -1 when there is none.
-    ''' </summary>
-    Public Function GetLowestSpeedOnRoad(ByVal unr As Integer, Optional ByVal rt As Integer = -1) As Integer
-        Dim i, sf, tp, mt, cost, highest, slowest, carry As Integer
-        Dim carried As Boolean
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
-        If rt < 0 Or rt > game.Data.RoadTypeCounter Then rt = 0
-        If game.Data.RoadTypeCounter < 0 Then Return GetLowestSpeed(unr, -1, False, -1)
-        carry = GetCarryCapPts(unr, 0)
-        carried = False
-        If carry > 0 Then
-            If GetUnitWeightWithoutLandCarryCap(unr, False) <= carry Then carried = True
-        End If
-        highest = -1
-        slowest = -1
-        For i = 0 To game.Data.UnitObj(unr).SFCount
-            sf = game.Data.UnitObj(unr).SFList(i)
-            tp = game.Data.SFObj(sf).Type
-            If carried = False Or game.Data.SFTypeObj(tp).Theater <> 0 Or game.Data.SFTypeObj(tp).CarryCap > 0 Then
-                mt = game.Data.SFObj(sf).MoveType
-                If mt = -1 Then mt = game.Data.SFTypeObj(tp).MoveType
-                cost = 0
-                If mt > -1 And mt <= 99 Then cost = game.Data.RoadTypeObj(rt).MoveCostOverrule(mt)
-                If slowest = -1 Or cost > highest Then
-                    highest = cost
-                    slowest = sf
-                End If
-            End If
-        Next
-        If slowest = -1 Then Return -1
-        Return game.Data.SFObj(slowest).Type
+        Return slowest
     End Function
 
     ''' <summary>
@@ -1107,15 +1098,9 @@ Partial Public Class HandyFunctionsClass
     ''' subformations.
     ''' </summary>
     Public Function GetUnitAirRangeInHex(ByVal unr As Integer) As Integer
-        Dim i, sf, p, q As Integer
-        Dim hasAir As Boolean
+        Dim p, q As Integer
         If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
-        hasAir = False
-        For i = 0 To game.Data.UnitObj(unr).SFCount
-            sf = game.Data.UnitObj(unr).SFList(i)
-            If game.Data.SFTypeObj(game.Data.SFObj(sf).Type).Theater = 2 Then hasAir = True
-        Next
-        If hasAir = False Then Return -1
+        If HasUnitAirSF(unr) = False Then Return -1
         p = GetLowestAirAp(unr)
         q = GetLowestAirRdn(unr, False)
         If q < p Then p = q
@@ -1817,68 +1802,22 @@ Partial Public Class HandyFunctionsClass
     End Function
 
     ''' <summary>
-    ''' The percentage of supply lost on the way from (x1, y1) to (x2, y2) to enemy interdiction.
-    ''' The way is the path of the last move prediction (EditObj.TempCameFrom), walked back from
-    ''' the end; without one only the end hex counts. On each hex every unit hostile to the regime
-    ''' whose turn it is adds Qty * AntiSupply (AntiSupplySea on sea) of its subformations whose
-    ''' AntiSupplyRange reaches it. The total is capped at 100.
+    ''' The percentage of supply lost on the way from (x1, y1) to (x2, y2) to enemy interdiction:
+    ''' the anti-supply of the units hostile to the regime whose turn it is on the path of the last
+    ''' move prediction (AntiSupplyOnRoute), capped at 100.
     ''' </summary>
     Public Function GetAntiSupply(ByVal x1 As Integer, ByVal y1 As Integer, ByVal map1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal map2 As Integer) As Integer
-        Dim total, steps, cx, cy, cmap, u, i, sf, tp, d, reg As Integer
-        Dim nextc As Coordinate
-        Dim sea, done As Boolean
+        Dim total, i, reg As Integer
+        Dim share As SimpleList
         total = 0
         reg = game.Data.Turn
         If reg < 0 And x1 > -1 And y1 > -1 Then reg = game.Data.MapObj(map1).HexObj(x1, y1).Regime
         If reg < 0 Then Return 0
         If x2 < 0 Or y2 < 0 Or map2 < 0 Then Return 0
-        cx = x2
-        cy = y2
-        cmap = map2
-        steps = 0
-        done = False
-        Do While done = False And steps < 9999
-            sea = game.Data.LandscapeTypeObj(game.Data.MapObj(cmap).HexObj(cx, cy).LandscapeType).IsSea
-            For u = 0 To game.Data.UnitCounter
-                If game.Data.UnitObj(u).PreDef = -1 And game.Data.UnitObj(u).X > -1 And game.Data.UnitObj(u).Map = cmap Then
-                    If game.Data.UnitObj(u).Regime > -1 Then
-                        If IsHostileNotSelf(reg, game.Data.UnitObj(u).Regime) Then
-                            d = -1
-                            For i = 0 To game.Data.UnitObj(u).SFCount
-                                sf = game.Data.UnitObj(u).SFList(i)
-                                tp = game.Data.SFObj(sf).Type
-                                If game.Data.SFTypeObj(tp).AntiSupplyRange > 0 And (game.Data.SFTypeObj(tp).AntiSupply > 0 Or game.Data.SFTypeObj(tp).AntiSupplySea > 0) Then
-                                    If d = -1 Then d = Distance(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, cmap, cx, cy, cmap, 9999)
-                                    If d <= game.Data.SFTypeObj(tp).AntiSupplyRange Then
-                                        If sea Then
-                                            total += game.Data.SFObj(sf).Qty * game.Data.SFTypeObj(tp).AntiSupplySea
-                                        Else
-                                            total += game.Data.SFObj(sf).Qty * game.Data.SFTypeObj(tp).AntiSupply
-                                        End If
-                                    End If
-                                End If
-                            Next
-                        End If
-                    End If
-                End If
-            Next
-            If total >= 100 Then Return 100
-            If cx = x1 And cy = y1 And cmap = map1 Then
-                done = True
-            ElseIf IsNothing(game.EditObj.TempCameFrom) Then
-                done = True
-            Else
-                nextc = game.EditObj.TempCameFrom(cmap).Value(cx, cy)
-                If nextc.onmap = False Or (nextc.x = cx And nextc.y = cy And nextc.map = cmap) Then
-                    done = True
-                Else
-                    cx = nextc.x
-                    cy = nextc.y
-                    cmap = nextc.map
-                End If
-            End If
-            steps += 1
-        Loop
+        share = AntiSupplyOnRoute(x1, y1, map1, x2, y2, map2, reg)
+        For i = 0 To share.Counter
+            total += share.Weight(i)
+        Next
         If total > 100 Then total = 100
         Return total
     End Function

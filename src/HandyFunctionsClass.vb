@@ -867,7 +867,7 @@ Partial Public Class HandyFunctionsClass
         If File.Exists(fileloc) = False Then fileloc = game.AppPath & game.Data.LoadGame
         game.Data.LoadGame = ""
         If File.Exists(fileloc) = False Then
-            MsgBox("Load specified file that does not exist: " & fileloc, MsgBoxStyle.OkOnly, "Shadow Empire : Planetary Conquest")
+            MsgBox("Load specified file that does not exist: " & fileloc, MsgBoxStyle.OkOnly)
             Exit Sub
         End If
         tempFile = Path.Combine(Path.GetTempPath(), "loadgame_" & Path.GetFileName(fileloc))
@@ -1033,123 +1033,73 @@ Partial Public Class HandyFunctionsClass
     ''' holding startValue (9999 means unreachable to the move predictions).
     ''' </summary>
     Public Sub RedimTempValue(ByVal startValue As Integer, Optional ByVal tdata As DataClass = Nothing)
-        Dim m, x, y As Integer
-
         If IsNothing(tdata) Then tdata = game.Data
-        ReDim game.EditObj.TempValue(tdata.MapCounter)
-        For m = 0 To tdata.MapCounter
-            game.EditObj.TempValue(m) = New MapMatrix2(tdata.MapObj(m).MapWidth, tdata.MapObj(m).MapHeight)
-            If startValue <> 0 Then
-                For x = 0 To tdata.MapObj(m).MapWidth
-                    For y = 0 To tdata.MapObj(m).MapHeight
-                        game.EditObj.TempValue(m).Value(x, y) = startValue
-                    Next
-                Next
-            End If
-        Next
+        game.EditObj.TempValue = NewTempMatrices(startValue, tdata)
     End Sub
 
     Public Sub RedimTempValue2(ByVal startValue As Integer)
-        Dim m, x, y As Integer
-
-        ReDim game.EditObj.TempValue2(game.Data.MapCounter)
-        For m = 0 To game.Data.MapCounter
-            game.EditObj.TempValue2(m) = New MapMatrix2(game.Data.MapObj(m).MapWidth, game.Data.MapObj(m).MapHeight)
-            If startValue <> 0 Then
-                For x = 0 To game.Data.MapObj(m).MapWidth
-                    For y = 0 To game.Data.MapObj(m).MapHeight
-                        game.EditObj.TempValue2(m).Value(x, y) = startValue
-                    Next
-                Next
-            End If
-        Next
+        game.EditObj.TempValue2 = NewTempMatrices(startValue, game.Data)
     End Sub
 
     Public Sub RedimTempValue3(ByVal startValue As Integer)
-        Dim m, x, y As Integer
-
-        ReDim game.EditObj.TempValue3(game.Data.MapCounter)
-        For m = 0 To game.Data.MapCounter
-            game.EditObj.TempValue3(m) = New MapMatrix2(game.Data.MapObj(m).MapWidth, game.Data.MapObj(m).MapHeight)
-            If startValue <> 0 Then
-                For x = 0 To game.Data.MapObj(m).MapWidth
-                    For y = 0 To game.Data.MapObj(m).MapHeight
-                        game.EditObj.TempValue3(m).Value(x, y) = startValue
-                    Next
-                Next
-            End If
-        Next
+        game.EditObj.TempValue3 = NewTempMatrices(startValue, game.Data)
     End Sub
 
     Public Sub RedimTempValueSpecial(ByVal startValue As Integer)
-        Dim m, x, y As Integer
-
-        ReDim game.EditObj.TempValueSpecial(game.Data.MapCounter)
-        For m = 0 To game.Data.MapCounter
-            game.EditObj.TempValueSpecial(m) = New MapMatrix2(game.Data.MapObj(m).MapWidth, game.Data.MapObj(m).MapHeight)
-            If startValue <> 0 Then
-                For x = 0 To game.Data.MapObj(m).MapWidth
-                    For y = 0 To game.Data.MapObj(m).MapHeight
-                        game.EditObj.TempValueSpecial(m).Value(x, y) = startValue
-                    Next
-                Next
-            End If
-        Next
+        game.EditObj.TempValueSpecial = NewTempMatrices(startValue, game.Data)
     End Sub
 
     Public Sub RedimTempValueSpecial2(ByVal startValue As Integer)
-        Dim m, x, y As Integer
+        game.EditObj.TempValueSpecial2 = NewTempMatrices(startValue, game.Data)
+    End Sub
 
-        ReDim game.EditObj.TempValueSpecial2(game.Data.MapCounter)
-        For m = 0 To game.Data.MapCounter
-            game.EditObj.TempValueSpecial2(m) = New MapMatrix2(game.Data.MapObj(m).MapWidth, game.Data.MapObj(m).MapHeight)
+    ''' <summary>
+    ''' A new matrix for every map of tdata, every hex holding startValue: the scratch matrices of
+    ''' EditObj (TempValue, TempValue2 ...) are made by this.
+    ''' </summary>
+    Private Function NewTempMatrices(ByVal startValue As Integer, ByVal tdata As DataClass) As MapMatrix2()
+        Dim m, x, y As Integer
+        Dim mats() As MapMatrix2
+
+        ReDim mats(tdata.MapCounter)
+        For m = 0 To tdata.MapCounter
+            mats(m) = New MapMatrix2(tdata.MapObj(m).MapWidth, tdata.MapObj(m).MapHeight)
             If startValue <> 0 Then
-                For x = 0 To game.Data.MapObj(m).MapWidth
-                    For y = 0 To game.Data.MapObj(m).MapHeight
-                        game.EditObj.TempValueSpecial2(m).Value(x, y) = startValue
+                For x = 0 To tdata.MapObj(m).MapWidth
+                    For y = 0 To tdata.MapObj(m).MapHeight
+                        mats(m).Value(x, y) = startValue
                     Next
                 Next
             End If
         Next
-    End Sub
+        Return mats
+    End Function
 
     ''' <summary>
     ''' Makes the supply preview matrices anew: TempSup holding startValue on every hex and
     ''' TempSupCameFrom with no predecessor anywhere.
     ''' </summary>
     Public Sub RedimTempSup(ByVal startValue As Integer)
-        Dim m, x, y As Integer
+        Dim m As Integer
 
-        ReDim game.EditObj.TempSup(game.Data.MapCounter)
+        game.EditObj.TempSup = NewTempMatrices(startValue, game.Data)
         ReDim game.EditObj.TempSupCameFrom(game.Data.MapCounter)
         For m = 0 To game.Data.MapCounter
-            game.EditObj.TempSup(m) = New MapMatrix2(game.Data.MapObj(m).MapWidth, game.Data.MapObj(m).MapHeight)
             game.EditObj.TempSupCameFrom(m) = New MapMatrix2Coordinate(game.Data.MapObj(m).MapWidth, game.Data.MapObj(m).MapHeight)
-            For x = 0 To game.Data.MapObj(m).MapWidth
-                For y = 0 To game.Data.MapObj(m).MapHeight
-                    game.EditObj.TempSup(m).Value(x, y) = startValue
-                    game.EditObj.TempSupCameFrom(m).Value(x, y).onmap = False
-                Next
-            Next
         Next
     End Sub
 
     ''' <summary>
     ''' Makes EditObj.TempCameFrom anew for every map of tdata (game.Data for Nothing), with no
-    ''' predecessor (onmap False) on any hex.
+    ''' predecessor (onmap False, as a new Coordinate has it) on any hex.
     ''' </summary>
     Public Sub RedimTempCameFrom(Optional ByVal tdata As DataClass = Nothing)
-        Dim m, x, y As Integer
+        Dim m As Integer
 
         If IsNothing(tdata) Then tdata = game.Data
         ReDim game.EditObj.TempCameFrom(tdata.MapCounter)
         For m = 0 To tdata.MapCounter
             game.EditObj.TempCameFrom(m) = New MapMatrix2Coordinate(tdata.MapObj(m).MapWidth, tdata.MapObj(m).MapHeight)
-            For x = 0 To tdata.MapObj(m).MapWidth
-                For y = 0 To tdata.MapObj(m).MapHeight
-                    game.EditObj.TempCameFrom(m).Value(x, y).onmap = False
-                Next
-            Next
         Next
     End Sub
 
@@ -2189,25 +2139,7 @@ Partial Public Class HandyFunctionsClass
             If tx >= 0 And ty >= 0 And tx <= game.Data.MapObj(map).MapWidth And ty <= game.Data.MapObj(map).MapHeight Then
                 If game.EditObj.TempValue(map).Value(tx, ty) > 0 Then
                     game.EditObj.TempValue(map).Value(tx, ty) = 0
-                    ' Pushed at cost 0: the heap keeps the lowest cost at index 0.
-                    If heapCount > heapX.GetUpperBound(0) Then
-                        ReDim Preserve heapX(heapCount + 100)
-                        ReDim Preserve heapY(heapCount + 100)
-                        ReDim Preserve heapC(heapCount + 100)
-                    End If
-                    child = heapCount
-                    heapCount += 1
-                    Do While child > 0
-                        parent = (child - 1) \ 2
-                        If heapC(parent) <= 0 Then Exit Do
-                        heapX(child) = heapX(parent)
-                        heapY(child) = heapY(parent)
-                        heapC(child) = heapC(parent)
-                        child = parent
-                    Loop
-                    heapX(child) = tx
-                    heapY(child) = ty
-                    heapC(child) = 0
+                    HeapPush(heapX, heapY, heapC, heapCount, tx, ty, 0)
                 End If
             End If
         Next
@@ -2285,24 +2217,7 @@ Partial Public Class HandyFunctionsClass
                                             game.EditObj.TempCameFrom(map).Value(ncoord.x, ncoord.y).onmap = True
                                             game.EditObj.TempCameFrom(map).Value(ncoord.x, ncoord.y).data1 = 0
                                             steps(ncoord.x, ncoord.y) = steps(cx, cy) + 1
-                                            If heapCount > heapX.GetUpperBound(0) Then
-                                                ReDim Preserve heapX(heapCount + 100)
-                                                ReDim Preserve heapY(heapCount + 100)
-                                                ReDim Preserve heapC(heapCount + 100)
-                                            End If
-                                            child = heapCount
-                                            heapCount += 1
-                                            Do While child > 0
-                                                parent = (child - 1) \ 2
-                                                If heapC(parent) <= newCost Then Exit Do
-                                                heapX(child) = heapX(parent)
-                                                heapY(child) = heapY(parent)
-                                                heapC(child) = heapC(parent)
-                                                child = parent
-                                            Loop
-                                            heapX(child) = ncoord.x
-                                            heapY(child) = ncoord.y
-                                            heapC(child) = newCost
+                                            HeapPush(heapX, heapY, heapC, heapCount, ncoord.x, ncoord.y, newCost)
                                         End If
                                     End If
                                 End If
@@ -2314,6 +2229,33 @@ Partial Public Class HandyFunctionsClass
         Loop
         Return result
     End Function
+
+    ''' <summary>
+    ''' Puts hex (x, y) with cost c on the open heap of MakeMovePrediction2_multiStart, which keeps
+    ''' its lowest cost at index 0; the arrays grow by 100 when full.
+    ''' </summary>
+    Private Sub HeapPush(ByRef heapX() As Integer, ByRef heapY() As Integer, ByRef heapC() As Integer, ByRef heapCount As Integer, ByVal x As Integer, ByVal y As Integer, ByVal c As Integer)
+        Dim parent, child As Integer
+
+        If heapCount > heapX.GetUpperBound(0) Then
+            ReDim Preserve heapX(heapCount + 100)
+            ReDim Preserve heapY(heapCount + 100)
+            ReDim Preserve heapC(heapCount + 100)
+        End If
+        child = heapCount
+        heapCount += 1
+        Do While child > 0
+            parent = (child - 1) \ 2
+            If heapC(parent) <= c Then Exit Do
+            heapX(child) = heapX(parent)
+            heapY(child) = heapY(parent)
+            heapC(child) = heapC(parent)
+            child = parent
+        Loop
+        heapX(child) = x
+        heapY(child) = y
+        heapC(child) = c
+    End Sub
 
     ''' <summary>
     ''' The AP cost (x; 9999 when impossible) for unit unr to step from (fromX, fromY) into the
@@ -2983,52 +2925,12 @@ Partial Public Class HandyFunctionsClass
     ''' hex; the losing regime's losses are noted on the receiving hex.
     ''' </summary>
     Public Sub SetAntiSupplyKills(ByVal x1 As Integer, ByVal y1 As Integer, ByVal map1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal map2 As Integer, ByVal supplyLost As Integer, ByVal sftype As Integer, ByVal qty As Integer)
-        Dim share As New SimpleList
-        Dim reg, cx, cy, cmap, steps, u, i, sfnr, tp, d, total, nr, killer As Integer
-        Dim nextc As Coordinate
-        Dim done As Boolean
+        Dim share As SimpleList
+        Dim reg, u, d, total, nr, killer As Integer
 
         reg = game.Data.Turn
         If reg < 0 Or x2 < 0 Or y2 < 0 Or map2 < 0 Then Exit Sub
-        cx = x2
-        cy = y2
-        cmap = map2
-        Do While done = False And steps < 9999
-            For u = 0 To game.Data.UnitCounter
-                If game.Data.UnitObj(u).PreDef = -1 And game.Data.UnitObj(u).X > -1 And game.Data.UnitObj(u).Map = cmap Then
-                    If IsHostileNotSelf(reg, game.Data.UnitObj(u).Regime) Then
-                        d = -1
-                        For i = 0 To game.Data.UnitObj(u).SFCount
-                            sfnr = game.Data.UnitObj(u).SFList(i)
-                            tp = game.Data.SFObj(sfnr).Type
-                            If game.Data.SFTypeObj(tp).AntiSupplyRange > 0 Then
-                                If d = -1 Then d = Distance(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, cmap, cx, cy, cmap, 9999)
-                                If d <= game.Data.SFTypeObj(tp).AntiSupplyRange Then
-                                    If IsHexSea(cx, cy, cmap) Then
-                                        share.AddWeight(u, game.Data.SFObj(sfnr).Qty * game.Data.SFTypeObj(tp).AntiSupplySea)
-                                    Else
-                                        share.AddWeight(u, game.Data.SFObj(sfnr).Qty * game.Data.SFTypeObj(tp).AntiSupply)
-                                    End If
-                                End If
-                            End If
-                        Next
-                    End If
-                End If
-            Next
-            If cx = x1 And cy = y1 And cmap = map1 Then
-                done = True
-            Else
-                nextc = game.EditObj.TempCameFrom(cmap).Value(cx, cy)
-                If nextc.onmap = False Or (nextc.x = cx And nextc.y = cy And nextc.map = cmap) Then
-                    done = True
-                Else
-                    cx = nextc.x
-                    cy = nextc.y
-                    cmap = nextc.map
-                End If
-            End If
-            steps += 1
-        Loop
+        share = AntiSupplyOnRoute(x1, y1, map1, x2, y2, map2, reg)
         If supplyLost > 0 Then game.Data.MapObj(map2).HexObj(x2, y2).SupplyLost(reg) += supplyLost
         If qty > 0 And sftype > -1 Then game.Data.MapObj(map2).HexObj(x2, y2).PowerPointsLost(reg) += qty * game.Data.SFTypeObj(sftype).PowerPts
         For nr = 0 To share.Counter
@@ -3050,6 +2952,65 @@ Partial Public Class HandyFunctionsClass
             End If
         Next
     End Sub
+
+    ''' <summary>
+    ''' The anti-supply of the units hostile to regime reg on the route from (x1, y1) to (x2, y2):
+    ''' the route of the last move prediction (EditObj.TempCameFrom), walked back from the end;
+    ''' without one only the end hex counts. On each hex every hostile unit adds Qty * AntiSupply
+    ''' (AntiSupplySea on sea) of its subformations whose AntiSupplyRange reaches it. Id is the
+    ''' unit, Weight its anti-supply over the whole route. GetAntiSupply and SetAntiSupplyKills
+    ''' read it.
+    ''' </summary>
+    Private Function AntiSupplyOnRoute(ByVal x1 As Integer, ByVal y1 As Integer, ByVal map1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal map2 As Integer, ByVal reg As Integer) As SimpleList
+        Dim share As New SimpleList
+        Dim cx, cy, cmap, steps, u, i, sfnr, tp, d As Integer
+        Dim nextc As Coordinate
+        Dim sea, done As Boolean
+
+        cx = x2
+        cy = y2
+        cmap = map2
+        Do While done = False And steps < 9999
+            sea = IsHexSea(cx, cy, cmap)
+            For u = 0 To game.Data.UnitCounter
+                If game.Data.UnitObj(u).PreDef = -1 And game.Data.UnitObj(u).X > -1 And game.Data.UnitObj(u).Map = cmap Then
+                    If IsHostileNotSelf(reg, game.Data.UnitObj(u).Regime) Then
+                        d = -1
+                        For i = 0 To game.Data.UnitObj(u).SFCount
+                            sfnr = game.Data.UnitObj(u).SFList(i)
+                            tp = game.Data.SFObj(sfnr).Type
+                            If game.Data.SFTypeObj(tp).AntiSupplyRange > 0 And (game.Data.SFTypeObj(tp).AntiSupply > 0 Or game.Data.SFTypeObj(tp).AntiSupplySea > 0) Then
+                                If d = -1 Then d = Distance(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, cmap, cx, cy, cmap, 9999)
+                                If d <= game.Data.SFTypeObj(tp).AntiSupplyRange Then
+                                    If sea Then
+                                        share.AddWeight(u, game.Data.SFObj(sfnr).Qty * game.Data.SFTypeObj(tp).AntiSupplySea)
+                                    Else
+                                        share.AddWeight(u, game.Data.SFObj(sfnr).Qty * game.Data.SFTypeObj(tp).AntiSupply)
+                                    End If
+                                End If
+                            End If
+                        Next
+                    End If
+                End If
+            Next
+            If cx = x1 And cy = y1 And cmap = map1 Then
+                done = True
+            ElseIf IsNothing(game.EditObj.TempCameFrom) Then
+                done = True
+            Else
+                nextc = game.EditObj.TempCameFrom(cmap).Value(cx, cy)
+                If nextc.onmap = False Or (nextc.x = cx And nextc.y = cy And nextc.map = cmap) Then
+                    done = True
+                Else
+                    cx = nextc.x
+                    cy = nextc.y
+                    cmap = nextc.map
+                End If
+            End If
+            steps += 1
+        Loop
+        Return share
+    End Function
 
     ''' <summary>
     ''' True when the unit may be reinforced through the logistics network: on the map, not carried
@@ -3240,8 +3201,7 @@ Partial Public Class HandyFunctionsClass
     ''' is above -1. facing (0-5) is the side a unit came in by.
     ''' </summary>
     Public Sub HistoryAddHex(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal reg As Integer, ByVal type As Integer, ByVal ownerChange As Integer, ByVal unr As Integer, ByVal neighbours As Neighbours, ByVal attackType As Integer, ByVal info As String, Optional ByVal i11 As Integer = -1, Optional ByVal i12 As Integer = -1, Optional ByVal allowOwn As Boolean = False, Optional ByVal unknownText As String = "", Optional ByVal unseenText As String = "", Optional ByVal facing As Integer = -1)
-        Dim r, i, u, lvl, force, sftype, his, depth, best, pts, sf, bestSf As Integer
-        Dim known As Boolean
+        Dim r, i, lvl, force, sftype, his, depth As Integer
         Dim txt As String
         Dim hs As HistoryStepClass
 
@@ -3249,41 +3209,7 @@ Partial Public Class HandyFunctionsClass
         If x > game.Data.MapObj(map).MapWidth Or y > game.Data.MapObj(map).MapHeight Then Exit Sub
         For r = 0 To game.Data.RegimeCounter
             If game.Data.RegimeObj(r).AI = False And (r <> reg Or allowOwn) Then
-                If game.Data.FOWOn = False Or game.Data.Round < 1 Or game.Data.MapObj(map).HexObj(x, y).ReconPts(r) >= Math.Max(1, game.Data.RuleVar(8)) Or game.Data.MapObj(map).HexObj(x, y).Regime = r Then
-                    force = -9999
-                    sftype = -1
-                    his = -1
-                    depth = 0
-                    best = -1
-                    known = False
-                    For i = 0 To game.Data.MapObj(map).HexObj(x, y).UnitCounter
-                        u = game.Data.MapObj(map).HexObj(x, y).UnitList(i)
-                        lvl = CanWeSeeUnit(u, r, x, y)
-                        If lvl > 0 Then
-                            depth += 1
-                            If force = -9999 Then force = -1
-                            If lvl >= 2 Then
-                                pts = GetPowerPtsAbsolute(u)
-                                If known = False Then force = 0
-                                known = True
-                                force += pts
-                                If pts > best Then
-                                    best = pts
-                                    bestSf = -1
-                                    For sf = 0 To game.Data.UnitObj(u).SFCount
-                                        If bestSf = -1 Then
-                                            bestSf = game.Data.UnitObj(u).SFList(sf)
-                                        ElseIf game.Data.SFObj(game.Data.UnitObj(u).SFList(sf)).Qty * game.Data.SFTypeObj(game.Data.SFObj(game.Data.UnitObj(u).SFList(sf)).Type).PowerPts > game.Data.SFObj(bestSf).Qty * game.Data.SFTypeObj(game.Data.SFObj(bestSf).Type).PowerPts Then
-                                            bestSf = game.Data.UnitObj(u).SFList(sf)
-                                        End If
-                                    Next
-                                    If bestSf > -1 Then sftype = game.Data.SFObj(bestSf).Type Else sftype = -1
-                                    If lvl >= 3 Then his = game.Data.UnitObj(u).Historical Else his = -1
-                                End If
-                            End If
-                        End If
-                    Next
-
+                If HistoryHexView(x, y, map, r, force, sftype, his, depth) Then
                     txt = info
                     If unr > -1 And unr <= game.Data.UnitCounter Then
                         lvl = CanWeSeeUnit(unr, r, x, y)
@@ -3341,8 +3267,7 @@ Partial Public Class HandyFunctionsClass
     ''' units as HistoryAddHex records them.
     ''' </summary>
     Public Sub ClearHistory(ByVal reg As Integer)
-        Dim m, x, y, i, u, lvl, force, sftype, his, depth, best, pts, sf, bestSf As Integer
-        Dim known As Boolean
+        Dim m, x, y, force, sftype, his, depth As Integer
 
         If reg < 0 Or reg > game.Data.RegimeCounter Then Exit Sub
         With game.Data.RegimeObj(reg)
@@ -3361,41 +3286,8 @@ Partial Public Class HandyFunctionsClass
                 .HistoryDepth(m) = New MapMatrix2(game.Data.MapObj(m).MapWidth, game.Data.MapObj(m).MapHeight)
                 For x = 0 To game.Data.MapObj(m).MapWidth
                     For y = 0 To game.Data.MapObj(m).MapHeight
-                        force = -9999
-                        sftype = -1
-                        his = -1
-                        depth = 0
-                        If game.Data.FOWOn = False Or game.Data.Round < 1 Or game.Data.MapObj(m).HexObj(x, y).ReconPts(reg) >= Math.Max(1, game.Data.RuleVar(8)) Or game.Data.MapObj(m).HexObj(x, y).Regime = reg Then
+                        If HistoryHexView(x, y, m, reg, force, sftype, his, depth) Then
                             .HistoryOwner(m).Value(x, y) = game.Data.MapObj(m).HexObj(x, y).Regime
-                            best = -1
-                            known = False
-                            For i = 0 To game.Data.MapObj(m).HexObj(x, y).UnitCounter
-                                u = game.Data.MapObj(m).HexObj(x, y).UnitList(i)
-                                lvl = CanWeSeeUnit(u, reg, x, y)
-                                If lvl > 0 Then
-                                    depth += 1
-                                    If force = -9999 Then force = -1
-                                    If lvl >= 2 Then
-                                        pts = GetPowerPtsAbsolute(u)
-                                        If known = False Then force = 0
-                                        known = True
-                                        force += pts
-                                        If pts > best Then
-                                            best = pts
-                                            bestSf = -1
-                                            For sf = 0 To game.Data.UnitObj(u).SFCount
-                                                If bestSf = -1 Then
-                                                    bestSf = game.Data.UnitObj(u).SFList(sf)
-                                                ElseIf game.Data.SFObj(game.Data.UnitObj(u).SFList(sf)).Qty * game.Data.SFTypeObj(game.Data.SFObj(game.Data.UnitObj(u).SFList(sf)).Type).PowerPts > game.Data.SFObj(bestSf).Qty * game.Data.SFTypeObj(game.Data.SFObj(bestSf).Type).PowerPts Then
-                                                    bestSf = game.Data.UnitObj(u).SFList(sf)
-                                                End If
-                                            Next
-                                            If bestSf > -1 Then sftype = game.Data.SFObj(bestSf).Type Else sftype = -1
-                                            If lvl >= 3 Then his = game.Data.UnitObj(u).Historical Else his = -1
-                                        End If
-                                    End If
-                                End If
-                            Next
                         Else
                             .HistoryOwner(m).Value(x, y) = game.Data.MapObj(m).HexObj(x, y).LastReg(reg)
                         End If
@@ -3408,6 +3300,57 @@ Partial Public Class HandyFunctionsClass
             Next
         End With
     End Sub
+
+    ''' <summary>
+    ''' What regime r sees in hex (x, y, map), for HistoryAddHex and ClearHistory. False when r
+    ''' has the hex out of sight (fog of war from round 1 on, recon below RuleVar 8, not its own
+    ''' hex); force is then -9999, sftype and his -1 and depth 0. Otherwise depth counts the units
+    ''' r sees there; force is the power of those seen at least partly (-1 when none is, -9999
+    ''' when none is seen at all), sftype the type of the strongest subformation of the strongest
+    ''' of them and his its historical unit when fully known.
+    ''' </summary>
+    Private Function HistoryHexView(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal r As Integer, ByRef force As Integer, ByRef sftype As Integer, ByRef his As Integer, ByRef depth As Integer) As Boolean
+        Dim i, u, lvl, best, pts, sf, bestSf As Integer
+        Dim known As Boolean
+
+        force = -9999
+        sftype = -1
+        his = -1
+        depth = 0
+        If game.Data.FOWOn = False Or game.Data.Round < 1 Or game.Data.MapObj(map).HexObj(x, y).ReconPts(r) >= Math.Max(1, game.Data.RuleVar(8)) Or game.Data.MapObj(map).HexObj(x, y).Regime = r Then
+            best = -1
+            known = False
+            For i = 0 To game.Data.MapObj(map).HexObj(x, y).UnitCounter
+                u = game.Data.MapObj(map).HexObj(x, y).UnitList(i)
+                lvl = CanWeSeeUnit(u, r, x, y)
+                If lvl > 0 Then
+                    depth += 1
+                    If force = -9999 Then force = -1
+                    If lvl >= 2 Then
+                        pts = GetPowerPtsAbsolute(u)
+                        If known = False Then force = 0
+                        known = True
+                        force += pts
+                        If pts > best Then
+                            best = pts
+                            bestSf = -1
+                            For sf = 0 To game.Data.UnitObj(u).SFCount
+                                If bestSf = -1 Then
+                                    bestSf = game.Data.UnitObj(u).SFList(sf)
+                                ElseIf game.Data.SFObj(game.Data.UnitObj(u).SFList(sf)).Qty * game.Data.SFTypeObj(game.Data.SFObj(game.Data.UnitObj(u).SFList(sf)).Type).PowerPts > game.Data.SFObj(bestSf).Qty * game.Data.SFTypeObj(game.Data.SFObj(bestSf).Type).PowerPts Then
+                                    bestSf = game.Data.UnitObj(u).SFList(sf)
+                                End If
+                            Next
+                            If bestSf > -1 Then sftype = game.Data.SFObj(bestSf).Type Else sftype = -1
+                            If lvl >= 3 Then his = game.Data.UnitObj(u).Historical Else his = -1
+                        End If
+                    End If
+                End If
+            Next
+            Return True
+        End If
+        Return False
+    End Function
 
     ''' <summary>
     ''' Removes every play of action card card from the card history of regime reg.
@@ -3813,33 +3756,22 @@ Partial Public Class HandyFunctionsClass
     ''' (TempX, TempY) of the AI instead of where it stands.
     ''' </summary>
     Public Function CanDoArtAttack(ByVal unr As Integer, ByVal target As Coordinate, ByVal atPlannedHex As Boolean) As Boolean
-        Dim i, sf, tp, x, y, dist As Integer
-
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return False
-        If game.Data.UnitObj(unr).X < 0 Or game.Data.UnitObj(unr).OnBoard > -1 Or game.Data.UnitObj(unr).PreDef > -1 Then Return False
-        If target.x < 0 Or target.y < 0 Then Return False
-        x = game.Data.UnitObj(unr).X
-        y = game.Data.UnitObj(unr).Y
-        If atPlannedHex And game.Data.UnitObj(unr).TempX > -1 Then
-            x = game.Data.UnitObj(unr).TempX
-            y = game.Data.UnitObj(unr).TempY
-        End If
-        dist = Distance(x, y, 0, target.x, target.y, 0)
-        If dist < 1 Then Return False
-        If VisibleEnemyUnitsInHex(target.x, target.y, 0, game.Data.UnitObj(unr).Regime, False, False, False) = False Then Return False
-        For i = 0 To game.Data.UnitObj(unr).SFCount
-            sf = game.Data.UnitObj(unr).SFList(i)
-            tp = game.Data.SFObj(sf).Type
-            If game.Data.SFTypeObj(tp).Theater < 2 And game.Data.SFTypeObj(tp).ArtRange >= dist And game.Data.SFObj(sf).Ap > 0 And game.Data.SFObj(sf).Qty > 0 Then Return True
-        Next
-        Return False
+        Return CanFireAtRange(unr, target, atPlannedHex, False)
     End Function
 
     ''' <summary>
     ''' As CanDoArtAttack for direct fire at range (SFTypeClass.directRange).
     ''' </summary>
     Public Function CanDoDirectAttack(ByVal unr As Integer, ByVal target As Coordinate, ByVal atPlannedHex As Boolean) As Boolean
-        Dim i, sf, tp, x, y, dist As Integer
+        Return CanFireAtRange(unr, target, atPlannedHex, True)
+    End Function
+
+    ''' <summary>
+    ''' CanDoArtAttack, measured with the directRange of the subformations when direct is set and
+    ''' with their ArtRange otherwise.
+    ''' </summary>
+    Private Function CanFireAtRange(ByVal unr As Integer, ByVal target As Coordinate, ByVal atPlannedHex As Boolean, ByVal direct As Boolean) As Boolean
+        Dim i, sf, tp, x, y, dist, range As Integer
 
         If unr < 0 Or unr > game.Data.UnitCounter Then Return False
         If game.Data.UnitObj(unr).X < 0 Or game.Data.UnitObj(unr).OnBoard > -1 Or game.Data.UnitObj(unr).PreDef > -1 Then Return False
@@ -3856,7 +3788,8 @@ Partial Public Class HandyFunctionsClass
         For i = 0 To game.Data.UnitObj(unr).SFCount
             sf = game.Data.UnitObj(unr).SFList(i)
             tp = game.Data.SFObj(sf).Type
-            If game.Data.SFTypeObj(tp).Theater < 2 And game.Data.SFTypeObj(tp).directRange >= dist And game.Data.SFObj(sf).Ap > 0 And game.Data.SFObj(sf).Qty > 0 Then Return True
+            If direct Then range = game.Data.SFTypeObj(tp).directRange Else range = game.Data.SFTypeObj(tp).ArtRange
+            If game.Data.SFTypeObj(tp).Theater < 2 And range >= dist And game.Data.SFObj(sf).Ap > 0 And game.Data.SFObj(sf).Qty > 0 Then Return True
         Next
         Return False
     End Function

@@ -8,7 +8,6 @@ Public Class HistoryScreenClass2
     Inherits ScreenClass
 
     Dim WMap As Integer
-    Dim WHis As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByVal tformref As Form1)
         Me.New(tGame, tformref, True)
@@ -24,15 +23,12 @@ Public Class HistoryScreenClass2
 
         If tNewGfx Then
             his = New HistoryWindowClass2(tGame, OwnBackground, 0, Game.ScreenHeight - 250)
-        Else
-            his = New HistoryWindowClass(tGame, OwnBackground, 0, Game.ScreenHeight - 250)
-        End If
-        If tNewGfx Then
             WMap = AddWindow(New MapWindowClass2(tGame, 250, 0, -2), 0, 0, Game.ScreenWidth, Game.ScreenHeight - 250)
         Else
+            his = New HistoryWindowClass(tGame, OwnBackground, 0, Game.ScreenHeight - 250)
             WMap = AddWindow(New MapWindowClass(tGame, 250, 0, -2), 0, 0, Game.ScreenWidth, Game.ScreenHeight - 250)
         End If
-        WHis = AddWindow(his, 0, Game.ScreenHeight - 250, Game.ScreenWidth, 250)
+        AddWindow(his, 0, Game.ScreenHeight - 250, Game.ScreenWidth, 250)
     End Sub
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
@@ -43,7 +39,7 @@ Public Class HistoryScreenClass2
             If x > WindowX(i) And x < WindowX(i) + WindowW(i) And y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
                 wr = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
                 If wr.Flag Then WindowFlag(i) = True
-                Return Commands(wr)
+                Return MapReturn(wr, WMap)
             End If
         Next
         Return New ScreenReturnClass
@@ -57,7 +53,7 @@ Public Class HistoryScreenClass2
         For i = WindowCounter To 0 Step -1
             wr = WindowList(i).HandleKeyPress(nr, False)
             If wr.Flag Then WindowFlag(i) = True
-            sr = Commands(wr)
+            sr = MapReturn(wr, WMap)
             If sr.NewScreen > 0 Or sr.ClosePopUp Then Return sr
         Next
         sr.flag = True
@@ -73,38 +69,8 @@ Public Class HistoryScreenClass2
             wr = WindowList(i).handleTimer()
             If wr.Flag Then
                 WindowFlag(i) = True
-                sr = Commands(wr)
+                sr = MapReturn(wr, WMap)
                 If sr.NewScreen > 0 Or sr.ClosePopUp Then Return sr
-            End If
-        Next
-        Return sr
-    End Function
-
-    ''' <summary>
-    ''' A new screen (3), a pop-up (5) or its close (6), and the map drawn again (4, 12).
-    ''' </summary>
-    Private Function Commands(ByVal wr As WindowReturnClass) As ScreenReturnClass
-        Dim sr As New ScreenReturnClass
-        Dim c As Integer
-        Dim i As Integer
-
-        sr.flag = wr.Flag
-        For c = 0 To wr.Counter
-            If wr.CommandType(c) = 3 Then
-                sr.NewScreen = wr.CommandData(c)
-                Return sr
-            ElseIf wr.CommandType(c) = 5 Then
-                sr.OpenPopUp = True
-                sr.NewScreen = wr.CommandData(c)
-                Return sr
-            ElseIf wr.CommandType(c) = 6 Then
-                sr.ClosePopUp = True
-                Return sr
-            ElseIf wr.CommandType(c) = 4 And wr.CommandData(c) = 12 Then
-                i = GetNr(WMap)
-                WindowList(i).DoRefresh()
-                WindowFlag(i) = True
-                sr.flag = True
             End If
         Next
         Return sr

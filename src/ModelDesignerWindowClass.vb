@@ -88,13 +88,7 @@ Public Class ModelDesignerWindowClass
         Dim canNew As Boolean
         Dim canImprove As Boolean
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         BaseListObj = New ListClass
         ModelListObj = New ListClass
         sel = -1

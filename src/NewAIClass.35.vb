@@ -560,72 +560,14 @@ Partial Public Class NewAIClass
     ''' hexes the prediction reached keep its values, and hexes past that range stay 9999.
     ''' </summary>
     Public Sub CompleteMoveMatrix(ByVal slot As Integer)
-        Dim unr, reg, w, h, x, y, dir, cost, newcost, limit, head, count, size As Integer
-        Dim qx() As Integer
-        Dim qy() As Integer
-        Dim inqueue(,) As Boolean
-        Dim reached(,) As Boolean
-        Dim nc As Coordinate
+        Dim unr, limit As Integer
 
         unr = MoveMatrixUnit(slot)
         If unr < 0 Or unr > game.Data.UnitCounter Then Exit Sub
         limit = 3 * game.HandyFunctionsObj.GetLowestAp(unr, False)
         If limit < 1 Then Exit Sub
         If limit > 9998 Then limit = 9998
-        reg = game.Data.UnitObj(unr).Regime
-        w = game.Data.MapObj(0).MapWidth
-        h = game.Data.MapObj(0).MapHeight
-        size = (w + 1) * (h + 1)
-        ReDim qx(size)
-        ReDim qy(size)
-        ReDim inqueue(w, h)
-        ReDim reached(w, h)
-        head = 0
-        count = 0
-        For x = 0 To w
-            For y = 0 To h
-                If MoveMatrix(slot, x, y) < 9999 Then
-                    reached(x, y) = True
-                    qx((head + count) Mod size) = x
-                    qy((head + count) Mod size) = y
-                    count += 1
-                    inqueue(x, y) = True
-                End If
-            Next
-        Next
-        Do While count > 0
-            x = qx(head)
-            y = qy(head)
-            head = (head + 1) Mod size
-            count -= 1
-            inqueue(x, y) = False
-            For dir = 1 To 6
-                nc = game.HandyFunctionsObj.HexNeighbour(x, y, 0, dir)
-                If nc.onmap Then
-                    If reached(nc.x, nc.y) = False Then
-                        If game.HandyFunctionsObj.VisibleEnemyUnitsInHex(nc.x, nc.y, 0, reg, False, False, False) = False Then
-                            cost = game.HandyFunctionsObj.MoveApCostPreview3(unr, x, y, 0, nc.x, nc.y, 0, False)
-                            If cost < 9999 Then
-                                newcost = MoveMatrix(slot, x, y) + cost
-                                If newcost <= limit And newcost < MoveMatrix(slot, nc.x, nc.y) Then
-                                    MoveMatrix(slot, nc.x, nc.y) = newcost
-                                    MoveMatrixCameFrom(slot, nc.x, nc.y).x = CShort(x)
-                                    MoveMatrixCameFrom(slot, nc.x, nc.y).y = CShort(y)
-                                    MoveMatrixCameFrom(slot, nc.x, nc.y).map = 0
-                                    MoveMatrixCameFrom(slot, nc.x, nc.y).onmap = True
-                                    If inqueue(nc.x, nc.y) = False Then
-                                        qx((head + count) Mod size) = nc.x
-                                        qy((head + count) Mod size) = nc.y
-                                        count += 1
-                                        inqueue(nc.x, nc.y) = True
-                                    End If
-                                End If
-                            End If
-                        End If
-                    End If
-                End If
-            Next
-        Loop
+        ExtendSlotMatrix(MoveMatrix, MoveMatrixCameFrom, slot, unr, limit, False)
     End Sub
 
     ''' <summary>
@@ -636,17 +578,30 @@ Partial Public Class NewAIClass
     ''' prediction refills the EditObj buffers.
     ''' </summary>
     Public Sub CompleteEnemyMoveMatrix(ByVal slot As Integer)
-        Dim unr, reg, w, h, x, y, dir, cost, newcost, limit, head, count, size As Integer
+        Dim unr, limit As Integer
+
+        unr = EnemyMatrixUnit(slot)
+        If unr < 0 Or unr > game.Data.UnitCounter Then Exit Sub
+        limit = game.HandyFunctionsObj.GetAverageRdn(unr) + 50
+        If limit > 9998 Then limit = 9998
+        ExtendSlotMatrix(EnemyMatrix, EnemyMatrixCameFrom, slot, unr, limit, True)
+    End Sub
+
+    ''' <summary>
+    ''' The spread of CompleteMoveMatrix (over MoveMatrix) and CompleteEnemyMoveMatrix (over
+    ''' EnemyMatrix): from every hex of slot below 9999 unit unr's step costs (MoveApCostPreview3)
+    ''' carry on into hexes without units hostile to it (with evenUnseen also those it cannot see)
+    ''' up to limit; those hexes get the summed cost and their came-from in cameFrom, and the hexes
+    ''' reached before keep their values.
+    ''' </summary>
+    Private Sub ExtendSlotMatrix(ByVal matrix(,,) As Integer, ByVal cameFrom(,,) As sCoordinate, ByVal slot As Integer, ByVal unr As Integer, ByVal limit As Integer, ByVal evenUnseen As Boolean)
+        Dim reg, w, h, x, y, dir, cost, newcost, head, count, size As Integer
         Dim qx() As Integer
         Dim qy() As Integer
         Dim inqueue(,) As Boolean
         Dim reached(,) As Boolean
         Dim nc As Coordinate
 
-        unr = EnemyMatrixUnit(slot)
-        If unr < 0 Or unr > game.Data.UnitCounter Then Exit Sub
-        limit = game.HandyFunctionsObj.GetAverageRdn(unr) + 50
-        If limit > 9998 Then limit = 9998
         reg = game.Data.UnitObj(unr).Regime
         w = game.Data.MapObj(0).MapWidth
         h = game.Data.MapObj(0).MapHeight
@@ -659,7 +614,7 @@ Partial Public Class NewAIClass
         count = 0
         For x = 0 To w
             For y = 0 To h
-                If EnemyMatrix(slot, x, y) < 9999 Then
+                If matrix(slot, x, y) < 9999 Then
                     reached(x, y) = True
                     qx((head + count) Mod size) = x
                     qy((head + count) Mod size) = y
@@ -678,16 +633,16 @@ Partial Public Class NewAIClass
                 nc = game.HandyFunctionsObj.HexNeighbour(x, y, 0, dir)
                 If nc.onmap Then
                     If reached(nc.x, nc.y) = False Then
-                        If game.HandyFunctionsObj.VisibleEnemyUnitsInHex(nc.x, nc.y, 0, reg, True, False, False) = False Then
+                        If game.HandyFunctionsObj.VisibleEnemyUnitsInHex(nc.x, nc.y, 0, reg, evenUnseen, False, False) = False Then
                             cost = game.HandyFunctionsObj.MoveApCostPreview3(unr, x, y, 0, nc.x, nc.y, 0, False)
                             If cost < 9999 Then
-                                newcost = EnemyMatrix(slot, x, y) + cost
-                                If newcost <= limit And newcost < EnemyMatrix(slot, nc.x, nc.y) Then
-                                    EnemyMatrix(slot, nc.x, nc.y) = newcost
-                                    EnemyMatrixCameFrom(slot, nc.x, nc.y).x = CShort(x)
-                                    EnemyMatrixCameFrom(slot, nc.x, nc.y).y = CShort(y)
-                                    EnemyMatrixCameFrom(slot, nc.x, nc.y).map = 0
-                                    EnemyMatrixCameFrom(slot, nc.x, nc.y).onmap = True
+                                newcost = matrix(slot, x, y) + cost
+                                If newcost <= limit And newcost < matrix(slot, nc.x, nc.y) Then
+                                    matrix(slot, nc.x, nc.y) = newcost
+                                    cameFrom(slot, nc.x, nc.y).x = CShort(x)
+                                    cameFrom(slot, nc.x, nc.y).y = CShort(y)
+                                    cameFrom(slot, nc.x, nc.y).map = 0
+                                    cameFrom(slot, nc.x, nc.y).onmap = True
                                     If inqueue(nc.x, nc.y) = False Then
                                         qx((head + count) Mod size) = nc.x
                                         qy((head + count) Mod size) = nc.y

@@ -67,13 +67,7 @@ Public Class NewUnitWindowClass
         Dim reason As String
         Dim hq As Integer
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(1024, 200)
         g = Graphics.FromImage(OwnBitmap)
         DrawMessFrame(OwnBitmap, g, 0, 0, 1024, 200)

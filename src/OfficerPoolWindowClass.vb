@@ -70,13 +70,7 @@ Public Class OfficerPoolWindowClass
         Dim s As String
         Dim canAppoint As Boolean
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         If Not IsPoolOfficer(detailHis) Then detailHis = -1
         NewBackGroundAndClearAll(1024, 200)
         g = Graphics.FromImage(OwnBitmap)

@@ -86,13 +86,7 @@ Public Class OldResearchWindowClass
         Dim y As Integer
         Dim pic As Integer
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(1024, 768)
         g = Graphics.FromImage(OwnBitmap)
         DrawMessFrame(OwnBitmap, g, 0, 0, 1024, 768)
@@ -195,7 +189,7 @@ Public Class OldResearchWindowClass
                         If detailRes = -1 Then Return wr
                         If CanBuy(detailRes).Length > 0 Then Return wr
                         r = game.ProcessingObj.BuyResearch(game.Data.RegimeObj(game.Data.Turn).People, game.Data.Turn, detailRes)
-                        If Not r.OK And Not IsNothing(r.ErrorString) Then MsgBox(r.ErrorString, MsgBoxStyle.OkOnly, "Shadow Empire : Planetary Conquest")
+                        If Not r.OK And Not IsNothing(r.ErrorString) Then MsgBox(r.ErrorString, MsgBoxStyle.OkOnly)
                         View()
                         Return wr
                     Case backId

@@ -63,13 +63,7 @@ Public Class OrderWindowClass
         Dim bw As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(game.ScreenWidth, 40)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, game.ScreenWidth, 40, 30, 30, 35, 255)
@@ -159,19 +153,27 @@ Public Class OrderWindowClass
     End Sub
 
     ''' <summary>
+    ''' Stops the order being given, with the play screen's commands for the bottom panel (5, 20),
+    ''' the map (12), this bar (44) and the side columns (18).
+    ''' </summary>
+    Private Sub CancelOrder(ByVal wr As WindowReturnClass)
+        game.EditObj.OrderType = 0
+        game.EditObj.OrderTarget = -1
+        game.EditObj.TempCoordList = New CoordList
+        wr.AddCommand(1, 5)
+        wr.AddCommand(2, 20)
+        wr.AddCommand(4, 12)
+        wr.AddCommand(4, 44)
+        wr.AddCommand(4, 18)
+    End Sub
+
+    ''' <summary>
     ''' Escape cancels the order being given, as the Cancel button does.
     ''' </summary>
     Public Overrides Function HandleKeyPress(ByVal nr As Integer, Optional ByVal fromTimer As Boolean = False) As WindowReturnClass
         Dim wr As New WindowReturnClass
         If nr = VK_ESCAPE And game.EditObj.OrderType <> 0 Then
-            game.EditObj.OrderType = 0
-            game.EditObj.OrderTarget = -1
-            game.EditObj.TempCoordList = New CoordList
-            wr.AddCommand(1, 5)
-            wr.AddCommand(2, 20)
-            wr.AddCommand(4, 12)
-            wr.AddCommand(4, 44)
-            wr.AddCommand(4, 18)
+            CancelOrder(wr)
             wr.SetFlag(True)
         End If
         Return wr
@@ -195,14 +197,7 @@ Public Class OrderWindowClass
                 wr.SetFlag(True)
                 Select Case code
                     Case 99
-                        game.EditObj.OrderType = 0
-                        game.EditObj.OrderTarget = -1
-                        game.EditObj.TempCoordList = New CoordList
-                        wr.AddCommand(1, 5)
-                        wr.AddCommand(2, 20)
-                        wr.AddCommand(4, 12)
-                        wr.AddCommand(4, 44)
-                        wr.AddCommand(4, 18)
+                        CancelOrder(wr)
                         Return wr
                     Case 98
                         ' The map's timer starts the combat once BattleTimer has passed.

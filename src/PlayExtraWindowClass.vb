@@ -35,13 +35,7 @@ Public Class PlayExtraWindowClass
         Dim s As String
         Dim seen As Integer
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(w, 210)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, w, 210, 15, 15, 20, 235)

@@ -45,13 +45,7 @@ Public Class PlayMainWindowClass
         Dim rows As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, w, h, 20, 20, 25, 255)
@@ -147,7 +141,7 @@ Public Class PlayMainWindowClass
                 Select Case SubPartID(i)
                     Case endTurnId
                         If game.Data.Round = 0 Then Return wr
-                        If MsgBox("Are you sure you want to end your turn?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+                        If MsgBox("Are you sure you want to end your turn?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                             ' The turn hand-over loop takes over from here; InTurn stays True, so
                             ' the loop closes this turn (as PlayScreenClass2's END TURN does).
                             game.EditObj.OrderType = 0

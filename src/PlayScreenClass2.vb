@@ -50,7 +50,7 @@ Public Class PlayScreenClass2
             Game.FormRef.WindowState = FormWindowState.Minimized
         End If
         If x > Game.ScreenWidth - 28 And x < Game.ScreenWidth - 4 And y < 25 Then
-            If MsgBox("Are you sure you want to exit your current game?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+            If MsgBox("Are you sure you want to exit your current game?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 Game.Data = New DataClass(25, 25, False)
                 Game.EditObj = New EditClass(Game.AppPath & "editobj.txt")
                 Game.NewAIObj.LastRegime = -1
@@ -81,7 +81,7 @@ Public Class PlayScreenClass2
         If x > WindowX(i) And x < WindowX(i) + WindowW(i) And y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
             wr = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
             WindowFlag(i) = wr.Flag
-            Return MapReturn(wr)
+            Return MapReturn(wr, WMap)
         End If
         Return sr
     End Function
@@ -97,7 +97,7 @@ Public Class PlayScreenClass2
         i = GetNr(WMap)
         wr = WindowList(i).HandleKeyPress(nr, False)
         If wr.Flag Then WindowFlag(i) = True
-        Return MapReturn(wr)
+        Return MapReturn(wr, WMap)
     End Function
 
     Public Overrides Function HandleTimer() As ScreenReturnClass
@@ -118,38 +118,7 @@ Public Class PlayScreenClass2
         wr = WindowList(i).handleTimer()
         If Not wr.Flag And Not wr.alwaysExecuteWR Then Return sr
         If wr.Flag Then WindowFlag(i) = True
-        Return MapReturn(wr)
-    End Function
-
-    ''' <summary>
-    ''' The map's commands: a new screen (3), a pop-up (5) or its close (6), and a refresh of the map
-    ''' itself (4, 12).
-    ''' </summary>
-    Private Function MapReturn(ByVal wr As WindowReturnClass) As ScreenReturnClass
-        Dim sr As New ScreenReturnClass
-        Dim c As Integer
-        Dim i As Integer
-
-        sr.flag = wr.Flag
-        For c = 0 To wr.Counter
-            If wr.CommandType(c) = 3 Then
-                sr.NewScreen = wr.CommandData(c)
-                Return sr
-            ElseIf wr.CommandType(c) = 5 Then
-                sr.OpenPopUp = True
-                sr.NewScreen = wr.CommandData(c)
-                Return sr
-            ElseIf wr.CommandType(c) = 6 Then
-                sr.ClosePopUp = True
-                Return sr
-            ElseIf wr.CommandType(c) = 4 And wr.CommandData(c) = 12 Then
-                i = GetNr(WMap)
-                WindowList(i).DoRefresh()
-                WindowFlag(i) = True
-                sr.flag = True
-            End If
-        Next
-        Return sr
+        Return MapReturn(wr, WMap)
     End Function
 
     ''' <summary>

@@ -37,13 +37,7 @@ Public Class PlaySecondMainWindowClass
         Dim rows2 As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, w, h, 20, 20, 25, 255)

@@ -42,13 +42,7 @@ Public Class ProdFlapWindowClass
         Dim s As String
         Dim est As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, w, h, 15, 15, 20, 245)

@@ -81,13 +81,7 @@ Public Class ProdWindowClass
         Dim s As String
         Dim it As Integer
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(1024, 200)
         g = Graphics.FromImage(OwnBitmap)
         DrawMessFrame(OwnBitmap, g, 0, 0, 1024, 200)
@@ -219,7 +213,7 @@ Public Class ProdWindowClass
                     Case infoId
                         If detailItem = -1 Then Return wr
                         If game.Data.ItemTypeObj(detailItem).IsSFType < 0 Then
-                            MsgBox(game.Data.ItemTypeObj(detailItem).Name & " raises no troops.", MsgBoxStyle.OkOnly, "Shadow Empire : Planetary Conquest")
+                            MsgBox(game.Data.ItemTypeObj(detailItem).Name & " raises no troops.", MsgBoxStyle.OkOnly)
                             Return wr
                         End If
                         game.EditObj.TempSFType = game.Data.ItemTypeObj(detailItem).IsSFType

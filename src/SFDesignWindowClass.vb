@@ -39,13 +39,7 @@ Public Class SFDesignWindowClass
         Dim s As String
         Dim bmp As Bitmap
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         TypeListObj = New ListClass
         sel = -1
         For i = 0 To game.Data.SFTypeCounter

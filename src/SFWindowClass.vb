@@ -33,13 +33,7 @@ Public Class SFWindowClass
         Dim y As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         ListObj = New ListClass
         sel = -1
         For i = 0 To game.Data.SFTypeCounter

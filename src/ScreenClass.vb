@@ -309,6 +309,38 @@ Public Class ScreenClass
     End Function
 
     ''' <summary>
+    ''' The commands of a screen built around the map window tMapId: a new screen (3), a pop-up (5)
+    ''' or its close (6) end the list; a refresh of the map (4, 12) draws it again. The flag is the
+    ''' window's.
+    ''' </summary>
+    Protected Function MapReturn(ByVal wr As WindowReturnClass, ByVal tMapId As Integer) As ScreenReturnClass
+        Dim sr As New ScreenReturnClass
+        Dim c As Integer
+        Dim i As Integer
+
+        sr.flag = wr.Flag
+        For c = 0 To wr.Counter
+            If wr.CommandType(c) = 3 Then
+                sr.NewScreen = wr.CommandData(c)
+                Return sr
+            ElseIf wr.CommandType(c) = 5 Then
+                sr.OpenPopUp = True
+                sr.NewScreen = wr.CommandData(c)
+                Return sr
+            ElseIf wr.CommandType(c) = 6 Then
+                sr.ClosePopUp = True
+                Return sr
+            ElseIf wr.CommandType(c) = 4 And wr.CommandData(c) = 12 Then
+                i = GetNr(tMapId)
+                WindowList(i).DoRefresh()
+                WindowFlag(i) = True
+                sr.flag = True
+            End If
+        Next
+        Return sr
+    End Function
+
+    ''' <summary>
     ''' A click (b 1 left, 2 right) goes to the top window under it, in window coordinates.
     ''' </summary>
     Public Overridable Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass

@@ -108,7 +108,6 @@ Public Class ServerPopupWindowClass
 
         If cancelid > 0 Then RemoveSubPart(cancelid) : cancelid = 0
         If closeid > 0 Then RemoveSubPart(closeid) : closeid = 0
-        ClearMouse()
         NewBackGroundAndClearAll(w, h)
 
         Dim gr As Drawing.Graphics = Drawing.Graphics.FromImage(OwnBitmap)
@@ -159,7 +158,6 @@ Public Class ServerPopupWindowClass
                 End Select
             End If
         Next
-        ReturnValue.SetFlag(False)
         Return ReturnValue
     End Function
 

@@ -29,13 +29,7 @@ Public Class SimpleEditDashboardWindowClass
         Dim y As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, w, h, 20, 20, 25, 255)
@@ -90,13 +84,13 @@ Public Class SimpleEditDashboardWindowClass
                 wr.SetFlag(True)
                 Select Case SubPartID(i)
                     Case nameId
-                        s = InputBox("Name of the scenario:", "Shadow Empire : Planetary Conquest", game.Data.Name)
+                        s = InputBox("Name of the scenario:", , game.Data.Name)
                         If Len(s) > 0 Then game.Data.Name = s
                     Case designerId
-                        s = InputBox("Designer:", "Shadow Empire : Planetary Conquest", game.Data.Designer)
+                        s = InputBox("Designer:", , game.Data.Designer)
                         If Len(s) > 0 Then game.Data.Designer = s
                     Case descId
-                        s = InputBox("Description:", "Shadow Empire : Planetary Conquest", game.Data.Description)
+                        s = InputBox("Description:", , game.Data.Description)
                         If Len(s) > 0 Then game.Data.Description = s
                 End Select
                 View()

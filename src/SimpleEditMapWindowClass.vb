@@ -42,13 +42,7 @@ Public Class SimpleEditMapWindowClass
         Dim map As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(w, 300)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, w, 300, 20, 20, 25, 255)

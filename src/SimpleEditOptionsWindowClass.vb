@@ -30,13 +30,7 @@ Public Class SimpleEditOptionsWindowClass
         Dim i As Integer
         Dim x As Integer
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(game.ScreenWidth, 50)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, game.ScreenWidth, 50, 25, 25, 30, 255)

@@ -41,13 +41,7 @@ Public Class SimpleEditRegimeWindowClass
         Dim s As String
         Dim none As Boolean
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         If detailReg > game.Data.RegimeCounter Then detailReg = -1
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
@@ -119,7 +113,7 @@ Public Class SimpleEditRegimeWindowClass
                 If detailReg = -1 Then Return wr
                 Select Case SubPartID(i)
                     Case removeId
-                        If MsgBox("Remove " & game.Data.RegimeObj(detailReg).Name & "?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+                        If MsgBox("Remove " & game.Data.RegimeObj(detailReg).Name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                             game.Data.RemoveRegime(detailReg)
                             detailReg = -1
                         End If
@@ -134,10 +128,10 @@ Public Class SimpleEditRegimeWindowClass
                             detailReg = detailReg + 1
                         End If
                     Case nameId
-                        s = InputBox("Name:", "Shadow Empire : Planetary Conquest", game.Data.RegimeObj(detailReg).Name)
+                        s = InputBox("Name:", , game.Data.RegimeObj(detailReg).Name)
                         If Len(s) > 0 Then game.Data.RegimeObj(detailReg).Name = s
                     Case peopleId
-                        s = InputBox("People number (0 to " & Trim(Str(game.Data.PeopleCounter)) & "):", "Shadow Empire : Planetary Conquest", Trim(Str(game.Data.RegimeObj(detailReg).People)))
+                        s = InputBox("People number (0 to " & Trim(Str(game.Data.PeopleCounter)) & "):", , Trim(Str(game.Data.RegimeObj(detailReg).People)))
                         If Len(s) > 0 Then
                             nr = CInt(Val(s))
                             If nr >= 0 And nr <= game.Data.PeopleCounter Then game.Data.RegimeObj(detailReg).People = nr
@@ -145,10 +139,10 @@ Public Class SimpleEditRegimeWindowClass
                     Case aiId
                         game.Data.RegimeObj(detailReg).AI = Not game.Data.RegimeObj(detailReg).AI
                     Case ppId
-                        s = InputBox("Political points:", "Shadow Empire : Planetary Conquest", Trim(Str(game.Data.RegimeObj(detailReg).ResPts)))
+                        s = InputBox("Political points:", , Trim(Str(game.Data.RegimeObj(detailReg).ResPts)))
                         If Len(s) > 0 Then game.Data.RegimeObj(detailReg).ResPts = CInt(Val(s))
                     Case colourId
-                        s = InputBox("Colour as red, green, blue (0 to 255):", "Shadow Empire : Planetary Conquest", Trim(Str(game.Data.RegimeObj(detailReg).Red)) & "," & Trim(Str(game.Data.RegimeObj(detailReg).Green)) & "," & Trim(Str(game.Data.RegimeObj(detailReg).Blue)))
+                        s = InputBox("Colour as red, green, blue (0 to 255):", , Trim(Str(game.Data.RegimeObj(detailReg).Red)) & "," & Trim(Str(game.Data.RegimeObj(detailReg).Green)) & "," & Trim(Str(game.Data.RegimeObj(detailReg).Blue)))
                         parts = s.Split(","c)
                         If parts.Length = 3 Then
                             game.Data.RegimeObj(detailReg).Red = Math.Max(0, Math.Min(255, CInt(Val(parts(0)))))

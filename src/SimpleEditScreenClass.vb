@@ -37,7 +37,7 @@ Public Class SimpleEditScreenClass
             Game.FormRef.WindowState = FormWindowState.Minimized
         End If
         If x > Game.ScreenWidth - 28 And x < Game.ScreenWidth - 4 And y < 25 Then
-            If MsgBox("Are you sure you want to exit the editor?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+            If MsgBox("Are you sure you want to exit the editor?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 Game.Data = New DataClass(25, 25, False)
                 Game.EditObj = New EditClass(Game.AppPath & "editobj.txt")
                 Game.EditObj.ShowInitialMenu = True

@@ -48,13 +48,7 @@ Public Class SimpleEditTableWindowClass
         Dim s As String
         Dim colW As Integer
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         If detailTable > game.Data.StringListCounter Then detailTable = -1
         If detailTable = -1 Then detailRow = -1
         If detailTable > -1 Then
@@ -151,7 +145,7 @@ Public Class SimpleEditTableWindowClass
                     Select Case SubPartID(i)
                         Case editId
                             If detailRow = -1 Or detailCol = -1 Then Return wr
-                            s = InputBox(.ColumnName(detailCol) & ":", "Shadow Empire : Planetary Conquest", .Data(detailRow, detailCol))
+                            s = InputBox(.ColumnName(detailCol) & ":", , .Data(detailRow, detailCol))
                             If Len(s) > 0 Then .SetItem(detailRow, detailCol, s)
                         Case addRowId
                             If .Width < 0 Then .AddCol(0, "New Col")
@@ -161,12 +155,12 @@ Public Class SimpleEditTableWindowClass
                             If detailRow > -1 Then .RemoveRow(detailRow)
                             detailRow = -1
                         Case renameId
-                            s = InputBox("Name of the table:", "Shadow Empire : Planetary Conquest", .Name)
+                            s = InputBox("Name of the table:", , .Name)
                             If Len(s) > 0 Then .Name = s
                     End Select
                 End With
                 If SubPartID(i) = removeTableId Then
-                    If MsgBox("Remove table " & game.Data.StringListObj(detailTable).Name & "?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+                    If MsgBox("Remove table " & game.Data.StringListObj(detailTable).Name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         game.Data.RemoveStringList(detailTable)
                         detailTable = -1
                     End If

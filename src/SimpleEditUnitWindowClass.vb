@@ -58,13 +58,7 @@ Public Class SimpleEditUnitWindowClass
         Dim hexOk As Boolean
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         unr = TheUnit()
         UnitListObj = New ListClass
         SFListObj = New ListClass
@@ -172,7 +166,7 @@ Public Class SimpleEditUnitWindowClass
                         If r.OK Then
                             game.EditObj.UnitSelected = r.Data
                         Else
-                            MsgBox("Give the hex an owner first.", MsgBoxStyle.OkOnly, "Shadow Empire : Planetary Conquest")
+                            MsgBox("Give the hex an owner first.", MsgBoxStyle.OkOnly)
                         End If
                     Case removeId
                         If unr = -1 Then Return wr
@@ -180,11 +174,11 @@ Public Class SimpleEditUnitWindowClass
                         game.EditObj.UnitSelected = -1
                     Case renameId
                         If unr = -1 Then Return wr
-                        s = InputBox("Name of the unit:", "Shadow Empire : Planetary Conquest", game.Data.UnitObj(unr).Name)
+                        s = InputBox("Name of the unit:", , game.Data.UnitObj(unr).Name)
                         If Len(s) > 0 Then game.Data.UnitObj(unr).Name = s
                     Case hqId
                         If unr = -1 Then Return wr
-                        s = InputBox("Number of the HQ (-1 for none):", "Shadow Empire : Planetary Conquest", Trim(Str(game.Data.UnitObj(unr).HQ)))
+                        s = InputBox("Number of the HQ (-1 for none):", , Trim(Str(game.Data.UnitObj(unr).HQ)))
                         If Len(s) > 0 Then
                             nr = CInt(Val(s))
                             If nr = -1 Then
@@ -195,7 +189,7 @@ Public Class SimpleEditUnitWindowClass
                         End If
                     Case addTroopsId
                         If unr = -1 Or detailType = -1 Then Return wr
-                        s = InputBox("How many " & game.Data.SFTypeObj(detailType).Name & "?", "Shadow Empire : Planetary Conquest", "1")
+                        s = InputBox("How many " & game.Data.SFTypeObj(detailType).Name & "?", , "1")
                         nr = CInt(Val(s))
                         If nr > 0 Then
                             ppl = 0
@@ -204,7 +198,7 @@ Public Class SimpleEditUnitWindowClass
                         End If
                     Case removeTroopsId
                         If unr = -1 Or detailSF = -1 Then Return wr
-                        s = InputBox("How many to remove?", "Shadow Empire : Planetary Conquest", Trim(Str(game.Data.SFObj(detailSF).Qty)))
+                        s = InputBox("How many to remove?", , Trim(Str(game.Data.SFObj(detailSF).Qty)))
                         nr = CInt(Val(s))
                         If nr > 0 Then
                             game.HandyFunctionsObj.RemoveTroops(unr, game.Data.SFObj(detailSF).Type, game.Data.SFObj(detailSF).People, Math.Min(nr, game.Data.SFObj(detailSF).Qty), game.Data.SFObj(detailSF).MoveType)

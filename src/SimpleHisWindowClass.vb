@@ -37,16 +37,16 @@ Public Class SimpleHisWindowClass
     ''' <summary>
     ''' True for the historical units this editor shows.
     ''' </summary>
-    Private Function Shown(ByVal his As Integer) As Boolean
+    Protected Overridable Function Shown(ByVal his As Integer) As Boolean
         If his < 0 Or his > game.Data.HistoricalUnitCounter Then Return False
         Return Not game.Data.HistoricalUnitObj(his).Pool
     End Function
 
-    Private Function ListName(ByVal his As Integer) As String
+    Protected Overridable Function ListName(ByVal his As Integer) As String
         Return Trim(Str(his)) & ". " & game.Data.HistoricalUnitObj(his).Name
     End Function
 
-    Private Function FieldName(ByVal f As Integer) As String
+    Protected Overridable Function FieldName(ByVal f As Integer) As String
         Select Case f
             Case 0 : Return "Name"
             Case 1 : Return "Description"
@@ -68,7 +68,7 @@ Public Class SimpleHisWindowClass
         Return ""
     End Function
 
-    Private Function FieldValue(ByVal his As Integer, ByVal f As Integer) As String
+    Protected Overridable Function FieldValue(ByVal his As Integer, ByVal f As Integer) As String
         With game.Data.HistoricalUnitObj(his)
             Select Case f
                 Case 0 : Return .Name
@@ -98,7 +98,7 @@ Public Class SimpleHisWindowClass
         Return ""
     End Function
 
-    Private Sub SetField(ByVal his As Integer, ByVal f As Integer, ByVal s As String)
+    Protected Overridable Sub SetField(ByVal his As Integer, ByVal f As Integer, ByVal s As String)
         Dim v As Integer
         v = CInt(Val(s))
         With game.Data.HistoricalUnitObj(his)
@@ -124,6 +124,20 @@ Public Class SimpleHisWindowClass
         End With
     End Sub
 
+    ''' <summary>
+    ''' The editor's title.
+    ''' </summary>
+    Protected Overridable Function Title() As String
+        Return "Historical Unit Editor"
+    End Function
+
+    ''' <summary>
+    ''' Gives the historical unit Add has just made its first values.
+    ''' </summary>
+    Protected Overridable Sub SetNew(ByVal his As Integer)
+        game.Data.HistoricalUnitObj(his).Name = "New historical unit"
+    End Sub
+
     Public Sub View()
         Dim g As Graphics
         Dim i As Integer
@@ -132,18 +146,12 @@ Public Class SimpleHisWindowClass
         Dim rows As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         If Not Shown(detailHis) Then detailHis = -1
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, w, h, 20, 20, 25, 255)
-        DrawTextColouredBradatro(g, "Historical Unit Editor", game.BradatroFont2, 20, 12, Color.White, True)
+        DrawTextColouredBradatro(g, Title(), game.BradatroFont2, 20, 12, Color.White, True)
         DrawTextColouredBradatro(g, "_", game.BradatroFont3, w - 45, 2, Color.White)
         DrawTextColouredBradatro(g, "X", game.BradatroFont3, w - 21, 4, Color.White)
         If detailHis > -1 Then DrawTextColouredBradatro(g, ListName(detailHis), game.BradatroFont3, 380, 52, Color.White)
@@ -204,7 +212,7 @@ Public Class SimpleHisWindowClass
                         End If
                     Case editId
                         If detailHis = -1 Or detailField = -1 Then Return wr
-                        s = InputBox(FieldName(detailField) & ":", "Shadow Empire : Planetary Conquest", FieldValue(detailHis, detailField))
+                        s = InputBox(FieldName(detailField) & ":", , FieldValue(detailHis, detailField))
                         If Len(s) > 0 Then
                             SetField(detailHis, detailField, s)
                             View()
@@ -212,11 +220,11 @@ Public Class SimpleHisWindowClass
                     Case addId
                         game.Data.AddHistoricalUnit()
                         detailHis = game.Data.HistoricalUnitCounter
-                        game.Data.HistoricalUnitObj(detailHis).Name = "New historical unit"
+                        SetNew(detailHis)
                         View()
                     Case removeId
                         If detailHis = -1 Then Return wr
-                        If MsgBox("Remove " & ListName(detailHis) & "?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+                        If MsgBox("Remove " & ListName(detailHis) & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                             game.Data.RemoveHistoricalUnit(detailHis)
                             detailHis = -1
                             View()

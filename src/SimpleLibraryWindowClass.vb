@@ -37,13 +37,7 @@ Public Class SimpleLibraryWindowClass
         Dim rows As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         If detailLib > game.Data.LibraryCounter Then detailLib = -1
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
@@ -104,21 +98,21 @@ Public Class SimpleLibraryWindowClass
                 If detailLib = -1 Then Return wr
                 Select Case SubPartID(i)
                     Case removeId
-                        If MsgBox("Remove library " & game.Data.LibraryObj(detailLib).name & "?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+                        If MsgBox("Remove library " & game.Data.LibraryObj(detailLib).name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                             game.Data.RemoveLibrary(detailLib)
                             detailLib = -1
                         End If
                     Case nameId
-                        s = InputBox("Name:", "Shadow Empire : Planetary Conquest", game.Data.LibraryObj(detailLib).name)
+                        s = InputBox("Name:", , game.Data.LibraryObj(detailLib).name)
                         If Len(s) > 0 Then game.Data.LibraryObj(detailLib).name = s
                     Case versionId
-                        s = InputBox("Version:", "Shadow Empire : Planetary Conquest", Trim(Str(game.Data.LibraryObj(detailLib).version)))
+                        s = InputBox("Version:", , Trim(Str(game.Data.LibraryObj(detailLib).version)))
                         If Len(s) > 0 Then game.Data.LibraryObj(detailLib).version = CInt(Val(s))
                     Case creatorId
-                        s = InputBox("Creator:", "Shadow Empire : Planetary Conquest", game.Data.LibraryObj(detailLib).creator)
+                        s = InputBox("Creator:", , game.Data.LibraryObj(detailLib).creator)
                         If Len(s) > 0 Then game.Data.LibraryObj(detailLib).creator = s
                     Case infoId
-                        s = InputBox("Information:", "Shadow Empire : Planetary Conquest", game.Data.LibraryObj(detailLib).information)
+                        s = InputBox("Information:", , game.Data.LibraryObj(detailLib).information)
                         If Len(s) > 0 Then game.Data.LibraryObj(detailLib).information = s
                 End Select
                 View()

@@ -33,13 +33,7 @@ Public Class SimpleMapDashboardWindowClass
         Dim noOwner As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
         DrawBlock(g, 0, 0, w, h, 20, 20, 25, 255)
@@ -104,7 +98,7 @@ Public Class SimpleMapDashboardWindowClass
                 wr.SetFlag(True)
                 Select Case SubPartID(i)
                     Case renameId
-                        s = InputBox("Name of the map:", "Shadow Empire : Planetary Conquest", game.Data.MapObj(game.EditObj.MapSelected).Name)
+                        s = InputBox("Name of the map:", , game.Data.MapObj(game.EditObj.MapSelected).Name)
                         If Len(s) > 0 Then game.Data.MapObj(game.EditObj.MapSelected).Name = s
                         View()
                     Case editId

@@ -1,54 +1,29 @@
 ''' <summary>
-''' The officer editor (SimpleOfficerScreenClass, screen 20, the whole screen): the pool officers
-''' (Data.HistoricalUnitObj with Pool set; TempRegime is the regime whose pool holds them) on the
-''' left, the chosen one's values on the right. A value is chosen and changed (asked for with an
-''' input box); officers are added to the first regime's pool (Data.AddHistoricalUnit) and removed
-''' (Data.RemoveHistoricalUnit). Editor puts the simple editor's bar (94) and dashboard (95) in
-''' place of this window.
+''' The officer editor (SimpleOfficerScreenClass, screen 20, the whole screen): the historical unit
+''' editor for the pool officers (Data.HistoricalUnitObj with Pool set; TempRegime is the regime
+''' whose pool holds them), with their own values. Officers are added to the first regime's pool.
 ''' </summary>
 Public Class SimpleOfficerWindowClass
-    Inherits WindowClass
-
-    Dim hisListId As Integer
-    Dim fieldListId As Integer
-    Dim editId As Integer
-    Dim addId As Integer
-    Dim removeId As Integer
-    Dim editorId As Integer
-    Dim HisListObj As ListClass
-    Dim FieldListObj As ListClass
-    Dim detailHis As Integer
-    Dim detailField As Integer
-    Dim w As Integer
-    Dim h As Integer
+    Inherits SimpleHisWindowClass
 
     Public Sub New(ByRef tGame As GameClass)
-        MyBase.New(tGame, tGame.ScreenWidth, tGame.ScreenHeight)
-        w = tGame.ScreenWidth
-        h = tGame.ScreenHeight
-        detailHis = -1
-        detailField = -1
-        View()
-    End Sub
-
-    Public Overrides Sub DoRefresh()
-        View()
+        MyBase.New(tGame)
     End Sub
 
     ''' <summary>
     ''' True for the historical units this editor shows.
     ''' </summary>
-    Private Function Shown(ByVal his As Integer) As Boolean
+    Protected Overrides Function Shown(ByVal his As Integer) As Boolean
         If his < 0 Or his > game.Data.HistoricalUnitCounter Then Return False
         Return game.Data.HistoricalUnitObj(his).Pool
     End Function
 
-    Private Function ListName(ByVal his As Integer) As String
+    Protected Overrides Function ListName(ByVal his As Integer) As String
         If IsNothing(game.Data.HistoricalUnitObj(his).CommanderName) Then Return Trim(Str(his)) & ". ?"
         Return Trim(Str(his)) & ". " & game.Data.HistoricalUnitObj(his).CommanderName
     End Function
 
-    Private Function FieldName(ByVal f As Integer) As String
+    Protected Overrides Function FieldName(ByVal f As Integer) As String
         Select Case f
             Case 0 : Return "Name"
             Case 1 : Return "Description"
@@ -64,7 +39,7 @@ Public Class SimpleOfficerWindowClass
         Return ""
     End Function
 
-    Private Function FieldValue(ByVal his As Integer, ByVal f As Integer) As String
+    Protected Overrides Function FieldValue(ByVal his As Integer, ByVal f As Integer) As String
         With game.Data.HistoricalUnitObj(his)
             Select Case f
                 Case 0 : Return .CommanderName
@@ -86,7 +61,7 @@ Public Class SimpleOfficerWindowClass
         Return ""
     End Function
 
-    Private Sub SetField(ByVal his As Integer, ByVal f As Integer, ByVal s As String)
+    Protected Overrides Sub SetField(ByVal his As Integer, ByVal f As Integer, ByVal s As String)
         Dim v As Integer
         v = CInt(Val(s))
         With game.Data.HistoricalUnitObj(his)
@@ -107,114 +82,13 @@ Public Class SimpleOfficerWindowClass
         End With
     End Sub
 
-    Public Sub View()
-        Dim g As Graphics
-        Dim i As Integer
-        Dim f As Integer
-        Dim sel As Integer
-        Dim rows As Integer
-        Dim s As String
-
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
-        If Not Shown(detailHis) Then detailHis = -1
-        NewBackGroundAndClearAll(w, h)
-        g = Graphics.FromImage(OwnBitmap)
-        DrawBlock(g, 0, 0, w, h, 20, 20, 25, 255)
-        DrawTextColouredBradatro(g, "Officer Editor", game.BradatroFont2, 20, 12, Color.White, True)
-        DrawTextColouredBradatro(g, "_", game.BradatroFont3, w - 45, 2, Color.White)
-        DrawTextColouredBradatro(g, "X", game.BradatroFont3, w - 21, 4, Color.White)
-        If detailHis > -1 Then DrawTextColouredBradatro(g, ListName(detailHis), game.BradatroFont3, 380, 52, Color.White)
-        BackBitmap = OwnBitmap.Clone
-        g.Dispose()
-
-        HisListObj = New ListClass
-        sel = -1
-        For i = 0 To game.Data.HistoricalUnitCounter
-            If Shown(i) Then
-                HisListObj.add(ListName(i), i)
-                If i = detailHis Then sel = HisListObj.ListCount
-            End If
-        Next i
-        FieldListObj = New ListClass
-        If detailHis > -1 Then
-            For f = 0 To 20
-                s = FieldName(f)
-                If s.Length > 0 Then FieldListObj.add(s, f, FieldValue(detailHis, f))
-            Next f
-        End If
-        rows = Int((h - 140) / 16) - 1
-        hisListId = AddSubPart(New ListSubPartClass(HisListObj, rows, 340, sel, game, False, "", True, True, 0, False, 50, False, OwnBitmap, 20, 80), 20, 80, 340, (rows + 1) * 16)
-        sel = -1
-        For i = 0 To FieldListObj.ListCount
-            If FieldListObj.ListData(i) = detailField Then sel = i
-        Next i
-        fieldListId = AddSubPart(New ListSubPartClass(FieldListObj, rows, w - 600, sel, game, False, "", True, True, 0, False, 300, False, OwnBitmap, 380, 80), 380, 80, w - 600, (rows + 1) * 16)
-        editId = AddSubPart(New TextButtonPartClass("Change Value", 180, "Change the chosen value.", OwnBitmap, w - 200, 80, detailHis = -1 Or detailField = -1, False, 32, 13, game.BradatroFont4), w - 200, 80, 180, 32, 1)
-        addId = AddSubPart(New TextButtonPartClass("Add", 180, "", OwnBitmap, w - 200, 130, False, False, 32, 13, game.BradatroFont4), w - 200, 130, 180, 32, 1)
-        removeId = AddSubPart(New TextButtonPartClass("Remove", 180, "", OwnBitmap, w - 200, 170, detailHis = -1, False, 32, 13, game.BradatroFont4), w - 200, 170, 180, 32, 1)
-        editorId = AddSubPart(New TextButtonPartClass("Editor", 180, "Back to the editor.", OwnBitmap, w - 200, h - 52, False, False, 32, 13, game.BradatroFont4), w - 200, h - 52, 180, 32, 1)
-    End Sub
-
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim wr As New WindowReturnClass
-        Dim i As Integer
-        Dim nr As Integer
-        Dim s As String
-
-        For i = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                wr.SetFlag(True)
-                Select Case SubPartID(i)
-                    Case hisListId
-                        nr = SubPartList(i).Click(x - SubPartX(i), y - SubPartY(i), b)
-                        SubPartFlag(i) = True
-                        If nr > -1 Then
-                            detailHis = nr
-                            View()
-                        End If
-                    Case fieldListId
-                        nr = SubPartList(i).Click(x - SubPartX(i), y - SubPartY(i), b)
-                        SubPartFlag(i) = True
-                        If nr > -1 Then
-                            detailField = nr
-                            View()
-                        End If
-                    Case editId
-                        If detailHis = -1 Or detailField = -1 Then Return wr
-                        s = InputBox(FieldName(detailField) & ":", "Shadow Empire : Planetary Conquest", FieldValue(detailHis, detailField))
-                        If Len(s) > 0 Then
-                            SetField(detailHis, detailField, s)
-                            View()
-                        End If
-                    Case addId
-                        game.Data.AddHistoricalUnit()
-                        detailHis = game.Data.HistoricalUnitCounter
-                        game.Data.HistoricalUnitObj(detailHis).Pool = True
-                        game.Data.HistoricalUnitObj(detailHis).CommanderName = "New officer"
-                        If game.Data.RegimeCounter > -1 Then game.Data.HistoricalUnitObj(detailHis).TempRegime = 0
-                        View()
-                    Case removeId
-                        If detailHis = -1 Then Return wr
-                        If MsgBox("Remove " & ListName(detailHis) & "?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
-                            game.Data.RemoveHistoricalUnit(detailHis)
-                            detailHis = -1
-                            View()
-                        End If
-                    Case editorId
-                        game.EditObj.SimpleEditWindow = 95
-                        wr.AddCommand(1, 4)
-                        wr.AddCommand(2, 94)
-                        wr.AddCommand(2, 95)
-                End Select
-                Return wr
-            End If
-        Next i
-        Return wr
+    Protected Overrides Function Title() As String
+        Return "Officer Editor"
     End Function
+
+    Protected Overrides Sub SetNew(ByVal his As Integer)
+        game.Data.HistoricalUnitObj(his).Pool = True
+        game.Data.HistoricalUnitObj(his).CommanderName = "New officer"
+        If game.Data.RegimeCounter > -1 Then game.Data.HistoricalUnitObj(his).TempRegime = 0
+    End Sub
 End Class

@@ -184,13 +184,7 @@ Public Class SimpleTroopTypeWindowClass
         Dim rows As Integer
         Dim s As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         If detailType > game.Data.SFTypeCounter Then detailType = game.Data.SFTypeCounter
         NewBackGroundAndClearAll(w, h)
         g = Graphics.FromImage(OwnBitmap)
@@ -257,7 +251,7 @@ Public Class SimpleTroopTypeWindowClass
                         End If
                     Case editId
                         If detailType = -1 Or detailField = -1 Then Return wr
-                        s = InputBox(FieldName(detailField) & ":", "Shadow Empire : Planetary Conquest", FieldValue(detailType, detailField))
+                        s = InputBox(FieldName(detailField) & ":", , FieldValue(detailType, detailField))
                         If Len(s) > 0 Then
                             SetField(detailType, detailField, s)
                             View()
@@ -278,7 +272,7 @@ Public Class SimpleTroopTypeWindowClass
                         View()
                     Case removeId
                         If detailType = -1 Then Return wr
-                        If MsgBox("Remove " & game.Data.SFTypeObj(detailType).Name & "?", MsgBoxStyle.YesNo, "Shadow Empire : Planetary Conquest") = MsgBoxResult.Yes Then
+                        If MsgBox("Remove " & game.Data.SFTypeObj(detailType).Name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                             game.Data.RemoveSFType(detailType)
                             If detailType > game.Data.SFTypeCounter Then detailType = game.Data.SFTypeCounter
                             View()

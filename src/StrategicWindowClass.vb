@@ -54,13 +54,7 @@ Public Class StrategicWindowClass
         Dim hq As Integer
         Dim reason As String
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         NewBackGroundAndClearAll(1024, 200)
         g = Graphics.FromImage(OwnBitmap)
         DrawMessFrame(OwnBitmap, g, 0, 0, 1024, 200)

@@ -64,13 +64,7 @@ Public Class TransferWindowClass
         Dim tar As Integer
         Dim ok As Boolean
 
-        Do While SubPartCounter > -1
-            RemoveSubPart(SubPartID(0))
-        Loop
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         src = game.EditObj.OrderUnit
         tar = game.EditObj.OrderTarget
         If src > game.Data.UnitCounter Then src = -1

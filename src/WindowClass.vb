@@ -214,7 +214,6 @@ Public Class WindowClass
     Public Sub RemoveSubPart(ByVal tId As Integer)
         Dim nr As Integer
         Dim i As Integer
-        Dim part As SubPartClass
         nr = -1
         For i = 0 To SubPartCounter
             If SubPartID(i) = tId Then
@@ -225,14 +224,7 @@ Public Class WindowClass
         If nr = -1 Then Exit Sub
 
         RestoreBack(nr)
-        part = SubPartList(nr)
-        If Not IsNothing(part) Then
-            part.SubDispose()
-            If Not IsNothing(part.OwnBitmap) Then
-                part.OwnBitmap.Dispose()
-                part.OwnBitmap = Nothing
-            End If
-        End If
+        FreePart(nr)
         If OverlayPartId = tId Then OverlayPartId = 0
 
         For i = nr To SubPartCounter - 1
@@ -257,6 +249,38 @@ Public Class WindowClass
             ReDim Preserve SubPartOverlay(SubPartCounter)
         Else
             SubPartList(0) = Nothing
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Removes every part (each is freed) and drops BackBitmap, for a window that builds all its
+    ''' parts again on a new background (NewBackGroundAndClearAll).
+    ''' </summary>
+    Public Sub RemoveAllSubParts()
+        Dim i As Integer
+        For i = 0 To SubPartCounter
+            FreePart(i)
+        Next i
+        SubPartCounter = -1
+        OverlayPartId = 0
+        If Not IsNothing(BackBitmap) Then
+            BackBitmap.Dispose()
+            BackBitmap = Nothing
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Frees what part nr holds: its own extras (SubDispose), then its bitmap.
+    ''' </summary>
+    Private Sub FreePart(ByVal nr As Integer)
+        Dim part As SubPartClass
+        part = SubPartList(nr)
+        If Not IsNothing(part) Then
+            part.SubDispose()
+            If Not IsNothing(part.OwnBitmap) Then
+                part.OwnBitmap.Dispose()
+                part.OwnBitmap = Nothing
+            End If
         End If
     End Sub
 
@@ -580,23 +604,7 @@ Public Class WindowClass
     ''' Frees the parts and the window's bitmaps.
     ''' </summary>
     Public Overridable Sub Dispose()
-        Dim i As Integer
-        Dim part As SubPartClass
-        For i = 0 To SubPartCounter
-            part = SubPartList(i)
-            If Not IsNothing(part) Then
-                part.SubDispose()
-                If Not IsNothing(part.OwnBitmap) Then
-                    part.OwnBitmap.Dispose()
-                    part.OwnBitmap = Nothing
-                End If
-            End If
-        Next i
-        SubPartCounter = -1
-        If Not IsNothing(BackBitmap) Then
-            BackBitmap.Dispose()
-            BackBitmap = Nothing
-        End If
+        RemoveAllSubParts()
         If Not IsNothing(ScreenBackPiece) Then
             ScreenBackPiece.Dispose()
             ScreenBackPiece = Nothing
