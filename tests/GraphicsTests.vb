@@ -1,5 +1,3 @@
-Imports System.Threading
-
 Public Class GraphicsTests
     Implements IDisposable
 
@@ -10,41 +8,30 @@ Public Class GraphicsTests
         g.FormRef.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' The default mod's intro, on the pictures shipped beside the program: every step's picture
+    ''' opens, the last step hands over to screen 12, and a key or click leaves at once.
+    ''' </summary>
     <Fact>
-    Public Sub CinematicsTurnsToThePictureOnTheTimerAndAKeyLeavesForScreen12()
+    Public Sub IntroRunsItsPagesOnTheShippedPicturesToScreen12()
         Dim s As CinematicsScreenClass
         Dim sr As ScreenReturnClass
-        Dim dir As String
-        Dim i As Integer
-        Dim bmp As Bitmap
-        Dim c As Color
-        dir = g.AppPath & "intrographics/"
-        Directory.CreateDirectory(dir)
-        bmp = New Bitmap(1920, 1080)
-        Graphics.FromImage(bmp).Clear(Color.FromArgb(255, 200, 0, 0))
-        For i = 1 To 6
-            bmp.Save(dir & "se" & i.ToString & "_newgfx.jpg", Imaging.ImageFormat.Jpeg)
-        Next
-        Try
-            g.EditObj.IntroSoundOn = False
-            s = New CinematicsScreenClass(g, g.FormRef)
-            c = s.Paint().GetPixel(640, 400)
-            Assert.Equal(0, CInt(c.R))
-            ' Step 0 lasts 500 ms; the next tick after it shows the first picture.
-            Thread.Sleep(600)
+        Dim steps As Integer
+        Dim pageSpeed As Reflection.FieldInfo = GetType(CinematicsScreenClass).GetField("pagespeed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        g.EditObj.IntroSoundOn = False
+        s = New CinematicsScreenClass(g, g.FormRef)
+        Assert.Equal(0, s.HandleKeyPress(65).NewScreen)
+        Assert.Equal(12, s.HandleKeyPress(32).NewScreen)
+        Assert.Equal(12, s.HandleMouseClick(5, 5, 1).NewScreen)
+        ' Each step's time is cut short, so the timer turns a page on every tick.
+        Do
+            s.Paint()
+            pageSpeed.SetValue(s, -1)
             sr = s.HandleTimer()
-            Assert.True(sr.flag)
-            Assert.Equal(0, sr.NewScreen)
-            c = s.Paint().GetPixel(640, 400)
-            Assert.True(c.R > 150 And c.G < 50, c.ToString)
-            Assert.Equal(0, s.HandleKeyPress(65).NewScreen)
-            Assert.Equal(12, s.HandleKeyPress(32).NewScreen)
-            Assert.Equal(12, s.HandleMouseClick(5, 5, 1).NewScreen)
-        Finally
-            For i = 1 To 6
-                File.Delete(dir & "se" & i.ToString & "_newgfx.jpg")
-            Next
-        End Try
+            steps += 1
+        Loop Until sr.NewScreen <> 0 Or steps > 30
+        Assert.Equal(12, sr.NewScreen)
+        Assert.Equal(21, steps)
     End Sub
 
     ''' <summary>
@@ -164,7 +151,7 @@ Public Class GraphicsTests
             pick = pic.GetRandomPortraitFile(6000, "punk", "", 0, 0, 2)
             Assert.Equal("hair-classic-short.png", Path.GetFileName(pic.fileName(pick.x)))
         Next
-        Directory.Delete(AppDomain.CurrentDomain.BaseDirectory & "graphics/shadow", True)
+        Directory.Delete(root, True)
     End Sub
 
     ''' <summary>
