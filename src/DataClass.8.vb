@@ -848,7 +848,7 @@ Partial Public Class DataClass
 
         End Try
         Try
-            LocIdCounter = info.GetInt32("locIdCounter")
+            LocIdCounter = info.GetInt32("LocIdCounter")
         Catch
             LocIdCounter = -1
         End Try

@@ -1081,8 +1081,9 @@ Public Class Form1
         End If
 
         ' Buisy is still True while DoEvents runs, so clicks and moves that arrive here are
-        ' dropped. A mouse-up goes to HandleBLOCKEDMouseUp instead.
-        System.Windows.Forms.Application.DoEvents()
+        ' dropped. A mouse-up goes to HandleBLOCKEDMouseUp instead. Once a click closed the form,
+        ' DoEvents would take the quit message that closing it posted, and the loop would go on.
+        If Not IsDisposed Then System.Windows.Forms.Application.DoEvents()
         Buisy = False
     End Sub
 

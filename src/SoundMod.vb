@@ -199,7 +199,14 @@ Public Module SoundMod
                 Loop
             End If
         Next
-        If counter < 0 Then Exit Sub
+        ' A group without tracks ends the track picked for the groups before.
+        If counter < 0 Then
+            If InStr(LastSong, "sound/dss/") > 0 Then
+                STopEventBackground()
+                LastSong = ""
+            End If
+            Exit Sub
+        End If
 
         r = DrawMod.RandyNumber.Next(total)
         For k = 0 To counter

@@ -452,11 +452,12 @@ Imports System.Runtime.Serialization
     End Function
 
     ''' <summary>
-    ''' Column returnCol of the first row matching three (column, value) pairs; "" when none does.
+    ''' Column returnCol of the first row matching three (column, value) pairs; "0" when none does, since
+    ''' callers assign it to Integers.
     ''' </summary>
     Public Function GetData3(ByVal col1 As Integer, ByVal value1 As Object, ByVal col2 As Integer, ByVal value2 As Object, ByVal col3 As Integer, ByVal value3 As Object, ByVal returnCol As Integer) As String
         Dim r As Integer = FindRow3(col1, value1, col2, value2, col3, value3)
-        If r = -1 Or returnCol < 0 Or returnCol > Width Then Return ""
+        If r = -1 Or returnCol < 0 Or returnCol > Width Then Return "0"
         If IsNothing(Data(r, returnCol)) Then Return ""
         Return Data(r, returnCol)
     End Function

@@ -1,0 +1,100 @@
+Imports System.Threading
+Imports System.Windows.Forms
+
+''' <summary>
+''' Faults found by use, each on the program's own path behind the licence check.
+''' </summary>
+Public Class FaultTests
+
+    ''' <summary>
+    ''' A copy made by Clone (exec 361, exec 303) goes on counting location ids where the original
+    ''' stopped.
+    ''' </summary>
+    <Fact>
+    Public Sub CloneKeepsTheLocationIdCounter()
+        Dim g As GameClass = TestGame.MakeGame()
+        Dim d As DataClass
+        g.Data = New DataClass(6, 4, True)
+        g.Data.AddLoc(1, 1, 0)
+        d = g.Data.Clone()
+        d.AddLoc(2, 2, 0)
+        Assert.NotEqual(d.LocObj(0).ID, d.LocObj(1).ID)
+    End Sub
+
+    ''' <summary>
+    ''' QUIT on the scenario menu, clicked while the form's message loop runs, ends that loop as
+    ''' closing the main form does.
+    ''' </summary>
+    <Fact>
+    Public Sub QuitOnTheMenuEndsTheMessageLoop()
+        Dim f As Form1 = Nothing
+        Dim loopContext As SynchronizationContext = Nothing
+        Dim failure As Exception = Nothing
+        Dim t As Thread
+        t = New Thread(Sub()
+                           Dim g As GameClass
+                           Dim i As Integer
+                           Dim quit As Rectangle
+                           Try
+                               g = TestGame.MakeGame()
+                               f = g.FormRef
+                               loopContext = SynchronizationContext.Current
+                               StartTests.StartedForm(f)
+                               g.EditObj.ShowInitialMenu = True
+                               f.Screeny = New FirstScreenClass2(g, f, True)
+                               For i = 0 To f.Screeny.MouseCounter
+                                   If f.Screeny.MouseData(i) = 1002 Then quit = f.Screeny.MouseRect(i)
+                               Next
+                               AddHandler f.Shown, Sub() StartTests.MouseDown(f, quit.X + 5, quit.Y + 5)
+                               Application.Run(f)
+                           Catch ex As Exception
+                               failure = ex
+                           End Try
+                       End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        If Not t.Join(20000) Then
+            loopContext.Post(Sub(o) Application.ExitThread(), Nothing)
+            t.Join(5000)
+            Assert.Fail("the message loop went on after QUIT")
+        End If
+        If Not IsNothing(failure) Then Throw failure
+        Assert.True(f.IsDisposed)
+    End Sub
+
+    ''' <summary>
+    ''' The dynamic soundtrack (Form1's tick calls dssTimer) plays a track of its group; a change to
+    ''' a group without tracks ends it, and regaining the focus does not bring it back.
+    ''' </summary>
+    <Fact>
+    Public Sub SoundtrackStopsWhenItsGroupHasNoTracks()
+        Dim g As GameClass = TestGame.MakeGame()
+        Dim engine As irrKlang.ISoundEngine
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory & "sound/dss/"
+        Dim track As String = dir & "dominant91_1.ogg"
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        SoundMod.NOSOUND = False
+        SoundMod.InitSound(g.FormRef)
+        engine = GetType(SoundMod).GetField("Engine", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        IO.Directory.CreateDirectory(dir)
+        IO.File.WriteAllBytes(track, New Byte() {0, 1, 2, 3})
+        Try
+            g.EditObj.IntroSoundOn = True
+            g.EditObj.dssLastDominant = 91
+            SoundMod.dssTimer(g.EditObj)
+            Assert.True(engine.IsCurrentlyPlaying(track))
+            g.EditObj.dssLastDominant = 92
+            SoundMod.dssTimer(g.EditObj)
+            Assert.False(engine.IsCurrentlyPlaying(track))
+            SoundMod.RestartLastBackground(g.EditObj)
+            Assert.False(engine.IsCurrentlyPlaying(track))
+        Finally
+            g.EditObj.dssLastDominant = 0
+            SoundMod.dssTimer(g.EditObj)
+            SoundMod.STopEventBackground()
+            IO.File.Delete(track)
+        End Try
+    End Sub
+
+End Class
