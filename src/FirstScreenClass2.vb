@@ -8,7 +8,8 @@ Imports System.IO
 ''' to the turn loop (13), a scenario to its set-up, through the random screen (23) first when its
 ''' RuleVar(442) names a random screen event. Without ShowInitialMenu the set-up (IntroWindowClass2)
 ''' of the loaded scenario shows; its START leads to the loop (13), EDIT to 2, SIMPLE EDIT to 17,
-''' BACK to the menu. Its PBEM back hides the set-up (7, 55) and shows the menu again (8, 91).
+''' BACK to the menu. Its PBEM back and its CHALLENGE hide the set-up (7, 55) and show the PBEM++
+''' window (8, 91), which the menu's PBEM++ entry shows too, as does the return from a PBEM++ turn.
 ''' </summary>
 Public Class FirstScreenClass2
     Inherits ScreenClass
@@ -17,6 +18,10 @@ Public Class FirstScreenClass2
     ''' Window id of the set-up, 0 while the menu shows.
     ''' </summary>
     Dim WIntro As Integer
+    ''' <summary>
+    ''' Window id of the PBEM++ window (91), 0 while it is not shown.
+    ''' </summary>
+    Dim WPbem As Integer
     ''' <summary>
     ''' The scenario files of the menu; mouse region data i + 1 stands for ScenarioFile(i).
     ''' </summary>
@@ -30,6 +35,11 @@ Public Class FirstScreenClass2
         MyBase.New(tGame, If(tNewGfx, tGame.BACKGROUND1BRADATRO, tGame.BACKGROUND2BRADATRO), tformref)
         If Game.EditObj.ShowInitialMenu Then
             ShowMenu()
+            ' Back from a PBEM++ turn: the PBEM++ window uploads it.
+            If Game.EditObj.PbemGameSetup = PbemGameSetupPhase.PlayTurn Then
+                ClearMouse()
+                WPbem = AddWindow(New PbemPlusWindowClass(tGame), CInt((Game.ScreenWidth - 1024) / 2), CInt((Game.ScreenHeight - 768) / 2), 1024, 768)
+            End If
         Else
             WIntro = AddWindow(New IntroWindowClass2(tGame), CInt((Game.ScreenWidth - 1024) / 2), CInt((Game.ScreenHeight - 768) / 2), 1024, 768)
         End If
@@ -37,7 +47,7 @@ Public Class FirstScreenClass2
 
     ''' <summary>
     ''' Draws the menu on the background: one button per scenario file (as many as fit), LOAD GAME
-    ''' (mouse region 1001) and QUIT (1002).
+    ''' (mouse region 1001), QUIT (1002) and PBEM++ (1004).
     ''' </summary>
     Private Sub ShowMenu()
         Dim g As Graphics
@@ -87,6 +97,9 @@ Public Class FirstScreenClass2
         but = New TextButtonPartClass("QUIT", 200, "Click to leave the game.", OwnBackground, x + 320, y + h - 60)
         DrawSimple(g, but.Paint(), x + 320, y + h - 60)
         AddMouse(New Rectangle(x + 320, y + h - 60, 200, 35), "", "Click to leave the game.", 1002)
+        but = New TextButtonPartClass("PBEM++", 120, "Click to play against others over the PBEM++ server.", OwnBackground, x + 460, y + 20)
+        DrawSimple(g, but.Paint(), x + 460, y + 20)
+        AddMouse(New Rectangle(x + 460, y + 20, 120, 35), "", "Click to play against others over the PBEM++ server.", 1004)
         g.Dispose()
     End Sub
 
@@ -123,6 +136,7 @@ Public Class FirstScreenClass2
         Dim i As Integer
         Dim dialog As OpenFileDialog
         Dim nr As Integer
+        Dim sr As ScreenReturnClass
 
         If WIntro > 0 Then
             nr = GetNr(WIntro)
@@ -131,6 +145,7 @@ Public Class FirstScreenClass2
             End If
             Return New ScreenReturnClass
         End If
+        If WPbem > 0 Then Return MyBase.HandleMouseClick(x, y, b)
 
         For i = 0 To MouseCounter
             If MouseData(i) > 0 And MouseRect(i).Contains(x, y) Then
@@ -147,6 +162,13 @@ Public Class FirstScreenClass2
                     Game.EditObj.systemPopup = False
                 End If
                 If MouseData(i) = 1002 Then Game.FormRef.Close()
+                If MouseData(i) = 1004 Then
+                    ClearMouse()
+                    WPbem = AddWindow(New PbemPlusWindowClass(Game), CInt((Game.ScreenWidth - 1024) / 2), CInt((Game.ScreenHeight - 768) / 2), 1024, 768)
+                    sr = New ScreenReturnClass
+                    sr.flag = True
+                    Return sr
+                End If
                 Exit For
             End If
         Next
@@ -159,7 +181,8 @@ Public Class FirstScreenClass2
     End Function
 
     ''' <summary>
-    ''' The set-up's commands: a new screen (3), hiding the set-up (7) and showing the menu (8).
+    ''' The set-up's commands: a new screen (3), hiding the set-up (7) and showing the PBEM++
+    ''' window (8).
     ''' </summary>
     Private Function IntroReturn(ByVal wr As WindowReturnClass) As ScreenReturnClass
         Dim sr As New ScreenReturnClass
@@ -178,7 +201,7 @@ Public Class FirstScreenClass2
                 WIntro = 0
                 sr.flag = True
             ElseIf wr.CommandType(c) = WindowClass.WindowCommandClass.CommandType.UnHideWindow Then
-                ShowMenu()
+                WPbem = AddWindow(New PbemPlusWindowClass(Game), CInt((Game.ScreenWidth - 1024) / 2), CInt((Game.ScreenHeight - 768) / 2), 1024, 768)
                 sr.flag = True
             End If
         Next

@@ -1136,6 +1136,13 @@ Public Class GameLoopMainWindowClass
                             Exit Function
 
                         Case SaveId
+                            ' A PBEM++ turn goes back to the first screen, whose PBEM++ window uploads it.
+                            If game.EditObj.PbemGameSetup = PbemGameSetupPhase.PlayTurn Then
+                                game.EditObj.ShowInitialMenu = True
+                                HandleMouseClick.AddCommand(3, 12)
+                                HandleMouseClick.SetFlag(True)
+                                Exit Function
+                            End If
                             tempFS = game.HandyFunctionsObj.SaveSomething("SE1 Scenario file (*.se1)|*.se1", "Give save name...", game.AppPath_SAVEGAMES, False)
 
                             If Len(tempFS) < 2 Then

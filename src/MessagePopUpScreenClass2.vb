@@ -4,7 +4,7 @@
 ''' the pop-up, picks the window:
 ''' 0 BigMessageWindowClass (the report at EditObj.FromMessage), 1 MapSelectWindowClass (the target
 ''' hex of a card), 4 OfficerPoolPopupClass, 7 CombatResultWindowClass2 (the battle in TempCombat),
-''' 15 ServerPopupWindowClass (EditObj.ServerCommand run on the PBEM++ server),
+''' 15 ServerPopupWindowClass (EditObj.ServerCommand run on the PBEM++ server), 16 RegisterPopup,
 ''' 22 CombatSelectWindowClass (attackers for OrderType 2, 11, 14 or 33), 28 BattlegroupWindowClass
 ''' (order mode 53 on the selected unit), 30 ArtSelectWindowClass (the attack's map choice, with the
 ''' eligible units marked on the map behind it), 36 BattleReportWindowClass for the history's
@@ -43,6 +43,8 @@ Public Class MessagePopUpScreenClass2
                 w = New CombatResultWindowClass2(tGame, Game.ScreenWidth, Game.ScreenHeight)
             Case 15
                 w = New ServerPopupWindowClass(tGame)
+            Case 16
+                w = New RegisterPopup(tGame)
             Case 22
                 w = New CombatSelectWindowClass(tGame)
             Case 28
