@@ -52,6 +52,7 @@ Public Class PbemPlusWindowClass
         NewBackGroundAndClearAll(1024, 768, game.BACKGROUND1BRADATRO)
         ShownTime = e.ServerStatusStartTime
         gr = Graphics.FromImage(OwnBitmap)
+        DrawMessFrame(OwnBitmap, gr, 0, 0, 1024, 768)
         DrawTextColouredBradatro(gr, "PBEM++ GAMES", game.BradatroFont1, 90, 30, Color.White)
         tex = "Account: " & e.PbemUserName
         If e.ServerCookieValue <> "" Then tex &= "   (logged in)" Else tex &= "   (not logged in)"

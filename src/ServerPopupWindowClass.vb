@@ -1,9 +1,10 @@
 ''' <summary>
-''' The PBEM++ server pop-up (EditObj.PopupValue 15, opened by RegisterPopup after it set
-''' EditObj.ServerCommand). At its first tick it runs ServerClass.Go for that command on a worker
-''' thread, since Go waits for the server's reply. Every tick it shows the step, the status and the
-''' steps' log (EditObj.ServerTextBuffer), and when Go is done the replies of the command. CANCEL
-''' sets EditObj.ServerOrderCancel while it runs; CLOSE goes back to the screen under the pop-up.
+''' The PBEM++ server pop-up (EditObj.PopupValue 15, opened by RegisterPopup and by the PBEM++
+''' window PbemPlusWindowClass after they set EditObj.ServerCommand). At its first tick it runs
+''' ServerClass.Go for that command on a worker thread, since Go waits for the server's reply. Every
+''' tick it shows the step, the status and the steps' log (EditObj.ServerTextBuffer), and when Go is
+''' done the replies of the command. CANCEL sets EditObj.ServerOrderCancel while it runs; CLOSE goes
+''' back to the screen under the pop-up.
 ''' </summary>
 Public Class ServerPopupWindowClass
     Inherits WindowClass
