@@ -1,8 +1,8 @@
 ''' <summary>
 ''' The dashboard of the simple editor (below the options bar): the scenario's name, designer,
 ''' description, round and turn, and how much it holds (maps, regimes, units, locations, troop
-''' types, historical units, events, tables and libraries). Name, designer and description are
-''' changed with an input box.
+''' types, historical units, events, tables and libraries). Name and designer are changed with an
+''' input box, the description in the long-text editor (Form2).
 ''' </summary>
 Public Class SimpleEditDashboardWindowClass
     Inherits WindowClass
@@ -78,6 +78,7 @@ Public Class SimpleEditDashboardWindowClass
         Dim wr As New WindowReturnClass
         Dim i As Integer
         Dim s As String
+        Dim f2 As Form2
 
         For i = 0 To SubPartCounter
             If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
@@ -90,8 +91,8 @@ Public Class SimpleEditDashboardWindowClass
                         s = InputBox("Designer:", , game.Data.Designer)
                         If Len(s) > 0 Then game.Data.Designer = s
                     Case descId
-                        s = InputBox("Description:", , game.Data.Description)
-                        If Len(s) > 0 Then game.Data.Description = s
+                        f2 = New Form2(game.FormRef)
+                        f2.Initialize(game.Data, 2, -1)
                 End Select
                 View()
                 Return wr

@@ -1,9 +1,10 @@
 ''' <summary>
 ''' The historical unit editor (SimpleHisScreenClass, screen 19, the whole screen): the historical
 ''' units that are not pool officers (Data.HistoricalUnitObj with Pool off) on the left, the chosen
-''' one's values on the right. A value is chosen and changed (asked for with an input box); units
-''' are added (Data.AddHistoricalUnit) and removed (Data.RemoveHistoricalUnit). Editor puts the
-''' simple editor's bar (94) and dashboard (95) in place of this window.
+''' one's values on the right. A value is chosen and changed (asked for with an input box, the
+''' description in the long-text editor, Form2); units are added (Data.AddHistoricalUnit) and
+''' removed (Data.RemoveHistoricalUnit). Editor puts the simple editor's bar (94) and dashboard (95)
+''' in place of this window.
 ''' </summary>
 Public Class SimpleHisWindowClass
     Inherits WindowClass
@@ -191,6 +192,7 @@ Public Class SimpleHisWindowClass
         Dim i As Integer
         Dim nr As Integer
         Dim s As String
+        Dim f2 As Form2
 
         For i = 0 To SubPartCounter
             If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
@@ -212,6 +214,11 @@ Public Class SimpleHisWindowClass
                         End If
                     Case editId
                         If detailHis = -1 Or detailField = -1 Then Return wr
+                        If detailField = 1 Then
+                            f2 = New Form2(game.FormRef)
+                            f2.Initialize(game.Data, 6, detailHis)
+                            Return wr
+                        End If
                         s = InputBox(FieldName(detailField) & ":", , FieldValue(detailHis, detailField))
                         If Len(s) > 0 Then
                             SetField(detailHis, detailField, s)

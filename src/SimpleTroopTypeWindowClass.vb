@@ -1,9 +1,10 @@
 ''' <summary>
 ''' The troop type editor (SimpleTroopTypeScreenClass, screen 18, the whole screen): the troop types
 ''' (Data.SFTypeObj) on the left, the chosen type's values on the right. A value is chosen and
-''' changed (asked for with an input box); types are added (Data.AddSFType), copied (a clone added
-''' after the last) and removed (Data.RemoveSFType). Editor puts the simple editor's bar (94) and
-''' dashboard (95) in place of this window.
+''' changed (asked for with an input box, the description in the long-text editor, Form2); types
+''' are added (Data.AddSFType), copied (a clone added after the last) and removed
+''' (Data.RemoveSFType). Editor puts the simple editor's bar (94) and dashboard (95) in place of
+''' this window.
 ''' </summary>
 Public Class SimpleTroopTypeWindowClass
     Inherits WindowClass
@@ -230,6 +231,7 @@ Public Class SimpleTroopTypeWindowClass
         Dim i As Integer
         Dim nr As Integer
         Dim s As String
+        Dim f2 As Form2
 
         For i = 0 To SubPartCounter
             If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
@@ -251,6 +253,11 @@ Public Class SimpleTroopTypeWindowClass
                         End If
                     Case editId
                         If detailType = -1 Or detailField = -1 Then Return wr
+                        If detailField = 1 Then
+                            f2 = New Form2(game.FormRef)
+                            f2.Initialize(game.Data, 1, detailType)
+                            Return wr
+                        End If
                         s = InputBox(FieldName(detailField) & ":", , FieldValue(detailType, detailField))
                         If Len(s) > 0 Then
                             SetField(detailType, detailField, s)
