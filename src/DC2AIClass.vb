@@ -298,9 +298,11 @@ Public Class DC2AIClass
     ''' <summary>
     ''' Sets the AI values of every unit in play: TempUnitPowerWithoutMatrixAbs (power points),
     ''' TempUnitPowerAbs (the same under the hex's VAR_MATRIX_STRENGTH), TempUnitPower (at
-    ''' readiness and HQ combat improvement), TempCategory and TempCategory2, the soft/hard
-    ''' attack and composition percentages, TempTopUnit and TempProtector. VAR_POWERPERENEMYHEX
-    ''' becomes the average enemy power on a hex holding enemy units.
+    ''' readiness and HQ combat improvement), TempLisItemPercentage (the share of its supply
+    ''' request it got in the last supply run, 100 without a request), TempCategory and
+    ''' TempCategory2, the soft/hard attack and composition percentages, TempTopUnit and
+    ''' TempProtector. VAR_POWERPERENEMYHEX becomes the average enemy power on a hex holding enemy
+    ''' units.
     ''' </summary>
     Public Sub SetTemp()
         Dim u, i, sf, sft, g, x, y, strengthMod, turnRegime, hexCount, powerSum As Integer
@@ -343,6 +345,7 @@ Public Class DC2AIClass
                     .TempUnitPowerWithoutMatrixAbs = game.HandyFunctionsObj.GetPowerPtsAbsolute(u)
                     .TempUnitPowerAbs = CInt(.TempUnitPowerWithoutMatrixAbs * strengthMod / 100)
                     .TempUnitPower = CInt(game.HandyFunctionsObj.GetPower(u, .Regime, True) * game.HandyFunctionsObj.GetCombatImprovePercent(u) / 100 * strengthMod / 100)
+                    If .LastSupplyPercent > -1 Then .TempLisItemPercentage = .LastSupplyPercent Else .TempLisItemPercentage = 100
 
                     ' Category by the largest role: artillery, flak, air (transport air apart),
                     ' engineer, naval, transport, else regular.
@@ -1426,6 +1429,166 @@ Public Class DC2AIClass
         If spread > 0 Then counts.ExpandValueWithoutConditionsHighest(spread, 50, 0)
         Return counts
     End Function
+
+#End Region
+
+#Region "Turn"
+
+    ''' <summary>
+    ''' The military turn of the AI regime in Turn. Its sand table (RegimeClass.sandAI, saved with
+    ''' the game) is set up from its corps HQs (historical type 5) the first time and brought up to
+    ''' date on later turns; PrepareExecuteDelegate makes the fronts of masterPlan and frontList
+    ''' from it and sets the turn's values and matrices (SetVars, SetTemp, supply, fronts). The
+    ''' plan is played out on an AIWorld, which gives every front its statistics, and then every
+    ''' front's theater plans its moves and carries them out.
+    ''' </summary>
+    Public Sub ExecuteTurn()
+        Dim sand As SandAIClass
+        Dim world As AIWorld
+        Dim n As Integer
+        sand = game.Data.RegimeObj(game.Data.Turn).sandAI
+        If IsNothing(sand) Then
+            sand = New SandAIClass(Me)
+            game.Data.RegimeObj(game.Data.Turn).sandAI = sand
+            sand.AutoSetup(5)
+        Else
+            sand.ReSetup()
+        End If
+        sand.PrepareExecuteDelegate(True)
+        world = New AIWorld(Me, frontList)
+        world.CellularAutomatonStartXIterations(2)
+        world.GetScore("world", VAR_DEBUG_ON, frontList, False)
+        For n = 0 To frontList.Counter
+            ExecuteFront(frontList.Front(n))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Plans the moves of one front with its theater and carries them out. Reserve (2), engineer
+    ''' (6), strategic (10) and escape (12) fronts plan once. A line front (1) is scored as it
+    ''' stands (SetScore without moves); then, on the attack (stance 3), it attacks hex after hex
+    ''' (SetAttackMove) and afterwards defends with the units that have not moved (SetDefendMove,
+    ''' one unit a step), until no step is left. A step that scores at least as well as standing
+    ''' still goes into the theater's picture (ImplementMoveList) and is carried out.
+    ''' </summary>
+    Private Sub ExecuteFront(ByVal front As AIFront)
+        Dim th As AITheater
+        Dim passList, tempPassList, tryPassList As PassHexList
+        Dim moved As New SimpleList
+        Dim noMoveScore As Integer
+        th = New AITheater(Me, front, frontList)
+        If front.FrontType = 2 Then
+            th.InitializeReserve()
+            th.SetReserveMove()
+        ElseIf front.FrontType = 6 Then
+            th.InitializeEngineer()
+            th.SetEngineerMove()
+        ElseIf front.FrontType = 10 Then
+            th.InitializeStrategic()
+            th.SetStrategicMove()
+        ElseIf front.FrontType = 12 Then
+            th.Initialize(1)
+            th.SetEscapeMove()
+        Else
+            th.Initialize(1)
+            th.SetScore(False, False, -2)
+            noMoveScore = th.Score
+            passList = New PassHexList
+            tempPassList = New PassHexList
+            tryPassList = New PassHexList
+            If front.Stance = 3 Then
+                Do
+                    th.MoveList = th.SetAttackMove(passList, tempPassList, tryPassList, 0)
+                    If th.MoveList.Counter = -1 Or th.triedX = -1 Then Exit Do
+                    passList.AddCoord(th.triedX, th.triedY, 1)
+                    th.SetScore(False, True, th.triedX, th.triedY)
+                    If th.Score >= noMoveScore Then
+                        th.ImplementMoveList()
+                        ExecuteMoveList(th.MoveList, moved)
+                    End If
+                Loop
+            End If
+            Do
+                th.SetDefendMove(passList, tempPassList, tryPassList, 0, False, moved)
+                If th.MoveList.Counter = -1 Or th.triedX = -1 Then Exit Do
+                th.SetScore(False)
+                If th.Score >= noMoveScore Then
+                    th.ImplementMoveList()
+                    ExecuteMoveList(th.MoveList, moved)
+                Else
+                    tryPassList.AddCoord(th.triedX, th.triedY, 2)
+                End If
+            Loop
+            Exit Sub
+        End If
+        th.ImplementMoveList()
+        ExecuteMoveList(th.MoveList, moved)
+    End Sub
+
+    ''' <summary>
+    ''' Carries out a theater's moves on the map: every unit moves to MoveTo (and on to finalTo)
+    ''' when its action points reach it; then the units attacking one hex fight one battle,
+    ''' artillery fire (order 11) and air strikes (14) before the assault (2). Every unit of the
+    ''' list goes into moved (by AIid).
+    ''' </summary>
+    Private Sub ExecuteMoveList(ByVal moves As AIMoveList, ByRef moved As SimpleList)
+        Dim i, j, unr, pass, order As Integer
+        Dim tmove As AIMove
+        Dim target As Coordinate
+        Dim done() As Boolean
+        ReDim done(moves.Counter + 1)
+        For i = 0 To moves.Counter
+            tmove = moves.Move(i)
+            moved.Add(tmove.UnitAIid)
+            unr = game.HandyFunctionsObj.GetUnitByAIid(tmove.UnitAIid)
+            If unr > -1 And tmove.MoveTo.onmap Then
+                MoveUnitTo(unr, tmove.MoveTo.x, tmove.MoveTo.y)
+                If tmove.finalTo.onmap Then MoveUnitTo(unr, tmove.finalTo.x, tmove.finalTo.y)
+            End If
+        Next
+        For pass = 0 To 2
+            For i = 0 To moves.Counter
+                tmove = moves.Move(i)
+                order = 2
+                If tmove.IsArt Then order = 11
+                If tmove.IsAir Then order = 14
+                If Not done(i) And tmove.AttackOn.onmap And order = Choose(pass + 1, 11, 14, 2) Then
+                    target = tmove.AttackOn
+                    target.map = 0
+                    game.EditObj.OrderType = order
+                    game.EditObj.TempUnitList = New UnitList
+                    For j = i To moves.Counter
+                        If Not done(j) And moves.Move(j).AttackOn.onmap AndAlso moves.Move(j).AttackOn.x = target.x And moves.Move(j).AttackOn.y = target.y And moves.Move(j).IsArt = tmove.IsArt And moves.Move(j).IsAir = tmove.IsAir Then
+                            done(j) = True
+                            unr = game.HandyFunctionsObj.GetUnitByAIid(moves.Move(j).UnitAIid)
+                            If unr > -1 Then game.EditObj.TempUnitList.add(unr, -1, -1, -1)
+                        End If
+                    Next
+                    If game.EditObj.TempUnitList.counter > -1 Then
+                        game.TempCombat = New CombatClass(game, False)
+                        If game.TempCombat.Init(target, 1, game.EditObj.TempUnitList, order, False, False, False).OK Then
+                            game.TempCombat.DoBattle()
+                            game.TempCombat.EndBattle()
+                        End If
+                        game.TempCombat = Nothing
+                    End If
+                End If
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Moves unit unr to x,y (ProcessingClass.ExecuteMovement) when its move prediction reaches
+    ''' that hex.
+    ''' </summary>
+    Private Sub MoveUnitTo(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer)
+        Dim ux, uy As Integer
+        ux = game.Data.UnitObj(unr).X
+        uy = game.Data.UnitObj(unr).Y
+        If ux = x And uy = y Then Exit Sub
+        game.HandyFunctionsObj.MakeMovePrediction(unr, ux, uy, 0, True, False, False, False, False, 0, False, True, False, False, False, False, False, -1, False, False, Nothing)
+        If game.EditObj.TempValue(0).Value(x, y) < 9999 Then game.ProcessingObj.ExecuteMovement(unr, ux, uy, 0, x, y, 0, False, False)
+    End Sub
 
 #End Region
 

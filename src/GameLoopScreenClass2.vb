@@ -183,8 +183,8 @@ Public Class GameLoopScreenClass2
     ''' An AI regime plays its turn after its start-of-turn events. The DC1 AI (UseAI 1) moves in
     ''' Game.aiThread; with one human player and AI moves shown, that player watches it in the
     ''' history screen, which comes back here when the AI is done. The DC2 AI (UseAI 2) runs the AI
-    ''' turn events and the SE AI's strategy and economy. The turn counts as played at once, so the
-    ''' next tick closes it.
+    ''' turn events, the SE AI's strategy and economy and its military turn (DC2AIClass.ExecuteTurn).
+    ''' The turn counts as played at once, so the next tick closes it.
     ''' </summary>
     Private Function StartAI() As Integer
         Dim strategic As Shadow_Strategic_AI
@@ -208,7 +208,8 @@ Public Class GameLoopScreenClass2
         ElseIf Game.Data.UseAI = 2 Then
             Game.EventRelatedObj.DoCheckEvents(6)
             ' The SE AI: the strategic view (kept in DC2AIObj.se1ai), then the economy of each SHQ:
-            ' Run1 sets up the SHQ areas and key variables, Run2 acts on them.
+            ' Run1 sets up the SHQ areas and key variables, the DC2 AI's military turn moves and
+            ' attacks, and Run2 acts on the economy.
             If IsNothing(Game.DC2AIObj) Then Game.DC2AIObj = New DC2AIClass(Game)
             Game.DC2AIObj.map = Game.Data.MapObj(0)
             Game.DC2AIObj.SetTempHexNeighbours()
@@ -216,6 +217,7 @@ Public Class GameLoopScreenClass2
             strategic.GetSHQgroupsAndStagesAndOobAndSHQchanges()
             economic = New Shadow_Economic_AI(Game.DC2AIObj, strategic)
             economic.Run1()
+            Game.DC2AIObj.ExecuteTurn()
             economic.Run2()
         End If
         Return 0

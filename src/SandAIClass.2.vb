@@ -1956,7 +1956,7 @@ Partial Public Class SandAIClass
                                                             ' plus three times the priority share, plus nine
                                                             ' times the supply flag share, then scaled again.
                                                             location.Weight(listNr2) += 2 * location.Weight(listNr2)
-                                                            location.Weight(listNr2) = CInt(location.Weight(listNr2) * location3.Weight(location3.FindNr(location.Id(listNr2), -1, -1, -1, -1, -1)) / 100000)
+                                                            location.Weight(listNr2) = CInt(CLng(location.Weight(listNr2)) * location3.Weight(location3.FindNr(location.Id(listNr2), -1, -1, -1, -1, -1)) / 100000)
                                                             location.Weight(listNr2) += location10.Weight(location10.FindNr(location.Id(listNr2), -1, -1, -1, -1, -1))
                                                             location.Weight(listNr2) += 3 * location20.Weight(location20.FindNr(location.Id(listNr2), -1, -1, -1, -1, -1))
                                                             ' location4 is read by position rather than by

@@ -391,7 +391,7 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                             End If
                         End If
                     Next
-                    ty = Math.Ceiling(ty / tx)
+                    If tx > 0 Then ty = Math.Ceiling(ty / tx)
 
                     tempy1 = tempList.Weight(x)
                     ' A sector weaker than its neighbours grows further. With a neighbour average

@@ -483,7 +483,7 @@ Public Class SimpleList
         Next
         If tot = 0 Then Exit Sub
         For i = 0 To Counter
-            Weight(i) = CInt(100000 * Weight(i) / tot)
+            Weight(i) = CInt(100000.0 * Weight(i) / tot)
         Next
     End Sub
 

@@ -1,0 +1,70 @@
+''' <summary>
+''' The DC2 AI's military turn as the game loop plays it for an AI regime under UseAI 2 (see
+''' CombatTests.vb for the war): the regime's sand table gives its fronts, and each front's theater
+''' moves and attacks on the map.
+''' </summary>
+Public Class DC2AITurnTests
+
+    ''' <summary>
+    ''' North (AI, UseAI 2) has a corps HQ on its supply source (1,2) and a 12-strong unit on (ux,2);
+    ''' South has a 1-strong unit on (ex,2). Returns the game loop screen, ready for North's turn.
+    ''' </summary>
+    Private Function MakeFront(ByVal g As GameClass, ByVal ux As Integer, ByVal ex As Integer) As GameLoopScreenClass2
+        Dim hq, unr, i As Integer
+        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQ must not be unit 0.
+        SEScenario.AddTroops(g, 1, ex, 2, 0, 1)
+        hq = SEScenario.AddTroops(g, 0, 1, 2, 0, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+        unr = SEScenario.AddTroops(g, 0, ux, 2, 0, 12)
+        g.Data.UnitObj(unr).HQ = hq
+        g.Data.SFTypeObj(0).PowerPts = 5
+        For i = 0 To 99
+            g.Data.LandscapeTypeObj(0).MoveCost(i) = 30
+        Next
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(0).isSupplySource = True
+        g.Data.AddLoc(1, 2, 0)
+        g.Data.MapObj(0).HexObj(1, 2).Location = 0
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(0).AI = True
+        g.Data.InTurn = False
+        g.HandyFunctionsObj.RedimTempValue(9999)
+        Return New GameLoopScreenClass2(g, g.FormRef, True)
+    End Function
+
+    ''' <summary>
+    ''' A unit four hexes from the enemy: North's first AI turn sets up its sand table and the
+    ''' unit's front moves it towards the enemy.
+    ''' </summary>
+    <Fact>
+    Public Sub AiTurnMovesAUnitTowardsTheEnemy()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim scr As GameLoopScreenClass2 = MakeFront(g, 2, 6)
+
+        scr.HandleTimer()
+
+        Assert.NotNull(g.Data.RegimeObj(0).sandAI)
+        Assert.True(g.Data.UnitObj(2).X > 2, "the unit stayed on " & g.Data.UnitObj(2).X)
+    End Sub
+
+    ''' <summary>
+    ''' A strong unit next to a weak enemy: the attacking front's theater attacks it, the battle
+    ''' kills it and the unit moves into the taken hex.
+    ''' </summary>
+    <Fact>
+    Public Sub AiTurnAttacksTheEnemyFacingIt()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim scr As GameLoopScreenClass2 = MakeFront(g, 4, 5)
+        g.Data.SFTypeObj(0).AttackPower(0) = 200
+        g.Data.SFTypeObj(0).HitPoints(0) = 200
+        g.Data.SFTypeObj(0).KillPercent = 100
+
+        scr.HandleTimer()
+
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(5, 2).Regime)
+        Assert.Equal(5, g.Data.UnitObj(1).X)
+        Assert.Equal(-1, g.HandyFunctionsObj.GetUnitByAIid(0))
+    End Sub
+
+End Class
