@@ -6,18 +6,24 @@
 Public Class DC2AITurnTests
 
     ''' <summary>
-    ''' North (AI, UseAI 2) has a corps HQ on its supply source (1,2) and a 12-strong unit on (ux,2);
-    ''' South has a 1-strong unit on (ex,2). Returns the game loop screen, ready for North's turn.
+    ''' North (AI, UseAI 2, supply source on 1,2) has corps rows on y = 1, 4, ...: per row a
+    ''' 1-strong South unit on (ex,y) (unit 3 * row), a corps HQ on (1,y) and a 12-strong unit under
+    ''' it on (ux,y) (unit 3 * row + 2). South's troops (type 1) do no harm, so no North troop
+    ''' falls in a battle. Returns the game loop screen, ready for North's turn.
     ''' </summary>
-    Private Function MakeFront(ByVal g As GameClass, ByVal ux As Integer, ByVal ex As Integer) As GameLoopScreenClass2
+    Private Function MakeFront(ByVal g As GameClass, ByVal ux As Integer, ByVal ex As Integer, ByVal rows As Integer) As GameLoopScreenClass2
         Dim hq, unr, i As Integer
-        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQ must not be unit 0.
-        SEScenario.AddTroops(g, 1, ex, 2, 0, 1)
-        hq = SEScenario.AddTroops(g, 0, 1, 2, 0, 1)
-        g.Data.UnitObj(hq).IsHQ = True
-        g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
-        unr = SEScenario.AddTroops(g, 0, ux, 2, 0, 12)
-        g.Data.UnitObj(unr).HQ = hq
+        g.Data.AddSFType()
+        g.Data.SFTypeObj(1).PowerPts = 5
+        For i = 0 To rows - 1
+            ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQ must not be unit 0.
+            SEScenario.AddTroops(g, 1, ex, 1 + 3 * i, 1, 1)
+            hq = SEScenario.AddTroops(g, 0, 1, 1 + 3 * i, 0, 1)
+            g.Data.UnitObj(hq).IsHQ = True
+            g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+            unr = SEScenario.AddTroops(g, 0, ux, 1 + 3 * i, 0, 12)
+            g.Data.UnitObj(unr).HQ = hq
+        Next
         g.Data.SFTypeObj(0).PowerPts = 5
         For i = 0 To 99
             g.Data.LandscapeTypeObj(0).MoveCost(i) = 30
@@ -40,7 +46,7 @@ Public Class DC2AITurnTests
     <Fact>
     Public Sub AiTurnMovesAUnitTowardsTheEnemy()
         Dim g As GameClass = SEScenario.MakeWar(10, 6)
-        Dim scr As GameLoopScreenClass2 = MakeFront(g, 2, 6)
+        Dim scr As GameLoopScreenClass2 = MakeFront(g, 2, 6, 1)
 
         scr.HandleTimer()
 
@@ -55,16 +61,45 @@ Public Class DC2AITurnTests
     <Fact>
     Public Sub AiTurnAttacksTheEnemyFacingIt()
         Dim g As GameClass = SEScenario.MakeWar(10, 6)
-        Dim scr As GameLoopScreenClass2 = MakeFront(g, 4, 5)
+        Dim scr As GameLoopScreenClass2 = MakeFront(g, 4, 5, 1)
         g.Data.SFTypeObj(0).AttackPower(0) = 200
         g.Data.SFTypeObj(0).HitPoints(0) = 200
         g.Data.SFTypeObj(0).KillPercent = 100
 
         scr.HandleTimer()
 
-        Assert.Equal(0, g.Data.MapObj(0).HexObj(5, 2).Regime)
-        Assert.Equal(5, g.Data.UnitObj(1).X)
-        Assert.Equal(-1, g.HandyFunctionsObj.GetUnitByAIid(0))
+        Assert.Equal(1, g.Data.UnitCounter)
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(5, 1).Regime)
+        Assert.Equal(0, g.Data.UnitObj(g.Data.MapObj(0).HexObj(5, 1).UnitList(0)).Regime)
+    End Sub
+
+    ''' <summary>
+    ''' Two corps fronts, both regimes AI: the game is saved after North's first turn and loaded
+    ''' again, and over three more rounds North's loaded sand table is kept and brought up to date
+    ''' (ReSetup) each turn while its units close in on the enemy.
+    ''' </summary>
+    <Fact>
+    Public Sub AiTurnsAfterLoadKeepTheSandTable()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim scr As GameLoopScreenClass2 = MakeFront(g, 2, 6, 2)
+        Dim file As String = Path.Combine(Path.GetTempPath(), "dc2turn_" & Guid.NewGuid().ToString("N") & ".se1")
+        Dim sand As SandAIClass
+        g.Data.RegimeObj(1).AI = True
+        scr.HandleTimer()
+        g.Data.serialize(file)
+        g.Data = DataClass.deserialize(file)
+        System.IO.File.Delete(file)
+        sand = g.Data.RegimeObj(0).sandAI
+        Assert.NotNull(sand)
+
+        Do While g.Data.Round < 4
+            scr.HandleTimer()
+        Loop
+        scr.HandleTimer()
+
+        Assert.Same(sand, g.Data.RegimeObj(0).sandAI)
+        Assert.True(g.Data.UnitObj(2).X > 3, "unit 2 on " & g.Data.UnitObj(2).X)
+        Assert.True(g.Data.UnitObj(5).X > 3, "unit 5 on " & g.Data.UnitObj(5).X)
     End Sub
 
 End Class
