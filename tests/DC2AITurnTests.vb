@@ -15,6 +15,7 @@ Public Class DC2AITurnTests
         Dim hq, unr, i As Integer
         g.Data.AddSFType()
         g.Data.SFTypeObj(1).PowerPts = 5
+        SEScenario.List(g, 228).AddRowWithData("1", "", "", "", "", g.Data.SFTypeObj(1).Id.ToString)
         For i = 0 To rows - 1
             ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQ must not be unit 0.
             SEScenario.AddTroops(g, 1, ex, 1 + 3 * i, 1, 1)
