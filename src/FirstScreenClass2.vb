@@ -37,7 +37,7 @@ Public Class FirstScreenClass2
 
     ''' <summary>
     ''' Draws the menu on the background: one button per scenario file (as many as fit), LOAD GAME
-    ''' (mouse region 1001) and QUIT (1002).
+    ''' (mouse region 1001) and QUIT (1002), and CREDITS (1003) under the frame.
     ''' </summary>
     Private Sub ShowMenu()
         Dim g As Graphics
@@ -87,6 +87,9 @@ Public Class FirstScreenClass2
         but = New TextButtonPartClass("QUIT", 200, "Click to leave the game.", OwnBackground, x + 320, y + h - 60)
         DrawSimple(g, but.Paint(), x + 320, y + h - 60)
         AddMouse(New Rectangle(x + 320, y + h - 60, 200, 35), "", "Click to leave the game.", 1002)
+        but = New TextButtonPartClass("CREDITS", 200, "Click to see who made the game.", OwnBackground, x + 200, y + h + 10)
+        DrawSimple(g, but.Paint(), x + 200, y + h + 10)
+        AddMouse(New Rectangle(x + 200, y + h + 10, 200, 35), "", "Click to see who made the game.", 1003)
         g.Dispose()
     End Sub
 
@@ -123,6 +126,7 @@ Public Class FirstScreenClass2
         Dim i As Integer
         Dim dialog As OpenFileDialog
         Dim nr As Integer
+        Dim sr As ScreenReturnClass
 
         If WIntro > 0 Then
             nr = GetNr(WIntro)
@@ -147,6 +151,13 @@ Public Class FirstScreenClass2
                     Game.EditObj.systemPopup = False
                 End If
                 If MouseData(i) = 1002 Then Game.FormRef.Close()
+                If MouseData(i) = 1003 Then
+                    Game.EditObj.PopupValue = 51
+                    sr = New ScreenReturnClass
+                    sr.OpenPopUp = True
+                    sr.NewScreen = 14
+                    Return sr
+                End If
                 Exit For
             End If
         Next

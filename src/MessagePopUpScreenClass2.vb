@@ -9,6 +9,9 @@
 ''' (order mode 53 on the selected unit), 30 ArtSelectWindowClass (the attack's map choice, with the
 ''' eligible units marked on the map behind it), 36 BattleReportWindowClass for the history's
 ''' EditObj.HisDefBattleReport, 37 BattleReportWindowClass for EditObj.HisAttBattleReport.
+''' 51 ATCreditsInfoWindowClass (the credits), 52 SimpleDynamicGfxWindow (the figurines of troop type
+''' EditObj.TempSFType), 53 SpecialWindowClass8 (the blueprints) over a CLOSE, 54 SpecialWindowClass9
+''' (the political system).
 ''' Any other value (3 unit choice for a card, 8 combat detail, 14, 21 hex order) has no
 ''' window: ATFlexMessageWindowClass shows its title with CLOSE instead, for 8 leading back to the
 ''' battle.
@@ -57,6 +60,20 @@ Public Class MessagePopUpScreenClass2
                 End If
             Case 37
                 If Not IsNothing(Game.EditObj.HisAttBattleReport) Then w = New BattleReportWindowClass(tGame, Game.EditObj.HisAttBattleReport)
+            Case 51
+                w = New ATCreditsInfoWindowClass(tGame)
+            Case 52
+                w = New SimpleDynamicGfxWindow(tGame)
+            Case 53
+                ' The designer has no way out of its own: the plain CLOSE pop-up shows its button under it.
+                Game.EditObj.QuestionText = ""
+                Game.EditObj.AnswerCount = 1
+                Game.EditObj.AnswerText(1) = "CLOSE"
+                Game.EditObj.AnswerTextMouseOver(1) = ""
+                AddWindow(New ATFlexMessageWindowClass(tGame), CInt((Game.ScreenWidth - 800) / 2), Game.ScreenHeight - 200, 800, 200)
+                w = New SpecialWindowClass8(tGame, Game.ScreenWidth - 100, Game.ScreenHeight - 120)
+            Case 54
+                w = New SpecialWindowClass9(tGame, Game.ScreenWidth, Game.ScreenHeight)
         End Select
 
         If IsNothing(w) Then

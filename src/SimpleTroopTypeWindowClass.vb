@@ -2,8 +2,9 @@
 ''' The troop type editor (SimpleTroopTypeScreenClass, screen 18, the whole screen): the troop types
 ''' (Data.SFTypeObj) on the left, the chosen type's values on the right. A value is chosen and
 ''' changed (asked for with an input box); types are added (Data.AddSFType), copied (a clone added
-''' after the last) and removed (Data.RemoveSFType). Editor puts the simple editor's bar (94) and
-''' dashboard (95) in place of this window.
+''' after the last) and removed (Data.RemoveSFType). Figurines opens the chosen type's dynamic graphics
+''' editor (pop-up 52). Editor puts the simple editor's bar (94) and dashboard (95) in place of this
+''' window.
 ''' </summary>
 Public Class SimpleTroopTypeWindowClass
     Inherits WindowClass
@@ -15,6 +16,7 @@ Public Class SimpleTroopTypeWindowClass
     Dim copyId As Integer
     Dim removeId As Integer
     Dim editorId As Integer
+    Dim gfxId As Integer
     Dim TypeListObj As ListClass
     Dim FieldListObj As ListClass
     Dim detailType As Integer
@@ -222,6 +224,7 @@ Public Class SimpleTroopTypeWindowClass
         addId = AddSubPart(New TextButtonPartClass("Add Type", 180, "", OwnBitmap, w - 200, 130, False, False, 32, 13, game.BradatroFont4), w - 200, 130, 180, 32, 1)
         copyId = AddSubPart(New TextButtonPartClass("Copy Type", 180, "", OwnBitmap, w - 200, 170, detailType = -1, False, 32, 13, game.BradatroFont4), w - 200, 170, 180, 32, 1)
         removeId = AddSubPart(New TextButtonPartClass("Remove Type", 180, "", OwnBitmap, w - 200, 210, detailType = -1, False, 32, 13, game.BradatroFont4), w - 200, 210, 180, 32, 1)
+        gfxId = AddSubPart(New TextButtonPartClass("Figurines", 180, "Compose the chosen type's figurines.", OwnBitmap, w - 200, 250, detailType = -1, False, 32, 13, game.BradatroFont4), w - 200, 250, 180, 32, 1)
         editorId = AddSubPart(New TextButtonPartClass("Editor", 180, "Back to the editor.", OwnBitmap, w - 200, h - 52, False, False, 32, 13, game.BradatroFont4), w - 200, h - 52, 180, 32, 1)
     End Sub
 
@@ -277,6 +280,11 @@ Public Class SimpleTroopTypeWindowClass
                             If detailType > game.Data.SFTypeCounter Then detailType = game.Data.SFTypeCounter
                             View()
                         End If
+                    Case gfxId
+                        If detailType = -1 Then Return wr
+                        game.EditObj.TempSFType = detailType
+                        game.EditObj.PopupValue = 52
+                        wr.AddCommand(5, 14)
                     Case editorId
                         game.EditObj.SimpleEditWindow = 95
                         wr.AddCommand(1, 4)

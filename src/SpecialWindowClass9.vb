@@ -682,6 +682,8 @@ Public Class SpecialWindowClass9
         End If
 
 
+        okId = AddSubPart(New TextButtonPartClass("OK", 100, "Click to close. [ESC]", OwnBitmap, useWidth - 150, 25), useWidth - 150, 25, 100, 35, 1)
+
         ' Only the Graphics is released; the drawn OwnBitmap and BackBitmap stay with the window.
         g2.Dispose()
         g2 = Nothing
