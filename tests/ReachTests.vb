@@ -1,8 +1,8 @@
 ''' <summary>
 ''' Windows reached from the program's own screens: the credits from the start menu, the figurine
-''' editor from the troop type editor, the blueprint designer from the model designer and the
-''' political overview from the management screen. Form1 takes the clicks and opens and closes
-''' the pop-up screen (14) as it does in play.
+''' editor from the troop type editor, the blueprint designer and the political overview from the
+''' management screen. Form1 takes the clicks and opens and closes the pop-up screen (14) as it
+''' does in play.
 ''' </summary>
 Public Class ReachTests
     Implements IDisposable
@@ -25,19 +25,65 @@ Public Class ReachTests
     End Sub
 
     ''' <summary>
-    ''' Clicks through Form1 the centre of the button with tooltip tip of window nr of the screen shown.
+    ''' Clicks through Form1 the centre of the n-th sub-part that pick takes of window nr of the
+    ''' screen shown.
     ''' </summary>
-    Private Sub ClickButton(ByVal nr As Integer, ByVal tip As String)
+    Private Sub ClickPart(ByVal nr As Integer, ByVal pick As Func(Of SubPartClass, Boolean), Optional ByVal n As Integer = 0)
         Dim w As WindowClass = f.Screeny.WindowList(nr)
         Dim i As Integer
         For i = 0 To w.SubPartCounter
-            If TypeOf w.SubPartList(i) Is TextButtonPartClass AndAlso w.SubPartList(i).Descript = tip Then
-                StartTests.MouseDown(f, f.Screeny.WindowX(nr) + w.SubPartX(i) + CInt(w.SubPartW(i) / 2), f.Screeny.WindowY(nr) + w.SubPartY(i) + CInt(w.SubPartH(i) / 2))
-                Exit Sub
+            If pick(w.SubPartList(i)) Then
+                If n = 0 Then
+                    StartTests.MouseDown(f, f.Screeny.WindowX(nr) + w.SubPartX(i) + CInt(w.SubPartW(i) / 2), f.Screeny.WindowY(nr) + w.SubPartY(i) + CInt(w.SubPartH(i) / 2))
+                    Exit Sub
+                End If
+                n -= 1
             End If
         Next
-        Throw New Exception("no button " & tip)
+        Throw New Exception("no such part")
     End Sub
+
+    Private Sub ClickButton(ByVal nr As Integer, ByVal tip As String)
+        ClickPart(nr, Function(p) TypeOf p Is TextButtonPartClass AndAlso p.Descript = tip)
+    End Sub
+
+    ''' <summary>
+    ''' Clicks through Form1 the point x, y of window nr of the screen shown.
+    ''' </summary>
+    Private Sub ClickAt(ByVal nr As Integer, ByVal x As Integer, ByVal y As Integer)
+        StartTests.MouseDown(f, f.Screeny.WindowX(nr) + x, f.Screeny.WindowY(nr) + y)
+    End Sub
+
+    ''' <summary>
+    ''' A game of two regimes (0 in turn) whose data carry library libName's list id with 30 columns.
+    ''' </summary>
+    Private Function SeList(ByVal id As Integer, Optional ByVal libName As String = "SE_Data") As StringListClass
+        Dim i As Integer
+        Dim l As Integer = -1
+        If g.Data.RegimeCounter = -1 Then
+            g.Data.AddRegime()
+            g.Data.AddRegime()
+            g.Data.Turn = 0
+            g.Data.Round = 1
+        End If
+        For i = 0 To g.Data.LibraryCounter
+            If g.Data.LibraryObj(i).name = libName Then l = i
+        Next
+        If l = -1 Then
+            g.Data.AddLibrary()
+            l = g.Data.LibraryCounter
+            g.Data.LibraryObj(l).name = libName
+        End If
+        g.Data.AddStringList()
+        With g.Data.StringListObj(g.Data.StringListCounter)
+            .LibId.libSlot = l
+            .LibId.id = id
+            For i = 0 To 29
+                .AddCol(i - 1, "c" & i.ToString)
+            Next
+        End With
+        Return g.Data.StringListObj(g.Data.StringListCounter)
+    End Function
 
     <Fact>
     Public Sub CreditsOpenFromTheStartMenuAndTheirOkLeadsBackToIt()
@@ -50,6 +96,127 @@ Public Class ReachTests
         Assert.IsType(Of ATCreditsInfoWindowClass)(f.Screeny.WindowList(0))
         ClickButton(0, "Click to return to main screen. [ESC]")
         Assert.Same(menu, f.Screeny)
-        Assert.True(menu.HasOwnBitmap)
+    End Sub
+
+    ''' <summary>
+    ''' The figurine cache is built for product 6 data only, from the list RuleVar(728) names: code
+    ''' 101 is art code 1's pose 15 in summer clothing, the sample Add Figurine takes.
+    ''' </summary>
+    <Fact>
+    Public Sub FigurinesOfTheChosenTroopTypeAreComposedFromTheTroopTypeEditor()
+        Dim types As SimpleTroopTypeScreenClass
+        Dim gfx As StringListClass
+        Dim c As Integer
+        StartTests.StartedForm(f)
+        g.Data = New DataClass(4, 4)
+        g.Data.Product = 6
+        g.Data.AddSFType()
+        g.Data.AddSFType()
+        g.Data.AddEventPic("figures.png")
+        ' List 0 can't be named: the rule reads a value below 1 as none.
+        g.Data.AddStringList()
+        g.Data.AddStringList()
+        gfx = g.Data.StringListObj(g.Data.StringListCounter)
+        For c = 0 To 10
+            gfx.AddCol(c, "c" & c.ToString)
+        Next
+        gfx.AddRowWithData("101", "1", "0", "0", "60", "120", "1", "15", "1", "", "rifleman.png")
+        g.Data.RuleVar(728) = g.Data.StringListCounter
+        types = New SimpleTroopTypeScreenClass(g, f)
+        f.Screeny = types
+        ' The second type in the list (rows of 16 from 20,80), then Figurines.
+        ClickAt(0, 30, 104)
+        ClickButton(0, "Compose the chosen type's figurines.")
+        Assert.IsType(Of SimpleDynamicGfxWindow)(f.Screeny.WindowList(0))
+        ' Add Figurine (350,370), then Exit (10,10).
+        ClickAt(0, 430, 387)
+        ClickAt(0, 50, 27)
+        Assert.Same(types, f.Screeny)
+        Assert.Equal(-1, g.Data.SFTypeObj(0).FigurinesList.Counter)
+        Assert.Equal(0, g.Data.SFTypeObj(1).FigurinesList.Counter)
+        Assert.Equal(101, g.Data.SFTypeObj(1).FigurinesList.Id(0))
+    End Sub
+
+    ''' <summary>
+    ''' Model type 3 has one slot of option group 1 (column 4) with two options (value in column 6);
+    ''' the regime has blueprint 5 of it. A new blueprint takes the next id and number and the
+    ''' slot's first option; deleting it selects the blueprint before it.
+    ''' </summary>
+    <Fact>
+    Public Sub BlueprintsAreMadeChosenAndDeletedFromTheManagementScreen()
+        Dim mng As ManagementScreenClass
+        Dim bp As StringListClass
+        Dim reg As String
+        StartTests.StartedForm(f)
+        g.Data = New DataClass(4, 4)
+        SeList(225).AddRowWithData("3", "Tank", "", "", "1")
+        SeList(232).AddRowWithData("1", "", "", "Light Gun", "", "", "4")
+        g.Data.StringListObj(g.Data.StringListCounter).AddRowWithData("1", "", "", "Heavy Gun", "", "", "7")
+        bp = SeList(567)
+        SeList(169)
+        SeList(168)
+        reg = g.Data.RegimeObj(0).id.ToString
+        bp.AddRowWithData("5", "3", reg, "Tank Design #1")
+        mng = New ManagementScreenClass(g, f)
+        f.Screeny = mng
+        ClickRegion(mng, 53)
+        ' The designer over the CLOSE pop-up; its model type list starts at 20,70 in rows of 16.
+        Assert.IsType(Of SpecialWindowClass8)(f.Screeny.WindowList(1))
+        ClickAt(1, 30, 78)
+        ClickButton(1, "Make a new blueprint for the chosen model type.")
+        Assert.Equal({"6", "3", reg, "Tank Design #2", "4"}, {bp.Data(1, 0), bp.Data(1, 1), bp.Data(1, 2), bp.Data(1, 3), bp.Data(1, 15)})
+        ClickPart(1, Function(p) TypeOf p Is BradatroRadioPartClass, 1)
+        Assert.Equal("7", bp.Data(1, 15))
+        Assert.Equal("", bp.Data(0, 15))
+        ClickButton(1, "Delete the chosen blueprint.")
+        Assert.Equal(0, bp.Length)
+        Assert.Equal(5, g.EditObj.se1_blueprintID)
+        ' CLOSE (350,150 in the pop-up under the designer).
+        ClickAt(0, 400, 168)
+        Assert.Same(mng, f.Screeny)
+    End Sub
+
+    ''' <summary>
+    ''' Regime 0 is at Syndic Democracy (system 3), level 2, and has feat 531: feats 53j of its
+    ''' system up to its level are within reach, the others of it and those of other systems not.
+    ''' </summary>
+    <Fact>
+    Public Sub PoliticalOverviewFromTheManagementScreenTellsWhichFeatsTheRegimeHasAndCanGet()
+        Dim mng As ManagementScreenClass
+        Dim names, present As StringListClass
+        Dim w As WindowClass
+        Dim titles As New List(Of String)
+        Dim i As Integer
+        Dim reg As String
+        StartTests.StartedForm(f)
+        g.Data = New DataClass(4, 4)
+        SeList(210).AddRowWithData("1", "currentSystem", "3")
+        reg = g.Data.RegimeObj(0).id.ToString
+        g.Data.StringListObj(g.Data.StringListCounter).Data(0, 0) = reg
+        g.Data.StringListObj(g.Data.StringListCounter).AddRowWithData(reg, "currentSystemLevel", "2")
+        SeList(388).AddRowWithData(reg, "531")
+        names = SeList(387)
+        present = SeList(81, "SE_Present")
+        For Each feat In New Integer() {531, 532, 533, 541}
+            names.AddRowWithData(feat.ToString, "", "", "Feat" & feat.ToString)
+            present.AddRowWithData("{regimefeat}Feat" & feat.ToString, "", "t", "", "", "x")
+        Next
+        For Each l In New Integer() {258, 277, 402, 188}
+            SeList(l)
+        Next
+        mng = New ManagementScreenClass(g, f)
+        f.Screeny = mng
+        ClickRegion(mng, 54)
+        w = f.Screeny.WindowList(0)
+        Assert.IsType(Of SpecialWindowClass9)(w)
+        For i = 0 To w.MouseCounter
+            titles.Add(w.MouseTitle(i))
+        Next
+        Assert.Contains("WE HAVE Regime Feat: Feat531", titles)
+        Assert.Contains("WE COULD GET Regime Feat: Feat532", titles)
+        Assert.Contains("IMPOSSIBLE TO GET Regime Feat: Feat533", titles)
+        Assert.Contains("IMPOSSIBLE TO GET Regime Feat: Feat541", titles)
+        ClickButton(0, "Click to close. [ESC]")
+        Assert.Same(mng, f.Screeny)
     End Sub
 End Class

@@ -337,43 +337,6 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub BlueprintDesignerMakesABlueprintAndSetsItsChoice()
-        Dim w As SpecialWindowClass8
-        Dim bp, types, req As Integer
-        Dim p As Point
-        TwoRegimes()
-        ' Model type 3 "Tank" whose slot 1 takes the options of group 10.
-        types = SeList(225, 16)
-        g.Data.StringListObj(types).AddRowWithData("3", "Tank", "", "", "10", "", "", "", "", "", "", "", "", "", "", "")
-        req = SeList(232, 7)
-        g.Data.StringListObj(req).AddRowWithData("10", "0", "", "Light hull", "", "", "1")
-        g.Data.StringListObj(req).AddRowWithData("10", "0", "", "Heavy hull", "", "", "2")
-        g.Data.StringListObj(req).AddRowWithData("11", "0", "", "Wings", "", "", "5")
-        bp = SeList(567, 29)
-        SeList(169, 2)
-        SeList(168, 2)
-        g.EditObj.se1_blueprintModelTypeID = 3
-        w = New SpecialWindowClass8(g, 1200, 800)
-        w.HandleMouseClick(Button(w, "Make a new blueprint for the chosen model type.").X, Button(w, "Make a new blueprint for the chosen model type.").Y, 1)
-        Assert.Equal(0, g.Data.StringListObj(bp).Length)
-        Assert.Equal("Tank Design #1", g.Data.StringListObj(bp).Data(0, 3))
-        Assert.Equal(g.Data.RegimeObj(0).id.ToString, g.Data.StringListObj(bp).Data(0, 2))
-        ' Slot 1 starts at the first option of its group.
-        Assert.Equal("1", g.Data.StringListObj(bp).Data(0, 15))
-        ' The chosen blueprint shows one flag per option of the slot: the second is Heavy hull.
-        Assert.Equal(1, g.EditObj.se1_blueprintID)
-        p = PartCentres(w, Function(o) TypeOf o Is BradatroRadioPartClass)(1)
-        w.HandleMouseClick(p.X, p.Y, 1)
-        Assert.Equal("2", g.Data.StringListObj(bp).Data(0, 15))
-        w.HandleMouseClick(Button(w, "Make a new blueprint for the chosen model type.").X, Button(w, "Make a new blueprint for the chosen model type.").Y, 1)
-        Assert.Equal("Tank Design #2", g.Data.StringListObj(bp).Data(1, 3))
-        p = Button(w, "Delete the chosen blueprint.")
-        w.HandleMouseClick(p.X, p.Y, 1)
-        Assert.Equal(0, g.Data.StringListObj(bp).Length)
-        Assert.Equal(1, g.EditObj.se1_blueprintID)
-    End Sub
-
-    <Fact>
     Public Sub TurnLoopStopsAtTheHumanWhoLogsInAndStartsOnTheMap()
         Dim s As GameLoopScreenClass2
         Dim sr As ScreenReturnClass
@@ -635,41 +598,8 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub PoliticalOverviewTellsFeatsOwnedWithinReachAndOutOfReach()
-        Dim w As SpecialWindowClass9
-        Dim keys, names, owned, present As Integer
-        Dim titles As New List(Of String)
-        Dim i As Integer
-        TwoRegimes()
-        ' Regime 0 is at Syndic Democracy (system 3), level 2, and has feat 531.
-        keys = SeList(210, 3)
-        g.Data.StringListObj(keys).AddRowWithData(g.Data.RegimeObj(0).id.ToString, "currentSystem", "3")
-        g.Data.StringListObj(keys).AddRowWithData(g.Data.RegimeObj(0).id.ToString, "currentSystemLevel", "2")
-        names = SeList(387, 22)
-        owned = SeList(388, 2)
-        g.Data.StringListObj(owned).AddRowWithData(g.Data.RegimeObj(0).id.ToString, "531")
-        present = SeList(81, 6, "SE_Present")
-        For Each f In New Integer() {531, 532, 533, 541}
-            g.Data.StringListObj(names).AddRowWithData(f.ToString, "", "", "Feat" & f.ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
-            g.Data.StringListObj(present).AddRowWithData("{regimefeat}Feat" & f.ToString, "", "t", "", "", "x")
-        Next
-        For Each l In New Integer() {258, 277, 402, 188}
-            SeList(l, 40)
-        Next
-        w = New SpecialWindowClass9(g, 1280, 1024)
-        For i = 0 To w.MouseCounter
-            titles.Add(w.MouseTitle(i))
-        Next
-        Assert.Contains("WE HAVE Regime Feat: Feat531", titles)
-        Assert.Contains("WE COULD GET Regime Feat: Feat532", titles)
-        Assert.Contains("IMPOSSIBLE TO GET Regime Feat: Feat533", titles)
-        Assert.Contains("IMPOSSIBLE TO GET Regime Feat: Feat541", titles)
-    End Sub
-
-    <Fact>
-    Public Sub CreditsCloseOnOkAndEscape()
+    Public Sub CreditsCloseOnEscapeButNotOnAClickBesideOk()
         Dim w As New ATCreditsInfoWindowClass(g)
-        Assert.Equal(6, w.HandleMouseClick(425, 640, 1).CommandType(0))
         Assert.Equal(6, w.HandleKeyPress(27).CommandType(0))
         Assert.False(w.HandleMouseClick(10, 10, 1).Flag)
     End Sub
