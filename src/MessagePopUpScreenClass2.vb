@@ -65,7 +65,8 @@ Public Class MessagePopUpScreenClass2
             Case 52
                 w = New SimpleDynamicGfxWindow(tGame)
             Case 53
-                ' The designer has no way out of its own: the plain CLOSE pop-up shows its button under it.
+                ' The designer has no way out of its own: the plain CLOSE pop-up shows its button
+                ' under it.
                 Game.EditObj.QuestionText = ""
                 Game.EditObj.AnswerCount = 1
                 Game.EditObj.AnswerText(1) = "CLOSE"
