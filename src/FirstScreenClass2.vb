@@ -47,7 +47,7 @@ Public Class FirstScreenClass2
 
     ''' <summary>
     ''' Draws the menu on the background: one button per scenario file (as many as fit), LOAD GAME
-    ''' (mouse region 1001), QUIT (1002) and PBEM++ (1004).
+    ''' (mouse region 1001), QUIT (1002) and PBEM++ (1004), and CREDITS (1003) under the frame.
     ''' </summary>
     Private Sub ShowMenu()
         Dim g As Graphics
@@ -100,6 +100,9 @@ Public Class FirstScreenClass2
         but = New TextButtonPartClass("PBEM++", 120, "Click to play against others over the PBEM++ server.", OwnBackground, x + 460, y + 20)
         DrawSimple(g, but.Paint(), x + 460, y + 20)
         AddMouse(New Rectangle(x + 460, y + 20, 120, 35), "", "Click to play against others over the PBEM++ server.", 1004)
+        but = New TextButtonPartClass("CREDITS", 200, "Click to see who made the game.", OwnBackground, x + 200, y + h + 10)
+        DrawSimple(g, but.Paint(), x + 200, y + h + 10)
+        AddMouse(New Rectangle(x + 200, y + h + 10, 200, 35), "", "Click to see who made the game.", 1003)
         g.Dispose()
     End Sub
 
@@ -167,6 +170,13 @@ Public Class FirstScreenClass2
                     WPbem = AddWindow(New PbemPlusWindowClass(Game), CInt((Game.ScreenWidth - 1024) / 2), CInt((Game.ScreenHeight - 768) / 2), 1024, 768)
                     sr = New ScreenReturnClass
                     sr.flag = True
+                    Return sr
+                End If
+                If MouseData(i) = 1003 Then
+                    Game.EditObj.PopupValue = 51
+                    sr = New ScreenReturnClass
+                    sr.OpenPopUp = True
+                    sr.NewScreen = 14
                     Return sr
                 End If
                 Exit For
