@@ -224,7 +224,9 @@ Public Class SimpleTroopTypeWindowClass
         addId = AddSubPart(New TextButtonPartClass("Add Type", 180, "", OwnBitmap, w - 200, 130, False, False, 32, 13, game.BradatroFont4), w - 200, 130, 180, 32, 1)
         copyId = AddSubPart(New TextButtonPartClass("Copy Type", 180, "", OwnBitmap, w - 200, 170, detailType = -1, False, 32, 13, game.BradatroFont4), w - 200, 170, 180, 32, 1)
         removeId = AddSubPart(New TextButtonPartClass("Remove Type", 180, "", OwnBitmap, w - 200, 210, detailType = -1, False, 32, 13, game.BradatroFont4), w - 200, 210, 180, 32, 1)
-        gfxId = AddSubPart(New TextButtonPartClass("Figurines", 180, "Compose the chosen type's figurines.", OwnBitmap, w - 200, 250, detailType = -1, False, 32, 13, game.BradatroFont4), w - 200, 250, 180, 32, 1)
+        ' The figurines are drawn from the dynamic graphics list of RuleVar(728), which only product 6
+        ' data caches (Data.CheckDynamicGfxCache).
+        gfxId = AddSubPart(New TextButtonPartClass("Figurines", 180, "Compose the chosen type's figurines.", OwnBitmap, w - 200, 250, detailType = -1 Or game.Data.Product <> 6 Or game.Data.RuleVar(728) < 1, False, 32, 13, game.BradatroFont4), w - 200, 250, 180, 32, 1)
         editorId = AddSubPart(New TextButtonPartClass("Editor", 180, "Back to the editor.", OwnBitmap, w - 200, h - 52, False, False, 32, 13, game.BradatroFont4), w - 200, h - 52, 180, 32, 1)
     End Sub
 
@@ -287,7 +289,7 @@ Public Class SimpleTroopTypeWindowClass
                             View()
                         End If
                     Case gfxId
-                        If detailType = -1 Then Return wr
+                        If detailType = -1 Or game.Data.Product <> 6 Or game.Data.RuleVar(728) < 1 Then Return wr
                         game.EditObj.TempSFType = detailType
                         game.EditObj.PopupValue = 52
                         wr.AddCommand(5, 14)

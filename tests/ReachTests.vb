@@ -135,6 +135,13 @@ Public Class ReachTests
         Assert.Equal(-1, g.Data.SFTypeObj(0).FigurinesList.Counter)
         Assert.Equal(0, g.Data.SFTypeObj(1).FigurinesList.Counter)
         Assert.Equal(101, g.Data.SFTypeObj(1).FigurinesList.Id(0))
+        ' Product 7 data keep no figurine cache: Figurines does nothing there.
+        g.Data.Product = 7
+        types = New SimpleTroopTypeScreenClass(g, f)
+        f.Screeny = types
+        ClickAt(0, 30, 104)
+        ClickButton(0, "Compose the chosen type's figurines.")
+        Assert.Same(types, f.Screeny)
     End Sub
 
     ''' <summary>
