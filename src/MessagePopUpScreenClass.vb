@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The pop-up screen the classic windows ask for (screen 10). It opens the same windows by
-''' EditObj.PopupValue as MessagePopUpScreenClass2.
+''' EditObj.PopupValue as MessagePopUpScreenClass2; its question pop-up is FlexMessageWindowClass.
 ''' </summary>
 Public Class MessagePopUpScreenClass
     Inherits MessagePopUpScreenClass2
@@ -8,4 +8,18 @@ Public Class MessagePopUpScreenClass
     Public Sub New(ByRef tGame As GameClass, ByVal tformref As Form1)
         MyBase.New(tGame, tformref)
     End Sub
+
+    ''' <summary>
+    ''' FlexMessageWindowClass, or the paged FlexMessageWindowClass2 where the question, wrapped as
+    ''' that one wraps it, is longer than the three lines FlexMessageWindowClass has above its answers.
+    ''' </summary>
+    Protected Overrides Function QuestionWindow() As WindowClass
+        Dim g As Graphics
+        Dim h As Single
+        g = Graphics.FromImage(OwnBitmap)
+        h = g.MeasureString(Game.EditObj.QuestionText, Game.BradatroFont4, 520).Height
+        g.Dispose()
+        If h > 60 Then Return New FlexMessageWindowClass2(Game)
+        Return New FlexMessageWindowClass(Game)
+    End Function
 End Class

@@ -3,15 +3,20 @@
 ''' it in StoredScreeny, shown darkened behind the pop-up. EditObj.PopupValue, set by whoever asks for
 ''' the pop-up, picks the window:
 ''' 0 BigMessageWindowClass (the report at EditObj.FromMessage), 1 MapSelectWindowClass (the target
-''' hex of a card), 4 OfficerPoolPopupClass, 7 CombatResultWindowClass2 (the battle in TempCombat),
+''' hex of a card), 3 UnitSelectWindowClass (the unit a card is played on), 4 OfficerInfoWindowClass
+''' (one officer's full information), 7 CombatResultWindowClass2 (the battle in TempCombat),
+''' 8 BattleReportWindowClass for the battle in TempCombat once it has ended (its OK leads back to
+''' the battle), 14 ActionCardWindowClass (the regime's cards in hand),
 ''' 15 ServerPopupWindowClass (EditObj.ServerCommand run on the PBEM++ server),
-''' 22 CombatSelectWindowClass (attackers for OrderType 2, 11, 14 or 33), 28 BattlegroupWindowClass
+''' 21 UDSPopupWindowClass (the page a hex's event set), 22 CombatSelectWindowClass (attackers for
+''' OrderType 2, 11, 14 or 33), 28 BattlegroupWindowClass
 ''' (order mode 53 on the selected unit), 30 ArtSelectWindowClass (the attack's map choice, with the
 ''' eligible units marked on the map behind it), 36 BattleReportWindowClass for the history's
-''' EditObj.HisDefBattleReport, 37 BattleReportWindowClass for EditObj.HisAttBattleReport.
-''' Any other value (3 unit choice for a card, 8 combat detail, 14, 21 hex order) has no
-''' window: ATFlexMessageWindowClass shows its title with CLOSE instead, for 8 leading back to the
-''' battle.
+''' EditObj.HisDefBattleReport, 37 BattleReportWindowClass for EditObj.HisAttBattleReport,
+''' 45 OfficerPoolPopupClass (the officer pool for the order unit).
+''' Any other value (and 8 while the battle is fought) has no window: the question pop-up
+''' (QuestionWindow) shows its title, or the question the caller set, with CLOSE instead, for 8
+''' leading back to the battle.
 ''' </summary>
 Public Class MessagePopUpScreenClass2
     Inherits ScreenClass
@@ -37,12 +42,23 @@ Public Class MessagePopUpScreenClass2
                 w = New BigMessageWindowClass(tGame)
             Case 1
                 w = New MapSelectWindowClass(tGame)
+            Case 3
+                w = New UnitSelectWindowClass(tGame)
             Case 4
-                w = New OfficerPoolPopupClass(tGame)
+                w = New OfficerInfoWindowClass(tGame)
             Case 7
                 w = New CombatResultWindowClass2(tGame, Game.ScreenWidth, Game.ScreenHeight)
+            Case 8
+                If Game.TempCombat.BattleEnded > 0 Then
+                    Game.EditObj.HisDefBattleReportForHisWindow = Nothing
+                    w = New BattleReportWindowClass(tGame, Game.TempCombat.attBattleReport)
+                End If
+            Case 14
+                w = New ActionCardWindowClass(tGame)
             Case 15
                 w = New ServerPopupWindowClass(tGame)
+            Case 21
+                w = New UDSPopupWindowClass(tGame)
             Case 22
                 w = New CombatSelectWindowClass(tGame)
             Case 28
@@ -57,26 +73,31 @@ Public Class MessagePopUpScreenClass2
                 End If
             Case 37
                 If Not IsNothing(Game.EditObj.HisAttBattleReport) Then w = New BattleReportWindowClass(tGame, Game.EditObj.HisAttBattleReport)
+            Case 45
+                w = New OfficerPoolPopupClass(tGame)
         End Select
 
         If IsNothing(w) Then
             Select Case Game.EditObj.PopupValue
-                Case 3
-                    Game.EditObj.QuestionText = "SELECT A UNIT"
                 Case 8
                     Game.EditObj.QuestionText = "COMBAT DETAIL"
-                Case 21
-                    Game.EditObj.QuestionText = "ORDER"
                 Case Else
-                    Game.EditObj.QuestionText = "MESSAGE"
+                    If Game.EditObj.QuestionText = "" Then Game.EditObj.QuestionText = "MESSAGE"
             End Select
             Game.EditObj.AnswerCount = 1
             Game.EditObj.AnswerText(1) = "CLOSE"
             Game.EditObj.AnswerTextMouseOver(1) = ""
-            w = New ATFlexMessageWindowClass(tGame)
+            w = QuestionWindow()
         End If
         AddWindow(w, CInt((Game.ScreenWidth - w.OwnBitmap.Width) / 2), CInt((Game.ScreenHeight - w.OwnBitmap.Height) / 2), w.OwnBitmap.Width, w.OwnBitmap.Height)
     End Sub
+
+    ''' <summary>
+    ''' The window that asks EditObj.QuestionText: ATFlexMessageWindowClass here.
+    ''' </summary>
+    Protected Overridable Function QuestionWindow() As WindowClass
+        Return New ATFlexMessageWindowClass(Game)
+    End Function
 
     ''' <summary>
     ''' Closing the combat detail (8) reopens the battle. A window leaving the pop-up for another

@@ -482,7 +482,7 @@ Public Class OfficerPoolPopupClass
                 Pic = TextAreaObj2.Paint()
                 DrawSimple(g2, Pic, offset + 110, y1 + 22 - 29)
 
-                Call AddMouse(New Rectangle(offset + 105, y1 + 34, 280, 34 + 66), "OFFICER INFO", "Click to get full stats and biography", 50)
+                Call AddMouse(New Rectangle(offset + 105, y1 + 34, 280, 34 + 66), "OFFICER INFO", "Click to get full stats and biography", 51)
 
 
                 Call DrawTextColouredBradatro(g2, game.Data.HistoricalUnitObj(h2).CommanderName, game.BradatroFont6, offset + 125, 44 + y1, Color.White)
@@ -491,7 +491,7 @@ Public Class OfficerPoolPopupClass
                 Pic = TextAreaObj2.Paint()
                 DrawSimple(g2, Pic, offset + 110, y1 + 22)
 
-                Call AddMouse(New Rectangle(offset + 105, y1 + 34, 280, 34 + 11), "OFFICER INFO", "Click to get full stats and biography", 50)
+                Call AddMouse(New Rectangle(offset + 105, y1 + 34, 280, 34 + 11), "OFFICER INFO", "Click to get full stats and biography", 51)
 
 
                 Call DrawTextColouredBradatro(g2, game.Data.HistoricalUnitObj(h2).CommanderName, game.BradatroFont6, offset + 125, 44 + y1, Color.White)

@@ -2,7 +2,8 @@
 ''' The play screen of the new interface (screen 11, RuleVar(839) = 1): the standard frame with its
 ''' mode tabs, the map (MapWindowClass2) between the top and bottom bars and END TURN. The tabs lead
 ''' to the history (16), the vidcom cinematics (22, when RuleVar(971) names their list) and the
-''' management screen (24). END TURN hands
+''' management screen (24). OFFICER opens the officer pool pop-up (45) for the selected own unit,
+''' CARDS the regime's cards in hand (pop-up 14). END TURN hands
 ''' the turn back to the loop (13); in a PBEM game the chat (ChatWindowClass in its end-turn mode)
 ''' comes first and its END TURN or BACK decides.
 ''' </summary>
@@ -32,6 +33,12 @@ Public Class PlayScreenClass2
         but = New TextButtonPartClass("END TURN", 150, "Click to end your turn.", OwnBackground, Game.ScreenWidth - 160, Game.ScreenHeight - 36, False, False, 35, 13, Game.BradatroFont4)
         DrawSimple(g, but.Paint(), Game.ScreenWidth - 160, Game.ScreenHeight - 36)
         AddMouse(New Rectangle(Game.ScreenWidth - 160, Game.ScreenHeight - 36, 150, 35), "END TURN", "Click to end your turn.", 13)
+        but = New TextButtonPartClass("OFFICER", 150, "Click to see the officer of the selected HQ and the officer pool.", OwnBackground, Game.ScreenWidth - 320, Game.ScreenHeight - 36, False, False, 35, 13, Game.BradatroFont4)
+        DrawSimple(g, but.Paint(), Game.ScreenWidth - 320, Game.ScreenHeight - 36)
+        AddMouse(New Rectangle(Game.ScreenWidth - 320, Game.ScreenHeight - 36, 150, 35), "OFFICER", "Click to see the officer of the selected HQ and the officer pool.", 45)
+        but = New TextButtonPartClass("CARDS", 150, "Click to see your action cards.", OwnBackground, Game.ScreenWidth - 480, Game.ScreenHeight - 36, False, False, 35, 13, Game.BradatroFont4)
+        DrawSimple(g, but.Paint(), Game.ScreenWidth - 480, Game.ScreenHeight - 36)
+        AddMouse(New Rectangle(Game.ScreenWidth - 480, Game.ScreenHeight - 36, 150, 35), "CARDS", "Click to see your action cards.", 14)
         g.Dispose()
 
         ' The map fills the space between the 75 pixel top bar and the 37 pixel bottom bar.
@@ -71,6 +78,7 @@ Public Class PlayScreenClass2
         For i = 0 To MouseCounter
             If MouseData(i) > 0 And MouseRect(i).Contains(x, y) Then
                 If MouseData(i) = 13 Then Return EndTurn()
+                If MouseData(i) = 45 Or MouseData(i) = 14 Then Return PopUp(MouseData(i))
                 If MouseData(i) = 24 Then Game.EditObj.se1_ManagementMode = True
                 sr.NewScreen = MouseData(i)
                 Return sr
@@ -134,6 +142,26 @@ Public Class PlayScreenClass2
             Return sr
         End If
         sr.NewScreen = 13
+        Return sr
+    End Function
+
+    ''' <summary>
+    ''' Pop-up nr over this screen; the officer pool (45) shows the officer of the selected unit, so
+    ''' it needs an own unit selected, which becomes the order unit.
+    ''' </summary>
+    Private Function PopUp(ByVal nr As Integer) As ScreenReturnClass
+        Dim sr As New ScreenReturnClass
+
+        If nr = 45 Then
+            If Game.EditObj.UnitSelected = -1 Then Return sr
+            If Game.Data.UnitObj(Game.EditObj.UnitSelected).Regime <> Game.Data.Turn Then Return sr
+            Game.EditObj.OrderUnit = Game.EditObj.UnitSelected
+        End If
+        Game.EditObj.PopupValue = nr
+        ' The pop-up then refreshes this screen when it closes.
+        Game.EditObj.MyDelegate = Nothing
+        sr.OpenPopUp = True
+        sr.NewScreen = 14
         Return sr
     End Function
 

@@ -29,7 +29,7 @@ Public Class UiTests
         Dim sr As ScreenReturnClass
         Dim wx As Integer
         Dim wy As Integer
-        g.EditObj.PopupValue = 3
+        g.EditObj.PopupValue = 2
         f.StoredScreeny = below
         popup = New MessagePopUpScreenClass2(g, f)
         wx = popup.WindowX(0)
@@ -53,7 +53,7 @@ Public Class UiTests
         Dim below As New ScreenClass(g, -1, f)
         Dim refreshed As Boolean = False
         StartTests.StartedForm(f)
-        g.EditObj.PopupValue = 3
+        g.EditObj.PopupValue = 2
         g.EditObj.MyDelegate = Sub() refreshed = True
         f.StoredScreeny = below
         f.Screeny = New MessagePopUpScreenClass2(g, f)

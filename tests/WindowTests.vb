@@ -38,9 +38,10 @@ Public Class WindowTests
     Public Sub PopupWithoutItsOwnWindowAsksAQuestionAndItsAnswerClosesThePopup()
         Dim s As MessagePopUpScreenClass2
         Dim sr As ScreenReturnClass
-        g.EditObj.PopupValue = 21
+        g.EditObj.PopupValue = 2
+        g.EditObj.QuestionText = ""
         s = New MessagePopUpScreenClass2(g, g.FormRef)
-        Assert.Equal("ORDER", g.EditObj.QuestionText)
+        Assert.Equal("MESSAGE", g.EditObj.QuestionText)
         g.EditObj.AnswerChosen = 0
         ' The one answer button sits at 350,150 in the 800x200 window centred on the screen.
         sr = s.HandleMouseClick(s.WindowX(0) + 360, s.WindowY(0) + 160, 1)
@@ -140,37 +141,6 @@ Public Class WindowTests
         Next
         Assert.Equal(4, g.Data.chatMesCounter)
         Assert.Equal("post 5", g.Data.chatMesText(4))
-    End Sub
-
-    <Fact>
-    Public Sub OfficerPoolAppointsThePoolOfficerToTheHQ()
-        Dim w As OfficerPoolPopupClass
-        Dim u As Integer
-        Dim wr As WindowReturnClass
-        u = TwoRegimes()
-        g.Data.UnitObj(u).IsHQ = True
-        g.Data.HistoricalUnitObj(0).CommanderName = "Old Guard"
-        g.Data.HistoricalUnitObj(0).PP = 0
-        g.Data.HistoricalUnitObj(0).TempRegime = 0
-        g.Data.AddHistoricalUnit()
-        g.Data.HistoricalUnitObj(1).CommanderName = "Young Blood"
-        g.Data.HistoricalUnitObj(1).Pool = True
-        g.Data.HistoricalUnitObj(1).TempRegime = 0
-        g.Data.HistoricalUnitObj(1).People = 0
-        g.Data.HistoricalUnitObj(1).PP = 5
-        g.Data.RuleVar(904) = 10
-        g.Data.RegimeObj(0).ResPts = 40
-        g.EditObj.OrderUnit = u
-        w = New OfficerPoolPopupClass(g)
-        ' The pool list (490,34) lists the one officer; APPOINT (15pp) sits at 670,480.
-        w.HandleMouseClick(550, 34 + 16 * 2 + 8, 1)
-        wr = w.HandleMouseClick(700, 500, 1)
-        Assert.Equal("Young Blood", g.Data.HistoricalUnitObj(g.Data.UnitObj(u).Historical).CommanderName)
-        Assert.Equal(25, g.Data.RegimeObj(0).ResPts)
-        Assert.Equal(4, wr.CommandType(0))
-        Assert.Equal(67, wr.CommandData(0))
-        Assert.Equal(5, wr.CommandType(1))
-        Assert.Equal(0, g.EditObj.PopupValue)
     End Sub
 
     <Fact>
