@@ -548,6 +548,8 @@ Public Class OfficerPoolPopupClass
                 ' the HQ officer.
                 hqhis = detailnr
             End If
+            ' No HQ officer (a unit that is no HQ) or no pool officer: that side has no cards.
+            If hqhis = -1 Then Continue For
 
             Counter4 = 0
 

@@ -168,6 +168,15 @@ Public Class PopupTests
         Assert.True(s.HandleKeyPress(27).ClosePopUp)
     End Sub
 
+    <Fact>
+    Public Sub OfficerPoolOpensForAUnitThatIsNoHQWhenThePoolIsEmpty()
+        Dim s As MessagePopUpScreenClass2
+        g.EditObj.OrderUnit = SEScenario.AddTroops(g, 0, 2, 2, 0, 5)
+        g.EditObj.PopupValue = 45
+        s = New MessagePopUpScreenClass2(g, g.FormRef)
+        Assert.True(ClickButton(s, "Click to return to main screen.").ClosePopUp)
+    End Sub
+
     ''' <summary>
     ''' Regime 0's unit at 2,2 attacks regime 1's at 3,2 as the attack set-up leaves it; the map's
     ''' timer opens the battle pop-up (7). Returns that pop-up screen before the first round.
