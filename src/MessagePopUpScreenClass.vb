@@ -10,8 +10,9 @@ Public Class MessagePopUpScreenClass
     End Sub
 
     ''' <summary>
-    ''' FlexMessageWindowClass, or the paged FlexMessageWindowClass2 where the question, wrapped as
-    ''' that one wraps it, is longer than the three lines FlexMessageWindowClass has above its answers.
+    ''' FlexMessageWindowClass, or the paged FlexMessageWindowClass2 where the question, wrapped at
+    ''' FlexMessageWindowClass2's 520 pixels, is taller than the three 20-pixel lines
+    ''' FlexMessageWindowClass has above its answers.
     ''' </summary>
     Protected Overrides Function QuestionWindow() As WindowClass
         Dim g As Graphics
