@@ -215,7 +215,7 @@ Public Class PopupTests
             If g.TempCombat.BattleEnded > 0 Then Exit For
             ClickButton(s, "Click to initiate next Combat Round.")
         Next
-        sr = ClickButton(s, "Click to get deepest detail level.")
+        ClickButton(s, "Click to get deepest detail level.")
         Assert.Equal(8, g.EditObj.PopupValue)
         s = New MessagePopUpScreenClass2(g, g.FormRef)
         Assert.IsType(Of BattleReportWindowClass)(s.WindowList(0))
@@ -242,7 +242,6 @@ Public Class PopupTests
     Public Sub HexEventShowsThePageItSetWhoseButtonRunsItsEvent()
         Dim w As MapWindowClass2
         Dim s As MessagePopUpScreenClass2
-        Dim wr As WindowReturnClass
         Dim sr As ScreenReturnClass
         Dim ev, ev2 As Integer
         ' Event 506 of SE_Present sets a page with a button running the second event.
@@ -257,7 +256,7 @@ Public Class PopupTests
         Assert.Equal(1, g.EditObj.OrderType)
         ' Hex 3,2 (at 191,144) is special to this move; a right click runs its event.
         g.EditObj.TempValueSpecial(0).Value(3, 2) = 2
-        wr = w.HandleMouseClick(191, 144, 2)
+        w.HandleMouseClick(191, 144, 2)
         Assert.Equal(21, g.EditObj.PopupValue)
         Assert.Equal(2, g.Data.UnitObj(1).X)
         s = New MessagePopUpScreenClass2(g, g.FormRef)
@@ -290,6 +289,7 @@ Public Class PopupTests
         g.DC2AIObj = New DC2AIClass(g)
         ps = New PlayScreenClass2(g, g.FormRef)
         sr = ps.HandleMouseClick(g.ScreenWidth - 405, g.ScreenHeight - 18, 1)
+        Assert.True(sr.OpenPopUp)
         Assert.Equal(14, g.EditObj.PopupValue)
         s = New MessagePopUpScreenClass2(g, g.FormRef)
         ' The first card costs more than the regime has: PLAY does nothing.
