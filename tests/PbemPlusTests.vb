@@ -197,7 +197,8 @@ Public Class PbemPlusTests
         Dim f As Form1 = g.FormRef
         Dim port As Integer = FreePort()
         Dim p As New PbemPlusServer.PbemPlusServerClass
-        Dim alice, bob, file, text As String
+        Dim alice, bob, text As String
+        Dim file As String = ""
         Dim scenario, i As Integer
         Dim x0 As Integer = CInt((g.ScreenWidth - 1024) / 2)
         Dim y0 As Integer = CInt((g.ScreenHeight - 768) / 2)
@@ -275,7 +276,7 @@ Public Class PbemPlusTests
         Dim f As Form1 = g.FormRef
         Dim port As Integer = FreePort()
         Dim p As New PbemPlusServer.PbemPlusServerClass
-        Dim file As String
+        Dim file As String = ""
         Dim scenario As Integer
 
         scenario = SaveScenario(g, file)

@@ -197,6 +197,8 @@ Public Class ReachTests
         Dim reg As String
         StartTests.StartedForm(f)
         g.Data = New DataClass(4, 4)
+        ' START draws GameID below 100,000,000; the card pack's seed is GameID * 29 and wraps.
+        g.Data.GameID = 99999999
         SeList(210).AddRowWithData("1", "currentSystem", "3")
         reg = g.Data.RegimeObj(0).id.ToString
         g.Data.StringListObj(g.Data.StringListCounter).Data(0, 0) = reg
