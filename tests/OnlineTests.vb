@@ -7,7 +7,7 @@ Imports System.Net.Sockets
 ''' </summary>
 Public Class OnlineTests
 
-    Private Shared Function FreePort() As Integer
+    Friend Shared Function FreePort() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         Dim port As Integer
         l.Start()

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-
 ''' <summary>
 ''' PBEM++ games from the first screen: the menu's PBEM++ entry (mouse region 1004) shows the PBEM++
 ''' window (PbemPlusWindowClass, window 91), whose commands run in the server pop-up against the
@@ -8,15 +5,6 @@ Imports System.Net.Sockets
 ''' stand-in and the tests play behind its serial check with the session it keeps for them.
 ''' </summary>
 Public Class PbemPlusTests
-
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        Dim port As Integer
-        l.Start()
-        port = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return port
-    End Function
 
     ''' <summary>
     ''' A Steam account made on the stand-in; returns the session cookie a login would give.
@@ -123,7 +111,7 @@ Public Class PbemPlusTests
     Public Sub NewUserRegistersFromThePbemWindowAndTheLoginIsRefused()
         Dim g As GameClass = TestGame.MakeGame()
         Dim f As Form1 = g.FormRef
-        Dim port As Integer = FreePort()
+        Dim port As Integer = OnlineTests.FreePort()
         Dim p As New PbemPlusServer.PbemPlusServerClass
         Dim text As String
 
@@ -165,7 +153,7 @@ Public Class PbemPlusTests
     Public Sub LogoutEndsTheSession()
         Dim g As GameClass = TestGame.MakeGame()
         Dim f As Form1 = g.FormRef
-        Dim port As Integer = FreePort()
+        Dim port As Integer = OnlineTests.FreePort()
         Dim p As New PbemPlusServer.PbemPlusServerClass
 
         IO.Directory.CreateDirectory(g.AppPath & "logs")
@@ -195,7 +183,7 @@ Public Class PbemPlusTests
     Public Sub ChallengeAcceptedTurnDownloadedPlayedAndUploaded()
         Dim g As GameClass = TurnTests.MakeNewGame()
         Dim f As Form1 = g.FormRef
-        Dim port As Integer = FreePort()
+        Dim port As Integer = OnlineTests.FreePort()
         Dim p As New PbemPlusServer.PbemPlusServerClass
         Dim alice, bob, text As String
         Dim file As String = ""
@@ -274,7 +262,7 @@ Public Class PbemPlusTests
     Public Sub ChallengerCancelsTheOpenChallenge()
         Dim g As GameClass = TurnTests.MakeNewGame()
         Dim f As Form1 = g.FormRef
-        Dim port As Integer = FreePort()
+        Dim port As Integer = OnlineTests.FreePort()
         Dim p As New PbemPlusServer.PbemPlusServerClass
         Dim file As String = ""
         Dim scenario As Integer

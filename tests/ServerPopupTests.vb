@@ -1,24 +1,12 @@
-Imports System.Net
-Imports System.Net.Sockets
-
 ''' <summary>
 ''' The PBEM++ server pop-up (J30 → PopupValue 15) against the stand-in server in stubs/.
 ''' </summary>
 Public Class ServerPopupTests
 
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        Dim port As Integer
-        l.Start()
-        port = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return port
-    End Function
-
     <Fact>
     Public Sub RegisterPopupRegistersTheUserThroughTheServerPopup()
         Dim g As GameClass = TestGame.MakeGame()
-        Dim port As Integer = FreePort()
+        Dim port As Integer = OnlineTests.FreePort()
         Dim p As New PbemPlusServer.PbemPlusServerClass
         Dim s As MessagePopUpScreenClass2
         Dim w As ServerPopupWindowClass
