@@ -2313,7 +2313,8 @@ Partial Public Class HandyFunctionsClass
     ''' lowest air AP, capped by their readiness; without canLand an air unit must fly back, so it
     ''' gets half. zocBlocks stops the route in hostile ZOC; ignoreEnemyUnits lets it pass hexes
     ''' with enemy units. withAttacks marks in EditObj.TempAttack every side from which a reached
-    ''' hex lets the unit attack a neighbouring hex with visible enemies. Returns the reached hexes.
+    ''' hex lets the unit attack a neighbouring hex with visible enemies. EditObj.TempString, the
+    ''' text the classic map shows over a hex, is made anew and empty. Returns the reached hexes.
     ''' </summary>
     Public Function MakeMovePrediction(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal zocBlocks As Boolean, ByVal b6 As Boolean, ByVal airMode As Boolean, ByVal carrierMode As Boolean, ByVal useAsBudget As Boolean, ByVal extraAP As Integer, ByVal withAttacks As Boolean, ByVal canLand As Boolean, Optional ByVal b13 As Boolean = False, Optional ByVal b14 As Boolean = False, Optional ByVal b15 As Boolean = False, Optional ByVal ignoreEnemyUnits As Boolean = False, Optional ByVal b17 As Boolean = False, Optional ByVal i18 As Integer = -1, Optional ByVal b19 As Boolean = False, Optional ByVal b20 As Boolean = False, Optional ByVal obj21 As Object = Nothing) As CoordList
         Dim result As CoordList
@@ -2322,6 +2323,10 @@ Partial Public Class HandyFunctionsClass
         Dim ncoord As Coordinate
 
         RedimTempAttack(False)
+        ReDim game.EditObj.TempString(game.Data.MapCounter)
+        For i = 0 To game.Data.MapCounter
+            game.EditObj.TempString(i) = New MapMatrix2String(game.Data.MapObj(i).MapWidth, game.Data.MapObj(i).MapHeight)
+        Next
         If unr < 0 Or unr > game.Data.UnitCounter Then
             RedimTempValue(9999)
             RedimTempCameFrom()

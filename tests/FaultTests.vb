@@ -97,4 +97,42 @@ Public Class FaultTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The classic play screen (RuleVar 839 = 0): the unit on 2,4 is selected on the map and given
+    ''' Move in the order bar; the mouse over 3,4, one step east, shows that step's cost.
+    ''' </summary>
+    <Fact>
+    Public Sub ClassicMovePreviewShowsTheCostOfAHexInReach()
+        Dim g As GameClass = TurnTests.MakeScenario()
+        Dim f As Form1 = g.FormRef
+        Dim s As PlayScreenClass
+        Dim i, m, o As Integer
+        Dim w As WindowClass
+        g.Data.RuleVar(839) = 0
+        g.EditObj.Zoom = 0
+        StartTests.StartedForm(f)
+        s = New PlayScreenClass(g, f)
+        f.Screeny = s
+        For i = 0 To s.WindowCounter
+            If TypeOf s.WindowList(i) Is MapWindowClass Then m = i
+        Next
+        ' Hexes are 53 apart and 48 high, odd columns half a hex lower.
+        StartTests.MouseDown(f, s.WindowX(m) + 2 * 53 + 32, s.WindowY(m) + 4 * 48 + 24)
+        Assert.Equal(1, g.EditObj.UnitSelected)
+        For i = 0 To s.WindowCounter
+            If TypeOf s.WindowList(i) Is OrderWindowClass Then o = i
+        Next
+        w = s.WindowList(o)
+        For i = 0 To w.SubPartCounter
+            If w.SubPartList(i).Descript = "Move the selected unit." Then
+                StartTests.MouseDown(f, s.WindowX(o) + w.SubPartX(i) + 10, s.WindowY(o) + w.SubPartY(i) + 10)
+                Exit For
+            End If
+        Next
+        Assert.Equal(1, g.EditObj.OrderType)
+        StartTests.Raise(f, "OnMouseMove", New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, s.WindowX(m) + 3 * 53 + 32, s.WindowY(m) + 4 * 48 + 48, 0))
+        Assert.Equal("Move Cost =  10", g.EditObj.CurrentDescript)
+        f.Dispose()
+    End Sub
+
 End Class
