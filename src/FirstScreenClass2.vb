@@ -174,6 +174,8 @@ Public Class FirstScreenClass2
                 End If
                 If MouseData(i) = 1003 Then
                     Game.EditObj.PopupValue = 51
+                    ' The pop-up then refreshes this screen when it closes.
+                    Game.EditObj.MyDelegate = Nothing
                     sr = New ScreenReturnClass
                     sr.OpenPopUp = True
                     sr.NewScreen = 14

@@ -39,6 +39,8 @@ Public Class ManagementScreenClass
         For i = 0 To MouseCounter
             If MouseData(i) > 0 And MouseRect(i).Contains(x, y) Then
                 Game.EditObj.PopupValue = MouseData(i)
+                ' The pop-up then refreshes this screen when it closes.
+                Game.EditObj.MyDelegate = Nothing
                 sr = New ScreenReturnClass
                 sr.OpenPopUp = True
                 sr.NewScreen = 14

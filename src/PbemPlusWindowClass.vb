@@ -117,6 +117,8 @@ Public Class PbemPlusWindowClass
         Dim ReturnValue As New WindowReturnClass
         game.EditObj.ServerCommand = command
         game.EditObj.PopupValue = 15
+        ' The pop-up then refreshes the screen below when it closes.
+        game.EditObj.MyDelegate = Nothing
         ReturnValue.AddCommand(5, 14)
         ReturnValue.SetFlag(True)
         Return ReturnValue
@@ -215,6 +217,7 @@ Public Class PbemPlusWindowClass
                         Return ReturnValue
                     Case registerid
                         game.EditObj.PopupValue = 16
+                        game.EditObj.MyDelegate = Nothing
                         ReturnValue.AddCommand(5, 14)
                         ReturnValue.SetFlag(True)
                         Return ReturnValue

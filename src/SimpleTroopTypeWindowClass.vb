@@ -292,6 +292,8 @@ Public Class SimpleTroopTypeWindowClass
                         If detailType = -1 Or game.Data.Product <> 6 Or game.Data.RuleVar(728) < 1 Then Return wr
                         game.EditObj.TempSFType = detailType
                         game.EditObj.PopupValue = 52
+                        ' The pop-up then refreshes the screen below when it closes.
+                        game.EditObj.MyDelegate = Nothing
                         wr.AddCommand(5, 14)
                     Case editorId
                         game.EditObj.SimpleEditWindow = 95

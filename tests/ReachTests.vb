@@ -184,6 +184,45 @@ Public Class ReachTests
     End Sub
 
     ''' <summary>
+    ''' The map's attack choice, cancelled, leaves the map's own refresh in MyDelegate; BLUEPRINTS,
+    ''' opened once the map has gone, still closes back to the management screen.
+    ''' </summary>
+    <Fact>
+    Public Sub BlueprintsCloseBackToTheManagementScreenAfterAMapPopup()
+        Dim file As String = AppDomain.CurrentDomain.BaseDirectory & "treach.se1"
+        StartTests.StartedForm(f)
+        g.Data = New DataClass(4, 4)
+        SeList(225)
+        SeList(567)
+        g.Data.AddPeople()
+        g.Data.AddSFType()
+        g.Data.LandscapeTypeObj(0).MoveCost(0) = 20
+        SEScenario.AddTroops(g, 0, 2, 2, 0, 5)
+        SEScenario.AddTroops(g, 1, 3, 2, 0, 5)
+        g.Data.RuleVar(701) = 1
+        ' Saved at set-up and loaded as the game loop loads a game; moves as the order bar sets them.
+        g.Data.Round = 0
+        g.Data.serialize(file)
+        g.Data.LoadGame = file
+        g.HandyFunctionsObj.LoadGameNow()
+        IO.File.Delete(file)
+        g.EditObj.udsUnitOrderMode = 1
+        g.EditObj.Zoom = 0
+        f.Screeny = New PlayScreenClass2(g, f)
+        ' The unit at hex 2,2 (138,120 on the map under the 75 pixel bar), then a right click on the
+        ' enemy at 3,2 (191,144): the attack choice, cancelled.
+        StartTests.MouseDown(f, 138, 195)
+        StartTests.Raise(f, "OnMouseDown", New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.Right, 1, 191, 219, 0))
+        Assert.IsType(Of CombatSelectWindowClass)(f.Screeny.WindowList(0))
+        ClickButton(0, "Click to return to main screen [Esc]")
+        ClickRegion(f.Screeny, 24)
+        ClickRegion(f.Screeny, 53)
+        ' CLOSE (350,150 in the pop-up under the designer).
+        ClickAt(0, 400, 168)
+        Assert.IsType(Of ManagementScreenClass)(f.Screeny)
+    End Sub
+
+    ''' <summary>
     ''' Regime 0 is at Syndic Democracy (system 3), level 2, and has feat 531: feats 53j of its
     ''' system up to its level are within reach, the others of it and those of other systems not.
     ''' </summary>
