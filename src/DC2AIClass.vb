@@ -299,10 +299,10 @@ Public Class DC2AIClass
     ''' Sets the AI values of every unit in play: TempUnitPowerWithoutMatrixAbs (power points),
     ''' TempUnitPowerAbs (the same under the hex's VAR_MATRIX_STRENGTH), TempUnitPower (at
     ''' readiness and HQ combat improvement), TempLisItemPercentage (the share of its supply
-    ''' request it got in the last supply run, 100 without a request), TempCategory and
-    ''' TempCategory2, the soft/hard attack and composition percentages, TempTopUnit and
-    ''' TempProtector. VAR_POWERPERENEMYHEX becomes the average enemy power on a hex holding enemy
-    ''' units.
+    ''' request it got in the last supply run, 100 without a request), TempType (the troop type of
+    ''' its slowest subformation), TempCategory and TempCategory2, the soft/hard attack and
+    ''' composition percentages, TempTopUnit and TempProtector. VAR_POWERPERENEMYHEX becomes the
+    ''' average enemy power on a hex holding enemy units.
     ''' </summary>
     Public Sub SetTemp()
         Dim u, i, sf, sft, g, x, y, strengthMod, turnRegime, hexCount, powerSum As Integer
@@ -346,6 +346,7 @@ Public Class DC2AIClass
                     .TempUnitPowerAbs = CInt(.TempUnitPowerWithoutMatrixAbs * strengthMod / 100)
                     .TempUnitPower = CInt(game.HandyFunctionsObj.GetPower(u, .Regime, True) * game.HandyFunctionsObj.GetCombatImprovePercent(u) / 100 * strengthMod / 100)
                     If .LastSupplyPercent > -1 Then .TempLisItemPercentage = .LastSupplyPercent Else .TempLisItemPercentage = 100
+                    .TempType = Math.Max(0, game.HandyFunctionsObj.GetLowestSpeed(u, -1, False, -1))
 
                     ' Category by the largest role: artillery, flak, air (transport air apart),
                     ' engineer, naval, transport, else regular.
@@ -1438,9 +1439,11 @@ Public Class DC2AIClass
     ''' The military turn of the AI regime in Turn. Its sand table (RegimeClass.sandAI, saved with
     ''' the game) is set up from its corps HQs (historical type 5) the first time and brought up to
     ''' date on later turns; PrepareExecuteDelegate makes the fronts of masterPlan and frontList
-    ''' from it and sets the turn's values and matrices (SetVars, SetTemp, supply, fronts). The
-    ''' plan is played out on an AIWorld, which gives every front its statistics, and then every
-    ''' front's theater plans its moves and carries them out.
+    ''' from it and sets the turn's values and matrices (SetVars, SetTemp, supply, fronts). The sand
+    ''' table and the fronts are planned on the fuzzy owners AutoSetup and ReSetup switch on; the
+    ''' real owners are put back before the fronts move. The plan is played out on an AIWorld,
+    ''' which gives every front its statistics, and then every front's theater plans its moves and
+    ''' carries them out.
     ''' </summary>
     Public Sub ExecuteTurn()
         Dim sand As SandAIClass
@@ -1455,6 +1458,7 @@ Public Class DC2AIClass
             sand.ReSetup()
         End If
         sand.PrepareExecuteDelegate(True)
+        game.HandyFunctionsObj.MakeFuzzyOwner(False, False, game.Data.Turn, False)
         world = New AIWorld(Me, frontList)
         world.CellularAutomatonStartXIterations(2)
         world.GetScore("world", VAR_DEBUG_ON, frontList, False)
@@ -1467,9 +1471,11 @@ Public Class DC2AIClass
     ''' Plans the moves of one front with its theater and carries them out. Reserve (2), engineer
     ''' (6), strategic (10) and escape (12) fronts plan once. A line front (1) is scored as it
     ''' stands (SetScore without moves); then, on the attack (stance 3), it attacks hex after hex
-    ''' (SetAttackMove) and afterwards defends with the units that have not moved (SetDefendMove,
-    ''' one unit a step), until no step is left. A step that scores at least as well as standing
-    ''' still goes into the theater's picture (ImplementMoveList) and is carried out.
+    ''' (SetAttackMove, each hex tried once, also one it finds no moves for) and afterwards defends
+    ''' with the units that have not moved (SetDefendMove, one unit a step), until no step is left.
+    ''' A step that scores at least as well as standing still goes into the theater's picture
+    ''' (ImplementMoveList) and is carried out; after an attack the theater takes its units and the
+    ''' enemy's again (SetMoveCost, SetEnemyMoveCost), as the battles may have killed some.
     ''' </summary>
     Private Sub ExecuteFront(ByVal front As AIFront)
         Dim th As AITheater
@@ -1499,12 +1505,15 @@ Public Class DC2AIClass
             If front.Stance = 3 Then
                 Do
                     th.MoveList = th.SetAttackMove(passList, tempPassList, tryPassList, 0)
-                    If th.MoveList.Counter = -1 Or th.triedX = -1 Then Exit Do
+                    If th.triedX = -1 Then Exit Do
                     passList.AddCoord(th.triedX, th.triedY, 1)
+                    If th.MoveList.Counter = -1 Then Continue Do
                     th.SetScore(False, True, th.triedX, th.triedY)
                     If th.Score >= noMoveScore Then
                         th.ImplementMoveList()
                         ExecuteMoveList(th.MoveList, moved)
+                        th.SetMoveCost(0, False)
+                        th.SetEnemyMoveCost(30, 100)
                     End If
                 Loop
             End If
@@ -1521,7 +1530,6 @@ Public Class DC2AIClass
             Loop
             Exit Sub
         End If
-        th.ImplementMoveList()
         ExecuteMoveList(th.MoveList, moved)
     End Sub
 

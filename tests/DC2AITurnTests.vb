@@ -41,6 +41,126 @@ Public Class DC2AITurnTests
     End Function
 
     ''' <summary>
+    ''' The issue's input: Amber (regime 0, human) against Cobalt (regime 1, AI under UseAI 2) on
+    ''' 15 x 9 hexes, Cobalt holding x 7 and up, every hex 10 AP. Cobalt: a depot HQ (historical type
+    ''' 8) on its supply city at 12,3, a corps HQ (historical type 5) under it on 12,4 and two
+    ''' 12-strong units under the corps on 7,3 and 7,4 (units 5 and 6), two hexes from Amber's two
+    ''' 3-strong units on 5,3 and 5,4 (units 1 and 2); Amber's HQ is on 1,3 (unit 0). Amber's troop
+    ''' type does no harm. With reserve a third unit of the corps waits behind on 13,7 (unit 7).
+    ''' The loop has started the game and waits for Amber's login.
+    ''' </summary>
+    Private Sub MakeCobaltFront(ByVal g As GameClass, ByVal reserve As Boolean)
+        Dim hq, depot, corps, unr, i As Integer
+        g.Data.RegimeObj(0).Name = "Amber"
+        g.Data.RegimeObj(1).Name = "Cobalt"
+        g.Data.AddSFType()
+        g.Data.SFTypeObj(1).PowerPts = 10
+        SEScenario.List(g, 228).AddRowWithData("1", "", "", "", "", g.Data.SFTypeObj(1).Id.ToString)
+        g.Data.SFTypeObj(0).PowerPts = 10
+        g.Data.SFTypeObj(0).AttackPower(0) = 30
+        For i = 0 To 99
+            g.Data.LandscapeTypeObj(0).MoveCost(i) = 10
+        Next
+        hq = SEScenario.AddTroops(g, 0, 1, 3, 1, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        For i = 3 To 4
+            unr = SEScenario.AddTroops(g, 0, 5, i, 1, 3)
+            g.Data.UnitObj(unr).HQ = hq
+        Next
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(0).isSupplySource = True
+        g.Data.AddLoc(12, 3, 0)
+        g.Data.MapObj(0).HexObj(12, 3).Location = 0
+        depot = SEScenario.AddTroops(g, 1, 12, 3, 0, 1)
+        g.Data.UnitObj(depot).IsHQ = True
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(depot).Historical).Type = 8
+        g.Data.LocObj(0).HQ = depot
+        corps = SEScenario.AddTroops(g, 1, 12, 4, 0, 1)
+        g.Data.UnitObj(corps).IsHQ = True
+        g.Data.UnitObj(corps).HQ = depot
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(corps).Historical).Type = 5
+        ' The supply of an HQ under an HQ reads the part of its historical unit it was made from.
+        g.Data.UnitObj(corps).HistoricalSubPart = 0
+        For i = 3 To 4
+            unr = SEScenario.AddTroops(g, 1, 7, i, 0, 12)
+            g.Data.UnitObj(unr).HQ = corps
+        Next
+        If reserve Then
+            unr = SEScenario.AddTroops(g, 1, 13, 7, 0, 12)
+            g.Data.UnitObj(unr).HQ = corps
+        End If
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(1).AI = True
+        g.Data.Round = 0
+        g.HandyFunctionsObj.RedimTempValue(9999)
+        Call New GameLoopScreenClass2(g, g.FormRef, True).HandleTimer()
+    End Sub
+
+    ''' <summary>
+    ''' Amber ends its turn: the loop the play screen's END TURN opens plays Cobalt's AI turn.
+    ''' </summary>
+    Private Function PlayAiTurn(ByVal g As GameClass) As GameLoopScreenClass2
+        Dim scr As New GameLoopScreenClass2(g, g.FormRef, True)
+        g.Data.InTurn = True
+        scr.HandleTimer()
+        Return scr
+    End Function
+
+    ''' <summary>
+    ''' Five rounds of the issue's input with a unit in reserve and troops that kill what they hit:
+    ''' the reserve front moves the unit up by the troop type SetTemp gives it, and the corps front
+    ''' attacks on after its battles have killed Amber's troops.
+    ''' </summary>
+    <Fact>
+    Public Sub AiTurnsPlayFiveRounds()
+        Dim g As GameClass = SEScenario.MakeWar(14, 8)
+        Dim r As Integer
+        MakeCobaltFront(g, True)
+        g.Data.SFTypeObj(0).KillPercent = 100
+
+        For r = 1 To 5
+            PlayAiTurn(g).HandleTimer()
+        Next
+
+        Assert.Equal(6, g.Data.Round)
+    End Sub
+
+    ''' <summary>
+    ''' The sand table is set up on fuzzy owners; the AI turn gives the real owners back: no hex
+    ''' behind Cobalt's line changes hands.
+    ''' </summary>
+    <Fact>
+    Public Sub AiTurnLeavesTheRealOwners()
+        Dim g As GameClass = SEScenario.MakeWar(14, 8)
+        Dim x, y As Integer
+        MakeCobaltFront(g, False)
+
+        PlayAiTurn(g)
+
+        Assert.False(g.HandyFunctionsObj.FuzzyOwnerOn)
+        For x = 7 To 14
+            For y = 0 To 8
+                Assert.True(g.Data.MapObj(0).HexObj(x, y).Regime = 1, x & "," & y & " is regime " & g.Data.MapObj(0).HexObj(x, y).Regime)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Each corps unit closes in on one of Amber's weak units and attacks it, also the unit whose
+    ''' theater first tries an empty hex it finds no moves for.
+    ''' </summary>
+    <Fact>
+    Public Sub AiTurnAttacksBothWeakUnits()
+        Dim g As GameClass = SEScenario.MakeWar(14, 8)
+        MakeCobaltFront(g, False)
+
+        PlayAiTurn(g)
+
+        Assert.True(g.Data.UnitObj(5).DidAttack, "unit 5 did not attack")
+        Assert.True(g.Data.UnitObj(6).DidAttack, "unit 6 did not attack")
+    End Sub
+
+    ''' <summary>
     ''' A unit four hexes from the enemy: North's first AI turn sets up its sand table and the
     ''' unit's front moves it towards the enemy.
     ''' </summary>
