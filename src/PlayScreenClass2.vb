@@ -3,7 +3,8 @@
 ''' mode tabs, the map (MapWindowClass2) between the top and bottom bars and END TURN. The tabs lead
 ''' to the history (16), the vidcom cinematics (22, when RuleVar(971) names their list) and the
 ''' management screen (24). OFFICER opens the officer pool pop-up (45) for the selected own unit,
-''' CARDS the regime's cards in hand (pop-up 14). END TURN hands
+''' CARDS the regime's cards in hand (pop-up 14). The order buttons left of them (codes 100 + the
+''' mode) pick the map's EditObj.udsUnitOrderMode, the current one marked. END TURN hands
 ''' the turn back to the loop (13); in a PBEM game the chat (ChatWindowClass in its end-turn mode)
 ''' comes first and its END TURN or BACK decides.
 ''' </summary>
@@ -15,11 +16,26 @@ Public Class PlayScreenClass2
     ''' Window id of the end-turn chat, 0 while it is not shown. While shown it takes all input.
     ''' </summary>
     Dim WChat As Integer
+    ''' <summary>
+    ''' The order modes MapWindowClass2 carries out, with their buttons' names and tooltips; the
+    ''' road mode (36) is left to the road choice that sets it.
+    ''' </summary>
+    Dim OrderMode() As Integer = {0, 1, 48, 11, 14, 33, 55, 18, 53, 54}
+    Dim OrderName() As String = {"SELECT", "MOVE", "GROUP MOVE", "ARTILLERY", "AIR STRIKE", "AIR RECON", "AIR BRIDGE", "TRANSFER", "BATTLE GROUP", "ZONES"}
+    Dim OrderTip() As String = {"Click to only select units and hexes.", "Click to move the selected unit, or to attack an adjacent enemy hex with it.", "Click to move the selected unit with the units of its group.", "Click to fire the selected unit's artillery at an enemy hex in range.", "Click to strike an enemy hex in range with the selected unit's air units.", "Click to fly the selected unit's air units on reconnaissance over a hex in range.", "Click to set an air bridge from the selected unit's hex to a hex in range.", "Click to transfer the selected unit over the logistics network, landing on the hex.", "Click, then click the selected unit again, to see its battlegroup.", "Click to redraw own zones: a right click picks a hex's zone, a left click gives it a bordering hex."}
+    ''' <summary>
+    ''' The bottom bar under the order buttons as drawn before them, the buttons' spacing and the
+    ''' mode marked on them.
+    ''' </summary>
+    Dim OrderBack As Bitmap
+    Dim OrderW As Integer
+    Dim MarkedMode As Integer
 
     Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
         MyBase.New(tgame, tgame.BACKGROUND1BRADATRO, tformref)
         Dim g As Graphics
         Dim but As TextButtonPartClass
+        Dim i As Integer
 
         AllowRightMouse = True
         Game.AIThreadRunning = False
@@ -40,13 +56,20 @@ Public Class PlayScreenClass2
         DrawSimple(g, but.Paint(), Game.ScreenWidth - 480, Game.ScreenHeight - 36)
         AddMouse(New Rectangle(Game.ScreenWidth - 480, Game.ScreenHeight - 36, 150, 35), "CARDS", "Click to see your action cards.", 14)
         g.Dispose()
+        ' The order buttons share the bar left of CARDS (80 pixels apart on a 1280 pixel screen).
+        OrderW = CInt(Math.Floor((Game.ScreenWidth - 480) / 10))
+        OrderBack = OwnBackground.Clone(New Rectangle(0, Game.ScreenHeight - 36, 10 * OrderW, 35), OwnBackground.PixelFormat)
+        For i = 0 To 9
+            AddMouse(New Rectangle(OrderW * i, Game.ScreenHeight - 36, OrderW - 4, 35), OrderName(i), OrderTip(i), 100 + OrderMode(i))
+        Next
+        PaintOrderButtons()
 
         ' The map fills the space between the 75 pixel top bar and the 37 pixel bottom bar.
         WMap = AddWindow(New MapWindowClass2(tgame, 112, 0, -2), 0, 75, Game.ScreenWidth, Game.ScreenHeight - 112)
     End Sub
 
     ''' <summary>
-    ''' The minimize and quit zones, then the chat while it shows, the tabs and END TURN, then the map.
+    ''' The minimize and quit zones, then the chat while it shows, the tabs and buttons, then the map.
     ''' </summary>
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
         Dim sr As New ScreenReturnClass
@@ -79,6 +102,7 @@ Public Class PlayScreenClass2
             If MouseData(i) > 0 And MouseRect(i).Contains(x, y) Then
                 If MouseData(i) = 13 Then Return EndTurn()
                 If MouseData(i) = 45 Or MouseData(i) = 14 Then Return PopUp(MouseData(i))
+                If MouseData(i) >= 100 Then Return PickOrder(MouseData(i) - 100)
                 If MouseData(i) = 24 Then Game.EditObj.se1_ManagementMode = True
                 sr.NewScreen = MouseData(i)
                 Return sr
@@ -122,6 +146,11 @@ Public Class PlayScreenClass2
             End If
             Return sr
         End If
+        ' The mark follows a mode set elsewhere: the road choice sets 36 and 0 in its own pop-up.
+        If MarkedMode <> Game.EditObj.udsUnitOrderMode Then
+            PaintOrderButtons()
+            sr.flag = True
+        End If
         i = GetNr(WMap)
         wr = WindowList(i).handleTimer()
         If Not wr.Flag And Not wr.alwaysExecuteWR Then Return sr
@@ -144,6 +173,44 @@ Public Class PlayScreenClass2
         sr.NewScreen = 13
         Return sr
     End Function
+
+    ''' <summary>
+    ''' The map takes order mode mode; select only (0) also drops the order, as the road choice's
+    ''' Abort does. The map then builds the mode's preview for the selected unit as it does after
+    ''' a pop-up.
+    ''' </summary>
+    Private Function PickOrder(ByVal mode As Integer) As ScreenReturnClass
+        Dim sr As New ScreenReturnClass
+        Dim i As Integer
+
+        Game.EditObj.udsUnitOrderMode = mode
+        If mode = 0 Then Game.EditObj.OrderType = 0
+        Game.EditObj.udsReturnFromPopup = True
+        i = GetNr(WMap)
+        WindowList(i).DoRefresh()
+        WindowFlag(i) = True
+        PaintOrderButtons()
+        sr.flag = True
+        Return sr
+    End Function
+
+    ''' <summary>
+    ''' Paints the order buttons over the bottom bar, the one of the current order mode marked; a
+    ''' name of two words takes two lines.
+    ''' </summary>
+    Private Sub PaintOrderButtons()
+        Dim g As Graphics
+        Dim but As TextButtonPartClass
+        Dim i As Integer
+
+        g = Graphics.FromImage(OwnBackground)
+        For i = 0 To 9
+            but = New TextButtonPartClass(OrderName(i).Replace(" ", vbLf), OrderW - 4, OrderTip(i), OrderBack, OrderW * i, 0, False, OrderMode(i) = Game.EditObj.udsUnitOrderMode, 35, 13, Game.BradatroFont4)
+            DrawSimple(g, but.Paint(), OrderW * i, Game.ScreenHeight - 36)
+        Next
+        g.Dispose()
+        MarkedMode = Game.EditObj.udsUnitOrderMode
+    End Sub
 
     ''' <summary>
     ''' Pop-up nr over this screen; the officer pool (45) shows the officer of the selected unit, so

@@ -228,4 +228,97 @@ Public Class ReachTests
         ClickButton(0, "Click to close. [ESC]")
         Assert.Same(mng, f.Screeny)
     End Sub
+
+    ''' <summary>
+    ''' Clicks through Form1 the centre of hex x, y of the play screen's map at zoom 0 (64x48 tiles
+    ''' 53 apart, odd columns 24 lower), with the right button when right.
+    ''' </summary>
+    Private Sub ClickHex(ByVal x As Integer, ByVal y As Integer, Optional ByVal right As Boolean = False)
+        StartTests.Raise(f, "OnMouseDown", New System.Windows.Forms.MouseEventArgs(If(right, System.Windows.Forms.MouseButtons.Right, System.Windows.Forms.MouseButtons.Left), 1, f.Screeny.WindowX(0) + 53 * x + 32, f.Screeny.WindowY(0) + 48 * y + 24 + 24 * (x Mod 2), 0))
+    End Sub
+
+    ''' <summary>
+    ''' A 6x5 war of SEScenario (regime 0 west of column 3) whose map takes orders by the order
+    ''' mode (RuleVar 701), with regime 0's unit on hex x, 2 and regime 1's on hex 3, 2 (seen); saved
+    ''' and loaded as the game loop loads a game, on the play screen with the own unit selected.
+    ''' Returns the own unit.
+    ''' </summary>
+    Private Function PlayWar(ByVal x As Integer) As Integer
+        Dim u As Integer
+        f.Dispose()
+        g = SEScenario.MakeWar(6, 5)
+        f = g.FormRef
+        g.Data.RuleVar(701) = 1
+        g.Data.LandscapeTypeObj(0).MoveCost(g.Data.SFTypeObj(0).MoveType) = 20
+        g.Data.MapObj(0).HexObj(3, 2).MaxRecon = 1
+        ' Regime 0 is at war with regime 1 (dipClear), so may fire at it.
+        SEScenario.List(g, 275).AddRowWithData(g.Data.RegimeObj(0).id.ToString, g.Data.RegimeObj(1).id.ToString, "dipClear", "1")
+        u = SEScenario.AddTroops(g, 0, x, 2, 0, 10)
+        SEScenario.AddTroops(g, 1, 3, 2, 0, 1)
+        g.Data.serialize(AppDomain.CurrentDomain.BaseDirectory & "treach.se1")
+        g.Data.LoadGame = AppDomain.CurrentDomain.BaseDirectory & "treach.se1"
+        g.HandyFunctionsObj.LoadGameNow()
+        File.Delete(AppDomain.CurrentDomain.BaseDirectory & "treach.se1")
+        g.EditObj.Zoom = 0
+        StartTests.StartedForm(f)
+        f.Screeny = New PlayScreenClass2(g, f)
+        ClickHex(x, 2)
+        Return u
+    End Function
+
+    ''' <summary>
+    ''' The battle countdown the attack window armed runs out at Form1's next tick: the map's timer
+    ''' starts the battle in its pop-up (7).
+    ''' </summary>
+    Private Sub CountdownRunsOut()
+        g.EditObj.BattleTimer = DateTime.Now.AddSeconds(-1)
+        GetType(Form1).GetMethod("Timer1_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {Nothing, EventArgs.Empty})
+        Assert.IsType(Of CombatResultWindowClass2)(f.Screeny.WindowList(0))
+    End Sub
+
+    <Fact>
+    Public Sub MoveButtonLetsTheSelectedUnitMoveToAHexInReach()
+        Dim u As Integer
+        u = PlayWar(1)
+        ClickRegion(f.Screeny, 101)
+        ClickHex(2, 3, True)
+        Assert.Equal({2, 3}, {g.Data.UnitObj(u).X, g.Data.UnitObj(u).Y})
+        Assert.Equal(80, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Ap)
+    End Sub
+
+    <Fact>
+    Public Sub MoveButtonLetsTheSelectedUnitAttackAnAdjacentEnemy()
+        PlayWar(2)
+        ClickRegion(f.Screeny, 101)
+        ClickHex(3, 2, True)
+        ClickButton(0, "Click to start the attack [Space]")
+        CountdownRunsOut()
+        Assert.Equal({3, 2, 1}, {g.TempCombat.TargetX, g.TempCombat.TargetY, g.TempCombat.CombatType})
+    End Sub
+
+    <Fact>
+    Public Sub ArtilleryButtonLetsTheSelectedUnitFireAtAnEnemyHexInRange()
+        PlayWar(1)
+        g.Data.SFTypeObj(0).ArtRange = 2
+        ClickRegion(f.Screeny, 111)
+        ClickHex(3, 2, True)
+        ClickButton(0, "Click to start the ranged attack [Space]")
+        CountdownRunsOut()
+        Assert.Equal({3, 2, 3}, {g.TempCombat.TargetX, g.TempCombat.TargetY, g.TempCombat.CombatType})
+    End Sub
+
+    ''' <summary>
+    ''' Air units of AirAPRule 50 reach 2 hexes: the enemy hex 3, 2 is in range, 4, 2 is not.
+    ''' </summary>
+    <Fact>
+    Public Sub AirStrikeButtonShowsTheRangeOfTheSelectedUnitsAirUnits()
+        PlayWar(1)
+        g.Data.SFTypeObj(0).Theater = 2
+        g.Data.SFTypeObj(0).AirAPRule = 50
+        g.Data.MapObj(0).HexObj(4, 2).MaxRecon = 1
+        ClickRegion(f.Screeny, 114)
+        Assert.Equal(14, g.EditObj.OrderType)
+        Assert.Equal(2, g.EditObj.TempValue(0).Value(3, 2))
+        Assert.Equal(9999, g.EditObj.TempValue(0).Value(4, 2))
+    End Sub
 End Class
