@@ -61,7 +61,9 @@ Public Class WindowClass
     ''' </summary>
     Public BackBitmap As Bitmap
     ''' <summary>
-    ''' Set by map windows: Paint draws a thin dark frame around the window.
+    ''' Set by map windows: they draw into their map part themselves (Paint, PaintCoordinate, the
+    ''' shifts), so Paint copies every part as it stands, then draws a thin dark frame around the
+    ''' window.
     ''' </summary>
     Public mapframe As Boolean
     ''' <summary>
@@ -387,8 +389,9 @@ Public Class WindowClass
     End Sub
 
     ''' <summary>
-    ''' Brings OwnBitmap up to date: every flagged part is painted again and copied to its place,
-    ''' the part under the mouse in its hover look (PaintOverlay).
+    ''' Brings OwnBitmap up to date: every flagged part is painted again and copied to its place
+    ''' (in a map window every other part is copied as it stands), the part under the mouse in its
+    ''' hover look (PaintOverlay).
     ''' </summary>
     Public Overridable Function Paint() As Bitmap
         Dim i As Integer
@@ -396,6 +399,8 @@ Public Class WindowClass
         For i = 0 To SubPartCounter
             If SubPartFlag(i) And Not (OverlayPartId > 0 And SubPartID(i) = OverlayPartId) Then
                 DrawPart(i, False)
+            ElseIf mapframe Then
+                PaintCurrentBitmap(SubPartID(i))
             End If
         Next i
         If OverlayPartId > 0 Then

@@ -317,12 +317,21 @@ Public Class ReachTests
 
     <Fact>
     Public Sub MoveButtonLetsTheSelectedUnitMoveToAHexInReach()
-        Dim u As Integer
+        Dim u, px, py As Integer
+        Dim w As WindowClass
         u = PlayWar(1)
         ClickRegion(f.Screeny, 101)
         ClickHex(2, 3, True)
         Assert.Equal({2, 3}, {g.Data.UnitObj(u).X, g.Data.UnitObj(u).Y})
         Assert.Equal(80, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Ap)
+        ' The screen shows the map as the move left it, the old and the new hex (1,2 and 2,3).
+        f.Screeny.Paint()
+        w = f.Screeny.WindowList(0)
+        For px = 53 To 170 Step 2
+            For py = 120 To 192 Step 2
+                Assert.Equal(w.SubPartList(0).OwnBitmap.GetPixel(px, py), w.OwnBitmap.GetPixel(px, py))
+            Next
+        Next
     End Sub
 
     <Fact>
