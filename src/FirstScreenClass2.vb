@@ -174,8 +174,9 @@ Public Class FirstScreenClass2
                 End If
                 If MouseData(i) = 1003 Then
                     Game.EditObj.PopupValue = 51
-                    ' The pop-up then refreshes this screen when it closes.
+                    ' The pop-up then refreshes this screen when it closes, and no map's callback runs.
                     Game.EditObj.MyDelegate = Nothing
+                    Game.EditObj.MyDelegateMap = Nothing
                     sr = New ScreenReturnClass
                     sr.OpenPopUp = True
                     sr.NewScreen = 14

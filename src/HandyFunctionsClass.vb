@@ -1854,12 +1854,12 @@ Partial Public Class HandyFunctionsClass
     ''' bases lose all but their capture share (RuleVar 463) of supply and fuel when the supply
     ''' base system is on (RuleVar 462); traffic the old owner left is cleared; with moveShips,
     ''' naval units of regimes hostile to reg leave the hex for a free neighbouring sea hex.
-    ''' fromX and fromY name the hex the taking came from (or other data of the caller) and are
-    ''' not read; zoneChange marks a change of a whole zone's owner, which clears the hex's block
-    ''' marker.
+    ''' fromX and fromY name the hex the taking came from. With zoneChange the hex moves into the
+    ''' zone of hex fromX, fromY (its "Zones" hex variable of SE_Data takes that hex's value) and
+    ''' its block marker is cleared.
     ''' </summary>
     Public Sub UnitCausesHexOwnershipChange(ByVal reg As Integer, ByVal x As Integer, ByVal y As Integer, ByVal fromX As Integer, ByVal fromY As Integer, ByVal zoneChange As Boolean, ByVal moveShips As Boolean)
-        Dim loc, i, unr, dir, oldOwner As Integer
+        Dim loc, i, unr, dir, oldOwner, zones As Integer
         Dim tcoord As Coordinate
         Dim moved As Boolean
 
@@ -1876,7 +1876,11 @@ Partial Public Class HandyFunctionsClass
                 If Not IsNothing(game.Data.RegimeObj(oldOwner).Trafic(0)) Then game.Data.RegimeObj(oldOwner).Trafic(0).Value(x, y) = 0
             End If
         End If
-        If zoneChange Then game.Data.MapObj(0).HexObj(x, y).FuzzyBlock = 0
+        If zoneChange Then
+            game.Data.MapObj(0).HexObj(x, y).FuzzyBlock = 0
+            zones = game.Data.FindLibVar("Zones", "SE_Data")
+            game.Data.MapObj(0).HexObj(x, y).SetHexLibVarValue(zones, game.Data.MapObj(0).HexObj(fromX, fromY).GetHexLibVarValue(zones))
+        End If
         If moveShips Then
             For i = game.Data.MapObj(0).HexObj(x, y).UnitCounter To 0 Step -1
                 unr = game.Data.MapObj(0).HexObj(x, y).UnitList(i)

@@ -760,6 +760,7 @@ Public Class HistoryWindowClass
                 If game.Data.UseAI = 1 Then game.NewAIObj.CloseAI()
                 returner.SetFlag(True)
                 returner.AddCommand(3, ShadowEmpireMainClass.CommandType.GotoDiplomatieScreen)
+                game.EditObj.OrderType = 0
                 Return returner
             End If
         End If
@@ -791,6 +792,7 @@ Public Class HistoryWindowClass
                                 If game.Data.UseAI = 1 Then game.NewAIObj.CloseAI()
                                 returner.SetFlag(True)
                                 returner.AddCommand(3, ShadowEmpireMainClass.CommandType.GotoDiplomatieScreen)
+                                game.EditObj.OrderType = 0
                                 Return returner
                             End If
                         End If

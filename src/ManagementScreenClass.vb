@@ -39,8 +39,9 @@ Public Class ManagementScreenClass
         For i = 0 To MouseCounter
             If MouseData(i) > 0 And MouseRect(i).Contains(x, y) Then
                 Game.EditObj.PopupValue = MouseData(i)
-                ' The pop-up then refreshes this screen when it closes.
+                ' The pop-up then refreshes this screen when it closes, and no map's callback runs.
                 Game.EditObj.MyDelegate = Nothing
+                Game.EditObj.MyDelegateMap = Nothing
                 sr = New ScreenReturnClass
                 sr.OpenPopUp = True
                 sr.NewScreen = 14

@@ -48,6 +48,8 @@ Public Class MapWindowClass2
 
         game.EditObj.TempCoordList = New CoordList
         game.EditObj.mouseOverActive = False
+        ' A pop-up callback left by an earlier map is dropped with that map.
+        game.EditObj.MyDelegateMap = Nothing
 
 
         SubPartList(SubpartNr(MapId)).Paint()
@@ -1920,7 +1922,7 @@ Public Class MapWindowClass2
                                         End If
 
                                         'the capital hex of the zone itself cannot be captured this way
-                                        If code4 > -1 AndAlso game.Data.LocObj(code4).X = game.SelectX And game.Data.LocObj(code4).Y = game.SelectY Then
+                                        If code4 > -1 AndAlso game.Data.LocObj(code4).X = game.SelectX AndAlso game.Data.LocObj(code4).Y = game.SelectY Then
                                             allowzonecapture = False
                                         End If
 

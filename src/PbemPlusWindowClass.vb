@@ -117,8 +117,9 @@ Public Class PbemPlusWindowClass
         Dim ReturnValue As New WindowReturnClass
         game.EditObj.ServerCommand = command
         game.EditObj.PopupValue = 15
-        ' The pop-up then refreshes the screen below when it closes.
+        ' The pop-up then refreshes the screen below when it closes, and no map's callback runs.
         game.EditObj.MyDelegate = Nothing
+        game.EditObj.MyDelegateMap = Nothing
         ReturnValue.AddCommand(5, 14)
         ReturnValue.SetFlag(True)
         Return ReturnValue
@@ -218,6 +219,7 @@ Public Class PbemPlusWindowClass
                     Case registerid
                         game.EditObj.PopupValue = 16
                         game.EditObj.MyDelegate = Nothing
+                        game.EditObj.MyDelegateMap = Nothing
                         ReturnValue.AddCommand(5, 14)
                         ReturnValue.SetFlag(True)
                         Return ReturnValue

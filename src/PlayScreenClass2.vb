@@ -177,14 +177,24 @@ Public Class PlayScreenClass2
     ''' <summary>
     ''' The map takes order mode mode; select only (0) also drops the order, as the road choice's
     ''' Abort does. The map then builds the mode's preview for the selected unit as it does after
-    ''' a pop-up.
+    ''' a pop-up, anew: the hexes of an earlier preview are not kept. Where the map reads no order
+    ''' mode (RuleVar 701 below 1), MOVE and GROUP MOVE give the selected own unit the move order
+    ''' as the classic order bar's Move does, which the map's next left click carries out.
     ''' </summary>
     Private Function PickOrder(ByVal mode As Integer) As ScreenReturnClass
         Dim sr As New ScreenReturnClass
-        Dim i As Integer
+        Dim i, u As Integer
 
         Game.EditObj.udsUnitOrderMode = mode
         If mode = 0 Then Game.EditObj.OrderType = 0
+        u = Game.EditObj.UnitSelected
+        If Game.Data.RuleVar(701) < 1 And (mode = 1 Or mode = 48) AndAlso u > -1 AndAlso Game.Data.UnitObj(u).Regime = Game.Data.Turn Then
+            Game.EditObj.OrderType = mode
+            Game.EditObj.OrderUnit = u
+            If mode = 1 Then Game.HandyFunctionsObj.MakeMovePrediction(u, Game.Data.UnitObj(u).X, Game.Data.UnitObj(u).Y, Game.Data.UnitObj(u).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1, False, False)
+            If mode = 48 Then Game.HandyFunctionsObj.MakeMovePredictionGroup(u, Game.Data.UnitObj(u).X, Game.Data.UnitObj(u).Y, Game.Data.UnitObj(u).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
+        End If
+        Game.EditObj.TempCoordListLastMove = Nothing
         Game.EditObj.udsReturnFromPopup = True
         i = GetNr(WMap)
         WindowList(i).DoRefresh()
@@ -225,8 +235,9 @@ Public Class PlayScreenClass2
             Game.EditObj.OrderUnit = Game.EditObj.UnitSelected
         End If
         Game.EditObj.PopupValue = nr
-        ' The pop-up then refreshes this screen when it closes.
+        ' The pop-up then refreshes this screen when it closes, and no map's callback runs.
         Game.EditObj.MyDelegate = Nothing
+        Game.EditObj.MyDelegateMap = Nothing
         sr.OpenPopUp = True
         sr.NewScreen = 14
         Return sr

@@ -292,8 +292,9 @@ Public Class SimpleTroopTypeWindowClass
                         If detailType = -1 Or game.Data.Product <> 6 Or game.Data.RuleVar(728) < 1 Then Return wr
                         game.EditObj.TempSFType = detailType
                         game.EditObj.PopupValue = 52
-                        ' The pop-up then refreshes the screen below when it closes.
+                        ' The pop-up then refreshes the screen below when it closes, and no map's callback runs.
                         game.EditObj.MyDelegate = Nothing
+                        game.EditObj.MyDelegateMap = Nothing
                         wr.AddCommand(5, 14)
                     Case editorId
                         game.EditObj.SimpleEditWindow = 95
