@@ -48,8 +48,6 @@ Public Class MapWindowClass2
 
         game.EditObj.TempCoordList = New CoordList
         game.EditObj.mouseOverActive = False
-        ' A pop-up callback left by an earlier map is dropped with that map.
-        game.EditObj.MyDelegateMap = Nothing
 
 
         SubPartList(SubpartNr(MapId)).Paint()

@@ -179,7 +179,8 @@ Public Class PlayScreenClass2
     ''' Abort does. The map then builds the mode's preview for the selected unit as it does after
     ''' a pop-up, anew: the hexes of an earlier preview are not kept. Where the map reads no order
     ''' mode (RuleVar 701 below 1), MOVE and GROUP MOVE give the selected own unit the move order
-    ''' as the classic order bar's Move does, which the map's next left click carries out.
+    ''' as the classic order bar's Move does, which the map's next left click carries out; the
+    ''' prediction's hexes are then the preview kept.
     ''' </summary>
     Private Function PickOrder(ByVal mode As Integer) As ScreenReturnClass
         Dim sr As New ScreenReturnClass
@@ -187,14 +188,14 @@ Public Class PlayScreenClass2
 
         Game.EditObj.udsUnitOrderMode = mode
         If mode = 0 Then Game.EditObj.OrderType = 0
+        Game.EditObj.TempCoordListLastMove = Nothing
         u = Game.EditObj.UnitSelected
         If Game.Data.RuleVar(701) < 1 And (mode = 1 Or mode = 48) AndAlso u > -1 AndAlso Game.Data.UnitObj(u).Regime = Game.Data.Turn Then
             Game.EditObj.OrderType = mode
             Game.EditObj.OrderUnit = u
-            If mode = 1 Then Game.HandyFunctionsObj.MakeMovePrediction(u, Game.Data.UnitObj(u).X, Game.Data.UnitObj(u).Y, Game.Data.UnitObj(u).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1, False, False)
-            If mode = 48 Then Game.HandyFunctionsObj.MakeMovePredictionGroup(u, Game.Data.UnitObj(u).X, Game.Data.UnitObj(u).Y, Game.Data.UnitObj(u).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
+            If mode = 1 Then Game.EditObj.TempCoordListLastMove = Game.HandyFunctionsObj.MakeMovePrediction(u, Game.Data.UnitObj(u).X, Game.Data.UnitObj(u).Y, Game.Data.UnitObj(u).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1, False, False)
+            If mode = 48 Then Game.EditObj.TempCoordListLastMove = Game.HandyFunctionsObj.MakeMovePredictionGroup(u, Game.Data.UnitObj(u).X, Game.Data.UnitObj(u).Y, Game.Data.UnitObj(u).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
         End If
-        Game.EditObj.TempCoordListLastMove = Nothing
         Game.EditObj.udsReturnFromPopup = True
         i = GetNr(WMap)
         WindowList(i).DoRefresh()

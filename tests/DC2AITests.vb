@@ -321,4 +321,36 @@ Public Class DC2AITests
         Assert.Equal("First SHQ news", news.Data(0, 4))
     End Sub
 
+    ''' <summary>
+    ''' The economic AI's zone step (SplitZones, as Run2 calls it after GetSHQgroupsAndStages, with a
+    ''' designer value of 98): zone 2, a column whose city lies far down on (4,6), borders zone 1 of
+    ''' the SHQ; (4,0) is three hexes from zone 1's city and six from its own, so the sweep for zone
+    ''' 1 logs " - Added 4,0 to Zone." and the hex carries zone 1 in its Zones hex variable; the sweep
+    ''' for zone 2 likewise adds (3,6), next to its city, to zone 2.
+    ''' </summary>
+    <Fact>
+    Public Sub ZoneSweepMovesTheHexItAddsIntoTheZone()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim shq As Integer = MakeZone(g)
+        Dim zones As Integer = g.Data.FindLibVar("Zones", "SE_Data")
+        Dim eco As Shadow_Economic_AI
+        Dim y As Integer
+        For y = 0 To 6
+            g.Data.MapObj(0).HexObj(4, y).SetHexLibVarValue(zones, 2)
+        Next
+        g.Data.AddLoc(4, 6, 0)
+        g.Data.MapObj(0).HexObj(4, 6).Location = 1
+        g.Data.LocObj(1).HQ = shq
+        SEScenario.List(g, 123).AddRowWithData("2", "Far Zone", "", "", "", "", g.Data.LocObj(1).ID.ToString, "", g.Data.RegimeObj(0).id.ToString)
+        g.Data.Designer = "98"
+        g.DC2AIObj = New DC2AIClass(g)
+        eco = New Shadow_Economic_AI(g.DC2AIObj, New Shadow_Strategic_AI(g.DC2AIObj))
+
+        eco.GetSHQgroupsAndStages()
+        eco.SplitZones(0)
+
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(4, 0).GetHexLibVarValue(zones))
+        Assert.Equal(2, g.Data.MapObj(0).HexObj(3, 6).GetHexLibVarValue(zones))
+    End Sub
+
 End Class

@@ -278,16 +278,16 @@ Public Class ReachTests
 
     ''' <summary>
     ''' A 6x5 war of SEScenario (regime 0 west of column 3) whose map takes orders by the order
-    ''' mode (RuleVar 701), with regime 0's unit on hex x, 2 and regime 1's on hex 3, 2 (seen); saved
+    ''' mode (RuleVar 701 = orderMode, 0 for none), with regime 0's unit on hex x, 2 and regime 1's on hex 3, 2 (seen); saved
     ''' and loaded as the game loop loads a game, on the play screen with the own unit selected.
     ''' Returns the own unit.
     ''' </summary>
-    Private Function PlayWar(ByVal x As Integer) As Integer
+    Private Function PlayWar(ByVal x As Integer, Optional ByVal orderMode As Integer = 1) As Integer
         Dim u As Integer
         f.Dispose()
         g = SEScenario.MakeWar(6, 5)
         f = g.FormRef
-        g.Data.RuleVar(701) = 1
+        g.Data.RuleVar(701) = orderMode
         g.Data.LandscapeTypeObj(0).MoveCost(g.Data.SFTypeObj(0).MoveType) = 20
         g.Data.MapObj(0).HexObj(3, 2).MaxRecon = 1
         ' Regime 0 is at war with regime 1 (dipClear), so may fire at it.
@@ -315,18 +315,25 @@ Public Class ReachTests
         Assert.IsType(Of CombatResultWindowClass2)(f.Screeny.WindowList(0))
     End Sub
 
+    ''' <summary>
+    ''' The reach shows at once, lit on the map (hex 2, 3 is in it); SELECT clears it.
+    ''' </summary>
     <Fact>
     Public Sub MoveButtonLetsTheSelectedUnitMoveToAHexInReach()
         Dim u, px, py As Integer
         Dim w As WindowClass
         u = PlayWar(1)
+        w = f.Screeny.WindowList(0)
+        ClickRegion(f.Screeny, 101)
+        Assert.NotEqual(0, CInt(w.SubPartList(0).OwnBitmap.GetPixel(138, 168).R))
+        ClickRegion(f.Screeny, 100)
+        Assert.Equal(0, CInt(w.SubPartList(0).OwnBitmap.GetPixel(138, 168).R))
         ClickRegion(f.Screeny, 101)
         ClickHex(2, 3, True)
         Assert.Equal({2, 3}, {g.Data.UnitObj(u).X, g.Data.UnitObj(u).Y})
         Assert.Equal(80, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Ap)
         ' The screen shows the map as the move left it, the old and the new hex (1,2 and 2,3).
         f.Screeny.Paint()
-        w = f.Screeny.WindowList(0)
         For px = 53 To 170 Step 2
             For py = 120 To 192 Step 2
                 Assert.Equal(w.SubPartList(0).OwnBitmap.GetPixel(px, py), w.OwnBitmap.GetPixel(px, py))
@@ -368,5 +375,72 @@ Public Class ReachTests
         Assert.Equal(14, g.EditObj.OrderType)
         Assert.Equal(2, g.EditObj.TempValue(0).Value(3, 2))
         Assert.Equal(9999, g.EditObj.TempValue(0).Value(4, 2))
+    End Sub
+
+    ''' <summary>
+    ''' Where the map reads no order mode (RuleVar 701 = 0, as a new scenario has), MOVE gives the
+    ''' selected unit the move order, which a left click carries out; the enemy's hex is out of
+    ''' its reach and leaves the order standing.
+    ''' </summary>
+    <Fact>
+    Public Sub MoveButtonGivesTheMoveOrderWhereTheMapReadsNoOrderMode()
+        Dim u As Integer
+        u = PlayWar(1, 0)
+        ClickRegion(f.Screeny, 101)
+        ClickHex(3, 2)
+        Assert.Equal({1, 2, 1}, {g.Data.UnitObj(u).X, g.Data.UnitObj(u).Y, g.EditObj.OrderType})
+        ClickHex(2, 3)
+        Assert.Equal({2, 3}, {g.Data.UnitObj(u).X, g.Data.UnitObj(u).Y})
+        Assert.Equal(80, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Ap)
+    End Sub
+
+    ''' <summary>
+    ''' A right click on the selected unit's hex leaves the map's callback for a pop-up (118) the
+    ''' play screen doesn't open. Pop-ups opened once that map has gone, from the management
+    ''' screen or from the map of a new play screen, close back to their screen.
+    ''' </summary>
+    <Fact>
+    Public Sub PopupsOpenedAfterAMapsRightClickCloseBackToTheirScreen()
+        PlayWar(2)
+        ClickHex(2, 2, True)
+        ClickRegion(f.Screeny, 24)
+        ClickRegion(f.Screeny, 53)
+        ' CLOSE (350,150 in the pop-up under the designer).
+        ClickAt(0, 400, 168)
+        Assert.IsType(Of ManagementScreenClass)(f.Screeny)
+        StartTests.Raise(f, "OnKeyDown", New System.Windows.Forms.KeyEventArgs(System.Windows.Forms.Keys.Escape))
+        ClickHex(2, 2)
+        ClickHex(2, 2, True)
+        ClickRegion(f.Screeny, 24)
+        StartTests.Raise(f, "OnKeyDown", New System.Windows.Forms.KeyEventArgs(System.Windows.Forms.Keys.Escape))
+        ClickHex(2, 2)
+        ClickRegion(f.Screeny, 101)
+        ClickHex(3, 2, True)
+        ClickButton(0, "Click to return to main screen [Esc]")
+        Assert.IsType(Of MapWindowClass2)(f.Screeny.WindowList(0))
+    End Sub
+
+    ''' <summary>
+    ''' Regime 0's hexes lie in zones 3, 2 and 1 by column (0 to 2), zone 1 without a capital.
+    ''' ZONES, a right click on hex 1, 3 picks zone 2, and a left click on hex 2, 3 (touching zone
+    ''' 2 and regime 1's column 3) moves that hex into it.
+    ''' </summary>
+    <Fact>
+    Public Sub ZonesOrderMovesABorderHexIntoThePickedZone()
+        Dim zones, x, y As Integer
+        PlayWar(1)
+        g.Data.AddLibVar(0)
+        zones = g.Data.LibVarCounter
+        g.Data.LibVarObj(zones).name = "Zones"
+        For x = 0 To 2
+            For y = 0 To 5
+                g.Data.MapObj(0).HexObj(x, y).SetHexLibVarValue(zones, 3 - x)
+            Next
+            SEScenario.List(g, 123).AddRowWithData((x + 1).ToString, "", "", "", "", "", "", "", g.Data.RegimeObj(0).id.ToString)
+        Next
+        ClickRegion(f.Screeny, 154)
+        ClickHex(1, 3, True)
+        ClickHex(2, 3)
+        Assert.Equal(2, g.Data.MapObj(0).HexObj(2, 3).GetHexLibVarValue(zones))
     End Sub
 End Class
