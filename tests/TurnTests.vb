@@ -237,14 +237,22 @@ Public Class TurnTests
     ''' <summary>
     ''' With AI moves shown to the one human player, the loop hands the AI turn to the history
     ''' screen (16), which follows the AI and, when it is done, goes back to the loop (13) for
-    ''' round 2.
+    ''' round 2. The watch ends history mode: on round 2's play screen the map takes a click
+    ''' again, a left click on unit 1 at (2, 4) (map at zoom 0) selects it.
     ''' </summary>
     <Fact>
     Public Sub LoopShowsTheAiTurnInTheHistoryScreen()
         Dim g As GameClass = MakeNewGame()
+        Dim f As Form1 = g.FormRef
 
         g.Data.DontShowAIMove = False
         Assert.Contains(GetType(HistoryScreenClass2), PlayRoundOne(g))
+        StartTests.MouseDown(f, 128 + 450, 727)
+        StartTests.MouseDown(f, 128 + 505, 727)
+        Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+        StartTests.MouseDown(f, f.Screeny.WindowX(0) + 53 * (2 - g.CornerX) + 32, f.Screeny.WindowY(0) + 48 * (4 - g.CornerY) + 24)
+        Assert.Equal(1, g.EditObj.UnitSelected)
+        Assert.Equal({2, 4}, {g.SelectX, g.SelectY})
     End Sub
 
     ''' <summary>
