@@ -601,10 +601,10 @@ Partial Public Class AIMatrix
                             r = ai.game.HandyFunctionsObj.HexNeighbour(b, c, 0, checki)
                             If r.onmap = True Then
                                 angrenzende_value = Value(r.x, r.y)
-                                If angrenzende_value > 0 Then
-                                    ' The front's own id is counted here as well, because its
-                                    ' hexes neighbour each other. As a result liste6 can hold the
-                                    ' front's own id, and the chosen id may be the front itself.
+                                If angrenzende_value > 0 And angrenzende_value <> liste5.Id(a) Then
+                                    ' The front's own id is skipped here, so liste6 holds only
+                                    ' the ids of other fronts, and the chosen id is never the
+                                    ' front itself.
                                     checka = checka + 1
                                     If liste6.FindNr(angrenzende_value, -1, -1, -1, -1, -1) > -1 Then
                                         liste6.Weight(liste6.FindNr(angrenzende_value, -1, -1, -1, -1, -1)) += 1
@@ -661,8 +661,8 @@ Partial Public Class AIMatrix
 
         Dim rang As Integer = range
 
-        Dim maxx As Integer = Me.Width - 1
-        Dim maxy As Integer = Me.Height - 1
+        Dim maxx As Integer = Me.Width
+        Dim maxy As Integer = Me.Height
 
         Dim newVal As AIMatrix
         newVal = New AIMatrix(ai, Width, Height, Top, Left)
@@ -674,9 +674,9 @@ Partial Public Class AIMatrix
         Dim newValues(,) As Integer = newVal.Value
 
         ' Each parallel iteration writes only column x of newValues and only reads oldValues and
-        ' ownerValues, so the iterations never write the same cell. Columns run from 0 to Width -
-        ' 1 and rows from 0 to maxy.
-        Parallel.For(0, Me.Width, Sub(x)
+        ' ownerValues, so the iterations never write the same cell. Columns run from 0 to Width
+        ' and rows from 0 to maxy.
+        Parallel.For(0, Me.Width + 1, Sub(x)
 
                                       Dim maxValue As Integer
 
@@ -717,7 +717,7 @@ Partial Public Class AIMatrix
                                                       Dim yy As Integer
                                                       For xx = minx To rangeMaxX
                                                           For yy = miny To rangeMaxY
-                                                              If xx <= maxx And xx >= 0 And yy <= maxy And yy > 0 Then
+                                                              If xx <= maxx And xx >= 0 And yy <= maxy And yy >= 0 Then
                                                                   If ownerValues(x, y) = ownerValues(xx, yy) Then
                                                                       If oldValues(xx, yy) > 0 Or OnlyHigher0Hexes = False Then
                                                                           count = count + 1
@@ -788,7 +788,7 @@ Partial Public Class AIMatrix
 
                             For yy = y - range To y + range
 
-                                If xx <= Width And xx >= 0 And yy <= Height And yy > 0 Then
+                                If xx <= Width And xx >= 0 And yy <= Height And yy >= 0 Then
 
                                     If owner.Value(x, y) = owner.Value(xx, yy) Then
 
@@ -862,7 +862,7 @@ Partial Public Class AIMatrix
 
                                 For yy = y - range To y + range
 
-                                    If xx <= Width And xx >= 0 And yy <= Height And yy > 0 Then
+                                    If xx <= Width And xx >= 0 And yy <= Height And yy >= 0 Then
 
                                         If owner.Value(x, y) = owner.Value(xx, yy) Then
 
@@ -1030,7 +1030,7 @@ Partial Public Class AIMatrix
 
                                         For yy = y - range To y + range
 
-                                            If xx <= Width And xx >= 0 And yy <= Height And yy > 0 Then
+                                            If xx <= Width And xx >= 0 And yy <= Height And yy >= 0 Then
 
                                                 If owner.Value(x, y) = owner.Value(xx, yy) Then
 
