@@ -656,7 +656,7 @@ Partial Public Class AIMatrix
 
 
         For m = 1 To tsteps
-            tempmat = Clone()
+            If m = 1 Then tempmat = Clone() Else tempmat = AverageValuesWithWindDirection.Clone()
 
             For n = 0 To Width
                 For i = 0 To Height
@@ -758,10 +758,10 @@ Partial Public Class AIMatrix
 
 
                     ' The box is one hex wider than range, and the distance test trims it. Rows
-                    ' are taken only when y > 0.
+                    ' are taken only when y >= 0.
                     For x = n - (range + 1) To n + (range + 1)
                         For y = m - (range + 1) To m + (range + 1)
-                            If x <= Width And x >= 0 AndAlso y <= Height And y > 0 Then
+                            If x <= Width And x >= 0 AndAlso y <= Height And y >= 0 Then
                                 tv = ai.game.HandyFunctionsObj.Distance(n, m, 0, x, y, 0, range)
                                 If tv <= range Then
                                     If Value(x, y) > 0 Then
