@@ -964,7 +964,7 @@ Partial Public Class AIMatrix
                 If Me.Value(c_x, c_y) < mc Then
                     Processed.AddCoord(c_x, c_y, 0)
 
-                    If DrawMod.TGame.HandyFunctionsObj.HasHexRoad(c_x, c_y, 0) Then
+                    If DrawMod.TGame.HandyFunctionsObj.HasHexRoad(ai.GetRealX(c_x, Left), c_y + Top, 0) Then
                         ' Only sources with a road are flagged for the second pass. The first pass
                         ' follows road sides only, so a source without a road never spreads.
                         PassableFromNeighbour(c_x, c_y) = True
