@@ -21,7 +21,7 @@ Partial Public Class AIMatrix
                     If Value(x, y) < maxRange Then
                         potentialList.AddCoord(x, y, 0)
 
-                        If DrawMod.TGame.HandyFunctionsObj.HasHexRoad(x, y, 0) Then
+                        If DrawMod.TGame.HandyFunctionsObj.HasHexRoad(ai.GetRealX(x, Left), y + Top, 0) Then
                             allowRoadExpand(x, y) = True
                         End If
                     End If
@@ -60,12 +60,12 @@ Partial Public Class AIMatrix
                                 ' road overrule when that is cheaper, at least 1, plus the river
                                 ' penalty when no bridge. Example: landscape 4 and road 1 give 1.
                                 ' An unbridged river with penalty 3 makes it 4.
-                                moveCost = ai.game.Data.LandscapeTypeObj(.HexObj(cor.x + Left, cor.y + Top).LandscapeType).MoveCost(MoveType)
+                                moveCost = ai.game.Data.LandscapeTypeObj(.HexObj(ai.GetRealX(cor.x, Left), cor.y + Top).LandscapeType).MoveCost(MoveType)
                                 If ai.game.Data.RoadTypeObj(.HexObj(x + Left, y + Top).RoadType(dir)).MoveCostOverrule(MoveType) < moveCost Then
                                     moveCost = ai.game.Data.RoadTypeObj(.HexObj(x + Left, y + Top).RoadType(dir)).MoveCostOverrule(MoveType)
                                 End If
                             Else
-                                moveCost = ai.game.Data.LandscapeTypeObj(.HexObj(cor.x + Left, cor.y + Top).LandscapeType).MoveCost(MoveType)
+                                moveCost = ai.game.Data.LandscapeTypeObj(.HexObj(ai.GetRealX(cor.x, Left), cor.y + Top).LandscapeType).MoveCost(MoveType)
                             End If
                             moveCost = Math.Max(moveCost, 1)
                             If .HexObj(ai.GetRealX(x, Left), y + Top).RiverType(dir) > -1 AndAlso Not .HexObj(ai.GetRealX(x, Left), y + Top).Bridge(dir) Then moveCost += ai.game.Data.RiverTypeObj(.HexObj(ai.GetRealX(x, Left), y + Top).RiverType(dir)).MovePenalty(MoveType)
@@ -120,12 +120,12 @@ nextdir1:
                         End If
                         If test Then
                             If .HexObj(x + Left, y + Top).RoadType(dir) > -1 Then
-                                moveCost = ai.game.Data.LandscapeTypeObj(.HexObj(cor.x + Left, cor.y + Top).LandscapeType).MoveCost(MoveType)
+                                moveCost = ai.game.Data.LandscapeTypeObj(.HexObj(ai.GetRealX(cor.x, Left), cor.y + Top).LandscapeType).MoveCost(MoveType)
                                 If ai.game.Data.RoadTypeObj(.HexObj(x + Left, y + Top).RoadType(dir)).MoveCostOverrule(MoveType) < moveCost Then
                                     moveCost = ai.game.Data.RoadTypeObj(.HexObj(x + Left, y + Top).RoadType(dir)).MoveCostOverrule(MoveType)
                                 End If
                             Else
-                                moveCost = ai.game.Data.LandscapeTypeObj(.HexObj(cor.x + Left, cor.y + Top).LandscapeType).MoveCost(MoveType)
+                                moveCost = ai.game.Data.LandscapeTypeObj(.HexObj(ai.GetRealX(cor.x, Left), cor.y + Top).LandscapeType).MoveCost(MoveType)
                             End If
                             moveCost = Math.Max(moveCost, 1)
                             If .HexObj(ai.GetRealX(x, Left), y + Top).RiverType(dir) > -1 AndAlso Not .HexObj(ai.GetRealX(x, Left), y + Top).Bridge(dir) Then moveCost += ai.game.Data.RiverTypeObj(.HexObj(ai.GetRealX(x, Left), y + Top).RiverType(dir)).MovePenalty(MoveType)
@@ -638,7 +638,7 @@ nextdir1:
                                     ' have the same regime.
                                     If areaSlotMustBeSame2 > -1 AndAlso ai.VAR_MATRIX_SUPERFRONT.Value(x, y) = ai.VAR_MATRIX_SUPERFRONT.Value(ai.TempHexNeighbour(x, y, dir).x, ai.TempHexNeighbour(x, y, dir).y) Then test = True
 
-                                    If test AndAlso .HexObj(x, y).Regime = .HexObj(ai.TempHexNeighbour(x, y, dir).x, ai.TempHexNeighbour(x, y, dir).y).Regime Then
+                                    If test AndAlso .HexObj(ai.GetRealX(x, Left), y + Top).Regime = .HexObj(ai.GetRealX(ai.TempHexNeighbour(x, y, dir).x, Left), ai.TempHexNeighbour(x, y, dir).y + Top).Regime Then
                                         topMovedCount += 1
                                         Value(ai.TempHexNeighbour(x, y, dir).x, ai.TempHexNeighbour(x, y, dir).y) = Value(x, y)
                                         wasMovedTop(ai.TempHexNeighbour(x, y, dir).x, ai.TempHexNeighbour(x, y, dir).y) = maxTurnMoved + 1
