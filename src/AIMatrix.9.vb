@@ -511,7 +511,8 @@ Partial Public Class AIMatrix
                 If ai.game.Data.Turn = m.HexObj(x, y).Regime And Value(x, y) > 0 Then onesearched.AddCoord(x, y, 0)
             Next
         Next
-        For i = 0 To onesearched.counter
+        i = 0
+        Do While i <= onesearched.counter
             x = onesearched.coord(i).x
             y = onesearched.coord(i).y
 
@@ -535,7 +536,8 @@ Partial Public Class AIMatrix
                     End With
                 Next
             End If
-        Next
+            i += 1
+        Loop
         onesearched = Nothing
     End Sub
     ''' <summary>
@@ -704,7 +706,8 @@ Partial Public Class AIMatrix
                 If ai.game.Data.Turn = m.HexObj(x, y).Regime And Value(x, y) > 0 Then onesearched.AddCoord(x, y, 0)
             Next
         Next
-        For z = 0 To onesearched.counter
+        z = 0
+        Do While z <= onesearched.counter
             x = onesearched.coord(z).x
             y = onesearched.coord(z).y
 
@@ -744,7 +747,8 @@ Partial Public Class AIMatrix
                     End With
                 Next
             End If
-        Next
+            z += 1
+        Loop
 
         onesearched = Nothing
     End Sub
