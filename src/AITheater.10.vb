@@ -373,6 +373,7 @@ Partial Public Class AITheater
         moveScore = -9999
         For i = 0 To front.units.counter
             unit = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(i))
+            If unit = -1 Then Continue For
 
             hexX = GetMatrixX(ai.game.Data.UnitObj(unit).X)
             hexY = ai.game.Data.UnitObj(unit).Y - Top
@@ -481,12 +482,12 @@ Partial Public Class AITheater
                                         ' Adds the square root of the square root of troop
                                         ' strength on the first step, not counting this unit if it
                                         ' stays put. Example: 400 gives 4.
-                                        tempTempI = CInt(Math.Sqrt(troopsstrength.Value(moveToCoord.x, moveToCoord.y)))
+                                        tempTempI = troopsstrength.Value(moveToCoord.x, moveToCoord.y)
                                         If moveToCoord.x = mtx And moveToCoord.y = mty Then
                                             tempTempI = tempTempI - ai.game.Data.UnitObj(unit).TempUnitPowerAbs
                                             If tempTempI < 0 Then tempTempI = 0
                                         End If
-                                        If tempTempI > 0 Then tempi = tempi + CInt(Math.Sqrt(tempTempI))
+                                        If tempTempI > 0 Then tempi = tempi + CInt(Math.Sqrt(Math.Sqrt(tempTempI)))
 
                                         ' Evacuated hexes are penalised: x3 as a destination and
                                         ' x1.3 as the first step.
@@ -564,7 +565,7 @@ Partial Public Class AITheater
                                         If Defend1.Value(moveX, moveY) > Defend1.Value(mtx, mty) AndAlso enemyDistance.Value(moveX, moveY) > enemyDistance.Value(mtx, mty) And enemyDistance.Value(moveTo, moveFrom) >= 1 Then
                                             tempTempI = ai.game.Data.MapObj(0).HexObj(GetRealX(moveToCoord.x), moveToCoord.y + Top).UnitCounter
                                             If moveToCoord.x = mtx And moveToCoord.y = mty Then tempTempI = tempTempI - 1
-                                            If tempTempI >= 0 Then tempi = tempi + Math.Abs(CInt(tempi * Math.Sqrt(1 * (tempTempI + 2))))
+                                            If tempTempI >= 0 AndAlso tempi > -9999 Then tempi = tempi + Math.Abs(CInt(tempi * Math.Sqrt(1 * (tempTempI + 2))))
                                         End If
 
                                         ' Twice the move cost is added, so nearer hexes are
