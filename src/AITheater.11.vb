@@ -108,8 +108,8 @@ Partial Public Class AITheater
                                                     If MoveList.Move(j).MoveTo.x = GetRealX(xMI) And MoveList.Move(j).MoveTo.y = yMI + Top Then
                                                         Dim bcis As Boolean = False
                                                         For el = j + 1 To MoveList.Counter
-                                                            If ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(j).UnitAIid) = aiid Then
-                                                                If Not (MoveList.Move(j).MoveTo.x = GetRealX(xMI) And MoveList.Move(j).MoveTo.y = yMI + Top) Then
+                                                            If ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(el).UnitAIid) = aiid Then
+                                                                If Not (MoveList.Move(el).MoveTo.x = GetRealX(xMI) And MoveList.Move(el).MoveTo.y = yMI + Top) Then
                                                                     bcis = True
                                                                 End If
                                                             End If
@@ -212,7 +212,7 @@ Partial Public Class AITheater
                     End If
                     ' An attacked hex held by owner 2 is counted as taken: emptied and set to
                     ' owner 1.
-                    If Owner.Value(GetMatrixX(tAIMove.AttackOn.x), tAIMove.AttackOn.y - Top) = 2 Then
+                    If GetMatrixX(tAIMove.AttackOn.x) >= 0 AndAlso GetMatrixX(tAIMove.AttackOn.x) <= Width AndAlso tAIMove.AttackOn.y - Top >= 0 AndAlso tAIMove.AttackOn.y - Top <= Height AndAlso Owner.Value(GetMatrixX(tAIMove.AttackOn.x), tAIMove.AttackOn.y - Top) = 2 Then
                         allTroops.Value(GetMatrixX(tAIMove.AttackOn.x), tAIMove.AttackOn.y - Top) = 0
                         Owner.Value(GetMatrixX(tAIMove.AttackOn.x), tAIMove.AttackOn.y - Top) = 1
                     End If
