@@ -582,10 +582,11 @@ Partial Public Class AITheater
         End If
 
         ' Note that this writes to Owner itself, not to the working copy. Own hexes next to a
-        ' strong enemy stack become enemy-owned, and nothing here restores them, so the change
-        ' outlasts this call. It also feeds the enemy supply ratios and the FrontType 13 scan
+        ' strong enemy stack become enemy-owned until Owner is restored from ownerBeforeFlips at
+        ' the end of this call. It also feeds the enemy supply ratios and the FrontType 13 scan
         ' below. allTroopsAtStart supplies the pre-simulation strengths, so earlier flips in this
         ' same scan do not change the comparison.
+        Dim ownerBeforeFlips As AIMatrix = Owner.Clone
         For i1 = 0 To Width
             For j1 = 0 To Height
                 If Owner.Value(i1, j1) = 2 And allTroopsAtStart.Value(i1, j1) > 0 Then
@@ -749,7 +750,7 @@ Partial Public Class AITheater
             'get new iu position
             t = ai.game.HandyFunctionsObj.GetUnitByAIid(iuId)
 
-            ' Unlike the first pass, this pass has no fallback for a destination of -1.
+            ' As in the first pass, a destination that maps to -1 is treated as staying put.
             origx = ai.GetMatrixX(ai.game.Data.UnitObj(t).X, Left)
             origy = ai.game.Data.UnitObj(t).Y - Top
             tjx = origx
@@ -773,6 +774,10 @@ Partial Public Class AITheater
                     End If
                 End If
             Next
+            If tjx = -1 Then
+                tjx = origx
+                tjy = origy
+            End If
             'criteria is not 0, 0 >>> some "distance kms" grained (no need to go for 0)
             If enemyDistance.Value(origx, origy) >= 3 Then
                 If origx <> tjx Or origy <> tjy Then
@@ -1405,9 +1410,9 @@ Partial Public Class AITheater
                             End If
                         Else
                             If front.Stance = 3 Then
-                                g = CInt(g * 0.25)
+                                g = g * 0.25
                             Else
-                                g = CInt(g * 0.5)
+                                g = g * 0.5
                             End If
                             If EnemyUnitCounter > -1 Then
                                 If EnemyMoveLimit.Value(GetMatrixX(origx), origy - Top) <= 2 Then
@@ -1535,7 +1540,7 @@ Partial Public Class AITheater
                         ElseIf w5 > w4 Then
                             hlp = hlp & "*MoveIntoLessRetreatProne: " & (w5 - w4 + CInt(Math.Abs(d1 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                             d1 += w5 - w4 + CInt(Math.Abs(d1 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
-                        ElseIf w5 = w4 And w5 = 25 And ai.game.Data.MapObj(0).HexObj(fromX, fromY).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(tjx, tjy).UnitCounter = -1 Then
+                        ElseIf w5 = w4 And w5 = 25 And ai.game.Data.MapObj(0).HexObj(GetRealX(fromX), fromY + Top).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(GetRealX(tjx), tjy + Top).UnitCounter = -1 Then
                             hlp = hlp & "*MoveFrom25to25: " & (75 + CInt(Math.Abs(d1 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))).ToString
                             d1 += 75 + CInt(Math.Abs(d1 * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter + 1)))
                         End If
@@ -1582,13 +1587,13 @@ Partial Public Class AITheater
                     End If
                 End If
 
-                If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And (origx <> tjx Or origy <> tjy) Then
+                If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And (fromX <> tjx Or fromY <> tjy) Then
                     g3 = 0 'count home
                     g4 = 0 'count move
                     ' Off-map neighbours count as hostile in g3 and g4.
                     For j = 1 To 6
-                        tmp1121 = ai.game.HandyFunctionsObj.HexNeighbour(origx, origy, 0, j)
-                        tmp1122 = ai.game.HandyFunctionsObj.HexNeighbour(tjx, tjy, 0, j)
+                        tmp1121 = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(fromX), fromY + Top, 0, j)
+                        tmp1122 = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(tjx), tjy + Top, 0, j)
                         If tmp1121.onmap Then
                             If ai.game.Data.MapObj(0).HexObj(tmp1121.x, tmp1121.y).Regime <> ai.game.Data.Turn Then
                                 If ai.game.Data.MapObj(0).HexObj(tmp1121.x, tmp1121.y).UnitCounter > -1 Then
@@ -1661,7 +1666,7 @@ Partial Public Class AITheater
             hlp = hlp & "*MidPr.VP reconnects supply connection: " & w5.ToString
             vpFactor = w5 / 100
             w5 = w5 * 15
-            d1 -= w5 + CInt(Math.Abs(d1) * vpFactor)
+            d1 += w5 + CInt(Math.Abs(d1) * vpFactor)
         End If
 
         'loose VPs with suppl
@@ -1685,7 +1690,7 @@ Partial Public Class AITheater
                             hlp = hlp & "*VP reconnects supply connection: " & w5.ToString
                             vpFactor = w5 / 100
                             w5 = w5 * 15
-                            d1 -= w5 + CInt(Math.Abs(d1) * vpFactor)
+                            d1 += w5 + CInt(Math.Abs(d1) * vpFactor)
                         End If
                     End If
                 Next
@@ -1761,6 +1766,7 @@ Partial Public Class AITheater
                             For w5i = 0 To ai.game.Data.MapObj(0).HexObj(fromX, fromY).UnitCounter
                                 t = ai.game.Data.MapObj(0).HexObj(fromX, fromY).UnitList(w5i)
                                 If ai.game.Data.UnitObj(t).Regime = ai.game.Data.Turn Then
+                                    w3 = w5
                                     If ai.game.Data.UnitObj(t).TempCategory <> 5 Then
                                         'add value according to unit category
                                         If ai.game.Data.UnitObj(t).TempCategory = 2 Then
@@ -1776,11 +1782,10 @@ Partial Public Class AITheater
                                         End If
                                     End If
 
-                                    ' The multiplication applies to the running total w5, not only
-                                    ' to this unit's points. Every unit of the target group
-                                    ' therefore triples everything counted before it.
+                                    ' Only this unit's points are tripled. w3 holds the running
+                                    ' total from before this unit.
                                     If ai.game.Data.UnitObj(t).AIGroup = front.TargetFrontID Then
-                                        w5 *= 3
+                                        w5 += (w5 - w3) * 2
                                     End If
                                 End If
                             Next
@@ -1789,10 +1794,9 @@ Partial Public Class AITheater
                 Next
             Next
             If w5 > 0 Then
-                ' With at least one front unit, Math.Min(1, moveListCtr2) is 1, so the second term
-                ' scales with moveListCtr3. For example, w5 = 20 and moveListCtr3 = 2 give 500 +
-                ' 4000.
-                Score += CInt(0.2 * (w5 * 125)) + CInt(0.8 * (moveListCtr3 / Math.Min(1, moveListCtr2)) * (w5 * 125))
+                ' The second term scales with the share moveListCtr3 / moveListCtr2. For example,
+                ' w5 = 20 with 2 of 4 front units gives 500 + 1000.
+                Score += CInt(0.2 * (w5 * 125)) + CInt(0.8 * (moveListCtr3 / Math.Max(1, moveListCtr2)) * (w5 * 125))
             End If
         End If
 
@@ -2063,6 +2067,12 @@ Partial Public Class AITheater
                 End If
             Next
         End If
+
+        For i1 = 0 To Width
+            For j1 = 0 To Height
+                Owner.Value(i1, j1) = ownerBeforeFlips.Value(i1, j1)
+            Next
+        Next
 
         Return hlp
 
