@@ -258,13 +258,13 @@ Partial Public Class AITheater
                         End If
                         ' More units already on the hex lower the score, which favours stacked
                         ' hexes.
-                        If ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter = 0 Then
+                        If ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Top).UnitCounter = 0 Then
                             NewScore -= 60
-                        ElseIf ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter = 1 Then
+                        ElseIf ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Top).UnitCounter = 1 Then
                             NewScore -= 110
-                        ElseIf ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter = 2 Then
+                        ElseIf ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Top).UnitCounter = 2 Then
                             NewScore -= 140
-                        ElseIf ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter > 2 Then
+                        ElseIf ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Top).UnitCounter > 2 Then
                             NewScore -= 160
                         End If
                         aliveHexes = 0
@@ -290,13 +290,12 @@ Partial Public Class AITheater
                             If Not passList.Exists(x, y, 2) AndAlso Not tempPassList.Exists(x, y, 2) AndAlso Not tryPassList.Exists(x, y, 2) Then
 
                                 valid = False
-                                ' Valid is overwritten for each unit, so after the loop it holds
-                                ' the result of the last unit that passed the filter. Every unit
-                                ' that can only arrive in a later turn adds twice its cost to
-                                ' NewScore.
+                                ' Valid is set when any AA unit that passed the filter can reach
+                                ' the hex. Every AA unit that can only arrive in a later turn adds
+                                ' twice its cost to NewScore.
                                 For u = 0 To front.artUnits.counter
                                     uid = front.artUnits.unr(u)
-                                    If Not MoveToFrontline Or (Not ai.game.Data.UnitObj(uid).DidMove And Not ai.game.Data.UnitObj(uid).DidAttack) Then
+                                    If uid > -1 AndAlso ai.game.Data.UnitObj(uid).TempCategory = 5 AndAlso (Not MoveToFrontline OrElse (Not ai.game.Data.UnitObj(uid).DidMove And Not ai.game.Data.UnitObj(uid).DidAttack)) Then
 
                                         ' A cost within the lowest AP means the unit arrives this
                                         ' turn with no penalty. Below 999 it arrives over several
@@ -307,8 +306,6 @@ Partial Public Class AITheater
                                             valid = True
 
                                             NewScore = NewScore + 2 * Me.MoveCostArtMove(u).Value(x, y)
-                                        Else
-                                            valid = False
                                         End If
                                     End If
                                 Next
