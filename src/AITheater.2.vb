@@ -489,7 +489,7 @@ Partial Public Class AITheater
         tempStr = tempStr + 10
         ' Assigning to an Integer rounds each step. Power 800 over 5 units gives 810 / 5 = 162,
         ' and the fourth root of 162 (about 3.57) is stored as 4.
-        tempStr = tempStr / tempCount
+        If tempCount > 0 Then tempStr = tempStr / tempCount
         tempStr = Math.Sqrt(Math.Sqrt(tempStr))
         ' The bonus is never below 3.
         If 3 > tempStr Then
