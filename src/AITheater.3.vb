@@ -548,11 +548,11 @@ Partial Public Class AITheater
                                 ' 41.
                                 If Me.ai.frontMatrix.Value(Me.GetRealX(i), j + Me.Top) = Me.front.FrontID Or (Me.ai.game.HandyFunctionsObj.GetRegime(Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(i), j + Me.Top).Regime) <> Me.ai.game.HandyFunctionsObj.GetRegime(Me.ai.game.Data.Turn) And Me.ai.frontlinesMatrix.Value(Me.GetRealX(i), j + Me.Top) = 0) Then
 
-                                    If Me.ai.map.HexObj(i, j).VP > 0 Then
+                                    If Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP > 0 Then
                                         a += 24
                                     End If
-                                    If Me.ai.map.HexObj(i, j).VP > 0 Then
-                                        a += 8 * Me.ai.map.HexObj(i, j).VP
+                                    If Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP > 0 Then
+                                        a += 8 * Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP
                                     End If
                                 Else
 
@@ -560,20 +560,20 @@ Partial Public Class AITheater
                                     ' hex gets 8 + 3 per VP.
                                     If Me.frontAreaForExtraDefend.Value(i, j) = Me.front.FrontID Then
 
-                                        If Me.ai.map.HexObj(i, j).VP > 0 Then
+                                        If Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP > 0 Then
                                             a += 24
                                         End If
-                                        If Me.ai.map.HexObj(i, j).VP > 0 Then
-                                            a += 7 * Me.ai.map.HexObj(i, j).VP
+                                        If Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP > 0 Then
+                                            a += 7 * Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP
                                         End If
 
                                     Else
 
-                                        If Me.ai.map.HexObj(i, j).VP > 0 Then
+                                        If Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP > 0 Then
                                             a += 8
                                         End If
-                                        If Me.ai.map.HexObj(i, j).VP > 0 Then
-                                            a += 3 * Me.ai.map.HexObj(i, j).VP
+                                        If Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP > 0 Then
+                                            a += 3 * Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP
                                         End If
 
                                     End If
@@ -703,11 +703,11 @@ Partial Public Class AITheater
                             Else
 
                                 ' Hexes outside this front only add 3 + 2 per VP to the total.
-                                If Me.ai.map.HexObj(i, j).VP > 0 Then
+                                If Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP > 0 Then
                                     tm += 3
                                 End If
-                                If Me.ai.map.HexObj(i, j).VP > 0 Then
-                                    tm += 2 * Me.ai.map.HexObj(i, j).VP
+                                If Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP > 0 Then
+                                    tm += 2 * Me.ai.map.HexObj(Me.GetRealX(i), j + Me.Top).VP
                                 End If
 
                             End If
