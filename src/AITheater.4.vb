@@ -124,9 +124,9 @@ Partial Public Class AITheater
                         ' between -1 and 9999.
                         If tSupply.Value(x, y) < 9999 Then
                             If USEOWNER = 1 Then
-                                If ai.friendlySupplyMatrixCameFrom.Value(x, y).onmap Then
-                                    cameFromX = GetMatrixX(ai.friendlySupplyMatrixCameFrom.Value(x, y).x)
-                                    cameFromY = ai.friendlySupplyMatrixCameFrom.Value(x, y).y
+                                If ai.friendlySupplyMatrixCameFrom.Value(GetRealX(x), Top + y).onmap Then
+                                    cameFromX = GetMatrixX(ai.friendlySupplyMatrixCameFrom.Value(GetRealX(x), Top + y).x)
+                                    cameFromY = ai.friendlySupplyMatrixCameFrom.Value(GetRealX(x), Top + y).y
                                     If cameFromX < 0 Or cameFromY < Top Or cameFromX > Width Or cameFromY > Top + Height Then
                                         cameFromX = cameFromX
                                     Else
@@ -134,9 +134,9 @@ Partial Public Class AITheater
                                     End If
                                 End If
                             Else
-                                If ai.enemySupplyMatrixCameFrom.Value(x, y).onmap Then
-                                    cameFromX = GetMatrixX(ai.enemySupplyMatrixCameFrom.Value(x, y).x)
-                                    cameFromY = ai.enemySupplyMatrixCameFrom.Value(x, y).y
+                                If ai.enemySupplyMatrixCameFrom.Value(GetRealX(x), Top + y).onmap Then
+                                    cameFromX = GetMatrixX(ai.enemySupplyMatrixCameFrom.Value(GetRealX(x), Top + y).x)
+                                    cameFromY = ai.enemySupplyMatrixCameFrom.Value(GetRealX(x), Top + y).y
                                     If cameFromX < 0 Or cameFromY < Top Or cameFromX > Width Or cameFromY > Top + Height Then
                                         cameFromX = cameFromX
                                     Else
@@ -484,7 +484,7 @@ Partial Public Class AITheater
                             If eee.onmap And eee.x <= Width And eee.y <= Height Then
                                 If tOwner.Value(eee.x, eee.y) = 2 Then
                                     board.data(n) = 1
-                                    If ai.game.HandyFunctionsObj.HasHexRoad(eee.x, eee.y, 0) Then targetJustOverRoad = True
+                                    If ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(eee.x), eee.y + Top, 0) Then targetJustOverRoad = True
                                 End If
                             End If
                         Next
