@@ -291,7 +291,7 @@ Partial Public Class AITheater
                                                             ' is direction n + 1.
                                                             testcoord = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(g), Top + H, 0, n + 1)
                                                             If testcoord.onmap = True Then
-                                                                If testcoord.x <= Width And testcoord.y <= Height Then
+                                                                If GetMatrixX(testcoord.x) <= Width And testcoord.y - Top <= Height Then
                                                                     If GetMatrixX(testcoord.x) >= 0 And testcoord.y - Top >= 0 And GetMatrixX(testcoord.x) <= Width And testcoord.y - Top <= Height Then
                                                                         ' a stays 9999 when the neighbour is off the map or
                                                                         ' outside the frame, and then the attack from
@@ -585,7 +585,7 @@ Partial Public Class AITheater
                         If extraAP > 0 Then
                             temp = 1
                             If ai.frontMatrix.Value(x, y) = front.FrontID Then temp = 0
-                            If front.TargetFrontID > 0 AndAlso ai.frontMatrix.Value(x, y) = front.FrontID Then temp = 0
+                            If front.TargetFrontID > 0 AndAlso ai.frontMatrix.Value(x, y) = front.TargetFrontID Then temp = 0
                         End If
                         'update the ap matrixes
                         If temp = 1 Then
@@ -658,7 +658,7 @@ Partial Public Class AITheater
                     If extraAP > 0 Then
                         temp = 1
                         If ai.frontMatrix.Value(x, y) = front.FrontID Then temp = 0
-                        If front.TargetFrontID > 0 AndAlso ai.frontMatrix.Value(x, y) = front.FrontID Then temp = 0
+                        If front.TargetFrontID > 0 AndAlso ai.frontMatrix.Value(x, y) = front.TargetFrontID Then temp = 0
                     End If
                     'update the ap matrixes
                     If temp = 1 Then
