@@ -965,6 +965,7 @@ Partial Public Class AITheater
 					' at 99999999 and very expensive units never join.
 					If bestCost < 9999 Then
 						chosenUnit = bestUnit
+						fromCoord = MoveFromAttack(bestUnitIndex, bestDirection).Value(foundX, foundY)
 						chosenUnitList.add(chosenUnit, bestUnitIndex, bestDirection, -1)
 						For tempB = 0 To ai.game.Data.UnitObj(chosenUnit).SFCount
 							tempC = ai.game.Data.UnitObj(chosenUnit).SFList(tempB)
@@ -977,7 +978,7 @@ Partial Public Class AITheater
 						' hex, which later defendScore checks read. Its stack points are
 						' booked at the from-hex, which stackAfter reads. TempX and TempY keep
 						' the planned position.
-						If Not (GetMatrixX(fromCoord.x) = unitX And fromCoord.y + Top = unitY) Then
+						If Not (fromCoord.x = unitX And fromCoord.y = unitY) Then
 							allocatedPower(unitX, unitY) = allocatedPower(unitX, unitY) + ai.game.Data.UnitObj(chosenUnit).TempUnitPower
 							allocatedStack(fromCoord.x, fromCoord.y) = allocatedStack(fromCoord.x, fromCoord.y) + ai.game.HandyFunctionsObj.GetUnitStackPts(chosenUnit)
 							ai.game.Data.UnitObj(chosenUnit).TempX = GetRealX(MoveFromAttack(bestUnitIndex, bestDirection).Value(foundX, foundY).x)
@@ -1802,7 +1803,7 @@ Partial Public Class AITheater
 					If ai.se1ai.airTarget.Value(airX, airY) > 0 Then
 						tempA = ai.se1ai.airTarget.Value(airX, airY)
 						If tempA > 0 Then
-							airMod = CInt(tempA / Math.Min(400, powerSum))
+							airMod = CSng(tempA / Math.Min(400, powerSum))
 							If airMod < 0.1 Then
 								Score = CInt(Score * 1.3)
 							ElseIf airMod < 0.33 Then
@@ -1848,9 +1849,10 @@ Partial Public Class AITheater
 						hardPerc = 1
 						If ai.game.Data.MapObj(0).HexObj(airX, airY).UnitCounter > -1 Then
 							For loopNr = 0 To ai.game.Data.MapObj(0).HexObj(airX, airY).UnitCounter
-								softPerc += ai.game.Data.UnitObj(moveUnit).tempSoftPerc * ai.game.Data.UnitObj(moveUnit).TempUnitPowerAbs
-								weightSum += ai.game.Data.UnitObj(moveUnit).TempUnitPowerAbs
-								hardPerc += ai.game.Data.UnitObj(moveUnit).tempHardPerc * ai.game.Data.UnitObj(moveUnit).TempUnitPowerAbs
+								unr = ai.game.Data.MapObj(0).HexObj(airX, airY).UnitList(loopNr)
+								softPerc += ai.game.Data.UnitObj(unr).tempSoftPerc * ai.game.Data.UnitObj(unr).TempUnitPowerAbs
+								weightSum += ai.game.Data.UnitObj(unr).TempUnitPowerAbs
+								hardPerc += ai.game.Data.UnitObj(unr).tempHardPerc * ai.game.Data.UnitObj(unr).TempUnitPowerAbs
 							Next
 						End If
 
@@ -1887,7 +1889,7 @@ Partial Public Class AITheater
 					' gives ×3, and strengthModifier 50 turns 4 into 8.
 					avgReadiness = (front.units.counter + 1) / enemyUnitsInFrontArea
 
-					If front.strengthModifier < 100 Then
+					If front.strengthModifier < 100 AndAlso front.strengthModifier > 0 Then
 						avgReadiness = avgReadiness * 100.0F / front.strengthModifier
 					End If
 					If avgReadiness >= 5.0F Then
