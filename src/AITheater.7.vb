@@ -80,7 +80,7 @@ Partial Public Class AITheater
         Else
             ' ReDim without Preserve clears every cached result, so all hexes are re-evaluated
             ' after a resize.
-            If Width < cacheEvacuate.GetUpperBound(0) Or Height < cacheEvacuate.GetUpperBound(1) Then
+            If Width <> cacheEvacuate.GetUpperBound(0) Or Height <> cacheEvacuate.GetUpperBound(1) Then
                 cacheEvacuateHexSet = True
                 ReDim cacheEvacuate(Width, Height)
             End If
@@ -705,6 +705,7 @@ Partial Public Class AITheater
                 If offset = 0 Then unr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(loopc))
                 If offset = 1 Then unr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.artUnits.AIid(loopc))
 
+                If unr > -1 Then
                 tempx = GetMatrixX(ai.game.Data.UnitObj(unr).X)
                 tempy = ai.game.Data.UnitObj(unr).Y - Top
 
@@ -726,6 +727,7 @@ Partial Public Class AITheater
                             End If
                         End If
                     End If
+                End If
                 End If
 
             Next
