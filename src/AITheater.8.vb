@@ -382,7 +382,7 @@ Partial Public Class AITheater
                     Continue For
                 End If
 
-                If front.FrontType <> 2 And ai.frontMatrix.Value(GetMatrixX(ai.game.Data.UnitObj(unitID).X), ai.game.Data.UnitObj(unitID).Y - Top) = front.FrontID Then
+                If front.FrontType <> 2 And ai.frontMatrix.Value(ai.game.Data.UnitObj(unitID).X, ai.game.Data.UnitObj(unitID).Y) = front.FrontID Then
                     Continue For
                 End If
 
@@ -572,13 +572,13 @@ Partial Public Class AITheater
                                             hexScore = 0
                                         End If
 
-                                        If ai.game.Data.UnitObj(UnitID).X = x And ai.game.Data.UnitObj(UnitID).Y = y Then
+                                        If ai.game.Data.UnitObj(UnitID).X = GetRealX(x) And ai.game.Data.UnitObj(UnitID).Y = y + Top Then
                                             hexScore = hexScore + 100
                                         End If
 
                                         Dim nrSameMove As Integer = 0
-                                        For j = 0 To ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter
-                                            Dim airUnit As Integer = ai.game.Data.MapObj(0).HexObj(x, y).UnitList(j)
+                                        For j = 0 To ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).UnitCounter
+                                            Dim airUnit As Integer = ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).UnitList(j)
                                             If ai.game.HandyFunctionsObj.HasUnitAirSF(airUnit, False, False, False) And airUnit <> UnitID Then
                                                 nrSameMove = nrSameMove + 1
                                             End If
@@ -587,7 +587,7 @@ Partial Public Class AITheater
                                         ' Moves already planned in this call also count as
                                         ' crowding, so later units spread to other bases.
                                         For j = 0 To MoveList.Counter
-                                            If MoveList.Move(j).MoveTo.x = x And MoveList.Move(j).MoveTo.y = y Then
+                                            If MoveList.Move(j).MoveTo.x = GetRealX(x) And MoveList.Move(j).MoveTo.y = y + Top Then
                                                 nrSameMove = nrSameMove + 1
                                             End If
                                         Next
@@ -614,8 +614,8 @@ Partial Public Class AITheater
                                                 Dim nrEnenyUnits As Integer = 2 + targetFront.units.counter + targetFront.artUnits.counter
                                                 For j = 0 To targetFront.units.counter
                                                     Dim unitID2 As Integer = ai.game.HandyFunctionsObj.GetUnitByAIid(targetFront.units.AIid(j))
-                                                    If unitID2 > 0 Then
-                                                        Dim dist As Integer = ai.game.HandyFunctionsObj.Distance(x, y, 0, ai.game.Data.UnitObj(unitID2).X, ai.game.Data.UnitObj(unitID2).Y, 0, maxAirRange)
+                                                    If unitID2 > -1 Then
+                                                        Dim dist As Integer = ai.game.HandyFunctionsObj.Distance(GetRealX(x), y + Top, 0, ai.game.Data.UnitObj(unitID2).X, ai.game.Data.UnitObj(unitID2).Y, 0, maxAirRange)
                                                         If dist <= maxAirRange Then
                                                             interceptCount = interceptCount + 1
                                                         End If
@@ -623,8 +623,8 @@ Partial Public Class AITheater
                                                 Next
                                                 For j = 0 To targetFront.artUnits.counter
                                                     Dim unitID2 As Integer = ai.game.HandyFunctionsObj.GetUnitByAIid(targetFront.artUnits.AIid(j))
-                                                    If unitID2 > 0 Then
-                                                        Dim dist As Integer = ai.game.HandyFunctionsObj.Distance(x, y, 0, ai.game.Data.UnitObj(unitID2).X, ai.game.Data.UnitObj(unitID2).Y, 0, maxAirRange)
+                                                    If unitID2 > -1 Then
+                                                        Dim dist As Integer = ai.game.HandyFunctionsObj.Distance(GetRealX(x), y + Top, 0, ai.game.Data.UnitObj(unitID2).X, ai.game.Data.UnitObj(unitID2).Y, 0, maxAirRange)
                                                         If dist <= maxAirRange Then
                                                             interceptCount = interceptCount + 1
                                                         End If
@@ -711,10 +711,10 @@ Partial Public Class AITheater
                                             hexScore = hexScore - 1500
                                         End If
 
-                                        hexScore = hexScore + CInt(ai.game.HandyFunctionsObj.GetAirFieldStackModifier(x, y, UnitID) * 1000.0F)
+                                        hexScore = hexScore + CInt(ai.game.HandyFunctionsObj.GetAirFieldStackModifier(GetRealX(x), y + Top, UnitID) * 1000.0F)
                                         hexScore = hexScore - MoveCostMove(i).Value(x, y)
 
-                                        If ai.game.Data.UnitObj(UnitID).X = x And ai.game.Data.UnitObj(UnitID).Y = y Then
+                                        If ai.game.Data.UnitObj(UnitID).X = GetRealX(x) And ai.game.Data.UnitObj(UnitID).Y = y + Top Then
                                             hexScore = hexScore + 100
                                         End If
 
@@ -743,7 +743,10 @@ Partial Public Class AITheater
                         ' 6) holding one of its units. Airfield hexes weigh 1000 lower than others
                         ' at the same distance, so they sort apart. The last entry after sorting
                         ' supplies the coordinate.
-                        Dim coo As Coordinate = targetFront.GetAverageFrontCoordinate(-1)
+                        Dim coo As Coordinate
+                        If IsNothing(targetFront) = False Then
+                            coo = targetFront.GetAverageFrontCoordinate(-1)
+                        End If
                         If coo.onmap = True Then
                             Dim units As New SimpleList
                             For x = coo.x - 6 To coo.x + 6
