@@ -332,7 +332,7 @@ Partial Public Class AITheater
                 temp.MoveFromOrgMove(counter) = Me.MoveFromOrgMove(counter)
             Next
         End If
-        If IsNothing(Me.BaseEnemyMoveLimit) Then
+        If Not IsNothing(Me.BaseEnemyMoveLimit) Then
             temp.BaseEnemyMoveLimit = Me.BaseEnemyMoveLimit
         End If
         temp.Score = Me.Score
