@@ -29,6 +29,8 @@ Partial Public Class AITheater
                     ' bestx stays -1 when no broken-bridge tile qualifies, and that -1 is what
                     ' triggers the intact-bridge search below.
                     bestx = -1
+                    bestmatch = False
+                    movefound = False
                     Dim x As Integer
                     Dim y As Integer
                     Dim value As Integer
@@ -137,7 +139,7 @@ Partial Public Class AITheater
                         Next
 
 
-                        If ai.game.Data.UnitObj(unid).X <> bestx Or ai.game.Data.UnitObj(unid).Y <> besty Then
+                        If ai.game.Data.UnitObj(unid).X <> GetRealX(bestx) Or ai.game.Data.UnitObj(unid).Y <> besty + Top Then
 
 
                             Dim cord As Coordinate
@@ -158,7 +160,7 @@ Partial Public Class AITheater
                                     ' the enemy or on foreign ground is pulled back one more step.
                                     ' This happens only when the previous path tile has a lower
                                     ' enemyDistance; otherwise the walk stops.
-                                    If bestmatch And (enemyDistance.Value(cord.x, cord.y) > 0 And enemyDistance.Value(cord.x, cord.y) <= 2 Or ai.game.HandyFunctionsObj.GetRegime(map.HexObj(cord.x, cord.y).Regime) <> ai.GetGameDataTurn) Then
+                                    If bestmatch And (enemyDistance.Value(cord.x, cord.y) > 0 And enemyDistance.Value(cord.x, cord.y) <= 2 Or ai.game.HandyFunctionsObj.GetRegime(map.HexObj(GetRealX(cord.x), cord.y + Top).Regime) <> ai.GetGameDataTurn) Then
                                         Dim nextx As Coordinate = MoveFromMove(unr).Value(cord.x, cord.y)
                                         If nextx.onmap Then
                                             If enemyDistance.Value(nextx.x, nextx.y) < enemyDistance.Value(cord.x, cord.y) Then
@@ -210,7 +212,7 @@ Partial Public Class AITheater
                 End If
                 ' With no bridge target, the unit heads for the front. The front's own tiles are 0
                 ' and every other tile starts at 9999 before the supply-route expansion.
-                If bestx = -1 Then
+                If bestx = -1 And Not ai.game.Data.UnitObj(unid).DidMove And Not ai.game.Data.UnitObj(unid).DidAttack Then
                     Dim cityinner As New AIMatrix(ai, Width, Height, Top, Left)
                     cityinner.SetAllValuesTo(9999)
                     Dim x As Integer
@@ -292,7 +294,7 @@ Partial Public Class AITheater
                         Next
                     Next
                     If bestx > -1 Then
-                        If ai.game.Data.UnitObj(unid).X <> bestx Or ai.game.Data.UnitObj(unid).Y <> besty Then
+                        If ai.game.Data.UnitObj(unid).X <> GetRealX(bestx) Or ai.game.Data.UnitObj(unid).Y <> besty + Top Then
                             Dim cord As Coordinate
                             cord.onmap = True
                             cord.x = bestx
@@ -470,7 +472,7 @@ Partial Public Class AITheater
 
         If bestx > -1 Then
 
-            If ai.game.Data.UnitObj(unr).X <> bestx Or ai.game.Data.UnitObj(unr).Y <> besty Then
+            If ai.game.Data.UnitObj(unr).X <> GetRealX(bestx) Or ai.game.Data.UnitObj(unr).Y <> besty + Top Then
 
                 Dim cord As Coordinate
                 cord.onmap = True
@@ -585,7 +587,7 @@ Partial Public Class AITheater
                                 move.AttackOn.onmap = False
                             End If
                             MoveList.AddMove(move)
-                            Dim cord As Coordinate = MoveFromAttack(k, nr).Value(move.AttackOn.x, move.AttackOn.y)
+                            Dim cord As Coordinate = MoveFromAttack(k, nr).Value(front.targetX, front.targetY)
                             If cord.onmap Then
                                 move.MoveTo.x = cord.x
                                 move.MoveTo.y = cord.y
@@ -603,10 +605,10 @@ Partial Public Class AITheater
                         For x = 0 To Width
                             For y = 0 To Height
                                 If MoveCostMove(k).Value(x, y) <= ai.game.HandyFunctionsObj.GetLowestAp(unid, False) Then
-                                    newDist = ai.game.HandyFunctionsObj.Distance(x, y, 0, front.targetX, front.targetY, 0, 99)
+                                    newDist = ai.game.HandyFunctionsObj.Distance(GetRealX(x), y + Top, 0, front.targetX, front.targetY, 0, 99)
                                     bestmatch = True
-                                    If map.HexObj(x, y).UnitCounter > -1 Then
-                                        If ai.game.Data.UnitObj(map.HexObj(x, y).UnitList(0)).Regime <> ai.game.Data.Turn Then bestmatch = False
+                                    If map.HexObj(GetRealX(x), y + Top).UnitCounter > -1 Then
+                                        If ai.game.Data.UnitObj(map.HexObj(GetRealX(x), y + Top).UnitList(0)).Regime <> ai.game.Data.Turn Then bestmatch = False
                                     End If
                                     If bestmatch = True Then
                                         If newDist < bestvalue Then
@@ -619,7 +621,7 @@ Partial Public Class AITheater
                             Next
                         Next
                         If bestx > -1 Then
-                            If ai.game.Data.UnitObj(unid).X <> bestx Or ai.game.Data.UnitObj(unid).Y <> besty Then
+                            If ai.game.Data.UnitObj(unid).X <> GetRealX(bestx) Or ai.game.Data.UnitObj(unid).Y <> besty + Top Then
                                 Dim cord As Coordinate
                                 cord.onmap = True
                                 cord.x = bestx
