@@ -209,7 +209,6 @@ Public Class AIWorld
     Public Function Clone() As AIWorld
         Dim tempWorld As New AIWorld
         tempWorld.ai = ai
-        frontline = ai.frontMatrix.Clone
         tempWorld.owner = owner.Clone
         tempWorld.frontline = frontline.Clone
         tempWorld.troops = troops.Clone
@@ -523,7 +522,6 @@ Public Class AIWorld
                         enemySupply.Value(x, y) = 0
                     End If
                 Next
-            End If
             If DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled Then
                 Dim deepxstringlistID As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Navy", 555, 0, 0))
                 For xc = 0 To DrawMod.TGame.Data.StringListObj(deepxstringlistID).Length
@@ -542,6 +540,7 @@ Public Class AIWorld
                         End If
                     End If
                 Next
+            End If
             End If
         Next
         enemySupply.ExpandAsSimplifiedSupplyMatrix(ai.VAR_SUPPLY_ENEMY_MOVETYPE, owner, 2, Nothing, -1, -1, -1, -1)
@@ -1010,7 +1009,7 @@ Public Class AIWorld
             ' starting power.
             If iterPower > front.tempOrigAutomatonPower * 0.1 Then
                 'percentage out of supply (average VALUE)
-                front.StatAvgPercentageOutOfSupply = ((front.StatLastPercentageOutOfSupply * (front.StatIterationCount + 1)) + percentageOutOfSupply) / (front.StatIterationCount + 1)
+                front.StatAvgPercentageOutOfSupply = ((front.StatAvgPercentageOutOfSupply * front.StatIterationCount) + percentageOutOfSupply) / (front.StatIterationCount + 1)
                 front.StatLastPercentageOutOfSupply = percentageOutOfSupply
                 front.StatIterationCount = front.StatIterationCount + 1
             End If
@@ -1550,7 +1549,7 @@ Public Class AIWorld
                                     ' retreat.
                                     tempTroops = CInt(troops.Value(enemyx, enemyy) / 2)
                                     troops.Value(enemyx, enemyy) = troops.Value(enemyx, enemyy) - tempDefLoss
-                                    If CellularAutomatonGetTotalEnemyPowerOn(tempNeighbour.x, tempNeighbour.y, frontAttackResults) > troops.Value(enemyx, enemyy) * 3 Then
+                                    If CellularAutomatonGetTotalEnemyPowerOn(enemyx, enemyy, frontAttackResults) > troops.Value(enemyx, enemyy) * 3 Then
                                         ' The hex falls when three times the loss reaches what is
                                         ' left. Its troops are first raised back to the saved
                                         ' half, so the retreat is not emptied by the loss.
@@ -2137,7 +2136,7 @@ Public Class AIWorld
         Next
         expired = ai.VAR_REINFORCEMENTS_ENEMY
 
-        averageTransShare = CInt(expired / enemyTroops)
+        averageTransShare = expired / enemyTroops
         i = Int(averageTransShare)
         spareTroops = averageTransShare - i
 
