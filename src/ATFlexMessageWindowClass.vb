@@ -70,6 +70,7 @@ Public Class ATFlexMessageWindowClass
         ' px tall.
         Answer(1) = AddSubPart(New TextButtonPartClass(game.EditObj.AnswerText(1), 100, "", OwnBitmap, 350, 150, False, False, 35), 350, 150, 100, 36, 1)
         AddMouse(New Rectangle(350, 150, 100, 35), "", game.EditObj.AnswerTextMouseOver(1))
+        Grh.Dispose()
 
     End Sub
 
