@@ -93,6 +93,7 @@ Public Class ATListSubPartClass
             tgraphics.DrawImage(tbackbitmap, New Rectangle(0, 0, Me.OwnBitmap.Width, Me.OwnBitmap.Height), New Rectangle(bbx, bby, Me.OwnBitmap.Width, Me.OwnBitmap.Height), _
                         GraphicsUnit.Pixel)
             tgraphics.CompositingMode = Drawing2D.CompositingMode.SourceOver
+            tgraphics.Dispose()
 
         End If
 
@@ -637,7 +638,7 @@ Public Class ATListSubPartClass
             bar = BitmapStore.GetBitmap(DrawMod.TGame.LISTBLOCK, 0)
             tempr2 = New Rectangle(0, 8, 20, 2)
 
-            tempr = New Rectangle(Barleft + 1, BlockStart + BlockHeight - 2, 10, 2)
+            tempr = New Rectangle(Barleft + 1, BlockStart + BlockHeight - 2, BlockWidth, 2)
             DrawMod.DrawSimplePart2(g, bar, tempr2, tempr)
 
         End If
