@@ -169,6 +169,7 @@ Public Class ArtSelectWindowClass
 
         ' The OK button is stored in cancelid and closes the dialog.
         cancelid = AddSubPart(New TextButtonPartClass("OK", 150, "Click to return to main screen.", OwnBitmap, 265, 315, False, False, 40, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0, ""), 265, 315, 150, 40, 1)
+        gr.Dispose()
     End Sub
 
 
@@ -200,7 +201,7 @@ Public Class ArtSelectWindowClass
 
         For i = 0 To MouseCounter
 
-            If MouseData(i) > 0 Then
+            If MouseData(i) >= 0 Then
                 If (x > MouseRect(i).X And x < MouseRect(i).X + MouseRect(i).Width) AndAlso (y > MouseRect(i).Y And y < MouseRect(i).Y + MouseRect(i).Height) AndAlso MouseData(i) >= 0 Then
 
                     If game.EditObj.TempUnitList.CheckIfPresent(MouseData(i)) = False Then
