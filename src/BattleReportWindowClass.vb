@@ -169,8 +169,8 @@ Public Class BattleReportWindowClass
             Dim outcome As Integer
             Dim varNr As Integer
 
-            Dim attackRegimeId As Integer = bs.FindVarValue(105)
-            Dim defendRegimeId As Integer = bs.FindVarValue(106)
+            Dim attackRegimeId As Integer = If(IsNothing(bs), -1, bs.FindVarValue(105))
+            Dim defendRegimeId As Integer = If(IsNothing(bs), -1, bs.FindVarValue(106))
             ' -1 means the viewing regime is neither attacker nor defender. If both regime ids
             ' match, the later defender test wins and gives 0.
             viewerAttacker = -1
@@ -746,6 +746,7 @@ Public Class BattleReportWindowClass
         x = CInt(useWidth / 2 - 100 + 70)
 
         okid = AddSubPart(New TextButtonPartClass("BACK", 200, "Click to return to regular combat screen" & vbNewLine & "Or press any key instead.", OwnBitmap, x, useHeight - 50, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0, ""), x, useHeight - 50, 200, 30, 1)
+        g.Dispose()
 
     End Sub
 
