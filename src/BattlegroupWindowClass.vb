@@ -557,7 +557,7 @@ Public Class BattlegroupWindowClass
                 If game.Data.transportMovementType(game.Data.SFTypeObj(sfty).MoveType) <> MovementTypeEnum.Air Then
                     Total_AirCarried += game.Data.SFTypeObj(sfty).manpowerCarry * (amount + maxamount)
                 End If
-                TP1 += game.Data.SFTypeObj(sfty).PowerPts * (amount - maxamount)
+                TP1 += game.Data.SFTypeObj(sfty).PowerPts * (amount + maxamount)
 
                 ' Totals above are summed over every row. Only rows that fall on the current
                 ' target page are drawn.
@@ -680,7 +680,8 @@ Public Class BattlegroupWindowClass
         End If
 
         Dim GreyOut As Boolean = False
-        Dim maxi As Integer = YStart1
+        Dim maxi As Integer = -1
+        If targetUnr > -1 Then maxi = game.Data.UnitObj(targetUnr).SFCount
         ' Remaining pending entries are rows the target does not have yet. They are drawn after
         ' the existing ones, or, for new battlegroup and scrap targets, they are the only rows.
         If targetUnr = -2 Or targetUnr = -3 Or targetUnr > -1 Then
@@ -1376,6 +1377,7 @@ Public Class BattlegroupWindowClass
             tstring = "ManpWgt: " & Total_AirLoad.ToString & " ManpCar: " & Total_AirCarried.ToString
             DrawTextColouredBradatroCenter(g, tstring, game.BradatroFont4, fd + 600, q + 80, Color.White)
         End If
+        g.Dispose()
 
 
     End Sub
