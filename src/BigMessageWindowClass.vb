@@ -25,8 +25,8 @@ Public Class BigMessageWindowClass
         MyBase.New(tGame, 960, 750, 8)
         FromMessage = tGame.EditObj.FromMessage
 
-        ' coreMessage stays fixed while FromMessage follows the browsed report. The bundle and the
-        ' decided state are both taken from coreMessage.
+        ' coreMessage stays fixed while FromMessage follows the browsed report. The bundle is taken
+        ' from coreMessage and the decided state from FromMessage.
         coreMessage = FromMessage
         detailnr2 = -1
         detailnr = -1
@@ -116,10 +116,14 @@ Public Class BigMessageWindowClass
         DrawMessFrame(OwnBitmap, gr, 0, 0, 960, 750, -1)
         ' The clone is taken before any content is drawn, so BackBitmap holds only the frame.
         ' DrawFrame uses it as the background for the points box.
+        If Not IsNothing(BackBitmap) Then BackBitmap.Dispose()
         BackBitmap = OwnBitmap.Clone
         ' With no message, only the frame is drawn and no buttons are added. Escape still closes
         ' the window through HandleKeyPress.
-        If FromMessage = -1 Then Return
+        If FromMessage = -1 Then
+            gr.Dispose()
+            Return
+        End If
 
         DrawBlockGradient(gr, 660, 40, 150, 420, Color.FromArgb(96, 0, 0, 0), Color.FromArgb(0, 0, 0, 0))
         drawLineDot(gr, 660, 40, 660, 460, Color.White)
@@ -136,10 +140,10 @@ Public Class BigMessageWindowClass
         Dim p As Integer = -1
         ' A stored value of 0 counts as undecided. Once decided, only the chosen option is listed,
         ' with a DECIDED prefix.
-        If game.Data.RegimeObj(game.Data.Turn).MesChosen(coreMessage) > 0 Then
+        If game.Data.RegimeObj(game.Data.Turn).MesChosen(FromMessage) > 0 Then
 
             For aa = 0 To dyn.elementCounter
-                If dyn.element(aa).type = DynamicType.OptionField And aa = game.Data.RegimeObj(game.Data.Turn).MesChosen(coreMessage) Then
+                If dyn.element(aa).type = DynamicType.OptionField And aa = game.Data.RegimeObj(game.Data.Turn).MesChosen(FromMessage) Then
                     u += 1
                     ' A detailnr of -1 selects the first option element. p becomes that option's
                     ' row in the list, which the list part highlights.
@@ -200,7 +204,7 @@ Public Class BigMessageWindowClass
             TAid = AddSubPart(New TextAreaClass2(game, 565, Int((510 + verschuif - 17) / 17), game.BradatroFont8, "[tab]Message," & game.Data.RegimeObj(game.Data.Turn).MessString(FromMessage) & "[/tab]", 17, OwnBitmap, 50, 20), 50, 20, 565, Int((510 + verschuif - 17) / 17) * 17)
         End If
         If OptionsList5Obj.ListCount > -1 Then
-            If game.Data.RegimeObj(game.Data.Turn).MesChosen(coreMessage) > 0 Then
+            If game.Data.RegimeObj(game.Data.Turn).MesChosen(FromMessage) > 0 Then
                 orderidb = AddSubPart(New TextButtonPartClass("DECIDE (" & dyn.element(detailnr).optionpp.ToString & "PP)", 250, "You have already made a decision.", OwnBitmap, 640, 605, True, , 60, 13, game.BradatroFont3), 640, 605, 250, 60)
             Else
                 ' DECIDE is only clickable when the selected option's cost fits within the current
@@ -291,6 +295,7 @@ Public Class BigMessageWindowClass
         tempstring = Trim(Str(Math.Round(game.Data.RegimeObj(game.Data.Turn).ResPts)))
         DrawTextColouredBradatro(gr, tempstring & "PP", game.BradatroFont5, x + 10, y + 4, System.Drawing.Color.White)
         AddMouse(New System.Drawing.Rectangle(x + 10, y, 80, 20), "Available political points")
+        gr.Dispose()
 
 
     End Sub
@@ -308,6 +313,7 @@ Public Class BigMessageWindowClass
             RemoveSubPart(OptionsList5id)
             OptionsList5id = 0
             FromMessage = detailnr2
+            detailnr = -1
             SubPartFlag(SubpartNr(OptionsList6id)) = True
             SubPartFlag(i) = True
             ViewMessage()
@@ -321,6 +327,7 @@ Public Class BigMessageWindowClass
             RemoveSubPart(OptionsList5id)
             OptionsList5id = 0
             FromMessage = detailnr2
+            detailnr = -1
             SubPartFlag(SubpartNr(OptionsList6id)) = True
             SubPartFlag(i) = True
             ViewMessage()
@@ -410,6 +417,7 @@ Public Class BigMessageWindowClass
                                     RemoveSubPart(OptionsList5id)
                                     OptionsList5id = 0
                                     FromMessage = detailnr2
+                                    detailnr = -1
 
                                     ViewMessage()
                                 End If
