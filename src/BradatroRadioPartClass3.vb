@@ -33,6 +33,7 @@ Public Class BradatroRadioPartClass3
             g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
             g.DrawImage(tBackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
             g.CompositingMode = Drawing2D.CompositingMode.SourceOver
+            g.Dispose()
         End If
     End Sub
 
@@ -55,6 +56,7 @@ Public Class BradatroRadioPartClass3
             tbitmap = BitmapStore.GetBitmap(TGame.UDSSMALLRADIO, 0)
             DrawSimple(g, tbitmap, 0, 0)
         End If
+        g.Dispose()
         Return OwnBitmap
     End Function
 
@@ -78,6 +80,7 @@ Public Class BradatroRadioPartClass3
             tbitmap = BitmapStore.GetBitmap(TGame.UDSSMALLRADIOHIGH, 0)
             DrawSimple(g, tbitmap, 0, 0)
         End If
+        g.Dispose()
         Return OwnBitmap
     End Function
 
