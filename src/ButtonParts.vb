@@ -133,6 +133,7 @@ Public Class ButtonPartClass
             ' keeps hard edges and only the inner triangle is smoothed.
             mybrush = New SolidBrush(Color.FromArgb(50, 155, 155, 155))
             g.FillPolygon(mybrush, points)
+            mybrush.Dispose()
 
             g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
 
@@ -147,6 +148,7 @@ Public Class ButtonPartClass
 
             mybrush = New SolidBrush(Color.FromArgb(100, 255, 255, 255))
             g.FillPolygon(mybrush, points)
+            mybrush.Dispose()
 
         End If
 
@@ -236,6 +238,7 @@ Public Class ButtonPartClass
             ' opaque white on top.
             mybrush = New SolidBrush(Color.FromArgb(100, 155, 155, 155))
             g.FillPolygon(mybrush, points)
+            mybrush.Dispose()
 
             g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
 
@@ -248,6 +251,7 @@ Public Class ButtonPartClass
             mybrush = New SolidBrush(Color.FromArgb(255, 255, 255, 255))
 
             g.FillPolygon(mybrush, points)
+            mybrush.Dispose()
 
         End If
 
