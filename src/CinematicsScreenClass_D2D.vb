@@ -49,11 +49,11 @@ Public Class CinematicsScreenClass_D2D
         If Not IsNothing(bmp) Then
             destwidth = Game.ScreenWidth
             destheight = Game.ScreenHeight
-            ' At 1366x768: newx = CInt(1365.33) = 1365 and newy = CInt(768.375) = 768, giving
+            ' At 1366x768: newx = CInt(1365.33) = 1365 and newy = CInt(767.81) = 768, giving
             ' 1366x769. Both cover the screen and neither exceeds it by more than one pixel, so x
             ' and y stay 0.
             newx = CInt(1.7777777777777777 * destheight)
-            newy = CInt(0.5625 * destwidth)
+            newy = CInt(0.5625 * newx)
             destwidth = newx + 1
             destheight = newy + 1
             If destwidth < Game.ScreenWidth Then
