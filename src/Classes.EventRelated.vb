@@ -162,7 +162,6 @@ Partial Public Class EventRelatedClass
                 Else
                     game.HandyFunctionsObj.MakeMovePredictionLIS(game.Data.UnitObj(SHQUnitID).X, game.Data.UnitObj(SHQUnitID).Y, game.Data.UnitObj(SHQUnitID).Map, -1, False, False, False, 0, 999, False, False, False, -1)
                 End If
-                game.HandyFunctionsObj.MakeMovePredictionLIS(game.Data.UnitObj(SHQUnitID).X, game.Data.UnitObj(SHQUnitID).Y, game.Data.UnitObj(SHQUnitID).Map, -1, False, False, False, 0, 999, False, False, False, -1)
                 Dim coord1 As Coordinate = game.ProcessingObj.LIS_GetUnitBestCoordinate(t3, 0, False, -1, -1)
                 ' When no SHQ number was passed, x,y is the unit's own hex. This block is entered
                 ' only when the unit is away from its SHQ, so the override can fire only when an
@@ -328,7 +327,7 @@ Partial Public Class EventRelatedClass
                             End If
 
 
-                            If ButtonUnitNr > -1 Then
+                            If ButtonSHQNr < 0 And ButtonUnitNr > -1 Then
                                 i = TempList.FindWeight(j, -1, -1, -1, -1, -1) * game.Data.ReinfRatio(j)
                                 ml = UnitSpaceList.FindWeight(j, -1, -1, -1, -1, -1) * game.Data.ReinfRatio(j)
                                 ' In the unit view a type is shown only if the unit has or misses
