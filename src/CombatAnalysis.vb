@@ -109,7 +109,7 @@ Public Class CombatAnalysis
 
                 ' Example: 3 killed and 1 in slot 2 give kl = 4, and Str(4) yields " 4" with a
                 ' leading space.
-                Dim kl As Integer = (ustats(utype, 40, 4) + ustats(utype, 40, 2))
+                Dim kl As Integer = (ustats(i, 40, 4) + ustats(i, 40, 2))
                 Dim tstring As String = "Lost " & Str(kl) & " troops in combat at " & Str(game.TempCombat.CombatTarget.x) & "," & Str(game.TempCombat.CombatTarget.y)
 
             End If
