@@ -457,9 +457,9 @@ Partial Public Class CombatResultWindowClass2
                 End If
             Next
 
-            ' Last attacker page index. With attRow 25 and rowsPerPage 10, Ceiling(26 / 10) - 1 =
+            ' Last attacker page index. With attRow 25 and rowsPerPage 10, Ceiling(2.5) - 1 =
             ' 2, giving three pages. An empty side gives -1, which is clamped to 0.
-            nr1 = CInt(Math.Ceiling((attRow + 1) / rowsPerPage) - 1)
+            nr1 = CInt(Math.Ceiling(attRow / rowsPerPage) - 1)
             If nr1 < 0 Then nr1 = 0
             attPage = 0
             maxAttPage = nr1
@@ -568,7 +568,7 @@ Partial Public Class CombatResultWindowClass2
                 nr5 = CInt(nr5 / Math.Max(1, nr6))
                 ' In this first pass a pair is kept even when both averages are 0, as long as
                 ' neither is negative.
-                If nr3 >= 0 Or nr5 >= 0 Then
+                If nr3 >= 0 And nr5 >= 0 Then
                     rollList.Add(nr1, CInt((nr3 + nr5) / 2), nr3, nr5, skillNr, 0, 0, False, False)
                 End If
             End If
@@ -1049,12 +1049,12 @@ Partial Public Class CombatResultWindowClass2
                     ' The shown value multiplies the components as percentages. nr2 = 10 and nr4 =
                     ' 20 give 110 * 1.2 = 132, shown as "+32%".
                     txt = (CInt((100 + nr2) * ((100 + nr4) / 100) * ((nr8 + 100) / 100) * ((nr10 + 100) / 100)) - 100).ToString()
-                    If txt = "0%" Then
+                    If txt = "0" Then
                         txt = "-"
                     ElseIf Not Left(txt, 1) = "-" And Len(txt) > 1 Then
                         txt = "+" & txt
                     End If
-                    If txt.Length < 4 Then txt &= "%"
+                    If txt.Length < 4 AndAlso txt <> "-" Then txt &= "%"
                     ' A defender panel with no contributing entries shows "?". Its tooltip then
                     ' reads "No details available." instead of listing zero values.
                     If nr1 = 0 And nr3 = 0 And nr7 = 0 And nr9 = 0 And k = 0 Then txt = "?"
@@ -1081,12 +1081,12 @@ Partial Public Class CombatResultWindowClass2
                 If i = 2 Then
                     iconNr2 = 30
                     txt = (CInt((100 + nr2) * ((100 + nr4) / 100) * ((nr8 + 100) / 100) * ((nr10 + 100) / 100)) - 100).ToString()
-                    If txt = "0%" Then
+                    If txt = "0" Then
                         txt = "-"
                     ElseIf Not Left(txt, 1) = "-" And Len(txt) > 1 Then
                         txt = "+" & txt
                     End If
-                    If txt.Length < 4 Then txt &= "%"
+                    If txt.Length < 4 AndAlso txt <> "-" Then txt &= "%"
                     ' The weapon panel shows "?" for the defender only when otherBonus has an
                     ' entry for that side but no counts were collected.
                     If (game.TempCombat.customCombatObj.otherBonus.FindNr(k, -1, 4, -1, -1, -1) > -1 Or game.TempCombat.customCombatObj.otherBonus.FindNr(k, -1, 5, -1, -1, -1) > -1) AndAlso (nr1 = 0 And nr3 = 0 And nr7 = 0 And nr9 = 0 And k = 0) Then
@@ -1116,12 +1116,12 @@ Partial Public Class CombatResultWindowClass2
                     ' Terrain and supply multiply six factors. nr6 and nr12 are included here even
                     ' when the tooltip does not list them.
                     txt = (CInt((100 + nr2) * ((100 + nr4) / 100) * ((nr8 + 100) / 100) * ((nr10 + 100) / 100) * ((nr12 + 100) / 100) * ((nr6 + 100) / 100)) - 100).ToString()
-                    If txt = "0%" Then
+                    If txt = "0" Then
                         txt = "-"
                     ElseIf Not Left(txt, 1) = "-" And Len(txt) > 1 Then
                         txt = "+" & txt
                     End If
-                    If txt.Length < 4 Then txt &= "%"
+                    If txt.Length < 4 AndAlso txt <> "-" Then txt &= "%"
                     If nr1 = 0 And nr3 = 0 And nr7 = 0 And nr9 = 0 And k = 0 Then txt = "?"
                     tip = "Landscape Modifier of Attack Values : " & nr2.ToString() & "%" & vbCrLf
                     tip = tip & "Concentric Attack Modifier of Attack Values : " & nr4.ToString() & "%" & vbCrLf
@@ -1148,12 +1148,12 @@ Partial Public Class CombatResultWindowClass2
                 If i = 4 Then
                     iconNr4 = 33
                     txt = (CInt((100 + nr2) * ((100 + nr4) / 100) * ((nr8 + 100) / 100) * ((nr10 + 100) / 100)) - 100).ToString()
-                    If txt = "0%" Then
+                    If txt = "0" Then
                         txt = "-"
                     ElseIf Not Left(txt, 1) = "-" And Len(txt) > 1 Then
                         txt = "+" & txt
                     End If
-                    If txt.Length < 4 Then txt &= "%"
+                    If txt.Length < 4 AndAlso txt <> "-" Then txt &= "%"
                     If nr1 = 0 And nr3 = 0 And nr7 = 0 And nr9 = 0 And k = 0 Then txt = "?"
                     tip = "Readiness Modifier of Attack Values: " & nr2.ToString() & "%" & vbCrLf
                     tip = tip & "Experience Modifier of Attack Values : " & nr4.ToString() & "%" & vbCrLf
@@ -1179,12 +1179,12 @@ Partial Public Class CombatResultWindowClass2
                 If i = 5 Then
                     iconNr5 = 37
                     txt = (CInt((100 + nr2) * ((100 + nr4) / 100) * ((nr8 + 100) / 100) * ((nr10 + 100) / 100) * ((nr12 + 100) / 100) * ((nr6 + 100) / 100)) - 100).ToString()
-                    If txt = "0%" Then
+                    If txt = "0" Then
                         txt = "-"
                     ElseIf Not Left(txt, 1) = "-" And Len(txt) > 1 Then
                         txt = "+" & txt
                     End If
-                    If txt.Length < 4 Then txt &= "%"
+                    If txt.Length < 4 AndAlso txt <> "-" Then txt &= "%"
                     ' The supply panel also needs the fuel counts nr5 and nr11 at 0 before it
                     ' shows "?".
                     If nr1 = 0 And nr3 = 0 And nr7 = 0 And nr9 = 0 And nr5 = 0 And nr11 = 0 And k = 0 Then txt = "?"
