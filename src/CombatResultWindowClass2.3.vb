@@ -74,9 +74,9 @@ Partial Public Class CombatResultWindowClass2
                     qty1 = qty1 - 50
                 ElseIf qty2 >= 50 Then
                     barcounter = barcounter + 1
-                    temParts(barcounter) = 10
+                    temParts(barcounter) = 50
                     temSides(barcounter) = 2
-                    qty2 = qty2 - 10
+                    qty2 = qty2 - 50
                 ElseIf qty1 >= 10 Then
                     barcounter = barcounter + 1
                     temParts(barcounter) = 10
@@ -460,7 +460,7 @@ Partial Public Class CombatResultWindowClass2
                                 Game.EditObj.TargetX = -1
                                 Game.EditObj.TargetY = -1
                                 SoundMod.STopEventWave()
-                                bufferBitmap.Dispose()
+                                If Not IsNothing(bufferBitmap) Then bufferBitmap.Dispose()
                                 bufferBitmap = Nothing
                                 retvalue.AddCommand(6, 0)
                                 If Not IsNothing(ret2) Then
