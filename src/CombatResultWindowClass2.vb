@@ -524,6 +524,9 @@ Partial Public Class CombatResultWindowClass2
                 End If
             End If
         End If
+        If (game.Data.SFTypeObj(sftn).SFTypeVar(89) >= 1 Or game.Data.SFTypeObj(sftn).SFTypeVar(82) > 0) AndAlso tBitmap IsNot Nothing Then
+            tBitmap.Dispose()
+        End If
     End Sub
 
 End Class
