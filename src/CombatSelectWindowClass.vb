@@ -1008,7 +1008,7 @@ Public Class CombatSelectWindowClass
         End If
 
 
-        If sf2(i) = 0 And CanSeeSomething = True Then
+        If tempinpower2 = 0 And CanSeeSomething = True Then
             rlist.add("Stack Points", -1, Trim(Str(tempinpower1)) & " / " & Trim(Str(tempint)), "? / " & Trim(Str(acttype)), "", "", -1, Nothing, -1)
         Else
             rlist.add("Stack Points", -1, Trim(Str(tempinpower1)) & " / " & Trim(Str(tempint)), Trim(Str(tempinpower2)) & " / " & Trim(Str(acttype)), "", "", -1, Nothing, -1)
@@ -1067,6 +1067,7 @@ Public Class CombatSelectWindowClass
         Me.cancelid = Me.AddSubPart(New TextButtonPartClass("Cancel", 150, "Click to return to main screen [Esc]", Me.OwnBitmap, 680, 142, False, False, 65, 13, Me.game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0, ""), 680, 142, 150, 65, 1)
         Me.switchId = Me.AddSubPart(New TextButtonPartClass("Switch", 150, "Switch between Regular Attack and Ranged Attack preperation", Me.OwnBitmap, 450, 142, False, False, 65, 13, Me.game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0, ""), 450, 142, 150, 65, 1)
         Me.mapButId = Me.AddSubPart(New TextButtonPartClass("Map", 70, "Select elgible Units on the Map instead.", Me.OwnBitmap, 605, 142, False, False, 65, 13, Me.game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0, ""), 605, 142, 70, 65, 1)
+        g.Dispose() : g = Nothing
 
 
 
@@ -1168,11 +1169,10 @@ Public Class CombatSelectWindowClass
                             Return rc
                         Else
                             If tunitnr > -1 Then
-                                ' This uses the same test as regular attacks in Setup: at least
-                                ' RuleVar(307) power points, and CanDoLandAttack must accept the
-                                ' target hex.
-                                If game.Data.RuleVar(307) <= game.HandyFunctionsObj.GetPowerPtsAbsolute(tunitnr, False, True) Then
-                                    If game.HandyFunctionsObj.CanDoLandAttack(tunitnr, i) = False Then tunitnr = -1
+                                ' The unit must be in EL, built by Setup for the current order
+                                ' type, and must not carry tempCanAttack2.
+                                If Me.EL.CheckIfPresent(tunitnr) = True Then
+                                    If game.Data.UnitObj(tunitnr).tempCanAttack2 = True Then tunitnr = -1
                                 Else
                                     tunitnr = -1
                                 End If
