@@ -98,7 +98,7 @@ Partial Public Class CustomBitmapClass
                 If game.Data.LandscapeTypeObj(count2).UsePreHexTexture = True Or game.Data.LandscapeTypeObj(count2).UsePreHexBorderTexture = True Then
                     Dim t1 As Integer = game.Data.LandscapeTypeObj(count2).PreHexTextureID
                     Dim t2 As Integer = game.Data.LandscapeTypeObj(count2).SheetSpriteID
-                    If (BitmapStore.simpleByteCacheSet(t1) = False) Then
+                    If t1 > -1 AndAlso BitmapStore.simpleByteCacheSet(t1) = False Then
                         If (game.Data.LandscapeTypeObj(count2).UsePreHexTexture = True) Then
                             'Creates it
                             BitmapStore.simpleByteCacheObj(t1) = New SimpleByteCache()
