@@ -122,6 +122,10 @@ Partial Public Class CustomBitmapClass
                                 If subCultureId > 0 Then
                                     If orderInt < 1 Then createBool = False
                                 End If
+                            ElseIf testInt8 = 4 Then
+                                If game.Data.SFTypeObj(sfTypeNr).SFTypeVar(testInt3) < testInt9 Then createBool = False
+                            ElseIf testInt8 = 5 Then
+                                If game.Data.SFTypeObj(sfTypeNr).SFTypeVar(testInt3) > testInt9 Then createBool = False
                             End If
                         End If
                         If createBool = False Then Exit For
@@ -200,7 +204,7 @@ Partial Public Class CustomBitmapClass
                         End If
                         If createBool = False Then Exit For
                     Next n2
-                    If createBool = True Then
+                    If createBool = True And Val(game.Data.StringListObj(testInt15).Data(n, 10)) > -1 Then
                         'this type of SE has an graphic (route) with conditions being filled
                         testInt2 = Val(game.Data.StringListObj(testInt15).Data(n, 10))
 
