@@ -35,14 +35,14 @@ Partial Public Class CustomBitmapClass
             ' the previous counter does not show through.
             g2 = toG
         Else
-            g2 = Graphics.FromImage(tmpbmp2b)
+            g2 = Graphics.FromImage(tmpbmp2)
             g2.Clear(Color.FromArgb(0, 0, 0, 0))
         End If
         Dim ShowHisNationCol As Boolean
         If OverruleHis = -1 Then
             ' A positive value in variable 11 of the historical unit switches to the High counter
             ' sheet, the same one used for highlighted units.
-            If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).GiveHisVarValue(11) > 0 Then
+            If game.Data.UnitObj(nr).Historical > -1 AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).GiveHisVarValue(11) > 0 Then
                 ShowHisNationCol = True
             Else
                 ShowHisNationCol = False
@@ -62,7 +62,7 @@ Partial Public Class CustomBitmapClass
         Dim outlinered, outlinegreen, outlineblue As Integer
         Dim begincolorred, begincolorgreen, begincolorblue As Integer
         Dim tintstrength As Single
-        Dim upperhq As Integer
+        Dim upperhq As Integer = -1
         Dim i As Integer
         Dim j As Integer
         Dim k As Boolean
@@ -218,7 +218,7 @@ Partial Public Class CustomBitmapClass
             Else
                 ' The landscape type picks a 19-pixel column of the counter sheet, so type 3 reads
                 ' source x 57 to 75.
-                z = game.Data.MapObj(0).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType
+                If game.Data.UnitObj(nr).X > -1 Then z = game.Data.MapObj(0).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType
                 If game.Data.UnitObj(nr).Historical > -1 And game.Data.RuleVar(344) = 1 Then
                     begincolorred = game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Red
                     begincolorgreen = game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).Green
@@ -308,7 +308,7 @@ Partial Public Class CustomBitmapClass
         If upperhq > -1 And game.Data.UnitObj(nr).IsHQ = False Then
             'paint the higher hq above this unit
 
-            If game.Data.HistoricalUnitObj(game.Data.UnitObj(upperhq).Historical).Type < 8 Then
+            If game.Data.UnitObj(upperhq).Historical > -1 AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(upperhq).Historical).Type < 8 Then
                 outlinered = game.Data.UnitObj(upperhq).Red
                 outlinegreen = game.Data.UnitObj(upperhq).Green
                 outlineblue = game.Data.UnitObj(upperhq).Blue
@@ -835,6 +835,7 @@ Partial Public Class CustomBitmapClass
         End If
         ' With toG the picture is already on the caller's surface, so nothing is returned.
         If IsNothing(toG) Then
+            g2.Dispose()
             Return tmpbmp2
         Else
             'don't set the graphics object to the drawing section of the bitmap object (it was a canvas object meant to be crop and pasted to a combined map
