@@ -5,7 +5,7 @@ Partial Public Class CustomBitmapClass
     ''' <summary>
     ''' Draws one unit's large 76x76 counter at tx, ty. With toG it paints onto that surface and
     ''' the function returns Nothing. Without toG it clears the scratch graphics to transparent
-    ''' first and returns tmpbmp2. OverruleHis and OverruleRegime draw the background for
+    ''' first and returns tmpbmp2b. OverruleHis and OverruleRegime draw the background for
     ''' another historical unit and regime. OverrulePower replaces the queried strength, and
     ''' mostlyHidden skips the symbol, the portrait and the strength number.
     ''' </summary>
@@ -124,7 +124,7 @@ Partial Public Class CustomBitmapClass
         ' one is given and otherwise from the unit's own. It selects the TempCounterBigHigh
         ' background and the H/M tag, and caps the movement pips at 9.
         If OverruleHis = -1 Then
-            If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).GiveHisVarValue(11) > 0 Then
+            If nr > -1 AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).GiveHisVarValue(11) > 0 Then
                 R3 = True
             Else
                 R3 = False
@@ -1115,7 +1115,7 @@ Partial Public Class CustomBitmapClass
                             tv1 = game.HandyFunctionsObj.GetBreakPercent(nr)
                             tv0 = game.Data.RuleVar(307)
                             tv1 = game.HandyFunctionsObj.GetStartPower(nr)
-                            If tv1 = 0 Then tv1 = tv2
+                            If tv1 = 0 Then tv1 = If(tv2 = 0, 1, tv2)
                             ri = Int((tv2 / tv1) * 100)
                             If game.EditObj.HideUnit = 2 Then
                                 offset3 = 62 - Int(tv2 / tv1 * 62)
@@ -1166,7 +1166,7 @@ Partial Public Class CustomBitmapClass
                                 tv1 = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).SmallGfx)
                                 DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(tv1, 0), tx - 2 + posDesignationSmall, ty + 41)
                             End If
-                            If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).DesignationSmall(game.Data.UnitObj(nr).HistoricalSubPart) > -1 Then
+                            If game.Data.UnitObj(nr).HistoricalSubPart > -1 AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).DesignationSmall(game.Data.UnitObj(nr).HistoricalSubPart) > -1 Then
                                 If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).DesignationSmall(game.Data.UnitObj(nr).HistoricalSubPart) <= game.Data.SmallPicCounter Then
                                     'geen flags gebruiken als sprites moeten worden opgesteld want dan zijn het kleine designations
                                     tv1 = game.Data.SmallPicNr(game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).DesignationSmall(game.Data.UnitObj(nr).HistoricalSubPart))
@@ -1245,6 +1245,7 @@ Partial Public Class CustomBitmapClass
                     If Not game.EditObj.AIMoving = True Then
                         If game.EditObj.Zoom >= 0 And OverruleHis = -1 Then
                             slotAir = strId534slot
+                            historicalItemId = game.Data.UnitObj(nr).Historical
                             aircraftID = game.Data.HistoricalUnitObj(historicalItemId).GiveHisVarValue(55)
                             aircraftNR = game.Data.HistoricalUnitObj(historicalItemId).GiveHisVarValue(56)
                             aircraftA = game.Data.HistoricalUnitObj(historicalItemId).GiveHisVarValue(57)
@@ -1409,7 +1410,10 @@ Partial Public Class CustomBitmapClass
         End If
 
         ' Only the scratch-bitmap path returns a bitmap; drawing onto toG returns Nothing.
-        If IsNothing(toG) Then Return tmpbmp2
+        If IsNothing(toG) Then
+            g2.Dispose()
+            Return tmpbmp2b
+        End If
 
     End Function
 End Class
