@@ -57,10 +57,16 @@ Partial Public Class CustomBitmapClass
         If nr = -1 And OverruleHis = -1 Then
             Dim k As Integer = 1
             DrawSimplePart2(g2, game.Data.RegimeObj(regimeid).TempCounter, New Rectangle(38 * k, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
+            game.EditObj.HideUnit = ap
+            If IsNothing(toG) Then g2.Dispose()
             Exit Function
         End If
         Dim regimeislight As Boolean
-        If OverruleHis = -1 AndAlso game.Data.UnitObj(nr).Historical = -1 Then Return Nothing
+        If OverruleHis = -1 AndAlso game.Data.UnitObj(nr).Historical = -1 Then
+            game.EditObj.HideUnit = ap
+            If IsNothing(toG) Then g2.Dispose()
+            Return Nothing
+        End If
         ' regimeislight stays False when OverruleHis is beyond HistoricalUnitCounter.
         If OverruleHis = -1 Then
             If game.Data.HistoricalUnitObj(game.Data.UnitObj(nr).Historical).GiveHisVarValue(eHistoricalVariable.LightEquipment) > 0 Then
@@ -223,7 +229,8 @@ Partial Public Class CustomBitmapClass
             Else
                 ' The regime counter strip holds one 38-pixel tile per landscape type, taken from
                 ' x = 38 * landscape. Example: landscape 3 takes pixels 114 to 151.
-                Dim tc2 = game.Data.MapObj(0).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType
+                Dim tc2 As Integer = 0
+                If game.Data.UnitObj(nr).X > -1 Then tc2 = game.Data.MapObj(0).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType
                 ' Formation tint colours are only read with HistoricalToggle on. Otherwise red,
                 ' green and blue stay 0, and only light equipment can take the tinted branch.
                 If game.Data.UnitObj(nr).Historical > -1 And game.Data.RuleVar(eGameVariable.HistoricalToggle) = 1 Then
@@ -311,7 +318,8 @@ Partial Public Class CustomBitmapClass
                     Dim red1 As Integer = CInt(Val(TGame.Data.StringListObj(idh1).GetData(0, numberh, 7)))
                     Dim green1 As Integer = CInt(Val(TGame.Data.StringListObj(idh1).GetData(0, numberh, 8)))
                     Dim blue1 As Integer = CInt(Val(TGame.Data.StringListObj(idh1).GetData(0, numberh, 9)))
-                    Dim area = game.Data.MapObj(0).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType
+                    Dim area As Integer = 0
+                    If game.Data.UnitObj(nr).X > -1 Then area = game.Data.MapObj(0).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType
 
                     DrawSimplePart2ColouredNew(g2, game.Data.RegimeObj(regimeid).TempCounterHigh, New Rectangle(38 * area, 0, 38, 38), New Rectangle(tx, ty, 38, 38), red1 / 255, green1 / 255, blue1 / 255, 0.5)
 
@@ -506,13 +514,12 @@ Partial Public Class CustomBitmapClass
                                             ' 2 * (tx + xx1) + toX1 - x. This flips the picture
                                             ' inside its own destination rectangle. Example: tx
                                             ' 100, xx1 0, toX1 38 maps 100..138 onto 138..100.
-                                            ' When drawing into tmpbmp2 only toX1 is used for the
-                                            ' offset.
+                                            ' The same offset is used when drawing into tmpbmp2.
                                             If game.Data.RegimeObj(game.Data.UnitObj(nr).Regime).Mirror = True Then
                                                 Dim ma2 As New Matrix
                                                 ma2.Scale(-1, 1)
                                                 If IsNothing(toG) Then
-                                                    ma2.Translate(-(toX1 + 0), 0)
+                                                    ma2.Translate(-(2 * (xx1 + tx) + (toX1 + 0)), 0)
                                                 Else
                                                     ma2.Translate(-(2 * (xx1 + tx) + (toX1 + 0)), 0)
                                                 End If
@@ -1166,6 +1173,7 @@ Partial Public Class CustomBitmapClass
         game.EditObj.HideUnit = ap
 
         ' Only the internal bitmap is returned. With toG supplied the result is Nothing.
+        If IsNothing(toG) Then g2.Dispose()
         If IsNothing(toG) Then Return tmpbmp2
     End Function
 
