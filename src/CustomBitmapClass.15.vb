@@ -58,6 +58,7 @@ Partial Public Class CustomBitmapClass
                         ' 38 - x: the symbol is mirrored inside a 38-pixel-wide strip.
                         tempMatrix.Translate(-38, 0)
                         g2.Transform = tempMatrix
+                        tempMatrix.Dispose()
                     End If
 
                     If game.Data.SFTypeObj(sftype).SymbolOverrule = True Then
@@ -103,22 +104,25 @@ Partial Public Class CustomBitmapClass
                 Dim templength, tempstart As Integer
 
                 templength = force
-                FontSizeF = g2.MeasureString(Trim(Str(templength)), New System.Drawing.Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel))
+                Dim tempFont As New System.Drawing.Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel)
+                FontSizeF = g2.MeasureString(Trim(Str(templength)), tempFont)
                 ' Centres the text on x = 18, so a string 14 pixels wide starts at x = 11.
                 tempstart = CInt(18 - FontSizeF.Width / 2)
 
                 ' Four copies offset by one pixel left, right, up and down form the outline; the
                 ' copy in the side's colour must be drawn last so it sits on top.
-                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), New System.Drawing.Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tempstart - 1, 23, Color.FromArgb(255, Noir, Gris, Blanc))
-                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), New System.Drawing.Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tempstart + 1, 23, Color.FromArgb(255, Noir, Gris, Blanc))
-                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), New System.Drawing.Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tempstart, 22, Color.FromArgb(255, Noir, Gris, Blanc))
-                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), New System.Drawing.Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tempstart, 24, Color.FromArgb(255, Noir, Gris, Blanc))
-                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), New System.Drawing.Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tempstart, 23, Color.FromArgb(255, CInt(tempred), CInt(tempgreen), CInt(tempblue)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), tempFont, tempstart - 1, 23, Color.FromArgb(255, Noir, Gris, Blanc))
+                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), tempFont, tempstart + 1, 23, Color.FromArgb(255, Noir, Gris, Blanc))
+                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), tempFont, tempstart, 22, Color.FromArgb(255, Noir, Gris, Blanc))
+                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), tempFont, tempstart, 24, Color.FromArgb(255, Noir, Gris, Blanc))
+                DrawMod.DrawTextColoured(g2, Trim(Str(templength)), tempFont, tempstart, 23, Color.FromArgb(255, CInt(tempred), CInt(tempgreen), CInt(tempblue)))
+                tempFont.Dispose()
             End If
         End If
 
 
         '--------------------------------------------------------------
+        g2.Dispose()
         Return tmpbmp2
     End Function
     Function DrawBigCounter(ByVal regnr As Integer) As Bitmap
