@@ -295,6 +295,7 @@ retryIndexVidcom:
                                                 seNewGfxVidcomCounter += 1
                                                 ReDim Preserve seNewGfxVidcomObj(0 To seNewGfxVidcomCounter + 1)
                                                 tmpvidcom3Grouped = New SeNewGfxVidcomClass(tmpstring, 1)
+                                                seNewGfxVidcomObj(seNewGfxVidcomCounter) = tmpvidcom3Grouped
                                             Else
                                                 tmpvidcom3int = tmpvidcom3Grouped.fileCounter
                                             End If
@@ -314,7 +315,6 @@ retryIndexVidcom:
                                             tmpvidcom3Grouped.fileCollection(tmpvidcom3int) = tmpstring6
                                             tmpvidcom3Grouped.fileCounter = tmpvidcom3int
                                             tmpvidcom3Grouped.vidcomGroup = LCase(tmparray(0))
-                                            seNewGfxVidcomObj(seNewGfxVidcomCounter) = tmpvidcom3Grouped
                                         Else
                                             'expand functions here
                                             passedvidcompart = True
@@ -343,7 +343,7 @@ retryIndexVidcom:
                                                 ' layer header, "type-x-y". Each later segment is a
                                                 ' variable attached to the slot just created.
                                                 tmpSubarray = tmparray(0).Split(New Char() {"_"c}, StringSplitOptions.RemoveEmptyEntries)
-                                                If tmpSubarray.Length > 0 And (InStr(tmpstring2, ".jpg") > 0 Or InStr(tmpstring2, ".png") > 0) Then
+                                                If tmpSubarray.Length > 0 And (InStr(fi.Name, ".jpg") > 0 Or InStr(fi.Name, ".png") > 0) Then
 
                                                     For i = 0 To tmpSubarray.Length - 1
                                                         If tmpbool = False Then
@@ -356,6 +356,7 @@ retryIndexVidcom:
                                                                 ' the directory. Later files then fill slots without
                                                                 ' growing the storage until that number is passed.
                                                                 tmpvidcomobj3 = New SeNewGfxVidcomClass(tmpstring, fia.Length)
+                                                                seNewGfxVidcomObj(seNewGfxVidcomCounter) = tmpvidcomobj3
                                                             Else
                                                                 tmpint3 = tmpvidcomobj3.fileCounter
                                                             End If
@@ -414,7 +415,7 @@ retryIndexVidcom:
                                                         ' "name-var-value" maps the name to a command number
                                                         ' and value. "name-value" stores name with that
                                                         ' weight. A bare "name" stores name with weight 1.
-                                                        If i >= 1 Then
+                                                        If i >= 1 AndAlso passedvidcompart = True Then
                                                             'expanding to get more than just base/layer for collections
                                                             tmpstring7 = tmparray4(0).ToLower
                                                             If tmpstring7.Length >= 1 Then
@@ -630,6 +631,7 @@ retryIndexVidcom:
                                                     ReDim Preserve seNewGfxVidcomObj(0 To seNewGfxVidcomCounter + 1)
                                                     tmpint3 = -1
                                                     tmpvidcomobj3 = New SeNewGfxVidcomClass(tmpstring, fia.Length)
+                                                    seNewGfxVidcomObj(seNewGfxVidcomCounter) = tmpvidcomobj3
                                                 Else
                                                     tmpint3 = tmpvidcomobj3.fileCounter
                                                 End If
@@ -685,7 +687,7 @@ retryIndexVidcom:
                                             ' The same variable rules as in the "collection-"
                                             ' branch apply here. Variables go to the slot at
                                             ' tmpint3.
-                                            If i >= 1 Then
+                                            If i >= 1 AndAlso tmptreatfileasgroup = True Then
                                                 'expanding to get more than just base/layer for collections
                                                 tmpstring7 = tmparray4(0).ToLower
                                                 If tmpstring7.Length >= 1 Then
@@ -811,9 +813,8 @@ retryIndexVidcom:
                                 End If
 
                             Next
-                            ' The entry is written once, after all files of the directory have
-                            ' been processed, into the current last slot of seNewGfxVidcomObj.
-                            seNewGfxVidcomObj(seNewGfxVidcomCounter) = tmpvidcomobj3
+                            ' A new entry was written into the last slot of seNewGfxVidcomObj
+                            ' when it was created.
                         End If
                     End If
                 Next
@@ -861,6 +862,7 @@ retryIndexVidcom2:
                         ' The target is the first entry whose vidcomGroup equals this directory's
                         ' name, compared case-insensitively.
                         tmpid = -1
+                        tmpvidcom3 = Nothing
                         For i = 0 To seNewGfxVidcomCounter
                             If seNewGfxVidcomObj(i).vidcomGroup.ToLower = tmpstring.ToLower Then
                                 tmpvidcom3 = seNewGfxVidcomObj(i)
@@ -910,9 +912,9 @@ retryIndexVidcom2:
                                                 If tmparray6.Length = 2 Then
 
                                                     ' Only segments with exactly two dash parts become
-                                                    ' variables. CInt throws on non-numeric text, unlike
-                                                    ' the Val used elsewhere.
-                                                    tmplistfiles.Add(tmparray6(0), CInt(tmparray6(1)), 0, 0, 0, 0, 0, True, False)
+                                                    ' variables. The value is read with Val, as
+                                                    ' elsewhere.
+                                                    tmplistfiles.Add(tmparray6(0), CInt(Val(tmparray6(1))), 0, 0, 0, 0, 0, True, False)
                                                 End If
 
                                             Else
