@@ -700,7 +700,7 @@ Partial Public Class CustomBitmapClass
         End If
         texty2 = str.ToString
 
-        s1 = g.MeasureString(texty, DrawMod.TGame.BradatroFont16)
+        s1 = g.MeasureString(texty, DrawMod.TGame.se1TypeWriterMedium)
 
         Dim usePic As Integer = maxPic
         If isNegative = True Then
