@@ -442,7 +442,7 @@ Partial Public Class CustomBitmapClass
         ' monocle) comes from one seeded sequence, so the same character in the same game always
         ' gets the same look. Adding, removing or reordering a Next call on beardRand shifts every
         ' later draw and changes existing characters.
-        beardRand = New System.Random(charId + CInt(game.Data.GameID / charId) + 1224)
+        beardRand = New System.Random(charId + CInt(game.Data.GameID / If(charId = 0, 1, charId)) + 1224)
         ' Seeded apart from beardRand, so the tint draws do not depend on how many beard and
         ' glasses draws were made.
         Dim colorRand As New System.Random(charId + game.Data.GameID + 505)
@@ -757,6 +757,8 @@ Partial Public Class CustomBitmapClass
             tmpBitmap.Dispose()
             tmpBitmap = Nothing
             basePortrait = portrait.Clone
+            g.Dispose()
+            portrait.Dispose()
 
             portrait = New Bitmap(w, h, PixelFormat.Format32bppPArgb)
             portrait.SetResolution(DPIx, DPIy)
@@ -831,7 +833,7 @@ Partial Public Class CustomBitmapClass
                     vSecBlue = (Val(game.Data.StringListObj(strListRelation).Data(secRow, 9)) / 255)
                 End If
             ElseIf relChange = -999 Then
-                DrawMod.DrawBlock(gBase, 0, 0, w, h, 0, 0, 0, 255)
+                DrawMod.DrawBlock(gBase, 0, 0, 200, 280, 0, 0, 0, 255)
 
                 ' -999 is consumed here and reset to 0, so it neither blocks the relation bar nor
                 ' prints as a delta.
@@ -1053,11 +1055,11 @@ Partial Public Class CustomBitmapClass
                     ' drawn after the loop by a second call with the same arguments. "_noglasses"
                     ' works by setting beardType to 999, which drops layer 7000.
                     recText = uniformObj.GetRandomUniformFile(rX, portraitImgPath, valX, factionUniformId, targetTechLevel, uniformRankImportance, plEvilGood, targetCultureLevel, uniformDate, False)
-                    If InStr(uniformObj.fileName(recText.x).ToLower, "_noglasses") > 0 Then
+                    If recText.x > -1 AndAlso InStr(uniformObj.fileName(recText.x).ToLower, "_noglasses") > 0 Then
                         beardType = 999
                     End If
 
-                    If InStr(uniformObj.fileName(recText.x).ToLower, "_nohat") > 0 Then
+                    If recText.x > -1 AndAlso InStr(uniformObj.fileName(recText.x).ToLower, "_nohat") > 0 Then
                         leaderHasHat = False
                     End If
                 End If
@@ -1764,7 +1766,7 @@ Partial Public Class CustomBitmapClass
                     DrawMod.DrawTextColouredConsole(g, "+" & relChange.ToString, game.BradatroFont16, CInt(w - (3 + strSize.Width)), h - 18, ColorSeFont)
                 Else
                     If relChange < 0 Then
-                        strSize = g.MeasureString(relChange.ToString, game.BradatroFont7)
+                        strSize = g.MeasureString(relChange.ToString, game.BradatroFont16)
                         DrawMod.DrawBlock(g, CInt(w - (3 + strSize.Width) + 1), h - 18, CInt(strSize.Width + 2), 14, 0, 0, 0, 128)
                         DrawMod.DrawTextColouredConsole(g, relChange.ToString, game.BradatroFont16, CInt(w - (3 + strSize.Width) + 1), h - 17, Color.FromArgb(128, 0, 0, 0))
                         DrawMod.DrawTextColouredConsole(g, relChange.ToString, game.BradatroFont16, CInt(w - (3 + strSize.Width)), h - 18, colorSeFont2)
@@ -1780,7 +1782,7 @@ Partial Public Class CustomBitmapClass
             DrawMod.DrawScaledColorized(g, BitmapStore.GetBitmap(game.Data.RegimeObj(facRegID).SymbolSpriteNr, 0), w - valX, h - valX, valX, valX, BitmapStore.GetWidth(game.Data.RegimeObj(facRegID).SymbolSpriteNr, 0), BitmapStore.Getheight(game.Data.RegimeObj(facRegID).SymbolSpriteNr, 0), 1, 1, 1, 0.6)
         End If
 
-        ' Only the Graphics objects are disposed; the returned portrait belongs to the caller.
+        ' The Graphics objects and the working canvas are disposed; the returned portrait belongs to the caller.
         If Not IsNothing(g) Then
             g.Dispose()
         End If
@@ -1788,6 +1790,10 @@ Partial Public Class CustomBitmapClass
         If Not IsNothing(gBase) Then
             gBase.Dispose()
             gBase = Nothing
+        End If
+        If Not IsNothing(basePortrait) AndAlso basePortrait IsNot portrait Then
+            basePortrait.Dispose()
+            basePortrait = Nothing
         End If
 
         Return portrait
