@@ -215,7 +215,7 @@ Partial Public Class CustomBitmapClass
                     alpha2Right = game.Data.RegimeObj(factionId).Green / 255
                     alpha1 = game.Data.RegimeObj(factionId).Blue / 255
                     DrawMod.Draw(g, BitmapStore.GetBitmap(DrawMod.TGame.SE1_PORTRAITBACKGROUND, 0), 0, 0, -1 + alpha2Left, -1 + alpha2Right, -1 + alpha1, 1)
-                    DrawMod.DrawScaledColorized(g, BitmapStore.GetBitmap(game.Data.RegimeObj(factionId).SymbolSpriteNr, 0), -20, 0, 140, 140, BitmapStore.GetWidth(game.Data.RegimeObj(game.Data.Turn).SymbolSpriteNr, 0), BitmapStore.Getheight(game.Data.RegimeObj(game.Data.Turn).SymbolSpriteNr, 0), 1, 1, 1, 0.12)
+                    DrawMod.DrawScaledColorized(g, BitmapStore.GetBitmap(game.Data.RegimeObj(factionId).SymbolSpriteNr, 0), -20, 0, 140, 140, BitmapStore.GetWidth(game.Data.RegimeObj(factionId).SymbolSpriteNr, 0), BitmapStore.Getheight(game.Data.RegimeObj(factionId).SymbolSpriteNr, 0), 1, 1, 1, 0.12)
                 Else
                     DrawMod.DrawSimple(g, BitmapStore.GetBitmap(DrawMod.TGame.SE1_PORTRAITBACKGROUND, 0), 0, 0)
                 End If
@@ -503,12 +503,12 @@ Partial Public Class CustomBitmapClass
                         FCR = Val(DrawMod.TGame.Data.StringListObj(getStringListFaction).GetData(0, ARREhair, 7)) / 255
                         FCG = Val(DrawMod.TGame.Data.StringListObj(getStringListFaction).GetData(0, ARREhair, 8)) / 255
                         FCB = Val(DrawMod.TGame.Data.StringListObj(getStringListFaction).GetData(0, ARREhair, 9)) / 255
-                        alpha2Left = alpha2Left + System.Math.Floor((FCR - alpha2Left) * 0.4)
-                        alpha2Right = alpha2Right + System.Math.Floor((FCG - alpha2Right) * 0.4)
-                        alpha1 = alpha1 + System.Math.Floor((FCB - alpha1) * 0.4)
-                        alpha2Left = CInt(Int(FCR + (3 * alpha2Left / 4)))
-                        alpha2Right = CInt(Int(FCG + (3 * alpha2Right / 4)))
-                        alpha1 = CInt(Int(FCB + (3 * alpha1 / 4)))
+                        alpha2Left = alpha2Left + ((FCR - alpha2Left) * 0.4)
+                        alpha2Right = alpha2Right + ((FCG - alpha2Right) * 0.4)
+                        alpha1 = alpha1 + ((FCB - alpha1) * 0.4)
+                        alpha2Left = FCR + (3 * alpha2Left / 4)
+                        alpha2Right = FCG + (3 * alpha2Right / 4)
+                        alpha1 = FCB + (3 * alpha1 / 4)
                         alpha2Left = System.Math.Max(0.0F, System.Math.Min(1.0F, alpha2Left))
                         alpha2Right = System.Math.Max(0.0F, System.Math.Min(1.0F, alpha2Right))
                         alpha1 = System.Math.Max(0.0F, System.Math.Min(1.0F, alpha1))
@@ -632,6 +632,8 @@ Partial Public Class CustomBitmapClass
         g2 = Nothing
         g.Dispose()
         g = Nothing
+        bm.Dispose()
+        bm = Nothing
         ' The relation bar is off for group portraits (including the 9999 uniform case), for
         ' relChange beyond plus or minus 100, and for charId below 1.
         If isPeoplePortraitGroup < 1 Then
