@@ -131,6 +131,7 @@ Partial Public Class CustomBitmapClass
         ' The alternate picture is used only after round 0, only when the regime asks for it and
         ' only when the first block did not draw.
         If game.Data.Round > 0 AndAlso (Not found And game.Data.ActionCardObj(nr).AlternateEventPicNr > -1 And game.Data.RegimeObj(regnr).UseAlternateActionCardPics) Then
+            found = True
             If size = 1 Then
                 DrawMod.DrawScaled(gr, BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).AlternateEventPicNr), 0), 8, 37, 165, 76, False)
             ElseIf size = 2 Then
@@ -285,11 +286,11 @@ Partial Public Class CustomBitmapClass
             ss = UCase(game.Data.ActionCardObj(nr).Title)
             fm = gr.MeasureString(ss, game.BradatroFont16)
             Dim dottrimmed As Integer = 0
-            ' The width tested was measured before the last character was cut, so the loop stops
-            ' one character after the text first fits. The "..." added afterwards is not measured.
+            ' Each pass cuts one character and measures the text with the "..." that will be added,
+            ' so the loop stops as soon as the shortened title fits.
             Do While (fm.Width > 160)
-                fm = gr.MeasureString(ss, game.BradatroFont16)
                 ss = Left(ss, Len(ss) - 1)
+                fm = gr.MeasureString(ss & "...", game.BradatroFont16)
                 dottrimmed = 1
             Loop
             If dottrimmed = 1 Then
@@ -335,8 +336,8 @@ Partial Public Class CustomBitmapClass
             Dim dottrimmed As Integer = 0
             fm3 = gr.MeasureString(ss, game.BradatroFont16)
             Do While (fm3.Width > 122)
-                fm3 = gr.MeasureString(ss, game.BradatroFont16)
                 ss = Left(ss, Len(ss) - 1)
+                fm3 = gr.MeasureString(ss & "...", game.BradatroFont16)
                 dottrimmed = 1
             Loop
             If dottrimmed = 1 Then
