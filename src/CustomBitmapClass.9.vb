@@ -216,10 +216,10 @@ Partial Public Class CustomBitmapClass
                                         ' is kept and the load below falls to its own retry.
                                         If Not System.IO.File.Exists(tempFileName) And InStr(saveNamePlain, "newgfx/") < 1 Then
                                             tempFileName = saveNamePlain
-                                            tempFileName = "newgfx/" & tempFileName
+                                            tempFileName = BitmapStore.GraphicsPath + "shadow/newgfx/" + PicName
                                             Dim isnewgfx As Boolean = False
 
-                                            If System.IO.File.Exists(BitmapStore.GraphicsPath + "shadow/" + tempFileName) Then
+                                            If System.IO.File.Exists(tempFileName) Then
                                                 isnewgfx = True
                                                 stratagemFallBackNewGfx = True
                                             Else
@@ -259,7 +259,7 @@ Partial Public Class CustomBitmapClass
                             reputation2 = game.Data.FindEventPic(10, "SE_Politics")
                         End If
 
-                        Dim fs As System.IO.FileStream
+                        Dim fs As System.IO.FileStream = Nothing
                         Dim myifBMPshadow As Bitmap
                         Try
                             ' If the file cannot be opened or decoded, the same name is tried
@@ -268,6 +268,7 @@ Partial Public Class CustomBitmapClass
                             fs = New System.IO.FileStream(tempFileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                             myifBMPshadow = Image.FromStream(fs)
                         Catch ex As Exception
+                            If Not IsNothing(fs) Then fs.Dispose()
                             Try
                                 'fallback.1
                                 tempFileName = tempFileName.Replace("/shadow/", "/shadow/newgfx/")
@@ -315,6 +316,7 @@ Partial Public Class CustomBitmapClass
                         If Not IsNothing(myifBMPshadow) Then
                             myifBMPshadow.Dispose()
                         End If
+                        If Not IsNothing(fs) Then fs.Dispose()
 
                         foundIndex = True
                         stratagemBmp = Nothing
@@ -450,7 +452,7 @@ Partial Public Class CustomBitmapClass
                     Dim newListId2 As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 144, 0, 0))
                     ' Column 8 of SE_Data list 144, row dpCategory, names the clip picture; 0 or
                     ' less means no clip.
-                    Dim clipDefPic As Integer = CInt(game.Data.StringListObj(newListId2).GetData(0, dpCategory, 8))
+                    Dim clipDefPic As Integer = CInt(Val(game.Data.StringListObj(newListId2).GetData(0, dpCategory, 8)))
 
                     If clipDefPic > 0 Then
                         Dim posX As Integer = 0
