@@ -174,6 +174,7 @@ Partial Public Class CustomCombatCalls
 						ResetUtemp123(cc)
 					Else
 						If unitLossCheck = True And HHSFound = True Then
+							TempResult = Game.EventRelatedObj.Helper_GetCharacterJobTitle(HHSLeader,,) & " " & Game.Data.StringListObj(slotLeaders).GetData(0, HHSLeader, 3) & " " & Game.Data.StringListObj(slotLeaders).GetData(0, HHSLeader, 4) & " survived the destruction of " & Game.Data.UnitObj(unr).Name & "."
 							Game.EventRelatedObj.Helper_AddMessageToUpcomingOrCurrentUDS(unrRegimeID, "Leader Survived Unit Destruction", TempResult, HHSLeader, DetailType.CharacterNews)
 							Game.Data.HistoricalUnitObj(HHSHis).SetHisVarValue(61, 0)
 							' Column 5 is kept, column 6 is set to 1 and column 7 is cleared, so
@@ -209,8 +210,8 @@ Partial Public Class CustomCombatCalls
 							OtherSFs = OtherSFs + Game.Data.SFObj(ArmySize).Qty
 						Next
 					ElseIf Game.Data.UnitObj(CurrentRow).HQ > -1 Then
-						If Game.Data.UnitObj(Game.Data.UnitObj(CurrentRow).HQ).HQ > -1 Then
-							TempReg1 = Game.Data.UnitObj(Game.Data.UnitObj(CurrentRow).HQ).HQ
+						If Game.Data.UnitObj(Game.Data.UnitObj(CurrentRow).HQ).HQ = WWHQ Then
+							TempReg1 = CurrentRow
 							For OtherSFRows = 0 To Game.Data.UnitObj(TempReg1).SFCount
 								ArmySize = Game.Data.UnitObj(TempReg1).SFList(OtherSFRows)
 								OtherSFs = OtherSFs + Game.Data.SFObj(ArmySize).Qty
@@ -255,6 +256,7 @@ Partial Public Class CustomCombatCalls
 						ResetUtemp123(cc)
 					Else
 						If unitLossCheck = True And WWFound = True Then
+							TempResult = Game.EventRelatedObj.Helper_GetCharacterJobTitle(WWLeader,,) & " " & Game.Data.StringListObj(slotLeaders).GetData(0, WWLeader, 3) & " " & Game.Data.StringListObj(slotLeaders).GetData(0, WWLeader, 4) & " survived the destruction of " & Game.Data.UnitObj(unr).Name & "."
 							Game.EventRelatedObj.Helper_AddMessageToUpcomingOrCurrentUDS(unrRegimeID, "Leader Survived Unit Destruction", TempResult, WWLeader, DetailType.CharacterNews)
 							Game.Data.HistoricalUnitObj(WWHis).SetHisVarValue(61, 0)
 							' Column 5 is kept, column 6 is set to 1 and column 7 is cleared, so
@@ -362,7 +364,7 @@ Partial Public Class CustomCombatCalls
 			' The space separator is added only when earlier combat text exists.
 			If Game.EditObj.CombatOneSentenceCustom = "" Then
 			Else
-				Sentence = Sentence & " "
+				Game.EditObj.CombatOneSentenceCustom = Game.EditObj.CombatOneSentenceCustom & " "
 			End If
 			Game.EditObj.CombatOneSentenceCustom = Game.EditObj.CombatOneSentenceCustom & Sentence
 			cc.AddBiggy(Sentence)
@@ -445,7 +447,7 @@ Partial Public Class CustomCombatCalls
 		Capital = LibVar
 		'now check if the location the unit is in is the location of the zone.
 		CurrentLocation = Game.Data.MapObj(0).HexObj(cc.TargetX, cc.TargetY).Location
-		If CurrentLocation < 1 Then Exit Sub
+		If CurrentLocation < 0 Then Exit Sub
 
 		CurrentLocationID = Game.Data.LocObj(CurrentLocation).ID
 		If Capital < 1 Then Exit Sub
