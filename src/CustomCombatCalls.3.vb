@@ -123,6 +123,7 @@ Partial Public Class CustomCombatCalls
                     sl2 = New SimpleList
 
                     For i = 0 To sl.Counter
+                        sl2 = New SimpleList
                         For j = 0 To cc.ICounter
                             ' Every individual gets a feat list so that Counter and FindNr below
                             ' never see Nothing.
@@ -171,8 +172,10 @@ Partial Public Class CustomCombatCalls
                                 ' links them to it.
                                 cc.IList(thisWeight).IunitFeat.Add(sl.Id(i), 1, cc.IList(thisWeight).IID, 0, 0, 0, 0, True, False)
                                 cc.IList(thisWeight).IunitFeatStart = sl.Id(i)
-                                rememberId(i, rememberW, 1) = thisWeight
+                                rememberId(i, j, 1) = thisWeight
                                 sl2.Remove(thisWeight)
+                            Else
+                                rememberId(i, j, 1) = -1
                             End If
                         Next j
 
@@ -183,6 +186,7 @@ Partial Public Class CustomCombatCalls
                     sl2 = New SimpleList
 
                     For i = 0 To sl.Counter
+                        sl2 = New SimpleList
                         For j = 0 To cc.ICounter
                             If IsNothing(cc.IList(j).IunitFeat) Then
                                 cc.IList(j).IunitFeat = New SimpleList
@@ -209,10 +213,10 @@ Partial Public Class CustomCombatCalls
                                 For l = 2 To sl.Data2(i)
 
                                     thisWeight = sl2.GetRandomIdbasedOnWeight()
-                                    If thisWeight > -1 Then
+                                    If thisWeight > -1 And rememberId(i, j, 1) > -1 Then
                                         ' Extra holders are linked to the individual recorded in
                                         ' rememberId for this feat.
-                                        tempIndex = rememberId(i, rememberW, 1)
+                                        tempIndex = rememberId(i, j, 1)
                                         If IsNothing(cc.IList(thisWeight).IunitFeat) Then
                                             cc.IList(thisWeight).IunitFeat = New SimpleList
                                         End If
