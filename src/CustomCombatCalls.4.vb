@@ -216,7 +216,6 @@ Partial Public Class CustomCombatCalls
                 ' The voice belongs to an attacker leader, so only BattleEnded 1 counts as won
                 ' here, and any other value plays a lost clip.
                 If cc.BattleEnded = 1 Then
-                    PersonalCombatRoll(cc, game, -1, -1, 0, "", False, True)
                     If luck > -1 Then
                         rnd = New Random(luck)
                         trv = rnd.Next(1, 11)
