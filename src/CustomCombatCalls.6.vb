@@ -327,12 +327,11 @@ Partial Public Class CustomCombatCalls
 
                                                                         cSpyList = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 288, 0, 0))
 
-                                                                        cVal3 = CInt(Val(game.Data.StringListObj(cSpyList).GetData3(0, game.Data.RegimeObj(cc.AttackerRegime).id, 1, cVal1, 2, "spies", 3)))
-                                                                        cVal3 += 1
-                                                                        game.Data.StringListObj(cSpyList).SetData3(0, game.Data.RegimeObj(cc.AttackerRegime).id, 1, cVal1, 2, "spies", 3, cVal3, True)
-
                                                                         s9 = cFeatName & " tried to INFILTRATE SPY in target Zone. " & cFeatChange.ToString & "% chance. "
                                                                         If cc.CombatNext(0, 100) < cFeatChange Then
+                                                                            cVal3 = CInt(Val(game.Data.StringListObj(cSpyList).GetData3(0, game.Data.RegimeObj(cc.AttackerRegime).id, 1, cVal1, 2, "spies", 3)))
+                                                                            cVal3 += 1
+                                                                            game.Data.StringListObj(cSpyList).SetData3(0, game.Data.RegimeObj(cc.AttackerRegime).id, 1, cVal1, 2, "spies", 3, cVal3, True)
                                                                             result = 1
                                                                             s9 = s9 & "Success! Infiltrated one spy."
                                                                         Else
