@@ -23,7 +23,7 @@ Partial Public Class CustomCombatCalls
         If histori > -1 Then hisId = game.Data.HistoricalUnitObj(histori).ID
         Dim tCs As Integer = Val(game.Data.StringListObj(slotRegimes).GetData(0, r, 1))
         Dim veteran As Boolean = False
-        If game.Data.HistoricalUnitObj(histori).GiveHisVarValue(11) > 0 Then veteran = True
+        If histori > -1 AndAlso game.Data.HistoricalUnitObj(histori).GiveHisVarValue(11) > 0 Then veteran = True
         ' The unit counts as veteran if its historical var 11 is positive or the regime's list
         ' value exceeds 1.
         If CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, r, 1))) > 1 Then veteran = True
@@ -181,7 +181,7 @@ Partial Public Class CustomCombatCalls
                                     If modNr = 12 Then
                                         If m = 2 AndAlso tGr = defnr Then 'foil attack
                                             s9 &= "Defenders " & featName & " gives " & featValue.ToString & "% chance to foil our attack. "
-                                            If cc.CombatNext(0, 100) > featValue Then
+                                            If cc.CombatNext(0, 100) < featValue Then
                                                 s9 &= "Success!"
                                                 attval = 0
                                             Else
@@ -444,8 +444,8 @@ Partial Public Class CustomCombatCalls
                 End If
             End If
             'applymod
-            d1 = (attval - sLB) * 100 / sLB
             If sLB > 0 AndAlso skId > 0 Then
+                d1 = (attval - sLB) * 100 / sLB
                 ' Keyed by leader and skill: Weight sums the percent changes and Data1 counts the
                 ' rounds, so Weight divided by Data1 gives the average bonus for the report.
                 sfnr = logLeaderBonus.FindNr(leaderid2, -1, skId, -1, -1, -1)
@@ -459,7 +459,7 @@ Partial Public Class CustomCombatCalls
         End If
         If leaderid2 < 1 AndAlso veteran = True AndAlso law404att = True Then
             'we need to create the leaders skill for units without designated leaders
-            Dim myrandom As New Random(CInt(game.Data.GameID / (1 + modNr)) + game.Data.HistoricalUnitObj(game.Data.UnitObj(cc.IList(attnr).IUnr).Historical).ID)
+            Dim myrandom As New Random(CInt(game.Data.GameID / (1 + modNr)) + hisId)
             d1 = 0
             ' Next(0,100) gives 0..99. Rolls of 96+ add 70, 90..95 add 50, 80..89 add 30 and
             ' 70..79 add 10. Then 0..99 and 0..IXp are added, so a result above 100 mostly needs a
