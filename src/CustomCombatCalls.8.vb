@@ -45,7 +45,7 @@ Partial Public Class CustomCombatCalls
         If sv > -1 Then transferID = game.Data.HistoricalUnitObj(sv).ID
 
         Dim hq_affected As Boolean = False
-        If game.Data.HistoricalUnitObj(sv).GiveHisVarValue(11) > 0 Then
+        If sv > -1 AndAlso game.Data.HistoricalUnitObj(sv).GiveHisVarValue(11) > 0 Then
             hq_affected = True
         End If
         If CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, hq, 1))) > 1 Then
@@ -363,8 +363,8 @@ Partial Public Class CustomCombatCalls
             ' dummy is the percentage change. Example: 200 becoming 230 gives 15. Weight sums
             ' these per leader and skill while Data1 counts the entries, so Weight/Data1 gives the
             ' mean bonus.
-            dummy = (defval - snr) * 100 / snr
             If snr > 0 And prefix > 0 Then
+                dummy = (defval - snr) * 100 / snr
                 test2 = logLeaderBonusDef.FindNr(regimeLeaderID, -1, prefix, -1, -1, -1)
                 If test2 <= -1 Then
                     logLeaderBonusDef.AddWeight(regimeLeaderID, dummy, 1, prefix, 0, 0, 0, False, False, False)
@@ -380,7 +380,7 @@ Partial Public Class CustomCombatCalls
         ' the same unit gets the same rolls for a given modNr throughout a game.
         If regimeLeaderID < 1 And hq_affected = True And law404def = True Then
             'No GL can be rolled..so the effect never goes off.. bring in headquarter skill per unit level2
-            Dim rnd As New Random(CInt(game.Data.GameID / (12 + (modNr * 3))) + game.Data.HistoricalUnitObj(game.Data.UnitObj(cc.IList(defnr).IUnr).Historical).ID)
+            Dim rnd As New Random(CInt(game.Data.GameID / (12 + (modNr * 3))) + transferID)
             dummy = 0
             ' Next(0, 100) returns 0 to 99. Rolls of 96 or more give a base of 70, 90 to 95 give
             ' 50, 80 to 89 give 30, 70 to 79 give 10, and anything lower gives 0.
@@ -458,8 +458,8 @@ Partial Public Class CustomCombatCalls
                 End If
                 prefix = 18
             End If
-            dummy = (defval - snr) * 100 / snr
             If snr > 0 And prefix > 0 Then
+                dummy = (defval - snr) * 100 / snr
                 test2 = logLeaderBonusDef.FindNr(unitLeaderID, -1, prefix, -1, -1, -1)
                 If test2 <= -1 Then
                     logLeaderBonusDef.AddWeight(unitLeaderID, dummy, 1, prefix, 0, 0, 0, False, False, False)
@@ -530,6 +530,7 @@ Partial Public Class CustomCombatCalls
 
             curunr = cc.IList(defnr).IUnr
             If hqLevel > -1 Then
+                test2 = 0
                 If cc.AttackerRegime = game.Data.UnitObj(curunr).Regime Then 'attcking 
                     'get +1 def vs attack bonus from ubgtype=1 ubtype=3.. a pure 'defend bonus.. standardly set at +xx% but can be changed in hisvar 22-27
                     UBGType = game.Data.SFTypeObj(cc.IList(defnr).ISFType).UnitGroup
@@ -551,6 +552,7 @@ Partial Public Class CustomCombatCalls
                         test2 = game.Data.HistoricalUnitObj(hqLevel).GiveHisVarValue(27)
                     End If
                 End If
+                defval += defval * test2 / 100
                 'Pbwesen einfügen
                 test2 = game.Data.HistoricalUnitObj(hqLevel).GiveHisVarValue(40) ' pbwesen
                 ' test2 is the value of historical var 40. Value 4 zeroes defval whenever the roll
@@ -574,6 +576,7 @@ Partial Public Class CustomCombatCalls
 
 
                 ' Zeroing defval is logged here as -100 percent.
+                If snr > 0 Then
                 test = (defval - snr) * 100 / snr
 
                 test2 = otherBonusDef.FindNr(cc.IList(defnr).IAttacker, -1, 1, -1, -1, -1)
@@ -582,6 +585,7 @@ Partial Public Class CustomCombatCalls
                 Else
                     otherBonusDef.Weight(test2) += test
                     otherBonusDef.Data1(test2) += 1
+                End If
                 End If
 
             End If
