@@ -167,8 +167,8 @@ Partial Public Class CustomCombatCalls
         'unit feat Veterancy Cap HAck
 
         Dim ui = inr
-        ' Feats are checked only when the unit has a feat list.
-        If IsNothing(cc.IList(ui).IunitFeat) = False Then
+        ' Feats are checked only when a unit is given and has a feat list.
+        If ui > -1 AndAlso IsNothing(cc.IList(ui).IunitFeat) = False Then
 
             For hh = 0 To cc.IList(ui).IunitFeat.Counter
                 If cc.IList(ui).IunitFeat.Id(hh) > 0 Then
