@@ -117,6 +117,8 @@ Partial Public Class CustomCombatCalls
                 End If
                 '
                 '
+                hqid = -1
+                highestAgsPow = -1
                 Do While uUnr > -1
                     realunr = game.Data.UnitObj(uUnr).Historical
                     If game.Data.UnitObj(uUnr).IsHQ = True Then
