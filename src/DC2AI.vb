@@ -185,7 +185,7 @@ Partial Public Class AIMatrix
         DetectAndMakeEdgeMatrix = New AIMatrix(ai, Width, Height, Top, Left)
         For ex = 0 To Width
             For ey = 0 To Height
-                If Value(ex, ey) > 0 AndAlso ai.game.Data.LandscapeTypeObj(map.HexObj(ex, ey).LandscapeType).AIBlock < 1 Then
+                If Value(ex, ey) > 0 AndAlso ai.game.Data.LandscapeTypeObj(map.HexObj(ai.GetRealX(ex, Left), ey + Top).LandscapeType).AIBlock < 1 Then
                     For neighbour = 0 To 5
                         If ai.TempHexNeighbour(ex, ey, neighbour).onmap AndAlso (ai.TempHexNeighbour(ex, ey, neighbour).x <= Width And _
                             ai.TempHexNeighbour(ex, ey, neighbour).y <= Height) AndAlso Value(ai.TempHexNeighbour(ex, ey, neighbour).x, ai.TempHexNeighbour(ex, ey, neighbour).y) = 0 Then
