@@ -306,7 +306,7 @@ Partial Public Class DataClass
         RuleString(47) = "PP Cost for HQ" : If namesonly = False Then RuleVar(47) = 3
         RuleGroup(47) = 7
 
-        RuleString(894) = "High Command HQs (historical type) cannot move. And will be destroyed on retreat. 0=no rule 1=rule enabled. " : If namesonly = False Then RuleVar(894) = 3
+        RuleString(894) = "High Command HQs (historical type) cannot move. And will be destroyed on retreat. 0=no rule 1=rule enabled. " : If namesonly = False Then RuleVar(894) = 0
         RuleGroup(894) = 7
         RuleString(904) = "Base PP Cost for officerpool switch. " : If namesonly = False Then RuleVar(904) = 3
         RuleGroup(904) = 7
@@ -603,7 +603,7 @@ Partial Public Class DataClass
         ' AI sets its name refers to.
         RuleGroup(265) = 18 : RuleGroup2(265) = 19
         RuleString(266) = "NEW AI/DC2 AI: If get above or equal this ammount of VP. It means VICTORY. 0=not used." : If namesonly = False Then RuleVar(266) = 0
-        RuleGroup(266) = -1
+        RuleGroup(266) = 18
         RuleString(267) = "NEW AI: Areagroups are defined in slot# (1-9). 0=not used." : If namesonly = False Then RuleVar(267) = 0
         RuleGroup(267) = 18
         RuleString(268) = "NEW AI: " : If namesonly = False Then RuleVar(268) = 0
