@@ -202,7 +202,7 @@ Partial Public Class DataClass
             For c = 0 To MapCounter
                 For a = 0 To MapObj(c).MapWidth
                     For b = 0 To MapObj(c).MapHeight
-                        For r As Integer = 0 To MapObj(0).HexObj(a, b).RegimeFullCount
+                        For r As Integer = 0 To MapObj(c).HexObj(a, b).RegimeFullCount
                             MapObj(c).HexObj(a, b).LastLT(r) = -1
                             MapObj(c).HexObj(a, b).LastReg(r) = -1
                             MapObj(c).HexObj(a, b).LastSpr(r) = -1
