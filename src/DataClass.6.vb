@@ -151,6 +151,7 @@ Partial Class DataClass
             If Oldnr <= LocCounter Then
                 x = LocObj(Oldnr).X
                 y = LocObj(Oldnr).Y
+                mapNr = LocObj(Oldnr).Map
                 If x >= 0 And y >= 0 Then
                     If x <= MapObj(mapNr).MapWidth And y <= MapObj(mapNr).MapHeight Then
                         newcode = True
@@ -383,6 +384,23 @@ Partial Class DataClass
 
 
 
+        For i = 0 To LocTypeCounter
+            If LocTypeObj(i).AIEvent = fromnr Then
+                LocTypeObj(i).AIEvent = toonr
+            ElseIf LocTypeObj(i).AIEvent = toonr Then
+                LocTypeObj(i).AIEvent = fromnr
+            End If
+            If LocTypeObj(i).AILocEvent = fromnr Then
+                LocTypeObj(i).AILocEvent = toonr
+            ElseIf LocTypeObj(i).AILocEvent = toonr Then
+                LocTypeObj(i).AILocEvent = fromnr
+            End If
+            If LocTypeObj(i).AIAfterBuildEvent = fromnr Then
+                LocTypeObj(i).AIAfterBuildEvent = toonr
+            ElseIf LocTypeObj(i).AIAfterBuildEvent = toonr Then
+                LocTypeObj(i).AIAfterBuildEvent = fromnr
+            End If
+        Next
     End Sub
     ''' <summary>
     ''' Later events move down one slot, each move renumbering references from i+1 to i in ascending
@@ -390,6 +408,7 @@ Partial Class DataClass
     ''' </summary>
     Sub RemoveEvent(nr As Integer)
         Dim i As Integer
+        ChangeEventNr2(nr, -1)
         If nr < EventCounter Then
             For i = nr To EventCounter - 1
                 EventObj(i) = EventObj(i + 1)
@@ -490,13 +509,14 @@ Partial Class DataClass
         Next
 
 
-        ' People library variables are matched by the library id and slot of people Oldnr.
+        ' People library variables are matched by the library id and slot of people Oldnr, and keep
+        ' that library id when the people is renumbered.
         For j = LibVarCounter To 0 Step -1
             If LibVarObj(j).type = NewEnums.LibVarType.People And LibVarObj(j).instanceId.id = Me.PeopleObj(Oldnr).LibId.id And LibVarObj(j).instanceId.libSlot = Me.PeopleObj(Oldnr).LibId.libSlot Then
                 If Newnr = -1 Then
                     RemoveLibVar(j)
                 Else
-                    LibVarObj(j).instanceId.id = Newnr
+                    LibVarObj(j).instanceId.id = Me.PeopleObj(Oldnr).LibId.id
                 End If
             End If
         Next
@@ -550,6 +570,7 @@ Partial Class DataClass
     ''' </summary>
     Sub MovePeopleHigher(ByVal peopleNr As Integer)
         AddPeople()
+        Dim spare As PeopleClass = Me.PeopleObj(Me.PeopleCounter)
         If peopleNr < Me.PeopleCounter - 1 Then
             Me.PeopleObj(Me.PeopleCounter) = Me.PeopleObj(peopleNr + 1)
             ChangePeopleNr((peopleNr + 1), Me.PeopleCounter)
@@ -558,8 +579,9 @@ Partial Class DataClass
             ChangePeopleNr(Me.PeopleCounter, peopleNr)
             Me.PeopleObj(peopleNr) = Me.PeopleObj(Me.PeopleCounter)
         End If
-        ' The spare slot still refers to the same object now at peopleNr when RemovePeople kills
-        ' it, which is why both moved slots reload their sprites afterwards.
+        ' The spare slot gets its own object back before RemovePeople kills it, and both moved
+        ' slots reload their sprites afterwards.
+        Me.PeopleObj(Me.PeopleCounter) = spare
         RemovePeople(Me.PeopleCounter)
         Me.PeopleObj(peopleNr).LoadSprites()
         Me.PeopleObj(peopleNr + 1).LoadSprites()
@@ -569,6 +591,7 @@ Partial Class DataClass
     ''' </summary>
     Sub MovePeopleLower(ByVal PeopleNr As Integer)
         AddPeople()
+        Dim spare As PeopleClass = Me.PeopleObj(Me.PeopleCounter)
         If PeopleNr > 0 Then
             Me.PeopleObj(Me.PeopleCounter) = Me.PeopleObj(PeopleNr - 1)
             ChangePeopleNr((PeopleNr - 1), Me.PeopleCounter)
@@ -577,9 +600,10 @@ Partial Class DataClass
             ChangePeopleNr(Me.PeopleCounter, PeopleNr)
             Me.PeopleObj(PeopleNr) = Me.PeopleObj(Me.PeopleCounter)
         End If
+        Me.PeopleObj(Me.PeopleCounter) = spare
         RemovePeople(Me.PeopleCounter)
         Me.PeopleObj(PeopleNr).LoadSprites()
-        Me.PeopleObj(PeopleNr - 1).LoadSprites()
+        If PeopleNr > 0 Then Me.PeopleObj(PeopleNr - 1).LoadSprites()
     End Sub
     ''' <summary>
     ''' Every regime gets matching per-map data for the new map.
@@ -664,7 +688,7 @@ Partial Class DataClass
         Dim k As Integer
         Dim tempobj(,,) As Object
         For i = 0 To RegimeCounter
-            ReDim Me.RegimeObj(i).SProd(ItemTypeCounter, Round + 1)
+            ReDim Preserve Me.RegimeObj(i).SProd(ItemTypeCounter, Round + 1)
             ReDim Preserve Me.RegimeObj(i).SASProdLost(ItemTypeCounter)
         Next
 
