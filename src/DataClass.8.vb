@@ -952,7 +952,7 @@ Partial Public Class DataClass
         If RuleVar(319) = 0 Then
             RuleVar(319) = 1
         End If
-        If TGame.Data.RuleVar(344) = 1 And TGame.EditObj.HideUnit = 0 Then
+        If RuleVar(344) = 1 And TGame.EditObj.HideUnit = 0 Then
             TGame.EditObj.HideUnit = 2
         End If
 
