@@ -93,12 +93,15 @@ Partial Public Class DataClass
         Dim tempstring As String
 
         streamX = New System.IO.FileStream(fileloc, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
-        formatterX = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-        GC.Collect()
-        System.Windows.Forms.Application.DoEvents()
-        tempdata = CType(formatterX.Deserialize(streamX), DataClass)
-        streamX.Flush()
-        streamX.Close()
+        Try
+            formatterX = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            GC.Collect()
+            System.Windows.Forms.Application.DoEvents()
+            tempdata = CType(formatterX.Deserialize(streamX), DataClass)
+            streamX.Flush()
+        Finally
+            streamX.Close()
+        End Try
         streamX = Nothing
         formatterX = Nothing
 
@@ -402,6 +405,7 @@ Partial Public Class DataClass
         Dim tempcounter As Integer
 
         Me.EventChangeEventNr(nr, -1)
+        BitmapStore.RemoveBitmapNr(Me.EventPicNr(nr))
 
         If nr >= Me.EventPicCounter Then 'this was the last one, so no need to rebuild
             Me.EventPicName(nr) = ""
@@ -544,6 +548,7 @@ Partial Public Class DataClass
         Dim tempcounter As Integer
 
         Me.SmallChangeEventNr(nr, -1)
+        BitmapStore.RemoveBitmapNr(Me.SmallPicNr(nr))
 
         If nr >= Me.SmallPicCounter Then 'this was the last one, so no need to rebuild
             Me.SmallPicName(nr) = ""
