@@ -417,6 +417,7 @@ Partial Public Class DataClass
         ' Hex and General variables have no per-object instances, so slotId is ignored for them.
         If LibVarObj(libVarId).type = NewEnums.LibVarType.Hex Then Return libVarId
         If LibVarObj(libVarId).type = NewEnums.LibVarType.General Then Return libVarId
+        If k < 0 Then Return libVarId
 
         Dim tlibId1 As Integer = -1
         Dim tlibId2 As Integer = -1
