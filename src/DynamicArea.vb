@@ -70,6 +70,7 @@ Public Class DynamicArea
             ender.CompositingMode = Drawing2D.CompositingMode.SourceCopy
             ender.DrawImage(tbackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
             ender.CompositingMode = Drawing2D.CompositingMode.SourceOver
+            ender.Dispose()
         End If
 
         bx = bbx
@@ -161,7 +162,7 @@ Public Class DynamicArea
             If de.element(i).type = DynamicType.TextField Then
                 fontNr = game.AddDynFont(de.element(i).fontName, de.element(i).fontSize, de.element(i).fontStyle, False)
                 If InStr(de.element(i).fontName, "courier") > 0 Then
-                    textarea1 = New TextAreaClass2(game, de.element(i).w, CInt(de.element(i).h / de.element(i).lineHeight), game.BradatroFont4, de.element(i).texty, de.element(i).lineHeight, Nothing, -1, -1, True, True, 0, False, de.element(i).color.R, de.element(i).color.G, de.element(i).color.B, de.element(i).color.A, False, True)
+                    textarea1 = New TextAreaClass2(game, de.element(i).w, CInt(de.element(i).h / de.element(i).lineHeight), game.BradatroFont4b, de.element(i).texty, de.element(i).lineHeight, Nothing, -1, -1, True, True, 0, False, de.element(i).color.R, de.element(i).color.G, de.element(i).color.B, de.element(i).color.A, False, True)
                     temp = textarea1.HeightUsed + de.element(i).y
                     If temp > textHeight Then
                         textHeight = temp + CInt(de.element(i).lineHeight * 1) + 48
@@ -219,6 +220,7 @@ Public Class DynamicArea
             paper = New Bitmap(Me.Width, maxY, Imaging.PixelFormat.Format32bppPArgb)
         End If
         paper.SetResolution(DPIx, DPIy)
+        ender.Dispose()
         ender = Graphics.FromImage(paper)
 
 
@@ -364,6 +366,7 @@ Public Class DynamicArea
             End If
         End If
 
+        ender.Dispose()
         Return OwnBitmap
     End Function
     Public Overrides Sub ShiftDown()
