@@ -441,7 +441,8 @@ Partial Public Class DynamicCinematicsScreenClass
         End Try
 
 
-        ' Exceptions in key handling are swallowed, so a failure leaves the current page in place.
+        ' Exceptions in key handling are swallowed. A page that fails to load is left as far as it
+        ' got, and the next key goes on from it.
         Return ReturnValue
     End Function
 
@@ -1108,7 +1109,7 @@ Partial Public Class DynamicCinematicsScreenClass
             Dim filename As String = .fileCollection(bc)
             For i = 0 To .fileCounter
                 If .fileType(i) = 2 And .fileCollection(i) = filename Then     ' top-layers are only version/variation dependent
-                    If Not IsNothing(.fileVars(i).Counter) Then
+                    If Not IsNothing(.fileVars(i)) Then
                         If CheckVidcomVars(tvc, i, False, tvc_legacy) Then
 
                             Dim sf1 As Integer = .fileVars(i).FindNr("w", -1, -1, -1, -1, -1)
@@ -1350,7 +1351,8 @@ Partial Public Class DynamicCinematicsScreenClass
                 If myHeroFrames = 30 Then
                     h = tvc_legacy.FindWeightById(107)
                     If h > 0 Then
-                        Dim sftid As Integer = Val(Game.Data.StringListObj(tempNr).Data(i, 2))
+                        Dim decLib As Integer = Game.HandyFunctionsObj.GetStringListByID(Game.EventRelatedObj.CheckStringlistID("SE_Data", 228, 0, 0))  ' event-decisions
+                        Dim sftid As Integer = Val(Game.Data.StringListObj(decLib).GetData(0, h, 5))
                         Dim myVictorySft As Integer = Game.HandyFunctionsObj.GetSFTypeByID(sftid)
                         If myVictorySft > -1 Then
                             Dim lib1 As Integer = Game.HandyFunctionsObj.GetStringListByID(Game.EventRelatedObj.CheckStringlistID("SE_Data", 143, 0, 0))  ' 1=Regimes
