@@ -222,10 +222,10 @@ Partial Public Class EventRelatedClass
                     ' above do not survive this block.
                     x2b = x1
                     y2b = y1
-                    ' Wrap example with MapWidth 50: x2b 52 becomes 52 - 49 = 3, and x2b -2
+                    ' Wrap example with MapWidth 50: x2b 52 becomes 52 - 51 = 1, and x2b -2
                     ' becomes 50 - (2 - 1) = 49.
                     If x2b > game.Data.MapObj(0).MapWidth Then
-                        x2b -= (game.Data.MapObj(0).MapWidth - 1)
+                        x2b -= (game.Data.MapObj(0).MapWidth + 1)
                     End If
                     If x2b < 0 Then
                         x2b = game.Data.MapObj(0).MapWidth - (Math.Abs(x2b) - 1)
@@ -321,9 +321,8 @@ Partial Public Class EventRelatedClass
                 requiredCharacterTrait = game.Data.StringListObj(assetTypeID).Data(i, 26)
 
                 ' When canShow becomes True, every detailed check under "If canShow = False"
-                ' is skipped. Such assets come back flagged as not buildable with no reason
-                ' text. Here that happens for every asset when the zone belongs to another
-                ' regime.
+                ' is skipped, and the asset is left out of the result. Here that happens for
+                ' every asset when the zone belongs to another regime.
                 If randomInsteadOfTechlevelCheck = False Then
                     canbuild = False
                     canShow = True
