@@ -249,6 +249,7 @@ Partial Public Class EventRelatedClass
 
 
         slotID = game.Data.FindLibVar("ownZoneFlag", "SE_Data")
+        locationStringlist = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 160, 0, 0))
 
         mySimpleList1 = New SimpleList
 
