@@ -189,7 +189,7 @@ Partial Public Class EventRelatedClass
             ' A stored NEWCITY = 1 is dropped when founding is impossible. This matters
             ' because newCity selects the construct list further down.
             newCity = 0
-            SetUDSKey("NEWCITYFLAG", 0)
+            SetUDSKey("NEWCITY", 0)
             IO_AddText("Create new Zone" & vbCrLf & "is impossible.", baseX + 890, baseY + 5, 250, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
         End If
         ' This makes the next redraw take the stored-hex branch at the top, so the popup stays
@@ -229,7 +229,7 @@ Partial Public Class EventRelatedClass
         ' without an HQ (HQ <= -1) also empties the list, even when a road is possible.
         If roadCost < 999 Then
             roadCost = CInt(Math.Ceiling((roadCost / 10) * 20))
-            If game.Data.LocObj(locationNr).HQ <= -1 Then constructList = New SimpleStringList
+            If locationNr <= -1 OrElse game.Data.LocObj(locationNr).HQ <= -1 Then constructList = New SimpleStringList
         Else
             roadCost = 999
             constructList = New SimpleStringList
@@ -243,7 +243,7 @@ Partial Public Class EventRelatedClass
         availableIP = 0
         ' The road cost is set against the HQ's IP stock. availableIP stays 0 when no road is
         ' needed or there is no HQ, so a road cost of 0 never blocks construction below.
-        If roadCost > 0 And roadCost < 999 And game.Data.LocObj(locationNr).HQ > -1 Then
+        If roadCost > 0 And roadCost < 999 AndAlso locationNr > -1 AndAlso game.Data.LocObj(locationNr).HQ > -1 Then
             availableIP = game.Data.UnitObj(game.Data.LocObj(locationNr).HQ).items.list.FindWeight(8, -1, -1, -1, -1, -1)
             textColor = IO_ColNr.GreenDark
             If roadCost > availableIP Then
