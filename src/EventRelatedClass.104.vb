@@ -72,7 +72,7 @@ Partial Public Class EventRelatedClass
 
         ' With no neighbour slots only the message is shown, and no button at all, not even
         ' Cancel.
-        If localList.Counter > 0 Then
+        If localList.Counter > -1 Then
             ' charName is reused here for the asset type's name, taken from column 1 of tstr18 at
             ' row CHOICE.
             charName = game.Data.StringListObj(tstr18).GetData(0, choiceInput, 1)
