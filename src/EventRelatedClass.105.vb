@@ -450,9 +450,9 @@ Partial Public Class EventRelatedClass
                 ' Pop and worker values are each clamped at 0 before being summed. The sum is then
                 ' multiplied by 100. Example: pop 180 and worker 70 give 25000, which meets the
                 ' level 1 threshold because the check below is "less than".
-                Dim ZLevel As Integer = Math.Max(0, CInt(game.Data.StringListObj(Sl_ZoneGrid).GetData2(0, ZoneID, 1, "city", 2)))
-                Dim ZPop As Integer = Math.Max(0, CInt(game.Data.StringListObj(Sl_ZoneGrid).GetData2(0, ZoneID, 1, "pop", 2)))
-                ZPop += Math.Max(0, CInt(game.Data.StringListObj(Sl_ZoneGrid).GetData2(0, ZoneID, 1, "worker", 2)))
+                Dim ZLevel As Integer = Math.Max(0, CInt(Val(game.Data.StringListObj(Sl_ZoneGrid).GetData2(0, ZoneID, 1, "city", 2))))
+                Dim ZPop As Integer = Math.Max(0, CInt(Val(game.Data.StringListObj(Sl_ZoneGrid).GetData2(0, ZoneID, 1, "pop", 2))))
+                ZPop += Math.Max(0, CInt(Val(game.Data.StringListObj(Sl_ZoneGrid).GetData2(0, ZoneID, 1, "worker", 2))))
                 ZPop *= 100
                 Dim CityUpgrade As Integer
                 ' Populace needed to leave each city level from 0 to 7.
