@@ -233,7 +233,9 @@ Partial Public Class EventRelatedClass
                     If target4bLevel = 6 Then
                         game.EventRelatedObj.ExecMakeStoryGeneration(3, 106, target4b, 0, "", False)
                     End If
-                    game.EditObj.udsManagementTabOverrideId = Val(game.Data.StringListObj(decisionImperial_id).Data(game.Data.StringListObj(decisionImperial_id).Length, 0))
+                    If target4bLevel >= 1 And target4bLevel <= 6 Then
+                        game.EditObj.udsManagementTabOverrideId = Val(game.Data.StringListObj(decisionImperial_id).Data(game.Data.StringListObj(decisionImperial_id).Length, 0))
+                    End If
                 End If
 
 
