@@ -378,7 +378,7 @@ Partial Public Class EventRelatedClass
             End If
             ' MakeRoad returns 9999 when it could not trace a road. Only human regimes pay, and
             ' only for assets with upkeep.
-            If roadcost < 999 Then
+            If roadcost < 9999 Then
                 If Not game.Data.RegimeObj(game.Data.Turn).AI Then
                     If Upkepp > 0 Then
                         ' Roughly doubles the cost and rounds up, e.g. 7 becomes 14. It is taken
@@ -397,7 +397,9 @@ Partial Public Class EventRelatedClass
             End If
             game.Data.StringListObj(stringListID_p_assets_under_construction).AddRowWithData(zoneid.ToString, assetTypeId.ToString, 1.ToString, CityLocX.ToString, CityLocY.ToString, 0.ToString, 0.ToString, LinguisticId.ToString, 1.ToString, KingdomId.ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
             Dim smallpicid As Integer = game.Data.FindSmallPic(151, "SE_Graphics")
-            game.Data.MapObj(0).HexObj(CityLocX, CityLocY).SpecialSprite2 = smallpicid
+            If CityLocX > -1 Then
+                game.Data.MapObj(0).HexObj(CityLocX, CityLocY).SpecialSprite2 = smallpicid
+            End If
         End If
 
     End Sub
@@ -477,7 +479,7 @@ Partial Public Class EventRelatedClass
         If zoneid > 0 Then
             CurrentLoc = Val(game.Data.StringListObj(stringListID_zoneAtlas).GetData(0, zoneid, 6))
         End If
-        Dim CityLocX As Integer = 0
+        Dim CityLocX As Integer = -1
         Dim CityLocY As Integer = 0
         If CurrentLoc > 0 Then
             CurrentLoc = game.HandyFunctionsObj.GetLocationByID(CurrentLoc)
@@ -492,6 +494,7 @@ Partial Public Class EventRelatedClass
         End If
         If x = -1 Then
             MsgBox("Error. Impossible Addition of Asset.")
+            Exit Sub
         End If
         ' Assets with column 3 at 1 or more get a named location. Here linguisticsId holds the
         ' location index on the hex.
@@ -516,7 +519,7 @@ Partial Public Class EventRelatedClass
             game.Data.StringListObj(stringListID_p_assets).SetData(9, KingdomIdAct, 10, LocName, False)
             ' The road runs from the asset to the city with move type 8 and 400 AP. Its cost is
             ' not charged.
-            If Not noRoadAllowed Then
+            If Not noRoadAllowed And CityLocX > -1 Then
                 Me.Helper_MakeRoad(8, 400, x, y, CityLocX, CityLocY, 0)
             End If
         Else
