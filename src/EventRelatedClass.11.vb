@@ -229,10 +229,11 @@ Partial Public Class EventRelatedClass
         dayName = game.Data.StringListObj(dayType_ID).GetData(0, dayType, 1)
       End If
       Dim dc4_CardTab_AirMission_PossibilityPercent As Integer = 100
-      ' Without the VR Weather Library, dayType and weatherType stay 0 and fall to the Else
-      ' branch. That gives 0%, so every hex is cleared and the card shows CANCELLED. Weather 4,
-      ' and any other value not listed, also gives 0%.
-      If dayType = 4 Then
+      ' Without the VR Weather Library the weather does not limit the card and the chance stays
+      ' 100%. Weather 4, and any other value not listed, gives 0%.
+      If rainfog_Available = False Then
+        dc4_CardTab_AirMission_PossibilityPercent = 100
+      ElseIf dayType = 4 Then
         'night
         dc4_CardTab_AirMission_PossibilityPercent = 0
       ElseIf weatherType = 1 Then
