@@ -368,8 +368,10 @@ Partial Public Class EventRelatedClass
             ' This predicts logistics spreading out from the zone HQ's hex. LIS is then the lowest
             ' point value on the path from the selected hex back to the HQ. With no zone location,
             ' HQ stays -1 and LIS stays 0.
-            game.HandyFunctionsObj.MakeMovePredictionLIS(game.Data.UnitObj(HQ).X, game.Data.UnitObj(HQ).Y, game.Data.UnitObj(HQ).Map, -1, False, False, False, 0, 999, False, False, False, -1)
-            LIS = game.ProcessingObj.LIS_GetLowestPointsOnTrajectory(Hex1X, Hex1Y, game.Data.UnitObj(HQ).X, game.Data.UnitObj(HQ).Y, True, 0, 1)
+            If HQ > -1 Then
+                game.HandyFunctionsObj.MakeMovePredictionLIS(game.Data.UnitObj(HQ).X, game.Data.UnitObj(HQ).Y, game.Data.UnitObj(HQ).Map, -1, False, False, False, 0, 999, False, False, False, -1)
+                LIS = game.ProcessingObj.LIS_GetLowestPointsOnTrajectory(Hex1X, Hex1Y, game.Data.UnitObj(HQ).X, game.Data.UnitObj(HQ).Y, True, 0, 1)
+            End If
         End If
 
         ' Negative logistics values are treated as no logistics points at all.
@@ -568,11 +570,14 @@ Partial Public Class EventRelatedClass
                         MinItemPerc = 100
 
                         For counter2 = 0 To ItemListAll.Counter
-                            TempValue = game.Data.UnitObj(HQ).items.list.FindWeight(ItemListAll.Id(counter2), -1, -1, -1, -1, -1)
+                            TempValue = 0
+                            If HQ > -1 Then
+                                TempValue = game.Data.UnitObj(HQ).items.list.FindWeight(ItemListAll.Id(counter2), -1, -1, -1, -1, -1)
+                            End If
                             ' Owned items are capped at the needed amount so that surplus stock
                             ' cannot push a percentage above 100.
-                            If TempValue > ItemList.Weight(counter2) Then
-                                TempValue = ItemList.Weight(counter2)
+                            If TempValue > ItemList.FindWeight(ItemListAll.Id(counter2), -1, -1, -1, -1, -1) Then
+                                TempValue = ItemList.FindWeight(ItemListAll.Id(counter2), -1, -1, -1, -1, -1)
                             End If
                             OwnedItems = TempValue
                             TempValue2 = ItemList.FindWeight(ItemListAll.Id(counter2), -1, -1, -1, -1, -1)
@@ -586,7 +591,7 @@ Partial Public Class EventRelatedClass
                                 ' owned, the result is 40 + 0.5 × 60 = 70. Item 9 also sets
                                 ' TroopPerc. The lowest result over all items becomes MinItemPerc.
                                 ItemPerc = SHQPerc + CInt(TempValue / NeededItems * RestPerc)
-                                If ItemList.Id(counter2) = 9 Then
+                                If ItemListAll.Id(counter2) = 9 Then
                                     TroopPerc = ItemPerc
                                 End If
                                 If MinItemPerc > ItemPerc Then
@@ -619,14 +624,17 @@ Partial Public Class EventRelatedClass
 
                         ' For example, LIS 30 against a cargo cost of 120 gives 25%. The result is
                         ' capped at 100.
-                        LogisticsPerc = CInt(LIS * 100 / TotalCargoCost)
+                        LogisticsPerc = 100
+                        If TotalCargoCost > 0 Then
+                            LogisticsPerc = CInt(LIS * 100 / TotalCargoCost)
+                        End If
                         If LogisticsPerc > 100 Then
                             LogisticsPerc = 100
                         End If
 
                         ' When the zone HQ stands on the selected hex, no transport is needed.
                         ' Logistics then count as full and the cargo cost is dropped.
-                        If game.Data.UnitObj(HQ).X = Hex1X And game.Data.UnitObj(HQ).Y = Hex1Y Then
+                        If HQ > -1 AndAlso (game.Data.UnitObj(HQ).X = Hex1X And game.Data.UnitObj(HQ).Y = Hex1Y) Then
                             LogisticsPerc = 100
                             TotalCargoCost = 0
                         End If
@@ -843,11 +851,12 @@ Partial Public Class EventRelatedClass
                         If CInt(Val(game.Data.Designer)) >= 109 Then
                             ' Click texts have the form "tooltip#event#KEY#value". The heart fires
                             ' the Present event with BOOKMARK, which toggles the favourite on the
-                            ' next call. The other cells send CHOICE with the formation type id.
+                            ' next call. The other cells, except the % cell which keeps the
+                            ' explanation, send CHOICE with the formation type id.
                             TableList.TempDesc(TableList.Length, 0) = "Click to bookmark#" & Present.ToString() & "#BOOKMARK#" & FormationTypeId.ToString()
                             TableList.TempDesc(TableList.Length, 1) = "Click to consider raising this formation#" & ButtonTemplate.ToString() & "#CHOICE#" & FormationTypeId.ToString()
+                            TableList.TempDesc(TableList.Length, 3) = TableList.TempDesc(TableList.Length, 2)
                             TableList.TempDesc(TableList.Length, 2) = "Click to consider raising this formation#" & ButtonTemplate.ToString() & "#CHOICE#" & FormationTypeId.ToString()
-                            TableList.TempDesc(TableList.Length, 3) = "Click to consider raising this formation#" & ButtonTemplate.ToString() & "#CHOICE#" & FormationTypeId.ToString()
                             TableList.TempDesc(TableList.Length, 4) = "Click to consider raising this formation#" & ButtonTemplate.ToString() & "#CHOICE#" & FormationTypeId.ToString()
                             TableList.TempDesc(TableList.Length, 5) = "Click to consider raising this formation#" & ButtonTemplate.ToString() & "#CHOICE#" & FormationTypeId.ToString()
                         Else
@@ -1043,7 +1052,10 @@ Partial Public Class EventRelatedClass
                 LowestNeeded3 = 0
 
                 For counter2 = 0 To ItemList3.Counter
-                    TempValue = game.Data.UnitObj(HQ).items.list.FindWeight(ItemList3.Id(counter2), -1, -1, -1, -1, -1)
+                    TempValue = 0
+                    If HQ > -1 Then
+                        TempValue = game.Data.UnitObj(HQ).items.list.FindWeight(ItemList3.Id(counter2), -1, -1, -1, -1, -1)
+                    End If
                     If TempValue > ItemList3.Weight(counter2) Then
                         TempValue = ItemList3.Weight(counter2)
                     End If
@@ -1069,12 +1081,15 @@ Partial Public Class EventRelatedClass
                     ItemsPerc3 = 100
                 End If
 
-                LogiPerc3 = CInt(LIS * 100 / CargoCost3)
+                LogiPerc3 = 100
+                If CargoCost3 > 0 Then
+                    LogiPerc3 = CInt(LIS * 100 / CargoCost3)
+                End If
                 If LogiPerc3 > 100 Then
                     LogiPerc3 = 100
                 End If
 
-                If game.Data.UnitObj(HQ).X = Hex1X And game.Data.UnitObj(HQ).Y = Hex1Y Then
+                If HQ > -1 AndAlso (game.Data.UnitObj(HQ).X = Hex1X And game.Data.UnitObj(HQ).Y = Hex1Y) Then
                     LogiPerc3 = 100
                     CargoCost3 = 0
                 End If
@@ -1201,11 +1216,11 @@ Partial Public Class EventRelatedClass
                 UnitFormationType4 = game.Data.HistoricalUnitObj(UnitHisNr4).GiveHisVarValue(1)
                 UnitHQType4 = game.Data.HistoricalUnitObj(UnitHisNr4).GiveHisVarValue(3)
 
-                ' Only the first entry of each formation type gets a row and buttons. Later units
-                ' with the same formation and HQ type are only named on that row. The test
-                ' compares only the formation type, so this relies on the sort putting entries of
-                ' one formation type next to each other.
-                If UnitFormationType4 <> LastFormationShown Then
+                ' Only the first entry of each formation and HQ type gets a row and buttons. Later
+                ' units with the same formation and HQ type are only named on that row. The test
+                ' compares the formation and HQ type of the previous entry, so this relies on the
+                ' sort putting entries of one formation type next to each other.
+                If UnitFormationType4 <> LastFormationShown Or UnitHQType4 <> LastHQType Then
                     Position += 22
                     TempStr = game.Data.UnitObj(UnitNr4).Name
 
@@ -1236,7 +1251,10 @@ Partial Public Class EventRelatedClass
                     CargoCost4 = 0
 
                     For counter2 = 0 To ItemList4.Counter
-                        TempValue = game.Data.UnitObj(HQ).items.list.FindWeight(ItemList4.Id(counter2), -1, -1, -1, -1, -1)
+                        TempValue = 0
+                        If HQ > -1 Then
+                            TempValue = game.Data.UnitObj(HQ).items.list.FindWeight(ItemList4.Id(counter2), -1, -1, -1, -1, -1)
+                        End If
                         If TempValue > ItemList4.Weight(counter2) Then
                             TempValue = ItemList4.Weight(counter2)
                         End If
@@ -1260,12 +1278,15 @@ Partial Public Class EventRelatedClass
                         ItemsPerc4 = 100
                     End If
 
-                    LogiPerc4 = CInt(LIS * 100 / CargoCost4)
+                    LogiPerc4 = 100
+                    If CargoCost4 > 0 Then
+                        LogiPerc4 = CInt(LIS * 100 / CargoCost4)
+                    End If
                     If LogiPerc4 > 100 Then
                         LogiPerc4 = 100
                     End If
 
-                    If game.Data.UnitObj(HQ).X = Hex1X And game.Data.UnitObj(HQ).Y = Hex1Y Then
+                    If HQ > -1 AndAlso (game.Data.UnitObj(HQ).X = Hex1X And game.Data.UnitObj(HQ).Y = Hex1Y) Then
                         LogiPerc4 = 100
                         CargoCost4 = 0
                     End If
@@ -1323,11 +1344,13 @@ Partial Public Class EventRelatedClass
 
         ' This restores the map layer saved before the logistics prediction. It must stay after
         ' every use of LIS, because the prediction fills the layer that LIS is read from.
-        For mapcounter3 = 0 To game.Data.MapObj(0).MapWidth
-            For mapcounter4 = 0 To game.Data.MapObj(0).MapHeight
-                game.EditObj.TempValue(0).Value(mapcounter3, mapcounter4) = SavedMatrix.Value(mapcounter3, mapcounter4)
+        If LocationNr > -1 Then
+            For mapcounter3 = 0 To game.Data.MapObj(0).MapWidth
+                For mapcounter4 = 0 To game.Data.MapObj(0).MapHeight
+                    game.EditObj.TempValue(0).Value(mapcounter3, mapcounter4) = SavedMatrix.Value(mapcounter3, mapcounter4)
+                Next
             Next
-        Next
+        End If
 
     End Sub
 
