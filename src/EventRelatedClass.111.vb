@@ -132,6 +132,8 @@ Partial Public Class EventRelatedClass
             RecruitText = "Selected troops are not based on one of your Models and can thus not be upgraded."
         ElseIf Currentgear = False Then
             RecruitText = "Selected troops have equipment that cannot be upgraded. Try replacing it."
+        ElseIf GrandUpgradingUnit = -1 Then
+            RecruitText = "Selected troops have no connection with a supreme HQ and can thus not be upgraded."
         End If
 
         ' Any of the messages above makes the popup informational only. It exits before the map
