@@ -167,10 +167,10 @@ Partial Public Class EventRelatedClass
                     If uptarget >= 1 Then
                         If i = unitnr Then isatop = True
                     End If
-                    If uptarget >= 2 Then
+                    If uptarget >= 2 And hqno > -1 Then
                         If game.Data.UnitObj(i).HQ = hqno Or i = hqno Then isatop = True
                     End If
-                    If uptarget >= 3 Then
+                    If uptarget >= 3 And aboveshqno > -1 Then
                         ' Option 3 reaches two levels below the upper HQ: its direct units, and
                         ' units whose own HQ reports to it.
                         If game.Data.UnitObj(i).HQ = aboveshqno Or i = aboveshqno Then isatop = True
@@ -374,7 +374,8 @@ Partial Public Class EventRelatedClass
                         Dim needed As Integer = totalweapons.Weight(j)
                         ' Stock is read from the items of the upper HQ, so all units in scope draw
                         ' on that one store.
-                        Dim available As Integer = game.Data.UnitObj(aboveshqno).items.list.FindWeight(totalweapons.Id(j), -1, -1, -1, -1, -1)
+                        Dim available As Integer = 0
+                        If aboveshqno > -1 Then available = game.Data.UnitObj(aboveshqno).items.list.FindWeight(totalweapons.Id(j), -1, -1, -1, -1, -1)
                         If needed > available Then canafforditall = False
                         ' Clamping to 0 happens after the affordability check and only changes the
                         ' displayed figure.
