@@ -156,6 +156,8 @@ Partial Public Class EventRelatedClass
         ' Only human regimes are limited by supply reach and pay points along the route. AI
         ' regimes skip straight to the upgrade with the requested quantity.
         If game.Data.RegimeObj(game.Data.Turn).AI = False Then
+            ' Without a paying HQ nothing can be drawn, so nothing is upgraded.
+            If sHQHQ = -1 Then Return 0
             Dim traj As New CoordList
             Dim temp_range As Integer = game.Data.HistoricalUnitObj(uHID).GiveHisVarValue(71)
             Dim temp_moveslow As Integer = game.Data.HistoricalUnitObj(uHID).GiveHisVarValue(72)
@@ -303,7 +305,7 @@ Partial Public Class EventRelatedClass
         game.HandyFunctionsObj.AddTroops3(unr, ChoiceNr, peoplenr, curQty, game.Data.SFObj(sfnr).Xp, game.Data.SFObj(sfnr).Rdn, 0, _
                                           game.Data.SFObj(sfnr).Mor, -1, game.Data.SFObj(sfnr).CurrentEntrench, game.Data.SFObj(sfnr).OffMod, game.Data.SFObj(sfnr).DefMod, game.Data.SFObj(sfnr).MoveType, 0, 100)
         game.HandyFunctionsObj.RemoveTroops(unr, SFTypeFromNR, peoplenr, curQty, game.Data.SFObj(sfnr).MoveType)
-        If game.Data.UnitObj(sHQHQ).X <> game.Data.UnitObj(unr).X Or game.Data.UnitObj(sHQHQ).Y <> game.Data.UnitObj(unr).Y Then
+        If sHQHQ > -1 AndAlso (game.Data.UnitObj(sHQHQ).X <> game.Data.UnitObj(unr).X Or game.Data.UnitObj(sHQHQ).Y <> game.Data.UnitObj(unr).Y) Then
             ' Route points are removed along the route between the chosen hex and the paying HQ.
             ' This only happens for humans and only when the unit is off the HQ's hex.
             If game.Data.RegimeObj(game.Data.Turn).AI = False Then game.ProcessingObj.LIS_RemovePointsFromTrajectory(moveto.X, moveto.Y, totalweightMoney, -1, 1, 1)
