@@ -122,6 +122,8 @@ Partial Public Class EventRelatedClass
             ButtonTooltip = "Selected troops are not based on one of your Models and can thus not be replaced."
         ElseIf SFBasedOn < 1 Then
             ButtonTooltip = "Selected troops have equipment that cannot be replaced. Try upgrading them."
+        ElseIf DistributionUnit < 0 Then
+            ButtonTooltip = "Selected troops have no supply HQ that can provide replacements."
         End If
 
         ' Any blocking reason shows its text and ends the popup without a Replace button.
@@ -233,7 +235,7 @@ Partial Public Class EventRelatedClass
 
         ' At most the smaller of the two troop quantities can be swapped.
         Dim SliderMax As Integer = game.Data.SFObj(SFNr3).Qty
-        If SliderMax > game.Data.SFObj(CHOICE).Qty Then SliderMax = game.Data.SFObj(CHOICE).Qty
+        If CHOICE > 0 AndAlso SliderMax > game.Data.SFObj(CHOICE).Qty Then SliderMax = game.Data.SFObj(CHOICE).Qty
 
         IO_AddSlider(ButtonText, "QTY", QTY, 0, SliderMax, TempX, TempY, 500, IO_ColNr.Black, IO_FontNr.Regular, EV_Popup)
         Dim TempY2 As Integer = TempY
