@@ -209,6 +209,8 @@ Partial Public Class EventRelatedClass
             s = "Selected troops are not based on one of your Models and can thus not be replaced."
         ElseIf maxneeded < 1 Then
             s = "Selected troops have equipment that cannot be replaced. Try upgrading them."
+        ElseIf lCON191 = -1 Then
+            s = "Selected troops have no higher HQ to draw replacements from."
         End If
 
         ' This exit comes before the map backup, so TempValue(0) has not been touched and needs no
@@ -603,6 +605,8 @@ Partial Public Class EventRelatedClass
             End If
         End If
 
+        If UnitHQ = -1 Then Return 0
+
         SFnr_oldtype = game.Data.SFObj(sfnr).Type
         GRI = 0
         GRI = CInt(Val(game.Data.StringListObj(stlID35).GetData(5, game.Data.SFTypeObj(SFnr_oldtype).Id, 0)))
@@ -685,7 +689,7 @@ Partial Public Class EventRelatedClass
             ' Example: y 47 and curWeight0 5 give floor(9.4) = 9. With curWeight0 at 0, curWeight
             ' stays curQty and nothing is capped.
             curWeight = curQty
-            curWeight0 = game.Data.SFTypeObj(Tdata_NewTypeID).Weight2 + game.Data.SFTypeObj(game.Data.SFObj(CHOICE).Type).Weight2
+            curWeight0 = game.Data.SFTypeObj(Tdata_NewTypeID).Weight2 + game.Data.SFTypeObj(SFnr_oldtype).Weight2
             If curWeight0 > 0 Then
                 curWeight = CInt(Math.Floor(y / curWeight0))
             End If
