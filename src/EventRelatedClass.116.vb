@@ -80,8 +80,8 @@ Partial Public Class EventRelatedClass
         ' replacement type.
         replacetp = game.Data.SFObj(choice).Type
 
-        ' The helper's return value is not read here.
-        Helper_ReplaceTroops(unr, sfnr, qty, choice, acttext, remainremains, addmen)
+        ' The helper's return value is taken as what was really replaced.
+        rm = Helper_ReplaceTroops(unr, sfnr, qty, choice, acttext, remainremains, addmen)
 
 
         'INVESTIGATE HISTORY
@@ -95,7 +95,7 @@ Partial Public Class EventRelatedClass
             actreg = Helper_GetCharacterId(RegId, tCharT.General, -1, -1, -1)
         End If
 
-        ' The message uses the requested QTY and a fixed count of one unit.
+        ' The message uses the amount really replaced and a fixed count of one unit.
         ww = "We replaced " + rm.ToString + " " + game.Data.SFTypeObj(oldtp).Name + " with " + game.Data.SFTypeObj(replacetp).Name + " in " + newsl.ToString + " Units." + vbCrLf
 
 
@@ -224,13 +224,13 @@ Partial Public Class EventRelatedClass
                         If ism = unr Then found = True
                     End If
                     If masskey >= 2 Then
-                        If game.Data.UnitObj(ism).HQ = ohq Or ism = ohq Then found = True
+                        If ohq > -1 And (game.Data.UnitObj(ism).HQ = ohq Or ism = ohq) Then found = True
                     End If
                     If masskey >= 3 Then
-                        If game.Data.UnitObj(ism).HQ = shq Or ism = shq Then found = True
+                        If shq > -1 And (game.Data.UnitObj(ism).HQ = shq Or ism = shq) Then found = True
                         ' Only two levels below the SHQ are reached. A unit three HQ levels down
                         ' is not matched.
-                        If game.Data.UnitObj(ism).HQ > -1 Then
+                        If game.Data.UnitObj(ism).HQ > -1 And shq > -1 Then
                             If game.Data.UnitObj(game.Data.UnitObj(ism).HQ).HQ = shq Then found = True
                         End If
                     End If
@@ -453,11 +453,11 @@ Partial Public Class EventRelatedClass
                             If i = unr Then foundi = True
                         End If
                         If masskey >= 2 Then
-                            If game.Data.UnitObj(i).HQ = umhq Or i = umhq Then foundi = True
+                            If umhq > -1 And (game.Data.UnitObj(i).HQ = umhq Or i = umhq) Then foundi = True
                         End If
                         If masskey >= 3 Then
-                            If game.Data.UnitObj(i).HQ = shq Or i = shq Then foundi = True
-                            If game.Data.UnitObj(i).HQ > -1 Then
+                            If shq > -1 And (game.Data.UnitObj(i).HQ = shq Or i = shq) Then foundi = True
+                            If game.Data.UnitObj(i).HQ > -1 And shq > -1 Then
                                 If game.Data.UnitObj(game.Data.UnitObj(i).HQ).HQ = shq Then foundi = True
                             End If
                         End If
