@@ -748,10 +748,10 @@ Partial Public Class EventRelatedClass
                     If MassKey >= 1 Then
                         If LoopT = Hit Then AllowScrap = True
                     End If
-                    If MassKey >= 2 Then
+                    If MassKey >= 2 And OHQ > -1 Then
                         If game.Data.UnitObj(LoopT).HQ = OHQ Or LoopT = OHQ Then AllowScrap = True
                     End If
-                    If MassKey >= 3 Then
+                    If MassKey >= 3 And SHQ > -1 Then
                         If game.Data.UnitObj(LoopT).HQ = SHQ Or LoopT = SHQ Then AllowScrap = True
                         If game.Data.UnitObj(LoopT).HQ > -1 Then
                             If game.Data.UnitObj(game.Data.UnitObj(LoopT).HQ).HQ = SHQ Then AllowScrap = True
