@@ -39,7 +39,7 @@ Partial Public Class EventRelatedClass
         Dim eventPicB As Integer = CInt(Val(Me.game.Data.StringListObj(vr_operationalButtons_ListID).GetData(0, cardID, 5)))
         Dim ResourcePtsSpend As Integer = CInt(Val(Me.game.Data.StringListObj(vr_operationalCardSet_ListID).GetData(0, newslot, 4)))
         Dim ChangeEventPic As Integer
-        Dim soundfile As String = Nothing
+        Dim soundfile As String = ""
 
         ' A defaultEventPicNr above 2 leaves ChangeEventPic at 0.
         If defaultEventPicNr <= 1 Then
@@ -151,7 +151,7 @@ Partial Public Class EventRelatedClass
         Dim minFuelPerc As Boolean
         Dim unitorder As Integer
         Dim unitorder2 As Integer
-        Dim CheckCode As Integer
+        Dim CheckCode As Integer = -1
         Dim CounterID As Integer
         Dim variousCallHelper As String = ""
         Dim startDef As Integer
@@ -181,7 +181,7 @@ Partial Public Class EventRelatedClass
         Dim infantryOff As Integer
         Dim modifier As Integer
         Dim bonus As Integer
-        Dim dropUnitID As Integer
+        Dim dropUnitID As Integer = -1
         Dim reconStrValue As Integer
         Dim reconStrRange As Integer
         Dim reconDivider As Integer
@@ -680,12 +680,12 @@ Partial Public Class EventRelatedClass
                             iloc = WinterPrepUnitCount.Id(i)
                             currentStock = game.Data.HistoricalUnitObj(iloc).GiveHisVarValue(4501)
 
-                            If currentStock < WinterPrepUnitCount.Weight(i) Then
+                            If currentStock < WinterPrepUnitCount.Weight(i) - WinterPrepUnitCount.Data5(i) Then
                                 'check if need for winter clothing and distribute
-                                If DistributionAmount + currentStock > WinterPrepUnitCount.Weight(i) Then
+                                If DistributionAmount + currentStock > WinterPrepUnitCount.Weight(i) - WinterPrepUnitCount.Data5(i) Then
                                     ' Never gives more than the gap. Example: target 50, stock 45,
                                     ' share 20 gives 5.
-                                    DistributionAmount = WinterPrepUnitCount.Weight(i) - currentStock
+                                    DistributionAmount = WinterPrepUnitCount.Weight(i) - WinterPrepUnitCount.Data5(i) - currentStock
                                 End If
                                 currentStock += DistributionAmount
                                 WinterPrepUnitCount.Data5(i) += DistributionAmount
@@ -1465,7 +1465,8 @@ Partial Public Class EventRelatedClass
                         Me.game.EditObj.HisLossOK(Me.game.EditObj.HisLossCounter) = CounterID
                     Next
 
-                    For i = 0 To lossreport.Counter
+                    i = 0
+                    Do While i <= lossreport.Counter
 
                         Me.game.EditObj.HisLossCounter += 1
                         ReDim Preserve Me.game.EditObj.HisLossAttacker(Me.game.EditObj.HisLossCounter)
@@ -1485,7 +1486,8 @@ Partial Public Class EventRelatedClass
                             End If
                         Next
                         Me.game.EditObj.HisLossOK(Me.game.EditObj.HisLossCounter) = CounterID
-                    Next
+                        i += 1
+                    Loop
 
                     Me.game.HandyFunctionsObj.HistoryAddHex(opChoiceVar, OpTType, 0, Me.game.Data.Turn, 4, -1, -1, battleNeighbours, 14, ResultReport, -1, -1, False, "", "", -1)
 
