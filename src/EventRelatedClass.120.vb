@@ -149,9 +149,10 @@ Partial Public Class EventRelatedClass
             game.Data.HistoricalUnitObj(tv1).CounterString = ""
             filename = game.Data.HistoricalUnitObj(tv1).Name
             ' This drops the last word of the name and appends " BG". Example: "3rd Town Cohort"
-            ' becomes "3rd Town BG". The name must contain a space: InStrRev returns 0 otherwise,
-            ' and Left is then given -1.
-            txtmain = Left(filename, InStrRev(filename, " ") - 1)
+            ' becomes "3rd Town BG". A name without a space is kept whole before " BG" is
+            ' appended.
+            txtmain = filename
+            If InStrRev(filename, " ") > 0 Then txtmain = Left(filename, InStrRev(filename, " ") - 1)
             txtmain = txtmain + " BG"
             game.Data.HistoricalUnitObj(tv1).Name = txtmain
             game.Data.UnitObj(selectedchoice).Name = txtmain
@@ -1774,7 +1775,6 @@ Partial Public Class EventRelatedClass
                 End If
 
                 'add the info to the strl
-                ss = game.Data.StringListObj(sriRRCountersId).GetData(0, downgradeList.Id(loopvar), 1)
                 strl.AddRowWithData(introtext, ss, downgradeList.Weight(loopvar).ToString, filename, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                 If (tv8 = 1) Then
                     strl.TempDesc(strl.Length, 0) = sea
