@@ -56,7 +56,11 @@ Partial Public Class EventRelatedClass
             Dim Y As Integer = 50
             Dim Size As Integer = 1000
 
-            tText = "TRANSFER TROOPS & ITEMS FROM " & .Data.UnitObj(ZoneOwner).Name.ToUpper
+            If ZoneOwner > -1 Then
+                tText = "TRANSFER TROOPS & ITEMS FROM " & .Data.UnitObj(ZoneOwner).Name.ToUpper
+            Else
+                tText = "TRANSFER TROOPS & ITEMS"
+            End If
             Me.IO_AddText(tText, X - 5, Y, Size, IO_ColNr.Black, IO_FontNr.SmallHeader, False, False, False, False)
             Y += 35
 
