@@ -460,7 +460,7 @@ Partial Public Class EventRelatedClass
                 ti4 = weightinshq + CInt(ti3 / neededafterwork * extracreqperc) 'nun: prozent von extracreqperc
                 ' The crew ratio replaces the forced 100, so the shown "possible" percentage is
                 ' the crew percentage whenever crews are required.
-                If listsfrepl.Id(i2) = 9 Then ' 9= crews
+                If listsfconstritems.Id(i2) = 9 Then ' 9= crews
                     tntimespossible = ti4
                 End If
                 If lowestti4 > ti4 Then
