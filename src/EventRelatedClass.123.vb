@@ -626,8 +626,8 @@ Partial Public Class EventRelatedClass
                         tempQty -= sl1.Weight(r)
                         If tempQty < 0 Then tempQty = 0
                         newSl.Data1(r1) = tempQty
-                        If newSl.Data3(r1) < newSl.Weight(r1) Then
-                            newSl.Weight(r1) = newSl.Data3(r1)
+                        If newSl.Data1(r1) < newSl.Weight(r1) Then
+                            newSl.Weight(r1) = newSl.Data1(r1)
                         End If
                     End If
                 Next
@@ -704,9 +704,11 @@ Partial Public Class EventRelatedClass
             sftn = game.Data.SFObj(game.Data.UnitObj(unr).SFList(r)).Type
             qty = game.Data.SFObj(game.Data.UnitObj(unr).SFList(r)).Qty
 
-            reinfId = game.Data.ReinfId(game.Data.SFTypeObj(sftn).ReinforcementType)
+            If game.Data.SFTypeObj(sftn).ReinforcementType > -1 Then
+                reinfId = game.Data.ReinfId(game.Data.SFTypeObj(sftn).ReinforcementType)
 
-            newSL1.AddWeight(reinfId, qty, 0, 0, 0, 0, 0, True, False, False)
+                newSL1.AddWeight(reinfId, qty, 0, 0, 0, 0, 0, True, False, False)
+            End If
 
         Next
 
@@ -726,9 +728,11 @@ Partial Public Class EventRelatedClass
                         sftn = game.Data.SFObj(game.Data.UnitObj(preDefNr).SFList(r)).Type
                         qty = game.Data.SFObj(game.Data.UnitObj(preDefNr).SFList(r)).Qty
 
-                        reinfId = game.Data.ReinfId(game.Data.SFTypeObj(sftn).ReinforcementType)
+                        If game.Data.SFTypeObj(sftn).ReinforcementType > -1 Then
+                            reinfId = game.Data.ReinfId(game.Data.SFTypeObj(sftn).ReinforcementType)
 
-                        newSL2.AddWeight(reinfId, qty, 0, 0, 0, 0, 0, True, False, False)
+                            newSL2.AddWeight(reinfId, qty, 0, 0, 0, 0, 0, True, False, False)
+                        End If
                     Next
 
                 End If
