@@ -266,7 +266,6 @@ Partial Public Class EventRelatedClass
                     Else
                         game.HandyFunctionsObj.MakeMovePredictionLIS(game.Data.UnitObj(shqnr).X, game.Data.UnitObj(shqnr).Y, game.Data.UnitObj(shqnr).Map, -1, False, False, False, 0, 999, False, False, False, -1)
                     End If
-                    game.HandyFunctionsObj.MakeMovePredictionLIS(game.Data.UnitObj(shqnr).X, game.Data.UnitObj(shqnr).Y, game.Data.UnitObj(shqnr).Map, -1, False, False, False, 0, 999, False, False, False, -1)
                     coord = game.ProcessingObj.LIS_GetUnitBestCoordinate(simplecoordlist, 0, False, -1, -1)
 
 
