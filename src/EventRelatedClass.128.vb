@@ -195,7 +195,6 @@ Partial Public Class EventRelatedClass
                 Else
                     Call game.HandyFunctionsObj.MakeMovePredictionLIS(game.Data.UnitObj(SHQ).X, game.Data.UnitObj(SHQ).Y, game.Data.UnitObj(SHQ).Map, -1, False, False, False, 0, 999, False, False, False, -1)
                 End If
-                Call game.HandyFunctionsObj.MakeMovePredictionLIS(game.Data.UnitObj(SHQ).X, game.Data.UnitObj(SHQ).Y, game.Data.UnitObj(SHQ).Map, -1, False, False, False, 0, 999, False, False, False, -1)
 
                 ' When the stored SHQ position equals its current position, that hex overrides the
                 ' best candidate as the pickup hex.
