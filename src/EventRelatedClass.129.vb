@@ -816,7 +816,7 @@ Partial Public Class EventRelatedClass
                 UnitHistoricalNr = game.Data.UnitObj(SHQNr).Historical
                 ' This list checks only historical Type 8. It applies no GiveHisVarValue check, so
                 ' it can differ from the zone SHQ list.
-                If game.Data.HistoricalUnitObj(UnitHistoricalNr).Type = 8 Then
+                If UnitHistoricalNr > -1 AndAlso game.Data.HistoricalUnitObj(UnitHistoricalNr).Type = 8 Then
                     'OK SHQ found
                     DiTlisT.Add(SHQNr, 1, 0, 0, 0, 0, 0, True, False)
                     FoundSHQ += 1
