@@ -177,6 +177,7 @@ Partial Public Class EventRelatedClass
                         dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(1)))
                         dUnitType1 = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(8)))
                         dUnitType2 = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(9)))
+                        dHUID = 0
                         dAirCraft = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(12)))
                         dSoftAttack = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(13)))
                         dHardAttack = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(14)))
