@@ -161,7 +161,7 @@ Partial Public Class EventRelatedClass
 
         ' -1 marks a zone without traders.
         If trader = -1 Then
-            If TabMode = 1 Then
+            If tab = 1 Then
                 text = "No Traders present in SHQ's Zone. "
             Else
                 text = "No Traders present selected Zone. "
@@ -195,7 +195,7 @@ Partial Public Class EventRelatedClass
                 amount = Val(game.Data.StringListObj(trade_tradezone).GetData2(0, trader, 1, resourceid, 3))
                 Dim stringopp As Integer = Val(game.Data.StringListObj(trade_tradezone).GetData2(0, trader, 1, resourceid, 4))
 
-                Dim slidermax As Integer
+                Dim slidermax As Integer = -1
                 If stringopp > 0 Then
                     ' Affordable units are credits divided by the price in credits. Example: 500
                     ' credits at stringopp 250 (2.50 Cr) gives 200.
