@@ -166,16 +166,6 @@ Partial Public Class EventRelatedClass
 
         Dim r As Integer = game.Data.Turn
 
-        ' The preview is built in layers: first banner layer in the unit colour, second banner
-        ' layer in the primary colour, then the symbol in the third colour.
-        Dim rg As Integer = game.Data.RegimeObj(r).BannerSpriteNr
-        IO_AddEventPic(x1, y1, 124, game.Data.RegimeObj(r).Red, game.Data.RegimeObj(r).Green, game.Data.RegimeObj(r).Blue, 255, rg + 10000)
-        rg = game.Data.RegimeObj(r).BannerSpriteNr2
-        IO_AddEventPic(x1, y1, 124, game.Data.RegimeObj(r).Red2, game.Data.RegimeObj(r).Green2, game.Data.RegimeObj(r).Blue2, 255, rg + 10000)
-        rg = game.Data.RegimeObj(r).SymbolSpriteNr
-        IO_AddEventPic(x1 + 25, y1 + 40, 80, game.Data.RegimeObj(r).Red3, game.Data.RegimeObj(r).Green3, game.Data.RegimeObj(r).Blue3, 255, rg + 10000)
-        IO_AddEventPic(x1, y1, 124, 220, -1, Nothing, -1)
-
 
         Dim x2 As Integer = 170
         Dim y2 As Integer = 30
@@ -265,6 +255,16 @@ Partial Public Class EventRelatedClass
         IO_AddButton("Unit Color", x2 + 70, y2, 180, "HARD_RECOLORKEY", "FLAGCOLOR2", 0, "This color is mainly used for your Unit Counters. Do not pick a color that is to dark. Its also a support color for your Banner.", evNr, 3)
         y2 = y2 + 40
 
+
+        ' The preview is built in layers: first banner layer in the unit colour, second banner
+        ' layer in the primary colour, then the symbol in the third colour.
+        Dim rg As Integer = game.Data.RegimeObj(r).BannerSpriteNr
+        IO_AddEventPic(x1, y1, 124, game.Data.RegimeObj(r).Red, game.Data.RegimeObj(r).Green, game.Data.RegimeObj(r).Blue, 255, rg + 10000)
+        rg = game.Data.RegimeObj(r).BannerSpriteNr2
+        IO_AddEventPic(x1, y1, 124, game.Data.RegimeObj(r).Red2, game.Data.RegimeObj(r).Green2, game.Data.RegimeObj(r).Blue2, 255, rg + 10000)
+        rg = game.Data.RegimeObj(r).SymbolSpriteNr
+        IO_AddEventPic(x1 + 25, y1 + 40, 80, game.Data.RegimeObj(r).Red3, game.Data.RegimeObj(r).Green3, game.Data.RegimeObj(r).Blue3, 255, rg + 10000)
+        IO_AddEventPic(x1, y1, 124, 220, -1, Nothing, -1)
 
         Dim x8 As Integer = 470
         Dim y8 As Integer = ov
