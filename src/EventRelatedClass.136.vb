@@ -149,6 +149,7 @@ Partial Public Class EventRelatedClass
                                 game.Data.StringListObj(tmpStringListID_Regime_StringVar).SetData(0, "TARGETREGIMEAIID", 1, tmpZoneID3, True)
                             End If
                             firstEmployPieceOriginZoneID = 0
+                            tmpZoneID3 = Val(game.Data.StringListObj(tmpStringListID_CultureList).GetData(0, game.Data.RegimeObj(tmpZoneID).id, 2))
 
                             ' TARGETSUBCULTURE stays 0 unless Designer is at least 199.
                             ' firstEmployPieceOriginZoneID is only scratch here.
@@ -157,8 +158,8 @@ Partial Public Class EventRelatedClass
                             End If
                             game.Data.StringListObj(tmpStringListID_Regime_StringVar).SetData(0, "TARGETSUBCULTURE", 1, firstEmployPieceOriginZoneID, True) 'target sub-culture regime
 
-                            ' tmpZoneID3 still holds the column 13 value read above, or the major
-                            ' value when the list is narrower, and it is used as the row in
+                            ' tmpZoneID3 holds the target's culture row from column 2 of the
+                            ' culture list, and it is used as the row in
                             ' CharArchetypeTypes.
                             tmpZoneID5 = Val(game.Data.StringListObj(tmpStringListID_EmployCharacterDef).GetData(0, tmpZoneID3, 1))
 
