@@ -864,9 +864,9 @@ Partial Public Class EventRelatedClass
                     Dim relationText As String = numberTwoName + " " + pickString + " (" + charJobString + ") relation will change with "
 
                     If relationChangeValue > 0 Then
-                        headerString += "+"
+                        relationText += "+"
                     End If
-                    headerString += relationChangeValue.ToString
+                    relationText += relationChangeValue.ToString
                     Helper_AddPortraitUdsCode(speakCharId, startX, startY, 100, 140, actorId, 0, "CHARID", speakCharId, relationChangeResultEventId, False, relationText, "", relationChangeValue, 0)
 
                     ' Portraits sit 105 pixels apart. Past x = 1000 they wrap back to 50, one
