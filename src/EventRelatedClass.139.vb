@@ -107,7 +107,7 @@ Partial Public Class EventRelatedClass
                     Dim realDiff As Integer = realImpact - oldImpact
                     ' Nothing is written when clamping leaves the value unchanged.
                     If realDiff <> 0 Then
-                        game.Data.StringListObj(VariableSlot_PlacementSeasonTime).SetData(0, subTargetSlot, 20, oldImpact, False)
+                        game.Data.StringListObj(VariableSlot_PlacementSeasonTime).SetData(0, subTargetSlot, 20, realImpact, False)
                         If realDiff <> 0 And relationTogetherFeedbackText = True Then
                             relationFeedback += subTargetFunction & " " & subTargetTitle & " (" & subTargetFunctionTitle & ") relation will change with "
                             If realDiff > 0 Then relationFeedback += "+"
