@@ -228,6 +228,8 @@ Partial Public Class EventRelatedClass
         End If
 
         percEqui = 0
+        equiModReadiness = 0
+        equiPercentage = 0
         ' Equipment rows are the soldier rows shifted up two levels. From level 9 on, equipment
         ' gets the values soldiers get two levels lower.
         If actTemp = 7 Then percEqui = 0.1
@@ -512,7 +514,7 @@ Partial Public Class EventRelatedClass
                                     ' The stock is a fixed dc2 percent of the need plus a random 0
                                     ' to dc3 percent, each share rounded separately. Example: need
                                     ' 1000, dc2 40 and a draw of 15 give 400 + 150 = 550.
-                                    newStockAmount += Math.Round((stockNeed * DrawMod.RandyNumber.Next(0, dc3 + 1)) / 100, 0)
+                                    newStockAmount += Math.Round((stockNeed * newRandom.Next(0, dc3 + 1)) / 100, 0)
                                     ' A large dc2 or dc3 cannot overfill: the stock is capped at
                                     ' the full need and floored at 0.
                                     If stockNeed < newStockAmount Then newStockAmount = stockNeed
