@@ -11,7 +11,7 @@ Partial Public Class EventRelatedClass
         s = CheckStringlistID("SE_IO", 158, 0, 0)
         ExecKey(s, "X", CStr(x), "", "")
         ExecKey(s, "Y", CStr(y), "", "")
-        ExecKey(s, "W", CStr(0), "", "")
+        ExecKey(s, "W", CStr(w), "", "")
         ExecKey(s, "H", CStr(0), "", "")
         ExecKey(s, "OX", CStr(0), "", "")
         ExecKey(s, "OY", CStr(0), "", "")
