@@ -601,9 +601,9 @@ Partial Public Class EventRelatedClass
             If SimList.Counter > -1 Then
                 'Since all results have same weight theyre random
                 d = SimList.GetRandomIdbasedOnWeightWithSeed(game.Data.GameID * game.Data.Round)
-                ' The picked id is used as the row key in list 200, and its column 6 is the region
+                ' The picked id is used as the row key in list 200, and its column 16 is the region
                 ' returned. A 0 or missing region returns 0.
-                slotIR3 = Val(game.Data.StringListObj(slotIR2).GetData(0, d, 6))
+                slotIR3 = Val(game.Data.StringListObj(slotIR2).GetData(0, d, 16))
 
                 If slotIR3 > 0 Then
                     Return slotIR3 'Returns the targe tregion
@@ -871,7 +871,7 @@ Partial Public Class EventRelatedClass
                                 ' Weight per unit falls with its index in the sorted leader list:
                                 ' index 0 or not found (-1) gives 100, index 1 gives 50, index 3
                                 ' gives 25. The Integer assignment rounds, so index 2 gives 33.
-                                g = 100 / (e + 1)  'Higher prof chance
+                                g = 100 / (Math.Max(e, 0) + 1)  'Higher prof chance
                             Else
                                 ' A unit with no assigned leader gets 100 divided by the list's
                                 ' entry count plus two. With 4 leaders (Counter 3) that is 100 /
@@ -965,9 +965,8 @@ Partial Public Class EventRelatedClass
                 c = Val(game.Data.StringListObj(slotIR).Data(a, 0)) 'Slot of zone 
                 k = Val(game.Data.StringListObj(slotIR).Data(a, 8)) 'Regime of zone 
 
-                ' Since k > storyID already excludes storyID, only zones held by regimes with a
-                ' higher id than storyID are considered.
-                If k <> storyID And k > storyID Then 'Is not own stats and not neutral
+                ' Zones held by the story regime or by no regime (id 0 or below) are skipped.
+                If k <> storyID And k > 0 Then 'Is not own stats and not neutral
                     regimeToId = game.HandyFunctionsObj.GetRegimeByID(k)
 
                     neiRegimeDipAccess = Val(game.Data.StringListObj(slotc6).GetData(0, k, 1))
