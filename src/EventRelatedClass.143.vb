@@ -453,7 +453,7 @@ Partial Public Class EventRelatedClass
                     ' below 1 and reserve left are considered.
                     If game.Data.MapObj(0).HexObj(x, y).Regime = regimeId And i4 > 0 And i5 < 1 And reserve > 0 Then
                         i3 = game.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(easeID)
-                        If i3 <= maxEase And i5 <= maxReserve Then
+                        If i3 <= maxEase And reserve <= maxReserve Then
                             For i = 0 To game.Data.StringListObj(listId).Length
                                 cID = Val(game.Data.StringListObj(listId).Data(i, 9))
                                 posX = Val(game.Data.StringListObj(listId).Data(i, 3))
@@ -465,7 +465,7 @@ Partial Public Class EventRelatedClass
                                     ' Only assets whose type has 2 in column 4 are offered, keyed
                                     ' by the asset id from column 9.
                                     If cultID = 2 Then
-                                        i5 = Math.Sqrt(i5)
+                                        i5 = Math.Sqrt(reserve)
                                         mylist.Add(cID, i5 * (9 - i3), 0, 0, 0, 0, 0, True, False)
                                     End If
                                 End If
