@@ -327,6 +327,7 @@ Partial Public Class EventRelatedClass
         Dim locationId As Integer
         'Define what type from job
         row = game.Data.StringListObj(StringListCharDBase).FindRow(0, charId)
+        If row < 0 Then Return 0
 
         locationId = 0
         jobId = Val(game.Data.StringListObj(StringListCharDBase).Data(row, 6))
@@ -788,6 +789,7 @@ Partial Public Class EventRelatedClass
 
         Dim hisUnitNr As Integer = game.HandyFunctionsObj.GetHistoricalUnitByID(HisUnitId)
         unitId = game.HandyFunctionsObj.GetUnitByHistorical(hisUnitNr)
+        If unitId < 0 Then Return 0
 
         total = 0
 
@@ -818,6 +820,7 @@ Partial Public Class EventRelatedClass
 
         Dim hisUnitNr As Integer = game.HandyFunctionsObj.GetHistoricalUnitByID(HisUnitId)
         unitId = game.HandyFunctionsObj.GetUnitByHistorical(hisUnitNr)
+        If unitId < 0 Then Return 0
 
         total = 0
 
