@@ -616,7 +616,7 @@ Partial Public Class EventRelatedClass
                             End If
                         Next
 
-                        preferenceText = preferenceText & "Governor Influence at: " & CInt(tempInt1 * 100 / (tempInt1 + tempInt2)).ToString & "%. Skill Roll = " & influencePower.ToString & "." & vbNewLine
+                        preferenceText = preferenceText & "Governor Influence at: " & CInt(If(tempInt1 + tempInt2 = 0, 0.0, tempInt1 * 100 / (tempInt1 + tempInt2))).ToString & "%. Skill Roll = " & influencePower.ToString & "." & vbNewLine
 
                         ' The average push per voter plus 2.5, rounded by CInt with halves to
                         ' even, gives the preference level. 6 is the cap, 3 is lifted to 4,
@@ -624,7 +624,7 @@ Partial Public Class EventRelatedClass
                         ' 5, 3.0 gives 5.5 and then 6. Exactly 0 gives 2.5, then 2, and is
                         ' dropped, so any positive average reaches at least level 4.
                         For q = 0 To election.Counter
-                            Dim tempFl As Single = CSng(election.Weight(q) / (tempInt1 + tempInt2))
+                            Dim tempFl As Single = CSng(If(tempInt1 + tempInt2 = 0, 0.0, election.Weight(q) / (tempInt1 + tempInt2)))
                             election.Weight(q) = CInt(2.5 + tempFl)
                             If election.Weight(q) > 6 Then election.Weight(q) = 6
                             If election.Weight(q) < 4 And election.Weight(q) >= 3 Then election.Weight(q) = 4
@@ -932,7 +932,7 @@ Partial Public Class EventRelatedClass
                                     Dim factionName As String = game.Data.StringListObj(origVoteBlockDiplo).GetData(0, assetWeight.Id(q), 4)
                                     If majorityPercentAreHappy.FindData(assetWeight.Id(q), 1) = 1 And game.Data.Round > 1 Then
                                         factionName &= " (Maj)"
-                                    Else
+                                    ElseIf game.Data.Round > 1 Then
                                         factionName &= " (Min)"
                                     End If
                                     If listedCount > 1 Then VotingText &= ", "
@@ -1086,10 +1086,10 @@ Partial Public Class EventRelatedClass
                                     Next
                                 End If
 
-                                persistentSupportBonusSource = persistentSupportBonusSource & "Commander Influence at: " & CInt(tempInt3 * 100 / (tempInt3 + tempInt4)).ToString & "%. Skill Roll = " & influencePower.ToString & "." & vbNewLine
+                                persistentSupportBonusSource = persistentSupportBonusSource & "Commander Influence at: " & CInt(If(tempInt3 + tempInt4 = 0, 0.0, tempInt3 * 100 / (tempInt3 + tempInt4))).ToString & "%. Skill Roll = " & influencePower.ToString & "." & vbNewLine
 
                                 For q = 0 To temp2.Counter
-                                    Dim tempFl As Single = CSng(temp2.Weight(q) / (tempInt3 + tempInt4))
+                                    Dim tempFl As Single = CSng(If(tempInt3 + tempInt4 = 0, 0.0, temp2.Weight(q) / (tempInt3 + tempInt4)))
                                     temp2.Weight(q) = CInt(2.5 + tempFl)
                                     If temp2.Weight(q) > 6 Then temp2.Weight(q) = 6
                                     If temp2.Weight(q) < 4 And temp2.Weight(q) >= 3 Then temp2.Weight(q) = 4
@@ -1283,7 +1283,7 @@ Partial Public Class EventRelatedClass
                                                 End If
                                             End If
                                             If soldierVoteCounter > 1 Then VotingText &= ", "
-                                            VotingText = VotingText & "<<" & factionName & "(s" & unitNr.ToString & ");Soldier match details;" & debug(assetWeight.Id(q)) & ">> " & votes.ToString & "00 votes."
+                                            VotingText = VotingText & "<<" & factionName & "(s" & unitNr.ToString & ");Soldier match details;" & debug(assetWeight.Id(q)) & ">> " & votes.ToString & "00 votes"
                                         End If
                                     Next
                                     If soldierVoteCounter > 0 Then VotingText &= "."
@@ -1435,6 +1435,7 @@ Partial Public Class EventRelatedClass
                             Dim fiefShare As Integer = fiefPopulace.FindWeight(leaderVotes.Id(q), -1, -1, -1, -1, -1)
                             Dim feudalPts As Integer = CInt(feudalPool * fiefShare / 1000.0)
                             Dim fiefPercent As Integer = CInt(fiefShare / 10)
+                            leaderVotes.Weight(q) += feudalPts
                             leaderDetails(leaderVotes.Id(q)) &= "Feudal Code gives +" & feudalPts.ToString & " Support Score Pts because " & fiefPercent.ToString & "% of Total Fief Populace controlled." & vbNewLine
                         Next
                     End If
