@@ -72,7 +72,8 @@ Public Function Helper_GetFactionPowerBase(ByVal facId As Integer) As SimpleList
     For currReg = 0 To regContainer.Counter
         If facId = regContainer.Id(currReg) Then
             regSettCount = Val(100 / regCount)
-            minSettlementCount = 100 * regContainer.Weight(currReg) / settlementCountPos
+            minSettlementCount = 0
+            If settlementCountPos > 0 Then minSettlementCount = 100 * regContainer.Weight(currReg) / settlementCountPos
             ' Expected share is the mean of an equal split and the unit share. With 4 factions and
             ' 3 of 12 units: (25 + 25) / 2 = 25.
             spawnChanceq = (regSettCount + minSettlementCount) / 2
