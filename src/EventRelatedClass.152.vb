@@ -238,7 +238,7 @@ Partial Public Class EventRelatedClass
 
         If game.Data.RegimeObj(game.Data.Turn).AI = False Then
             If Loop_Turn_Regime_PopSize < FactionCount Then
-                z = (((Loop_Turn_Regime_PopSize - 2) * 10) - LeaderMaxLoopSize) * 10
+                z = ((Loop_Turn_Regime_PopSize * 10) - LeaderMaxLoopSize) * 10
 
                 If DrawMod.RandyNumber.Next(0, 100) < z Then 'LEADER LEAVES FACTION
                     For n = 0 To game.Data.StringListObj(FactionsDatabase).Length
@@ -767,7 +767,7 @@ Partial Public Class EventRelatedClass
                             Loop_Turn_Regime_PopSize = 50
 
                             If EndZone < 33 Then
-                                Loop_Turn_Regime_PopSize = 50 - CInt(50 * (Math.Max(23, 33 - EndZone) / 23))
+                                Loop_Turn_Regime_PopSize = 50 - CInt(50 * (Math.Min(23, 33 - EndZone) / 23))
                             ElseIf EndZone > 33 Then
                                 Loop_Turn_Regime_PopSize = 50 + CInt(50 * (Math.Min(57, EndZone - 33) / 57))
                             End If
