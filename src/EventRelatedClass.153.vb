@@ -271,6 +271,8 @@ Partial Public Class EventRelatedClass
                                 ' Copied from the template for every target, so one target's
                                 ' values never carry into the next target's body text.
                                 regimestring = combinedstring
+                                headerstring = game.Data.StringListObj(zlist).Data(tempint0, 8)
+                                headertext = game.Data.StringListObj(zlist).Data(tempint0, 9)
                                 targetid = CInt(Val(game.Data.StringListObj(regimelist).Data(targetrow, 0)))
                                 If targetid > 0 Then
                                     doit = True
@@ -359,6 +361,8 @@ Partial Public Class EventRelatedClass
                             End If
                             For targetrow = charliststart To charlistend
                                 zonestring = combinedstring
+                                headerstring = game.Data.StringListObj(zlist).Data(tempint0, 8)
+                                headertext = game.Data.StringListObj(zlist).Data(tempint0, 9)
                                 doit = False
                                 ' Rows past the end get targetid -1, and AndAlso then skips the
                                 ' comparison against tempint, which still holds an earlier row's
@@ -504,6 +508,11 @@ Partial Public Class EventRelatedClass
                     tempint2 = tempint2
                 End If
 
+            End If
+
+            If tempint0 = game.Data.StringListObj(zlist).Length And searesaactive And searesacount < searestop And Not searesamode = 0 Then
+                searesacount += 1
+                tempint0 = searesarow - 1
             End If
 
         Next
