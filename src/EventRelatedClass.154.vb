@@ -514,12 +514,13 @@ Partial Public Class EventRelatedClass
             ' Gives 2 + 2·(1 … level+2); level 1 gives 4, 6 or 8.
             tad = 2 + RandyNumber.Next(1, tah + 3) * 2
             game.Data.StringListObj(actlistid).Data(t, 2) = tad.ToString()
-            tae = game.Data.FindEventPic(RandyNumber.Next(137, 167), "SE_Fate")
+            tae = RandyNumber.Next(137, 167)
             taf1 = RandyNumber.Next(137, 166)
             If taf1 = tae Then
                 taf1 = taf1 + 1
             End If
             taf1 = game.Data.FindEventPic(taf1, "SE_Fate")
+            tae = game.Data.FindEventPic(tae, "SE_Fate")
             abilityValue = game.Data.FindEventPic(RandyNumber.Next(167, 177), "SE_Fate")
             ' The same value goes into column 24 and into the effect script, so the two must stay
             ' in step.
@@ -682,12 +683,13 @@ Partial Public Class EventRelatedClass
             ' Gives 6, 8 or 10.
             tad = 2 + RandyNumber.Next(2, 5) * 2
             game.Data.StringListObj(actlistid).Data(t, 2) = tad.ToString()
-            tae = game.Data.FindEventPic(RandyNumber.Next(137, 167), "SE_Fate")
+            tae = RandyNumber.Next(137, 167)
             taf1 = RandyNumber.Next(137, 166)
             If taf1 = tae Then
                 taf1 = taf1 + 1
             End If
             taf1 = game.Data.FindEventPic(taf1, "SE_Fate")
+            tae = game.Data.FindEventPic(tae, "SE_Fate")
             abilityValue = game.Data.FindEventPic(RandyNumber.Next(167, 170), "SE_Fate")
             game.Data.StringListObj(actlistid).Data(t, 4) = gainadtitle
             game.Data.StringListObj(actlistid).Data(t, 3) = tae.ToString()
