@@ -56,6 +56,41 @@ Public Class DC2AITests
     End Sub
 
     ''' <summary>
+    ''' Each wind smoothing step starts from the one before, so two steps carry a value two hexes
+    ''' out.
+    ''' </summary>
+    <Fact>
+    Public Sub WindSmoothingSpreadsOneHexFurtherEachStep()
+        Dim g As GameClass = SEScenario.MakeWar(8, 6)
+        Dim ai As DC2AIClass = MakeAI(g)
+        Dim m As New AIMatrix(ai)
+        Dim wind As New AIMatrix(ai)
+        m.Value(3, 3) = 100
+
+        m = m.AverageValuesWithWindDirection(2, wind, g, False)
+
+        Assert.True(m.Value(5, 3) > 0)
+    End Sub
+
+    ''' <summary>
+    ''' A theater's matrix starts at its Left and Top on the map: front ids spread only between
+    ''' hexes whose map hexes have the same regime.
+    ''' </summary>
+    <Fact>
+    Public Sub FrontIdsStopAtTheRegimeBorderOfATheaterMatrix()
+        Dim g As GameClass = SEScenario.MakeWar(12, 8)
+        Dim ai As DC2AIClass = MakeAI(g)
+        ' Matrix columns 0 to 5 are map columns 4 to 9; North holds map columns 0 to 5.
+        Dim area As New AIMatrix(ai, 5, 4, 0, 4)
+        area.Value(0, 2) = 7
+
+        area.ExpandUniquesValuesForSameRegime(4, -1, -1)
+
+        Assert.Equal(7, area.Value(1, 2))
+        Assert.Equal(0, area.Value(2, 2))
+    End Sub
+
+    ''' <summary>
     ''' Fronts under half the standard size (VAR_FRONTLINE_MAX_LENGTH x VAR_FRONTLINE_DEPTH / 2)
     ''' that touch a large front are dropped; a small front standing alone stays.
     ''' </summary>
