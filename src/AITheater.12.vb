@@ -1216,7 +1216,7 @@ Partial Public Class AITheater
                         Else
                             unitRatio = 3
                         End If
-                        If front.strengthModifier < 100 Then
+                        If front.strengthModifier < 100 And front.strengthModifier > 0 Then
                             unitRatio = unitRatio * 100 / front.strengthModifier
                         End If
                         attackBonus *= unitRatio
@@ -1856,7 +1856,7 @@ Partial Public Class AITheater
         Score += w5
         ' With zone type 1 and a weakened stance 3 front, the bonus is added a second time, scaled
         ' by 100 / strengthModifier.
-        If front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = 3 Then
+        If front.strengthModifier < 100 And front.strengthModifier > 0 And ai.VAR_ZONES_TYPE = 1 And front.Stance = 3 Then
             Score += CInt(w5 * 100 / front.strengthModifier)
         End If
 
