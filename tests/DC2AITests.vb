@@ -227,6 +227,59 @@ Public Class DC2AITests
     End Sub
 
     ''' <summary>
+    ''' Scoring a front's plan (SetScore, as the AI turn scores the front standing still) counts an
+    ''' own hex next to a far stronger enemy stack as lost while it scores, but leaves the theater's
+    ''' owners as they were for the plans that follow: here the unit on the supply city, which all
+    ''' supply routes pass, faces a stack twelve times its size.
+    ''' </summary>
+    <Fact>
+    Public Sub ScoringAPlanLeavesTheOwners()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim sand As SandAIClass
+        Dim front As AIFront = Nothing
+        Dim th As AITheater
+        Dim owners As AIMatrix
+        Dim hq, unr, i, x, y As Integer
+        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQ must not be unit 0.
+        SEScenario.AddTroops(g, 1, 9, 5, 0, 1)
+        hq = SEScenario.AddTroops(g, 0, 2, 1, 0, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+        unr = SEScenario.AddTroops(g, 0, 4, 1, 0, 1)
+        g.Data.UnitObj(unr).HQ = hq
+        SEScenario.AddTroops(g, 1, 5, 1, 0, 12)
+        g.Data.SFTypeObj(0).PowerPts = 5
+        For i = 0 To 99
+            g.Data.LandscapeTypeObj(0).MoveCost(i) = 30
+        Next
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(0).isSupplySource = True
+        g.Data.AddLoc(4, 1, 0)
+        g.Data.MapObj(0).HexObj(4, 1).Location = 0
+        g.Data.RegimeObj(0).AI = True
+        g.HandyFunctionsObj.RedimTempValue(9999)
+        sand = New SandAIClass(False)
+        sand.AutoSetup(5)
+        sand.PrepareExecuteDelegate(True)
+        For i = sand.ai.frontList.Counter To 0 Step -1
+            If sand.ai.frontList.Front(i).FrontType = 1 Then front = sand.ai.frontList.Front(i)
+        Next
+        Assert.NotNull(front)
+        th = New AITheater(sand.ai, front, sand.ai.frontList)
+        th.Initialize(1)
+        owners = th.Owner.Clone
+        Assert.Equal(1, owners.Value(th.GetMatrixX(4), 1 - th.Top))
+
+        th.SetScore(False, False, -2)
+
+        For x = 0 To th.Width
+            For y = 0 To th.Height
+                Assert.True(owners.Value(x, y) = th.Owner.Value(x, y), th.GetRealX(x) & "," & (y + th.Top) & " went from " & owners.Value(x, y) & " to " & th.Owner.Value(x, y))
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
     ''' A regime's sand-table AI, set up from its HQ (AutoSetup, then PrepareExecuteDelegate as
     ''' the AI turn does), goes into the saved game with the regime and comes back the same
     ''' (DataClass.serialize / deserialize, the BinaryFormatter round trip of a save).
