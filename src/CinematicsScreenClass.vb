@@ -57,11 +57,10 @@ Public Class CinematicsScreenClass
         If Not IsNothing(bmp) Then
             destwidth = Game.ScreenWidth
             destheight = Game.ScreenHeight
-            ' Fit to 16:9. At 1280x1024: newx 1820 and newy 720 give 1821x721. The height is
-            ' short, so the width becomes 1821 * 1024/721 = 2586 and the height 1024. Then x =
-            ' -(2586-1280)/2 = -653 crops both sides evenly.
+            ' Fit to 16:9. At 1280x1024: newx 1820 and newy 1024 give 1821x1025, which covers the
+            ' screen. Then x = -(1821-1280)/2 = -270 crops both sides evenly.
             newx = 1.7777777777777777 * destheight
-            newy = 0.5625 * destwidth
+            newy = 0.5625 * newx
             destwidth = newx + 1
             destheight = newy + 1
             ' Scales up until both sides cover the screen, so no bars are left.
