@@ -384,6 +384,33 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub ReportPopupDecidesTheOtherReportOfABundleWhoseFirstIsDecided()
+        Dim s As MessagePopUpScreenClass2
+        Dim sr As ScreenReturnClass
+        Dim opt As String
+        Dim x0, y0 As Integer
+        TwoRegimes()
+        opt = "[element][type]option[/type][optiontitle]Build[/optiontitle][optiontext]A wall.[/optiontext][optionpp]5[/optionpp][optionevent]-1[/optionevent][/element]"
+        ' Both reports are of one bundle; the first was decided (its second option) before.
+        g.HandyFunctionsObj.AddMessageForOne("[element][type]text[/type][text]The river rises.[/text][/element]" & opt & opt, 0, -1, 3, "", "Flood")
+        g.HandyFunctionsObj.AddMessageForOne("[element][type]text[/type][text]The bridge holds.[/text][/element]" & opt, 0, -1, 3, "", "Bridge")
+        g.Data.RegimeObj(0).MesChosen(0) = 2
+        g.Data.RegimeObj(0).ResPts = 20
+        g.EditObj.FromMessage = 0
+        g.EditObj.PopupValue = 0
+        s = New MessagePopUpScreenClass2(g, g.FormRef)
+        x0 = s.WindowX(0)
+        y0 = s.WindowY(0)
+        ' The second report in the bundle list (rows of 16 from 680,200), then DECIDE on its option.
+        s.HandleMouseClick(x0 + 730, y0 + 224, 1)
+        sr = s.HandleMouseClick(x0 + 760, y0 + 635, 1)
+        Assert.True(sr.ClosePopUp)
+        Assert.Equal(15, g.Data.RegimeObj(0).ResPts)
+        Assert.Equal(1, g.Data.RegimeObj(0).MesChosen(1))
+        Assert.Equal(2, g.Data.RegimeObj(0).MesChosen(0))
+    End Sub
+
+    <Fact>
     Public Sub AttackSetUpPicksTheAttackerAndAimsAtTheHex()
         Dim s As MessagePopUpScreenClass2
         Dim sr As ScreenReturnClass
