@@ -106,6 +106,8 @@ Partial Public Class CustomBitmapClass
             ReDim sfvalue(game.Data.SFTypeCounter)
         End If
 
+        ' A unit with no historical record draws nothing and returns Nothing.
+        If OverruleHis = -1 AndAlso nr > -1 AndAlso game.Data.UnitObj(nr).Historical = -1 Then Return Nothing
         ' A caller's surface is not cleared, so the counter composites over whatever it
         ' already holds.
         If Not IsNothing(toG) Then
