@@ -93,6 +93,20 @@ Public Class GraphicsTests
         Assert.NotEqual(green, b0.GetPixel(138, 97).ToArgb())
     End Sub
 
+    ''' <summary>
+    ''' A unit without a historical record (as the editor places one) leaves the map paintable at
+    ''' every zoom.
+    ''' </summary>
+    <Fact>
+    Public Sub MapPartPaintsAtEveryZoomWithAUnitWithoutAHistoricalRecord()
+        Dim u As Integer
+        u = SmallScenario()
+        g.Data.UnitObj(u).Historical = -1
+        For z As Integer = -1 To 1
+            Assert.NotNull(New MapPartClass(300, 300, g, False, z, False).Paint())
+        Next
+    End Sub
+
     <Fact>
     Public Sub BigMiniMapDrawsTheMapAndAClickSelectsTheHexUnderIt()
         Dim w As BigMiniMapWindowClass
