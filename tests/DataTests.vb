@@ -154,4 +154,15 @@ Public Class DataTests
         Assert.Equal(0, d.UnitObj(1).Historical)
     End Sub
 
+    ' A new item type (a new model makes one during play) keeps the production already recorded.
+    <Fact>
+    Public Sub AddItemTypeKeepsTheRecordedProduction()
+        Dim g As GameClass = Game()
+        Dim d As DataClass = MakeScenario(g)
+        d.AddItemType()
+        d.RegimeObj(1).SProd(0, 0) = 7
+        d.AddItemType()
+        Assert.Equal(7, d.RegimeObj(1).SProd(0, 0))
+    End Sub
+
 End Class
