@@ -399,10 +399,10 @@ Partial Public Class EventRelatedClass
                             UnitIsValid = True
                         End If
                     End If
-                    If MASSKEY >= 2 Then
+                    If MASSKEY >= 2 And hqnew > -1 Then
                         If game.Data.UnitObj(counter).HQ = hqnew Or counter = hqnew Then UnitIsValid = True
                     End If
-                    If MASSKEY >= 3 Then
+                    If MASSKEY >= 3 And hqshqnew > -1 Then
                         If game.Data.UnitObj(counter).HQ = hqshqnew Or counter = hqshqnew Then UnitIsValid = True
                         If game.Data.UnitObj(counter).HQ > -1 Then
                             If game.Data.UnitObj(game.Data.UnitObj(counter).HQ).HQ = hqshqnew Then UnitIsValid = True
