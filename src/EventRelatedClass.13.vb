@@ -374,8 +374,8 @@ Partial Public Class EventRelatedClass
             q += 1
         End While
 
-        ' Without the VR Weather Library, WeatherType2 and DayType2 stay 0, so weatherfactor2 ends
-        ' at 0 and every air attack card loses its AI labels.
+        ' Without the VR Weather Library the weather does not limit the cards, so weatherfactor2
+        ' stays 100 and the air attack cards keep their AI labels.
         Dim hasLibVrWeather2 As Boolean = False
         If game.Data.FindLibrary("VR Weather Library") > -1 Then
             hasLibVrWeather2 = True
@@ -397,7 +397,9 @@ Partial Public Class EventRelatedClass
         ' dayType 4 forces 0. Otherwise weather 1 = 100, 2 = 50, 3 = 25, 5 = 12, and any other
         ' value (including 4) = 0.
         Dim weatherfactor2 As Integer = 100
-        If DayType2 = 4 Then
+        If hasLibVrWeather2 = False Then
+            weatherfactor2 = 100
+        ElseIf DayType2 = 4 Then
             weatherfactor2 = 0
         Else
             If WeatherType2 = 1 Then
