@@ -429,6 +429,27 @@ Public Class EventTests
         Assert.Contains(6, seen)
     End Sub
 
+    ' Exec 321 runs scenario script 594, the mass scrap of the unit popup. With MASSKEY 2 and no
+    ' OHQ above the chosen unit, only that unit's troops go, not those of every unit without an HQ.
+    <Fact>
+    Public Sub MassScrapWithoutAnOHQTakesOnlyTheChosenUnit()
+        Dim g As GameClass = SEScenario.MakeWar(6, 4)
+        Dim u0, u1, ev As Integer
+        u0 = SEScenario.AddTroops(g, 0, 1, 1, 0, 5)
+        u1 = SEScenario.AddTroops(g, 0, 2, 2, 0, 5)
+        g.EditObj.UDSClearInput()
+        g.EditObj.UDSAddInput("SFNR", g.Data.UnitObj(u0).SFList(0).ToString)
+        g.EditObj.UDSAddInput("UNR", u0.ToString)
+        g.EditObj.UDSAddInput("MASSKEY", "2")
+        ev = NewEvent(g, "scrap")
+        Exec(g, ev, 321, 594, 0, 0, 0, "")
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        ' The chosen unit is scrapped away; the other keeps its 5 troops.
+        Assert.Equal(0, g.Data.UnitCounter)
+        Assert.Equal("Unit1", g.Data.UnitObj(0).Name)
+        Assert.Equal(5, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Qty)
+    End Sub
+
     Private Shared Function CheckListId(g As GameClass, libName As String, id As Integer) As Integer
         Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
     End Function
