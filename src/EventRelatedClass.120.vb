@@ -1555,7 +1555,7 @@ Partial Public Class EventRelatedClass
                                         For tempint2 = 0 To game.Data.UnitObj(loopvar3).SFCount
                                             tempint1 = game.Data.UnitObj(loopvar3).SFList(tempint2)
                                             tiref1 = game.Data.SFObj(tempint1).Type
-                                            If game.Data.ReinfId(game.Data.SFTypeObj(tiref1).ReinforcementType) = ListObject0.Id(loopvar2) Then
+                                            If game.Data.SFTypeObj(tiref1).ReinforcementType > -1 AndAlso game.Data.ReinfId(game.Data.SFTypeObj(tiref1).ReinforcementType) = ListObject0.Id(loopvar2) Then
                                                 tvf0 = tvf0 + game.Data.SFObj(tempint1).Qty * game.Data.SFTypeObj(tiref1).Ratio
                                             End If
                                         Next
@@ -1727,7 +1727,7 @@ Partial Public Class EventRelatedClass
                             For tempint2 = 0 To game.Data.UnitObj(loopvar3).SFCount
                                 tempint1 = game.Data.UnitObj(loopvar3).SFList(tempint2)
                                 tiref1 = game.Data.SFObj(tempint1).Type
-                                If game.Data.ReinfId(game.Data.SFTypeObj(tiref1).ReinforcementType) = ListObject0.Id(loopvar2) Then
+                                If game.Data.SFTypeObj(tiref1).ReinforcementType > -1 AndAlso game.Data.ReinfId(game.Data.SFTypeObj(tiref1).ReinforcementType) = ListObject0.Id(loopvar2) Then
                                     tvf0 = tvf0 + game.Data.SFObj(tempint1).Qty * game.Data.SFTypeObj(tiref1).Ratio
                                 End If
                             Next
