@@ -386,6 +386,33 @@ Public Class DC2AITests
     End Sub
 
     ''' <summary>
+    ''' The economy of an SHQ runs on when a unit under it holds a troop type that has no
+    ''' reinforcement type.
+    ''' </summary>
+    <Fact>
+    Public Sub AiEconomyRunsWithTroopsThatHaveNoReinforcementType()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim shq As Integer = MakeZone(g)
+        Dim shqId As Integer = g.Data.HistoricalUnitObj(g.Data.UnitObj(shq).Historical).ID
+        Dim scr As GameLoopScreenClass2
+        Dim sf As Integer
+        g.Data.AddSFType()
+        g.Data.SFTypeObj(1).Name = "Wagons"
+        sf = g.Data.AddSF(g.Data.UnitCounter)
+        g.Data.SFObj(sf).Type = 1
+        g.Data.SFObj(sf).Qty = 2
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(0).AI = True
+        g.Data.InTurn = False
+        g.HandyFunctionsObj.RedimTempValue(9999)
+        scr = New GameLoopScreenClass2(g, g.FormRef, True)
+
+        scr.HandleTimer()
+
+        Assert.True(Val(SEScenario.List(g, 210).GetData2(0, g.Data.RegimeObj(0).id, 1, "aiShq" & shqId & "_food", 2)) > 0, "no food target")
+    End Sub
+
+    ''' <summary>
     ''' Advice for a human regime at the start of its first round: the welcome advice in the
     ''' advisor list (SE_Data 502) and a news page on its SHQ (SE_Present 79), made with the
     ''' strategic and economic AI's view of the regime.
