@@ -243,6 +243,20 @@ Public Class EventTests
         Assert.Equal(3, g.Data.TempVar(5))
     End Sub
 
+    ' Check 249 code 20 (the subformations of a unit) on a unit that is gone gives 0.
+    <Fact>
+    Public Sub HardcodedSubCountOfAGoneUnitIsZero()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "gone")
+        Dim c As CommandClass = Line(g, ev, 4)
+        c.Data(0, 1) = "1" : c.Data(0, 2) = "10" : c.Data(0, 3) = "0"
+        c.Data(1, 1) = "1"
+        CheckFn(c, 2, 249, 20, 4711, 0, 0)
+        g.Data.TempVar(10) = 5
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(0, g.Data.TempVar(10))
+    End Sub
+
     <Fact>
     Public Sub LibraryFunctionReadsAndWritesLibraryVariables()
         Dim g As GameClass = Game()
