@@ -509,7 +509,7 @@ Public Sub ExecMakeGiveActionCards(Optional addExtraDuringTurn As Boolean = Fals
 
                         ' Column 2 counts copies of this event already held or picked in this
                         ' call, and each copy raises the point cost: one gives 150%, two 300%,
-                        ' eight 4000%, and ten or more give 6000 + 3000 * (count - 9) percent, so
+                        ' eight 4000%, and nine or more give 6000 + 3000 * (count - 9) percent, so
                         ' ten gives 9000%. Fate picks pay no surcharge. Example: Qty 4 with two
                         ' held copies costs 4 * 300 / 100 = 12.
                         remainRestrictions = Val(game.Data.StringListObj(LockedInEventsListData).GetData2(0, turnId, 1, evNr, 2))
@@ -536,7 +536,7 @@ Public Sub ExecMakeGiveActionCards(Optional addExtraDuringTurn As Boolean = Fals
                             If remainRestrictions = 8 Then
                                 costPercent = 4000
                             End If
-                            If remainRestrictions > 9 Then
+                            If remainRestrictions >= 9 Then
                                 costPercent = 6000 + 3000 * (remainRestrictions - 9)
                             End If
 
@@ -703,7 +703,7 @@ Public Sub ExecMakeGiveActionCards(Optional addExtraDuringTurn As Boolean = Fals
                         Else
 
                             'roll dice if available BP/Points is less
-                            Dim roll As Integer = DrawMod.RandyNumber.Next(1, sl.Data1(chosenNr))
+                            Dim roll As Integer = DrawMod.RandyNumber.Next(1, sl.Data1(chosenNr) + 1)
                             ' Example: 3 points left for a cost of 12 gives 3 * 100 / 12 = 25%.
                             Dim chance As Integer = CInt(maxPoints * 100 / sl.Data1(chosenNr))
 
@@ -735,7 +735,7 @@ Public Sub ExecMakeGiveActionCards(Optional addExtraDuringTurn As Boolean = Fals
                         ' modulo 4 needs both, after which both flags reset for the next group.
                         ' Rejected picks redraw; from pass 99 on the rule no longer applies, which
                         ' bounds the redraws.
-                        If categoryNr = 9 And confirmFurtherActionCard = 1 And stratValue(maxPoints) = 4 And kleurCounter < 99 Then
+                        If categoryNr = 9 AndAlso confirmFurtherActionCard = 1 AndAlso stratValue(maxPoints) = 4 AndAlso kleurCounter < 99 Then
                             Dim cardCostValue As Integer = Val(game.Data.StringListObj(EventsListData).GetData(0, sl.Id(chosenNr), 2))
                             ' Val reads only a leading number, so a weight expression without one
                             ' counts as 0 here and therefore as low weight.
