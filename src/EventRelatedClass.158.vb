@@ -477,7 +477,7 @@ Partial Public Class EventRelatedClass
                     oldCharRelation = charRelation
                     If groupId > 0 Then
                         If relationChanges.Weight(loopRow) > 0 Then
-                            charRelation += Me.Helper_GetInversePercentage(tempValue, relationChanges.Weight(loopRow), 100)
+                            charRelation += Me.Helper_GetInversePercentage(charRelation, relationChanges.Weight(loopRow), 100)
                             If charRelation > 100 Then charRelation = 100
                         Else
                             charRelation = CInt(Math.Floor(charRelation * (100 + relationChanges.Weight(loopRow)) / 100))
@@ -581,10 +581,12 @@ Partial Public Class EventRelatedClass
                     For iLoop = 0 To logicChanges.Counter
                         If CInt(Val(logicChanges.Id(iLoop))) = relationListId And logicChanges.Data2(iLoop) = 20 Then
                             Dim relCharRow As Integer = logicChanges.Data1(iLoop)
-                            If Not IsNothing(relationChanges) AndAlso relationChanges.FindNr(relCharRow, -1, -1, -1, -1, -1) <> -1 Then
+                            Dim relCharId As Integer = -1
+                            If relCharRow > -1 Then relCharId = CInt(Val(game.Data.StringListObj(msgCharacters).Data(relCharRow, 0)))
+                            If Not IsNothing(relationChanges) AndAlso relationChanges.FindNr(relCharId, -1, -1, -1, -1, -1) <> -1 Then
                                 relCharRow = -1
                             End If
-                            If CharCharId <> relCharRow And relCharRow > -1 Then
+                            If CharCharId <> relCharId And relCharRow > -1 Then
                                 Dim lowestValue As Integer = 999
                                 Dim highestValue As Integer = -1
                                 ' All logic entries for the same list and row are combined.
@@ -601,7 +603,7 @@ Partial Public Class EventRelatedClass
                                         End If
                                     End If
                                 Next
-                                If lowestValue < 100 And highestValue >= 0 Then
+                                If lowestValue < 999 And highestValue >= 0 Then
                                     difference = lowestValue - highestValue
                                     If difference <> 0 Then
                                         relCharRow = CInt(Val(game.Data.StringListObj(msgCharacters).Data(relCharRow, 0)))
