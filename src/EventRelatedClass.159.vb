@@ -324,10 +324,10 @@ Partial Public Class EventRelatedClass
             If newLStandardJob > 100 Then
                 newLStandardJob = 100
             End If
-            ' The change is taken before the floor at 0 further down. The logged and displayed
-            ' figure is therefore the unclamped difference: a relation of 0 that loses 1 reports
-            ' -1 while 0 is stored.
-            relationAdd = newLStandardJob - leaderStandardJob
+            ' The change is taken against the value floored at 0. The logged and displayed
+            ' figure therefore matches what is stored: a relation of 0 that would lose 1 reports
+            ' no change.
+            relationAdd = Math.Max(0, newLStandardJob) - leaderStandardJob
             If relationAdd < 0 Then
                 Helper_LeaderRelationLog(characterChoiceID, relationAdd.ToString & " due to appointment of " & properName)
             End If
@@ -625,7 +625,7 @@ Partial Public Class EventRelatedClass
                 End If
             End If
 
-            relationAdd = newLStandardJob - leaderStandardJob
+            relationAdd = Math.Max(0, newLStandardJob) - leaderStandardJob
             If relationAdd < 0 Then
                 Helper_LeaderRelationLog(characterChoiceID, relationAdd.ToString & " due to appointment of " & properName)
             End If
