@@ -377,7 +377,7 @@ Partial Public Class EventRelatedClass
             If freezeChange > 0 Then
                 cumulativeFreeze -= (freezeChange * 3)
             Else
-                cumulativeFreeze += freezeChange
+                cumulativeFreeze -= freezeChange
             End If
             'max value for cumulativeFreeze = 1000
             If cumulativeFreeze > 1000 Then
@@ -926,7 +926,7 @@ Partial Public Class EventRelatedClass
                             ElseIf riverType = 5 And cumulativeFreeze <= 200 Then
                                 newRiverType = 1
                             ElseIf riverType = 4 And cumulativeFreeze <= 250 Then
-                                newRiverType = 4
+                                newRiverType = 0
                             End If
                             If newRiverType > -1 Then
                                 game.Data.MapObj(0).HexObj(hexX, hexY).RiverType(direction) = newRiverType
