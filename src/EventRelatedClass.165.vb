@@ -311,6 +311,7 @@ Partial Public Class EventRelatedClass
 
             Next
 
+            If i_PointSum > 0 Then
             Dim i_adjustFactor As Single
             ' Entries are scaled to sum to 100. Example: points 1, 1, 1 give factor 33.33, but the
             ' running Integer total comes to 99, so the loop below adds the missing point at index
@@ -339,6 +340,7 @@ Partial Public Class EventRelatedClass
             For i = 0 To r_List.Counter
                 game.Data.StringListObj(incident_drivers_params).Data(r_List.Id(i), 2) = r_List.Weight(i).ToString
             Next
+            End If
         End If
 
         ' lastRound is stamped even when the priorities are kept.
@@ -483,6 +485,7 @@ Partial Public Class EventRelatedClass
             ' New budgets are scaled to the total of the regime's current controllable budgets,
             ' not to the sum the player entered. Example: current budgets 30, 30, 40 give 100, and
             ' entries 1, 1, 2 give factor 25 and shares 25, 25, 50.
+            If i_PointSum > 0 Then
             i_AdjustFactor = i_CollectiveFreed / i_PointSum
             i_PointSum = 0
 
@@ -491,17 +494,17 @@ Partial Public Class EventRelatedClass
                 i_PointSum += r_List.Weight(i)
             Next
 
-            ' The correction loops always steer the total to 100, whatever i_CollectiveFreed was.
+            ' The correction loops steer the total to i_CollectiveFreed.
             ' Surplus points come off index 0 after ReverseSort, and missing points go to index 0
             ' after Sort. The priority method uses ReverseSort for both. Nothing passed as the
             ' index converts to 0.
-            Do While i_PointSum > 100
+            Do While i_PointSum > i_CollectiveFreed
                 r_List.ReverseSort()
                 r_List.Weight(Nothing) -= 1
                 i_PointSum += -1
             Loop
 
-            Do While i_PointSum < 100
+            Do While i_PointSum < i_CollectiveFreed
                 r_List.Sort()
                 r_List.Weight(Nothing) += 1
                 i_PointSum += 1
@@ -581,6 +584,7 @@ Partial Public Class EventRelatedClass
                 ' The budget is written back for every entry, whether or not a leader was found.
                 game.Data.StringListObj(incident_choices).Data(r_List.Id(i), 3) = r_List.Weight(i).ToString
             Next
+            End If
 
         End If
 
