@@ -225,8 +225,8 @@ Partial Public Class EventRelatedClass
                                     ' Relation is kept within 0 to 100 on both paths.
                                     If 0 > SC_salaryRelation Then SC_salaryRelation = 0
                                     game.Data.StringListObj(SLchar_salaryrelationL).Data(counter, 20) = SC_salaryRelation.ToString
-                                    If SC_relationByLevel < 0 Then
-                                        Helper_LeaderRelationLog(SC_minister, (SC_relationByLevel.ToString & " due to change of salary level."))
+                                    If SC_relationByLevel > 0 Then
+                                        Helper_LeaderRelationLog(SC_minister, ("-" & SC_relationByLevel.ToString & " due to change of salary level."))
                                     End If
                                     results += (realname & " " & title & " (" & tText & ") relation decreased with -" & SC_relationByLevel.ToString & "." & vbNewLine)
                                 Else
@@ -475,7 +475,7 @@ Partial Public Class EventRelatedClass
             ' The scale factor is the sum of the entered values over the sum of the old shares.
             ' Example: entries 60 and 90 against old shares totalling 100 give 1.5, so the weights
             ' become 90 and 135.
-            SC_budgetSharePercentage = SC_desiredBudgetSum / SC_totalBasis
+            If SC_totalBasis > 0 Then SC_budgetSharePercentage = SC_desiredBudgetSum / SC_totalBasis Else SC_budgetSharePercentage = 1
             SC_desiredBudgetSum = 0
 
             For SC_counter = 0 To sortList.Counter
@@ -808,7 +808,7 @@ Partial Public Class EventRelatedClass
 
             ' The penalty takes 20 percent of the running value, so 84 becomes 84 - 17 = 67.
             Dim SadistGovernorFlag As Integer = CInt(Val(game.Data.StringListObj(SLstancesL).FindRow2(0, AP_charId, 1, 100960)))
-            If SadistGovernorFlag > 0 Then
+            If SadistGovernorFlag > -1 Then
 
                 'Sadists put a lot of focus into other things. They worry very little about production quotas.
                 tempPercentage -= CInt(tempPercentage * 2 / 10)
