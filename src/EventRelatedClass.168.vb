@@ -454,7 +454,9 @@ Partial Public Class EventRelatedClass
         If collectionNr <= 5 Then
             ranker -= 10 * (collectionNr - 1)
             rangeMod += 10 * (collectionNr - 1)
-
+        Else
+            ranker = 0
+            rangeMod = 100
         End If
         ' With one counted jobholder or none, the result is a flat 50.
         If collectionNr <= 1 Then
