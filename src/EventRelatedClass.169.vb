@@ -58,7 +58,7 @@ Partial Public Class EventRelatedClass
             ' replaced here, and a bare "<name>" is left for the later passes.
             If usiNum1 > 0 And (InStr(LCase(texty), "<" & LCase(usiName) & "=") > 0 Or InStr(LCase(texty), "<" & LCase(usiName) & ">") > 0) Then
                 If InStr(LCase(texty), "<" & LCase(usiName) & "=") > 0 Then
-                    strPosition = InStr(LCase(texty), "<" & LCase(usiName))
+                    strPosition = InStr(LCase(texty), "<" & LCase(usiName) & "=")
                 Else
                     strPosition = InStr(LCase(texty), "<" & LCase(usiName) & ">")
                 End If
@@ -92,7 +92,7 @@ Partial Public Class EventRelatedClass
                         Next
 
                         If InStr(LCase(texty), "<" & LCase(usiName) & "=") > 0 Then
-                            strPosition = InStr(LCase(texty), "<" & LCase(usiName))
+                            strPosition = InStr(LCase(texty), "<" & LCase(usiName) & "=")
                         Else
                             strPosition = InStr(LCase(texty), "<" & LCase(usiName) & ">")
                         End If
