@@ -1294,7 +1294,7 @@ Partial Public Class EventRelatedClass
                                 ElseIf tempInt = 0 Then
                                     rollText = rollText + skillName + " Roll 1d100"
                                 Else
-                                    rollText = rollText + skillName + " Roll 1d100 +" + tempInt.ToString()
+                                    rollText = rollText + skillName + " Roll 1d100 " + tempInt.ToString()
                                 End If
                                 If targetCharactersList.Data5(instanceCounter3) > 0 Then
                                     If targetCharactersList.Data5(instanceCounter3) > 0 Then
@@ -1439,22 +1439,22 @@ Partial Public Class EventRelatedClass
                                         End If
                                         strCharacters = relationText.Split(";"c)
                                         For k = 0 To strCharacters.GetUpperBound(0)
-                                            If InStr(relationText, "charrel+") > 0 Then
+                                            If InStr(strCharacters(k), "charrel+") > 0 Then
                                                 charCharRel = 1
                                             End If
-                                            If InStr(relationText, "charstat.20=min") > 0 And InStr(relationText, "targetcharstat") < 1 Then
+                                            If InStr(strCharacters(k), "charstat.20=min") > 0 And InStr(strCharacters(k), "targetcharstat") < 1 Then
                                                 charCharRel = 1
                                             End If
-                                            If InStr(relationText, "charstat.20=max") > 0 And InStr(relationText, "targetcharstat") < 1 Then
+                                            If InStr(strCharacters(k), "charstat.20=max") > 0 And InStr(strCharacters(k), "targetcharstat") < 1 Then
                                                 charCharRel2 = 1
                                             End If
-                                            If InStr(relationText, "charrel") > 0 And InStr(relationText, "*") > 0 And InStr(relationText, "/") > 0 Then
+                                            If InStr(strCharacters(k), "charrel") > 0 And InStr(strCharacters(k), "*") > 0 And InStr(strCharacters(k), "/") > 0 Then
                                                 charCharRel2 = 1
                                             End If
-                                            If InStr(relationText, "targetcharstat.20=min") > 0 Then
+                                            If InStr(strCharacters(k), "targetcharstat.20=min") > 0 Then
                                                 targchar_targcharrel = 1
                                             End If
-                                            If InStr(relationText, "targetcharstat.20*") > 0 And InStr(relationText, "targetcharstat.20=min") < 1 Then
+                                            If InStr(strCharacters(k), "targetcharstat.20*") > 0 And InStr(strCharacters(k), "targetcharstat.20=min") < 1 Then
                                                 targchar_targcharrel2 = 1
                                             End If
                                         Next
@@ -2293,7 +2293,7 @@ Partial Public Class EventRelatedClass
                                 valueFound2 = True
                             End If
                             If (executeCheck.Counter = -1 Or Not valueFound2) And OptionalDecisionVar.Counter > -1 Then
-                                tempInt = Me.Helper_GetCharacterTalkCode(OptionalDecisionVar, charId)
+                                tempInt = Me.Helper_GetCharacterTalkCode(OptionalDecisionVar, leaderCharId2)
                                 rowcount = -1
                                 If tempInt > -1 Then
                                     tempInt2 = OptionalDecisionVar.FindWeight(tempInt)
