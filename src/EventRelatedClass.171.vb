@@ -362,6 +362,7 @@ Partial Public Class EventRelatedClass
                 If leaderGroupID > 0 Then
                     Dim remNr As Integer = charList.FindNr(charId, 0, -1, -1, -1, -1)
                     charList.RemoveNr(remNr)
+                    If remNr > -1 And remNr <= c Then c -= 1
                 End If
             Else
                 If leaderGroupID > 0 Then
@@ -441,6 +442,8 @@ Partial Public Class EventRelatedClass
             charId = CInt(Val(game.Data.StringListObj(charListId).Data(i, 0)))
             regimeVar = CInt(Val(game.Data.StringListObj(charListId).Data(i, 3)))
             cabId = CInt(Val(game.Data.StringListObj(charListId).Data(i, 6)))
+            parId = CInt(Val(game.Data.StringListObj(charListId).Data(i, 16)))
+            feuda = (ministe > 0 And parId > 0)
 
             If regimeVar = regimeId Then
 
@@ -524,7 +527,7 @@ Partial Public Class EventRelatedClass
         End If
         If decision = decisiontype.Zone Then
             regimeVar = CInt(Val(game.Data.StringListObj(charRegimeListId).GetData2(6, 10, 7, instanceId, 0)))
-            If regimeVar > -1 Then
+            If regimeVar > 0 Then
 
                 modSeat = 200
                 funcId = charList.FindNr(regimeVar, -1, -1, -1, -1, -1)
