@@ -47,7 +47,7 @@ Partial Public Class EventRelatedClass
         ' the Length > 1 test skip renaming, so names of one character are never applied either.
         tmp0 = CheckUDSKey("NEWZONENAME", "", 0, 0) 'new name
         If tmp0 = "KEY_NOT_FOUND" Then tmp0 = ""
-        If tmp0.Length > 1 And LCase(tmp) <> LCase(tmp0) Then
+        If tmp0.Length > 1 And LCase(NewZoneName) <> LCase(tmp0) Then
             'Renamed this location
             game.Data.StringListObj(datalistStory_zones).SetData(0, instance1id, 7, tmp0, False)
             NewZoneName = tmp0
