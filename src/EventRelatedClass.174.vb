@@ -363,20 +363,18 @@ Partial Public Class EventRelatedClass
                 End If
                 ' Private holdings and debt move in full, regardless of how much pop stayed
                 ' behind.
-                If movedPop > 0 Or sourceWorkers > 0 Then
-                    For k = 1 To 5
-                        tmps = ""
-                        If k = 1 Then tmps = "popCredits"
-                        If k = 2 Then tmps = "privateFood"
-                        If k = 3 Then tmps = "privateMetal"
-                        If k = 4 Then tmps = "privateOil"
-                        If k = 5 Then tmps = "privateDebt"
-                        sourceValue = CInt(Val(game.Data.StringListObj(indexPopulationList).GetData2(0, instanceId, 1, tmps, 2)))
-                        targetValue = CInt(Val(game.Data.StringListObj(indexPopulationList).GetData2(0, targetInstanceId, 1, tmps, 2)))
-                        tmp2 = sourceValue + targetValue
-                        game.Data.StringListObj(indexPopulationList).SetData2(0, targetInstanceId, 1, tmps, 2, tmp2, True)
-                    Next
-                End If
+                For k = 1 To 5
+                    tmps = ""
+                    If k = 1 Then tmps = "popCredits"
+                    If k = 2 Then tmps = "privateFood"
+                    If k = 3 Then tmps = "privateMetal"
+                    If k = 4 Then tmps = "privateOil"
+                    If k = 5 Then tmps = "privateDebt"
+                    sourceValue = CInt(Val(game.Data.StringListObj(indexPopulationList).GetData2(0, instanceId, 1, tmps, 2)))
+                    targetValue = CInt(Val(game.Data.StringListObj(indexPopulationList).GetData2(0, targetInstanceId, 1, tmps, 2)))
+                    tmp2 = sourceValue + targetValue
+                    game.Data.StringListObj(indexPopulationList).SetData2(0, targetInstanceId, 1, tmps, 2, tmp2, True)
+                Next
                 ' The happiness hit is applied before the averaging below, so the departing
                 ' pop brings its reduced happiness into the target. Next's upper bound is
                 ' exclusive, so a cap of 40 draws 13 to 39 percent.
@@ -480,9 +478,9 @@ Partial Public Class EventRelatedClass
                 For k = game.Data.StringListObj(indexStoryHookList).Length To 0 Step -1
                     If CInt(Val(game.Data.StringListObj(indexStoryHookList).Data(k, 1))) = sourceInstanceId Then
                         If game.Data.StringListObj(indexStoryHookList).Data(k, 2) = "spies" Then
-                            tmp = CInt(Val(game.Data.StringListObj(indexStoryHookList).GetData3(0, CInt(Val(game.Data.StringListObj(indexStoryHookList).Data(k, 0))), 1, sourceInstanceId, 2, "spies", 3)))
+                            tmp = CInt(Val(game.Data.StringListObj(indexStoryHookList).GetData3(0, CInt(Val(game.Data.StringListObj(indexStoryHookList).Data(k, 0))), 1, targetInstanceId, 2, "spies", 3)))
                             tmp += CInt(Val(game.Data.StringListObj(indexStoryHookList).Data(k, 3)))
-                            game.Data.StringListObj(indexStoryHookList).SetData3(0, CInt(Val(game.Data.StringListObj(indexStoryHookList).Data(k, 0))), 1, sourceInstanceId, 2, "spies", 3, tmp, True)
+                            game.Data.StringListObj(indexStoryHookList).SetData3(0, CInt(Val(game.Data.StringListObj(indexStoryHookList).Data(k, 0))), 1, targetInstanceId, 2, "spies", 3, tmp, True)
                             game.Data.StringListObj(indexStoryHookList).RemoveRow(k)
                         Else
                             game.Data.StringListObj(indexStoryHookList).RemoveRow(k)
