@@ -226,7 +226,7 @@ Partial Public Class EventRelatedClass
                 Dim conVoteZoneCityId As Integer = CInt(Val(game.Data.StringListObj(SLRef).GetData(0, C4, 6)))
                 Dim conVoteZoneCityRefId As Integer = -1
                 If conVoteZoneCityId > 0 Then conVoteZoneCityRefId = game.HandyFunctionsObj.GetLocationByID(conVoteZoneCityId)
-                Dim distanceBetweenZoneCities As Integer
+                Dim distanceBetweenZoneCities As Integer = 0
                 Dim conVoteLeft As Integer
                 If conVoteZoneCityRefId < 0 Then
                     If costText.Length > 0 Then costText &= vbCrLf
