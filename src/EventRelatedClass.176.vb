@@ -193,10 +193,14 @@ Partial Public Class EventRelatedClass
                     End If
                 End If
 
-                If promisetype = 3 Then 'hold
+                If promisetype = 3 And Not (CInt(Val(ap)) >= 0 And CInt(Val(ar)) >= 0 And CInt(Val(ap)) <= game.Data.MapObj(0).MapWidth And CInt(Val(ar)) <= game.Data.MapObj(0).MapHeight) Then 'hold
                     displayRel = True
-                    ' ap and ar are used as hex coordinates here without the range check used
-                    ' for conquer promises.
+                    displayCon = True
+                    world_text = "You held a 'disputable' promise to " + world_string + ". (There has been confusion on the actual promise, but all is ok)"
+                ElseIf promisetype = 3 Then 'hold
+                    displayRel = True
+                    ' ap and ar are used as hex coordinates here; out-of-range coordinates
+                    ' are handled by the branch above, as for conquer promises.
                     world_level = game.Data.MapObj(0).HexObj(Val(ap), Val(ar)).Regime
                     world_text = ""
                     If game.Data.Turn = world_level Then
