@@ -298,7 +298,7 @@ Partial Public Class EventRelatedClass
                         d = d & vbCrLf & vbCrLf
                         If f = 2 Then d = d & "• You promised that " & Sd2 & vbCrLf & "Deadline: Round " & deadline.ToString
                         If f = 1 Then
-                            d = d & "•" & Sd & " demands that " & Sd2 & vbCrLf & "Deadline: Round " & deadline.ToString
+                            If Sd <> "-1" Then d = d & "•" & Sd & " demands that " & Sd2 & vbCrLf & "Deadline: Round " & deadline.ToString
                             If Sd = "-1" Then d = d & "• Now defunct Faction demanded that " & Sd2 & vbCrLf & "Deadline: Round " & deadline.ToString
                         End If
                         ' This is the number of rounds left until the deadline, so deadline 15 in
