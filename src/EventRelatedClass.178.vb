@@ -174,7 +174,7 @@ Partial Public Class EventRelatedClass
                     Dim actualValue As Integer
                     Dim tempID As Integer = -1
                     For i2 As Integer = 0 To game.Data.UnitCounter
-                        Dim hisID2 As Integer = game.Data.UnitObj(i).Historical
+                        Dim hisID2 As Integer = game.Data.UnitObj(i2).Historical
                         If hisID2 > -1 And game.Data.UnitObj(i2).PreDef = -1 And game.Data.UnitObj(i2).Regime = game.Data.Turn Then
                             If game.Data.UnitObj(i2).HQ = i Then
                                 'found a Division/IndieUnit of this HQ or Brigades+IndieUnits of this AIHQ
@@ -273,10 +273,10 @@ Partial Public Class EventRelatedClass
                 If i < 10 Then
                     Dim tempText1 As String = "", tempText2 As String = ""
                     Dim tempID As Integer = -1
-                    ' tempID ends on the last entry for this HQ. That entry is joined with " and
-                    ' ", and the earlier ones with ", ".
+                    ' tempID ends on the last non-commander entry for this HQ. That entry is joined
+                    ' with " and ", and the earlier ones with ", ".
                     For i2 As Integer = 0 To tempList2.Counter
-                        If tempList2.Id(i2) = tempList1.Id(i) Then
+                        If tempList2.Id(i2) = tempList1.Id(i) And tempList2.Data1(i2) <> 5 Then
                             tempID = i2
                         End If
                     Next
@@ -284,10 +284,10 @@ Partial Public Class EventRelatedClass
                         If tempList2.Id(i2) = tempList1.Id(i) Then
                             credits0 = tempList2.Weight(i2)
                             credits1 = tempList2.Data1(i2)
-                            If tempText1.Length > 0 And tempID <> i2 Then
+                            If tempText1.Length > 0 And tempID <> i2 And credits1 <> 5 Then
                                 tempText1 = tempText1 & ", "
                             End If
-                            If tempText1.Length > 0 And tempID = i2 Then
+                            If tempText1.Length > 0 And tempID = i2 And credits1 <> 5 Then
                                 tempText1 = tempText1 & " and "
                             End If
                             If credits1 = 1 Then tempText1 = tempText1 & "bad supply"
@@ -323,7 +323,7 @@ Partial Public Class EventRelatedClass
             Next
             If tempList1.Counter >= 10 Then
                 i = tempList1.Counter - 9
-                text = text & "And " & i.ToString & " others Zones have social issues as well." & vbNewLine
+                text = text & "And " & i.ToString & " other HQs have formation issues as well." & vbNewLine
             End If
         ElseIf tempList1.Counter = -1 Then
             text = "No issues."
