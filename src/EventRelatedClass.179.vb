@@ -314,6 +314,7 @@ Partial Public Class EventRelatedClass
                 word4 = ""
                 word5 = ""
                 mustbeDemandType = 0
+                demandMod = 0
 
                 ' parlsModule and CPP are reused as the current and target values, passed on as t1
                 ' and t3 to Heler_DemandTextAndTitle; mustbeDemandType ends up as the deadline
@@ -466,7 +467,7 @@ Partial Public Class EventRelatedClass
             relation = 70
 
             ' with a non-empty key, the line shows the key, an optional icon and the score bonus
-            If Results_Demand(r2).Length > 0 Then
+            If Not String.IsNullOrEmpty(Results_Demand(r2)) Then
 
                 relation += 2 + IO_AddTextAndReturnWidth(Results_Demand(r2), relation, ct1 - 6, 340, IO_ColNr.Black, IO_FontNr.Regular)
 
