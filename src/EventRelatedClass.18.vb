@@ -276,6 +276,7 @@ Partial Public Class EventRelatedClass
                 Return game.Data.UnitObj(dat1).TempOwner
             End If
         End If
+        Return -1
     End Function
     Public Function CheckCanLocProduce(ByVal loc As Integer, ByVal dat2 As Integer, ByVal dat3 As Integer, ByVal y2 As Integer) As Integer
         ' dat2 -1 asks whether the location can produce at all this turn. Otherwise it asks
@@ -647,6 +648,8 @@ Partial Public Class EventRelatedClass
             If game.Data.StringListObj(slot).Width < col Or col < 0 Then
                 Return ""
             End If
+        Else
+            Return ""
         End If
         ' A Nothing cell is replaced by "" in the stored table, so this read writes to the list.
         If IsNothing(game.Data.StringListObj(slot).Data(row, col)) Then
@@ -740,6 +743,8 @@ Partial Public Class EventRelatedClass
             If game.Data.StringListObj(slot).Width < col Or col < 0 Then
                 Return ""
             End If
+        Else
+            Return ""
         End If
 
         For i As Integer = 0 To game.Data.StringListObj(slot).Length
