@@ -322,6 +322,8 @@ Partial Public Class EventRelatedClass
                 ResultLine = Helper_GetViableDemandType(2, Results_List, parlsModule, senateModule, CPP, i3, word1, word2, word3, word4, word5, mustbeDemandType, "no profile")
 
                 CurrLine = Results_List2.FindNr(ResultLine, -1, -1, -1, -1, -1)
+                ' 0 (no demand could be set) or a type not in the list leaves this choice empty
+                If CurrLine = -1 Then Continue For
                 ResNr3 = Results_List2.Data1(CurrLine)
                 ' column 5 of the story row is the key used below for the icon row and the score
                 ' lookup

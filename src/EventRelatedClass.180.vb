@@ -139,7 +139,7 @@ Partial Public Class EventRelatedClass
             'mood related sliders mayb have a combined random value
             If AR = 42 And DL.FindNr(43, -1, -1, -1, -1, -1) > -1 And MyAveragePopHappiness > 90 Then AR = 43
             If AR = 43 And DL.FindNr(41, -1, -1, -1, -1, -1) > -1 And MyAverageWorkerHappiness > 90 Then AR = 41
-            If AR = 41 And DL.FindNr(82, -1, -1, -1, -1, -1) > -1 And MyAverageMorale > 90 Then AR = 82
+            If AR = 41 And DL.FindNr(82, -1, -1, -1, -1, -1) > -1 And MyAverageMorale > 90 And MyCultureLevel <= 80 Then AR = 82
             If AR = 42 And DL.FindNr(51, -1, -1, -1, -1, -1) > -1 And MyAveragePopHappiness > 90 Then AR = 51
             If AR = 43 And DL.FindNr(51, -1, -1, -1, -1, -1) > -1 And MyAverageWorkerHappiness > 90 Then AR = 51
             If AR = 41 And DL.FindNr(51, -1, -1, -1, -1, -1) > -1 And MyAverageMorale > 90 Then AR = 51
@@ -173,7 +173,7 @@ Partial Public Class EventRelatedClass
                 ' result may not be in DL and skips DL's weights. Types 21 to 25 then still apply
                 ' their own below-90 check.
                 If newsCheck = True And maxLoop > 50 Then
-                    AR = RandyNumber.Next(21, 25)
+                    AR = RandyNumber.Next(21, 26)
                     newsCheck = False
                 End If
             Loop
@@ -712,7 +712,7 @@ Partial Public Class EventRelatedClass
             DoCounter2 += 1
         Loop
         'trigger
-        If AR > 0 Then
+        If AR > 0 And DoCounter = True Then
 
             ' Feedback demands in mode 2 always get at least 10 rounds from now: the deadline is
             ' raised to at least 6 and then 4 more are added.
@@ -723,8 +723,8 @@ Partial Public Class EventRelatedClass
                 deadline = deadline + 4
             End If
 
-            ' AR holds the last drawn type whether or not its outputs were set in that pass. Only
-            ' a draw that never ran or produced 0 returns 0.
+            ' AR holds the last drawn type, and its outputs were set in that pass. If no pass set a
+            ' demand, 0 is returned.
             Return AR
         End If
         Return 0
