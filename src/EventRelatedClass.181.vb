@@ -50,9 +50,9 @@ Partial Public Class EventRelatedClass
         Dim HasJobVessels As Integer
         Dim HasJobSlaves As Integer
 
-        ' The seed is the product of game id, round and turn, so the same turn always rolls the
-        ' same faction weights.
-        Dim rnd As New System.Random(game.Data.GameID * game.Data.Round * game.Data.Turn)
+        ' The seed is the product of game id, round and turn plus one, so the same turn always
+        ' rolls the same faction weights.
+        Dim rnd As New System.Random(CInt((CLng(game.Data.GameID) * game.Data.Round * (game.Data.Turn + 1)) Mod Integer.MaxValue))
 
         Dim MaxFactionID As Integer = -1
         Dim MaxFactionSort As Integer = 0
@@ -159,6 +159,10 @@ Partial Public Class EventRelatedClass
         ' Any faction that reports a leader requirement overrides the pick from the sorted list.
         If MaxFactionID > -1 Then
             CandidateFactionId = MaxFactionID
+        End If
+
+        If CandidateFactionId = -1 Then
+            Exit Sub
         End If
 
         Dim Head, Body, PopupHeader, OptionYes As String
