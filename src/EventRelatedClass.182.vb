@@ -261,14 +261,14 @@ Partial Public Class EventRelatedClass
                         ' becomes the action code reason1.
                         henchLeaderId = toz.GetRandomIdbasedOnWeight()
                         profileKey = game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, henchLeaderId, 5)
+                        text2 = game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, henchLeaderId, 3)
                         reason1 = Val(game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, henchLeaderId, 19))
                     End If
 
 
                 End If
 
-                ' text2 is assigned for every qualifying row in the scan above, so it holds the
-                ' name from the last row scanned, which need not be the row drawn at 228. It is
+                ' text2 is set again from the row drawn at 228, so it names the drawn profile. It is
                 ' only refreshed when this faction's roll passed, so it is set whenever reason1 >
                 ' 0.
                 If reason1 > 0 Then
@@ -525,7 +525,7 @@ Partial Public Class EventRelatedClass
                         reason3 = Val(game.Data.StringListObj(slId_FactionCharacterDefinitions).GetData2(0, henchRegimeId, 1, "pop", 2))
                         henchLine = Helper_RollDice(6, 4)
                         reason4 = reason3
-                        reason3 = reason3 - henchLine
+                        reason3 = Math.Max(0, reason3 - henchLine)
                         reason2 = reason4 - reason3
                         game.Data.StringListObj(slId_FactionCharacterDefinitions).SetData2(0, henchRegimeId, 1, "pop", 2, reason3, False)
                         ExecHardcodedSet(11, henchRegimeId, 9, 0, "", -1)
