@@ -246,7 +246,7 @@ Partial Public Class EventRelatedClass
                             ty += "#"
                         End If
                         ty += "Gained " & name
-                        p = j
+                        p = f
                         'remove the other reform
                         If f = 11 Then
                             rownr = game.Data.StringListObj(stringlistregimefeatsid).FindRow2(0, reg, 1, 28)
