@@ -713,8 +713,8 @@ Partial Public Class EventRelatedClass
             weight = Val(game.Data.StringListObj(chstTechGroups).Data(rowNr, 10))
             If weight > 0 Then
                 checkVal = game.Data.StringListObj(chstTechRegime).FindRow2(0, techGroupId, 1, facId1)
-                If checkVal = -1 Then
-                    techWeights.AddWeight(weight, 1, 0, 0, 0, 0, 0, True, False, False)
+                If checkVal > -1 Then
+                    techWeights.AddWeight(techGroupId, weight, 0, 0, 0, 0, 0, True, False, False)
                 End If
             End If
         Next rowNr
