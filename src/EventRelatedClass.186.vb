@@ -190,19 +190,19 @@ Partial Public Class EventRelatedClass
             End If
             If influencingIntent < 1 Then influencingIntent = 1
         End If
-        If tempId.ToString = "mind" Then
+        If profileName = "mind" Then
             layerPPCostScorePerIntent += 2
         End If
-        If tempId.ToString = "fist" Then
+        If profileName = "fist" Then
             autocracyScore += 4
         End If
-        If tempId.ToString = "enforcement" Then
+        If profileName = "enforcement" Then
             autocracyScore += 3
         End If
-        If tempId.ToString = "commerce" Then
+        If profileName = "commerce" Then
             meritocracyScore += 4
         End If
-        If tempId.ToString = "heart" Then
+        If profileName = "heart" Then
             meritocracyScore += 3
         End If
         If eventIntent <> 0 Then
@@ -583,8 +583,10 @@ Partial Public Class EventRelatedClass
             Else
                 vectorScorePerIntent = game.Data.StringListObj(factionLawProfileVotesStringlistId).FindRow2(0, vote_LawId, 1, regimeTurn)
                 txt3 = "The Law remains ENACTED with " & vote_MajoritySuport.ToString & " votes in favor and " & vote_MinoritySupport.ToString & " votes against retraction."
-                game.Data.StringListObj(factionLawProfileVotesStringlistId).Data(vectorScorePerIntent, 6) = vote_InitiativeScore.ToString
-                game.Data.StringListObj(factionLawProfileVotesStringlistId).Data(vectorScorePerIntent, 8) = game.Data.Round.ToString
+                If vectorScorePerIntent > -1 Then
+                    game.Data.StringListObj(factionLawProfileVotesStringlistId).Data(vectorScorePerIntent, 6) = vote_InitiativeScore.ToString
+                    game.Data.StringListObj(factionLawProfileVotesStringlistId).Data(vectorScorePerIntent, 8) = game.Data.Round.ToString
+                End If
             End If
         End If
         managedString = ""
