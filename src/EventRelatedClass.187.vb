@@ -181,7 +181,8 @@ Partial Public Class EventRelatedClass
 
         ' The sign of the computer character's weight decides which side is blocked. A negative
         ' weight blocks favour on an enact vote and against otherwise. A positive weight blocks
-        ' favour on type 2 and against otherwise. Zero or no result blocks nothing.
+        ' favour on a retract vote (type 2 and up) and against otherwise. Zero or no result
+        ' blocks nothing.
         If Helper_PolticsEnabled() Then
 
             Dim compuCandID As Integer = republicaObj.Helper_GetCharacterIdForCompu(yourRegimeId)
@@ -201,7 +202,7 @@ Partial Public Class EventRelatedClass
                     If myBestFaction.Weight(0) < 0 Then
                         If activeVoteID = 1 Then playerInfluencePlus = True Else playerInfluenceMinus = True
                     ElseIf myBestFaction.Weight(0) > 0 Then
-                        If activeVoteID = 2 Then playerInfluencePlus = True Else playerInfluenceMinus = True
+                        If activeVoteID >= 2 Then playerInfluencePlus = True Else playerInfluenceMinus = True
                     End If
 
                 End If
@@ -272,7 +273,7 @@ Partial Public Class EventRelatedClass
                 textstring = textstring & "."
             End If
         ElseIf lawCostUnit = 2 Then
-            textstring = textstring & "Costs: " & dictatorLawBP.ToString & "% of remaining PP."
+            textstring = textstring & "Costs: " & dictatorLawBP.ToString & "% of remaining PP"
             CalcVar = republicaObj.Helper_GetMinimumLawCost(votedLaw_ID)
             If CalcVar > 0 Then
                 textstring = textstring & " or minimal cost of " & CalcVar.ToString & " PP."
@@ -280,7 +281,7 @@ Partial Public Class EventRelatedClass
                 textstring = textstring & "."
             End If
         ElseIf lawCostUnit = 3 Then
-            textstring = textstring & "Costs: " & dictatorLawBP.ToString & "% of remaining Credits."
+            textstring = textstring & "Costs: " & dictatorLawBP.ToString & "% of remaining Credits"
             CalcVar = republicaObj.Helper_GetMinimumLawCost(votedLaw_ID)
             If CalcVar > 0 Then
                 textstring = textstring & " or minimal cost of " & CalcVar.ToString & " Crd."
@@ -309,9 +310,9 @@ Partial Public Class EventRelatedClass
 
                     ' moddy is the numeric stance used for sorting and the tally.
                     CalcVar = republicaObj.Helper_FactionLawSupportScore(rowid3, votedLaw_ID).moddy
-                    ' For a type 2 vote the sign is flipped, so a higher score means more support
+                    ' For a retract vote the sign is flipped, so a higher score means more support
                     ' for the motion on the table.
-                    If activeVoteID = 2 Then CalcVar = 0 - CalcVar
+                    If activeVoteID >= 2 Then CalcVar = 0 - CalcVar
 
 
                     ' Factions whose leader column is -1 give no quote but still appear in the
@@ -376,7 +377,7 @@ Partial Public Class EventRelatedClass
             ' 88 covers the 86 px bubble before the table starts.
             bottom_x = bottom_x + 88
 
-        ElseIf faschlist.Counter > -1 And faschlist.Weight(faschlist.Counter) <= 0 Then 'no leader is in favor, so only the least supportive leader speaks
+        ElseIf faschlist.Counter > -1 AndAlso faschlist.Weight(faschlist.Counter) <= 0 Then 'no leader is in favor, so only the least supportive leader speaks
             survey = 0
             candidateCharacterid = faschlist.Data1(faschlist.Counter)
             popeventid = CheckGetEventByLib("SE_Present", 531, 0, 0)
@@ -628,7 +629,7 @@ Partial Public Class EventRelatedClass
         ' A retract vote shows a flat share of feffort (20% here, so 50 shows "-10"). An enact
         ' vote shows GetInversePercentage with the same share. The against tiers use 5/10/15 with
         ' the sign flipped.
-        If activeVoteID = 2 Then
+        If activeVoteID >= 2 Then
             factionIDText = factionIDText & "-" & CInt(feffort * 0.2).ToString & " " & lawText & "."
         Else
             factionIDText = factionIDText & "+" & GetInversePercentage(feffort, 20, 100).ToString & " " & lawText & "."
@@ -652,7 +653,7 @@ Partial Public Class EventRelatedClass
             myVoteLawBPCost = 1
             factionIDText = "Not enough PP to play. "
         End If
-        If activeVoteID = 2 Then
+        If activeVoteID >= 2 Then
             factionIDText = factionIDText & "-" & CInt(feffort * 0.15).ToString & " " & lawText & "."
         Else
             factionIDText = factionIDText & "+" & GetInversePercentage(feffort, 15, 100).ToString & " " & lawText & "."
@@ -671,7 +672,7 @@ Partial Public Class EventRelatedClass
             myVoteLawBPCost = 1
             factionIDText = "Not enough PP to play. "
         End If
-        If activeVoteID = 2 Then
+        If activeVoteID >= 2 Then
             factionIDText = factionIDText & "-" & CInt(feffort * 0.1).ToString & " " & lawText & "."
         Else
             factionIDText = factionIDText & "+" & GetInversePercentage(feffort, 10, 100).ToString & " " & lawText & "."
@@ -693,7 +694,7 @@ Partial Public Class EventRelatedClass
             myVoteLawBPCost = 1
             factionIDText = "Not enough PP to play. "
         End If
-        If activeVoteID = 2 Then
+        If activeVoteID >= 2 Then
             factionIDText = factionIDText & "+" & CInt(feffort * 0.05).ToString & " " & lawText & "."
         Else
             factionIDText = factionIDText & "-" & GetInversePercentage(feffort, 5, 100).ToString & " " & lawText & "."
@@ -712,7 +713,7 @@ Partial Public Class EventRelatedClass
             myVoteLawBPCost = 1
             factionIDText = "Not enough PP to play. "
         End If
-        If activeVoteID = 2 Then
+        If activeVoteID >= 2 Then
             factionIDText = factionIDText & "+" & CInt(feffort * 0.1).ToString & " " & lawText & "."
         Else
             factionIDText = factionIDText & "-" & GetInversePercentage(feffort, 10, 100).ToString & " " & lawText & "."
@@ -731,7 +732,7 @@ Partial Public Class EventRelatedClass
             myVoteLawBPCost = 1
             factionIDText = "Not enough PP to play. "
         End If
-        If activeVoteID = 2 Then
+        If activeVoteID >= 2 Then
             factionIDText = factionIDText & "+" & CInt(feffort * 0.15).ToString & " " & lawText & "."
         Else
             factionIDText = factionIDText & "-" & GetInversePercentage(feffort, 15, 100).ToString & " " & lawText & "."
