@@ -497,11 +497,11 @@ Partial Public Class EventRelatedClass
         ' copied in before merging.
         If cooldown = True Then block1Colour = block2Colour
         ' The target block starts at Colour3 and takes a path colour from these checks. They run
-        ' in sequence and the last match wins, so the Colour2 check has the final say whenever
-        ' either path is Colour2.
+        ' in sequence and the last match wins, so the Colour0 check has the final say whenever
+        ' either path is Colour0.
+        If block1Colour = Colour2 Or block2Colour = Colour2 Then block1ColourTemp = Colour2
         If block1Colour = Colour1 Or block2Colour = Colour1 Then block1ColourTemp = Colour1
         If block1Colour = Colour0 Or block2Colour = Colour0 Then block1ColourTemp = Colour0
-        If block1Colour = Colour2 Or block2Colour = Colour2 Then block1ColourTemp = Colour2
 
         zzXOffset = block1BoxStartX
         ' This places the block in the top row, centred vertically: temp2 + CInt(86 / 2) = temp2 +
@@ -690,9 +690,9 @@ Partial Public Class EventRelatedClass
 
         block1ColourTemp = Colour3
         If cooldown = True Then block1Colour = block2Colour
+        If block1Colour = Colour2 Or block2Colour = Colour2 Then block1ColourTemp = Colour2
         If block1Colour = Colour1 Or block2Colour = Colour1 Then block1ColourTemp = Colour1
         If block1Colour = Colour0 Or block2Colour = Colour0 Then block1ColourTemp = Colour0
-        If block1Colour = Colour2 Or block2Colour = Colour2 Then block1ColourTemp = Colour2
 
         zzXOffset = block1BoxStartX
         ' For the bottom row, go down two cells and two gaps below temp2, then apply the same 43
@@ -749,7 +749,7 @@ Partial Public Class EventRelatedClass
                 ' share.
                 If currentSystem = 3 Then
 
-                    block2Center = game.EventRelatedObj.republicaObj.Helper_GetSystemName2(currentSystem - 1) + " can be reached through unplugging the Syndic Computer."
+                    block2Center = game.EventRelatedObj.republicaObj.Helper_GetSystemName2(1) + " can be reached through unplugging the Syndic Computer."
                     Dim conditionsMet As Integer
                     Dim conditionsNeeded As Integer
                     conditionsMet = 0
