@@ -442,7 +442,7 @@ Partial Public Class EventRelatedClass
                     End If
                     buyerText = game.Data.StringListObj(s21).GetData(0, d, 3)
                     If buyerText = "-1" Then
-                        sellerText = "Unknown Trade House"
+                        buyerText = "Unknown Trade House"
                     End If
                     ' The text uses g as the share count and minorregimetitleprice as the minimum
                     ' bid, both read from the lot row.
