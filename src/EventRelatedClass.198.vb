@@ -357,6 +357,7 @@ Partial Public Class EventRelatedClass
             Me.IO_AddSlider(ministerString, "CUSTOM_ADD3", minnum, divid, minnum2, x1, y1, 550, IO_ColNr.Black, IO_FontNr.Regular, 0)
             y1 += 60
             Me.IO_AddButton("Confirm", x1, y1, 150, "VERSION", 0, 0, "Confirm the quantity in the slider above.", delMinister, 0)
+            y1 += 35 + 10
             ' Clearing the rename buffer makes step 4 generate a fresh default name.
             game.EditObj.tempRenameString = ""
             game.EditObj.tempRenameString2 = ""
@@ -577,7 +578,7 @@ Partial Public Class EventRelatedClass
                 extraMen = Val(game.Data.StringListObj(delOOBTypeModel).Data(x2, 29))
                 'go through it to count how many are there
                 If extraMen = oobVariant2 Then
-                    If CInt(Val(game.Data.StringListObj(delCombatUnitModel).GetData2(0, extraMen, 1, game.Data.RegimeObj(game.Data.Turn).id, 0))) > 0 Then variantCount += 1
+                    If CInt(Val(game.Data.StringListObj(delCombatUnitModel).GetData2(0, CInt(Val(game.Data.StringListObj(delOOBTypeModel).Data(x2, 0))), 1, game.Data.RegimeObj(game.Data.Turn).id, 0))) > 0 Then variantCount += 1
                 End If
             Next
 
