@@ -71,7 +71,7 @@ Partial Public Class EventRelatedClass
         For i = 0 To game.Data.HistoricalUnitCounter
             If game.Data.HistoricalUnitObj(i).LibId.libSlot > -1 Then
                 If Trim(LCase(game.Data.LibraryObj(game.Data.HistoricalUnitObj(i).LibId.libSlot).name)) = Trim(LCase(libName)) Then
-                    If game.Data.HistoricalUnitObj(i).LibId.id = id Or (game.Data.HistoricalUnitObj(i).LibId.libSlot = -1 And game.Data.HistoricalUnitObj(i).ID = id) Then
+                    If game.Data.HistoricalUnitObj(i).LibId.id = id Or (game.Data.HistoricalUnitObj(i).LibId.id = -1 And game.Data.HistoricalUnitObj(i).ID = id) Then
                         Return game.Data.HistoricalUnitObj(i).ID
                     End If
                 End If
@@ -96,7 +96,7 @@ Partial Public Class EventRelatedClass
             End If
             If game.Data.HistoricalUnitObj(i).LibId.libSlot > -1 Then
                 If Trim(LCase(game.Data.LibraryObj(game.Data.HistoricalUnitObj(i).LibId.libSlot).name)) = Trim(LCase(libName)) Then
-                    If game.Data.HistoricalUnitObj(i).LibId.id = id Or (game.Data.HistoricalUnitObj(i).LibId.libSlot = -1 And game.Data.HistoricalUnitObj(i).ID = id) Then
+                    If game.Data.HistoricalUnitObj(i).LibId.id = id Or (game.Data.HistoricalUnitObj(i).LibId.id = -1 And game.Data.HistoricalUnitObj(i).ID = id) Then
                         Return game.Data.HistoricalUnitObj(i).ID
                     End If
                 End If
@@ -322,7 +322,7 @@ Partial Public Class EventRelatedClass
                         ' The cells of bucket k are now under water at the next height, so they
                         ' join that bucket's count for the next pass.
                         data1(k + 1) += SL.Data1(k)
-                        newwaterLevel = SL.Data1(k + 1)
+                        newwaterLevel = SL.Weight(k + 1)
                         k += 1
                         anyleft = True
                     Else
@@ -672,6 +672,7 @@ Partial Public Class EventRelatedClass
         ' his = -1 returns 0. An ID without a variable of type dat2 also returns 0.
         If his <> -1 Then
             hr = game.HandyFunctionsObj.GetHistoricalUnitByID(his)
+            If hr = -1 Then Return 0
             For i = 0 To game.Data.HistoricalUnitObj(hr).HisVarCount
                 If game.Data.HistoricalUnitObj(hr).HisVarType(i) = dat2 Then
                     Return game.Data.HistoricalUnitObj(hr).HisVarValue(i)
@@ -800,7 +801,7 @@ Partial Public Class EventRelatedClass
         For xx = xmin To xmax
             For yy = ymin To ymax
                 If xx >= 0 And xx <= game.Data.MapObj(game.EditObj.MapSelected).MapWidth And yy >= 0 And yy <= game.Data.MapObj(game.EditObj.MapSelected).MapHeight Then
-                    If game.Data.MapObj(0).HexObj(xx, yy).Regime > -1 AndAlso (game.Data.RegimeObj(game.Data.Turn).AIVP(game.EditObj.MapSelected).Value(xx, yy) >= aivp _
+                    If game.Data.MapObj(game.EditObj.MapSelected).HexObj(xx, yy).Regime > -1 AndAlso (game.Data.RegimeObj(game.Data.Turn).AIVP(game.EditObj.MapSelected).Value(xx, yy) >= aivp _
                         Or game.Data.MapObj(game.EditObj.MapSelected).HexObj(xx, yy).VP >= aivp) AndAlso game.HandyFunctionsObj.IsHostileNotSelf(game.Data.Turn, game.Data.MapObj(game.EditObj.MapSelected).HexObj(xx, yy).Regime) Then
                         dis = game.HandyFunctionsObj.Distance(x, y, game.EditObj.MapSelected, xx, yy, game.EditObj.MapSelected, 9999)
                         If (dis <= maxdis Or maxdis = -1) And dis < val Then
