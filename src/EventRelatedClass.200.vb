@@ -118,6 +118,7 @@ Partial Public Class EventRelatedClass
         ' Credits are clamped at zero rather than going negative. For example, 300 credits and a
         ' slider of 500 store 0.
         remaining = Val(game.Data.StringListObj(StringCONST_SE_Trade_EmpireCredits).GetData2(0, MyRegimeID, 1, "credits", 2))
+        If SliderValue > remaining Then SliderValue = Math.Max(remaining, 0)
         remaining = remaining - SliderValue
         If remaining < 0 Then remaining = 0
         game.Data.StringListObj(StringCONST_SE_Trade_EmpireCredits).SetData2(0, MyRegimeID, 1, "credits", 2, remaining, True)
