@@ -392,11 +392,11 @@ Partial Public Class EventRelatedClass
 
             dsc = "Click to spend specified Influence Points!"
             button_blocked = 0
-            ' The button is greyed out with an explanation only when credits are below the slider
-            ' minimum of 1.
-            If playerCredits < slider_min Then
+            ' The button is greyed out with an explanation only when credits or influence are below
+            ' the slider minimum of 1.
+            If playerCredits < slider_min Or influenceAvailable < slider_min Then
                 button_blocked = 1
-                dsc = "You do not have enough Credits to make a bid."
+                dsc = "You do not have enough Credits or Influence Points to make a bid."
             End If
 
             IO_AddButton("INFLUENCE", drawx + 600, drawy + 8, 200, "POLICY_INFLUENCE", tempregime_id, button_blocked, dsc, arrSE_Utility, 0)
