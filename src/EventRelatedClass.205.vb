@@ -552,6 +552,8 @@ Partial Public Class EventRelatedClass
                                     tempInteger4 = 800 - (tempMidX + tempMidWidth) - tempInteger22
                                 ElseIf tempLeftWidth > 0 Then
                                     tempInteger4 = 800 - (tempLeftX + tempLeftWidth) - tempInteger22
+                                Else
+                                    tempInteger4 = 800
                                 End If
                                 tempInteger1 = tempInt4 + 800 - tempInteger4
                                 tempInt2 = Math.Max(tempRightY, yCounter2) + tempRightHeight
