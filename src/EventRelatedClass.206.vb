@@ -298,7 +298,7 @@ Partial Public Class EventRelatedClass
             .AddCol(4, "Hex".ToUpper)
 
             .ColValueType(0) = NewEnums.LibVarValueType.Text
-            .ColValueType(1) = NewEnums.LibVarValueType.Number
+            .ColValueType(1) = NewEnums.LibVarValueType.Text
             .ColValueType(2) = NewEnums.LibVarValueType.Text
             .ColValueType(3) = NewEnums.LibVarValueType.Text
             .ColValueType(4) = NewEnums.LibVarValueType.Text
