@@ -365,6 +365,7 @@ Partial Public Class EventRelatedClass
                     If game.Data.UnitObj(sfloop2).HQ = unit And game.Data.UnitObj(sfloop2).IsHQ = False And historicalId2 > -1 Then
                         Dim leaderId2 As Integer = game.Data.HistoricalUnitObj(historicalId2).ID
                         Dim commander As Integer = game.Data.HistoricalUnitObj(historicalId2).GiveHisVarValue(81)
+                        sftot = 0
                         For sfloop = 0 To game.Data.UnitObj(sfloop2).SFCount
                             Dim sfid As Integer = game.Data.UnitObj(sfloop2).SFList(sfloop)
                             Dim sftype As Integer = game.Data.SFObj(sfid).Type
