@@ -425,7 +425,7 @@ Partial Public Class EventRelatedClass
                         Else
                             desc3 &= vbNewLine & prefix
                             regOwnStock3 += shares
-                            Dim removeIdx As Integer = specialData.FindNr(i, 5, -1, -1, -1, -1)
+                            Dim removeIdx As Integer = specialData.FindNr(i, 6, -1, -1, -1, -1)
                             If removeIdx > -1 Then
                                 specialData.RemoveNr(removeIdx)
                             End If
