@@ -127,6 +127,7 @@ Partial Public Class EventRelatedClass
                     Return tempval.ToString
                 End If
             End If
+            Return s
         ElseIf keystr = "[random" Then
             ' Random.Next has an exclusive upper bound, so the +1 makes v2 inclusive.
             ' "[random,1,6]" gives 1 to 6. v2 below v1 - 1 makes Next throw.
@@ -278,7 +279,7 @@ Partial Public Class EventRelatedClass
         If hun > -1 Then
 
             For x = 0 To 9
-                If game.Data.HistoricalUnitObj(hun).SubParts(x) > 0 Then
+                If game.Data.HistoricalUnitObj(hun).SubParts(x) > -1 Then
                     subp = game.HandyFunctionsObj.GetPreDef(game.Data.HistoricalUnitObj(hun).SubParts(x))
                     If subp > -1 Then
                         For i2 = 0 To game.Data.UnitObj(subp).SFCount
