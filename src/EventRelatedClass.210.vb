@@ -759,7 +759,7 @@ Partial Public Class EventRelatedClass
             ' offset by 100. Current 0 and new 10 give 100*110/100 - 100 = 10, which reads "Very
             ' weak".
             weakness = CInt(100 * supportNew / supportCurrent) - 100
-            If weakness > 0 Then
+            If weakness >= 0 Then
                 If weakness < 5 Then
                     statustxt = "Weak"
                 ElseIf weakness < 15 Then
@@ -968,11 +968,6 @@ Partial Public Class EventRelatedClass
                                     relation2 = CInt(Val(game.Data.StringListObj(stringlistMTHHI).GetData3(0, mth1, 1, regimeid1, 2, "relation", 3)))
                                     If relation2 < -50 Then relation2 = -50
                                     If relation2 > 50 Then relation2 = 50
-                                    ' Clamping to -50..50 and then to 0..100 leaves an effective
-                                    ' range of 0..50, so MTH-to-MTH marks never sit below the
-                                    ' midpoint of the scale.
-                                    If relation2 < 0 Then relation2 = 0
-                                    If relation2 > 100 Then relation2 = 100
                                     y = 212 - CInt(212 * (relation2 + 50) / 100)
                                     sl6.Add(regimeid1, y - CInt(sizeCircle / 2), y, 0, 0, 0, 0, True, False)
                                 End If
@@ -1036,6 +1031,7 @@ Partial Public Class EventRelatedClass
                             If status3 = 2 Then totalStock2 &= "Abuse"
                             If status3 = 4 Then totalStock2 &= "Stranglehold"
                             If alliance = game.Data.RegimeObj(regimeid2).id Then totalStock2 &= vbCrLf & "MTH has an Alliance with this Major Regime."
+                            statustxt = (relation2 + 50).ToString
                             shift = -1 + statustxt.Length * 7
 
                             IO_AddEventPic(circleX - shift, thermoTop + y2 - 4, 60 + shift, 20, -1, totalStock2, -1)
@@ -1231,7 +1227,7 @@ Partial Public Class EventRelatedClass
                     End If
                     shareTxt = "share"
                     If points > 1 Then shareTxt &= "s"
-                    IO_AddEventPic(color1, color2, 152, 50, -1, totalStock2, -1)
+                    IO_AddEventPic(color1, color2, 152, 50, -1, text3, -1)
 
                     IO_AddTextCenter(shareTxt, color1, color2 + 29, 153, IO_ColNr.Black, IO_FontNr.Regular)
 
