@@ -383,7 +383,7 @@ Partial Public Class EventRelatedClass
                 If game.Data.StringListObj(tempInt1).TempDesc(game.Data.StringListObj(tempInt1).Length, 3).Length > 0 Then
                     game.Data.StringListObj(tempInt1).TempDesc(game.Data.StringListObj(tempInt1).Length, 3) += vbNewLine
                 End If
-                game.Data.StringListObj(tempInt1).TempDesc(game.Data.StringListObj(tempInt1).Length, 3) += (TempString + vbNewLine +
+                game.Data.StringListObj(tempInt1).TempDesc(game.Data.StringListObj(tempInt1).Length, 3) = (TempString + vbNewLine +
                     game.Data.StringListObj(tempInt1).TempDesc(game.Data.StringListObj(tempInt1).Length, 3))
 
                 game.Data.StringListObj(tempInt1).TempDesc(game.Data.StringListObj(tempInt1).Length, 4) = TempString
