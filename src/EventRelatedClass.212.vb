@@ -256,9 +256,9 @@ Partial Public Class EventRelatedClass
                     End If
                 Next
                 For i = 0 To game.Data.StringListObj(lawsID).Length
-                    rplId = CInt(Val(game.Data.StringListObj(lawextraID).Data(i, 0)))
-                    cid1 = CInt(Val(game.Data.StringListObj(lawextraID).Data(i, 1)))
-                    If cid1 = concernedRegime Then
+                    rplId = CInt(Val(game.Data.StringListObj(lawsID).Data(i, 0)))
+                    cid1 = CInt(Val(game.Data.StringListObj(lawsID).Data(i, 1)))
+                    If cid1 = concernedRegime And CInt(Val(game.Data.StringListObj(lawsID).Data(i, 2))) > 0 Then
                         stringList.Remove(rplId)
                     End If
                 Next
