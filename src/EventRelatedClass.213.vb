@@ -1467,7 +1467,10 @@ Partial Public Class EventRelatedClass
                                     Dim inventionCost As Integer
                                     inventionDone = CInt(Val(game.Data.StringListObj(inventionProgressListId).GetData2(0, inventionId, 1, playerRegimeId, 5)))
                                     inventionCost = CInt(Val(game.Data.StringListObj(inventionProgressListId).GetData2(0, inventionId, 1, playerRegimeId, 6)))
-                                    researchPercent = CInt(inventionDone * 100 / inventionCost)
+                                    researchPercent = 0
+                                    If inventionCost > 0 Then
+                                        researchPercent = CInt(inventionDone * 100 / inventionCost)
+                                    End If
                                     input = game.Data.StringListObj(inventionListId).GetData(0, inventionId, 1)
                                     input = input & " at " & researchPercent.ToString & "%"
                                 Else
