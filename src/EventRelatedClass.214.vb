@@ -167,8 +167,12 @@ Partial Public Class EventRelatedClass
                                     rDone2 = Val(game.Data.StringListObj(rA4SL).GetData2(0, iy, 1, regL, 5))
                                     rA6 = Val(game.Data.StringListObj(rA4SL).GetData2(0, iy, 1, regL, 6))
                                     ' Same rounding as above, with rA6 as the amount needed. A
-                                    ' zero rA6 cannot be converted either.
-                                    rPct = ((rDone2 * 100) / rA6)
+                                    ' zero rA6 is shown as 0%.
+                                    If rA6 <> 0 Then
+                                        rPct = ((rDone2 * 100) / rA6)
+                                    Else
+                                        rPct = 0
+                                    End If
                                     Om = game.Data.StringListObj(rA2SL).GetData(0, iy, 1)
                                     Om = Om & " at " & rPct.ToString & "%"
                                 Else
