@@ -82,6 +82,7 @@ Partial Public Class EventRelatedClass
 
                 If a = True Then
                     If ii = 1 Then
+                        groupy = 0
                         ' fist check if the stuff in brackets is a group description
                         For j As Integer = 1 To 3
                             If j = 1 Then
@@ -100,8 +101,7 @@ Partial Public Class EventRelatedClass
 
                             ' Only the passed name is lower-cased before it is compared with the
                             ' fixed trait names. i picks which of the two names is tested. groupy
-                            ' is not reset between names, so a name with no match keeps whatever
-                            ' groupy held before.
+                            ' is set to 0 before each name, so a name with no match leaves it at 0.
                             If s4 = specificProfile.ToLower And i = 1 Then
                                 groupy = j
                                 Exit For
@@ -143,10 +143,10 @@ Partial Public Class EventRelatedClass
                         If i = 2 Then
                             groupy = v2
                         End If
-                        ' When both names resolve to the same value, for example two traits of one
+                        ' When both names resolve to the same group, for example two traits of one
                         ' group, only the first panel is drawn. That panel already carries both
                         ' modifiers.
-                        If i = 2 And v1 = v2 Then
+                        If i = 2 And v1 = v2 And v1 > 0 Then
                             v4 = True
                         End If
 
@@ -281,7 +281,7 @@ Partial Public Class EventRelatedClass
                                 ' to the first. The scores themselves are changed as well, so the
                                 ' number and the tint both show the predicted result. Example: a
                                 ' score of 40 with a modifier of +10 shows 50 and a +10 badge.
-                                If s17 = specificProfile.ToLower Then
+                                If s17.ToLower = specificProfile.ToLower Then
                                     a2(j) = specificModifier
                                     If j = 1 Then
                                         s25 = s25 + specificModifier
@@ -293,7 +293,7 @@ Partial Public Class EventRelatedClass
                                         s22 = s22 + specificModifier
                                     End If
                                 End If
-                                If s17 = specificProfile2.ToLower Then
+                                If s17.ToLower = specificProfile2.ToLower Then
                                     a2(j) += specificModifier2
                                     If j = 1 Then
                                         s25 = s25 + specificModifier2
