@@ -29,7 +29,7 @@ Partial Public Class EventRelatedClass
     penaltyStr = ""
 
     '*** Goes through each character from CurChars
-    For i = 1 To game.Data.StringListObj(stlCurChars).Length
+    For i = 0 To game.Data.StringListObj(stlCurChars).Length
       cTitle = game.Data.StringListObj(stlCurChars).Data(i, 0)
       cIdent = game.Data.StringListObj(stlCurChars).Data(i, 1)
       cValue = Val(game.Data.StringListObj(stlCurChars).Data(i, 2))
