@@ -651,7 +651,7 @@ Partial Public Class EventRelatedClass
         For k = 0 To game.Data.UnitCounter
             ' Units and hex owners are matched against the regime index game.Data.Turn.
             ' String-list rows are matched against regimeId, the id of the regime at that index.
-            If game.Data.UnitObj(k).PreDef = -1 And game.Data.UnitObj(k).Regime = game.Data.Turn Then
+            If game.Data.UnitObj(k).PreDef = -1 And game.Data.UnitObj(k).Regime = game.Data.Turn And game.Data.UnitObj(k).Historical > -1 Then
                 If game.Data.HistoricalUnitObj(game.Data.UnitObj(k).Historical).GiveHisVarValue(11) < 1 Then
                     ' Only units whose var 11 is below 1 count. Var 82 is summed as the given
                     ' amount and var 83 as the due amount, printed as given/due.
