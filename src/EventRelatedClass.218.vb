@@ -322,11 +322,11 @@ Partial Public Class EventRelatedClass
                 End If
             Next
 
-            ' The last block is never flushed inside the loop. Here category 1 uses RegularBold
-            ' and gets no extra 6 pixels.
+            ' The last block is never flushed inside the loop. Here category 1 uses SmallerHeader
+            ' with 6 extra pixels below, as inside the loop.
             If txt5.Length > 0 Then
                 If catid_act = 1 Then
-                    x = x + IO_AddTextAndReturnHeight(txt5, 0, x, 800, IO_ColNr.Black, IO_FontNr.RegularBold)
+                    x = x + IO_AddTextAndReturnHeight(txt5, 0, x, 800, IO_ColNr.Black, IO_FontNr.SmallerHeader) + 6
                 Else
                     x = x + IO_AddTextAndReturnHeight(txt5, 0, x, 800, IO_ColNr.Black, IO_FontNr.Regular)
                 End If
