@@ -60,10 +60,10 @@ Partial Public Class EventRelatedClass
             If tradingGood > 0 And tradingGood <= recGoods.GetUpperBound(0) Then
                 If IsNothing(recGoods(tradingGood)) = True Then recGoods(tradingGood) = ""
                 Dim npcestablishingID As Integer = Val(game.Data.StringListObj(sid_GlobalRegimeName).GetData(0, goodid, 8))
-                ' GetRegimeByID turns the id from column 8 into an index. Only an index above 0
-                ' gives a name, for example "Name (#7)". Anything else gives "Unknown".
+                ' GetRegimeByID turns the id from column 8 into an index. Only an index of 0 or
+                ' above gives a name, for example "Name (#7)". Anything else gives "Unknown".
                 Dim establishingregime As Integer = game.HandyFunctionsObj.GetRegimeByID(npcestablishingID)
-                If establishingregime > 0 Then
+                If establishingregime > -1 Then
                     recGoods(tradingGood) = game.Data.RegimeObj(establishingregime).Name & " (#" & tradingGood.ToString & ")"
                 Else
                     recGoods(tradingGood) = "Unknown"
