@@ -98,6 +98,9 @@ Partial Public Class EventRelatedClass
                             ' block above added nothing for this unit.
                             If inlandHQ = False And dist >= 999 Then
                                 'Also always expect units that are not inland, but might be able to help on the inland hexes.
+                                For a = 0 To game.Data.UnitObj(z).SFCount
+                                z2 = game.Data.UnitObj(z).SFList(a)
+                                value = game.Data.SFObj(z2).Type
                                 If aigroup < 0 Then
                                     'if any strength (role = -1), count any strength
                                     CheckAIGetFriendlyStrength = CheckAIGetFriendlyStrength + game.Data.SFTypeObj(value).PowerPts * game.Data.SFObj(z2).Qty
@@ -109,6 +112,7 @@ Partial Public Class EventRelatedClass
                                         inlandHQ = True
                                     End If
                                 End If
+                                Next a
                             End If
 
                         End If
