@@ -109,9 +109,9 @@ Partial Public Class EventRelatedClass
         Dim i5 As Integer = 0
 
         x2 = i5
-        ' The y position restarts at a fixed 30 (plus the 20 below) rather than below the intro
-        ' text.
-        i2 = 30
+        ' The y position is at least 30 (plus the 20 below), and below the intro text when that is
+        ' taller.
+        i2 = Math.Max(i2, 30)
 
         i2 = i2 + 20
 
