@@ -113,6 +113,7 @@ Partial Public Class EventRelatedClass
 
         '-=headline=-
         headline = pText & " Tech Report"
+        leaderListId = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(LibNameData, 184, 0, 0))
         ' The leader is looked up under 30 first and then 32 for this regime. An id below 1 means
         ' no character was found.
         charID = CInt(Val(game.Data.StringListObj(leaderListId).GetData2(1, 30, 2, regimeID, 0)))
