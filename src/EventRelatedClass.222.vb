@@ -644,7 +644,7 @@ Partial Public Class EventRelatedClass
                     ' Sleeping regimes are included on the player's own page or when the navy
                     ' option is on.
                     If (i <> regSlot) And (game.Data.RegimeObj(i).Sleep = False Or isOwnRegime = True Or DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled() = True) Then
-                        If (game.Data.RegimeObj(regSlot).RegimeRel(i) = 1) And (game.Data.RegimeObj(regSlot).hideFromList = False) Then
+                        If (game.Data.RegimeObj(regSlot).RegimeRel(i) = 1) And (game.Data.RegimeObj(i).hideFromList = False) Then
                             otherRegSize = Val(game.Data.StringListObj(dipList2).GetData(0, game.Data.RegimeObj(i).id, 1))
                             If otherRegSize > 1 Then
                                 ' This recon value is the viewed regime's recon on the minor, not
