@@ -552,10 +552,12 @@ Partial Public Class EventRelatedClass
                     IO_AddTemporaryPic(pos2, pos, 140, 100, "shadow/random/whiteblock3.png", Color.FromArgb(100, 255, 255, 255), 0)
                     IO_AddTemporaryPic(pos2, pos + 37, 140, 63, "shadow/random/whiteblock3.png", Color.FromArgb(100, 0, 0, 0), 0)
                     IO_AddTemporaryPic(pos2, pos + 37, 140, 29, "shadow/random/whiteblock3.png", Color.FromArgb(100, 255, 255, 255), 0)
-                    tint = CInt((100 - spr.Height) / 2)
-                    IO_AddEventPicOX(pos2, pos + tint, 140, 100, 1000000 + tint3, 0, 1, game.Data.Turn)
-                    spr.Dispose()
-                    spr = Nothing
+                    If IsNothing(spr) = False Then
+                        tint = CInt((100 - spr.Height) / 2)
+                        IO_AddEventPicOX(pos2, pos + tint, 140, 100, 1000000 + tint3, 0, 1, game.Data.Turn)
+                        spr.Dispose()
+                        spr = Nothing
+                    End If
 
                     pos2 += 150
                     If pos2 > 700 Then
@@ -586,8 +588,10 @@ Partial Public Class EventRelatedClass
 
 
                     IO_AddEventPicOX(pos2, pos, 76, 76, 1000000 + tint3, 0, 1, game.Data.Turn)
-                    spr2.Dispose()
-                    spr2 = Nothing
+                    If IsNothing(spr2) = False Then
+                        spr2.Dispose()
+                        spr2 = Nothing
+                    End If
 
                     pos2 += 80
                     If pos2 > 700 Then
