@@ -420,8 +420,8 @@ Partial Public Class EventRelatedClass
                     If NewInstallationEvent > 0 Then
                         tech = Val(game.Data.StringListObj(M_Buildtask_SLI_Name).GetData2(0, NewInstallationEvent, 1, playerRID, 5))
                         effcost = Val(game.Data.StringListObj(M_Buildtask_SLI_Name).GetData2(0, NewInstallationEvent, 1, playerRID, 6))
-                        ' Same rounding as above; effcost must be nonzero.
-                        achievement = (tech * 100) / effcost
+                        ' Same rounding as above; an effcost of zero shows 0%.
+                        If effcost <> 0 Then achievement = (tech * 100) / effcost Else achievement = 0
                         buildname = game.Data.StringListObj(M_Fort_SLI_Name).GetData(0, NewInstallationEvent, 1)
 
                         tstring = tstring & "Progress: " & vbCrLf
