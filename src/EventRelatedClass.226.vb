@@ -280,7 +280,7 @@ Partial Public Class EventRelatedClass
 
         If jobType = 11 Then
             Dim reg As Integer = game.HandyFunctionsObj.GetRegimeByID(jobSpecific)
-            Dim exec As String
+            Dim exec As String = ""
             If reg > -1 Then
                 exec = game.Data.StringListObj(slot143).GetData(0, jobSpecific, 10)
                 ' Only the first letter is capitalised. Shorter titles are kept as they are.
@@ -363,13 +363,13 @@ Partial Public Class EventRelatedClass
                     ' A director with no matching areas gets no rows. This check is retried on
                     ' later calls.
                     If p.Counter > -1 Then
-                        ' Integer division with rounding, and the remainder goes to every row, not
-                        ' just one. With 3 targets, perc = CInt(33.33) = 33 and v2 = 100 - 99 = 1,
-                        ' so each row gets 34.
+                        ' Integer division with rounding, and the remainder goes to the first row
+                        ' only. With 3 targets, perc = CInt(33.33) = 33 and v2 = 100 - 99 = 1,
+                        ' so the first row gets 34 and the others 33.
                         perc = 100.0 / (p.Counter + 1)
                         v2 = 100 - perc * (p.Counter + 1)
                         For jj = 0 To p.Counter
-                            game.Data.StringListObj(slot185).AddRowWithData(budgetId.ToString, p.Id(jj).ToString, (perc + v2).ToString, 0.ToString, 0.ToString)
+                            game.Data.StringListObj(slot185).AddRowWithData(budgetId.ToString, p.Id(jj).ToString, If(jj = 0, perc + v2, perc).ToString, 0.ToString, 0.ToString)
                         Next jj
                     End If
 
@@ -467,7 +467,7 @@ Partial Public Class EventRelatedClass
                     type = CInt(Val(game.Data.StringListObj(slot196).Data(vv, 6)))
                     diArea = CInt(Val(game.Data.StringListObj(slot196).Data(vv, 7)))
 
-                    If iOrg = myRegimeId And type = 5 And diArea = director Then
+                    If iOrg = myRegimeId And type = 5 And diArea = budgetId Then
 
                         jJobDir = CInt(Val(game.Data.StringListObj(slot196).Data(vv, 49)))
                         v1 = CInt(Val(game.Data.StringListObj(slot196).Data(vv, 29)))
@@ -476,7 +476,7 @@ Partial Public Class EventRelatedClass
                         If v1 >= DrawMod.RandyNumber.Next(1, 100) Then
                             ' Directors of this area draw a fifth of the framework's points plus 1
                             ' per successful roll. This is matched through column 7 of the
-                            ' character row against the framework's director id.
+                            ' character row against the budget row id.
                             perc = CInt(bp / 5) + 1
                             bp = bp - perc
                             yearspay = yearspay + perc * 5
