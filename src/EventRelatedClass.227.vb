@@ -359,19 +359,19 @@ Partial Public Class EventRelatedClass
                                     End If
                                 End If
                                 If varid = 151 Then
-                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Structural Design", CInt((curValue / CurValue1) * 100) - 100, 3, 5, 0, "%")
+                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Structural Design", If(CurValue1 = 0, 0, CInt((curValue / CurValue1) * 100) - 100), 3, 5, 0, "%")
                                 End If
                                 If varid = 7 Then
-                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Base Design", CInt((curValue / CurValue1) * 100) - 100, 3, 5, 0, "%")
+                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Base Design", If(CurValue1 = 0, 0, CInt((curValue / CurValue1) * 100) - 100), 3, 5, 0, "%")
                                 End If
                                 If varid = 25 Then
-                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Engine Design", CInt((curValue / CurValue1) * 100) - 100, 3, 5, 0, "%")
+                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Engine Design", If(CurValue1 = 0, 0, CInt((curValue / CurValue1) * 100) - 100), 3, 5, 0, "%")
                                 End If
                                 If varid = 26 Then
-                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Armour Design", CInt((curValue / CurValue1) * 100) - 100, 3, 5, 0, "%")
+                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Armour Design", If(CurValue1 = 0, 0, CInt((curValue / CurValue1) * 100) - 100), 3, 5, 0, "%")
                                 End If
                                 If varid = 27 Then
-                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Weapon Design", CInt((curValue / CurValue1) * 100) - 100, 3, 5, 0, "%")
+                                    SkillLog(LeaderId, varv, SkillBonus, "Model Design : Weapon Design", If(CurValue1 = 0, 0, CInt((curValue / CurValue1) * 100) - 100), 3, 5, 0, "%")
                                 End If
                             End If
                         ElseIf isTemporary = False And InStr(Description.ToLower, "dth(") > 0 And LeaderId < 1 And CInt(Val(game.Data.Designer)) >= 182 Then 'skill design
