@@ -1150,7 +1150,8 @@ Partial Public Class EventRelatedClass
         Dim SupplyReduct As Integer = CInt(Val(game.Data.StringListObj(se1_ModelData).GetData2(0, modelId, 1, 21, 2))) 'Supply
         Dim BombReduct As Integer = CInt(Val(game.Data.StringListObj(se1_ModelData).GetData2(0, modelId, 1, 22, 2))) 'Bombardment
         ' Example: 8 hexes and Fuelcapa 1000 give 12.5, rounded up to 13.
-        Dim SupplyNeed As Integer = CInt(Math.Ceiling(10 / NewRange * Fuelcapa / 100))
+        Dim SupplyNeed As Integer = 0
+        If NewRange > 0 Then SupplyNeed = CInt(Math.Ceiling(10 / NewRange * Fuelcapa / 100))
 
         Temp = SupplyNeed
         If Temp > 0 Then
