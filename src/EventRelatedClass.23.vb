@@ -72,6 +72,9 @@ Partial Public Class EventRelatedClass
 
 
         'take regimevar variables from message text parameters, if any
+        foundtempstring = 1
+        Do While foundtempstring = 1
+            foundtempstring = 0
         Dim start2 As Integer = InStr(datastring, "[regimevar]")
         If start2 > 0 Then
             Dim finish2 As Integer = InStr(datastring, "[/regimevar]")
@@ -90,6 +93,7 @@ Partial Public Class EventRelatedClass
                 End If
             End If
         End If
+        Loop
 
         Dim typenr As Integer = -1
         For u = 0 To game.Data.UnitCounter
@@ -373,7 +377,7 @@ Partial Public Class EventRelatedClass
                     game.Data.UnitObj(u).Regime = toregnr
                     game.Data.UnitObj(u).AIPlanRef = Nothing
                     game.Data.UnitObj(u).AIUnitGoal = 0
-                Else
+                ElseIf unitstoo < 1 Then
                     If game.EditObj.UnitSelected = u Then game.EditObj.UnitSelected = -1
                     game.Data.RemoveUnit(u, game, False)
                 End If
