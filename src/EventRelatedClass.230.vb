@@ -99,7 +99,9 @@ Partial Public Class EventRelatedClass
                 game.Data.StringListObj(sd1).Data(point.Id(n), 3) = point.Weight(n).ToString
             Next
 
-        ElseIf totalWeight < 100 Then
+        End If
+
+        If totalWeight < 100 And point.Counter > -1 Then
 
             ' Adds single points in list order, wrapping round, until the total reaches exactly
             ' 100. Example: 30, 30, 37 become 31, 31, 38. This path does not apply the floor of 5.
