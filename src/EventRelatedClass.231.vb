@@ -858,7 +858,7 @@ Partial Public Class EventRelatedClass
                                                 bonusPct = 0
                                                 resBonus = CInt(Val(game.Data.StringListObj(SL_FT).GetData2(0, regimeId, 1, "resBonus", 2)))
                                                 milResBonus = CInt(Val(game.Data.StringListObj(SL_FT).GetData2(0, regimeId, 1, "milResBonus", 2)))
-                                                If game.EventRelatedObj.CheckHardHasRegimeFeat(regimeId, 533) > 0 Then
+                                                If game.EventRelatedObj.CheckHardHasRegimeFeat(regimeId, 534) > 0 Then
                                                     dataRetrievalBonus = 33
                                                 Else
                                                     dataRetrievalBonus = 0
@@ -1523,7 +1523,7 @@ Partial Public Class EventRelatedClass
                                                         templong7 -= templong6
                                                         templong6 = 0
                                                     End If
-                                                    SL.Weight(0) = templong7
+                                                    SL.Weight(SL.Counter) = templong7
 
                                                     templong17 += 1
 
