@@ -279,7 +279,7 @@ Partial Public Class EventRelatedClass
             End If
             If income_val > 0 Then
                 income_val = 0
-                game.Data.StringListObj(vidcomMode).SetData2(0, country_id, 1, "incomeTax", 2, sales_val, False)
+                game.Data.StringListObj(vidcomMode).SetData2(0, country_id, 1, "incomeTax", 2, income_val, False)
             End If
         End If
 
@@ -431,7 +431,7 @@ Partial Public Class EventRelatedClass
                     If convoyServerID > 0 Then
                         convoyServerID = game.HandyFunctionsObj.GetLocationByID(convoyServerID)
                         'remove from list if zone is not local zone any more
-                        If (game.Data.MapObj(0).HexObj(xxx, yyy).Regime <> game.Data.MapObj(0).HexObj(game.Data.LocObj(convoyServerID).X, game.Data.LocObj(convoyServerID).Y).Regime) Then
+                        If (convoyServerID > -1) AndAlso (game.Data.MapObj(0).HexObj(xxx, yyy).Regime <> game.Data.MapObj(0).HexObj(game.Data.LocObj(convoyServerID).X, game.Data.LocObj(convoyServerID).Y).Regime) Then
                             game.Data.StringListObj(stringList_constructionItemsNative).Data(b, 14) = "0"
                         End If
                     End If
@@ -476,7 +476,7 @@ Partial Public Class EventRelatedClass
                     locDay = game.Data.Round + (1 + locX)
                     game.Data.StringListObj(adviceVarsListID).SetData(0, nativeID, 1, locDay, True)
                     game.Data.StringListObj(adviceVarsListID).SetData(0, nativeID, 2, locX, True)
-                    game.Data.StringListObj(adviceListID).RemoveRow(game.EditObj.se1_adviceWindowPage)
+                    game.Data.StringListObj(adviceListID).RemoveRow(p)
 
                     ' Steps back one so the same index is read again once a row has been removed.
                     p -= 1
