@@ -753,7 +753,7 @@ Partial Public Class EventRelatedClass
         Next
 
         ' The pending list is emptied after all rows are handled, whether or not a decision ran.
-        Do Until game.Data.StringListObj(startSL106).Length <= 0
+        Do Until game.Data.StringListObj(startSL106).Length < 0
             game.Data.StringListObj(startSL106).RemoveRow(0)
         Loop
 
