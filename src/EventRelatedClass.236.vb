@@ -385,7 +385,7 @@ Partial Public Class EventRelatedClass
             zoneDataList = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(seData, 160, 0, 0))
 
             targetCiv = -1
-            If datastring.Length > 0 Then
+            If IsNothing(datastring) = False AndAlso datastring.Length > 0 Then
                 targetCiv = Val(datastring)
             End If
 
@@ -587,13 +587,13 @@ Partial Public Class EventRelatedClass
                     ' and becomes 302.
                     amount = (amount * (100 + dat3)) / 100
                 ElseIf dat3 < 0 Then
-                    amount = amount - CInt((amount * dat3) / 100)
+                    amount = amount + CInt((amount * dat3) / 100)
                 End If
 
                 If dat4 > 0 Then
                     amount = amount + dat4
                 Else
-                    amount = amount - dat4
+                    amount = amount + dat4
                 End If
 
                 ' The gift amount never goes below 0.
@@ -932,14 +932,14 @@ Partial Public Class EventRelatedClass
 
                         value = Val(game.Data.StringListObj(peopleArray).Data(n, 20))
 
-                        If dat1 < 0 Then
-                            change = value * Math.Abs(dat1) / 100
+                        If dat3 < 0 Then
+                            change = value * Math.Abs(dat3) / 100
                             value -= change
                             If value < 0 Then
                                 value = 0
                             End If
                         Else
-                            change = Helper_GetInversePercentage(value, dat1, 100)
+                            change = Helper_GetInversePercentage(value, dat3, 100)
                             value += change
                             If value > 100 Then
                                 value = 100
