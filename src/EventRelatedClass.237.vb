@@ -116,7 +116,7 @@ Partial Public Class EventRelatedClass
 
                 If game.Data.StringListObj(stringList_MTH_Found_Goods).FindRow2(0, mthNewMaxRow, 1, temp2) = -1 Then game.Data.StringListObj(stringList_MTH_Found_Goods).AddRowWithData(mthNewMaxRow.ToString, temp2.ToString, newGoodsToAdd.ToString, tempInt5.ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
 
-                game.Data.StringListObj(stringList_MTH_Found_Goods).SetData(0, mthNewMaxRow, 1, temp2, True)
+                game.Data.StringListObj(stringList_MTH_Found_Goods).SetData2(0, mthNewMaxRow, 1, temp2, 1, temp2, True)
 
                 game.Data.StringListObj(stringList_MTH_Found_Goods).SetData2(0, mthNewMaxRow, 1, temp2, 2, newGoodsToAdd, True)
                 game.Data.StringListObj(stringList_MTH_Found_Goods).SetData2(0, mthNewMaxRow, 1, temp2, 3, tempInt5, True)
@@ -208,10 +208,12 @@ Partial Public Class EventRelatedClass
             If tempString.Length > 0 Then
 
                 ' The loop walks backward so RemoveNr does not shift entries still to be checked.
-                ' Names compare whole and case-insensitively, so a stored "Nova Azure" leaves
-                ' "Azure" in the pool.
+                ' Names compare case-insensitively, with or without an affix, so a stored
+                ' "Nova Azure" removes "Azure" from the pool.
                 For tempCounter = nameList.Counter To 0 Step -1
-                    If nameList.Id(tempCounter).ToLower = tempString.ToLower Then nameList.RemoveNr(tempCounter)
+                    Dim baseName As String = nameList.Id(tempCounter).ToLower
+                    Dim storedName As String = tempString.ToLower
+                    If storedName = baseName OrElse storedName = "nova " & baseName OrElse storedName = baseName & " company" OrElse storedName = baseName & " ltd." OrElse storedName = "new " & baseName Then nameList.RemoveNr(tempCounter)
                 Next
             End If
         Next
@@ -306,7 +308,11 @@ Partial Public Class EventRelatedClass
                             ' Zero or below means no house holds that zone yet, and only such
                             ' zones are claimed.
                             If udTemp6 <= 0 Then
-                                game.Data.StringListObj(stringList_MTH_Data).AddRowWithData(udTemp4.ToString, newMthId.ToString, game.Data.RegimeObj(1).id.ToString)
+                                If game.Data.StringListObj(stringList_MTH_Data).GetData(0, udTemp4, 0) = udTemp4.ToString Then
+                                    game.Data.StringListObj(stringList_MTH_Data).SetData(0, udTemp4, 1, newMthId, False)
+                                Else
+                                    game.Data.StringListObj(stringList_MTH_Data).AddRowWithData(udTemp4.ToString, newMthId.ToString, game.Data.RegimeObj(1).id.ToString)
+                                End If
                                 udCheck1 = True
                             End If
                         End If
