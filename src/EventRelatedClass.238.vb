@@ -240,9 +240,9 @@ Partial Public Class EventRelatedClass
             If c < 0 Then
                 c = 0
             End If
-            ' This divides by relation + 50, so a higher relation gives a lower percentage.
-            ' Example: 85 stays 85 at relation 0, and becomes CInt(42.5) = 42 at relation 50.
-            percentageUnknown = CInt((percentageUnknown * 50) / c)
+            ' This scales by (relation + 50) / 50, so a higher relation gives a higher percentage.
+            ' Example: 85 stays 85 at relation 0, and becomes 170 at relation 50.
+            percentageUnknown = CInt(percentageUnknown * c / 50)
             ' The contract state overrides the computed value. State 2 restarts from 0 and can
             ' reach 100 at most. State 3 or more fixes it at 75.
             If foundContract = 2 Then
