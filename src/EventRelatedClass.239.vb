@@ -756,12 +756,12 @@ Partial Public Class EventRelatedClass
 
         'Difference between attacker and defender strength
         If warriorPower > defenderPower Then
-            ' This divides the smaller power by the larger one, so the result lies between 0
-            ' and 1. When exactly one side is zero the ratio is 0, and the floor below raises
-            ' it to 0.25.
-            ratioAttackSuccess = defenderPower / warriorPower
+            ' This divides our power by the defenders' power, so the result is above 1 when
+            ' we are stronger and at most 1 otherwise. A zero defender power counts as 1, and
+            ' a ratio of 0 is raised to 0.25 by the floor below.
+            ratioAttackSuccess = warriorPower / System.Math.Max(1, defenderPower)
         Else
-            ratioAttackSuccess = warriorPower / defenderPower
+            ratioAttackSuccess = warriorPower / System.Math.Max(1, defenderPower)
         End If
 
         '(Small increases but getting slower)
