@@ -139,6 +139,7 @@ Partial Public Class EventRelatedClass
                     nr = Val(foundnr)
                     ' The real variants take a historical unit ID rather than a unit index, and
                     ' resolve it through GetHistoricalUnitByID.
+                    foundnr1 = ""
                     If nr > -1 Then
                         nr = game.HandyFunctionsObj.GetHistoricalUnitByID(nr)
                         If nr > -1 Then
@@ -178,6 +179,7 @@ Partial Public Class EventRelatedClass
                 If hh2 > hh1 And hh2 > 0 Then
                     foundnr = Mid(datastring, hh1 + Len("[realcommander]"), hh2 - (hh1 + Len("[realcommander]")))
                     nr = Val(foundnr)
+                    foundnr1 = ""
                     If nr > -1 Then
                         nr = game.HandyFunctionsObj.GetHistoricalUnitByID(nr)
                         If nr > -1 Then
@@ -230,7 +232,9 @@ Partial Public Class EventRelatedClass
                         nr = game.HandyFunctionsObj.GetHistoricalUnitByID(nr)
                         ' The ID is resolved to a historical index before the 10000 offset is
                         ' added.
-                        eventpicnr = 10000 + nr
+                        If nr > -1 Then
+                            eventpicnr = 10000 + nr
+                        End If
                     End If
                     dataf = Left(datastring, hh1 - 1) + Mid(datastring, hh2 + Len("[/realportrait]"))
                     datastring = dataf
