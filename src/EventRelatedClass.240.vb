@@ -423,6 +423,12 @@ Partial Public Class EventRelatedClass
                     politicalDamage = politicalDamage + howMuchPoliticalDamage
                     fistProfileIncrease = fistProfileIncrease + localAIChoice
 
+                    howMuchHappinessRelDamage = 0
+                    howMuchLoyaltyDamage = 0
+                    howMuchPoliticalDamage = 0
+                    localAIChoice = 0
+                    s = ""
+
                 End If
 
                 happinessDamage = happinessDamage + howMuchHappinessRelDamage
@@ -1179,7 +1185,7 @@ Partial Public Class EventRelatedClass
                             game.Data.StringListObj(leaderSLID).SetData(0, tempValue, 19, newRelation, False)
                             game.Data.StringListObj(leaderSLID).SetData(0, tempValue, 20, newRelation, False)
 
-                            reportText = "When his country joined " & game.Data.RegimeObj(regSlot).Name & ", became governor."
+                            reportText = "When his country joined " & game.Data.RegimeObj(otherRegSlot).Name & ", became governor."
                             game.Data.StringListObj(unitSLID).AddRowWithData(tempValue.ToString, game.Data.Round.ToString, (2).ToString, (0).ToString, reportText)
                         End If
                     End If
