@@ -802,6 +802,7 @@ Partial Public Class EventRelatedClass
                 End If
             End If
         End If
+        temp1.onmap = False
         Return temp1
     End Function
 
