@@ -563,7 +563,7 @@ Partial Public Class EventRelatedClass
 
                     ' / gives a Double that is rounded when assigned to c2. So 2 of 3 hexes gives
                     ' 66.67, which becomes 67 and passes the > 66 test.
-                    c2 = (A * 100) / j
+                    If j > 0 Then c2 = (A * 100) / j Else c2 = 0
 
                     If c2 > 0 Then
 
