@@ -388,16 +388,18 @@ Partial Public Class EventRelatedClass
                 ie = Val(game.Data.StringListObj(jk).GetData(0, hy, 1))
                 If hx > 0 Then
                     loc = game.HandyFunctionsObj.GetLocationByID(hx)
-                    ba = game.Data.LocObj(loc).X
-                    bb = game.Data.LocObj(loc).Y
+                    If loc > -1 Then
+                        ba = game.Data.LocObj(loc).X
+                        bb = game.Data.LocObj(loc).Y
 
-                    game.Data.MapObj(0).HexObj(ba, bb).VP = cv
+                        game.Data.MapObj(0).HexObj(ba, bb).VP = cv
 
-                    If ic = hx And ie = 1 Then
-                        game.Data.MapObj(0).HexObj(ba, bb).VP = x
+                        If ic = hx And ie = 1 Then
+                            game.Data.MapObj(0).HexObj(ba, bb).VP = x
+                        End If
+
+                        game.Data.RegimeObj(game.Data.Turn).AIVP(0).Value(ba, bb) += 10
                     End If
-
-                    game.Data.RegimeObj(game.Data.Turn).AIVP(0).Value(ba, bb) += 10
                 End If
 
             End If
@@ -450,11 +452,13 @@ Partial Public Class EventRelatedClass
                         e = Val(game.Data.StringListObj(sl).Data(a, 6))
                         If e > 0 Then
                             e = game.HandyFunctionsObj.GetLocationByID(e)
-                            db += 1
-                            If db <= 3 Then
-                                game.Data.RegimeObj(aa).RegimeSlot(10 + db * 4 + 0) = game.Data.LocObj(e).X
-                                game.Data.RegimeObj(aa).RegimeSlot(10 + db * 4 + 1) = game.Data.LocObj(e).Y
-                                game.Data.RegimeObj(aa).RegimeSlot(10 + db * 4 + 3) = 1
+                            If e > -1 Then
+                                db += 1
+                                If db <= 3 Then
+                                    game.Data.RegimeObj(aa).RegimeSlot(10 + db * 4 + 0) = game.Data.LocObj(e).X
+                                    game.Data.RegimeObj(aa).RegimeSlot(10 + db * 4 + 1) = game.Data.LocObj(e).Y
+                                    game.Data.RegimeObj(aa).RegimeSlot(10 + db * 4 + 3) = 1
+                                End If
                             End If
                         End If
                     End If
@@ -763,9 +767,11 @@ Partial Public Class EventRelatedClass
                                 ' akcs is the unit's current weight of item 15 less akh, and
                                 ' that value is passed back through Add under the same item id
                                 ' 15.
-                                akcs = game.Data.UnitObj(aj).items.list.FindWeight(15, -1, -1, -1, -1, -1)
-                                akcs -= akh
-                                game.Data.UnitObj(aj).items.list.Add(15, akcs, 0, 0, 0, 0, 0, True, False)
+                                If IsNothing(game.Data.UnitObj(aj).items) = False Then
+                                    akcs = game.Data.UnitObj(aj).items.list.FindWeight(15, -1, -1, -1, -1, -1)
+                                    akcs -= akh
+                                    game.Data.UnitObj(aj).items.list.Add(15, akcs, 0, 0, 0, 0, 0, True, False)
+                                End If
 
                             End If
                         End If
