@@ -128,9 +128,10 @@ Partial Public Class EventRelatedClass
             Exit Sub
         End If
 
-        ' Row 50 is only ever written in round 2 in this method, so each later round is compared
-        ' with that round-2 baseline.
+        ' Row 50 holds the ratio stored in the previous round, so each later round is compared
+        ' with the round before it, and then the current ratio is stored for the next round.
         EconomicHealthOld = Val(game.Data.StringListObj(SQN10).GetData(0, 50, 2))
+        game.Data.StringListObj(SQN10).SetData(0, 50, 2, EconomicHealth, False)
         If EconomicHealth > EconomicHealthOld Then  'inflation
             ' The inflation rate is taken against the new value and capped at 3%. With 2500 going
             ' to 2600 it is about 0.0385, which is capped to 0.03. A treasury of 1000 then loses
