@@ -330,7 +330,8 @@ Partial Public Class EventRelatedClass
                                         ' Scales the giver's credits by the receiver/giver
                                         ' merchant weight ratio. For example 6000 * (300 /
                                         ' 600) = 3000.
-                                        projectedMerchantsCredits = projectedCredits * (pMerchantWeight / cMerchantWeight)
+                                        projectedMerchantsCredits = 0
+                                        If cMerchantWeight > 0 Then projectedMerchantsCredits = projectedCredits * (pMerchantWeight / cMerchantWeight)
 
                                         If cMerchantWeight > 0 And pMerchantWeight > 0 And projectedMerchantsCredits > pCredits * ChasmMod Then
                                             ' 10% of the gap, capped at 5% of the scaled
@@ -672,6 +673,8 @@ Partial Public Class EventRelatedClass
                                                 If dipTrade >= 2 Then
                                                     exportTariff = 0
                                                     importTariff = 0
+                                                    exportTariffAmount = 0
+                                                    importTariffAmount = 0
                                                 End If
 
                                                 buyerPrice = projectedCredits + importTariffAmount + exportTariffAmount
@@ -809,7 +812,7 @@ Partial Public Class EventRelatedClass
 
                                                     MerchantTrades.AddWeight(cTrader, amount, pTrader, goodID, 0, 0, 0, True, True, True)
 
-                                                    MultiList(counter2) += 1
+                                                    MultiList(Neighbours.Id(counter2)) += 1
 
                                                     GoodsTransported(counter, Neighbours.Id(counter2)) += amount
                                                     GoodsTransported(Neighbours.Id(counter2), counter) += amount
