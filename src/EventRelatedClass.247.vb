@@ -185,6 +185,12 @@ Partial Public Class EventRelatedClass
 				RiverRock = 0
 				SeaTradeMod = 0
 				RiverTradeMod = 0
+				RiverCorrid = False
+				RiverSmallSea = False
+				RiverTwo = False
+				RiverTradeHub = False
+				seaxa = False
+				SeaSmall = False
 				If dice < 1 Then
 					For iR = 0 To game.Data.MapObj(0).MapWidth
 						For iC = 0 To game.Data.MapObj(0).MapHeight
