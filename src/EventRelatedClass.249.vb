@@ -1124,6 +1124,7 @@ Partial Public Class EventRelatedClass
                         tempVal3 = Val(game.Data.StringListObj(StringListTrades).Data(n, 2))
                         If tempVal3 = 1 Then
                             newTradeID = 0
+                            tempFreefolk = 0
                             For iii = 0 To game.Data.StringListObj(StringListTradeRoute).Length
                                 tempZone = Val(game.Data.StringListObj(StringListTradeRoute).Data(iii, 0))
                                 tempType = Val(game.Data.StringListObj(StringListTradeRoute).Data(iii, 1))
@@ -1283,7 +1284,7 @@ Partial Public Class EventRelatedClass
                                     ' SortHighSpeed, by rewriting their route rows. newPower sums
                                     ' the population weight of neighbours whose column 8 is 2 or
                                     ' higher.
-                                    For iii = 0 To Math.Min(tempList2_2.Counter, CInt(newTradeID / 2))
+                                    For iii = 0 To Math.Min(tempList2_2.Counter, CInt(newTradeID / 2) - 1)
                                         tempFreefolk += 1
                                         tempZone = tempList2_2.Id(iii)
                                         game.Data.StringListObj(StringListTradeRoute).SetData(0, tempZone, 1, highestTradeID, False)
