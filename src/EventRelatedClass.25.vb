@@ -77,7 +77,7 @@ Partial Public Class EventRelatedClass
                                         'is in area to move?
                                         If game.Data.MapObj(game.EditObj.EventMap).HexObj(mx, my).AreaCode(areaslot) = unitstoareacode Then
                                             'is occupied by allied?
-                                            If game.Data.MapObj(game.EditObj.EventMap).HexObj(mx, my).Regime = game.Data.MapObj(game.EditObj.EventMap).HexObj(mx, my).Regime Then
+                                            If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.MapObj(game.EditObj.EventMap).HexObj(mx, my).Regime, game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).Regime, False) = True Then
                                                 ' Weight is distance plus 10 per unit already on the
                                                 ' hex. Example: 4 hexes away with 2 units
                                                 ' (UnitCounter 1) gives 4 + 10 * 2 = 24.
@@ -544,8 +544,8 @@ Partial Public Class EventRelatedClass
                         sl = CInt(Val(Mid(datastring, 7, Len(datastring) - 6)))
                         pl = ppl
                         du = game.ProcessingObj.GetRandomFromStringList(game.HandyFunctionsObj.GetStringListByID(sl), 0)
-                        newname = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(sl)).Data(du, 1)
                         If du > -1 Then
+                            newname = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(sl)).Data(du, 1)
                             repl = 0
                             For i = 0 To game.Data.LocCounter
                                 If game.Data.LocObj(i).Name = newname Then
