@@ -574,8 +574,9 @@ Partial Public Class EventRelatedClass
             cia = Val(Game.Data.StringListObj(xx).Data(vd, 0))
             cib = Game.Data.StringListObj(xx).Data(vd, 7)
 
-            ' The sea test runs before e5 is sorted, so it uses the first landscape type tallied
-            ' for the zone. Land zones sort e5 and e6 before reading their leading entries.
+            ' e5 is sorted before the sea test, so it uses the most tallied landscape type for
+            ' the zone. Land zones sort e5 and e6 before reading their leading entries.
+            e5(vd).ReverseSort()
             If Game.Data.LandscapeTypeObj(e5(vd).Id(0)).IsSea Then
                 bu = cib & " is an ocean zone. "
             Else
@@ -1436,6 +1437,7 @@ Partial Public Class EventRelatedClass
             ' Rows with an id below 1 are sent to the sentinel and removed. The walk runs
             ' backwards so a removed row does not shift one still to be checked.
             If r < 1 Then r = MaxId + 5
+            If r > MaxId Then r = MaxId + 5
             If tick(r) = False Then
                 Game.Data.StringListObj(cdb).RemoveRow(vd)
             End If
