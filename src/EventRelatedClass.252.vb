@@ -287,12 +287,12 @@ Partial Public Class EventRelatedClass
                             If seg = game.Data.RegimeObj(i).id Then
                                 eva = Val(game.Data.StringListObj(s12).Data(w, 1))
                                 value1 = Val(game.Data.StringListObj(s12).Data(w, 2))
-                                value2 = Val(game.Data.StringListObj(s12).Data(w, 3))
+                                value4 = Val(game.Data.StringListObj(s12).Data(w, 3))
 
                                 value0 = Val(game.Data.StringListObj(s2).GetData(0, eva, 1))
                                 If value0 > 0 Then
-                                    value1 = Val(game.Data.StringListObj(s7).Data(w, 3))
-                                    value2 += (value1 + value2) * CInt(10 / value0)
+                                    value1 = Val(game.Data.StringListObj(s12).Data(w, 2))
+                                    value2 += (value1 + value4) * CInt(10 / value0)
                                     value3 += CInt(10 / value0)
                                 End If
 
