@@ -78,7 +78,7 @@ Partial Public Class EventRelatedClass
                                         amount += tchange
                                         game.Data.StringListObj(i6).AddRowWithData(tradeID.ToString, game.Data.Round.ToString,
                                         game.Data.Turn.ToString,
-                                        "25", "", "0", "0", crd.ToString, zoneId.ToString, regimeID.ToString, "-1", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                                        "25", "", "0", "0", tchange.ToString, zoneId.ToString, regimeID.ToString, "-1", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                                         game.Data.StringListObj(TradeGoodStrCrd).SetData(0, tradeID, 1, amount, False)
 
                                     End If
