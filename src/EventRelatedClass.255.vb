@@ -80,7 +80,7 @@ Partial Public Class EventRelatedClass
                             game.Data.MapObj(0).HexObj(a, b).LastReg(newOwnerNumber) = game.Data.MapObj(0).HexObj(a, b).Regime
                         End If
                     End If
-                    game.Data.MapObj(0).HexObj(a, b).APPenalty(newOwnerNumber) = 0
+                    If newOwnerNumber > -1 Then game.Data.MapObj(0).HexObj(a, b).APPenalty(newOwnerNumber) = 0
 
                 End If
 
@@ -92,7 +92,7 @@ Partial Public Class EventRelatedClass
         ' RemoveRegime shifts the regime numbers, so Turn is lowered by one when it sits above the
         ' removed number. This keeps it pointing at the same regime.
         If game.Data.Turn > regnr Then c = -1
-        If game.Data.Turn > newOwnerNumber Then e = -1
+        If newOwnerNumber > regnr Then e = -1
         game.Data.RemoveRegime(regnr)
         game.Data.Turn += c
         newOwnerNumber += e
@@ -376,8 +376,8 @@ Partial Public Class EventRelatedClass
 
         hed.currentRegimeNr = newOwnerNumber
         If hed.currentRegimeNr > -1 Then
-            ' The id comes from the regime whose turn it is, not from newOwnerNumber.
-            hed.currentRegimeId = game.Data.RegimeObj(game.Data.Turn).id
+            ' The id comes from newOwnerNumber, not from the regime whose turn it is.
+            hed.currentRegimeId = game.Data.RegimeObj(hed.currentRegimeNr).id
         Else
             hed.currentRegimeNr = -1
         End If
