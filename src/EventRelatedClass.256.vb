@@ -436,7 +436,8 @@ Partial Public Class EventRelatedClass
             ' the regime whose turn it is are processed, or every owned zone during setup.
             If heco_proto.zoneId = dataId Or (dataId = -1 And ((heco_proto.reg = game.Data.Turn And heco_proto.reg > -1) Or (gameSetup And heco_proto.reg > -1))) Then
 
-                heco_proto.regid = game.Data.RegimeObj(heco_proto.reg).id
+                heco_proto.regid = -1
+                If heco_proto.reg > -1 Then heco_proto.regid = game.Data.RegimeObj(heco_proto.reg).id
 
                 If heco_proto.reg = 1 Then
                     i = i
