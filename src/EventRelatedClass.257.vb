@@ -184,17 +184,17 @@ Partial Public Class EventRelatedClass
             If riverType1Active = True Then
                 riverType1Prod = 1500 * Math.Sqrt(Math.Sqrt(Math.Max(1, riverType1 + riverType7 / 2)))
                 'newly reduced due to other triggers and higher stuff
-                riverType1Prod = CInt(riverType0Prod * 0.5) + CInt((riverType0Prod * 0.5) * riverActives / (riverActives + watershedActives))
+                riverType1Prod = CInt(riverType1Prod * 0.5) + CInt((riverType1Prod * 0.5) * riverActives / (riverActives + watershedActives))
             End If
             If riverType2Active = True Then
                 riverType2Prod = 1000 * Math.Sqrt(Math.Sqrt(Math.Max(1, riverType2 + riverType8 / 2)))
                 'newly reduced due to other triggers and higher stuff
-                riverType2Prod = CInt(riverType0Prod * 0.5) + CInt((riverType0Prod * 0.5) * riverActives / (riverActives + watershedActives))
+                riverType2Prod = CInt(riverType2Prod * 0.5) + CInt((riverType2Prod * 0.5) * riverActives / (riverActives + watershedActives))
             End If
             If riverType3Active = True Then
                 riverType3Prod = 500 * Math.Sqrt(Math.Sqrt(Math.Max(1, riverType3 + riverType9 / 2)))
                 'newly reduced due to other triggers and higher stuff
-                riverType3Prod = CInt(riverType0Prod * 0.5) + CInt((riverType0Prod * 0.5) * riverActives / (riverActives + watershedActives))
+                riverType3Prod = CInt(riverType3Prod * 0.5) + CInt((riverType3Prod * 0.5) * riverActives / (riverActives + watershedActives))
             End If
         End If
 
