@@ -345,7 +345,7 @@ Partial Public Class EventRelatedClass
                             ' An overruleRAD of 0 still allows treatment.
                             If radProtPoints > 0 And (tempRad > 0 Or originalRad > 0) And overruleRAD < 1 Then
                                 minimumIntensity = radProtPoints * 400
-                                If minimumIntensity > tempTotalResourceNeed Then
+                                If minimumIntensity > tempTotalResourceNeed AndAlso tempTotalTreatment > 0 Then
                                     resourceServes = (minimumIntensity - tempTotalResourceNeed) / tempTotalTreatment
                                 Else
                                     resourceServes = 0
@@ -413,7 +413,7 @@ Partial Public Class EventRelatedClass
                                 ' zero. Clamp them before they are used in the ratio.
                                 If tempTotalResourceNeed < 0 Then tempTotalResourceNeed = 0
                                 If tempTotalTreatment < 0 Then tempTotalTreatment = 0
-                                If minimumIntensity > tempTotalResourceNeed Then
+                                If minimumIntensity > tempTotalResourceNeed AndAlso tempTotalTreatment > 0 Then
                                     resourceServes = (minimumIntensity - tempTotalResourceNeed) / tempTotalTreatment
                                 Else
                                     resourceServes = 0
@@ -575,11 +575,11 @@ Partial Public Class EventRelatedClass
                                 ' Example: -35 costs 7.
                                 popHapiness -= CInt(Math.Abs(tempTemp / 5))
                                 If popHapiness < 0 Then popHapiness = 0
-                                If tempTemp >= -20 And tempTemp < -30 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(0, 10) / 100))
-                                If tempTemp >= -30 And tempTemp < -40 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(5, 15) / 100))
-                                If tempTemp >= -40 And tempTemp < -50 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(20, 30) / 100))
-                                If tempTemp >= -50 And tempTemp < -60 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(40, 60) / 100))
-                                If tempTemp >= -60 And tempTemp < -70 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(65, 85) / 100))
+                                If tempTemp <= -20 And tempTemp > -30 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(0, 10) / 100))
+                                If tempTemp <= -30 And tempTemp > -40 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(5, 15) / 100))
+                                If tempTemp <= -40 And tempTemp > -50 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(20, 30) / 100))
+                                If tempTemp <= -50 And tempTemp > -60 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(40, 60) / 100))
+                                If tempTemp <= -60 And tempTemp > -70 Then popAtHex = Helper_DiminishValueByModifier(popAtHex, (DrawMod.RandyNumber.Next(65, 85) / 100))
                                 ' At -70 or colder, everyone on the hex is lost.
                                 If tempTemp <= -70 Then popAtHex = 0
                                 diminishExposureBefore -= popHapiness
@@ -588,7 +588,7 @@ Partial Public Class EventRelatedClass
                                 End If
                                 diminishExposureBefore = countBefore - popAtHex
                                 If diminishExposureBefore > 0 And popAtHex > 0 Then
-                                    Call Helper_ZoneLog(hed.zoneId, "Population in " & hexX.ToString & "," & hexY.ToString & " decreased with " & diminishExposureBefore.ToString & " due to effective temperature below " & a.ToString & "c.", LogType.PrivateEconomy, LogType.PopChange, -1, 0)
+                                    Call Helper_ZoneLog(hed.zoneId, "Population in " & hexX.ToString & "," & hexY.ToString & " decreased with " & (diminishExposureBefore * 100).ToString & " due to effective temperature below " & a.ToString & "c.", LogType.PrivateEconomy, LogType.PopChange, -1, 0)
                                 End If
                             End If
                             ' Radiation costs happiness equal to its level. Head count falls only
@@ -669,11 +669,11 @@ Partial Public Class EventRelatedClass
                                 countBefore = workerAtHex
                                 workerHapiness -= CInt(Math.Abs(tempTemp / 5))
                                 If workerHapiness < 0 Then workerHapiness = 0
-                                If tempTemp >= -20 And tempTemp < -30 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(0, 10) / 100))
-                                If tempTemp >= -30 And tempTemp < -40 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(5, 15) / 100))
-                                If tempTemp >= -40 And tempTemp < -50 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(20, 30) / 100))
-                                If tempTemp >= -50 And tempTemp < -60 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(40, 60) / 100))
-                                If tempTemp >= -60 And tempTemp < -70 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(65, 85) / 100))
+                                If tempTemp <= -20 And tempTemp > -30 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(0, 10) / 100))
+                                If tempTemp <= -30 And tempTemp > -40 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(5, 15) / 100))
+                                If tempTemp <= -40 And tempTemp > -50 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(20, 30) / 100))
+                                If tempTemp <= -50 And tempTemp > -60 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(40, 60) / 100))
+                                If tempTemp <= -60 And tempTemp > -70 Then workerAtHex = Helper_DiminishValueByModifier(workerAtHex, (DrawMod.RandyNumber.Next(65, 85) / 100))
                                 If tempTemp <= -70 Then workerAtHex = 0
                                 diminishExposureBefore -= workerHapiness
                                 If diminishExposureBefore > 0 And workerAtHex > 0 Then
@@ -681,7 +681,7 @@ Partial Public Class EventRelatedClass
                                 End If
                                 diminishExposureBefore = countBefore - workerAtHex
                                 If diminishExposureBefore > 0 And workerAtHex > 0 Then
-                                    Call Helper_ZoneLog(hed.zoneId, "Workers in " & hexX.ToString & "," & hexY.ToString & " decreased with " & diminishExposureBefore.ToString & " due to effective temperature below " & a.ToString & "c.", LogType.PublicEconomy, LogType.WorkerChange, -1, 0)
+                                    Call Helper_ZoneLog(hed.zoneId, "Workers in " & hexX.ToString & "," & hexY.ToString & " decreased with " & (diminishExposureBefore * 100).ToString & " due to effective temperature below " & a.ToString & "c.", LogType.PublicEconomy, LogType.WorkerChange, -1, 0)
                                 End If
                             End If
                             If originalRad > 0 Then
@@ -739,15 +739,15 @@ Partial Public Class EventRelatedClass
                             If tempTemp < 0 Then
                                 a = tempTemp
                                 countBefore = colonistsAtHex
-                                If tempTemp >= -20 And tempTemp < -30 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(0, 10) / 100))
-                                If tempTemp >= -30 And tempTemp < -40 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(5, 15) / 100))
-                                If tempTemp >= -40 And tempTemp < -50 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(20, 30) / 100))
-                                If tempTemp >= -50 And tempTemp < -60 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(40, 60) / 100))
-                                If tempTemp >= -60 And tempTemp < -70 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(65, 85) / 100))
+                                If tempTemp <= -20 And tempTemp > -30 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(0, 10) / 100))
+                                If tempTemp <= -30 And tempTemp > -40 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(5, 15) / 100))
+                                If tempTemp <= -40 And tempTemp > -50 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(20, 30) / 100))
+                                If tempTemp <= -50 And tempTemp > -60 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(40, 60) / 100))
+                                If tempTemp <= -60 And tempTemp > -70 Then colonistsAtHex = Helper_DiminishValueByModifier(colonistsAtHex, (DrawMod.RandyNumber.Next(65, 85) / 100))
                                 If tempTemp <= -70 Then colonistsAtHex = 0
                                 diminishExposureBefore = countBefore - colonistsAtHex
                                 If diminishExposureBefore > 0 Then
-                                    Call Helper_ZoneLog(hed.zoneId, "Colonists/Recruits in " & hexX.ToString & "," & hexY.ToString & " decreased with " & diminishExposureBefore.ToString & " due to effective temperature below " & a.ToString & "c.", LogType.PublicEconomy, LogType.WorkerChange, -1, 0)
+                                    Call Helper_ZoneLog(hed.zoneId, "Colonists/Recruits in " & hexX.ToString & "," & hexY.ToString & " decreased with " & (diminishExposureBefore * 100).ToString & " due to effective temperature below " & a.ToString & "c.", LogType.PublicEconomy, LogType.WorkerChange, -1, 0)
                                 End If
                             End If
                             If originalRad > 0 Then
@@ -950,7 +950,7 @@ Partial Public Class EventRelatedClass
                     End If
                     ' This message reads the stored food before any change is written.
                     Call Helper_ZoneLog(hed.zoneId, "Recruits and Colonists had a lack of food and only consumed " & game.Data.LocObj(hed.locNr).items.list.FindWeight(7, -1, -1, -1, -1, -1).ToString & " of " & (ResAvaRec + ResAvaRes).ToString & " of food needed. ", LogType.PublicEconomy, -1, 0)
-                    sngValue = ResAvaFood / (ResAvaRec + ResAvaRes)
+                    sngValue = (ResAvaRec + ResAvaRes - ResAvaFood) / (ResAvaRec + ResAvaRes)
                     sngValue = sngValue / 4
                     value = Math.Ceiling(ResAvaRec * sngValue)
                     ResAvaRec -= value
