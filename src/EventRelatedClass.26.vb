@@ -77,7 +77,10 @@ Partial Public Class EventRelatedClass
             ' The ratio must be taken before Type is overwritten on the next line. It keeps damage
             ' proportional across the change: 30 of 60 points (0.5) becomes 100 of a new type's
             ' 200.
-            Dim structpercent As Single = game.Data.LocObj(locnr).StructuralPts / game.Data.LocTypeObj(game.Data.LocObj(locnr).Type).StructuralPts
+            Dim structpercent As Single = 1
+            If game.Data.LocTypeObj(game.Data.LocObj(locnr).Type).StructuralPts > 0 Then
+                structpercent = game.Data.LocObj(locnr).StructuralPts / game.Data.LocTypeObj(game.Data.LocObj(locnr).Type).StructuralPts
+            End If
             game.Data.LocObj(locnr).Type = loctype
             game.Data.LocObj(locnr).People = ppl
             game.Data.LocObj(locnr).StructuralPts = structpercent * game.Data.LocTypeObj(loctype).StructuralPts
