@@ -188,7 +188,7 @@ Partial Public Class EventRelatedClass
 
         ' Values below 0.8 move halfway toward 0.8, so 0.4 becomes 0.6.
         If factor1 < 0.8F Then factor1 = (0.8F + factor1) / 2.0F
-        If factor1 > 2.0F Then factor1 = 1.0F + CSng(Math.Sqrt(factor2 - 4.0F))
+        If factor1 > 2.0F Then factor1 = 1.0F + CSng(Math.Sqrt(factor1 - 1.0F))
 
         com = 0
         pd_cm = 0
@@ -437,7 +437,8 @@ Partial Public Class EventRelatedClass
             ' Prices are per 100 units. With hin1 = 150 and a sales tax of 10, veryLast = 165, so
             ' 500 credits buy Floor(500 / 1.65) = 303 units. That costs Ceiling(303 * 165 / 100) =
             ' 500, of which Ceiling(303 * 15 / 100) = 46 is sales tax.
-            Dim boughtAmount As Integer = Math.Floor(amount / (veryLast / 100))
+            Dim boughtAmount As Integer = 0
+            If veryLast > 0 Then boughtAmount = Math.Floor(amount / (veryLast / 100))
             ' A single purchase never takes more than a quarter of the trader's two stock columns
             ' combined.
             If boughtAmount > CInt((cre + hea) / 4) Then boughtAmount = (cre + hea) / 4
@@ -484,6 +485,8 @@ Partial Public Class EventRelatedClass
 
                 End If
 
+            Else
+                crd = 0
             End If
 
             If crd < amount Then crdUsed += amount - crd
@@ -497,6 +500,7 @@ Partial Public Class EventRelatedClass
             If slotZoneHyperInfo > 0 Then
                 game.Data.StringListObj(slotZoneHyperInfo).AddRowWithData(trader_zone.ToString, game.Data.Round.ToString, game.Data.Turn.ToString, "30", "", 0.ToString, 0.ToString, crdUsed.ToString, zoneId.ToString, RegId.ToString, "-1", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
             End If
+            game.Data.StringListObj(slotZoneTraderData).SetData(0, trader_zone, 1, inttemp, False)
         End If
 
         game.Data.StringListObj(slotRegionTradeHelper0).SetData2(0, RegId, 1, "credits", 2, credits, True)
