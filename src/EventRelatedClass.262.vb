@@ -81,6 +81,8 @@ Partial Public Class EventRelatedClass
 
         For i As Integer = 0 To 2
             Dim itemName As String = ""
+            crd = 0
+            If itm(i) < 1 Then Continue For
 
             ' The budget is split evenly between the counted items, and the Double from / rounds
             ' on the Integer assignment: 100 credits over 3 items gives 33 each. An item's unspent
@@ -142,7 +144,7 @@ Partial Public Class EventRelatedClass
                     Dim mod_ As Single = traderOwnedQty / (itemValue * 3)
                     mod_ = Math.Sqrt(mod_)
 
-                    Dim bought2 As Integer = Math.Ceiling(bought / mod_)
+                    Dim bought2 As Integer = Math.Ceiling(bought * mod_)
                     If bought2 > bought Then
                         bought = bought2
                     End If
@@ -266,6 +268,7 @@ Partial Public Class EventRelatedClass
             If hed.slotTradeLog > 0 Then
                 game.Data.StringListObj(hed.slotTradeLog).AddRowWithData(traderZone.ToString, game.Data.Round.ToString, game.Data.Turn.ToString, "29", "", 0.ToString, 0.ToString, leftoverCredits.ToString, hed.zoneId.ToString, hed.regid.ToString, "-1", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
             End If
+            game.Data.StringListObj(hed.slotTraders).SetData(0, traderZone, 1, traderTotalCredits, False)
         End If
 
         If deductFromPopCredits Then
@@ -409,7 +412,7 @@ Partial Public Class EventRelatedClass
             ' The rating is distant penalty over near weight, doubled and capped at 100. Only
             ' distant assets gives 100; none gives 0.
             If dispProtection > 0 Then
-                govRating = ((bestGovernorRating * 200) / bestLeaderScore)
+                govRating = ((bestGovernorRating * 200) / Math.Max(1, bestLeaderScore))
                 If govRating > 100 Then
                     govRating = 100
                 End If
@@ -613,7 +616,7 @@ Partial Public Class EventRelatedClass
             ' maxStrain is reused as the signed change in workers for the log.
             maxStrain = hed.worker - x
             If maxStrain < 0 Then
-                Helper_ZoneLog(hed.zoneId, "Workforce decreased with " & (maxStrain).ToString & "00 workers due to cancellation of their jobs. ", LogType.PublicEconomy, LogType.WorkerChange, -1, 0)
+                Helper_ZoneLog(hed.zoneId, "Workforce decreased with " & (Math.Abs(maxStrain)).ToString & "00 workers due to cancellation of their jobs. ", LogType.PublicEconomy, LogType.WorkerChange, -1, 0)
             End If
 
             If maxStrain < 0 Then
