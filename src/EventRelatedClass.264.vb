@@ -653,7 +653,7 @@ Partial Public Class EventRelatedClass
         ' example, with Counter = 4: i = 1 gives 6 - CInt(1.5) = 4, i = 3 gives 6 - CInt(4.5) = 2,
         ' and i = 4 gives 0, which is raised to 1.
         For i = 0 To ProfL.Counter
-            ProfL.Weight(i) = 6 - CInt((6 * i) / ProfL.Counter)
+            ProfL.Weight(i) = 6 - CInt((6 * i) / Math.Max(1, ProfL.Counter))
             If ProfL.Weight(i) < 1 Then ProfL.Weight(i) = 1
         Next
 
