@@ -56,7 +56,7 @@ Partial Public Class EventRelatedClass
                         End If
                     ElseIf tempFactionId2 > 3 Then
                         If linkType <= 3 Then
-                            personViewOfFaction = (4 - tempFactionId2) * (4 - linkType)
+                            personViewOfFaction = -(tempFactionId2 - 3) * (4 - linkType)
                         ElseIf linkType > 3 Then
                             personViewOfFaction = (tempFactionId2 - 3) * (linkType - 3)
                         End If
