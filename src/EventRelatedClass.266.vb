@@ -153,7 +153,7 @@ Partial Public Class EventRelatedClass
 
                     For k = 2 To game.Data.RegimeCounter
 
-                        l = CInt(Val(game.Data.StringListObj(as1).Data(k, 1)))
+                        l = CInt(Val(game.Data.StringListObj(as1).GetData(0, game.Data.RegimeObj(k).id, 1)))
 
                         If l = 2 Then
 
