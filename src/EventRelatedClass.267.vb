@@ -722,6 +722,9 @@ Partial Public Class EventRelatedClass
                 ' 700.
                 game.Data.LocObj(hed.locNr).items.list.AddWeight(7, hed.pop + hed.worker + hed.worker, 0, 0, 0, 0, 0, True, False, False)
                 hed.food = hed.pop + hed.worker + hed.worker
+                If conscriptionBonus = 1 And game.Data.RegimeObj(hed.reg).AI = True Then
+                    hed.food += regCapAmount * 500
+                End If
                 If bioDeviation > 0 Then
                     game.Data.LocObj(hed.locNr).items.list.AddWeight(7, 200 * (bioDeviation * regCapAmount), 0, 0, 0, 0, 0, True, False, False)
                     hed.food += 200 * (bioDeviation * regCapAmount)
