@@ -880,12 +880,12 @@ Partial Public Class EventRelatedClass
                 Dim unique As Boolean
                 unique = True
                 For y = 0 To game.Data.StringListObj(CharactersListId).Length
-                    If CInt(Val(game.Data.StringListObj(CharactersListId).Data(y, 5))) = regimeLink AndAlso game.Data.StringListObj(CharactersListId).Data(y, 4) = cloneName Then
+                    If CInt(Val(game.Data.StringListObj(CharactersListId).Data(y, 5))) = regimeLink AndAlso game.Data.StringListObj(CharactersListId).Data(y, 3) = cloneName Then
                         unique = False
                         Exit For
                     End If
                 Next
-                If previousLastName = feudalLordLastName Then
+                If feudalLordLastName.Length > 0 AndAlso cloneName = feudalLordLastName Then
                     unique = False
                 End If
 
@@ -917,7 +917,7 @@ Partial Public Class EventRelatedClass
                 indentationcheck = RandyNumber.Next(0, 100)
 
                 Dim distancebetween As Integer
-                distancebetween = CInt(Val(game.Data.StringListObj(CharactersListId).GetData(0, feudalFacLeaderId, 16))) - CInt(Val(game.Data.StringListObj(CharactersListId).Data(numericChance, 16)))
+                distancebetween = CInt(Val(game.Data.StringListObj(CharactersListId).Data(numericChance, 16))) - CInt(Val(game.Data.StringListObj(CharactersListId).GetData(0, feudalFacLeaderId, 16)))
                 ' The difference in birth rounds divided by 6 gives the age gap in the same units
                 ' as age. A positive value means the new character is younger than the lord. For
                 ' example, a lord born in round -200 and a new character born in round -140 give
