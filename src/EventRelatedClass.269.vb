@@ -154,6 +154,7 @@ Partial Public Class EventRelatedClass
             allocY = overrideY
         End If
 
+        If allocX = -1 Then Exit Sub
         allocRegime = game.Data.MapObj(0).HexObj(allocX, allocY).Regime
         ZoneEconomy_Militia_and_Minors(h0, "SE_Data", unitCodeId, allocX, allocY, regimeId, cultureId, unitNameOverrule)
         ' allocRegime is read before placement so that a change of hex owner caused by the new
