@@ -241,18 +241,22 @@ Partial Public Class EventRelatedClass
         Try
             ' 40 px per column and 32 per row, plus margins for the 16 px offset of odd columns
             ' and for the caption strip. Example: MapWidth 10 and MapHeight 8 give 480 x 324.
-            Dim bm = New Bitmap(game.Data.MapObj(0).MapWidth * 40 + 80, game.Data.MapObj(0).MapHeight * 32 + 68, Imaging.PixelFormat.Format24bppRgb)
-            bm.SetResolution(DPIx, DPIy)
-            Dim g As Graphics = Graphics.FromImage(bm)
-            DrawText(g, "Matrix : " & filename, New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), 10, bm.Height - 15)
-            Screenshotgrid(g, game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight, 0, 0)
-            Screenshot1(g, slot, game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
-            If IsNothing(g) = False Then
-                g.Dispose()
-                g = Nothing
-            End If
-            bm.Save(fs, System.Drawing.Imaging.ImageFormat.Jpeg)
-            fs.Close()
+            Using bm = New Bitmap(game.Data.MapObj(0).MapWidth * 40 + 80, game.Data.MapObj(0).MapHeight * 32 + 68, Imaging.PixelFormat.Format24bppRgb)
+                bm.SetResolution(DPIx, DPIy)
+                Dim g As Graphics = Graphics.FromImage(bm)
+                Try
+                    DrawText(g, "Matrix : " & filename, New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), 10, bm.Height - 15)
+                    Screenshotgrid(g, game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight, 0, 0)
+                    Screenshot1(g, slot, game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
+                Finally
+                    If IsNothing(g) = False Then
+                        g.Dispose()
+                        g = Nothing
+                    End If
+                End Try
+                bm.Save(fs, System.Drawing.Imaging.ImageFormat.Jpeg)
+                fs.Close()
+            End Using
         Catch ex As Exception
             fs.Close()
         End Try
@@ -283,18 +287,20 @@ Partial Public Class EventRelatedClass
         Dim showhex As String
         Dim count2 As Integer
         Dim MapObjTNr(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight) As Integer
+        Using hexFont As New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel)
         For count = 0 To width
             For count2 = 0 To height
                 ' Str puts a leading space before non-negative numbers, so each label starts one
                 ' blank in.
                 showhex = Str(game.Data.MapObj(0).HexObj(count, count2).AreaCode(areaslotnr))
                 If count = 0 Or count Mod 2 = 0 Then
-                    DrawTextOutline(g, showhex, New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel), count * 40 + 2, count2 * 32 + 2)
+                    DrawTextOutline(g, showhex, hexFont, count * 40 + 2, count2 * 32 + 2)
                 Else
-                    DrawTextOutline(g, showhex, New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel), count * 40 + 2, count2 * 32 + 2 + 16)
+                    DrawTextOutline(g, showhex, hexFont, count * 40 + 2, count2 * 32 + 2 + 16)
                 End If
             Next
         Next
+        End Using
     End Sub
 
     Public Sub ExecAreaFindBorders(ByVal slot As Integer, ByVal tval1 As Integer, ByVal tval2 As Integer, ByVal tmode As Integer, ByVal datastring As String)
@@ -310,12 +316,12 @@ Partial Public Class EventRelatedClass
         For xcount = 0 To game.Data.MapObj(0).MapWidth
             For ycount = 0 To game.Data.MapObj(0).MapHeight
                 tValue = game.Data.MapObj(0).HexObj(xcount, ycount).AreaCode(slot)
-                If tValue = tval1 Or tval1 = -1 And tval1 > 0 Then
+                If tValue = tval1 Or tval1 = -1 And tValue > 0 Then
                     For neighbourCount = 0 To 5
                         Dim neighbour As Coordinate = game.HandyFunctionsObj.HexNeighbour(xcount, ycount, 0, neighbourCount)
                         If neighbour.onmap Then
                             tTarget = game.Data.MapObj(0).HexObj(game.HandyFunctionsObj.HexNeighbour(xcount, ycount, 0, neighbourCount).x, game.HandyFunctionsObj.HexNeighbour(xcount, ycount, 0, neighbourCount).y).AreaCode(slot)
-                            If tTarget = tval2 Or tval2 = -1 And tval2 > 0 Then
+                            If tTarget = tval2 Or tval2 = -1 And tTarget > 0 Then
                                 If tValue <> tTarget Then
                                     If tmode = 1 Then
                                         'Highlight borders between tval1 and tval2
@@ -332,6 +338,13 @@ Partial Public Class EventRelatedClass
                 End If
             Next
         Next
+        If tmode = 1 Or tmode = 2 Then
+            For xcount = 0 To game.Data.MapObj(0).MapWidth
+                For ycount = 0 To game.Data.MapObj(0).MapHeight
+                    game.Data.MapObj(0).HexObj(xcount, ycount).AreaCode(slot) = editArray(xcount, ycount)
+                Next
+            Next
+        End If
 
     End Sub
 
