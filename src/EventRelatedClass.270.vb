@@ -140,7 +140,6 @@ Partial Public Class EventRelatedClass
                             loopagain = True
 
                             If tempmatrix.Value(x, y) > 0 AndAlso game.HandyFunctionsObj.IsHexNextToSea(x, y, 0) Then
-                                pirateraid(tempmatrix.Value(x, y)) += 1
                                 nmatrix2.Value(x, y) = counter
                             End If
 
@@ -609,7 +608,7 @@ Partial Public Class EventRelatedClass
                             id = game.Data.MapObj(0).HexObj(x, y).Regime
                             ' This compares the regime's id, not its index, with mthMajor, which
                             ' stores the id from column 8.
-                            If game.Data.RegimeObj(id).id = mthMajor Then
+                            If id > -1 AndAlso game.Data.RegimeObj(id).id = mthMajor Then
 
                                 'found enemy zone of major challenge target nation
                                 '---------------------------------------------------
