@@ -1074,7 +1074,7 @@ Partial Public Class EventRelatedClass
                         ' masterRegime without feudal status gives every model the average
                         ' weight.
                         modelList.Sort()
-                        x2 = CInt(modelList.totalWeight() / (modelList.Counter + 1))
+                        x2 = CInt(modelList.totalWeight() / Math.Max(1, modelList.Counter + 1))
                         For aj = 0 To modelList.Counter
                             modelList.Weight(aj) = x2
                         Next
@@ -1470,6 +1470,7 @@ Partial Public Class EventRelatedClass
             tryAgain = False
             loopCount = loopCount + 1
             wantedSize = 3
+            militiaUnitCount = 0
             For ai = 0 To game.Data.UnitCounter
                 If game.Data.UnitObj(ai).PreDef = -1 And game.Data.UnitObj(ai).Regime = regimeNr Then
                     hisUnit = game.Data.UnitObj(ai).Historical
@@ -1834,7 +1835,7 @@ Partial Public Class EventRelatedClass
                             Next
                         ElseIf masterRegime Then
                             modelList.Sort()
-                            x2 = CInt(modelList.totalWeight() / (modelList.Counter + 1))
+                            x2 = CInt(modelList.totalWeight() / Math.Max(1, modelList.Counter + 1))
                             For aj = 0 To modelList.Counter
                                 modelList.Weight(aj) = x2
                             Next
@@ -1904,7 +1905,7 @@ Partial Public Class EventRelatedClass
                     End If
                     If peopleNr = -1 Then
                         rebelCulture = CInt(Val(game.Data.StringListObj(hed.slotRegimes).GetData(0, rebelRegimeId, 2)))
-                        peopleNr = Helper_GetPeople(rebelCulture, PeopleType.Militia, True, unitTroops.Id(ss))
+                        peopleNr = Helper_GetPeople(rebelCulture, PeopleType.Militia, True, unitTroops.Id(0))
                     End If
                     ' The PreDef number marks this as the template unit. Live units have
                     ' PreDef -1, so the census never counts templates.
@@ -2345,7 +2346,7 @@ Partial Public Class EventRelatedClass
                                 loyalFlag = 0
                             End If
                             ' When the regime whose turn it is is AI, the flag is always 0.
-                            If game.Data.RegimeObj(game.Data.Turn).AI Then
+                            If game.Data.Turn > -1 AndAlso game.Data.RegimeObj(game.Data.Turn).AI Then
                                 loyalFlag = 0
                             End If
                             game.Data.HistoricalUnitObj(hisUnit).SetHisVarValue(14, loyalFlag)
