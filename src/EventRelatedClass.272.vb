@@ -114,7 +114,7 @@ Partial Public Class EventRelatedClass
                         If CInt(Val(game.Data.StringListObj(d4685).GetData(0, predefUnr, 2))) = regId Then
                             predefSFtype = Val(game.Data.StringListObj(d4685).GetData(0, predefUnr, 1))
                             minSize = Val(game.Data.StringListObj(d4685).GetData(0, predefUnr, 4))
-                            newBaseLine = Val(game.Data.StringListObj(d4685).GetData(0, predefUnr, 4))
+                            newBaseLine = Val(game.Data.StringListObj(d4685).GetData(0, predefUnr, 10))
                             newSfType = -1
                         Else
                             unrulyFactionFlag = True
