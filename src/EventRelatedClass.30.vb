@@ -73,7 +73,9 @@ Partial Public Class EventRelatedClass
                     End If
                     ' x and y were read before troops were removed, and the hex list is updated
                     ' before the unit itself is removed.
-                    game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).RemoveUnitFromList(i)
+                    If x > -1 Then
+                        game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).RemoveUnitFromList(i)
+                    End If
                     game.Data.RemoveUnit(i, Nothing, False)
                 End If
             End If
@@ -157,7 +159,9 @@ Partial Public Class EventRelatedClass
                             If game.EditObj.UnitSelected = i Then
                                 game.EditObj.UnitSelected = -1
                             End If
-                            game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).RemoveUnitFromList(i)
+                            If x > -1 Then
+                                game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).RemoveUnitFromList(i)
+                            End If
                             game.Data.RemoveUnit(i, Nothing, False)
                         End If
                     End If
