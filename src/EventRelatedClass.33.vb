@@ -408,6 +408,7 @@ Partial Public Class EventRelatedClass
                 If game.Data.RegimeObj(counter).Name = datastring Then b = counter
             Next counter
             dat1 = b
+            If dat1 = -1 Then Exit Sub
         End If
         ' The regime moves one step per call until it sits at the last index. For example, dat1 2
         ' with RegimeCounter 5 takes three calls.
