@@ -207,7 +207,7 @@ Partial Public Class EventRelatedClass
 
                 found = 1
                 For j = 0 To game.Data.HistoricalUnitObj(unit).AutoEventCounter
-                    If game.Data.HistoricalUnitObj(unit).AutoEvent(j) = l Then
+                    If game.Data.HistoricalUnitObj(unit).AutoEvent(j) = CInt(game.Data.StringListObj(strlist).Data(l, 1)) Then
                         found = 0
                     End If
                 Next
@@ -234,7 +234,7 @@ Partial Public Class EventRelatedClass
     ''' </summary>
     Sub ExecCommanderAddAutoEvent2(ByVal dat1 As Integer, ByVal dat2 As Integer, ByVal dat3 As Integer, ByVal dat4 As Integer, ByVal datastring As String)
 
-        Dim his As Integer
+        Dim his As Integer = -1
         If dat1 > -1 Then
             his = game.Data.UnitObj(dat1).Historical
         ElseIf dat4 > -1 Then
@@ -446,7 +446,7 @@ Partial Public Class EventRelatedClass
                 ' name.
                 For u = 0 To game.Data.UnitCounter
                     If game.Data.UnitObj(u).Historical > -1 And game.Data.UnitObj(u).IsHQ Then
-                        i = game.HandyFunctionsObj.GetHistoricalUnitByID(game.Data.UnitObj(u).Historical)
+                        i = game.Data.UnitObj(u).Historical
                         If game.Data.HistoricalUnitObj(i).CommanderName = game.Data.HistoricalUnitObj(prevcomm).CommanderName Then
                             found = 1
                         End If
@@ -563,8 +563,8 @@ Partial Public Class EventRelatedClass
 
         ' Removal, history and re-adding happen before X, Y and Map are overwritten, because these
         ' lines read the old position.
-        game.Data.MapObj(game.EditObj.EventMap).HexObj(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y).RemoveUnitFromList(i)
-        game.HandyFunctionsObj.HistoryAddHex(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y, game.EditObj.EventMap, -1, -1, -1, -1, Nothing, -1, "Unit is removed from hex", -1, -1, False, "", "", -1)
+        game.Data.MapObj(game.Data.UnitObj(i).Map).HexObj(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y).RemoveUnitFromList(i)
+        game.HandyFunctionsObj.HistoryAddHex(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y, game.Data.UnitObj(i).Map, -1, -1, -1, -1, Nothing, -1, "Unit is removed from hex", -1, -1, False, "", "", -1)
 
         game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).AddUnitToList(i)
 
@@ -658,7 +658,7 @@ Partial Public Class EventRelatedClass
             End If
 
             If game.Data.UnitObj(s).HQ > -1 Then
-                If game.Data.UnitObj(game.Data.UnitObj(s).HQ).Historical = dat4 Then
+                If game.Data.UnitObj(game.Data.UnitObj(s).HQ).Historical = dat4 And dat4 > -1 Then
                     i = 1
                 End If
             End If
