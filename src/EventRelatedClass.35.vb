@@ -6,8 +6,8 @@ Partial Public Class EventRelatedClass
 
         Dim EndThisHex As Boolean
         Dim tx, ty, tu, tregime As Integer
-        tx = dat2
-        ty = dat3
+        tx = game.Data.UnitObj(dat1).X
+        ty = game.Data.UnitObj(dat1).Y
         tu = dat1
         tregime = game.Data.UnitObj(tu).Regime
         ' ZOC points must be removed while the unit still carries its old regime, because the
