@@ -103,6 +103,7 @@ Partial Public Class EventRelatedClass
 
     Sub ExecSetHistoricalUnitHQ(ByVal dat1 As Integer, ByVal dat2 As Integer, ByVal dat3 As Integer, ByVal dat4 As Integer, ByVal datastring As String)
         Dim histNr As Integer = game.HandyFunctionsObj.GetHistoricalUnitByID(dat1)
+        If histNr = -1 Then Exit Sub
 
         ' A positive dat3 names a historical ID whose current unit becomes the HQ, and dat2 is
         ' then ignored. Otherwise dat2 is used as the unit index itself.
@@ -209,7 +210,7 @@ Partial Public Class EventRelatedClass
                 game.Data.UnitObj(i).StockpileCurrent = game.Data.UnitObj(i).StockpileCurrent * moddy / 100
                 If moddy >= 999 Then game.Data.UnitObj(i).StockpileCurrent = game.HandyFunctionsObj.GetMaxStockpile(i)
 
-                If game.HandyFunctionsObj.GetMaxStockpile(i) > game.Data.UnitObj(i).StockpileCurrent Then
+                If game.HandyFunctionsObj.GetMaxStockpile(i) < game.Data.UnitObj(i).StockpileCurrent Then
                     game.Data.UnitObj(i).StockpileCurrent = game.HandyFunctionsObj.GetMaxStockpile(i)
                 End If
 
@@ -553,8 +554,10 @@ Partial Public Class EventRelatedClass
                         End If
                         If YH3 = True Then
 
-                            ExecSetLogic2.Add(game.Data.StringListObj(CE72).ID.ToString, 0, u, CE77, Val(game.Data.StringListObj(CE72).Data(u, CE77)), bin, 0, True, False)
-                            game.Data.StringListObj(CE72).Data(u, CE77) = bin.ToString
+                            If CE77 > -1 Then
+                                ExecSetLogic2.Add(game.Data.StringListObj(CE72).ID.ToString, 0, u, CE77, Val(game.Data.StringListObj(CE72).Data(u, CE77)), bin, 0, True, False)
+                                game.Data.StringListObj(CE72).Data(u, CE77) = bin.ToString
+                            End If
                             Exit Function
                         End If
                     Next
