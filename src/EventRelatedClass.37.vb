@@ -449,9 +449,9 @@ Partial Public Class EventRelatedClass
                 End If
                 ' If both an event picture and a portrait are set, the portrait wins because it is
                 ' assigned last.
-                If DataObj.element(lp).historicalUnitPortrait > 0 Then
+                If DataObj.element(lp).historicalUnitPortrait > 0 AndAlso game.HandyFunctionsObj.GetHistoricalUnitByID(DataObj.element(lp).historicalUnitPortrait) > -1 Then
                     Use = True
-                    PicNr = game.Data.HistoricalUnitObj(lp).CommanderSpriteID
+                    PicNr = game.Data.HistoricalUnitObj(game.HandyFunctionsObj.GetHistoricalUnitByID(DataObj.element(lp).historicalUnitPortrait)).CommanderSpriteID
                 End If
                 If Use = True Then
                     copyX = BitmapStore.GetWidth(PicNr, 0)
@@ -471,7 +471,7 @@ Partial Public Class EventRelatedClass
                     End If
 
                     If copyY > page.Height - TopMargin * 2 Then
-                        y = copyY : copyY = page.Height - LeftMargin * 2
+                        y = copyY : copyY = page.Height - TopMargin * 2
                         copyX = copyX * (copyY / y)
                     End If
 
