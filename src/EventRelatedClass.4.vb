@@ -121,19 +121,22 @@ Partial Public Class EventRelatedClass
                     If InStr(atmpstr(x), "==") < 1 And InStr(atmpstr(x), "<") < 1 And InStr(atmpstr(x), ">") < 1 And InStr(atmpstr(x), "!") < 1 And InStr(atmpstr(x), "=") > 0 Then
                         ExecSetLogic2(dat1, dat2, atmpstr(x), tempRA)
                     Else
+                        Dim cacheHit As Boolean = False
                         If useCacheCheckLogic = True Then
                             If Not IsNothing(cacheCheckLogic) Then
                                 For baba = 0 To cacheCheckLogic.Counter
-                                    ' A cache hit returns at once, so later segments are not
-                                    ' evaluated.
+                                    ' A cache hit supplies this segment's value, and later
+                                    ' segments are still evaluated.
                                     If String.Equals(atmpstr(x), cacheCheckLogic.Id(baba), StringComparison.OrdinalIgnoreCase) = True Then
-                                        Return cacheCheckLogic.Data1(baba)
+                                        tempint = cacheCheckLogic.Data1(baba)
+                                        cacheHit = True
+                                        Exit For
                                     End If
                                 Next
                             End If
                         End If
-                        tempint = CheckLogicString2(dat1, dat2, atmpstr(x), 0, tempRA)
-                        If useCacheCheckLogic = True Then
+                        If cacheHit = False Then tempint = CheckLogicString2(dat1, dat2, atmpstr(x), 0, tempRA)
+                        If useCacheCheckLogic = True And cacheHit = False Then
                             If IsNothing(cacheCheckLogic) Then cacheCheckLogic = New SimpleStringList
                             cacheCheckLogic.Add(atmpstr(x), 1, tempint, 0, 0, 0, 0, False, False)
                         End If
