@@ -459,6 +459,7 @@ Partial Public Class EventRelatedClass
                     ' The percentages below are split by these tags, so the tags and the
                     ' categories tested later must match.
                     needList = New ItemList
+                    totalQty = 0
                     For nr = 0 To game.Data.UnitObj(unitNr).SFCount
                         sfNr = game.Data.UnitObj(unitNr).SFList(nr)
                         sfType = game.Data.SFObj(sfNr).Type
@@ -504,11 +505,11 @@ Partial Public Class EventRelatedClass
                             If ohqHis > -1 Then
                                 tmp3 = game.Data.HistoricalUnitObj(ohqHis).GiveHisVarValue(38)
                                 If tmp3 <= 0 Then
-                                    tmp2 = CInt(tmp2 * tmp3 / 100)
-                                    If tmp2 > 0 Then
-                                        needList.list.AddWeight(tmp1, tmp2, 0, 0, 0, 0, 2, True, False, False)
-                                    End If
+                                    tmp2 = CInt(tmp2 * (100 + tmp3) / 100)
                                 End If
+                            End If
+                            If tmp2 > 0 Then
+                                needList.list.AddWeight(tmp1, tmp2, 0, 0, 0, 0, 2, True, False, False)
                             End If
                         End If
                         ' A fuel stock target is recorded for every SF that uses a fuel item,
@@ -531,11 +532,11 @@ Partial Public Class EventRelatedClass
                             If ohqHis > -1 Then
                                 tmp3 = game.Data.HistoricalUnitObj(ohqHis).GiveHisVarValue(41)
                                 If tmp3 <= 0 Then
-                                    tmp2 = CInt(tmp2 * tmp3 / 100)
-                                    If tmp2 > 0 Then
-                                        needList.list.AddWeight(tmp1, tmp2, 0, 0, 0, 0, 3, True, False, False)
-                                    End If
+                                    tmp2 = CInt(tmp2 * (100 + tmp3) / 100)
                                 End If
+                            End If
+                            If tmp2 > 0 Then
+                                needList.list.AddWeight(tmp1, tmp2, 0, 0, 0, 0, 3, True, False, False)
                             End If
                         End If
                     Next
@@ -566,24 +567,24 @@ Partial Public Class EventRelatedClass
                             If stockList.list.Weight(nr) > 0 Then
                                 stockList.list.Data1(nr) = 100 - CInt(Math.Max(0, stockList.list.Weight(nr)) * 100 / stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1))
                                 If stockList.list.Data5(nr) = 1 Then
-                                    upkeepWeighted += stockList.list.Data1(nr) * stockCopy.list.Weight(nr)
-                                    upkeepTotal += stockCopy.list.Weight(nr)
+                                    upkeepWeighted += stockList.list.Data1(nr) * stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1)
+                                    upkeepTotal += stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1)
                                     upkeepShort += 1
                                 End If
                                 If stockList.list.Data5(nr) = 2 Then
-                                    fuelWeighted += stockList.list.Data1(nr) * stockCopy.list.Weight(nr)
-                                    fuelTotal += stockCopy.list.Weight(nr)
+                                    fuelWeighted += stockList.list.Data1(nr) * stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1)
+                                    fuelTotal += stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1)
                                     fuelShort += 1
                                 End If
                             Else
                                 stockList.list.Data1(nr) = 0
                                 If stockList.list.Data5(nr) = 1 Then
-                                    upkeepWeighted += stockList.list.Data1(nr) * stockCopy.list.Weight(nr)
-                                    upkeepTotal += stockCopy.list.Weight(nr)
+                                    upkeepWeighted += stockList.list.Data1(nr) * stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1)
+                                    upkeepTotal += stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1)
                                 End If
                                 If stockList.list.Data5(nr) = 2 Then
-                                    fuelWeighted += stockList.list.Data1(nr) * stockCopy.list.Weight(nr)
-                                    fuelTotal += stockCopy.list.Weight(nr)
+                                    fuelWeighted += stockList.list.Data1(nr) * stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1)
+                                    fuelTotal += stockCopy.list.FindWeight(stockList.list.Id(nr), -1, -1, -1, -1, -1)
                                 End If
                             End If
                         Next
@@ -1063,7 +1064,7 @@ Partial Public Class EventRelatedClass
                                 baseMor += tmp2
                                 maxMor += tmp2
                             ElseIf payVal < minPay * 0.75 Then
-                                tmp1 = CInt(5 * (minPay * 0.75) / avgGrowth) - 2
+                                tmp1 = CInt(5 * (minPay * 0.75) / Math.Max(1, avgGrowth)) - 2
                                 tmp2 = CInt(100 * (tmp1 / (payVal + 1))) - 100
                                 tmp2 = CInt(Math.Sqrt(Math.Abs(tmp2)))
                                 If tmp2 > 20 Then
@@ -1282,13 +1283,13 @@ Partial Public Class EventRelatedClass
                             nextType = PeopleType.Seasoned
                         End If
                         If troopType2 = PeopleType.Seasoned Then
-                            If xp >= 76 Then
+                            If xp >= 78 Then
                                 tmp1 = 80
-                            ElseIf xp >= 72 Then
+                            ElseIf xp >= 76 Then
                                 tmp1 = 40
-                            ElseIf xp >= 78 Then
-                                tmp1 = 20
                             ElseIf xp >= 74 Then
+                                tmp1 = 20
+                            ElseIf xp >= 72 Then
                                 tmp1 = 10
                             ElseIf xp >= 70 Then
                                 tmp1 = 5
@@ -1310,13 +1311,13 @@ Partial Public Class EventRelatedClass
                             nextType = PeopleType.MilitiaSeasoned
                         End If
                         If troopType2 = PeopleType.MilitiaSeasoned Then
-                            If xp >= 76 Then
+                            If xp >= 78 Then
                                 tmp1 = 80
-                            ElseIf xp >= 72 Then
+                            ElseIf xp >= 76 Then
                                 tmp1 = 40
-                            ElseIf xp >= 78 Then
-                                tmp1 = 20
                             ElseIf xp >= 74 Then
+                                tmp1 = 20
+                            ElseIf xp >= 72 Then
                                 tmp1 = 10
                             ElseIf xp >= 70 Then
                                 tmp1 = 5
@@ -1649,7 +1650,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.7)), CInt(Math.Ceiling(qty * 0.9)) + 1)
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                                 qty -= tmp1
                             End If
                             If nr = -1 Then
@@ -1669,7 +1670,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.45)), CInt(Math.Ceiling(qty * 0.65)) + 1)
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                                 qty -= tmp1
                             End If
                             If nr = -1 Then
@@ -1689,7 +1690,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.25)), CInt(Math.Ceiling(qty * 0.45)) + 1)
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                                 qty -= tmp1
                             End If
                             If nr = -1 Then
@@ -1709,7 +1710,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.1)), CInt(Math.Ceiling(qty * 0.3)) + 1)
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                                 qty -= tmp1
                             End If
                             If nr = -1 Then
@@ -1728,7 +1729,7 @@ Partial Public Class EventRelatedClass
                                 maxRdn = 50
                                 tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.0)), CInt(Math.Ceiling(qty * 0.2)) + 1)
                             End If
-                            casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                            casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             qty -= tmp1
                             If nr > -1 Then
                                 logText = logText & game.Data.SFTypeObj(sfType).Name & " has lower base morale and maximum readiness due to exposure to radiation level 5." & vbCrLf
@@ -1744,7 +1745,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.0)), CInt(Math.Ceiling(qty * 0.1)) + 1)
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                                 qty -= tmp1
                             End If
                             If nr = -1 Then
@@ -1801,14 +1802,14 @@ Partial Public Class EventRelatedClass
                             sfBaseMor = CInt(0.8 * sfBaseMor)
                             sfMaxMor = CInt(0.8 * sfMaxMor)
                             If 60 < maxRdn Then
-                                maxRdn = 80
+                                maxRdn = 60
                             End If
                             If nr > -1 Then
                                 logText = logText & game.Data.SFTypeObj(sfType).Name & " has lower base morale and maximum readiness due to exposure to atmosphere hazard level 2." & vbCrLf
                             End If
                             tmp1 = DrawMod.RandyNumber.Next(0, CInt(Math.Ceiling(qty * 0.05)) + 1)
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to atmosphere hazard level 2." & vbCrLf
@@ -1818,14 +1819,14 @@ Partial Public Class EventRelatedClass
                             sfBaseMor = CInt(0.6 * sfBaseMor)
                             sfMaxMor = CInt(0.6 * sfMaxMor)
                             If 40 < maxRdn Then
-                                maxRdn = 80
+                                maxRdn = 40
                             End If
                             If nr > -1 Then
                                 logText = logText & game.Data.SFTypeObj(sfType).Name & " has lower base morale and maximum readiness due to exposure to atmosphere hazard level 3." & vbCrLf
                             End If
                             tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.05)), CInt(Math.Ceiling(qty * 0.25)) + 1)
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to atmosphere hazard level 3." & vbCrLf
@@ -1835,14 +1836,14 @@ Partial Public Class EventRelatedClass
                             sfBaseMor = CInt(0.3 * sfBaseMor)
                             sfMaxMor = CInt(0.3 * sfMaxMor)
                             If 20 < maxRdn Then
-                                maxRdn = 80
+                                maxRdn = 20
                             End If
                             If nr > -1 Then
                                 logText = logText & game.Data.SFTypeObj(sfType).Name & " has lower base morale and maximum readiness due to exposure to atmosphere hazard level 4." & vbCrLf
                             End If
                             tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.25)), CInt(Math.Ceiling(qty * 0.5)) + 1)
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to atmosphere hazard level 4." & vbCrLf
@@ -1864,14 +1865,14 @@ Partial Public Class EventRelatedClass
                             sfBaseMor = CInt(0.8 * sfBaseMor)
                             sfMaxMor = CInt(0.8 * sfMaxMor)
                             If 60 < maxRdn Then
-                                maxRdn = 80
+                                maxRdn = 60
                             End If
                             If nr > -1 Then
                                 logText = logText & game.Data.SFTypeObj(sfType).Name & " has lower base morale and maximum readiness due to exposure to xenobiological hazard level 2." & vbCrLf
                             End If
                             tmp1 = DrawMod.RandyNumber.Next(0, CInt(Math.Ceiling(qty * 0.05)) + 1)
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to xenobiological hazard level 2." & vbCrLf
@@ -1881,14 +1882,14 @@ Partial Public Class EventRelatedClass
                             sfBaseMor = CInt(0.6 * sfBaseMor)
                             sfMaxMor = CInt(0.6 * sfMaxMor)
                             If 40 < maxRdn Then
-                                maxRdn = 80
+                                maxRdn = 40
                             End If
                             If nr > -1 Then
                                 logText = logText & game.Data.SFTypeObj(sfType).Name & " has lower base morale and maximum readiness due to exposure to xenobiological hazard level 3." & vbCrLf
                             End If
                             tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.05)), CInt(Math.Ceiling(qty * 0.25)) + 1)
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to xenobiological hazard level 3." & vbCrLf
@@ -1898,14 +1899,14 @@ Partial Public Class EventRelatedClass
                             sfBaseMor = CInt(0.3 * sfBaseMor)
                             sfMaxMor = CInt(0.3 * sfMaxMor)
                             If 20 < maxRdn Then
-                                maxRdn = 80
+                                maxRdn = 20
                             End If
                             If nr > -1 Then
                                 logText = logText & game.Data.SFTypeObj(sfType).Name & " has lower base morale and maximum readiness due to exposure to xenobiological hazard level 4." & vbCrLf
                             End If
                             tmp1 = DrawMod.RandyNumber.Next(CInt(Math.Ceiling(qty * 0.25)), CInt(Math.Ceiling(qty * 0.5)) + 1)
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to xenobiological hazard level 4." & vbCrLf
@@ -1930,7 +1931,7 @@ Partial Public Class EventRelatedClass
                             End If
                             tmp1 = CInt(Math.Ceiling(qty * 1))
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to temperature hazard level 8." & vbCrLf
@@ -1947,7 +1948,7 @@ Partial Public Class EventRelatedClass
                             End If
                             tmp1 = CInt(Math.Ceiling(qty * 0.75))
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to temperature hazard level 7." & vbCrLf
@@ -1956,7 +1957,7 @@ Partial Public Class EventRelatedClass
                         ElseIf tempLevel < -50 Then
                             sfBaseMor = CInt(0.3 * sfBaseMor)
                             sfMaxMor = CInt(0.3 * sfMaxMor)
-                            If 0 < maxRdn Then
+                            If 30 < maxRdn Then
                                 maxRdn = 30
                             End If
                             If nr > -1 Then
@@ -1967,7 +1968,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = 0
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to temperature hazard level 6." & vbCrLf
@@ -1987,7 +1988,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = 0
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to temperature hazard level 5." & vbCrLf
@@ -2007,7 +2008,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = 0
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to temperature hazard level 4." & vbCrLf
@@ -2027,7 +2028,7 @@ Partial Public Class EventRelatedClass
                                 tmp1 = 0
                             End If
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to temperature hazard level 3." & vbCrLf
@@ -2044,7 +2045,7 @@ Partial Public Class EventRelatedClass
                             End If
                             tmp1 = CInt(Math.Ceiling(qty * 0))
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to temperature hazard level 2." & vbCrLf
@@ -2061,7 +2062,7 @@ Partial Public Class EventRelatedClass
                             End If
                             tmp1 = CInt(Math.Ceiling(qty * 0))
                             If nr > -1 Then
-                                casualties += tmp1 * qty * game.Data.SFTypeObj(sfType).Ratio
+                                casualties += tmp1 * game.Data.SFTypeObj(sfType).Ratio
                             End If
                             If tmp1 > 0 Then
                                 logText = logText & "-" & tmp1.ToString() & " " & sfName & " due to exposure to temperature hazard level 1." & vbCrLf
@@ -2348,7 +2349,7 @@ Partial Public Class EventRelatedClass
                                                 charStat41 = CInt(Val(game.Data.StringListObj(characterList).GetData(0, ohqChar, 41)))
                                                 charStat40 += redirectedCredits
                                                 charStat41 += redirectedCredits
-                                                tmp2 -= tmp1
+                                                tmp2 -= redirectedCredits
                                                 redirected = True
                                                 game.Data.StringListObj(regimeVarList).SetData2(0, regimeId, 1, "credits", 2, tmp2, False)
                                                 game.Data.StringListObj(characterList).SetData(0, ohqChar, 40, charStat40, False)
@@ -2569,7 +2570,7 @@ Partial Public Class EventRelatedClass
                                     End If
                                 Else
                                     rdn += CInt(5 * airFactor / 100)
-                                    rdn += CInt(CInt(5 * rdnBonus / 100) * rdnBonus / 100)
+                                    rdn += CInt(CInt(5 * airFactor / 100) * rdnBonus / 100)
                                     rdn += CInt((hunger - 100) / 20)
                                     If rdn > 60 Then
                                         rdn = 60
@@ -3219,12 +3220,14 @@ Partial Public Class EventRelatedClass
             For unitNr = game.Data.UnitCounter To 0 Step -1
                 If game.Data.UnitObj(unitNr).PreDef = -1 And game.Data.UnitObj(unitNr).Regime = game.Data.Turn Then
                     hisNr = game.Data.UnitObj(unitNr).Historical
-                    game.Data.UnitObj(unitNr).items = New ItemList
-                    Helper_MakeListForUnitRequests(dataLib, game.Data.HistoricalUnitObj(hisNr).ID, True, False, False)
-                    For nr2 = 0 To game.Data.UnitObj(unitNr).tempRequestItems.Counter
-                        game.Data.UnitObj(unitNr).items.list.AddWeight(game.Data.UnitObj(unitNr).tempRequestItems.Id(nr2), game.Data.UnitObj(unitNr).tempRequestItems.Weight(nr2), 0, 0, 0, 0, 0, True, False, False)
-                    Next
-                    game.Data.HistoricalUnitObj(hisNr).SetHisVarValue(81, 0)
+                    If hisNr > -1 Then
+                        game.Data.UnitObj(unitNr).items = New ItemList
+                        Helper_MakeListForUnitRequests(dataLib, game.Data.HistoricalUnitObj(hisNr).ID, True, False, False)
+                        For nr2 = 0 To game.Data.UnitObj(unitNr).tempRequestItems.Counter
+                            game.Data.UnitObj(unitNr).items.list.AddWeight(game.Data.UnitObj(unitNr).tempRequestItems.Id(nr2), game.Data.UnitObj(unitNr).tempRequestItems.Weight(nr2), 0, 0, 0, 0, 0, True, False, False)
+                        Next
+                        game.Data.HistoricalUnitObj(hisNr).SetHisVarValue(81, 0)
+                    End If
                     game.Data.UnitObj(unitNr).SupplyConsume = 100
                     For nr = 0 To game.Data.UnitObj(unitNr).SFCount
                         sfNr = game.Data.UnitObj(unitNr).SFList(nr)
