@@ -132,8 +132,6 @@ Partial Public Class EventRelatedClass
 
         lvar = game.Data.MapObj(0).HexObj(ax, ay).GetHexLibVarValue(game.Data.FindLibVar("rad", "SE_Random"))
 
-        lvar = 10
-
         ' Each band doubles the previous threshold: above 50 is band 1, above 100 band 2, up to
         ' band 9 above 12800.
         If lvar > 12800 Then
@@ -424,7 +422,7 @@ Partial Public Class EventRelatedClass
                 Dim tooy As Integer = game.Data.MapObj(0).HexObj(ax, ay).GetHexLibVarValue(salt)
                 If newhex.onmap Then
                     limy = Math.Max(limy, GetSalinityMod(game.Data.MapObj(0).HexObj(newhex.x, newhex.y).GetHexLibVarValue(salt)))
-                    tooy = Math.Max(tooy, game.Data.MapObj(0).HexObj(ax, ay).GetHexLibVarValue(salt))
+                    tooy = Math.Max(tooy, game.Data.MapObj(0).HexObj(newhex.x, newhex.y).GetHexLibVarValue(salt))
                 End If
                 ' The best salinity factor among the river sides is kept. With no river side salm
                 ' stays 0, so the whole modifier is 0.
@@ -586,8 +584,8 @@ Partial Public Class EventRelatedClass
             'From 0.5 to 0.25
             v = 0.5F - CSng(((mg10 - 100) / 300) * 0.25)
         ElseIf mg10 < 800 Then
-            'From 0.5 to 0.25
-            v = 0.5F - CSng(((mg10 - 400) / 400) * 0.25)
+            'Stays at 0.25
+            v = 0.25F
         Else
             'From 0.25 to 0
             v = 0.25F - CSng(((mg10 - 800) / 1200) * 0.25)
