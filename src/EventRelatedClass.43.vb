@@ -98,7 +98,7 @@ Partial Public Class EventRelatedClass
         Dim oldFreeFolk As Integer
         Dim newFreeFolk As Integer
         Dim tempLibvarValue As Integer
-        Dim libvarFreefolk As Integer
+        Dim libvarFreefolk As Integer = game.Data.FindLibVar("freefolk", Info)
         If hasLocation Then
             libvarFreefolk = game.Data.FindLibVar("freefolk", Info)
             tempLibvarValue = game.Data.MapObj(0).HexObj(useX, useY).GetHexLibVarValue(libvarFreefolk)
@@ -379,7 +379,7 @@ Partial Public Class EventRelatedClass
             oldValue = Val(game.Data.StringListObj(zoneListID).GetData(0, hexLibvarID, 6))
             If oldValue > 0 Then
                 oldValue = game.HandyFunctionsObj.GetLocationByID(oldValue)
-                If oldValue > -1 Then
+                If oldValue > -1 And locationNumber > -1 Then
                     game.Data.LocObj(locationNumber).HQ = game.Data.LocObj(oldValue).HQ
                 End If
             End If
