@@ -245,7 +245,6 @@ Partial Public Class EventRelatedClass
         setting35 = CInt(Val(game.Data.StringListObj(settingsList).GetData(0, 35, 2)))
         setting36 = CInt(Val(game.Data.StringListObj(settingsList).GetData(0, 36, 2)))
         freeApBonus = 0
-        If game.EventRelatedObj.CheckHardHasRegimeFeat(regimeID, 536) > 0 Then freeApBonus = 50
 
         ' prodModMin starts at 100 for every asset and only ever goes down.
         ReDim prodModMin(game.Data.StringListObj(assetsList).Length + 1)
@@ -304,6 +303,8 @@ Partial Public Class EventRelatedClass
                     assetCategory = CInt(Val(game.Data.StringListObj(assetProductionList).GetData(0, assetTypeId, 5)))
                     zoneName = game.Data.StringListObj(zonesList).Data(zoneRow, 7)
                     regimeID = CInt(Val(game.Data.StringListObj(zonesList).Data(zoneRow, 8)))
+                    freeApBonus = 0
+                    If game.EventRelatedObj.CheckHardHasRegimeFeat(regimeID, 536) > 0 Then freeApBonus = 50
 
                     hqLocationId = CInt(Val(game.Data.StringListObj(zonesList).Data(zoneRow, 6)))
                     hqLocationNr = game.HandyFunctionsObj.GetLocationByID(hqLocationId)
@@ -403,7 +404,7 @@ Partial Public Class EventRelatedClass
                                                 ' X past either edge is folded back onto the map,
                                                 ' while Y is clamped to the map's height. The same
                                                 ' adjustment is used in every map scan below.
-                                                If mapX > game.Data.MapObj(0).MapWidth Then mapX -= game.Data.MapObj(0).MapWidth - 1
+                                                If mapX > game.Data.MapObj(0).MapWidth Then mapX -= game.Data.MapObj(0).MapWidth + 1
                                                 If mapX < 0 Then mapX = game.Data.MapObj(0).MapWidth - (Math.Abs(mapX) - 1)
 
                                                 If game.Data.MapObj(0).HexObj(mapX, mapY).Regime = game.Data.MapObj(0).HexObj(hx, hy).Regime Then
@@ -455,7 +456,7 @@ Partial Public Class EventRelatedClass
                             For gy = startY To endY
                                 mapX = gx
                                 mapY = gy
-                                If mapX > game.Data.MapObj(0).MapWidth Then mapX -= game.Data.MapObj(0).MapWidth - 1
+                                If mapX > game.Data.MapObj(0).MapWidth Then mapX -= game.Data.MapObj(0).MapWidth + 1
                                 If mapX < 0 Then mapX = game.Data.MapObj(0).MapWidth - (Math.Abs(mapX) - 1)
 
                                 ' Only hexes of the base hex's regime within 6 columns and rows
@@ -591,7 +592,7 @@ Partial Public Class EventRelatedClass
                                 For gy = startY To endY
                                     mapX = gx
                                     mapY = gy
-                                    If mapX > game.Data.MapObj(0).MapWidth Then mapX -= game.Data.MapObj(0).MapWidth - 1
+                                    If mapX > game.Data.MapObj(0).MapWidth Then mapX -= game.Data.MapObj(0).MapWidth + 1
                                     If mapX < 0 Then mapX = game.Data.MapObj(0).MapWidth - (Math.Abs(mapX) - 1)
 
                                     If assetIndexMatrix.Value(mapX, mapY) > 0 And assetIndexMatrix.Value(mapX, mapY) < 9999999 Then
@@ -1069,7 +1070,7 @@ Partial Public Class EventRelatedClass
                                             ' prodFactor.
                                             prodModValue = prodModMin(row)
                                         End If
-                                        itemValue = CInt(Math.Ceiling(itemValue * prodModValue / 100.0))
+                                        itemValue = CInt(Math.Floor(itemValue * prodModValue / 100.0))
                                         If efficiencyMod > 0 Then
                                             itemValue = CInt(Math.Floor(efficiencyMod * itemValue / 100.0))
                                         End If
