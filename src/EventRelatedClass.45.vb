@@ -582,8 +582,10 @@ Partial Public Class EventRelatedClass
             hpscore = hpscore * a3 / 100
         End If
         If forFarmType = 3 Then
-            min5 = min5 * 100 / ((ys2 + xs2) / 2)
-            rain3 = rain3 * 100 / ((ys2 + xs2) / 2)
+            If (ys2 + xs2) <> 0 Then
+                min5 = min5 * 100 / ((ys2 + xs2) / 2)
+                rain3 = rain3 * 100 / ((ys2 + xs2) / 2)
+            End If
             hpscore = 100
             ' Type 3 does the same with b1 and b2 against the coldest season, and xs1 and b3
             ' against the warmest.
