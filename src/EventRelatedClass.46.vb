@@ -329,7 +329,7 @@ Partial Public Class EventRelatedClass
         For x = 0 To maxX
             For y = 0 To maxY
                 vegetation.Value(x, y) = game.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(temp1)
-                zones.Value(x, y) = game.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(temp2)
+                If zones.Value(x, y) > 0 Then zones.Value(x, y) = game.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(temp2)
                 heightMap.Value(x, y) = game.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(temp3)
                 miningMap.Value(x, y) = game.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(temp4)
                 colonyMap.Value(x, y) = game.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(temp5)
@@ -1597,7 +1597,7 @@ Partial Public Class EventRelatedClass
                             pop = 200
                             basePop = 200
                         End If
-                        If regimeClass = 1 And regimeNr = 1 Then
+                        If regimeClass = 1 Then
                             If startType = 1 Then
                                 pop += 50
                                 basePop += 50
@@ -2756,7 +2756,7 @@ Partial Public Class EventRelatedClass
                     End If
                     If setting110 = 1 Then
                         freeFolk += RandyNumber.Next(100, 200)
-                        freeFolk = CInt(pop * RandyNumber.Next(100, 200) / 100)
+                        freeFolk += CInt(pop * RandyNumber.Next(100, 200) / 100)
                     End If
                     game.Data.StringListObj(zoneListId).SetData(0, zoneId, 7, zoneName, False)
                     game.Data.StringListObj(zoneListId).SetData(0, zoneId, 8, regimeId, False)
@@ -3596,6 +3596,7 @@ Partial Public Class EventRelatedClass
                     temp3 = Math.Max(CInt(temp1 / 2), 99)
                     If temp3 > temp1 Then temp3 = temp1
                     If temp1 < 50 * temp11 Then temp3 = temp1
+                    If freeFolkHexes.Counter = -1 Then temp3 = temp1
                     temp1 -= temp3
                     game.Data.MapObj(0).HexObj(x, y).SetHexLibVarValue(freeFolkVar, temp3)
                 Loop
