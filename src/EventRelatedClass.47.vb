@@ -152,7 +152,7 @@ Partial Public Class EventRelatedClass
                 If maximum_value = 0 Then
                     'no free folk exist for this zone, yet. Pick randomly one zone of that type, and set the production there:
                     zp_alllist = New SimpleList()
-                    If zoneexists > 0 Then
+                    If zoneid > 0 Then
                         For hex_x = 0 To game.Data.MapObj(0).MapWidth
                             For hex_y = 0 To game.Data.MapObj(0).MapHeight
                                 ' Only hexes of this zone with Location -1 are candidates, and
@@ -172,7 +172,7 @@ Partial Public Class EventRelatedClass
                         Next
                     End If
                     zp_alllist.SortHighSpeed()
-                    If zp_alllist.Counter > -10 Then
+                    If zp_alllist.Counter > -1 Then
                         hex_x = zp_alllist.Data1(0)
                         hex_y = zp_alllist.Data2(0)
                         ' The hex receives the whole list total, not a share of it.
