@@ -647,7 +647,7 @@ Partial Public Class EventRelatedClass
                             If sngAr2.Value(x, y) < 1 Then
                                 biggestHexNameListId += 1
                                 hname = game.Data.StringListObj(zoneNameStrID).GetData(0, zoneID, 7)
-                                game.Data.StringListObj(HexNameStrID).AddRowWithData(biggestHexNameListId.ToString, hname, "8", NumZones.ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                                game.Data.StringListObj(HexNameStrID).AddRowWithData(biggestHexNameListId.ToString, hname, "8", zoneID.ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                                 sngAr2.Value(x, y) = biggestHexNameListId
                                 For fx = 0 To MapWidth
                                     For fy = 0 To MapHeight
