@@ -445,7 +445,7 @@ Partial Public Class EventRelatedClass
                     Dim zoneKey As Integer
                     zoneKey = zoneCap.Value(k4, k5)
                     Dim regimeID As Integer
-                    regimeID = game.Data.RegimeObj(game.Data.MapObj(0).HexObj(k4, k5).Regime).id
+                    If game.Data.MapObj(0).HexObj(k4, k5).Regime > -1 Then regimeID = game.Data.RegimeObj(game.Data.MapObj(0).HexObj(k4, k5).Regime).id
                     If zoneKey > 0 Then
                         For a1 As Integer = 1 To game.Data.RegimeCounter
                             Dim folkval As Integer = CInt(Val(game.Data.StringListObj(sFolkHealthHex).GetData3(0, game.Data.RegimeObj(a1).id, 1, KID, 2, "spies", 3)))
@@ -636,7 +636,7 @@ Partial Public Class EventRelatedClass
                         End If
                         'the ai has some target for this zone
                         'in addition there is no angriffsziel for the zone (which should be removed first)
-                        If myTargetID > 0 And cleanUp2 Then
+                        If myTargetID > 0 And cleanUp2 AndAlso game.Data.MapObj(0).HexObj(xx, yy).Regime > -1 Then
                             If game.Data.RegimeObj(game.Data.MapObj(0).HexObj(xx, yy).Regime).id = myTargetID Then
                                 'the hex is under his control, and it is attackable
                                 game.Data.StringListObj(sArmiesSymbols).Data(i, 14) = myID.ToString
