@@ -274,7 +274,7 @@ Partial Public Class EventRelatedClass
                 chosenbackupjobpref = 100
             End If
 
-            relationdiff = chosenbackupjobpref - existingbackupjobpref
+            relationdiff = Math.Max(0, chosenbackupjobpref) - existingbackupjobpref
             If relationdiff < 0 Then Helper_LeaderRelationLog(choice, "" & relationdiff.ToString & " due to appointment of " & leadername)
             If relationdiff > 0 Then Helper_LeaderRelationLog(choice, "+" & relationdiff.ToString & " due to appointment of " & leadername)
 
@@ -558,7 +558,7 @@ Partial Public Class EventRelatedClass
                 chosenbackupjobpref = 100
             End If
 
-            relationdiff = chosenbackupjobpref - existingbackupjobpref
+            relationdiff = Math.Max(0, chosenbackupjobpref) - existingbackupjobpref
             If relationdiff < 0 Then Helper_LeaderRelationLog(choice, "" & relationdiff.ToString & " due to appointment of " & leadername)
             If relationdiff > 0 Then Helper_LeaderRelationLog(choice, "+" & relationdiff.ToString & " due to appointment of " & leadername)
 
