@@ -489,9 +489,9 @@ Partial Public Class EventRelatedClass
             If choice > -1 Then
                 Dim jobresult12 As Integer = Val(game.Data.StringListObj(leaderrels_stringlist).GetData(0, choice, 6))
 
-                ' If the old job is 3 or 4, the old unit's HisVar 61 is cleared, because a
+                ' If the old job is 2, 3 or 4, the old unit's HisVar 61 is cleared, because a
                 ' governor gets no unit link.
-                If (jobresult12 = 3 Or jobresult12 = 4) And current_pc > 0 Then
+                If (jobresult12 = 2 Or jobresult12 = 3 Or jobresult12 = 4) And current_pc > 0 Then
                     Dim com_id12 As Integer = game.HandyFunctionsObj.GetHistoricalUnitByID(current_pc)
                     If com_id12 > -1 Then
                         game.Data.HistoricalUnitObj(com_id12).SetHisVarValue(61, 0)
