@@ -221,9 +221,9 @@ Partial Public Class EventRelatedClass
 
             If characterChoiceID > -1 Then
                 Dim selectionPrId As Integer = Val(game.Data.StringListObj(vAppointName).GetData(0, characterChoiceID, 6))
-                ' Jobs 3 and 4 tied to a unit free that unit's slot by clearing variable 61. If
+                ' Jobs 2, 3 and 4 tied to a unit free that unit's slot by clearing variable 61. If
                 ' the unit is not found, nothing is cleared.
-                If (selectionJobId = 3 Or selectionJobId = 4) And selectionJobUnit > 0 Then
+                If (selectionJobId = 2 Or selectionJobId = 3 Or selectionJobId = 4) And selectionJobUnit > 0 Then
                     'leave slot vacant
                     Dim sourceUnitId As Integer = game.HandyFunctionsObj.GetHistoricalUnitByID(selectionJobUnit)
                     If sourceUnitId > -1 Then
@@ -549,7 +549,7 @@ Partial Public Class EventRelatedClass
             If characterChoiceID > -1 Then
                 Dim selectionPrId As Integer = Val(game.Data.StringListObj(vAppointName).GetData(0, characterChoiceID, 6))
 
-                If (selectionJobId = 3 Or selectionJobId = 4) And selectionJobUnit > 0 Then
+                If (selectionJobId = 2 Or selectionJobId = 3 Or selectionJobId = 4) And selectionJobUnit > 0 Then
                     'leave slot vacant
                     Dim sourceUnitId As Integer = game.HandyFunctionsObj.GetHistoricalUnitByID(selectionJobUnit)
 
