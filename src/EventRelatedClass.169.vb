@@ -176,7 +176,11 @@ Partial Public Class EventRelatedClass
 
 
                 If InStr(LCase(texty), "<" & LCase(usiName) & ">") > 0 Or InStr(LCase(texty), "<" & LCase(usiName) & "=") > 0 Then
-                    strPosition = InStr(LCase(texty), "<" & LCase(usiName))
+                    If InStr(LCase(texty), "<" & LCase(usiName) & "=") > 0 Then
+                        strPosition = InStr(LCase(texty), "<" & LCase(usiName) & "=")
+                    Else
+                        strPosition = InStr(LCase(texty), "<" & LCase(usiName) & ">")
+                    End If
                     strPosstr1 = InStr(strPosition, texty, ">")
                     If strPosstr1 > strPosition Then
                         strText = Mid(texty, strPosition, strPosstr1 - strPosition + 1)
