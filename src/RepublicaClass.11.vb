@@ -131,15 +131,15 @@ Partial Public Class RepublicaClass
                         ' Oligarch, Tyrant. The rows are looked up fresh for each leader, so
                         ' earlier removals leave no stale index.
                         If RandyNumber.Next(0, 100) < nowaWlevel * 5 Then 'instead of loyalty
-                            If feat_sadist > 0 Then
+                            If feat_sadist > -1 Then
                                 lostLevel = "Sadist"
                                 game.Data.StringListObj(idLeaderFeats).RemoveRow(feat_sadist)
                             Else
-                                If feat_Oligarch > 0 Then
+                                If feat_Oligarch > -1 Then
                                     lostLevel = "Oligarch"
                                     game.Data.StringListObj(idLeaderFeats).RemoveRow(feat_Oligarch)
                                 Else
-                                    If feat_tyrant > 0 Then
+                                    If feat_tyrant > -1 Then
                                         lostLevel = "Tyrant"
                                         game.Data.StringListObj(idLeaderFeats).RemoveRow(feat_tyrant)
                                     End If
