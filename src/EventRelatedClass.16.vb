@@ -234,7 +234,7 @@ Partial Public Class EventRelatedClass
                 For hexY = 0 To game.Data.MapObj(0).MapHeight
 
                     ' This reverses the superset freezing: landscape 95 goes back to 1, and river
-                    ' types 6, 7 and 5 go back to 2, 3 and 1.
+                    ' types 6, 7, 5 and 4 go back to 2, 3, 1 and 0.
                     If game.Data.MapObj(0).HexObj(hexX, hexY).LandscapeType = 95 Then
                         game.Data.MapObj(0).HexObj(hexX, hexY).LandscapeType = 1
                     End If
@@ -251,7 +251,7 @@ Partial Public Class EventRelatedClass
                             ElseIf riverType = 5 Then
                                 newRiverType = 1
                             ElseIf riverType = 4 Then
-                                newRiverType = 4
+                                newRiverType = 0
                             End If
                             If newRiverType > -1 Then
                                 game.Data.MapObj(0).HexObj(hexX, hexY).RiverType(direction) = newRiverType
