@@ -205,4 +205,28 @@ Public Class PoliticsTests
         Assert.Equal("68", SL(g, "SE_Data", 160).GetData2(0, "31", 1, "popHapiness", 2))
     End Sub
 
+    ' The task priorities a council head confirms (sliders from 0 to 100) are scaled to 100; with
+    ' every slider at 0 there is nothing to scale and the priorities stay as they were.
+    <Fact>
+    Public Sub ConfirmingAllTaskPrioritiesAtZeroKeepsThePriorities()
+        Dim g As GameClass = Scenario()
+        ' the decision data, character function and portrait lists the decision reads
+        For Each id As Integer In New Integer() {186, 204, 310}
+            EventTests.NewList(g, 60, g.Data.FindLibrary("SE_Data"), id)
+        Next
+        ' driver params: instance 5, driver 1 and 2, priority 50 each
+        SL(g, "SE_Data", 185).AddRowWithData("5", "1", "50")
+        SL(g, "SE_Data", 185).AddRowWithData("5", "2", "50")
+        ' the pending decision message of story 7 for instance 5
+        SL(g, "SE_Present", 79).AddRowWithData("", "", "", "", "", "", "", "", "", "", "", "7", "5")
+        g.EditObj.UDSClearInput()
+        g.EditObj.UDSAddInput("CONFIRM", "1")
+        g.EditObj.UDSAddInput("INSTANCE1ID", "5")
+        g.EditObj.UDSAddInput("TASK1", "0")
+        g.EditObj.UDSAddInput("TASK2", "0")
+        g.EventRelatedObj.ExecHardcodedDecision_ChangeTaskPriorities(7)
+        Assert.Equal("50", SL(g, "SE_Data", 185).Data(0, 2))
+        Assert.Equal("50", SL(g, "SE_Data", 185).Data(1, 2))
+    End Sub
+
 End Class
