@@ -229,4 +229,30 @@ Public Class PoliticsTests
         Assert.Equal("50", SL(g, "SE_Data", 185).Data(1, 2))
     End Sub
 
+    ' The weather library's superset: a cold round (temperature type above 3; higher types are
+    ' colder) raises the cumulative freeze, and at 500 a river of type 0 freezes to type 4.
+    <Fact>
+    Public Sub AColdRoundRaisesTheCumulativeFreezeAndFreezesRivers()
+        Dim g As GameClass = EventTests.Game()
+        Dim lb As Integer = EventTests.NewLibrary(g, "VR Weather")
+        Dim id As Integer
+        For id = 1 To 18
+            EventTests.NewList(g, 20, lb, id)
+        Next
+        ' the landscape conversion table's header row names no class of this map
+        SL(g, "VR Weather", 15).AddRowWithData("-1")
+        For Each v As String() In New String()() {New String() {"initialTemperatureType", "10"}, New String() {"cumulativeFreeze", "490"}}
+            g.Data.AddLibVar(lb)
+            g.Data.LibVarObj(g.Data.LibVarCounter).name = v(0)
+            g.Data.LibVarObj(g.Data.LibVarCounter).value = CInt(v(1))
+        Next
+        g.Data.Round = 1
+        g.Data.StartData = New Date(1942, 1, 1)
+        g.Data.MapObj(0).HexObj(1, 1).RiverType(0) = 0
+        g.EventRelatedObj.ExecHardcodedDC_VRWeatherLibrary("VR Weather", 2)
+        ' type 10 adds (10 - 3) * 3 = 21
+        Assert.Equal("511", g.EventRelatedObj.CheckLibVarGlobal("VR Weather", "cumulativeFreeze", 0, 0))
+        Assert.Equal(4, g.Data.MapObj(0).HexObj(1, 1).RiverType(0))
+    End Sub
+
 End Class
