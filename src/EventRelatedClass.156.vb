@@ -82,7 +82,7 @@ Partial Public Class EventRelatedClass
         ' The seed repeats for the same turn and game id, so the doubling decision is stable
         ' across repeated checks. Next(0, 100) yields 0..99 and the test is <=, so
         ' difficultFactions 10 passes on 11 of 100 values.
-        Dim lowCharmBonus As System.Random = New System.Random(game.Data.Turn * CInt(game.Data.GameID / 100))
+        Dim lowCharmBonus As System.Random = New System.Random((game.Data.Turn + 1) * CInt(game.Data.GameID / 100))
         If tmpCharm > 0 AndAlso lowCharmBonus.Next(0, 100) <= tmpCharm Then maxDemandQuantity *= 2
 
         If Helper_PolticsEnabled() Then maxDemandQuantity -= 1
