@@ -464,6 +464,28 @@ Public Class EventTests
         Assert.Equal(5, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Qty)
     End Sub
 
+    ' The law vote screen of a regime whose only faction with seats has no leader (column 6 is
+    ' -1): no leader speaks, and the table and the sway buttons are still drawn.
+    <Fact>
+    Public Sub LawVoteScreenWithoutAFactionLeaderIsStillBuilt()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Dim ev, i As Integer
+        For i = 0 To g.Data.EventCounter
+            If g.Data.EventObj(i).Name = "AddButton" Then ev = i
+        Next
+        PoliticsTests.SL(g, "SE_Data", 210).AddRowWithData("1", "voteLaw", "7")
+        PoliticsTests.SL(g, "SE_Data", 210).AddRowWithData("1", "voteType", "1")
+        PoliticsTests.SL(g, "SE_Politics", 572).AddRowWithData("7", "", "Free Press")
+        ' faction 5 of regime 1 with 10 seats and no leader
+        PoliticsTests.SL(g, "SE_Data", 200).AddRowWithData("5", "", "", "1", "Scribes", "", "-1", "", "", "", "", "10")
+        ' every button the screen adds counts one in game slot 0
+        SetVar(g, ev, 3, 0, 2, "1")
+        g.Data.GameSlot(0) = 0
+        g.EventRelatedObj.ExecHardcodedStory_LawVote(0, 0, 0)
+        ' lean back, law info and the six sway buttons
+        Assert.Equal(8, g.Data.GameSlot(0))
+    End Sub
+
     Private Shared Function CheckListId(g As GameClass, libName As String, id As Integer) As Integer
         Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
     End Function
