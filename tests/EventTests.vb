@@ -486,6 +486,19 @@ Public Class EventTests
         Assert.Equal(8, g.Data.GameSlot(0))
     End Sub
 
+    ' A policy speech whose only goal type (91, war on a regime bordering ours) has no candidate,
+    ' as our regime owns no zone: no goal is recorded and the speech is still made.
+    <Fact>
+    Public Sub PolicySpeechWithoutAViableGoalRecordsNone()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        NewList(g, 60, g.Data.FindLibrary("SE_Data"), 256)
+        NewList(g, 60, g.Data.FindLibrary("SE_Data"), 397)
+        PoliticsTests.SL(g, "SE_Data", 397).AddRowWithData("1", "91")
+        g.EventRelatedObj.ExecHardcodedStory_Speech_Make(0, 0, 0)
+        Assert.Equal(-1, PoliticsTests.SL(g, "SE_Data", 398).Length)
+        Assert.Equal("3", PoliticsTests.SL(g, "SE_Data", 210).GetData2(0, "1", 1, "lastSpeech", 2))
+    End Sub
+
     Private Shared Function CheckListId(g As GameClass, libName As String, id As Integer) As Integer
         Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
     End Function
