@@ -499,6 +499,27 @@ Public Class EventTests
         Assert.Equal("3", PoliticsTests.SL(g, "SE_Data", 210).GetData2(0, "1", 1, "lastSpeech", 2))
     End Sub
 
+    ' The Discovery Focus screen offers a kind 3 tech group (list 190, weight in column 10) that
+    ' our regime holds with a positive value (list 187), besides No Discovery Focus.
+    <Fact>
+    Public Sub DiscoveryFocusScreenOffersTheRegimesTechGroups()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Dim ev, i As Integer
+        For Each i In New Integer() {186, 187, 190}
+            NewList(g, 60, g.Data.FindLibrary("SE_Data"), i)
+        Next
+        For i = 0 To g.Data.EventCounter
+            If g.Data.EventObj(i).Name = "AddButton" Then ev = i
+        Next
+        PoliticsTests.SL(g, "SE_Data", 190).AddRowWithData("3", "Optics", "3", "", "", "", "", "", "", "", "10")
+        PoliticsTests.SL(g, "SE_Data", 187).AddRowWithData("3", "1", "5")
+        SetVar(g, ev, 3, 0, 2, "1")
+        g.Data.GameSlot(0) = 0
+        g.EventRelatedObj.ExecHardcodedStory_SetDiscoveryFocus(0, 0, 0)
+        ' New Focus for Optics and No Discovery Focus
+        Assert.Equal(2, g.Data.GameSlot(0))
+    End Sub
+
     Private Shared Function CheckListId(g As GameClass, libName As String, id As Integer) As Integer
         Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
     End Function
