@@ -422,7 +422,7 @@ Public Class DC2AIClass
                             i = 0
                             If .Historical > -1 Then
                                 For g = 0 To 9
-                                    If game.Data.HistoricalUnitObj(.Historical).SubParts(g) > 0 Then i += 1
+                                    If game.Data.HistoricalUnitObj(.Historical).SubParts(g) > -1 Then i += 1
                                 Next
                             End If
                             If i >= game.Data.RuleVar(937) Then topList.Add(u, .TempUnitPowerAbs, 0, 0, 0, 0, 0, True, False)
