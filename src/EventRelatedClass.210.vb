@@ -1041,6 +1041,8 @@ Partial Public Class EventRelatedClass
                             IO_AddLine(lineX, thermoTop + lineY, lineX - 10, thermoTop + lineY, 0, 0, 0, 200, 1)
 
                             relation2 = CInt(Val(game.Data.StringListObj(stringlistMTHHI).GetData3(0, mth1, 1, regimeid2, 2, "relation", 3)))
+                            statustxt = (relation2 + 50).ToString
+                            shift = -1 + statustxt.Length * 7
                             value2 = CInt(Val(game.Data.StringListObj(stringlistMTHHI).GetData3(0, mth1, 1, regimeid2, 2, "status", 3)))
                             totalStock2 = game.Data.StringListObj(stringlistMTH).GetData(0, regimeid2, 3) & " MTH" & vbCrLf & "Relation: " & (relation2 + 50).ToString
                             ' Status 0 is shown as status quo and 1 as war. War also adds a red
