@@ -135,4 +135,22 @@ Public Class FaultTests
         f.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' The budget report (Secretary, Empire Budget) lists a category whose asset-6 share targets a
+    ''' research the regime has made no progress on yet (no SE_Data 238 row): it shows 0% for it.
+    ''' </summary>
+    <Fact>
+    Public Sub BudgetShowsAResearchTargetWithoutProgressAtZero()
+        Dim g As GameClass = SEScenario.MakeWar(4, 4)
+        Dim regId As String = g.Data.RegimeObj(0).id.ToString
+        ' Category 5 of budget type 7 (listed) for the regime, 40% and 100 BP.
+        SEScenario.List(g, 184).AddRowWithData("5", "7", regId, "40", "", "100")
+        SEScenario.List(g, 188).AddRowWithData("7", "Science", "1")
+        ' Its asset-6 share row targets research 3.
+        SEScenario.List(g, 185).AddRowWithData("5", "6", "100", "100", "3")
+        SEScenario.List(g, 236).AddRowWithData("3", "Optics")
+        g.EventRelatedObj.ExecHardcodedStory_Secretary_RegimeBudget(0, 0, 0)
+        Assert.Contains("[text]Optics at 0%[/text]", SEScenario.List(g, 158, "SE_IO").GetData(0, "FINALTEXT", 1))
+    End Sub
+
 End Class
