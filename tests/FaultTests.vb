@@ -153,4 +153,17 @@ Public Class FaultTests
         Assert.Contains("[text]Optics at 0%[/text]", SEScenario.List(g, 158, "SE_IO").GetData(0, "FINALTEXT", 1))
     End Sub
 
+    ''' <summary>
+    ''' The tax report (Secretary, Tax Overview) of a regime that owns a unit without a historical
+    ''' unit is drawn in full, soldier salaries included.
+    ''' </summary>
+    <Fact>
+    Public Sub TaxReportWithAUnitWithoutHistoricalUnit()
+        Dim g As GameClass = SEScenario.MakeWar(4, 4)
+        Dim unr As Integer = g.Data.AddUnit(1, 1, 0)
+        g.Data.UnitObj(unr).Regime = 0
+        g.EventRelatedObj.ExecHardcodedStory_Secretary_TaxOverview(0, 0, 0)
+        Assert.Contains("[text]SOLDIERS AND LEADER SALARIES[/text]", SEScenario.List(g, 158, "SE_IO").GetData(0, "FINALTEXT", 1))
+    End Sub
+
 End Class
