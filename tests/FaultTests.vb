@@ -166,4 +166,22 @@ Public Class FaultTests
         Assert.Contains("[text]SOLDIERS AND LEADER SALARIES[/text]", SEScenario.List(g, 158, "SE_IO").GetData(0, "FINALTEXT", 1))
     End Sub
 
+    ''' <summary>
+    ''' Check 216 (water level of an area slot): water that exactly fills the lowest hexes up to the
+    ''' next height gives that height, on a 3 by 3 map with four hexes at 0 and five at 10.
+    ''' </summary>
+    <Fact>
+    Public Sub WaterThatFillsTheLowestHexesExactlyReachesTheNextHeight()
+        Dim g As GameClass = TestGame.MakeGame()
+        Dim x, y As Integer
+        g.Data = New DataClass(2, 2, True)
+        For x = 0 To 2
+            For y = 0 To 2
+                g.Data.MapObj(0).HexObj(x, y).AreaCode(0) = If(x < 2 And y < 2, 0, 10)
+            Next
+        Next
+        ' Level 1 pours 1 * 2 * 2 = 4, one per low hex; heights are counted in steps of 10.
+        Assert.Equal(1, g.EventRelatedObj.CheckAreaslotWaterLevel(0, 1, 0, 0))
+    End Sub
+
 End Class
