@@ -676,7 +676,7 @@ Partial Public Class EventRelatedClass
                 text = ""
                 For i = 2 To game.Data.RegimeCounter
                     If (i <> regSlot) And (game.Data.RegimeObj(i).Sleep = False Or isOwnRegime = True Or DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled() = True) Then
-                        If (game.Data.RegimeObj(regSlot).RegimeRel(i) = 0) And (game.Data.RegimeObj(regSlot).hideFromList = False) Then
+                        If (game.Data.RegimeObj(regSlot).RegimeRel(i) = 0) And (game.Data.RegimeObj(i).hideFromList = False) Then
                             otherRegSize = Val(game.Data.StringListObj(dipList2).GetData(0, game.Data.RegimeObj(i).id, 1))
                             If otherRegSize > 1 Then
                                 ' This overwrites diplo_Clear. The mood above has already used the
@@ -713,7 +713,7 @@ Partial Public Class EventRelatedClass
                 text = ""
                 For i = 2 To game.Data.RegimeCounter
                     If (i <> regSlot) And (game.Data.RegimeObj(i).Sleep = False Or isOwnRegime = True Or DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled() = True) Then
-                        If (game.Data.RegimeObj(regSlot).RegimeRel(i) = 0) And (game.Data.RegimeObj(regSlot).hideFromList = False) Then
+                        If (game.Data.RegimeObj(regSlot).RegimeRel(i) = 0) And (game.Data.RegimeObj(i).hideFromList = False) Then
                             otherRegSize = Val(game.Data.StringListObj(dipList2).GetData(0, game.Data.RegimeObj(i).id, 1))
                             If otherRegSize > 1 Then
                                 diplo_Clear = Val(game.Data.StringListObj(recon).GetData3(0, currentregimeid, 1, game.Data.RegimeObj(i).id, 2, "dipClear", 3))
