@@ -447,7 +447,7 @@ Partial Public Class EventRelatedClass
 
             regimeList = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID(seData, 143, 0, 0))
             sourceZone = -1
-            If datastring.Length > 0 Then
+            If IsNothing(datastring) = False AndAlso datastring.Length > 0 Then
                 sourceZone = Val(datastring)
             End If
             ' The unit appears on the location of zone datastring (list 123, column 6); nothing
