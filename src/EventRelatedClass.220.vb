@@ -86,7 +86,7 @@ Partial Public Class EventRelatedClass
 
         Dim reportHeader As String = regimeName2 + " Economy Report"
 
-        Dim oListId As Integer
+        Dim oListId As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(sourceKey, 184, 0, 0))
         Dim characterId2 As Integer = Val(game.Data.StringListObj(oListId).GetData2(1, 30, 2, regimeId, 0))
 
         ' If the first lookup finds no positive character id, the same list is tried again with 32
@@ -353,7 +353,7 @@ Partial Public Class EventRelatedClass
 
         Dim reportHeader As String = regimeName + " Military Report"
 
-        Dim oListId As Integer
+        Dim oListId As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(sourceKey, 184, 0, 0))
         Dim characterId2 As Integer = Val(game.Data.StringListObj(oListId).GetData2(1, 30, 2, regimeId, 0))
 
         If characterId2 < 1 Then characterId2 = Val(game.Data.StringListObj(oListId).GetData2(1, 32, 2, regimeId, 0))
