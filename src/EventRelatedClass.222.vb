@@ -194,7 +194,7 @@ Partial Public Class EventRelatedClass
         headline = targetRegimeName & " Overview"
 
 
-        Dim locationCharacterRegime As Integer
+        Dim locationCharacterRegime As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(SE_DataName, 184, 0, 0))
         characterId = Val(game.Data.StringListObj(locationCharacterRegime).GetData2(1, 30, 2, currentregimeid, 0))
         If (characterId < 1) Then characterId = Val(game.Data.StringListObj(locationCharacterRegime).GetData2(1, 32, 2, currentregimeid, 0))
 
