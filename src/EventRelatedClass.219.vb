@@ -80,7 +80,7 @@ Partial Public Class EventRelatedClass
         End If
 
         Dim temptext1 As String = "Trade Report"
-        Dim rid_Characters As Integer
+        Dim rid_Characters As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(tst3, 184, 0, 0))
         Dim tempvalue As Integer = Val(game.Data.StringListObj(rid_Characters).GetData2(1, 30, 2, p, 0))
         If tempvalue < 1 Then tempvalue = Val(game.Data.StringListObj(rid_Characters).GetData2(1, 32, 2, p, 0))
         ' With a value found, the intro and the character id come from it. Otherwise a generic
