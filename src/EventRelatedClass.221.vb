@@ -137,7 +137,7 @@ Partial Public Class EventRelatedClass
 
         '---introduction---
         xOffset = pic
-        yOffset = 30
+        yOffset = Math.Max(StartY, 30)
 
         yOffset = yOffset + 20
         pText = "Sir," & vbNewLine & vbNewLine
