@@ -212,7 +212,7 @@ Partial Public Class EventRelatedClass
         '…………………Left Column…………………
         colX = 0
         xx = colX
-        yy = 30
+        yy = Math.Max(yy, 30)
 
 
         yy += 20
