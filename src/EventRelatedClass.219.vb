@@ -85,20 +85,21 @@ Partial Public Class EventRelatedClass
         If tempvalue < 1 Then tempvalue = Val(game.Data.StringListObj(rid_Characters).GetData2(1, 32, 2, p, 0))
         ' With a value found, the intro and the character id come from it. Otherwise a generic
         ' intro is used, and the character id is taken from Helper_GetCharacterId(p, 8, 0, 0, -1).
+        Dim tempheight As Integer
         If tempvalue > 0 Then
             displaymoderID = Helper_GetCharacterId(p, 5, tempvalue, -1, -1)
-            Dim tempheight As Integer = Helper_TextIntro(temptext1, 1, tempvalue, 1)
+            tempheight = Helper_TextIntro(temptext1, 1, tempvalue, 1)
         ElseIf displaymoderID < 1 Then
-            Dim tempheight As Integer = Helper_TextIntro(temptext1, 0, -1, 1)
+            tempheight = Helper_TextIntro(temptext1, 0, -1, 1)
             displaymoderID = Helper_GetCharacterId(p, 8, 0, 0, -1)
         End If
         Dim characterid As Integer = displaymoderID
 
         Dim storyfocus As Integer = 0
         Dim tempx As Integer = storyfocus
-        ' Text starts at x 0 and y 50 (30 + 20). Each block below adds its returned height to
-        ' tempy, so the blocks stack without overlapping.
-        Dim tempy As Integer = 30
+        ' Text starts at x 0 and y 50 (30 + 20), or 20 below a taller intro. Each block below adds
+        ' its returned height to tempy, so the blocks stack without overlapping.
+        Dim tempy As Integer = Math.Max(tempheight, 30)
         tempy += 20
         Dim temptext As String = "Sir," & vbNewLine & vbNewLine
         temptext &= "Our trade analysts have compiled you the following report."
