@@ -165,4 +165,15 @@ Public Class DataTests
         Assert.Equal(7, d.RegimeObj(1).SProd(0, 0))
     End Sub
 
+    ' Helper_AutoBudget (turn budget dispersal) for a regime without top-level budget rows: an
+    ' empty weight list totals 0, and adding points to no entries never reaches 100.
+    <Fact>
+    Public Sub AutoBudgetWithoutBudgetRowsEnds()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Dim t As New System.Threading.Thread(Sub() g.EventRelatedObj.Helper_AutoBudget())
+        t.IsBackground = True
+        t.Start()
+        Assert.True(t.Join(20000))
+    End Sub
+
 End Class
