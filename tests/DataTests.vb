@@ -176,4 +176,16 @@ Public Class DataTests
         Assert.True(t.Join(20000))
     End Sub
 
+    ' Helper_MakeOpenDecisions handles every pending row (SE_Present 79) and then empties the
+    ' list, the last row too, so no row is handled again next turn.
+    <Fact>
+    Public Sub OpenDecisionsEmptyThePendingList()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Dim pending As StringListClass = PoliticsTests.SL(g, "SE_Present", 79)
+        pending.AddRowWithData("1")
+        pending.AddRowWithData("2")
+        g.EventRelatedObj.Helper_MakeOpenDecisions()
+        Assert.Equal(-1, pending.Length)
+    End Sub
+
 End Class
