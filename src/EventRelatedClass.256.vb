@@ -601,7 +601,8 @@ Partial Public Class EventRelatedClass
             heco_proto.reg = game.Data.MapObj(0).HexObj(xcoord, ycoord).Regime
             If heco_proto.zoneId = dataId Or (dataId = -1 And ((heco_proto.reg = game.Data.Turn And heco_proto.reg > -1))) Then
 
-                heco_proto.regid = game.Data.RegimeObj(heco_proto.reg).id
+                heco_proto.regid = -1
+                If heco_proto.reg > -1 Then heco_proto.regid = game.Data.RegimeObj(heco_proto.reg).id
 
                 If heco_proto.reg = 1 Then
                     targetRegime = targetRegime
@@ -801,7 +802,8 @@ Partial Public Class EventRelatedClass
             heco_proto.reg = game.Data.MapObj(0).HexObj(xcoord, ycoord).Regime
             If heco_proto.zoneId = dataId Or (dataId = -1 And ((heco_proto.reg = game.Data.Turn And heco_proto.reg > -1))) Then
 
-                heco_proto.regid = game.Data.RegimeObj(heco_proto.reg).id
+                heco_proto.regid = -1
+                If heco_proto.reg > -1 Then heco_proto.regid = game.Data.RegimeObj(heco_proto.reg).id
 
                 If heco_proto.reg = 1 Then
                     targetRegime = targetRegime
