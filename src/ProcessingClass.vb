@@ -340,6 +340,7 @@ Partial Public Class ProcessingClass
         ' taken, the last name drawn is used anyway.
         Do While foundNew = 0 And counter < 999
             random = GetRandomFromStringList(smallListNr, 0)
+            If random = -1 Then Exit Sub
             counter = counter + 1
             ModelString = game.Data.StringListObj(smallListNr).Data(random, 1)
             counter2 = -1
