@@ -428,13 +428,13 @@ Partial Public Class ProcessingClass
             ' The forename replaces CommanderName. The nickname is still appended with a space
             ' when no forename list is found, so an overwritten slot then keeps its old name plus
             ' the nickname.
-            game.Data.HistoricalUnitObj(RetNr).CommanderName = game.Data.StringListObj(tempint).Data(tempint2, 1)
+            If tempint2 > -1 Then game.Data.HistoricalUnitObj(RetNr).CommanderName = game.Data.StringListObj(tempint).Data(tempint2, 1)
         End If
         tempint = CInt(Val(game.Data.StringListObj(SP).Data(RP, 12)))
         tempint = game.HandyFunctionsObj.GetStringListByID(tempint)
         If tempint > -1 Then
             tempint2 = GetRandomFromStringList(tempint, 0)
-            game.Data.HistoricalUnitObj(RetNr).CommanderName &= " " & game.Data.StringListObj(tempint).Data(tempint2, 1)
+            If tempint2 > -1 Then game.Data.HistoricalUnitObj(RetNr).CommanderName &= " " & game.Data.StringListObj(tempint).Data(tempint2, 1)
         End If
 
         'Create cached sprites
