@@ -95,4 +95,18 @@ Public Class HandyFunctionsTests
         Assert.NotNull(g.DC2AIObj)
     End Sub
 
+    ' A minor in slot 1 that lost its last zone to the regime in slot 2 is removed: the slots
+    ' above it move down one, so the new owner handed back is 1, the same regime as Turn.
+    <Fact>
+    Public Sub RemoveRegimeHandsBackTheNewOwnersShiftedNumber()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Dim owner As Integer
+        g.Data.AddRegime()
+        g.Data.Turn = 2
+        owner = g.EventRelatedObj.Helper_RemoveRegime(1, 2)
+        Assert.Equal(1, g.Data.RegimeCounter)
+        Assert.Equal(1, g.Data.Turn)
+        Assert.Equal(1, owner)
+    End Sub
+
 End Class
