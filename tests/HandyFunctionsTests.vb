@@ -109,4 +109,29 @@ Public Class HandyFunctionsTests
         Assert.Equal(1, owner)
     End Sub
 
+    ' Money against goods is measured each round from round 2 on: a rise takes up to 3% of the
+    ' treasuries once, and the next round, with nothing changed since, is measured against that
+    ' round, so the treasuries are not cut again.
+    <Fact>
+    Public Sub MonetaryConstantComparesEachRoundWithTheRoundBefore()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Dim keys As StringListClass = PoliticsTests.SL(g, "SE_Data", 160)
+        Dim treasury As StringListClass = PoliticsTests.SL(g, "SE_Trade", 252)
+        PoliticsTests.SL(g, "SE_Data", 123).AddRowWithData("1")
+        PoliticsTests.SL(g, "SE_Data", 156).AddRowWithData("50", "", "0")
+        PoliticsTests.SL(g, "SE_Data", 156).AddRowWithData("51", "", "0")
+        keys.AddRowWithData("1", "pop", "1000")
+        keys.AddRowWithData("1", "popCredits", "1000")
+        treasury.AddRowWithData("7", "1000")
+        g.Data.Round = 2
+        g.EventRelatedObj.MonetaryConstant()
+        keys.SetData2(0, "1", 1, "popCredits", 2, "1500")
+        g.Data.Round = 3
+        g.EventRelatedObj.MonetaryConstant()
+        Assert.Equal("970", treasury.GetData(0, 7, 1))
+        g.Data.Round = 4
+        g.EventRelatedObj.MonetaryConstant()
+        Assert.True(CInt(treasury.GetData(0, 7, 1)) >= 970)
+    End Sub
+
 End Class
