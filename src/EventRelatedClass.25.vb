@@ -564,7 +564,10 @@ Partial Public Class EventRelatedClass
                 cloc = game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).Location
                 ' The damage ratio is kept across the type change. Example: 30 of 60 is 0.5, so a
                 ' new type with 200 points starts at 100.
-                Dim structratio As Single = CSng(game.Data.LocObj(cloc).StructuralPts / game.Data.LocTypeObj(game.Data.LocObj(cloc).Type).StructuralPts)     'Cast to Single
+                Dim structratio As Single = 1
+                If game.Data.LocTypeObj(game.Data.LocObj(cloc).Type).StructuralPts > 0 Then
+                    structratio = CSng(game.Data.LocObj(cloc).StructuralPts / game.Data.LocTypeObj(game.Data.LocObj(cloc).Type).StructuralPts)     'Cast to Single
+                End If
                 game.Data.LocObj(cloc).Type = loctype
                 game.Data.LocObj(cloc).People = ppl
                 game.Data.LocObj(cloc).StructuralPts = CInt(structratio * game.Data.LocTypeObj(loctype).StructuralPts)
