@@ -142,7 +142,7 @@ Partial Public Class EventRelatedClass
                         End If
                     ElseIf decType > 3 Then
                         If linkType <= 3 Then
-                            personViewOfFaction = (4 - decType) * (4 - linkType)
+                            personViewOfFaction = -(decType - 3) * (4 - linkType)
                         ElseIf linkType > 3 Then
                             personViewOfFaction = (decType - 3) * (linkType - 3)
                         End If
