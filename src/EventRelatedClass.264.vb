@@ -666,10 +666,10 @@ Partial Public Class EventRelatedClass
             pScore = Val(game.Data.StringListObj(similarityScores_Stringlist).GetData2(0, factionId, 1, ideaId, 2))
             If pScore > 0 And weight > 0 Then
                 newscore = 0
-                ' A faction score of 4 is neutral. High scores with heavy weights add points, low
+                ' Scores 1-3 and 4 up are two sides. High scores with heavy weights add points, low
                 ' scores with heavy weights subtract, and light weights reverse the sign. For
                 ' example, p = 1 and w = 6 give -(3 * 3) = -9, p = 5 and w = 6 give 2 * 3 = 6, p =
-                ' 1 and w = 2 give 3 * 2 = 6, and p = 5 and w = 2 give -1 * 2 = -2.
+                ' 1 and w = 2 give 3 * 2 = 6, and p = 5 and w = 2 give -(2 * 2) = -4.
                 If pScore <= 3 Then
                     If weight <= 3 Then
                         newscore = (4 - pScore) * (4 - weight)
@@ -678,7 +678,7 @@ Partial Public Class EventRelatedClass
                     End If
                 ElseIf pScore > 3 Then
                     If weight <= 3 Then
-                        newscore = (4 - pScore) * (4 - weight)
+                        newscore = -(pScore - 3) * (4 - weight)
                     ElseIf weight > 3 Then
                         newscore = (pScore - 3) * (weight - 3)
                     End If
