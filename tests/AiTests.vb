@@ -161,4 +161,24 @@ Public Class AiTests
         Assert.Equal(9999, ai.MoveMatrix(slot, 2, 4))
     End Sub
 
+    ''' <summary>
+    ''' An event changes the type of a location whose old type has no structural points (the
+    ''' scenario's city type): the location takes the new type at full structure.
+    ''' </summary>
+    <Fact>
+    Public Sub ChangingALocationTypeWithoutStructureKeepsItWhole()
+        Dim g As GameClass = TurnTests.MakeScenario()
+        Dim loc As Integer
+
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(1).Name = "Fort"
+        g.Data.LocTypeObj(1).StructuralPts = 200
+        g.EventRelatedObj.ExecChangeLocType2(3, 3, 0, 0, "")
+        loc = g.Data.MapObj(0).HexObj(3, 3).Location2
+        Assert.True(loc > -1)
+        g.EventRelatedObj.ExecChangeLocType2(3, 3, 1, 0, "")
+        Assert.Equal(1, g.Data.LocObj(loc).Type)
+        Assert.Equal(200, g.Data.LocObj(loc).StructuralPts)
+    End Sub
+
 End Class
