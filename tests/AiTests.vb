@@ -181,4 +181,21 @@ Public Class AiTests
         Assert.Equal(200, g.Data.LocObj(loc).StructuralPts)
     End Sub
 
+    ''' <summary>
+    ''' An event removes every troop of the scenario (ExecRemoveTroopsGlobal at 100%) while one
+    ''' infantry unit is aboard its HQ (LoadUnit, off the map): both emptied infantry units are
+    ''' deleted and the HQs stay.
+    ''' </summary>
+    <Fact>
+    Public Sub RemovingAllTroopsDeletesAUnitAboardAnother()
+        Dim g As GameClass = TurnTests.MakeScenario()
+
+        g.ProcessingObj.LoadUnit(1, 0)
+        Assert.Equal(-1, g.Data.UnitObj(1).X)
+        g.EventRelatedObj.ExecRemoveTroopsGlobal(-1, -1, -1, 100, "")
+        Assert.Equal(1, g.Data.UnitCounter)
+        Assert.True(g.Data.UnitObj(0).IsHQ)
+        Assert.True(g.Data.UnitObj(1).IsHQ)
+    End Sub
+
 End Class
