@@ -198,4 +198,18 @@ Public Class AiTests
         Assert.True(g.Data.UnitObj(1).IsHQ)
     End Sub
 
+    ''' <summary>
+    ''' The similarity of a character with a single idea (ranked first, weight 6) to a faction that
+    ''' scores that idea 5 (SE_Data list 202): (5 - 3) * (6 - 3) = 6.
+    ''' </summary>
+    <Fact>
+    Public Sub SimilarityOfASingleIdeaWithAFaction()
+        Dim g As GameClass = SEScenario.MakeWar(9, 9)
+        Dim ideas As New SimpleStringList
+
+        SEScenario.List(g, 202).AddRowWithData("1", "idea1", "5")
+        ideas.AddWeight("idea1", 10)
+        Assert.Equal(6, g.EventRelatedObj.Helper_GetSimilarityWithFaction(ideas, 1))
+    End Sub
+
 End Class
