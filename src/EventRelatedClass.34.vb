@@ -673,8 +673,8 @@ Partial Public Class EventRelatedClass
 
                 ' Same order as in ExecMoveUnit: the old hex is left and logged before the
                 ' coordinates change.
-                game.Data.MapObj(game.EditObj.EventMap).HexObj(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y).RemoveUnitFromList(i)
-                game.HandyFunctionsObj.HistoryAddHex(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y, game.EditObj.EventMap, -1, -1, -1, -1, Nothing, -1, "Unit is removed from hex", -1, -1, False, "", "", -1)
+                game.Data.MapObj(game.Data.UnitObj(i).Map).HexObj(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y).RemoveUnitFromList(i)
+                game.HandyFunctionsObj.HistoryAddHex(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y, game.Data.UnitObj(i).Map, -1, -1, -1, -1, Nothing, -1, "Unit is removed from hex", -1, -1, False, "", "", -1)
 
                 game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).AddUnitToList(i)
 
