@@ -598,7 +598,7 @@ Partial Public Class EventRelatedClass
                                     mapX = forX
                                     mapY = forY
                                     If mapX > game.Data.MapObj(0).MapWidth Then
-                                        mapX -= game.Data.MapObj(0).MapWidth - 1
+                                        mapX -= game.Data.MapObj(0).MapWidth + 1
                                     End If
                                     If mapX < 0 Then
                                         mapX = game.Data.MapObj(0).MapWidth - (Math.Abs(mapX) - 1)
