@@ -144,4 +144,24 @@ Public Class UiTests
         End Try
     End Sub
 
+    ' Exec 183 moving one historical unit (no second historical, dat4 -1) leaves a unit whose HQ
+    ' has no historical where it stands.
+    <Fact>
+    Public Sub MovingOneHistoricalUnitLeavesUnitsUnderAnHQWithoutHistorical()
+        Dim g As GameClass = SEScenario.MakeWar(10, 10)
+        Dim ev As Integer = EventTests.NewEvent(g, "move")
+        Dim moved As Integer = SEScenario.AddTroops(g, 0, 1, 1, 0, 10)
+        Dim hq As Integer = SEScenario.AddTroops(g, 0, 2, 2, 0, 10)
+        Dim other As Integer = SEScenario.AddTroops(g, 0, 3, 3, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(hq).Historical = -1
+        g.Data.UnitObj(other).HQ = hq
+        EventTests.Exec(g, ev, 183, g.Data.HistoricalUnitObj(g.Data.UnitObj(moved).Historical).ID, 2, 1, -1)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(2, g.Data.UnitObj(moved).X)
+        Assert.Equal(1, g.Data.UnitObj(moved).Y)
+        Assert.Equal(3, g.Data.UnitObj(other).X)
+        Assert.Equal(3, g.Data.UnitObj(other).Y)
+    End Sub
+
 End Class
