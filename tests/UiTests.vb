@@ -164,4 +164,17 @@ Public Class UiTests
         Assert.Equal(3, g.Data.UnitObj(other).Y)
     End Sub
 
+    ' Exec 133 hands a unit to another regime: the hex it stands on changes owner, no other.
+    <Fact>
+    Public Sub AUnitChangingRegimeTakesItsOwnHex()
+        Dim g As GameClass = SEScenario.MakeWar(10, 10)
+        Dim ev As Integer = EventTests.NewEvent(g, "turncoat")
+        Dim u As Integer = SEScenario.AddTroops(g, 0, 3, 4, 0, 10)
+        EventTests.Exec(g, ev, 133, u, 1, 0)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(1, g.Data.UnitObj(u).Regime)
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(3, 4).Regime)
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(1, 0).Regime)
+    End Sub
+
 End Class
