@@ -177,4 +177,20 @@ Public Class UiTests
         Assert.Equal(0, g.Data.MapObj(0).HexObj(1, 0).Regime)
     End Sub
 
+    ' Exec 231 at 50 percent halves the stockpile of the units under the HQ.
+    <Fact>
+    Public Sub SettingTheStockpileToHalfHalvesIt()
+        Dim g As GameClass = SEScenario.MakeWar(10, 10)
+        Dim ev As Integer = EventTests.NewEvent(g, "stock")
+        Dim hq As Integer = SEScenario.AddTroops(g, 0, 2, 2, 0, 10)
+        Dim u As Integer = SEScenario.AddTroops(g, 0, 2, 3, 0, 10)
+        g.Data.SFTypeObj(0).StockpileMax = 10
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(u).HQ = hq
+        g.Data.UnitObj(u).StockpileCurrent = 80
+        EventTests.Exec(g, ev, 231, g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).ID, 50, 0, 0)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(40, g.Data.UnitObj(u).StockpileCurrent)
+    End Sub
+
 End Class
