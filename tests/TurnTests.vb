@@ -359,4 +359,26 @@ Public Class TurnTests
         Assert.Equal(1, g.Data.Turn)
     End Sub
 
+    ''' <summary>
+    ''' The simple upkeep (upkeep mode 3 in SE_Data 143) of ExecMakeUnitUpkeepCheck for a regime
+    ''' with a unit that has no historical unit: that unit gets the simple gains (readiness +25)
+    ''' like the others, without a request list.
+    ''' </summary>
+    <Fact>
+    Public Sub SimpleUpkeepServesAUnitWithoutAHistoricalUnit()
+        Dim g As GameClass = MakeScenario()
+        Dim u, sf As Integer
+
+        SEScenario.List(g, 143).AddRowWithData(g.Data.RegimeObj(0).id.ToString(), "3")
+        u = g.Data.AddUnit(3, 4, 0)
+        g.Data.UnitObj(u).Regime = 0
+        sf = g.Data.AddSF(u)
+        g.Data.SFObj(sf).Type = 0
+        g.Data.SFObj(sf).Qty = 10
+        g.Data.SFObj(sf).Rdn = 50
+        Assert.Equal(-1, g.Data.UnitObj(u).Historical)
+        g.EventRelatedObj.ExecMakeUnitUpkeepCheck("SE_Data", 0, 0, 0, "")
+        Assert.Equal(75, g.Data.SFObj(sf).Rdn)
+    End Sub
+
 End Class
