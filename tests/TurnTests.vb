@@ -381,4 +381,31 @@ Public Class TurnTests
         Assert.Equal(75, g.Data.SFObj(sf).Rdn)
     End Sub
 
+    ''' <summary>
+    ''' Soldier pay in the full upkeep (upkeep mode 1, soldier pay 20 in SE_Data 364) with politics
+    ''' on and an oligarch (trait 100902) commanding the regiment HQ (historical type 5): of each
+    ''' unit's 20 credits of pay, 6 go to the commander and 14 to the men, so the treasury pays 20
+    ''' a unit, 40 for the HQ and its infantry.
+    ''' </summary>
+    <Fact>
+    Public Sub OligarchRedirectChargesTheTreasuryThePayOnce()
+        Dim g As GameClass = MakeScenario()
+        Dim rid As String = g.Data.RegimeObj(0).id.ToString()
+        Dim hqHis As Integer = g.Data.UnitObj(0).Historical
+
+        g.AddDLC(3)
+        SEScenario.List(g, 156).AddRowWithData("79", "", "1")
+        SEScenario.List(g, 143).AddRowWithData(rid, "1")
+        SEScenario.List(g, 364).AddRowWithData(rid, "101", "20")
+        SEScenario.List(g, 210).AddRowWithData(rid, "oligarchyScore", "40")
+        SEScenario.List(g, 210).AddRowWithData(rid, "credits", "1000")
+        g.Data.HistoricalUnitObj(hqHis).Type = 5
+        SEScenario.List(g, 196).AddRowWithData("5", "", "", "", "", rid, "3", g.Data.HistoricalUnitObj(hqHis).ID.ToString())
+        SEScenario.List(g, 196).SetData(0, "5", 49, "100", False)
+        SEScenario.List(g, 376).AddRowWithData("5", "100902")
+        g.EventRelatedObj.ExecMakeUnitUpkeepCheck("SE_Data", 0, 0, 0, "")
+        Assert.Equal("12", SEScenario.List(g, 196).GetData(0, "5", 40))
+        Assert.Equal("960", SEScenario.List(g, 210).GetData2(0, rid, 1, "credits", 2))
+    End Sub
+
 End Class
