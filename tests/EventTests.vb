@@ -520,6 +520,22 @@ Public Class EventTests
         Assert.Equal(2, g.Data.GameSlot(0))
     End Sub
 
+    ' Join area (14): the enemy unit on a hex handed over is moved to the nearest hex of the given
+    ' area held by its own side, not to a nearer one the receiving regime holds.
+    <Fact>
+    Public Sub JoinAreaMovesDisplacedUnitsToTheirOwnSide()
+        Dim g As GameClass = SEScenario.MakeWar(10, 10)
+        Dim ev As Integer = NewEvent(g, "join")
+        Dim u As Integer = SEScenario.AddTroops(g, 1, 6, 4, 0, 10)
+        g.Data.MapObj(0).HexObj(6, 4).AreaCode(0) = 1
+        g.Data.MapObj(0).HexObj(4, 4).AreaCode(0) = 2
+        g.Data.MapObj(0).HexObj(9, 4).AreaCode(0) = 2
+        Exec(g, ev, 14, 0, 1, 0, 2)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(6, 4).Regime)
+        Assert.Equal(9, g.Data.UnitObj(u).X)
+    End Sub
+
     Private Shared Function CheckListId(g As GameClass, libName As String, id As Integer) As Integer
         Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
     End Function
