@@ -653,7 +653,7 @@ Partial Public Class EventRelatedClass
         Name = Name + vbCrLf + vbCrLf
         Name = Name + "Please confirm and or fine-tune the budget for the coming year."
         ' When a free budget change is flagged for this regime, the intro says relations will not
-        ' change. Otherwise the Directors line only appears if there is at least one row.
+        ' change. Otherwise the Directors line only appears with two rows or more.
         tint2 = Val(game.Data.StringListObj(SE_GameData).GetData2(0, regimeid, 1, "freeBudgetChange", 2))
         If tint2 > 0 Then
             Name = Name + " Note that this change will for one time not cause any relation changes with your Directors."
