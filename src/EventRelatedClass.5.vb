@@ -106,8 +106,8 @@ Partial Public Class EventRelatedClass
             End If
         End If
         '3.75.2: Replaced Che with Chk
-        logicString = logicString.Replace("che", "chk")
-        logicString = logicString.Replace("CHE", "chk")
+        logicString = System.Text.RegularExpressions.Regex.Replace(logicString, "(?<![A-Za-z0-9_])che(?=\s*[\(\[\{])", "chk")
+        logicString = System.Text.RegularExpressions.Regex.Replace(logicString, "(?<![A-Za-z0-9_])CHE(?=\s*[\(\[\{])", "chk")
         ' Only the outer call converts IDs, lowercases and strips spaces. Nested calls pass 1
         ' and already hold list positions, so converting them again would use the wrong list.
         If nestedCall < 1 Then
@@ -289,7 +289,7 @@ Partial Public Class EventRelatedClass
                         logicString = tr1
 
 
-                    ElseIf (commaPos < pos And commaPos > 0) Or (commaPos >= pos And pos > 0) Then
+                    ElseIf (commaPos < pos And commaPos > 0) Then
                         'This brackets contains commans.  This designates a list of commands.
                         'I plan on just taking the first variable in this case for now and seeing how I may expand this later.
                         If commaPos < pos Then pos = commaPos
@@ -729,8 +729,8 @@ Partial Public Class EventRelatedClass
         '/* now attempt to evaluate command */
         list = 0
 
-        ' A double minus collapses to one, so 5--3 is evaluated as 5-3 = 2.
-        logicString = logicString.Replace("--", "-")
+        ' A double minus becomes a plus, so 5--3 is evaluated as 5+3 = 8.
+        logicString = logicString.Replace("--", "+")
         ' Parentheses the bracket loop could not resolve are dropped here. Their contents are
         ' then evaluated flat using the pass order below.
         logicString = logicString.Replace("(", "")
@@ -808,6 +808,8 @@ Partial Public Class EventRelatedClass
                 If list = 13 Then tr2 = "££"
                 loopAgain = False
                 pos = InStr(tr1, tr2)
+                ' A minus right after this pass's operator is the sign of the right operand.
+                If pos > 0 AndAlso Mid(logicString, pos + tr2.Length, 1) = "-" Then tr1 = Left(tr1, pos + tr2.Length - 1) & "-" & Mid(tr1, pos + tr2.Length + 1)
                 ' An operator right after another operator is a sign, not this operation.
                 ' While any such pair exists, this pass leaves the string alone.
                 prefixedPos = InStr(tr1, "$" & tr2)
