@@ -369,8 +369,8 @@ Partial Public Class EventRelatedClass
         Dim LandID As Integer
 
         Dim oldID As Integer
-        Dim oldX As Integer
-        Dim oldY As Integer
+        Dim oldX As Integer = -1
+        Dim oldY As Integer = -1
         Dim newID As Integer
         Dim newX As Integer
         Dim newY As Integer
@@ -413,7 +413,7 @@ Partial Public Class EventRelatedClass
         If ZoneSL > -1 Then
             ' The origin for distance and road checks is the zone HQ location when column 6 holds
             ' one. After round 0 without an HQ, it is the safe x and y from columns 10 and 11. In
-            ' every other case oldX and oldY stay 0.
+            ' every other case oldX and oldY stay -1.
             tmpInt = Val(game.Data.StringListObj(ZoneSL).GetData(0, zoneId, 6)) 'HQ loc id
             If tmpInt > 0 Then
                 tmpLoc = game.HandyFunctionsObj.GetLocationByID(tmpInt)
@@ -437,6 +437,7 @@ Partial Public Class EventRelatedClass
             End If
         End If
 
+        If oldX = -1 Then roadCheck = False
         ' With roadCheck, the shared TempValue(0) and TempCameFrom(0) grids are copied here,
         ' overwritten by the prediction below, and copied back only after the scan. Whatever a
         ' caller left in them survives this call.
