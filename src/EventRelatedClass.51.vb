@@ -492,6 +492,8 @@ Partial Public Class EventRelatedClass
 
     Public Function Helper_GetHexForestryScore(ByVal dataLib As String, ByVal randomLib As String, ByVal level As Integer, ByVal tarX As Integer, ByVal TarY As Integer) As Integer
         Dim i As Integer
+        Dim x As Integer
+        Dim y As Integer
         Dim Forestry_SL As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLib, StringListEnum.SE_Forestry, 0, 0))
         Dim AI As AIMatrix = New AIMatrix(game.DC2AIObj)
 
@@ -511,6 +513,11 @@ Partial Public Class EventRelatedClass
                     End If
                 End If
             End If
+        Next
+        For x = 0 To game.Data.MapObj(0).MapWidth
+            For y = 0 To game.Data.MapObj(0).MapHeight
+                AI.Value(x, y) = Forestry(game.Data.MapObj(0).HexObj(x, y).LandscapeType)
+            Next
         Next
         AI = AI.AverageValuesForAnyRegime(level, False, False)
 
