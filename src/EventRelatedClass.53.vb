@@ -497,16 +497,16 @@ Partial Public Class EventRelatedClass
                         ' holds. It counts as Tech while techbase is above 0.
                         tx = CInt(zonepop(ty) * killpercent / 100)
                         If tx > zonepop(ty) Then tx = zonepop(ty)
-                        If techbase > 0 Then
-                            kiaTech(ty) += tx
-                        Else
-                            kiaLow(ty) += tx
-                        End If
                         ' Zones of 5 or less lose nothing and add nothing to kia.
                         If zonepop(ty) > 5 Then
                             zonepop(ty) -= tx
                         Else
                             tx = 0
+                        End If
+                        If techbase > 0 Then
+                            kiaTech(ty) += tx
+                        Else
+                            kiaLow(ty) += tx
                         End If
                         kia += tx
                         If radiationadd > 0 Then radiation(ty) += radiationadd
@@ -593,7 +593,7 @@ Partial Public Class EventRelatedClass
                     ty = CInt(Math.Sqrt(tx))
                     If ty > 75 Then ty = 75
                     amount = CInt(zonepop(bz) * ty / 100)
-                    If zonepop(bz) > 5 + CorumDraft * 4 Then zonepop(bz) -= amount
+                    If zonepop(bz) > 5 + CorumDraft * 4 Then zonepop(bz) -= amount Else amount = 0
                     radiationdeaths += amount
                     If techbase > 0 And tradebase > 0 Then
                         radiationTech(bz) += amount
@@ -615,9 +615,9 @@ Partial Public Class EventRelatedClass
                     If tx < 0 Then
                         tx = Math.Abs(tx) * 10
                         amount = CInt(zonepop(bz) * ty / 100)
-                        If tx = -1 Then amount = CInt(amount / 4)
-                        If tx = -2 Then amount = CInt(amount / 3)
-                        If tx = -3 Then amount = CInt(amount / 2)
+                        If tx = 10 Then amount = CInt(amount / 4)
+                        If tx = 20 Then amount = CInt(amount / 3)
+                        If tx = 30 Then amount = CInt(amount / 2)
                         If zonepop(bz) > 5 + CorumDraft * 10 Then
                             zonepop(bz) -= amount
                         Else
@@ -803,7 +803,7 @@ Partial Public Class EventRelatedClass
                             starvedLow(bz) += amount
                             overcap = True
                         End If
-                        If (Not overcap And zonepop(bz) > 0) AndAlso zonepop(bz) < Math.Min(dat7, zonepop(bz)) Then
+                        If (Not overcap And zonepop(bz) > 0) AndAlso zonepop(bz) < Math.Min(dat7, ty) Then
                             amount = CInt(zonepop(bz) * 0.05F) + 1
                             zonepop(bz) += amount
                         End If
