@@ -309,6 +309,8 @@ Partial Public Class EventRelatedClass
                     desertiness = 0.5
                 ElseIf allRain.Value(CounterZ, CounterI) < 300 Then
                     desertiness = 2
+                Else
+                    desertiness = 1
                 End If
 
                 ' Bordering another zone doubles the multiplier once; Exit For stops it from
@@ -529,7 +531,7 @@ Partial Public Class EventRelatedClass
             tempValue = RandyNumber.Next(7700, 7840)
         End If
 
-        If planetClass = 10 And planetClass = 1 Then
+        If planetClass = 10 And planetFlag = 1 Then
             tempValue = RandyNumber.Next(6200, 6940)
         ElseIf planetClass = 10 Then
             tempValue = RandyNumber.Next(6600, 7240)
