@@ -58,11 +58,18 @@ Partial Public Class EventRelatedClass
             If initialCall = 1 Then numberOfRounds = 1
         End If
 
-        ' Length is the last row index and -1 when the list is empty, so this empties VegProdList
-        ' before it is rebuilt.
-        Do While game.Data.StringListObj(VegProdList).Length > -1
-            game.Data.StringListObj(VegProdList).RemoveRow(0)
-        Loop
+        ' Length is the last row index and -1 when the list is empty, so an initial call empties
+        ' VegProdList before it is rebuilt. A later call goes on from the stored amounts, which
+        ' the end of this sub multiplied by 100, so they are first brought back to round units.
+        If initialCall = 1 Then
+            Do While game.Data.StringListObj(VegProdList).Length > -1
+                game.Data.StringListObj(VegProdList).RemoveRow(0)
+            Loop
+        Else
+            For i = 0 To game.Data.StringListObj(VegProdList).Length
+                game.Data.StringListObj(VegProdList).Data(i, 2) = CInt(CInt(Val(game.Data.StringListObj(VegProdList).Data(i, 2))) / 100).ToString
+            Next
+        End If
 
         Dim VegetationMapID As Integer
         Dim VegZoneMapID As Integer
@@ -162,7 +169,7 @@ Partial Public Class EventRelatedClass
             Dim VegPerc(,) As Integer = New Integer(HighestZone1VegTypeID, 4) {}
             Dim RankBasedVal(,) As Integer = New Integer(HighestZone1VegTypeID, 4) {}
             Dim pass As Integer
-            For pass = 0 To 1
+            For pass = 0 To 0
                 ' Pass x = 1 counts the species of each grade per zone; pass x = 2 hands out the
                 ' starting amounts using those counts.
                 For x = 1 To 2
@@ -306,7 +313,7 @@ Partial Public Class EventRelatedClass
 
                         ' Weighted by current weight: sizes 2 at weight 100 and 5 at weight 300
                         ' give (200 + 1500) / 400 = 4.25, stored as 4.
-                        TypeAvgSize = TypeAvgSize / TypeTotalWeight
+                        If TypeTotalWeight > 0 Then TypeAvgSize = TypeAvgSize / TypeTotalWeight
 
                         For id = 0 To templist.Counter
                             LivingBeingID = templist.Id(id)
