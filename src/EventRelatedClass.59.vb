@@ -1016,7 +1016,7 @@ Partial Public Class EventRelatedClass
 
                         ' The top lifechempopcode forms get medium, small and tiny shares in
                         ' that order.
-                        For subnr = 1 To lifechempopcode
+                        For subnr = 1 To Math.Min(lifechempopcode, waterlifeformhelper(i).Counter + 1)
                             If subnr = 1 Then
                                 game.Data.StringListObj(naturalresourcescode).SetData(0, waterlifeformhelper(i).Id(subnr - 1), 7, mediumnumbercode, False)
                             End If
@@ -1042,7 +1042,7 @@ Partial Public Class EventRelatedClass
 
                     If landlifeformhelper(i).Counter > -1 Then
 
-                        For subnr = 1 To lifechempopcode
+                        For subnr = 1 To Math.Min(lifechempopcode, landlifeformhelper(i).Counter + 1)
                             If subnr = 1 Then
                                 game.Data.StringListObj(naturalresourcescode).SetData(0, landlifeformhelper(i).Id(subnr - 1), 7, mediumnumbercode, False)
                             End If
@@ -1693,9 +1693,9 @@ Partial Public Class EventRelatedClass
 
         If changeatmostype = 2 Then
             atmosset = False
-            ' This loop ends only after some gas with a column 5 value between 1 and 9999 has
-            ' been picked. Each candidate has a 10 percent chance per pass, and several can be
-            ' set in one pass.
+            ' This loop ends after some gas with a column 5 value between 1 and 9999 has been
+            ' picked, or when no such gas exists. Each candidate has a 10 percent chance per
+            ' pass, and several can be set in one pass.
             While Not atmosset
                 candidatefound = False
                 For i = 0 To atmoslist.Counter
@@ -1720,6 +1720,7 @@ Partial Public Class EventRelatedClass
                         End If
                     Next
                 End If
+                If Not candidatefound Then atmosset = True
             End While
         End If
 
@@ -2095,7 +2096,7 @@ Partial Public Class EventRelatedClass
                 ElseIf tempnr >= data5 And data5 > 0 Then
                     tempcount1 = 0
                     toxiccount += 1
-                ElseIf tempnr >= data4 And data6 > 0 Then
+                ElseIf tempnr >= data4 And data4 > 0 Then
                     tempcount1 = 100 - Helper_MinimalToGoodMod(data4, data5, tempnr)
                 End If
                 If atmosquality > tempcount1 Then atmosquality = tempcount1
@@ -2185,7 +2186,7 @@ Partial Public Class EventRelatedClass
                     If tempnr >= data5 * 8 Then toxiccount8 += 1
                     If tempnr >= data5 * 16 Then toxiccount16 += 1
                     If tempnr >= data5 * 32 Then toxiccount32 += 1
-                ElseIf tempnr >= data4 And data6 > 0 Then
+                ElseIf tempnr >= data4 And data4 > 0 Then
                     tempcount1 = 100 - Helper_MinimalToGoodMod(data4, data5, tempnr)
                 End If
                 If atmosquality > tempcount1 Then atmosquality = tempcount1
@@ -2236,6 +2237,7 @@ Partial Public Class EventRelatedClass
         If animallevel >= 3 Then plantlevel += 1
         If animallevel >= 4 Then plantlevel += 1
         If plantlevel > 4 Then plantlevel = 4
+        If livingcount < 1 Then plantlevel = -1
         If maxmulticell = 0 And plantlevel > -1 And plantlevel < 4 Then plantlevel = 4
         If maxmulticell = 1 And plantlevel > -1 And plantlevel < 3 Then plantlevel = 3
 
