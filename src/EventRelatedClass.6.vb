@@ -205,6 +205,7 @@ Partial Public Class EventRelatedClass
     Function CheckCapitalize(ByVal s1 As String, ByVal modey As Integer, ByVal dat3 As Integer, ByVal dat4 As Integer) As String
         Dim i2 As Integer
         Dim tstr As String
+        If s1 = "" And (modey = 0 Or modey = 1) Then Return ""
         If modey = 0 Then
             tstr = s1.Substring(0, 1)
             tstr = tstr.ToUpper
@@ -295,7 +296,7 @@ Partial Public Class EventRelatedClass
         Dim ts2() As String
         Dim i2 As Integer
         Dim ts1 As String = game.Data.RealTempString(tempstr)
-        If ts1 = "" Then
+        If ts1 = "" And party <= 1 Then
             game.Data.RealTempString(tempstr) = dat3
             Exit Sub
         End If
