@@ -521,7 +521,7 @@ Partial Public Class EventRelatedClass
                     If continentlist(zoneNr).Counter > -1 And continenttype(zoneNr) = False Then
                         If templist.Weight(0) < CInt(addzonesizeMin / 3) Then
                             zoneMap.SetValueXToValueY(zoneNr, 0)
-                            For idx = 1 To continentlist(zoneNr).Counter
+                            For idx = 0 To continentlist(zoneNr).Counter
                                 continentlist(continentlist(zoneNr).Id(idx)).Remove(zoneNr)
                             Next
                         End If
