@@ -402,7 +402,7 @@ Partial Public Class EventRelatedClass
             mountainCount = 0
             plainsCount = 0
             seaCount = 0
-            hexTotal = mapWidth * mapHeight
+            hexTotal = (mapWidth + 1) * (mapHeight + 1)
             ' Both loops include mapWidth and mapHeight, so HexObj must accept those indices.
             For hx = 0 To mapWidth
                 For hy = 0 To mapHeight
