@@ -234,13 +234,13 @@ Partial Public Class EventRelatedClass
                                 tim22 /= 2
                             End If
 
-                            tmpcode = 0
-                            If DrawMod.RandyNumber.Next(0, rot * 4 + continental) < 1000 Then tmpcode = 1
+                            stop2 = 0
+                            If DrawMod.RandyNumber.Next(0, rot * 4 + continental) < 1000 Then stop2 = 1
 
                             For tx2 = 0 To Mapwidth
                                 For ty2 = 0 To Mapheight
                                     If autom.Value(tx, ty) = autom.Value(tx2, ty2) Then
-                                        If rollback - 80 > DrawMod.RandyNumber.Next(0, 15) And tmpcode = 1 Then Continue For
+                                        If rollback - 80 > DrawMod.RandyNumber.Next(0, 15) And stop2 = 1 Then Continue For
 
                                         If game.Data.MapObj(0).HexObj(tx2, ty2).AreaCode(1) > 0 Then
                                             tmpcode = game.Data.MapObj(0).HexObj(tx2, ty2).AreaCode(1)
