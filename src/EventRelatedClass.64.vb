@@ -388,7 +388,7 @@ Partial Public Class EventRelatedClass
             ElseIf value7 <= 150 Then
                 nutrition = 10 + CInt(15 * (value7 - 100) / 150)
             ElseIf value7 <= 300 Then
-                nutrition = 25 + CInt(75 * (value7 - 250) / 150)
+                nutrition = 25 + CInt(75 * (value7 - 150) / 150)
             ElseIf value7 <= 600 Then
                 nutrition = 100 + CInt(25 * (value7 - 300) / 300)
             ElseIf value7 <= 1200 Then
@@ -2245,7 +2245,7 @@ Partial Public Class EventRelatedClass
             ElseIf depthValue > 1000 Then
                 seaLevels(seaLevelCount + 1) = 100
                 seaLevels(seaLevelCount + 2) = 300
-                seaLevels(seaLevelCount + 4) = 600
+                seaLevels(seaLevelCount + 3) = 600
                 seaLevelCount += 3
             ElseIf depthValue > 500 Then
                 seaLevels(seaLevelCount + 1) = 80
@@ -2662,8 +2662,8 @@ Partial Public Class EventRelatedClass
                 End If
                 If seaCountLimit > 1 Then
                     For idx = 0 To seaCountLimit
+                        connections = 0
                         For idx2 = 0 To seaRange ' amount of sea that can be looked at
-                            connections = 0
                             ' Only pairs with idx above idx2 are tried, so each pair of seas
                             ' is handled once.
                             If idx <> idx2 And idx > idx2 Then
@@ -3318,9 +3318,9 @@ Partial Public Class EventRelatedClass
             Dim seaMax As Integer
             Dim seaHexes(), seaScore(), seaDepth(), coastHeight(), coastCount(), seaTemp() As Integer
             Dim seaHexTotal, seaPercent2, avgSeaTemp As Integer
-            game.Data.StringListObj(slRandom84).SetData(0, 130, 2, 0, False)
-            game.Data.StringListObj(slRandom84).SetData(0, 131, 2, 0, False)
-            game.Data.StringListObj(slRandom84).SetData(0, 132, 2, 0, False)
+            game.Data.StringListObj(slRandom86).SetData(0, 130, 2, 0, False)
+            game.Data.StringListObj(slRandom86).SetData(0, 131, 2, 0, False)
+            game.Data.StringListObj(slRandom86).SetData(0, 132, 2, 0, False)
             For hexX = 0 To mapWidth
                 For hexY = 0 To mapHeight
                     game.Data.MapObj(0).HexObj(hexX, hexY).RemoveHexLibVarSlotNr(salinityVar)
@@ -3617,10 +3617,10 @@ Partial Public Class EventRelatedClass
                     Next
                 Next
                 salinityMatrix = seaMatrix.Clone()
-                valueA = 0
-                valueB = 9999
                 salinityMatrix.SetAllValuesTo(0)
                 For idx = 1 To seaMax
+                    valueA = 0
+                    valueB = 9999
                     For hexX = 0 To mapWidth
                         For hexY = 0 To mapHeight
                             If seaMatrix.Value(hexX, hexY) = idx Then
