@@ -74,7 +74,7 @@ Partial Public Class EventRelatedClass
                 AreaMinHeight(i) = 250
                 If AltitudeFactor > 85 Then minusX = AreaBasedHeightMax / 1.2
                 If AltitudeFactor > 90 Then minusX = AreaBasedHeightMax / 3
-            ElseIf TempInt < 85 Then
+            ElseIf TempInt < 90 Then
                 AreaMinHeight(i) = 350
                 minusX = AreaBasedHeightMax
                 If AltitudeFactor > 90 Then minusX = AreaBasedHeightMax / 1.3
