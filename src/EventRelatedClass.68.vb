@@ -501,8 +501,8 @@ Partial Public Class EventRelatedClass
                     ' to options 1 to 4.
                     checkid = game.Data.StringListObj(CDIcomondid).GetHighestValue(0, True) + 1
                     If checkid >= 449 And checkid <= 550 Then checkid = 551
-                    condids47(ctr2) = checkid
                     If checkid < 1 Then checkid = 1
+                    condids47(ctr2) = checkid
                     tmpstring1 = game.Data.StringListObj(updateflags).Data(ctr, 14 + 14 * ctr2)
                     If tmpstring1.Length > 1 Then
                         If witnessnr = (ctr2 + 1) Then
@@ -1001,7 +1001,6 @@ Partial Public Class EventRelatedClass
                     probability = 11
                     forced = 60
                 End If
-                If flags = 106 Then usable = 15
                 checkstring = game.Data.StringListObj(updateflags).Data(ctr, 16)
                 If checkstring.Length <= 1 Then forced = 10
                 tmptext = game.Data.StringListObj(updateflags).Data(ctr, 3)
@@ -1028,6 +1027,7 @@ Partial Public Class EventRelatedClass
                     If tmpstring1.Length > 1 Then force = force + 1
                 Next
                 If witness3 < 1 And force < 1 Then usable = 0
+                If flags = 106 Then usable = 15
                 extraflag = Val(game.Data.StringListObj(updateflags).Data(ctr, 89))
 
                 'add event
@@ -1313,7 +1313,7 @@ Partial Public Class EventRelatedClass
                         End If
 
                         If tmpstring1.Length > 1 Then game.Data.StringListObj(CONListID).AddRowWithData(eventnr.ToString, 1.ToString, tmpstring2, 1.ToString, tmpstring1)
-                        If tmpstring3.Length > 1 Then game.Data.StringListObj(CONListID).AddRowWithData(eventnr.ToString, 1.ToString, tmpstring3, 1.ToString, tmpstring1)
+                        If tmpstring3.Length > 1 And tmpstring1.Length > 1 Then game.Data.StringListObj(CONListID).AddRowWithData(eventnr.ToString, 1.ToString, tmpstring3, 1.ToString, tmpstring1)
                     Next
 
                     'more preprocessing
