@@ -1,5 +1,32 @@
 Partial Public Class EventRelatedClass
 
+    ''' <summary>
+    ''' Replaces each base length in column 1 of possibleEpochs (copied in epochBase) with the
+    ''' three phase lengths of that epoch, seeded by GameID, the regime id and epochId.
+    ''' </summary>
+    Private Sub Helper_RollEpochLengths(ByVal possibleEpochs(,) As Integer, ByVal epochBase() As Integer, ByVal epochId As Integer)
+        ' The three seeds mix GameID, the regime id and the epochId, so while an epoch lasts every
+        ' turn re-rolls the same phase lengths. The lengths are never saved; only these inputs are.
+        Dim rgen As New Random(Math.Floor(((game.Data.GameID / 1000) * game.Data.RegimeObj(game.Data.Turn).id) * epochId))
+        Dim rgen2 As New Random(Math.Floor(((game.Data.GameID / 20000) * game.Data.RegimeObj(game.Data.Turn).id) * epochId))
+        Dim rgen3 As New Random(Math.Floor(((game.Data.GameID / 300000) * game.Data.RegimeObj(game.Data.Turn).id) * epochId))
+        Dim i As Integer
+        Dim temps As Integer
+
+        For i = 0 To 99
+            If epochBase(i) > 0 Then
+                temps = epochBase(i)
+                ' Random.Next excludes its upper bound. A base of 12 gives phase lengths 16-19,
+                ' 6-17 and 4-7. A base of 8 gives 11-13, 4-11 and 3-5. A base of 4 gives exactly
+                ' 6, then 2-5, then exactly 2. No phase is shorter than 2 turns, so the divisions
+                ' in the force step never divide by zero.
+                possibleEpochs(i, 1) = rgen.Next(Math.Ceiling(temps * 1.33), Math.Ceiling(temps * 1.66))
+                possibleEpochs(i, 2) = rgen2.Next(Math.Ceiling(temps * 0.5), Math.Ceiling(temps * 1.5))
+                possibleEpochs(i, 3) = rgen3.Next(Math.Ceiling(temps * 0.33), Math.Ceiling(temps * 0.66))
+            End If
+        Next
+    End Sub
+
 
     ''' <summary>
     ''' Runs once per turn for the regime whose turn it is. It picks or advances that regime's
@@ -132,35 +159,20 @@ Partial Public Class EventRelatedClass
         pEpochBenefit(32) = 1
         pEpochBenefit(33) = 1
 
-        ' The three seeds mix GameID, the regime id and the stored epochId, so while an epoch
-        ' lasts every turn re-rolls the same phase lengths. The lengths are never saved; only
-        ' these inputs are.
-        Dim rgen As New Random(Math.Floor(((game.Data.GameID / 1000) * game.Data.RegimeObj(game.Data.Turn).id) * epochId))
-        Dim rgen2 As New Random(Math.Floor(((game.Data.GameID / 20000) * game.Data.RegimeObj(game.Data.Turn).id) * epochId))
-        Dim rgen3 As New Random(Math.Floor(((game.Data.GameID / 300000) * game.Data.RegimeObj(game.Data.Turn).id) * epochId))
         Dim i As Integer
         Dim j As Integer
         Dim i2 As Integer
         Dim i3 As Integer
+        Dim epochBase(99) As Integer
 
+        ' The lengths are rolled for the stored epoch here, and again whenever a new epoch is
+        ' picked below, so its first turn already uses its own lengths.
         i = 0
         Do Until i > 99
-            If possibleEpochs(i, 1) > 0 Then
-                temps = possibleEpochs(i, 1)
-                ' Random.Next excludes its upper bound. A base of 12 gives phase lengths 16-19,
-                ' 6-17 and 4-7. A base of 8 gives 11-13, 4-11 and 3-5. A base of 4 gives exactly
-                ' 6, then 2-5, then exactly 2. No phase is shorter than 2 turns, so the divisions
-                ' in the force step below never divide by zero.
-                i2 = rgen.Next(Math.Ceiling(temps * 1.33), Math.Ceiling(temps * 1.66))
-                possibleEpochs(i, 1) = i2
-                i2 = rgen2.Next(Math.Ceiling(temps * 0.5), Math.Ceiling(temps * 1.5))
-                possibleEpochs(i, 2) = i2
-                i2 = rgen3.Next(Math.Ceiling(temps * 0.33), Math.Ceiling(temps * 0.66))
-                possibleEpochs(i, 3) = i2
-
-            End If
+            epochBase(i) = possibleEpochs(i, 1)
             i += 1
         Loop
+        Helper_RollEpochLengths(possibleEpochs, epochBase, epochId)
 
         Dim fittingGurus As New SimpleList
 
@@ -255,6 +267,7 @@ Partial Public Class EventRelatedClass
             ' given game and round. The weights it draws from still vary through RandyNumber.
             temps = possibleEpochBenefits.GetRandomIdbasedOnWeightWithSeed(CInt(game.Data.GameID / 1000) * game.Data.Round)
             epochId = temps
+            Helper_RollEpochLengths(possibleEpochs, epochBase, epochId)
             epochphase = 1
             epochTurn = 0
             epochForce = 0
@@ -270,6 +283,7 @@ Partial Public Class EventRelatedClass
             If epochphase > 3 Then
                 temps = possibleEpochBenefits.GetRandomIdbasedOnWeightWithSeed(CInt(game.Data.GameID / 1000) * game.Data.Round)
                 epochId = temps
+                Helper_RollEpochLengths(possibleEpochs, epochBase, epochId)
                 epochphase = 1
                 epochTurn = 1
                 epochForce = 0
