@@ -898,7 +898,7 @@ AIuseaid = DefaultAdvisorId
 For i = 0 To game.Data.StringListObj(HqSLID).Length
     RegimeIdReal = Val(game.Data.StringListObj(HqSLID).Data(i, 0))
     hq = Val(game.Data.StringListObj(HqSLID).Data(i, 1))
-    ProfileName = game.Data.StringListObj(HqSLID).Data(i, 1)
+    ProfileName = game.Data.StringListObj(HqSLID).Data(i, 12)
     HexX = Val(game.Data.StringListObj(HqSLID).Data(i, 2))
     HexY = Val(game.Data.StringListObj(HqSLID).Data(i, 3))
     GoalFaction = Val(game.Data.StringListObj(HqSLID).Data(i, 8))
@@ -978,7 +978,7 @@ For i = 0 To game.Data.StringListObj(HqSLID).Length
             AdviceTitle = "Goal: More Zone Health Points"
             triggerValue = Val(game.Data.StringListObj(AdviceTriggerPopupSLID).GetData(0, StringId1, 1))
             If triggerValue < 1 Then
-                AdviceTxt += "You should build the Barracks Asset using the Construct Order. However if you have not "
+                AdviceTxt += "You should build the Hospital Asset using the Construct Order. However if you have not "
                 AdviceTxt += "researched it yet, you'll first need to get an Economic Council to discover and research it."
             Else
                 AdviceTxt += "You could wait for your Private Economy to construct an Asset like Sewers, that produces Health Points, but since you "
