@@ -2311,7 +2311,7 @@ Partial Public Class EventRelatedClass
                             ' A port modifier above 1 shrinks the bid by a random divisor
                             ' between 100 percent and the modifier. Example: a modifier of 1.3
                             ' makes a bid of 1000 count as about 775 to 1000.
-                            PortMod = Maritime_Ports_PriceMod(MTHID, Value2, True)
+                            PortMod = Maritime_Ports_PriceMod(AuctionMTH, Value2, True)
                             PortPct = CInt(PortMod * 100)
                             If PortPct > 100 Then
                                 PortPct = DrawMod.RandyNumber.Next(100, PortPct)
@@ -2489,8 +2489,8 @@ Partial Public Class EventRelatedClass
                             OtherID = CInt(Val(game.Data.StringListObj(StringListSeaZones).Data(n, 0)))
                             Value1 = CInt(Val(game.Data.StringListObj(StringListSeaZones).Data(n, 1)))
                             Value5 = CInt(Val(game.Data.StringListObj(StringListSeaZones).Data(n, 15)))
+                            Value2 = CInt(Val(game.Data.StringListObj(StringListZoneOwner).GetData(0, OtherID, 1)))
                             If Value5 = Area And MTHID <> Value2 Then
-                                Value2 = CInt(Val(game.Data.StringListObj(StringListZoneOwner).GetData(0, OtherID, 1)))
                                 RivalShips = CInt(Val(game.Data.StringListObj(StringListMTHData).GetData2(0, Value2, 1, "ships", 2)))
                                 RivalRel = CInt(Val(game.Data.StringListObj(StringListMTHRelations).GetData3(0, MTHID, 1, Value2, 2, "relation", 3)))
                                 RivalStatus = CInt(Val(game.Data.StringListObj(StringListMTHRelations).GetData3(0, MTHID, 1, Value2, 2, "status", 3)))
