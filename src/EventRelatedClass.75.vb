@@ -162,10 +162,8 @@ Partial Public Class EventRelatedClass
 
             Helper_AddCinematic_Part_TextWithPortrait(id, StringListB0, StringListB1, texty, leaderId, -1)
 
-            Helper_AddCinematic_Part_TextWithPortrait(id, StringListB0, StringListB1, texty, leaderId, -1)
-
             curId = DrawMod.RandyNumber.Next(1, 8)
-            Me.game.Data.StringListObj(StringListB0).AddRowWithData(id.ToString, "", "sound/percusion/Perc " & curId.ToString & ".OGG", "5", 0.ToString, 0.ToString, "", "", "", "0", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+            Me.game.Data.StringListObj(StringListB0).AddRowWithData(id.ToString, "", "sound/percusion/Perc " & curId.ToString & ".OGG", "5", 0.ToString, 0.ToString, "", "", "", "0", newGfxVidcom, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
         End If
 
         If typeOfGui = 9 Then
@@ -196,7 +194,7 @@ Partial Public Class EventRelatedClass
                 Helper_AddCinematic_Part_Text(id, StringListB0, xCalc, texty)
 
 
-                If id < 1 Then
+                If id = firstId Then
                     curId = DrawMod.RandyNumber.Next(1, 8)
                     Me.game.Data.StringListObj(StringListB0).AddRowWithData(id.ToString, "", "sound/drums/Drum " & curId.ToString & ".OGG", "5", 0.ToString, 0.ToString, "", "", "", "0", newGfxVidcom, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                 End If
