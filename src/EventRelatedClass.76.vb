@@ -335,7 +335,7 @@ Partial Public Class EventRelatedClass
                     End If
 
                     'check lease block on zone
-                    If zoneBlockGovenorControlId = governorModifierId Then
+                    If zoneBlockGovenorControlId > 0 AndAlso zoneBlockGovenorControlId = governorModifierId Then
 
                         governorActiveController = False
                         governorBlockControl = Val(game.Data.StringListObj(LeaderTable).GetData(0, governorModifierId, 29))
@@ -369,7 +369,7 @@ Partial Public Class EventRelatedClass
                     ElseIf zoneBlockGovenorControlId > 0 Then
                         zoneBlockGovenorControlId = 0 'remove block if new leader or someone else get in power
                         game.Data.StringListObj(CorporationActivityTable).SetData2(0, starId, 1, "corp_blockgovid", 2, 0, True)
-                    Else
+                    ElseIf governorModifierId > 0 Then
 
                         'check governor
                         tempInt3 = Val(game.Data.StringListObj(LeaderProfileTable).GetData2(0, governorModifierId, 1, "commerce", 2))
@@ -427,9 +427,13 @@ Partial Public Class EventRelatedClass
             Next
             ' This is the population-weighted average control of the owned zones. Example: a
             ' zone with pop 4 at control 50 and a zone with pop 6 at control 20 give (200 +
-            ' 120) / 10 = 32. The divisor is the sum of zone populations, so it needs at least
-            ' one owned zone with population.
-            regimedetailscorpcontrol = totalControlPop / totalZonePop
+            ' 120) / 10 = 32. The divisor is the sum of zone populations; with no owned zone
+            ' with population the average is 0.
+            If totalZonePop > 0 Then
+                regimedetailscorpcontrol = totalControlPop / totalZonePop
+            Else
+                regimedetailscorpcontrol = 0
+            End If
 
             Dim currentSyndicateRelation As Integer
             Dim tempSingle1 As Single
@@ -536,6 +540,7 @@ Partial Public Class EventRelatedClass
             Dim addToPolitics As Integer
             Dim capitalBeforeSpending As Integer
             Dim TempSimpleList8 As SimpleList
+            Dim spendChoice As Integer
             Dim zoneMaxControlTarget As Integer
             Dim zonePopTarget As Integer
             Dim zoneName As String
@@ -584,9 +589,9 @@ Partial Public Class EventRelatedClass
                 End If
 
                 'pick random action
-                tempInt3 = TempSimpleList8.GetRandomIdbasedOnWeight()
+                spendChoice = TempSimpleList8.GetRandomIdbasedOnWeight()
 
-                If tempInt3 = 1 Then
+                If spendChoice = 1 Then
                     targetZoneId = tempSimpleList5.GetRandomIdbasedOnWeight()
                     zoneControl = Val(game.Data.StringListObj(CorporationActivityTable).GetData2(0, targetZoneId, 1, "corp_control", 2))
                     'get zone name
@@ -639,7 +644,7 @@ Partial Public Class EventRelatedClass
 
                 End If
 
-                If tempInt3 = 2 Then
+                If spendChoice = 2 Then
                     assetBuilt = 0
                     targetZoneId = tempSimpleList5.GetRandomIdbasedOnWeight()
                     ' Asset building needs at least 500 in reserve. One level costs (current
@@ -717,7 +722,7 @@ Partial Public Class EventRelatedClass
                 End If
 
                 'invest in politics
-                If tempInt3 = 3 AndAlso ExpandControlCapital >= 50 Then
+                If spendChoice = 3 AndAlso ExpandControlCapital >= 50 Then
                     ExpandControlCapital = ExpandControlCapital - 50
                     regimedetailscorpcapital = regimedetailscorpcapital - 50
                     regimedetailscorpactions = regimedetailscorpactions + 1
@@ -1349,7 +1354,7 @@ Partial Public Class EventRelatedClass
                                     featCandidates.Add(100205, 10, LeaderID, 0, 0, 0, 0, False, False)
                                 End If
 
-                                If game.Data.StringListObj(LeaderFeatsTable).FindRow2(0, LeaderID, 1, 100205) > 0 AndAlso game.Data.StringListObj(LeaderFeatsTable).FindRow2(0, LeaderID, 1, 100206) = -1 Then
+                                If game.Data.StringListObj(LeaderFeatsTable).FindRow2(0, LeaderID, 1, 100205) > -1 AndAlso game.Data.StringListObj(LeaderFeatsTable).FindRow2(0, LeaderID, 1, 100206) = -1 Then
                                     featCandidates.Add(100206, 10, LeaderID, 0, 0, 0, 0, False, False)
                                 End If
 
