@@ -1316,10 +1316,10 @@ Partial Public Class EventRelatedClass
 
                         If SyndicCrew > 0 AndAlso RandyNumber.Next(0, 50) < SFollower8(factionBS) Then
                             total5 = RandyNumber.Next(1, 4)
-                            total8 = Math.Max(total5, SyndicCrew)
+                            total8 = Math.Min(total5, SyndicCrew)
                             If total8 > 0 Then
-                                SyndicCrew = Math.Max(0, SyndicCrew - total5)
-                                Col1.Add("-" & total5.ToString & " Syndicate Crews. Reduced because of Anima followers.", 1, z, 0, 0, 0, 0, False, False)
+                                SyndicCrew = Math.Max(0, SyndicCrew - total8)
+                                Col1.Add("-" & total8.ToString & " Syndicate Crews. Reduced because of Anima followers.", 1, z, 0, 0, 0, 0, False, False)
 
                             End If
                         End If
@@ -1327,11 +1327,11 @@ Partial Public Class EventRelatedClass
 
                         If corporateControl > 0 AndAlso RandyNumber.Next(0, 50) < SFollower8(factionBS) Then
                             total5 = RandyNumber.Next(1, 3)
-                            total8 = Math.Max(total5, corporateControl)
+                            total8 = Math.Min(total5, corporateControl)
                             If total8 > 0 Then
-                                corporateControl = Math.Max(0, corporateControl - total5)
+                                corporateControl = Math.Max(0, corporateControl - total8)
 
-                                Col1.Add("-" & total5.ToString & " Corporate Control reduced because of Anima followers.", 1, z, 0, 0, 0, 0, False, False)
+                                Col1.Add("-" & total8.ToString & " Corporate Control reduced because of Anima followers.", 1, z, 0, 0, 0, 0, False, False)
 
                             End If
                         End If
@@ -2007,7 +2007,7 @@ Partial Public Class EventRelatedClass
                                 If fid2 = factionChurch Then total = 2
                                 If fid2 = factionApoc Then total = 2
 
-                                If total > rre Then
+                                If rre >= total Then
                                     rre = rre - total
                                     game.Data.StringListObj(stringListId5).Data(fid, 20) = rre.ToString
                                     Helper_LeaderRelationLog(z, "-" & total.ToString & " due to Leader feeling persecuted for being a follower of " & factionN(fid2) & ".")
