@@ -61,7 +61,7 @@ Partial Public Class EventRelatedClass
         ' Uses the same two-column match as ExecHardcoded_GiveFeat.
         Dim id As Integer = game.Data.StringListObj(charFeatStringId).FindRow2(0, charId, 1, featId)
 
-        If id > 0 Then
+        If id >= 0 Then
 
             game.Data.StringListObj(charFeatStringId).RemoveRow(id)
 
