@@ -26,7 +26,7 @@ Partial Public Class EventRelatedClass
                 Return Trim(Str(.Data(itemnr, 2 + dataplus)))
             ElseIf CInt(Val(.Data(itemnr, 1 + dataplus))) = 5 Then
                 'Inputted word
-                Return Trim(Str(.Data(itemnr, 2 + dataplus)))
+                Return Trim(.Data(itemnr, 2 + dataplus))
             ElseIf CInt(Val(.Data(itemnr, 1 + dataplus))) = 6 Then
                 'Input number
                 Return Trim(Str(.Data(itemnr, 2 + dataplus)))
