@@ -202,7 +202,7 @@ Partial Public Class EventRelatedClass
             ' targetRegimeId is a slot index into RegimeObj, while targetRegId is that regime's
             ' id. If the hex has no regime, none of the TARGET keys are written, and they keep
             ' whatever they held before.
-            targetRegimeId = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Regime
+            If game.SelectX > -1 Then targetRegimeId = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Regime
             If targetRegimeId > -1 Then
                 Dim provTargetRegAIVal As Integer = 0
                 If game.Data.RegimeObj(targetRegimeId).AI = True Then
@@ -339,7 +339,7 @@ Partial Public Class EventRelatedClass
         ' Area cards aimed at an AI regime always use the personal list. A human target uses the
         ' law list only when column 13 of the card row is 1.
         If game.Data.ActionCardObj(currentCardId).AreaValue > 0 Then
-            If game.Data.RegimeObj(targetRegimeId).AI = True Then
+            If targetRegimeId > -1 AndAlso game.Data.RegimeObj(targetRegimeId).AI = True Then
                 ReportEventsList = playcardActionsPersonal
             Else
                 If cardAreaSelectType = 1 Then
