@@ -558,8 +558,10 @@ Partial Public Class EventRelatedClass
                         ' Worked example: skill 10, attributes 60 and 40 give 30 and 20, averaging
                         ' 25. Counters 8 and 4 average 6, then scale to 3; adding a date bonus of
                         ' 2 makes 5. The total is 10 + 25 + 5 = 40.
-                        tmpValue12 = CInt(tmpValue12 / tmpValue10)
-                        tmpValue9 = CInt(tmpValue9 / tmpValue10)
+                        If tmpValue10 > 0 Then
+                            tmpValue12 = CInt(tmpValue12 / tmpValue10)
+                            tmpValue9 = CInt(tmpValue9 / tmpValue10)
+                        End If
                         If tmpValue < 20 Then tmpValue9 = CInt(tmpValue9 * tmpValue / 20) 'skill lvl is lower than fully trained -> reduce trait effect
                         tmpValue11 = tmpValue9 'store the original mod value
                         ' The date bonus is looked up by skill id and added after scaling, so
