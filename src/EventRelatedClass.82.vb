@@ -1003,7 +1003,7 @@ Partial Public Class EventRelatedClass
             CardText2 = Helper_GetLeaderRelationLog(CharID, 2)
             ' The delta graphic appears only when a previous value above 0 is stored. It shows
             ' the current minus the previous value. Example: 62 against 55 shows +7.
-            If Uncond_Old > 0 Then Call Helper_AddDeltaTextAndGraphic(y + 160 - ExtraLong + 13 * actrel.ToString.Length, x + 5, PrefRel - Uncond_Old, CardText2, False)
+            If Uncond_Old > 0 Then Call Helper_AddDeltaTextAndGraphic(y + 160 - ExtraLong + 13 * PrefRel.ToString.Length, x + 5, PrefRel - Uncond_Old, CardText2, False)
 
             x += 17
             CharText = "Loyalty:"
@@ -2050,10 +2050,10 @@ Partial Public Class EventRelatedClass
                     Next
                     ' The stat bonus is the mean of the one to three linked stats, rounded the
                     ' same way. Example: (45 + 30) / 2 = 37.5 becomes 38.
-                    StatSum = StatSum / StatNr
+                    If StatNr > 0 Then StatSum = StatSum / StatNr
                     ' Regime-opinion stat bonuses are averaged over the same stats and scaled
                     ' by the same level / 20 factor as the stats themselves.
-                    BonusTotal = BonusTotal / StatNr
+                    If StatNr > 0 Then BonusTotal = BonusTotal / StatNr
                     If SkillBase < 20 Then
                         BonusTotal = BonusTotal * SkillBase / 20
                     End If
