@@ -192,7 +192,8 @@ Partial Public Class EventRelatedClass
         ' compare table, and this saved value picks out the current model there.
         sftype = ship_object
 
-        text = game.Data.SFTypeObj(ship_object).Description
+        text = ""
+        If ship_object > -1 Then text = game.Data.SFTypeObj(ship_object).Description
 
 
         Dim dy As Integer
@@ -210,7 +211,8 @@ Partial Public Class EventRelatedClass
 
         pic_gettab = theater
 
-        picresult = game.CustomBitmapObj.DrawSFTypeGraphic(ship_object, False, 1, game.Data.Turn, -1, 0)
+        picresult = Nothing
+        If ship_object > -1 Then picresult = game.CustomBitmapObj.DrawSFTypeGraphic(ship_object, False, 1, game.Data.Turn, -1, 0)
 
 
         IO_AddTemporaryPic(imgx, imgy, 130, 90 + dy, "shadow/random/whiteblock4.png", Color.FromArgb(150, 255, 255, 255), 0)
@@ -229,7 +231,8 @@ Partial Public Class EventRelatedClass
         End If
 
 
-        text = game.Data.SFTypeObj(ship_object).Name
+        text = ""
+        If ship_object > -1 Then text = game.Data.SFTypeObj(ship_object).Name
 
         IO_AddText(text, imgx + 140, imgy + 20, 750, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
 
@@ -259,7 +262,7 @@ Partial Public Class EventRelatedClass
         End If
         IO_AddButton("Compare Models Table", imgx + 660, imgy, 320, "TAB", 3, viewMode, "Click to view assets in detail", popuptab, 0)
 
-        IO_AddButton("Exit", imgx + 640, imgy, 150, "TAB", 99, 0, "Click to close zone detail popup", popuptab, 0)
+        IO_AddButton("Exit", imgx + 990, imgy, 150, "TAB", 99, 0, "Click to close zone detail popup", popuptab, 0)
 
 
         imgy += 44
@@ -646,7 +649,7 @@ Partial Public Class EventRelatedClass
                 ' Splits 750 pixels evenly over the Counter + 1 stat columns and overrides the 60
                 ' set above. With Counter 4 each column is 150 wide; with Counter 6 it is
                 ' CInt(107.14) = 107.
-                modelsize = CInt((modelsize) / (IntList.Counter + 1))
+                If IntList.Counter > -1 Then modelsize = CInt((modelsize) / (IntList.Counter + 1))
 
                 For str_col = 0 To IntList.Counter
                     string_lib.ColWidth(2 + str_col) = modelsize
