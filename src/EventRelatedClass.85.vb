@@ -1,6 +1,7 @@
 Imports System.Math
 Imports Microsoft.VisualBasic.CallType
 Imports Newtonsoft.Json
+Imports System.Text.RegularExpressions
 
 Partial Public Class EventRelatedClass
 
@@ -306,9 +307,7 @@ Partial Public Class EventRelatedClass
                             idNr = CInt(Val(game.Data.StringListObj(SF_ModelStatName_sid).Data(n, 0)))
                             statname = game.Data.StringListObj(SF_ModelStatName_sid).Data(n, 1)
                             If idNr > 0 And statname.Length > 0 Then
-                                While InStr(valueText, "STAT." + idNr.ToString) > 0
-                                    valueText = valueText.Replace("STAT." + idNr.ToString, statname)
-                                End While
+                                valueText = Regex.Replace(valueText, "STAT\." + idNr.ToString + "(?!\d)", Function(m As Match) statname)
                             End If
                         Next
                         ' Count down so that "dth(12" is rewritten before "dth(1". Counting up
@@ -353,9 +352,7 @@ Partial Public Class EventRelatedClass
                             idNr = CInt(Val(game.Data.StringListObj(SF_ModelStatName_sid).Data(n, 0)))
                             statname = game.Data.StringListObj(SF_ModelStatName_sid).Data(n, 1)
                             If idNr > 0 And statname.Length > 0 Then
-                                While InStr(stattext, "STAT." + idNr.ToString) > 0
-                                    stattext = stattext.Replace("STAT." + idNr.ToString, statname)
-                                End While
+                                stattext = Regex.Replace(stattext, "STAT\." + idNr.ToString + "(?!\d)", Function(m As Match) statname)
                             End If
                         Next
                         ' The row height is the taller of the bonus text and the base text. It is
