@@ -915,13 +915,13 @@ Partial Public Class EventRelatedClass
                 tInteger = -1
                 temp2 = Val(game.Data.SFTypeObj(ModelTypeId).SFTypeVar(15))
                 ' Combat modifiers are stored with 100 as neutral, and the value shown is the
-                ' difference. So 120 reads "20%" and 80 reads "-20%".
+                ' difference. So 120 reads "+20%", 80 reads "-20%" and 100 reads "-".
                 tStr = (temp2 - 100).ToString & "%"
                 If temp2 > 100 Then
-                    InputDesignName = "+" & InputDesignName
+                    tStr = "+" & tStr
                 End If
                 If temp2 = 100 Then
-                    InputDesignName = "-"
+                    tStr = "-"
                 End If
                 tStr2 = "Rnd 1 Combat Modifier"
                 listdepdata.Add(tInteger, 0, 0, 0, 0, 0, 0, False, False)
@@ -932,10 +932,10 @@ Partial Public Class EventRelatedClass
                 temp2 = Val(game.Data.SFTypeObj(ModelTypeId).SFTypeVar(16))
                 tStr = (temp2 - 100).ToString & "%"
                 If temp2 > 100 Then
-                    InputDesignName = "+" & InputDesignName
+                    tStr = "+" & tStr
                 End If
                 If temp2 = 100 Then
-                    InputDesignName = "-"
+                    tStr = "-"
                 End If
                 tStr2 = "Rnd 2 Combat Modifier"
                 listdepdata.Add(tInteger, 0, 0, 0, 0, 0, 0, False, False)
