@@ -334,7 +334,7 @@ Partial Public Class EventRelatedClass
         ' ".
         If InStr(HelpText2, "|") > 0 Then
             If InStr(MainLine, ",") > 0 Then
-                MainLine = MainLine.Replace(",", " or ")
+                MainLine = MainLine.Replace(", ", " or ")
             End If
         End If
 
@@ -424,7 +424,8 @@ Partial Public Class EventRelatedClass
             IO_AddText(TitleLine, TempX + 140, TempY, 700, IO_ColNr.Black, IO_FontNr.RegularBold, False, False, False, False)
             Dim MyList As New SimpleStringList
 
-            If TempInt3 > 0 And TempInt4 = 1 Then MyList.Add(TempInt3.ToString + " rounds", 0, 0, 0, 0, 0, 0, True, False)
+            Dim HasRounds As Boolean = TempInt3 > 0 And TempInt4 = 1
+            If HasRounds Then MyList.Add(TempInt3.ToString + " rounds", 0, 0, 0, 0, 0, 0, True, False)
 
             ' Rows hold type id, kind, item and amount in columns 0 to 3. Rows with an amount of 0
             ' or less are skipped. Kind 1 prints the item as stored. Kind 2 looks the item up as a
@@ -462,17 +463,17 @@ Partial Public Class EventRelatedClass
             ' With a rounds entry first, entries "3 rounds", "10 Gold" and "5 Iron" give "3 rounds
             ' x [10 Gold, 5 Iron]". Index 1 gets no comma because it directly follows the bracket.
             For j = 0 To MyList.Counter
-                If j <> 0 AndAlso j > 1 AndAlso TitleLine.Length > 0 Then
+                If j <> 0 AndAlso Not (HasRounds AndAlso j = 1) AndAlso TitleLine.Length > 0 Then
                     TitleLine += ", "
                 End If
 
                 TitleLine += MyList.Id(j)
 
-                If j = 0 And TempInt4 = 1 And TitleLine.Length > 0 Then
+                If j = 0 And HasRounds And TitleLine.Length > 0 Then
                     TitleLine += " x ["
                 End If
             Next
-            If TempInt4 = 1 Then TitleLine += "]"
+            If HasRounds Then TitleLine += "]"
 
             If TitleLine.Length <= 0 Then TitleLine = "Not constructable"
 
