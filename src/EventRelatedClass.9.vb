@@ -90,11 +90,12 @@ Partial Public Class EventRelatedClass
 
                             ' The tag is computed once per row, before the first of the three
                             ' historical columns is handled, so every unit pulled by one row
-                            ' shares a tag. It is the highest PreDef on any unit plus one, so it
-                            ' is at least 0 and above every tag in use. Units tagged by this row
-                            ' raise the maximum, so the next row that removes units gets a higher
-                            ' tag.
+                            ' shares a tag. It is the higher of 0 and the highest PreDef on any
+                            ' unit, plus one, so it is at least 1 and above every tag in use.
+                            ' Units tagged by this row raise the maximum, so the next row that
+                            ' removes units gets a higher tag.
                             If removedFromGame = -1 Then
+                                removedFromGame = 0
                                 For i = 0 To game.Data.UnitCounter
                                     If game.Data.UnitObj(i).PreDef > removedFromGame Then removedFromGame = game.Data.UnitObj(i).PreDef
                                 Next i
@@ -269,7 +270,7 @@ Partial Public Class EventRelatedClass
 
                         newCardAreaCoordinateX = -1
                         newCardAreaCoordinateY = -1
-                        newCardAreaRange = -1
+                        newCardAreaRange = 1
                         ' Coordinates come from "x,y[,range]" in column 5. Without a comma, X
                         ' stays -1 and the plain number in column 5 (tempIntHex) selects a border
                         ' direction instead.
@@ -300,8 +301,8 @@ Partial Public Class EventRelatedClass
                                     ' inclusive, matching the map loops. Out-of-map coordinates
                                     ' keep the generic text.
                                     If newCardAreaCoordinateX >= 0 And newCardAreaCoordinateY >= 0 And newCardAreaCoordinateX <= game.Data.MapObj(0).MapWidth And newCardAreaCoordinateY <= game.Data.MapObj(0).MapHeight Then
-                                        ' A missing range, or one below 1, gives the single-hex
-                                        ' wording.
+                                        ' A range below 1 gives the single-hex wording. A missing
+                                        ' range counts as 1.
                                         If newCardAreaRange >= 1 Then
                                             MouseOver = "Within a range of " + newCardAreaRange.ToString + " hexes of " + game.HandyFunctionsObj.GetHexName(newCardAreaCoordinateX, newCardAreaCoordinateY, 0, False) + " (" + newCardAreaCoordinateX.ToString + "," + newCardAreaCoordinateY.ToString + ") " + GC_Name + " will arrive."
                                         Else
