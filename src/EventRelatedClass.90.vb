@@ -344,6 +344,7 @@ Partial Public Class EventRelatedClass
         ypos -= 10
         IO_AddTable(TmpStrList, xpos, ypos, 695, Tableypos, 25)
 
+        ypos += Tableypos + 10
         IO_AddButton("Cancel", xpos, ypos, 100, "CHOICE", 0, 0, "Exit Popup", -1, 0)
 
     End Sub
