@@ -103,6 +103,7 @@ Partial Public Class EventRelatedClass
             If game.data.StringListObj(slContracts_Id).Width < 12 Then
                 game.data.StringListObj(slContracts_Id).AddCol(10, "New Col")
                 game.data.StringListObj(slContracts_Id).AddCol(11, "New Col")
+                game.data.StringListObj(slContracts_Id).AddCol(12, "New Col")
             End If
 
 
