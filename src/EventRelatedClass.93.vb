@@ -109,6 +109,7 @@ Partial Public Class EventRelatedClass
             Dim eln As Integer
             eln = Val(game.Data.StringListObj(SlId_Treaty).GetData(9, NationalizeID, 1))
             Dim actid As Integer = Val(game.Data.StringListObj(SlId_ActEff).GetData(0, eln, 25))
+            game.Data.StringListObj(SlId_Treaty).SetData(9, NationalizeID, 1, actid, False)
             ' This cost formula matches the one behind the NATIONALIZE button in tab 4, so both
             ' must change together.
             Dim InvestCosts As Integer = Val(game.Data.StringListObj(SlId_PrivBuildResTemp).GetData3(0, eln, 1, 3, 2, "credits", 3))
@@ -133,6 +134,7 @@ Partial Public Class EventRelatedClass
             changeHap = changeHap * 0.8
             Dim dif As Integer = oldHap - changeHap
             game.Data.StringListObj(SlId_LocData).SetData2(0, zId, 1, "popCredits", 2, cred, True)
+            game.Data.StringListObj(SlId_LocData).SetData2(0, zId, 1, "popHapiness", 2, changeHap, True)
             sMsg &= "Asset was nationalized. Population happiness dropped with " & dif.ToString & " points."
         End If
 
@@ -367,13 +369,15 @@ Partial Public Class EventRelatedClass
             Dim weight As Integer
             Dim lowestWeight As Integer
 
-            ' Needs a location; lLoc is not checked in this tab. Stock is copied as weight, and
+            ' Item lists are read only when the zone has a location. Stock is copied as weight, and
             ' the requests read just after the call below are added as Data1.
-            For i = 0 To game.Data.LocObj(lLoc).items.list.Counter
-                tempList.AddWeight(game.Data.LocObj(lLoc).items.list.Id(i), game.Data.LocObj(lLoc).items.list.Weight(i), 0, 0, 0, 0, 0, True, False, False)
-            Next i
+            If lLoc > -1 Then
+                For i = 0 To game.Data.LocObj(lLoc).items.list.Counter
+                    tempList.AddWeight(game.Data.LocObj(lLoc).items.list.Id(i), game.Data.LocObj(lLoc).items.list.Weight(i), 0, 0, 0, 0, 0, True, False, False)
+                Next i
+            End If
             game.EventRelatedObj.Helper_MakeListForLocationRequests("SE_Data", zId, True, True, -1, False, False)
-            If game.Data.LocObj(lLoc).tempRequestItems.Counter > -1 Then
+            If lLoc > -1 AndAlso game.Data.LocObj(lLoc).tempRequestItems.Counter > -1 Then
                 For i = 0 To game.Data.LocObj(lLoc).tempRequestItems.Counter
                     tempList.AddData(game.Data.LocObj(lLoc).tempRequestItems.Id(i), 1, game.Data.LocObj(lLoc).tempRequestItems.Weight(i))
                 Next i
