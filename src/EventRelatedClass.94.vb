@@ -61,16 +61,16 @@ Partial Public Class EventRelatedClass
 
         End If
 
-        allowOHQ = True
+        allowOHQ = thisHistoricalID > -1
 
 
         ' Units of Type 8 or above, and units whose his var 11 is above 0, never get the OHQ
         ' quality and replacement section.
-        If game.Data.HistoricalUnitObj(thisHistoricalID).Type >= 8 Then
+        If allowOHQ AndAlso game.Data.HistoricalUnitObj(thisHistoricalID).Type >= 8 Then
             allowOHQ = False
         End If
 
-        If game.Data.HistoricalUnitObj(thisHistoricalID).GiveHisVarValue(11) > 0 Then
+        If allowOHQ AndAlso game.Data.HistoricalUnitObj(thisHistoricalID).GiveHisVarValue(11) > 0 Then
             allowOHQ = False
         End If
 
@@ -129,7 +129,7 @@ Partial Public Class EventRelatedClass
                     overrideUnitID = unit_to_show
                 Else
                     'If we are not the highest OHQ allowed this is unnecessary, so we change the target to the local OHQ
-                    overrideUnitID = game.Data.UnitObj(unit_to_show).HQ
+                    If game.Data.UnitObj(unit_to_show).HQ > -1 Then overrideUnitID = game.Data.UnitObj(unit_to_show).HQ
                 End If
                 'Now do the search of all other units that should be changed as well
                 If Me.Helper_AirEnabled() = True Then
@@ -139,7 +139,7 @@ Partial Public Class EventRelatedClass
                 End If
                 ' The shown unit always takes the new percentage, even if it fails the type and
                 ' regime match in the loop below.
-                game.Data.UnitObj(unit_to_show).SOReplacementPercent = replacementPercentUpdate
+                If replacementPercentUpdate > 0 Then game.Data.UnitObj(unit_to_show).SOReplacementPercent = replacementPercentUpdate
                 For i2 = 0 To game.Data.UnitCounter
                     ' Only units with PreDef -1 that belong to the regime whose turn it is are
                     ' changed.
@@ -157,7 +157,7 @@ Partial Public Class EventRelatedClass
                             ' kind keeps its own replacement percentage and quality flags.
                             If thisSubType = otherType And thisSubRegime = otherRegime Then
                                 'if a subordinate unit HQ of the exact same kind, set it to the same
-                                game.Data.UnitObj(i2).SOReplacementPercent = replacementPercentUpdate
+                                If replacementPercentUpdate > 0 Then game.Data.UnitObj(i2).SOReplacementPercent = replacementPercentUpdate
                                 ' Quality flags are stored in his vars 40 + flag number, the same
                                 ' slots the quality tab reads back. For example FLAG3 goes to var
                                 ' 43 and FLAG5 to var 45.
@@ -260,7 +260,7 @@ Partial Public Class EventRelatedClass
 
             If activeTabID = 1 Then
                 'order flags for HQ logistics, and with slider the replacement percentage.
-                If game.Data.HistoricalUnitObj(thisHistoricalID).Type = 8 Then
+                If thisHistoricalID > -1 AndAlso game.Data.HistoricalUnitObj(thisHistoricalID).Type = 8 Then
                     startX = 50
                     IO_AddText("SHQ Logistics limitations", startX, startY, 650, IO_ColNr.Black, IO_FontNr.RegularBiggerBold, False, False, False, False)
                     startY = startY + 40
@@ -274,7 +274,7 @@ Partial Public Class EventRelatedClass
                     For i = 2 To maxStatValue
                         If i <> 4 Then
                             startX = 50
-                            Dim current_set As Integer = game.Data.UnitObj(unit_to_show).lisInstructions.FindWeight(i, -1, -1, -1, -1, -1)
+                            Dim current_set As Integer = game.Data.UnitObj(unit_to_show).lisInstructions.FindWeight(If(i = 7, 12, i), -1, -1, -1, -1, -1)
                             Dim flagKey As String
                             If i = 2 Then
                                 IO_AddText("SHQ => Zone", startX, startY, 250, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
@@ -521,7 +521,7 @@ Partial Public Class EventRelatedClass
 
                 ' Debug view. Rows of the debug list whose column 1 equals this historical ID and
                 ' whose column 2 is 1 contribute their column 3 text.
-                If Me.Helper_IsDebug = True Then
+                If Me.Helper_IsDebug = True AndAlso thisHistoricalID > -1 Then
 
                     str = ""
 
