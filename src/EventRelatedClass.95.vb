@@ -186,6 +186,7 @@ Partial Public Class EventRelatedClass
             popHap = CInt(popHap * 0.8) 'nationalizing reduces happiness strongly
             cnt2 = cnt2 - popHap
             game.Data.StringListObj(listID4).SetData2(0, lid, 1, "popCredits", 2, popTotal, True)
+            game.Data.StringListObj(listID4).SetData2(0, lid, 1, "popHapiness", 2, popHap, True)
             txt = txt & "Asset was nationalized. Population happiness dropped with " & cnt2.ToString & " points."
         End If
 
@@ -651,7 +652,7 @@ Partial Public Class EventRelatedClass
                                 tempColor = System.Drawing.Color.FromArgb(200, tempColor.R, tempColor.G, tempColor.B)
                                 If tempVal3 > 0 Then IO_AddTemporaryPic(drawX + 65, drawY + 19 + (39 - tempVal3), 10, tempVal3, "shadow/random/whiteblock3.png", tempColor, 0)
                             End If
-                        ElseIf position > maxlines Then
+                        ElseIf position > scrollStart + maxlines - 1 Then
                             scrollUp = True
                         ElseIf position < scrollStart Then
                             scrollDown = True
@@ -806,12 +807,12 @@ Partial Public Class EventRelatedClass
                 End If
 
                 If landResource > 0 And landResource <> heavyMining Then
-                    If cnt2 <= lightMining And heavyMining > 0 Then txt = txt & ", "
-                    If landResource = 1 Then txt = "Fuel"
-                    If landResource = 2 Then txt = "Metals"
-                    If landResource = 3 Then txt = "Rare metals"
-                    If landResource = 4 Then txt = "Radioactives"
-                    If landResource = 5 Then txt = "Water"
+                    If txt = "None" Then txt = "" Else txt = txt & ", "
+                    If landResource = 1 Then txt = txt & "Fuel"
+                    If landResource = 2 Then txt = txt & "Metals"
+                    If landResource = 3 Then txt = txt & "Rare metals"
+                    If landResource = 4 Then txt = txt & "Radioactives"
+                    If landResource = 5 Then txt = txt & "Water"
                 End If
 
                 IO_AddText(txt, drawX + 200, drawY, 250, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
@@ -1000,7 +1001,7 @@ Partial Public Class EventRelatedClass
                     IO_AddButton("MOTBALL", drawX + 235, drawY + 32, 80, "MOTBALL", CInt(Val(game.Data.StringListObj(listID5).Data(rowNr, 9))), buttonState, txt2, libStringListID, 3)
                     IO_AddButton("CLOSE", drawX + 320, drawY + 32, 80, "CLOSE", CInt(Val(game.Data.StringListObj(listID5).Data(rowNr, 9))), buttonState, txt2, libStringListID, 3)
                 End If
-            ElseIf hexRegimeId = game.Data.Turn Then
+            ElseIf hexRegime = game.Data.Turn Then
                 If publicType = 1 And ownerFlag > 0 Then
                     IO_AddButton("ZONE SUBJECT", drawX, drawY + 32, 140, "ASSETID", curAssetID, 0, "Change the zone this asset is subject to", delegateLibID, 3)
                 End If
@@ -1197,7 +1198,7 @@ Partial Public Class EventRelatedClass
             End If
 
             'allow establishment of new zones
-            If hLocID <= 0 Then
+            If hLocID < 0 Then
                 txt = ""
                 ' Looks up the ID of an asset on the selected hex whose construction flag is
                 ' 0.
