@@ -621,7 +621,7 @@ Partial Public Class EventRelatedClass
         If zs4 = -1 Then
             t2 = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Regime
             slot = t2
-            zs4 = game.HandyFunctionsObj.GetRegimeByID(t2)
+            If t2 > -1 Then zs4 = game.Data.RegimeObj(t2).id
         End If
         If zs4 > 0 Then
             t5 = CInt(Val(game.Data.StringListObj(listregs).GetData(0, zs4, 1)))
