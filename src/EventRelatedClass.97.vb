@@ -621,7 +621,7 @@ Partial Public Class EventRelatedClass
                 End If
 
                 If yourSightValue < 8 Then
-                    If Me.game.Data.RegimeObj(categoryID).AI = False Then
+                    If categoryID > -1 AndAlso Me.game.Data.RegimeObj(categoryID).AI = False Then
                         displayText = "STATUS: Unknown"
                     Else
                         displayText = "STATUS: Unknown"
@@ -973,7 +973,7 @@ Partial Public Class EventRelatedClass
                     idString = "Unknown"
                 End If
                 If idString.Length > 24 Then
-                    displayText = Left(displayText, 24) & "."
+                    idString = Left(idString, 24) & "."
                 End If
                 Me.IO_AddText(displayText & vbNewLine & idString, offsetY - 2, NonLTImage, 270, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
                 NonLTImage += 34
@@ -1016,7 +1016,7 @@ Partial Public Class EventRelatedClass
 
                 displayText = "REGIME CULTURE TYPE: "
                 idString = Me.game.Data.StringListObj(cultureLT).GetData(StringlistGetDataEnum.ByNameExact, temp2, 4)
-                If value < 1 Then
+                If temp2 < 1 Then
                     idString = "None"
                 End If
                 ' The regime culture needs esurveillance of at least 2, independent of zone recon.
@@ -1024,7 +1024,7 @@ Partial Public Class EventRelatedClass
                     idString = "Unknown"
                 End If
                 If idString.Length > 24 Then
-                    displayText = Left(displayText, 24) & "."
+                    idString = Left(idString, 24) & "."
                 End If
                 Me.IO_AddText(displayText & vbNewLine & idString, offsetY - 2, NonLTImage, 270, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
                 NonLTImage += 40
