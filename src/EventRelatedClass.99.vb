@@ -393,6 +393,7 @@ Partial Public Class EventRelatedClass
 
         '----------------------------
         TempStr = StatValue.ToString
+        If ReconCoordinate.x < 2 Then TempStr = "?"
         TempStr2 = "Readiness" + vbCrLf + "Supply Consumption: " + game.Data.UnitObj(UnitNr).SupplyConsume.ToString + "%"
         If game.Data.UnitObj(UnitNr).SFCount = -1 Then TempStr = "-"
         IO_AddTextCenter(TempStr, A1 + 149, B1 + 27, 60, IO_ColNr.Black, IO_FontNr.RegularBigger)
@@ -853,7 +854,7 @@ Partial Public Class EventRelatedClass
                                 'calculate based on weapons held
                                 WeaponsHeld = TempItems.list.FindWeight(10, -1, -1, -1, -1, -1)
                                 If WeaponsHeld > 0 Then
-                                    StartStock = CInt((ValueB * 100) / WeaponsHeld)
+                                    StartStock = CInt((KnownStart.Weight(i) * 100) / WeaponsHeld)
                                 Else
                                     StartStock = -1
                                 End If
