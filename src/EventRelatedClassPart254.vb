@@ -705,7 +705,7 @@ Partial Public Class EventRelatedClass
                                     labelarr(labelCoord.x, labelCoord.y) = True
                                 ElseIf (labelCoord.y < game.Data.MapObj(0).MapHeight And featureSub < 1) AndAlso (labelarr(labelCoord.x, labelCoord.y + 1) = False And game.Data.MapObj(0).HexObj(labelCoord.x, labelCoord.y + 1).Location = -1) Then
                                     ExecSetSmallLabel(labelCoord.x, labelCoord.y + 1, featureName, 15, "")
-                                    labelarr(labelCoord.x, labelCoord.y) = True
+                                    labelarr(labelCoord.x, labelCoord.y + 1) = True
                                     labelPlaced = True
                                 End If
 
