@@ -154,7 +154,7 @@ Partial Public Class EventRelatedClass
                 Dim thisZoneId As Integer = game.Data.MapObj(0).HexObj(hexX, hexY).GetHexLibVarValue(libVarId)
                 If thisZoneId = zoneId Then
                     list = Val(game.Data.StringListObj(assetTblSlot).Data(i, 1))
-                    familyId = Val(game.Data.StringListObj(assetTblSlot).Data(i, 14))
+                    familyId = Val(game.Data.StringListObj(assetTypeTblSlot).GetData(0, list, 14))
                     xpRank = Val(game.Data.StringListObj(assetTypeTblSlot).GetData(0, list, ColSlotPositive))
                     typeXP = Val(game.Data.StringListObj(assetTypeTblSlot).GetData(0, list, 2))
                     ' Only rows whose type has a positive value in column ColSlotPositive, and
@@ -163,7 +163,7 @@ Partial Public Class EventRelatedClass
                         If isUpgradeable < 1 Then
                             ' A lower rank gives a larger weight: rank 1 gives 900, rank 3 gives
                             ' 700. Data1 keeps the current rank, and Data2 keeps the family from
-                            ' the asset row's column 14.
+                            ' the type's column 14.
                             buildingTypeXPPriority.Add(lastBuildingId, 1000 - (typeXP * 100), typeXP, familyId, 0, 0, 0, True, False)
                         End If
                     End If
@@ -261,7 +261,7 @@ Partial Public Class EventRelatedClass
                         If typeFamilyId = familyId Or familyId <= 0 Then
                             ' A lower rank gives a larger weight: rank 2 gives 800, rank 4 gives
                             ' 600.
-                            buildingTypeXPPriority.Add(lastBuildingId, 1000 - (rowXPRank * 100), rowXPRank, 0, 0, 0, 0, True, False)
+                            buildingTypeXPPriority.Add(lastBuildingId, 1000 - (rowXPRank * 100), rowXPRank, typeFamilyId, 0, 0, 0, True, False)
                         End If
                     End If
                 End If
@@ -274,8 +274,8 @@ Partial Public Class EventRelatedClass
                 lastBuildingId = buildingTypeXPPriority.Id(0)
                 Dim lastLevel As Integer = buildingTypeXPPriority.Data1(0)
                 If lastLevel > 1 Then
-                    ' Uses familyId, not each row's family, to find the type one rank lower.
-                    downgradeToTypeId = Val(game.Data.StringListObj(assetTypeTblSlot).GetData2(14, familyId, 2, lastLevel - 1, 0))
+                    ' Uses each row's own family, kept in Data2, to find the type one rank lower.
+                    downgradeToTypeId = Val(game.Data.StringListObj(assetTypeTblSlot).GetData2(14, buildingTypeXPPriority.Data2(0), 2, lastLevel - 1, 0))
                     If downgradeToTypeId > 0 Then
                         game.Data.StringListObj(assetTblSlot).SetData(9, lastBuildingId, 1, downgradeToTypeId, False)
                         game.Data.StringListObj(assetTblSlot).SetData(9, lastBuildingId, 5, 0, False)
