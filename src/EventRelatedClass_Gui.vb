@@ -174,8 +174,10 @@ Partial Public Class EventRelatedClass
         ' before X, Y and Name are read.
         i_location = CInt(Val(game.Data.StringListObj(stringlist_data_overallpopulationdemographics).GetData(0, i_infantryhq, 6)))
         i_location = game.HandyFunctionsObj.GetLocationByID(i_location)
-        i_locationx = game.Data.LocObj(i_location).X
-        i_locationy = game.Data.LocObj(i_location).Y
+        If i_location > -1 Then
+            i_locationx = game.Data.LocObj(i_location).X
+            i_locationy = game.Data.LocObj(i_location).Y
+        End If
 
 
         IO_AddClear()
@@ -519,11 +521,11 @@ Partial Public Class EventRelatedClass
         i_max = i_amount_col
         id_trajectory_warning = ""
         ' Each colonist unit (100 colonists) costs 5 logistics points. Example: 8 units available
-        ' and 27 points gives 40 > 27, so the cap is CInt(27 / 5) = 5 units, shown as 500 of 800.
+        ' and 27 points gives 40 > 27, so the cap is 27 \ 5 = 5 units, shown as 500 of 800.
         ' With no cap flag the full stock is offered, whatever the cost.
         If i_max * 5 > i_trajectorycost And b_logisticpointscapped Then
-            id_trajectory_warning = "Quantity of Colonists that can be send has been limited to " & CInt((i_trajectorycost / 5)).ToString & "00 of the " & i_max.ToString & "00 available due to only " & i_trajectorycost.ToString & " Logistical Points available."
-            i_max = CInt((i_trajectorycost / 5))
+            id_trajectory_warning = "Quantity of Colonists that can be send has been limited to " & (i_trajectorycost \ 5).ToString & "00 of the " & i_max.ToString & "00 available due to only " & i_trajectorycost.ToString & " Logistical Points available."
+            i_max = i_trajectorycost \ 5
         End If
 
 
