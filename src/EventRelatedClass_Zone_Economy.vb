@@ -495,8 +495,7 @@ Partial Public Class EventRelatedClass
             tint = CInt(Val(game.Data.StringListObj(planetstringlistkey).Data(counter, 0)))
             If planetId = RegimeId And (tint = specificZoneId Or specificZoneId = -1) Then
                 ' Each zone adds its culture weighted by pop plus worker points. t2i adds the
-                ' regime culture level once per zone, so the single-zone average divides by that
-                ' level.
+                ' zone weight, so the single-zone average divides by the total weight.
                 wisdom = 0
                 wisdom = CInt(Val(game.Data.StringListObj(PopSlotStringListkey).GetData2(0, tint, 1, "culture", 2)))
                 primaryPopPoints = CInt(Val(game.Data.StringListObj(PopSlotStringListkey).GetData2(0, tint, 1, "pop", 2)))
@@ -504,7 +503,7 @@ Partial Public Class EventRelatedClass
                 icons = CInt(Val(game.Data.StringListObj(PopSlotStringListkey).GetData2(0, tint, 1, "worker", 2)))
                 weight += icons
                 t1i += (wisdom * weight)
-                t2i += wisdomLevel
+                t2i += weight
                 ' Only worker points set a zone's share of both parts; pop points do not.
                 popsum.AddWeight(tint, icons, 0, 0, 0, 0, 0, True, False, False)
             End If
@@ -548,6 +547,7 @@ Partial Public Class EventRelatedClass
             t4i = CInt((t2i * wisdomLevel) / Max(popsum.totalWeight, 1))
             If t4i < 0 Then t4i = 0
             t5i += t4i
+            game.Data.StringListObj(regimestringkey).SetData2(0, RegimeId, 1, "credits", 2, t5i, True)
             ' Each zone's treasury share is written to the history list, including zero shares.
             game.Data.StringListObj(historyId).AddRowWithData(RegimeId.ToString, 10.ToString, planetId.ToString, 0.ToString, t4i.ToString)
         Next
