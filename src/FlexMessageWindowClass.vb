@@ -78,6 +78,7 @@ Public Class FlexMessageWindowClass
             DrawMod.DrawTextColouredBradatro(g, ss, game.BradatroFont4, CInt(300 - tempsize.Width / 2), 40 + line * 20, Color.White, False)
 
         End While
+        g.Dispose()
 
         Dim tp As SubPartClass
         ' Buttons stay centred on x=300: one at 250–350, two at 175–275 and 325–425, three 166
