@@ -3,7 +3,7 @@ Partial Class Form1
 
     'Form overrides dispose to clean up the component list.
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        If Game.useD2D = True Then
+        If IsNothing(Game) = False AndAlso Game.useD2D = True Then
             If IsNothing(Game.PridaniaD2D) = False Then
                 Game.PridaniaD2D.DisposeAll()
             End If
