@@ -102,7 +102,7 @@ Public Class Form1
             ' windowed_mode_h. A matching key with no "=", or a size that is not a number, throws.
             ' The catch shows one message and keeps whatever was read before that line.
             Try
-                Dim sr As IO.StreamReader = File.OpenText(AppDomain.CurrentDomain.BaseDirectory & "windows.txt")
+                Using sr As IO.StreamReader = File.OpenText(AppDomain.CurrentDomain.BaseDirectory & "windows.txt")
                 Do While sr.EndOfStream = False
                     Dim newline As String
                     newline = sr.ReadLine
@@ -143,7 +143,7 @@ Public Class Form1
                     End If
 
                 Loop
-                sr.Close()
+                End Using
             Catch
                 MsgBox("Error trying to read windows.txt file.")
             End Try
@@ -736,6 +736,7 @@ Public Class Form1
                     Game.PridaniaD2D = New PridaniaD2dClass(Game)
                 End If
             Else
+                sr.Close()
                 Game.useD2D = False
             End If
 
