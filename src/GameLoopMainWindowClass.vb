@@ -348,10 +348,10 @@ Public Class GameLoopMainWindowClass
 
             If Not game.Data.ASOn Then
                 Listid1 = AddSubPart(New _
-                                     ATListSubPartClass(ListObj, 18, 250, -1, game, False, "Type                                 Prod", False, False, 0, True, 100, True, OwnBitmap, 225, 210), 185, 210, 250, 336, 0)
+                                     ATListSubPartClass(ListObj, 18, 250, -1, game, False, "Type                                 Prod", False, False, 0, True, 100, True, OwnBitmap, 185, 210), 185, 210, 250, 336, 0)
             Else
                 Listid1 = AddSubPart(New _
-                                     ATListSubPartClass(ListObj, 18, 250, -1, game, False, "Type                                 Prod    AS Loss", False, False, 0, True, 100, True, OwnBitmap, 185, 210), 225, 210, 250, 336, 0)
+                                     ATListSubPartClass(ListObj, 18, 250, -1, game, False, "Type                                 Prod    AS Loss", False, False, 0, True, 100, True, OwnBitmap, 225, 210), 225, 210, 250, 336, 0)
             End If
 
             ListObj2 = New ATListClass
@@ -505,7 +505,7 @@ Public Class GameLoopMainWindowClass
             End If
         End If
 
-        If game.Data.RuleVar(839) > 0 Then
+        If game.Data.RuleVar(839) > 0 AndAlso game.Data.RegimeObj(game.Data.Turn).MessBackPic(PhaseData) < 0 Then
             DrawDateAndRegime()
         End If
 
@@ -563,7 +563,7 @@ Public Class GameLoopMainWindowClass
             tempCounter3 = 0
 
             If tempCounter > 0 Then
-                For i = 1 To tempCounter
+                For i = 1 To Math.Min(tempCounter, 20)
 
                     pos = InStr(Mess(i), "*", CompareMethod.Text)
                     tempString = Mid(Mess(i), pos + 1)
@@ -830,6 +830,9 @@ Public Class GameLoopMainWindowClass
                             If game.Data.PasswordsOn Then
                                 If Len(game.Data.RegimeObj(game.Data.Turn).PassWord) = 0 Then
                                     game.Data.RegimeObj(game.Data.Turn).PassWord = InputBox("First turn for this regime. Please give a password. DON''T FORGET IT!!", "Shadow Empire : Planetary Conquest")
+                                    EnterTurn()
+                                    HandleMouseClick.SetFlag(True)
+                                    Exit Function
                                 Else
                                     tempFS = InputBox("Please give your password...", "Shadow Empire : Planetary Conquest")
                                     If UCase(tempFS) = UCase(game.Data.RegimeObj(game.Data.Turn).PassWord) Then
@@ -1166,10 +1169,20 @@ Public Class GameLoopMainWindowClass
 
                             If PhaseData >= game.Data.RegimeObj(game.Data.Turn).MessCounter Then
                                 game.Data.InTurn = True
+                                If Len(game.Data.LoadGame) > 0 Then
+                                    game.FormRef.Cursor = Cursors.WaitCursor
+                                    game.HandyFunctionsObj.LoadGameNow()
+                                    game.FormRef.Cursor = Cursors.Default
+                                    HandleMouseClick.AddCommand(3, 4)
+                                    HandleMouseClick.SetFlag(True)
+                                    Exit Function
+                                End If
                                 If game.EditObj.StartWithHistory Then
+                                    game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
                                     game.EditObj.OrderType = 26
                                     HandleMouseClick.AddCommand(3, 6)
                                 Else
+                                    game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
                                     game.ProcessingObj.LocationProductionPrognosis()
                                     If game.Data.RuleVar(839) = 0 Then
                                         HandleMouseClick.AddCommand(3, 3)
