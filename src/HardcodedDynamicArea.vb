@@ -81,6 +81,7 @@ Public Class HardcodedDynamicArea
             e.CompositingMode = Drawing2D.CompositingMode.SourceCopy
             e.DrawImage(tbackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
             e.CompositingMode = Drawing2D.CompositingMode.SourceOver
+            e.Dispose()
 
         End If
         bx = bbx
@@ -434,6 +435,7 @@ Public Class HardcodedDynamicArea
         End If
 
         paper.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
+        g.Dispose()
         g = Graphics.FromImage(paper)
         If alwaysBlockScrollBar = False Then
 
@@ -1112,7 +1114,7 @@ Public Class HardcodedDynamicArea
                 xx += 1
                 ' The list stops at 12 entries plus "and more later...". When there are exactly 13
                 ' entries (Counter = 12), all 13 are shown instead.
-                If xx > 11 And CoreList.Counter <> 12 Then
+                If xx > 11 And CoreList.Counter > 12 Then
                     titleString = "and more later..."
                     title2 &= "-" & titleString & vbCrLf
                     Exit For
@@ -1226,6 +1228,7 @@ Public Class HardcodedDynamicArea
             End If
         End If
 
+        g.Dispose()
         Return OwnBitmap
     End Function
 
@@ -1704,7 +1707,7 @@ Public Class HardcodedDynamicArea
                 line &= "Including this round we have " & yy4.ToString & " rounds left to accomplish this."
 
             ElseIf vpStage = 3 And regime1 = game.Data.Turn Then
-                line &= "Draw if game ends now. We currently own " & tvp2.ToString & " VP. We need " & vpStage3.ToString & " more VP to claim our own minor victory. "
+                line &= "Draw if game ends now. We currently own " & tvp2.ToString & " VP. We need " & vpStage2.ToString & " more VP to claim our own minor victory. "
             ElseIf vpStage = 2 And regime1 = game.Data.Turn Then
                 line &= campString & " Minor Victory if game ends now. We currently own " & tvp2.ToString & " VP. We need " & vpStage3.ToString & " more VP to claim our a major victory. "
                 line &= "Including this round we have " & yy4.ToString & " rounds left to accomplish this."
