@@ -832,7 +832,7 @@ Public Class HistoryWindowClass
             ' Without autoplay, reread the end and redraw every 0.25 s while the AI runs.
             ' Otherwise refresh once a second when nothing is running.
             If ttemp.Ticks > 2500000 And game.AIRunning = True Then
-                EndStep = game.HandyFunctionsObj.GetRegimeHistoryTotSteps(HumanPlayer)
+                EndStep = game.HandyFunctionsObj.GetRegimeHistoryTotSteps(Turny)
 
                 returner.SetFlag(True)
                 showtime = Now
