@@ -209,6 +209,7 @@ Public Class InputTextClass3
         For Each hardLine As String In sourceText.Split(New Char() {vbLf})
 
             If hardLine.Length = 0 Then
+                wasSpace = False
                 result.Add("")
             Else
                 Dim currentLine As String = ""
