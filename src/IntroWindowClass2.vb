@@ -365,7 +365,9 @@ Public Class IntroWindowClass2
             tekst = game.Data.Designer
             If Len(game.Data.Designer2) > 0 Then tekst = tekst & " & " & game.Data.Designer2
 
-            sizeF = gr.MeasureString("by: " & tekst, New Font("Arial Black", 19, FontStyle.Regular, GraphicsUnit.Pixel))
+            Using measureFont As New Font("Arial Black", 19, FontStyle.Regular, GraphicsUnit.Pixel)
+                sizeF = gr.MeasureString("by: " & tekst, measureFont)
+            End Using
 
             xposcombo = 950 - sizeF.Width
             DrawMod.DrawTextColouredBradatro(gr, "by:", game.BradatroFont1, xposcombo, 27, Color.White, False)
@@ -593,6 +595,7 @@ Public Class IntroWindowClass2
                 ' A slot name may take the form "label,tooltip". The part before the first comma
                 ' is drawn as the label, and the part after it is handed to the radio button.
                 tekst10 = game.Data.GameSlotName(game.Data.Variants(s))
+                tekst3 = Nothing
                 If InStr(tekst10, ",") > 0 Then
                     vars = tekst10.Split(",")
                     tekst10 = vars(0)
@@ -623,6 +626,7 @@ Public Class IntroWindowClass2
                 End If
             End If
         Next
+        gr.Dispose()
     End Sub
 
     ''' <summary>
