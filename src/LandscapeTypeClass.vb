@@ -1000,6 +1000,8 @@ Imports System.Runtime.Serialization
 
             For i As Integer = 0 To BasicSpriteCounter
                 BitmapStore.RemoveBitmapNr(BasicSpriteID(i))
+                BitmapStore.RemoveBitmapNr(BasicSpriteID2(i))
+                BitmapStore.RemoveBitmapNr(BasicSpriteID3(i))
                 BitmapStore.RemoveBitmapNr(BasicPicID(i))
                 BitmapStore.RemoveBitmapNr(SidewaysSPriteID1(i))
                 BitmapStore.RemoveBitmapNr(SidewaysSPriteID2(i))
@@ -1017,6 +1019,9 @@ Imports System.Runtime.Serialization
             End If
         End If
         BitmapStore.RemoveBitmapNr(SheetSpriteID)
+        BitmapStore.RemoveBitmapNr(PreHexPicID)
+        BitmapStore.RemoveBitmapNr(PreHexTextureID)
+        BitmapStore.RemoveBitmapNr(SheetTextureID)
     End Sub
 
     ''' <summary>
