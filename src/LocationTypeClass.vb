@@ -202,7 +202,6 @@ Implements System.Runtime.Serialization.ISerializable.GetObjectData
         Invincible = info.GetBoolean("Invincible")
         UpgradeNr = info.GetInt32("UpgradeNr")
         DowngradeNr = info.GetInt32("DowngradeNr")
-        DowngradeNr = -1
         SupplyCost = info.GetInt32("SupplyCost")
         PPCost = info.GetInt32("PPCost")
 
