@@ -4046,7 +4046,7 @@ Public Class MapWindowClass2
 
         If game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).Regime = -1 Then
 
-            TempString = CStr(Val(InputBox("Give People # for town...", "Shadow Empire : Planetary Conquest", "", -1, -1)))
+            TempString = InputBox("Give People # for town...", "Shadow Empire : Planetary Conquest", "", -1, -1)
             If TempString = "" Then
                 EditorPlaceLocation = -1
                 Exit Function
