@@ -229,7 +229,7 @@ Partial Public Class NewAIClass
         Dim ar As Integer
         Dim mylist As SimpleList
 
-        For i = 0 To MoveMatrixCounter
+        For i = 0 To game.Data.UnitCounter
             If game.Data.UnitObj(i).Regime = game.Data.Turn Then
                 game.Data.UnitObj(i).AIBottleneck = 0
             End If
