@@ -256,8 +256,8 @@ Partial Public Class NewAIClass
                                     'no land supply link, but a sea link
 
                                     If StrLandEnemySupply(i) = 9999 Then
+                                        temp2 = AreasupplyborderSea(i, i3)
                                         If i <> temp2 Then
-                                            temp2 = AreasupplyborderSea(i, i3)
 
 
                                             If GetRegime(AreaOwner(temp2)) = locrel And atemp2(temp2) = 0 Then
@@ -300,11 +300,10 @@ Partial Public Class NewAIClass
 
                     Dim j As Integer
 
+                    tempcheck = 0
                     For j = 0 To 3
                         If game.Data.RegimeObj(locrel).RegimeSlot(game.Data.RuleVar(335) + 3 + j * 4) > 0 And game.Data.RegimeObj(locrel).RegimeSlot(game.Data.RuleVar(335) + 0 + j * 4) > -1 Then
                             temp = AreaMatrixWide(game.Data.RegimeObj(locrel).RegimeSlot(game.Data.RuleVar(335) + 0 + j * 4), game.Data.RegimeObj(locrel).RegimeSlot(game.Data.RuleVar(335) + 1 + j * 4))
-
-                            tempcheck = 0
 
                             If temp > 0 Then
                                 If GetRegime(AreaOwner(temp)) = locrel Then
@@ -403,10 +402,10 @@ Partial Public Class NewAIClass
 
             Dim j As Integer
 
+            tempcheck = 0
             For j = 0 To 3
                 If game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 3 + j * 4) > 0 AndAlso game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + j * 4) > -1 Then
                     temp2 = AreaMatrixWide(game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + j * 4), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + j * 4))
-                    tempcheck = 0
                     If temp2 > 0 Then
                         If GetRegime(AreaOwner(temp2)) = GetGameDataTurn() Then
                             tempcheck = 1
