@@ -618,8 +618,6 @@ If strenemy <> NewEnemy And AreaNarrowBorder(NewEnemy, strenemy) > 0 Then
                                 strtotenemystr += CInt(0.2 * CInt((AreaEnemy(strenemy) * AreaFuzzyVP(NewEnemy)) / GetAreaEnemyNeighbourCountFuzzyVP(strenemy)))
                             ElseIf game.Data.RuleVar(826) = 0 And StrCounterAttack(strenemy, NewEnemy) - game.Data.RuleVar(831) >= AreaBorder(NewEnemy, strenemy) / 2 Then
                                 strtotenemystr += CInt(0.1 * CInt((AreaEnemy(strenemy) * AreaFuzzyVP(NewEnemy)) / GetAreaEnemyNeighbourCountFuzzyVP(strenemy)))
-                            Else
-                                strtotenemystr = 0
                             End If
 
                         Else
