@@ -460,6 +460,9 @@ Partial Public Class NewAIClass
         If tunitnr = -1 Then
             Return 0
         End If
+        If game.Data.UnitObj(tunitnr).X < 0 Then
+            Return 0
+        End If
         Dim hqnr As Integer = game.Data.UnitObj(tunitnr).HQ
         If hqnr = -1 Then
             Return 0
@@ -792,7 +795,7 @@ Partial Public Class NewAIClass
 
                 If bb > 0 Then
                     If tareagroup = -1 Or tareagroup = AreaGroup(bb) Then
-                        If game.Data.RegimeObj(game.Data.MapObj(0).HexObj(AreaCenter(bb).x, AreaCenter(bb).y).Regime).Sleep = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn, game.Data.MapObj(0).HexObj(AreaCenter(bb).x, AreaCenter(bb).y).Regime) = False Then
+                        If game.Data.MapObj(0).HexObj(AreaCenter(bb).x, AreaCenter(bb).y).Regime > -1 AndAlso game.Data.RegimeObj(game.Data.MapObj(0).HexObj(AreaCenter(bb).x, AreaCenter(bb).y).Regime).Sleep = True AndAlso game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn, game.Data.MapObj(0).HexObj(AreaCenter(bb).x, AreaCenter(bb).y).Regime) = False Then
                         Else
                             If game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(areanr).x, AreaCenter(areanr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(bb).x, AreaCenter(bb).y).Regime)) = True Then
                             Else
@@ -823,9 +826,9 @@ Partial Public Class NewAIClass
 
             Dim rr As Integer
 
-            ' cid is drawn over the unfiltered list size, from 0 to the list count. When the
+            ' cid is drawn over the unfiltered list size, from 1 to the number of entries. When the
             ' filters below remove entries, fewer positions exist and 0 can come back.
-            cid = CInt(Int((RandomAreaNeighbourCount(nr) + 1) * Rnd()))
+            cid = CInt(Int((RandomAreaNeighbourCount(nr) + 1) * Rnd())) + 1
 
             rr = 0
             Dim areanr As Integer
@@ -887,7 +890,7 @@ Partial Public Class NewAIClass
             If tAreaGroup = -1 Or tAreaGroup = AreaGroup(r) Then
                 If AreaBroadBorder(nr, r) > 0 And AreaBroadBorder(nr, r) < 99 Or nr = r And allowsame = True Then
                     If nr <> r Or (nr = r And allowsame = True) Then
-                        If (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn, game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) = False) Then
+                        If (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(r).x, AreaCenter(r).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn, game.Data.MapObj(0).HexObj(AreaCenter(r).x, AreaCenter(r).y).Regime) = False) Then
                         Else
                             If game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(r).x, AreaCenter(r).y).Regime)) = True Then
                             Else
