@@ -26,7 +26,7 @@ Partial Public Class NewAIClass
         For z = 1 To AreaCenter.GetUpperBound(0)
             ' AreaBorder values from 1 to 98 count as a border. 0 and values of 99 or more are
             ' excluded. Area ids start at 1, so 0 is free to mean that nothing was found.
-            If (tAreaGroup = -1 Or tAreaGroup = AreaGroup(z)) AndAlso (AreaBorder(nr, z) > 0 And AreaBorder(nr, z) < 99 Or (nr = z And allowsame = True)) AndAlso Not (allowsame = False And nr = z) AndAlso Not (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn(), game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) = False) AndAlso Not (game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(z).x, AreaCenter(z).y).Regime))) Then
+            If (tAreaGroup = -1 Or tAreaGroup = AreaGroup(z)) AndAlso (AreaBorder(nr, z) > 0 And AreaBorder(nr, z) < 99 Or (nr = z And allowsame = True)) AndAlso Not (allowsame = False And nr = z) AndAlso Not (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(z).x, AreaCenter(z).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn(), game.Data.MapObj(0).HexObj(AreaCenter(z).x, AreaCenter(z).y).Regime) = False) AndAlso Not (game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(z).x, AreaCenter(z).y).Regime))) Then
 
                 in1 = 1
 
@@ -70,8 +70,7 @@ Partial Public Class NewAIClass
             target = CInt(Int(counter * Rnd()) + 1)
 
             counter = 0
-            ' The second pass returns the target-th area it accepts. If it accepts fewer areas
-            ' than the first pass counted, the loop ends and the function returns 0.
+            ' The second pass returns the target-th area it accepts.
             For z = 1 To AreaCenter.GetUpperBound(0)
                 If (tAreaGroup = -1 Or tAreaGroup = AreaGroup(z)) AndAlso (AreaBorder(nr, z) > 0 And AreaBorder(nr, z) < 99 Or (nr = z And allowsame = True)) AndAlso Not (allowsame = False And nr = z) AndAlso Not (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(z).x, AreaCenter(z).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn(), game.Data.MapObj(0).HexObj(AreaCenter(z).x, AreaCenter(z).y).Regime) = False) AndAlso Not (game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(z).x, AreaCenter(z).y).Regime))) Then
 
