@@ -1158,7 +1158,7 @@ Partial Public Class NewAIClass
                     For xx = 0 To game.Data.MapObj(0).MapWidth
                         For yy = 0 To game.Data.MapObj(0).MapHeight
                             sID2 = AreaMatrixWide(xx, yy)
-                            If GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(sID2).x, AreaCenter(sID2).y).Regime) = GetRegime(game.Data.MapObj(0).HexObj(x, y).Regime) Then
+                            If sID2 > 0 AndAlso GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(sID2).x, AreaCenter(sID2).y).Regime) = GetRegime(game.Data.MapObj(0).HexObj(x, y).Regime) Then
                                 Distance = game.HandyFunctionsObj.Distance(x, y, 0, xx, yy, 0, 9)
                                 If (Distance > 0 And Distance < ROLEARMOUR) AndAlso Distance < DistanceMin Then
                                     DistanceMin = Distance
