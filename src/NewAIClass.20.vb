@@ -583,7 +583,8 @@ Partial Public Class NewAIClass
                                     For MarkerNr = HistoryScoreList.Counter To 0 Step -1
                                         'Relative position of this entry's score between the first and the last entry of the history
                                         Step1 = HistoryScoreList.Weight(HistoryScoreList.Counter) - HistoryScoreList.Weight(0)
-                                        Step4 = (HistoryScoreList.Weight(MarkerNr) - HistoryScoreList.Weight(0)) / Step1
+                                        Step4 = 0
+                                        If Step1 <> 0 Then Step4 = (HistoryScoreList.Weight(MarkerNr) - HistoryScoreList.Weight(0)) / Step1
                                         ' Walking down from the best, the first entry at or below
                                         ' Move1Element is used. Move1Element 1 picks the best
                                         ' list; 0.84 picks the best list that scores no more than
@@ -659,6 +660,7 @@ Partial Public Class NewAIClass
                                                     CalcX = HistoryMove(HistoryNr).Data3(Move3)
                                                     CalcY = HistoryMove(HistoryNr).Data4(Move3)
                                                     CurrentMoveList.Add(k, 1, MoveMatrixUnit1, MarkerNr, CalcX, CalcY, 0, False, True)
+                                                    MoveMatrixUnitMarker(MoveMatrixUnit1) = MarkerNr
                                                 Else
                                                     'Option to take random marker for this particular unit
                                                     MarkerNr = Int(Rnd() * (CurrentMarkerList.Counter + 1))
@@ -839,13 +841,16 @@ Partial Public Class NewAIClass
                                                                     CalcX = CurrentMarkerList.Data1(MarkerNr)
                                                                     CalcY = CurrentMarkerList.Data2(MarkerNr)
                                                                 End If
-                                                                If MoveMatrix(MoveMatrixUnit1, CalcX, CalcY) >= 9999 Then
+                                                                If MoveMatrix(Move7, CalcX, CalcY) >= 9999 Then
                                                                     CalcX = CurrentMarkerList.Data1(MarkerNr)
                                                                     CalcY = CurrentMarkerList.Data2(MarkerNr)
                                                                 End If
                                                             ElseIf DebugMode Then
                                                                 AddLog2(game.Data.UnitObj(CurrentUnit).Name & "!!! RANDOM MARKER(type0)")
                                                             End If
+                                                            k = k + 1
+                                                            CurrentMoveList.Add(k, 1, Move7, MarkerNr, CalcX, CalcY, 0, False, True)
+                                                            MoveMatrixUnitMarker(Move7) = MarkerNr
                                                         ElseIf Move4 = 1 Then
                                                             Move8 = Int(Rnd() * (TempMarkerList.Counter + 1))
                                                             MarkerNr = TempMarkerList.Id(Move8)
@@ -853,9 +858,9 @@ Partial Public Class NewAIClass
                                                             CalcY = CurrentMarkerList.Data2(MarkerNr)
                                                             If DebugMode Then AddLog2(game.Data.UnitObj(CurrentUnit).Name & "!!! SAME TARGET RANDOM DIRECTON MARKER (type1) : " & CurrentMarkerList.Data1(MarkerNr).ToString & "," & CurrentMarkerList.Data2(MarkerNr).ToString & "=>" & CurrentMarkerList.Data3(MarkerNr).ToString & "," & CurrentMarkerList.Data4(MarkerNr).ToString)
                                                             k = k + 1
-                                                            CurrentMoveList.Add(k, 1, MoveMatrixUnit1, MarkerNr, CalcX, CalcY, 0, False, True)
+                                                            CurrentMoveList.Add(k, 1, Move7, MarkerNr, CalcX, CalcY, 0, False, True)
                                                             WithinGroupOverlap = False
-                                                            MoveMatrixUnitMarker(MoveMatrixUnit1) = MarkerNr
+                                                            MoveMatrixUnitMarker(Move7) = MarkerNr
                                                             Move3 = -1
                                                         ElseIf Move4 = 2 Then
                                                             Move8 = Int(Rnd() * 3)
@@ -1225,7 +1230,7 @@ Partial Public Class NewAIClass
                                 BestMove = CurrentMoveList
                                 BestMovePercentage = Attacking
                             End If
-                            game.EditObj.AIProgressMax = CurrentMarkerList.Counter
+                            game.EditObj.AIProgressMax = MarkerList.Counter
                             game.EditObj.AIProgressNow = MarkerNr
                             game.EditObj.TempAIString = "Systematical attack permutations."
                         End If
