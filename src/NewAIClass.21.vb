@@ -376,6 +376,11 @@ Partial Public Class NewAIClass
 
                             ElseIf numberdoctrinetwo >= CurrentInNumberlist And (game.Data.UnitObj(CurrentMoveUnr).AIAttack > -1 Or game.Data.UnitObj(CurrentMoveUnr).AIDefend > -1) And Not game.Data.UnitObj(CurrentMoveUnr).IsHQ Then
                                 AddLog("DOCTRINE3")
+                                If game.Data.UnitObj(CurrentMoveUnr).AIAttack > -1 Then
+                                    CurrentCheckMarker = GetClosestMarkerForCoordinateTarget(j, AreaCenter(game.Data.UnitObj(CurrentMoveUnr).AIAttack).x, AreaCenter(game.Data.UnitObj(CurrentMoveUnr).AIAttack).y)
+                                Else
+                                    CurrentCheckMarker = GetClosestMarkerForCoordinateTarget(j, AreaCenter(game.Data.UnitObj(CurrentMoveUnr).AIDefend).x, AreaCenter(game.Data.UnitObj(CurrentMoveUnr).AIDefend).y)
+                                End If
                                 numberdoctrinetwo = CurrentInNumberlist
                                 If CurrentCheckMarker > -1 Then
                                     x = CurrentMarkerList.Data1(CurrentCheckMarker)
