@@ -416,7 +416,7 @@ Partial Public Class NewAIClass
 
                             If CurrentData = 0 Then
 
-                                If game.Data.UnitObj(UnitNr).IsHQ Then
+                                If game.Data.UnitObj(UnitNr).IsHQ And AbsolutePowerPoints > 0 Then
                                     ditchfactor = CInt(100 * (CDbl(game.HandyFunctionsObj.GetPowerPtsAbsolute(UnitNr, False, True)) / AbsolutePowerPoints) * 0.75)
                                 Else
                                     ditchfactor = 150
@@ -553,7 +553,7 @@ Partial Public Class NewAIClass
 
                             If CurrentData = 0 Then
 
-                                If game.Data.UnitObj(UnitNr).IsHQ Then
+                                If game.Data.UnitObj(UnitNr).IsHQ And AbsolutePowerPoints > 0 Then
                                     ditchfactor = CInt(100 * (CDbl(game.HandyFunctionsObj.GetPowerPtsAbsolute(UnitNr, False, True)) / AbsolutePowerPoints) * 0.25)
                                 Else
                                     ditchfactor = STRATEGY_MINIMUMEPATURN
@@ -700,7 +700,7 @@ Partial Public Class NewAIClass
 
         ' Group units without a planned hex (TempX or TempY is -1) add nothing to the map, because
         ' they were also skipped above.
-        For h = 0 To MoveMatrixCounter
+        For h = 1 To MoveMatrixCounter
             UnitNr = MoveMatrixUnit(h)
             x = game.Data.UnitObj(UnitNr).TempX
             y = game.Data.UnitObj(UnitNr).TempY
