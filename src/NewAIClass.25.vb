@@ -218,7 +218,7 @@ Later1:                         If hasmove = 1 Then 'one tempint has been added 
                                 ' is added.
                                 total_unit_tscore = CInt(prognosedcounterstrongestattscore * (TotalRealDefendingStackPower / TotalStacking)) - TotalMinimum * 5
                                 If 0 > total_unit_tscore Then total_unit_tscore = 0
-                                total_unit_tscore += (prognosedcounterstrongestattscore) * CInt((TotalStacking - TotalRealDefendingStackPower) / TotalStacking)
+                                total_unit_tscore += CInt(prognosedcounterstrongestattscore * ((TotalStacking - TotalRealDefendingStackPower) / TotalStacking))
                             Else 'Not enough points to saturate and cover the base - so just do the best possible
                                 total_unit_tscore = (prognosedcounterstrongestattscore) - TotalMinimum * 5
                             End If
@@ -226,6 +226,7 @@ Later1:                         If hasmove = 1 Then 'one tempint has been added 
 
                             'Defenders:
                             realdefstack = 0
+                            stackscore = 0
                             counterstackscore = 0
                             If treason = 2 Then
                                 counterstackscore = GetPrognosedDefendingPowerPointsOn(newx, newy, True, True, -1, True)
@@ -260,7 +261,7 @@ Later1:                         If hasmove = 1 Then 'one tempint has been added 
                                         End If
                                     End If
                                     If counterrdn > 0 Then
-                                        ' stackscore is only ever added to. It is the divisor for
+                                        ' stackscore sums this hex's counting units. It is the divisor for
                                         ' the battery bonus shares below.
                                         stackscore += game.Data.UnitObj(tempint).TempUnitPower
                                     End If
