@@ -45,6 +45,7 @@ Partial Public Class NewAIClass
         Dim TempUnit As Integer
         Dim endcityinjungledist_ As Integer
         Dim k_ As Integer
+        Dim ScoredUnit As Integer
 
         ' Starts at 1 so the total stays above zero with no counted units. Only non-HQ units with
         ' TempGroup -1 count.
@@ -102,6 +103,7 @@ Partial Public Class NewAIClass
                         If startcityhexdist > endcityhexdist Then
                             startcityhexdist_ += startcityhexdist
                             endcityhexdist_ += endcityhexdist
+                            ScoredUnit = TempUnit
                             closecount_ += 1
                             If tArea(game.Data.UnitObj(TempUnit).X, game.Data.UnitObj(TempUnit).Y) <= 0 AndAlso SimpleList.Data5(h) > 0 Then
                                 endcityinjungledist_ += 1
@@ -109,6 +111,7 @@ Partial Public Class NewAIClass
                         End If
                     End If
                 Next
+                TempUnit = ScoredUnit
                 If SimpleList.Data5(h) > -1 Then
                     ' Example: Data5 = 40 and closecount = 4 give Sqrt(40*10*2) = Sqrt(800) ≈ 28.
                     ' A Data5 of 0 gives 0, and negatives give 0 through the Else branch.
@@ -137,8 +140,8 @@ Partial Public Class NewAIClass
                     If game.Data.UnitObj(HQUnit).AIAttackStyle = 3 Then 'ALLOUT
                         reward = CInt(Sqrt(reward))
                         ' This block and the ones that follow inside the ElseIf read TempUnit,
-                        ' which at this point holds the last unit of the inner loop, whether or
-                        ' not that unit was assigned to marker h.
+                        ' which at this point holds the last unit assigned to marker h that
+                        ' ended closer than it started.
                         If game.Data.UnitObj(TempUnit).TempCategory <> 3 Then
                             ' Starting and ending on the frontline cuts the reward to an eighth.
                             ' Toward an allied marker it is first reshaped: reward 9 gives
@@ -498,13 +501,12 @@ Partial Public Class NewAIClass
                 End If
                 ' Category 3 units mark no hexes.
                 If game.Data.UnitObj(TempUnit).TempCategory <> 3 Then
+                    point2.onmap = False
                     Do
                         xy2 = Nothing
-                        ' point2 is cleared at the start of every step, so after this loop it is
-                        ' set only if the last hex examined was a non-own-regime hex holding
-                        ' units. That is the hex just before the loop stops, normally the step
-                        ' next to the start.
-                        point2.onmap = False
+                        ' point2 is cleared once before the walk, so after this loop it holds the
+                        ' last non-own-regime hex holding units that was examined, the one
+                        ' nearest the start.
                         If (Me.GetRegime(game.Data.MapObj(0).HexObj(FinalX, FinalY).Regime) <> Me.GetGameDataTurn) Then
                             If game.Data.MapObj(0).HexObj(FinalX, FinalY).UnitCounter > -1 Then
                                 point2.x = FinalX
@@ -669,7 +671,7 @@ Partial Public Class NewAIClass
                                                 k = 0
                                             End If
                                         Else
-                                            If game.Data.UnitObj(TempUnit).AIGroup > -1 AndAlso game.Data.UnitObj(TempUnit).AIGroup > 5 Then
+                                            If game.Data.UnitObj(TempUnit).AIGroup > -1 AndAlso Me.GroupType(game.Data.UnitObj(TempUnit).AIGroup) > 5 Then
                                                 k = 1
                                                 Exit For
                                             End If
