@@ -190,16 +190,16 @@ Partial Public Class NewAIClass
             j = i
             If j > -1 Then
                 m = MoveMatrixUnit(j)
+                startx = game.Data.UnitObj(m).TempX
+                starty = game.Data.UnitObj(m).TempY
+                ' TempX of -1 means no planned position, so the unit's current hex is used.
+                If startx = -1 Then
+                    startx = game.Data.UnitObj(m).X
+                    starty = game.Data.UnitObj(m).Y
+                End If
                 If game.Data.UnitObj(m).TempCategory = 1 Or game.Data.UnitObj(m).TempCategory = 2 Then
                     x2 = game.Data.UnitObj(m).X
                     y2 = game.Data.UnitObj(m).Y
-                    startx = game.Data.UnitObj(m).TempX
-                    starty = game.Data.UnitObj(m).TempY
-                    ' TempX of -1 means no planned position, so the unit's current hex is used.
-                    If startx = -1 Then
-                        startx = game.Data.UnitObj(m).X
-                        starty = game.Data.UnitObj(m).Y
-                    End If
 
                     ' GetScoreForAttacks clears TempAttacked and sets it again. Attacks must be
                     ' scored before this so that a stationary unit that also attacks gets the
@@ -297,7 +297,9 @@ Partial Public Class NewAIClass
                 ' its final hex.
                 If e > game.Data.RuleVar(30) * 1.33 Then
                     ptennow = e - game.Data.RuleVar(30) * 1.33
-                    ptennow = ptennow * (game.HandyFunctionsObj.GetPowerPtsAbsolute(m, False, True) / avnow2)
+                    If avnow2 > 0 Then
+                        ptennow = ptennow * (game.HandyFunctionsObj.GetPowerPtsAbsolute(m, False, True) / avnow2)
+                    End If
                     ptennow = ptennow / 5
                     If ptennow > 0 Then
                         If game.Data.UnitObj(m).TempX = game.Data.UnitObj(m).FinalX And game.Data.UnitObj(m).TempY = game.Data.UnitObj(m).FinalY Then
@@ -419,14 +421,14 @@ Partial Public Class NewAIClass
                             If mpts < 30 Then
                                 mpts = 30
                             End If
+                            If Me.AreaMatrixNarrow(p.x, p.y) > 0 AndAlso AreaIsExtra(AreaMatrixNarrow(p.x, p.y)) = True Then
+                                mpts = mpts + 75
+                            End If
 
                             ' Marker weight above 300 grows only with the square root, and weight
                             ' below 30 is raised to 30. A weight of 400 becomes 310. pts 60 at
                             ' weight 100 gives 60 + 50 = 110.
                             pts = CInt(pts * (mpts / 100)) + CInt(mpts / 2)
-                            If Me.AreaMatrixNarrow(p.x, p.y) > 0 AndAlso AreaIsExtra(AreaMatrixNarrow(p.x, p.y)) = True Then
-                                mpts = mpts + 75
-                            End If
 
                             If pts > 0 And MakeLog = True Then Me.AddLog("After score modifcation norm= " & Str(pts))
                             totalpts = totalpts + pts
@@ -582,7 +584,7 @@ Partial Public Class NewAIClass
 
         MinAttackRatio2 = BigUnits / DefenderPointsHex
         If MinAttackRatio2 > 2.5 Then
-            MinAttackRatio2 = 1 + Math.Sqrt(MinAttackRatio2 - 2.5)
+            MinAttackRatio2 = 2.5 + Math.Sqrt(MinAttackRatio2 - 2.5)
         End If
         If MinAttackRatio2 > 8 Then
             MinAttackRatio2 = 8
