@@ -75,7 +75,7 @@ Partial Public Class NewAIClass
                     game.Data.UnitObj(i).TempX = EnemyMatrixCameFrom(j, x, y).x
                     game.Data.UnitObj(i).TempY = EnemyMatrixCameFrom(j, x, y).y
 
-                    If game.Data.UnitObj(i).TempX <> game.Data.UnitObj(i).X And game.Data.UnitObj(i).TempY <> game.Data.UnitObj(i).Y Then
+                    If game.Data.UnitObj(i).TempX <> game.Data.UnitObj(i).X Or game.Data.UnitObj(i).TempY <> game.Data.UnitObj(i).Y Then
                         ' Step penalty is the cost to the target minus the cost to the step-off
                         ' hex, plus 30. For example, a 20-AP step gives 50, so 700 power keeps 700
                         ' - CInt(700*50/70) = 200. A value of 70 or more, or of 0 or less, drops
