@@ -251,11 +251,13 @@ Partial Public Class NewAIClass
                                             TempCounter += 1
                                             AirMarkerList.Add(TempCounter, 1, tList.Data1(2), tList.Data2(2), xx, yy, TempAP, True, False)
                                         End If
-                                        AirMarkerDrawn(xy.x, xy.y) += 1
+                                        AirMarkerDrawn(xx, yy) += 1
                                     Else 'Invisible so assign closest unit to it
-                                        If AirMarkerDrawn(tList.Data1(2), tList.Data2(2)) = 0 Then
-                                            AirMarkerList.Add(TempCounter, 1, tList.Data1(2), tList.Data2(2), -1, -1, TempAP, True, False)
-                                            AirMarkerDrawn(tList.Data1(2), tList.Data2(2)) += 1
+                                        If AirMarkerDrawn(tList.Data1(0), tList.Data2(0)) = 0 Then
+                                            TempCounter += 1
+                                            TempAP = GetTscore(xx, yy, -1, False, False)
+                                            AirMarkerList.Add(TempCounter, 1, tList.Data1(0), tList.Data2(0), -1, -1, TempAP, True, False)
+                                            AirMarkerDrawn(tList.Data1(0), tList.Data2(0)) += 1
                                         End If
                                     End If
                                 End If
@@ -561,25 +563,32 @@ Partial Public Class NewAIClass
         ' Each hex is 40 by 32 px. With MapWidth 50 the width is 50 * 40 + 80 = 2080, which covers
         ' the inclusive last column plus margin. The extra height covers the 16 px shift of odd
         ' columns and the caption drawn 15 px above the bottom.
-        bm = New Drawing.Bitmap((game.Data.MapObj(0).MapWidth * 40) + 80, (game.Data.MapObj(0).MapHeight * 32) + 68, Drawing.Imaging.PixelFormat.Format24bppRgb)
-        bm.SetResolution(DPIx, DPIy)
+        Try
+            bm = New Drawing.Bitmap((game.Data.MapObj(0).MapWidth * 40) + 80, (game.Data.MapObj(0).MapHeight * 32) + 68, Drawing.Imaging.PixelFormat.Format24bppRgb)
+            bm.SetResolution(DPIx, DPIy)
 
-        gfx = Drawing.Graphics.FromImage(bm)
+            gfx = Drawing.Graphics.FromImage(bm)
 
-        If typ = 1 Then
-            DrawText(gfx, "Matrix", New Drawing.Font("Times New Roman", 11, Drawing.FontStyle.Bold, Drawing.GraphicsUnit.Pixel), 10, bm.Height - 15)
-            Screenshotgrid(gfx)
-            Screenshot1(gfx, tObj)
-        End If
+            If typ = 1 Then
+                Using tFont As New Drawing.Font("Times New Roman", 11, Drawing.FontStyle.Bold, Drawing.GraphicsUnit.Pixel)
+                    DrawText(gfx, "Matrix", tFont, 10, bm.Height - 15)
+                End Using
+                Screenshotgrid(gfx)
+                Screenshot1(gfx, tObj)
+            End If
 
-        ' The Graphics is released before the bitmap is saved.
-        If IsNothing(gfx) = False Then
-            gfx.Dispose()
-            gfx = Nothing
-        End If
+            ' The Graphics is released before the bitmap is saved.
+            If IsNothing(gfx) = False Then
+                gfx.Dispose()
+                gfx = Nothing
+            End If
 
-        bm.Save(fs, Drawing.Imaging.ImageFormat.Jpeg)
-        fs.Close()
+            bm.Save(fs, Drawing.Imaging.ImageFormat.Jpeg)
+        Finally
+            If IsNothing(gfx) = False Then gfx.Dispose()
+            If IsNothing(bm) = False Then bm.Dispose()
+            fs.Close()
+        End Try
     End Sub
     Public Sub Screenshotgrid(ByRef g As Drawing.Graphics)
         'Draw the hexes
@@ -608,18 +617,20 @@ Partial Public Class NewAIClass
 
         ReDim TempArea(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
 
+        Dim tFont As New Drawing.Font("Times New Roman", 13, Drawing.FontStyle.Bold, Drawing.GraphicsUnit.Pixel)
         For x = 0 To game.Data.MapObj(0).MapWidth
             For y = 0 To game.Data.MapObj(0).MapHeight
                 ' -1 means no value, and the hex is left blank.
                 If tObj(x, y) > -1 Then
                     If x = 0 Or x Mod 2 = 0 Then
-                        DrawTextOutline(g, Str(tObj(x, y)), New Drawing.Font("Times New Roman", 13, Drawing.FontStyle.Bold, Drawing.GraphicsUnit.Pixel), (x * 40) + 2, (y * 32) + 2)
+                        DrawTextOutline(g, Str(tObj(x, y)), tFont, (x * 40) + 2, (y * 32) + 2)
                     Else
-                        DrawTextOutline(g, Str(tObj(x, y)), New Drawing.Font("Times New Roman", 13, Drawing.FontStyle.Bold, Drawing.GraphicsUnit.Pixel), (x * 40) + 2, (y * 32) + 2 + 16)
+                        DrawTextOutline(g, Str(tObj(x, y)), tFont, (x * 40) + 2, (y * 32) + 2 + 16)
                     End If
                 End If
             Next
         Next
+        tFont.Dispose()
 
     End Sub
     ''' <summary>
