@@ -1079,7 +1079,8 @@ Partial Public Class NewAIClass
                         ' to the next corps.
                         If CT >= GOLOCALLOT Then 'if last step
                             J += 1
-                            If J <= GroupCounter Then
+                            TA0 = CurrentStrategy.FindNr(J, -1, -1, -1, -1, -1)
+                            If J <= GroupCounter And TA0 > -1 Then
                                 If ROL = 1 Then
                                     GOLOCALLOT = 1 + AreaSupplyBorderCount(CorpsStartLoc(J))
                                 End If
@@ -1258,7 +1259,13 @@ Partial Public Class NewAIClass
                                         ' improved.
                                         success = 1
                                     End If
+                                Else
+                                    CT = GOLOCALLOT
+                                    success = 1
                                 End If
+                            Else
+                                CT = GOLOCALLOT
+                                success = 1
                             End If
 
                         End If
