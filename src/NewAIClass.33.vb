@@ -209,7 +209,7 @@ Partial Public Class NewAIClass
                             Exit For
                         End If
                         ' The first enemy-held target becomes the attack. The area before it is
-                        ' defended, and the next area is kept as followup.
+                        ' defended, and the next area is kept as followup when it is enemy-held.
                         If r > 0 Then
                             If Not game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(r).x, AreaCenter(r).y).Regime), GetGameDataTurn, False) Then
                                 For l = 0 To game.Data.UnitCounter
@@ -218,7 +218,7 @@ Partial Public Class NewAIClass
                                             game.Data.UnitObj(l).AIFollowup = -1
                                             If tlog = True Then AddLog("A target area thats enemy")
                                             If t > -1 Then
-                                                If Not game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(r).x, AreaCenter(r).y).Regime), GetGameDataTurn, False) Then
+                                                If Not game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(t).x, AreaCenter(t).y).Regime), GetGameDataTurn, False) Then
                                                     game.Data.UnitObj(l).AIFollowup = t
                                                     If tlog = True Then AddLog("Set follow up to next target = " & GetAreaName(t, True))
                                                 End If
