@@ -79,22 +79,20 @@ Partial Public Class NewAIClass
             tc2 = 0
             tempBottleneck = 0
             ' This is a strength-weighted average bottleneck. Starting the divisor at 1 avoids
-            ' division by zero when the group has no category 1 units, but the ratio is then the
-            ' raw weighted sum.
+            ' division by zero when the group has no units.
             tempBottleneckNr = 1 'avoid div 0
             temp3 = New SimpleList
             For UnitNr = 0 To game.Data.UnitCounter
                 If game.Data.UnitObj(UnitNr).PreDef = -1 AndAlso (game.Data.UnitObj(UnitNr).IsHQ = False And GetRegime(game.Data.UnitObj(UnitNr).Regime) = GetGameDataTurn() And game.Data.UnitObj(UnitNr).AIGroup = tempGroup) Then
                     tempUnitStrength = GetUnitPower(UnitNr, True, -1, -1, -1, 0, False, 5, False, False, False)
 
-                    ' The divisor takes strength before the role bonuses below, while the
-                    ' numerator uses the boosted strength.
-                    If game.Data.UnitObj(UnitNr).TempCategory = 1 Then tempBottleneckNr += tempUnitStrength
-
                     ' Armour role adds half its percent and role 8 its full percent, one after the
                     ' other. Example: 100 with 100% armour gives 150, then 50% role 8 gives 225.
                     tempUnitStrength = tempUnitStrength + (tempUnitStrength * (GetAIRolePercent(UnitNr, ROLEARMOUR) / 200))
                     tempUnitStrength = tempUnitStrength + (tempUnitStrength * (GetAIRolePercent(UnitNr, 8) / 100))
+
+                    ' The divisor takes the same boosted strength as the numerator.
+                    tempBottleneckNr += tempUnitStrength
 
                     lcs += tempUnitStrength
                     tc += GetUnitPower(UnitNr, True, -1, -1, -1, 2, False, 5, False, False, False)
