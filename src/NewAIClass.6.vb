@@ -67,6 +67,7 @@ Partial Public Class NewAIClass
         If alllog = True Then AddLog("Supply Providing Areas:")
         'does regime have online areas
         If game.Data.RuleVar(335) > 0 Then
+            FoundSupplySource = 0
             For p = 0 To 3
                 ' Each of the four entries takes four consecutive regime slots, starting at the
                 ' rule value. +0 and +1 give a map position and +3 must be positive for the entry
@@ -74,7 +75,6 @@ Partial Public Class NewAIClass
                 ' for the position and 111 for the flag.
                 If game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 3 + p * 4) > 0 Then
                     x = AreaMatrixWide(game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + p * 4), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + p * 4))
-                    FoundSupplySource = 0
                     If x > 0 Then
                         If x > 0 And GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(x).x, AreaCenter(x).y).Regime) = GetGameDataTurn() Then
                             FoundSupplySource = 1
@@ -301,6 +301,9 @@ Partial Public Class NewAIClass
                                                         If game.Data.UnitObj(UnitCount).AIRightFlank >= Group1 And GetRegime(game.Data.UnitObj(UnitCount).Regime) = GetGameDataTurn() Then
                                                             game.Data.UnitObj(UnitCount).AIRightFlank = game.Data.UnitObj(UnitCount).AIRightFlank - 1
                                                         End If
+                                                        If game.Data.UnitObj(UnitCount).TempGroup >= Group1 And GetRegime(game.Data.UnitObj(UnitCount).Regime) = GetGameDataTurn() Then
+                                                            game.Data.UnitObj(UnitCount).TempGroup = game.Data.UnitObj(UnitCount).TempGroup - 1
+                                                        End If
                                                     End If
                                                 Next
                                                 ' A merge shifts the group indices, so scanning for
@@ -500,9 +503,9 @@ Partial Public Class NewAIClass
                                                                                 ' value, nothing of the historical set is taken.
                                                                                 If ((k * 2) < GetEnemyOnArea(HQArea)) Then
                                                                                     m += 1
-                                                                                    k += GetUnitPower(TheListB.Id(p), False, -1, -1, -1, -1, False, 5, False, False, False)
+                                                                                    k += GetUnitPower(TheListB.Id(j2), False, -1, -1, -1, -1, False, 5, False, False, False)
 
-                                                                                    x2 += GetUnitPower(TheListB.Id(p), False, -1, -1, -1, -1, False, 5, False, False, False)
+                                                                                    x2 += GetUnitPower(TheListB.Id(j2), False, -1, -1, -1, -1, False, 5, False, False, False)
 
                                                                                     If alllog = True Then AddLog("SPLITTING HIS.UNIT " & game.Data.UnitObj(TheListB.Id(j2)).Name)
                                                                                     game.Data.UnitObj(TheListB.Id(j2)).AIGroup = groupi ''''' the numbers of hte new group 
@@ -702,8 +705,8 @@ Partial Public Class NewAIClass
                                                                         If game.Data.UnitObj(TheListB.Id(z)).Historical = game.Data.UnitObj(TheListB.Id(j2)).Historical Then
                                                                             m = m + 1
 
-                                                                            k += GetUnitPower(TheListB.Id(z), False, -1, -1, -1, -1, False, 5, False, False, False)
-                                                                            x2 += GetUnitPower(TheListB.Id(z), False, -1, -1, -1, -1, False, 5, False, False, False)
+                                                                            k += GetUnitPower(TheListB.Id(j2), False, -1, -1, -1, -1, False, 5, False, False, False)
+                                                                            x2 += GetUnitPower(TheListB.Id(j2), False, -1, -1, -1, -1, False, 5, False, False, False)
 
                                                                             If alllog = True Then AddLog("SPLITTING HIS.UNIT " & game.Data.UnitObj(TheListB.Id(j2)).Name)
                                                                             game.Data.UnitObj(TheListB.Id(j2)).AIGroup = groupi ''''' the numbers of hte new group 
@@ -808,7 +811,8 @@ Partial Public Class NewAIClass
                         For UnitCount = 0 To game.Data.UnitCounter
                             If game.Data.UnitObj(UnitCount).PreDef = -1 Then
                                 If GetRegime(game.Data.UnitObj(UnitCount).Regime) = GetGameDataTurn() And game.Data.UnitObj(UnitCount).AIGroup = A And Not game.Data.UnitObj(UnitCount).IsHQ Then
-                                    UnitDistance = game.HandyFunctionsObj.Distance(game.Data.UnitObj(UnitCount).X, game.Data.UnitObj(UnitCount).Y, 0, AreaCenter(groupi).x, AreaCenter(groupi).y, 0, 9999)
+                                    UnitDistance = 0
+                                    If CorpsSource(groupi) > -1 Then UnitDistance = game.HandyFunctionsObj.Distance(game.Data.UnitObj(UnitCount).X, game.Data.UnitObj(UnitCount).Y, 0, AreaCenter(CorpsSource(groupi)).x, AreaCenter(CorpsSource(groupi)).y, 0, 9999)
                                     TheListC.Add(UnitCount, UnitDistance, 0, 0, 0, 0, 0, True, False)
                                 End If
                             End If
