@@ -88,19 +88,22 @@ Partial Public Class NewAIClass
                                 If game.EditObj.AIProgressNow > 100 Then game.EditObj.AIProgressNow = 0
 
                                 woowhq = game.Data.UnitObj(k).HQ
+                                ' The reads of TempValue(0) below use the values this call leaves
+                                ' there for the unit's own hex. With RuleVar(887) set, only an HQ
+                                ' without a superior needs them.
+                                If game.Data.RuleVar(887) <= 0 Or woowhq = -1 Then
+                                    game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), _
+                                                                               game.Data.UnitObj(k).X, game.Data.UnitObj(k).Y, game.Data.UnitObj(k).Map, True, True, True, _
+                                                                               True, False, True, False, False, False, False, False, 0, False, False, False, _
+                                                                               False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, _
+                                                                               False, False, 0, 1.0!, 0, 0, False, 0, -1)
+                                End If
                                 If woowhq > -1 Then
                                     ' With RuleVar(887) set no distance check is made. The value 0
                                     ' is only a non-negative marker that keeps the current HQ.
                                     If game.Data.RuleVar(887) > 0 Then
                                         woowhq = 0
                                     Else
-                                        ' The reads of TempValue(0) below use the values this call
-                                        ' leaves there for the unit's own hex.
-                                        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), _
-                                                                                   game.Data.UnitObj(k).X, game.Data.UnitObj(k).Y, game.Data.UnitObj(k).Map, True, True, True, _
-                                                                                   True, False, True, False, False, False, False, False, 0, False, False, False, _
-                                                                                   False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, _
-                                                                                   False, False, 0, 1.0!, 0, 0, False, 0, -1)
                                         ' -2 means the current HQ is beyond RuleVar(3). -1 means
                                         ' it is beyond RuleVar(52). In the -2 case, candidates up
                                         ' to RuleVar(3) away are also accepted; otherwise only
@@ -191,15 +194,17 @@ Partial Public Class NewAIClass
                             game.EditObj.AIProgressNow += 1
                             If game.EditObj.AIProgressNow > 100 Then game.EditObj.AIProgressNow = 0
 
+                            If game.Data.RuleVar(887) <= 0 Or woowhq = -1 Then
+                                game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), _
+                                                                           game.Data.UnitObj(k).X, game.Data.UnitObj(k).Y, game.Data.UnitObj(k).Map, True, True, True, _
+                                                                           True, False, True, False, False, False, False, False, 0, False, False, False, _
+                                                                           False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, _
+                                                                           False, False, 0, 1.0!, 0, 0, False, 0, -1)
+                            End If
                             If woowhq > -1 Then
                                 If game.Data.RuleVar(887) > 0 Then
                                     woowhq = 0
                                 Else
-                                    game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), _
-                                                                               game.Data.UnitObj(k).X, game.Data.UnitObj(k).Y, game.Data.UnitObj(k).Map, True, True, True, _
-                                                                               True, False, True, False, False, False, False, False, 0, False, False, False, _
-                                                                               False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, _
-                                                                               False, False, 0, 1.0!, 0, 0, False, 0, -1)
                                     If game.EditObj.TempValue(0).Value(game.Data.UnitObj(woowhq).X, game.Data.UnitObj(woowhq).Y) > game.Data.RuleVar(3) Then
                                         woowhq = -2
                                     ElseIf game.EditObj.TempValue(0).Value(game.Data.UnitObj(woowhq).X, game.Data.UnitObj(woowhq).Y) > game.Data.RuleVar(52) Then
@@ -284,7 +289,7 @@ Partial Public Class NewAIClass
                             ' The first HQ found in the same AI group and regime wins.
                             For j = 0 To game.Data.UnitCounter
                                 If (game.Data.UnitObj(j).AIGroup = game.Data.UnitObj(k).AIGroup) And _
-                                   game.Data.UnitObj(j).Regime = game.Data.Turn Then
+                                   game.Data.UnitObj(j).Regime = game.Data.Turn And game.Data.UnitObj(j).PreDef = -1 Then
                                     If game.Data.UnitObj(j).IsHQ = True Then
                                         woowhq = j
                                         Exit For
