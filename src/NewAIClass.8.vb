@@ -269,6 +269,8 @@ Partial Public Class NewAIClass
             Next
         Next
 
+        If ai3 = -1 Then Exit Sub
+
         ' MakeMovePrediction2 leaves its result in TempValue(0) and TempCameFrom(0). Each result
         ' must be copied out before the next call overwrites it.
         game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), game.Data.UnitObj(ai3).X, game.Data.UnitObj(ai3).Y, 0, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, False, False, 0, 1, 0, 0, False, 0, -1)
@@ -294,7 +296,7 @@ Partial Public Class NewAIClass
         Next
         If ScreenyLog = True Then
             If tlog Then AddLog("Screenshot has been made of SupplyMatrixOPHQPrognosis")
-            Screenshot(1, "SUPPLYMATRIXOPHQPROGNOSIS_" & GroupName(OpGroup), SupplyMatrixOpHQReal)
+            Screenshot(1, "SUPPLYMATRIXOPHQPROGNOSIS_" & GroupName(OpGroup), SupplyMatrixOpHQPrognosis)
         End If
     End Sub
 
