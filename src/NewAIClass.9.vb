@@ -112,9 +112,10 @@ Partial Public Class NewAIClass
                         tCoord = game.HandyFunctionsObj.HexNeighbour(i, j, 0, k)
                         If tCoord.onmap Then
 
+                            tCoord2 = tCoord
                             For tDist = 1 To 6
 
-                                tCoord2 = game.HandyFunctionsObj.HexNeighbour(tCoord.x, tCoord.y, 0, k)
+                                If tCoord2.onmap Then tCoord2 = game.HandyFunctionsObj.HexNeighbour(tCoord2.x, tCoord2.y, 0, k)
                                 If tCoord2.onmap Then
                                     tCoordList.AddCoord(tCoord2.x, tCoord2.y, 0)
                                     TempCounterOwner(tCoord2.x, tCoord2.y) = tEnemy
@@ -191,6 +192,7 @@ Partial Public Class NewAIClass
                 SupplyMatrix(i, j) = -1
                 SupplyMatrixReal(i, j) = 9999
                 SupplyMatrixPrognosis(i, j) = 9999
+                SupplyMatrixPrognosisEasyRoads(i, j) = 9999
                 SupplyMatrixDistance(i, j) = -1
                 tCoordList(i, j) = 0
             Next
