@@ -126,7 +126,7 @@ Partial Public Class NewAIClass
                                         game.Data.UnitObj(i).FinalX = AreaCenter(w).x
                                         game.Data.UnitObj(i).FinalY = AreaCenter(w).y
 
-                                        If game.Data.UnitObj(i).PreDef = -1 AndAlso game.Data.UnitObj(i).AIGroup > -1 And GetRegime(game.Data.UnitObj(i).Regime) = GetGameDataTurn() And game.Data.UnitObj(i).PreDef = -1 And game.Data.UnitObj(i).X > -1 AndAlso i <> u And Not game.HandyFunctionsObj.HasUnitAirSF(i, False, False, False) And Not game.HandyFunctionsObj.HasUnitNavySF(i) AndAlso game.Data.UnitObj(i).X <> game.Data.UnitObj(i).FinalX And game.Data.UnitObj(i).Y <> game.Data.UnitObj(i).FinalY AndAlso (game.Data.UnitObj(i).FinalX > -1) And (game.Data.UnitObj(i).FinalY > -1) Then
+                                        If game.Data.UnitObj(i).PreDef = -1 AndAlso game.Data.UnitObj(i).AIGroup > -1 And GetRegime(game.Data.UnitObj(i).Regime) = GetGameDataTurn() And game.Data.UnitObj(i).PreDef = -1 And game.Data.UnitObj(i).X > -1 AndAlso i <> u And Not game.HandyFunctionsObj.HasUnitAirSF(i, False, False, False) And Not game.HandyFunctionsObj.HasUnitNavySF(i) AndAlso (game.Data.UnitObj(i).X <> game.Data.UnitObj(i).FinalX Or game.Data.UnitObj(i).Y <> game.Data.UnitObj(i).FinalY) AndAlso (game.Data.UnitObj(i).FinalX > -1) And (game.Data.UnitObj(i).FinalY > -1) Then
                                             'get closest road from    
                                             tzpos = GetCloseFriendlyRoadHex(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y, 3, -1)
                                             If tzpos.onmap Then
@@ -182,6 +182,7 @@ Partial Public Class NewAIClass
                             End If
                             ' RuleVar(802) = 1 makes capacity effectively unlimited for planning.
                             If game.Data.RuleVar(802) = 1 Then capleft = 9999999
+                            aihq = 0
                             'Do all transfers
                             For i = list.Counter To 0 Step -1
                                 w = list.Id(i)
@@ -331,6 +332,7 @@ Partial Public Class NewAIClass
                             For i = list.Counter To 0 Step -1
                                 If makelog = True Then AddLog(GroupName(game.Data.UnitObj(list.Id(i)).AIGroup) & " : " & game.Data.UnitObj(list.Id(i)).Name & " , PRIORITY = " & Str(list.Weight(i)))
                             Next 'units
+                            aihq = 0
                             'Do all transfers
                             For i = list.Counter To 0 Step -1
                                 w = list.Id(i)
