@@ -47,6 +47,7 @@ Public Class NumberSliderSubPartClass2
             b.CompositingMode = Drawing2D.CompositingMode.SourceCopy
             b.DrawImage(tbackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
             b.CompositingMode = Drawing2D.CompositingMode.SourceOver
+            b.Dispose()
         End If
 
         bx = bbx
