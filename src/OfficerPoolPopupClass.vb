@@ -279,6 +279,13 @@ Public Class OfficerPoolPopupClass
             End If
             Call DrawTextColouredBradatro(g2, game.Data.HistoricalUnitObj(hqhis).CommanderName, game.BradatroFont4, x, y2 + 70, Color.White)
         End If
+        ' ttt is -1 only when the list was just rebuilt and detailnr was not among the listed
+        ' officers. The first listed officer then becomes the selection, or -1 if the pool is
+        ' empty.
+        If ttt = -1 Then
+            ttt = index
+            detailnr = detail98
+        End If
         If detailnr > -1 Then
             ' For the pool officer a negative PP is free to appoint, while zero or positive costs
             ' its value.
@@ -291,24 +298,15 @@ Public Class OfficerPoolPopupClass
             Call DrawTextColouredBradatro(g2, game.Data.HistoricalUnitObj(detailnr).CommanderName, game.BradatroFont4, x, y2 + 116, Color.White)
         End If
 
-        ' ttt is -1 only when the list was just rebuilt and detailnr was not among the listed
-        ' officers. The first listed officer then becomes the selection, or -1 if the pool is
-        ' empty.
-        If ttt = -1 Then
-            ttt = index
-            detailnr = detail98
-        End If
-
-
         x += 180
         y2 -= 120
 
         ' Only enabled buttons are stored in B2Id or B4Id. Disabled variants go to b2bid, which
         ' the click handler does not match, so clicking them does nothing.
-        If hqhis > -1 And detailnr > -1 Then
-            If game.Data.HistoricalUnitObj(detailnr).People = game.Data.HistoricalUnitObj(hqhis).People Or game.Data.HistoricalUnitObj(detailnr).People = -1 Or game.Data.HistoricalUnitObj(hqhis).People = -1 Then
+        If detailnr > -1 AndAlso (hqhis > -1 OrElse (game.EditObj.OrderUnit > -1 AndAlso game.Data.UnitObj(game.EditObj.OrderUnit).IsHQ)) Then
+            If hqhis = -1 OrElse (game.Data.HistoricalUnitObj(detailnr).People = game.Data.HistoricalUnitObj(hqhis).People Or game.Data.HistoricalUnitObj(detailnr).People = -1 Or game.Data.HistoricalUnitObj(hqhis).People = -1) Then
 
-                If IsNothing(game.Data.HistoricalUnitObj(hqhis).CommanderName) Then
+                If hqhis > -1 AndAlso IsNothing(game.Data.HistoricalUnitObj(hqhis).CommanderName) Then
                     game.Data.HistoricalUnitObj(hqhis).CommanderName = ""
                 End If
 
@@ -636,6 +634,7 @@ Public Class OfficerPoolPopupClass
                                 yadd = 495 + Counter2
                                 lineAdd = 220
                             End If
+                            If j4 = 2 Then xadd += 750
                         End If
                         If hqhis > -1 Then
                             Pic = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.Turn, game.Data.HistoricalUnitObj(hqhis).DeckCard(i), , 3, , game.Data.HistoricalUnitObj(hqhis).DeckChance(i))
@@ -717,6 +716,8 @@ Public Class OfficerPoolPopupClass
                                 xadd = (Counter3 - 12) * 47 + 20
                                 yadd = 495 + Counter2
                             End If
+                            xadd += 250
+                            If j4 = 2 Then xadd += 750
                         End If
                         If hqhis > -1 Then
                             Pic = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.Turn, game.Data.HistoricalUnitObj(hqhis).DeckCard(i), , 3, , game.Data.HistoricalUnitObj(hqhis).DeckChance(i))
@@ -922,11 +923,10 @@ Public Class OfficerPoolPopupClass
                                 ReturnObj.SetFlag(True)
                                 Return ReturnObj
                             Case Me.B4Id
-                                ' SwapOfficer must run before RemoveHistoricalUnit, because it
-                                ' reads the pool entry at detailnr.
+                                ' The HQ has no officer: SwapOfficer attaches the pool entry at
+                                ' detailnr to it, which leaves the pool and stays.
                                 game.ProcessingObj.SwapOfficer(game.Data.Turn, game.Data.UnitObj(game.EditObj.OrderUnit).Historical, detailnr, game.EditObj.OrderUnit)
 
-                                game.Data.RemoveHistoricalUnit(detailnr)
                                 ' Dropping the list and setting OptionsListId to 0 makes View
                                 ' rebuild it from current data. detailnr = -1 lets it select the
                                 ' first remaining officer.
