@@ -269,7 +269,7 @@ Public Partial Class PridaniaD2dClass
 
         ElseIf Me.curGdiBitmapType = EnumCurGdiBitmapType.DefaultBitmap Then
 
-
+            If Hdc <> IntPtr.Zero Then Me.ReleaseHDC(useG)
             Hdc = useG.GetHdc()
 
             Dim lockRectangle As RawRectangle = New RawRectangle(lockArea.X, lockArea.Y, lockArea.Width, lockArea.Height)
@@ -296,6 +296,10 @@ Public Partial Class PridaniaD2dClass
             effectColorMatrix.Dispose()
             effectAtlas.Dispose()
             effectAtlas2.Dispose()
+        End If
+        If Not IsNothing(dc) Then
+            dc.Dispose()
+            dc = Nothing
         End If
 
     End Sub
@@ -424,12 +428,14 @@ Public Partial Class PridaniaD2dClass
         ' For the Composite effect, input 0 is the destination and input 1 the source. SourceIn
         ' keeps image pixels only where the mask has alpha, scaled by it.
         Me.effectComposite.SetInputEffect(1, effectAtlas, True)
-        Me.effectComposite.SetInputEffect(0, effectAtlas2, True)
+        Me.effectAffine.SetInputEffect(0, effectAtlas2, True)
+        Me.effectAffine.TransformMatrix = New RawMatrix3x2(1, 0, 0, 1, origX - maskX, origY - maskY)
+        Me.effectComposite.SetInputEffect(0, effectAffine, True)
 
         Me.effectComposite.Mode = CompositeMode.SourceIn
 
 
-        Dim dest = New RawVector2(destX, destY)
+        Dim dest = New RawVector2(destX - origX, destY - origY)
         dc.DrawImage(effectComposite, dest)
 
 
