@@ -129,6 +129,7 @@ Partial Public Class ProcessingClass
                                 Dim unitscanseecoord As Coordinate
                                 If game.Data.Round = 0 Or Not game.Data.FOWOn Then
                                     unitscanseecoord.x = 3
+                                    unitscanseecoord.y = 3
                                 Else
                                     unitscanseecoord = game.HandyFunctionsObj.GetReconMinusHide(utoch, game.Data.Turn, False)
                                 End If
@@ -163,6 +164,7 @@ Partial Public Class ProcessingClass
                     Dim unitscanseecoord As Coordinate
                     If game.Data.Round = 0 Or Not game.Data.FOWOn Then
                         unitscanseecoord.x = 3
+                        unitscanseecoord.y = 3
                     Else
                         unitscanseecoord = game.HandyFunctionsObj.GetReconMinusHide(utoch, game.Data.Turn, False)
                     End If
