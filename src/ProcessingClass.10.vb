@@ -613,9 +613,8 @@ Partial Public Class ProcessingClass
                             Next
                         End If
 
-                        ' The max list replaces the empty one only when it has at least three
-                        ' entries.
-                        If sfremainList.Counter > 1 Then
+                        ' The max list replaces the empty one when it has at least one entry.
+                        If sfremainList.Counter > -1 Then
                             game.Data.UnitObj(unr).tempMaxItems = sfremainList
                         End If
                     End If
