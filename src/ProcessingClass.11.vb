@@ -332,6 +332,7 @@ Partial Public Class ProcessingClass
                                         'We now try to find units to actually pick up this item
                                         ReinfSFTypeNr = -1 'SFType of the carrier to be build
 
+                                        If ReinforcedHisObjNr = -1 Then UnitReinfQty = 0
                                         If UnitReinfQty > 0 Then
                                             Dim NoWeaponsHq, NoMotivationHq, NoOrdnanceHq, NoTransportHq As Boolean
                                             NoWeaponsHq = False
