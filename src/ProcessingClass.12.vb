@@ -198,7 +198,7 @@ Partial Public Class ProcessingClass
                                         SFObjNr2 = game.Data.UnitObj(SFObjNr).SFList(Ss2)
                                         SFtype = game.Data.SFObj(SFObjNr2).Type
                                         ReinforcementType = game.Data.SFTypeObj(SFtype).ReinforcementType
-                                        ReinforcementType2 = game.Data.SFTypeObj(SFtype).ReinforcementType
+                                        ReinforcementType2 = game.Data.SFTypeObj(SFtype).ReinforcementType2
                                         Qty = game.Data.SFObj(SFObjNr2).Qty
                                         ' With a replacement percent of 0 the template counts as
                                         ' empty, and everything the unit holds is surplus.
@@ -741,6 +741,7 @@ Partial Public Class ProcessingClass
                                                         game.Data.UnitObj(SHQNr).items.list.AddWeight(t1iems)
                                                     End If
                                                     If swappy Then
+                                                        t1iems = New SimpleList
                                                         WeaponType = game.Data.SFTypeObj(SFtypeto).SFTypeVar(45)
                                                         WeaponTypeNr = game.Data.SFTypeObj(SFtypeto).SFTypeVar(52)
                                                         If WeaponTypeNr > 0 Then
