@@ -623,6 +623,8 @@ Partial Public Class ProcessingClass
                                             hqNr = hqNr
                                         End If
 
+                                        tempTarget = FixedLogtRansfer(game.Data.LocObj(Loc).tempRequestItems.Id(qq))
+
                                         If ltpts >= tempTarget Or freeOfCost = True Or isLocHex = True Then 'If the shq has items to share AND the shq has enough LIS to transfer the item
 
                                             targetId = game.Data.LocObj(Loc).tempRequestItems.Id(qq)
@@ -698,7 +700,7 @@ Partial Public Class ProcessingClass
 
                                             If freeOfCost = False Then
 
-                                                If bVal > ltpts Then
+                                                If (tempTarget > 0 And bVal * tempTarget > ltpts) Or (tempTarget < 1 And bVal > ltpts) Then
 
                                                     If tempTarget > 0 Then
                                                         ' With the budget short, units are scaled to what
@@ -713,7 +715,7 @@ Partial Public Class ProcessingClass
                                                         tempNeed = locQty - MaxQty '(integer - maxQty)
                                                     End If
 
-                                                    bVal = ltpts
+                                                    If tempTarget > 0 Then bVal = tempNeed Else bVal = ltpts
                                                 End If
 
                                             End If
@@ -866,7 +868,7 @@ Partial Public Class ProcessingClass
                                                         game.Data.UnitObj(Hq).AddLog(102, targetId, 0, tempNeed)
                                                     End If
                                                     If freeOfCost = False Then
-                                                        game.Data.LocObj(Loc).AddLog(101, targetId, 0, tempNeed)
+                                                        game.Data.LocObj(Loc).AddLog(101, targetId, 0, ZoneLisSendBox)
                                                     End If
 
                                                     If freeOfCost = False Then
