@@ -553,8 +553,8 @@ Partial Public Class ProcessingClass
             If game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LISpoints(6) <= 0 Then first = True       'als er niet genoeg punten waren om uberhaupt een stap te veroorzaken.
 
 
-            isfirst = False       'deze is off voor de eerste hex
             If isfirst Then log(cf.x, cf.y, 6) = 1
+            isfirst = False       'deze is off voor de eerste hex
             If facing > -1 Then log(cf.x, cf.y, facing) = 1
             log(mycoord.x, mycoord.y, 6) = 1
             If facingNext > -1 Then log(mycoord.x, mycoord.y, facingNext) = 1
@@ -608,7 +608,7 @@ Partial Public Class ProcessingClass
                         If i2 > 0 And i3 > 0 Then     'only lis points have influence.
                             i2 = (i2 * pts) / game.Data.MapObj(0).HexObj(cf.x, cf.y).LIStotalHistory(facing)
                             i4 = ((val1 * 1000000) + (val2 * 1000) + num1) * 1000 + (i3 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
-                            i1 = cacheLog.FindNr(i4, -1, -1, -1, -1, -1)
+                            i1 = cacheLog.FindWeight(i4, -1, -1, -1, -1, -1)
                             i3 = i3 * 100000
                             If i2 <= 0 Then
                                 i2 = i2
@@ -696,7 +696,7 @@ Partial Public Class ProcessingClass
                                     ' The own slot is also reduced for type 1 rows with a side
                                     ' slot and for type 4 rows, unless the path already touched
                                     ' that slot.
-                                    If log(gx, gy, 6) < 1 And fw(gx, gy, 6) < 1 Then
+                                    If log(gx, gy, 6) < 1 And (gz = 6 Or fw(gx, gy, 6) < 1) Then
                                         If 1 = arg2 And gz < 6 Then
                                             game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) -= val1
                                             If game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) < 0 Then game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) = 0
