@@ -151,7 +151,7 @@ Partial Public Class ProcessingClass
                 HexCameFrom(X, Y) = game.EditObj.TempCameFrom(0).Value(X, Y)
                 ' Traffic left on hexes the regime no longer holds is cleared on every call,
                 ' calibration included.
-                If game.Data.MapObj(0).HexObj(X, Y).Regime <> game.Data.Turn Then
+                If Not IsNothing(game.Data.RegimeObj(game.Data.Turn).Trafic(0)) AndAlso game.Data.MapObj(0).HexObj(X, Y).Regime <> game.Data.Turn Then
                     game.Data.RegimeObj(game.Data.Turn).Trafic(0).Value(X, Y) = 0
                 End If
             Next
@@ -772,17 +772,19 @@ Partial Public Class ProcessingClass
 
                                                                 ' This handles reaching another source of the same
                                                                 ' style. Designer 49 stops the flow there. From 50
-                                                                ' on, the flow may pass up to three sources, each
-                                                                ' cut on top of the last, so 1000 points become 750,
-                                                                ' 375 and then 94. A fourth source stops it.
+                                                                ' on, the flow may pass up to three sources: at each
+                                                                ' the points lose the share for the AP come so far,
+                                                                ' the AP count starts again at 0, and the cuts stack,
+                                                                ' so without that loss 1000 points become 750, 375
+                                                                ' and then 94. A fourth source stops it.
                                                                 If tempLisType(cams.x, cams.y, logTabDistributionStyle) > 0 Then
                                                                     If CInt(Val(game.Data.Designer)) = 49 Then
                                                                         distList.Data1(newNr) = 0
                                                                     ElseIf CInt(Val(game.Data.Designer)) >= 50 Then
                                                                         refocusCount += 1
                                                                         If refocusCount <= 3 Then
-                                                                            distList.Weight(idx) = 0
-                                                                            pullLisPts -= CInt(pullLisPts * (distList.Weight(idx) / (pullFreeAp * 2)))
+                                                                            pullLisPts -= CInt(pullLisPts * (distList.Weight(newNr) / (pullFreeAp * 2)))
+                                                                            distList.Weight(newNr) = 0
                                                                             If refocusCount = 1 Then
                                                                                 pullLisPts = CInt(pullLisPts * 0.75)
                                                                             End If
