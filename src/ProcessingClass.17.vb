@@ -105,7 +105,7 @@ Partial Public Class ProcessingClass
                     Do Until j > game.Data.UnitCounter
                         If game.Data.UnitObj(j).Regime = game.Data.Turn And game.Data.UnitObj(j).PreDef = -1 Then
                             k = game.Data.UnitObj(j).Historical
-                            If game.Data.HistoricalUnitObj(k).GiveHisVarValue(55) > 0 Then
+                            If k > -1 AndAlso game.Data.HistoricalUnitObj(k).GiveHisVarValue(55) > 0 Then
                                 x = game.Data.UnitObj(j).X
                                 y = game.Data.UnitObj(j).Y
                                 a = game.Data.HistoricalUnitObj(k).GiveHisVarValue(56)
@@ -371,7 +371,7 @@ Partial Public Class ProcessingClass
                         Loop
                         ' Quantity-weighted average, rounded down; only subformations whose type
                         ' value 81 is above 0 add to avA.
-                        avT = Math.Floor(avT / avA)
+                        If avA > 0 Then avT = Math.Floor(avT / avA)
                         ' The averaged volume becomes a size class, ceil(sqrt(ceil(avg/1000))). 10
                         ' items of volume 4000 and 10 of 12000 average 8000, which gives
                         ' ceil(sqrt(8)) = 3.
