@@ -624,7 +624,7 @@ Partial Public Class ProcessingClass
                                             RegionList.Add(Cord1.x * 5000 + Cord1.y, 10, Cord1.x, Cord1.y, 2, 0, 0, True, False)
                                         Else
                                             'sea tile, outside region
-                                            If game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).GetHexLibVarValue(libVar) <> v Then
+                                            If tradeList.FindWeight(game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).GetHexLibVarValue(libVar), -1, -1, -1, -1, -1) <= 0 Then
                                                 tileCounter += 1
 
 
@@ -677,7 +677,7 @@ Partial Public Class ProcessingClass
 
                             If Cord1.onmap = True Then
                                 If game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).LandscapeType).IsSea = True Then
-                                    If game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).GetHexLibVarValue(libVar) = v Then
+                                    If tradeList.FindWeight(game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).GetHexLibVarValue(libVar), -1, -1, -1, -1, -1) > 0 Then
                                         'add recon
                                         game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).LastReg(game.Data.Turn) = game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).Regime
                                         game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).LastLT(game.Data.Turn) = game.Data.MapObj(0).HexObj(Cord1.x, Cord1.y).LandscapeType
