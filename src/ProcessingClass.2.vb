@@ -276,13 +276,15 @@ Partial Public Class ProcessingClass
         Dim b1 As Boolean
         ' This is decided before the swap. When his1 has no commander name, his2 ends up holding
         ' that nameless data and is removed at the end.
-        If IsNothing(tData.HistoricalUnitObj(his1).CommanderName) = True Then b1 = True Else If tData.HistoricalUnitObj(his1).CommanderName.Length < 1 Then b1 = True
+        If his1 > -1 Then
+            If IsNothing(tData.HistoricalUnitObj(his1).CommanderName) = True Then b1 = True Else If tData.HistoricalUnitObj(his1).CommanderName.Length < 1 Then b1 = True
+        End If
 
         If tData.Round > 0 Then
             'adjust the PPs for the officer, if appropriate
             If (tData.RegimeObj(tData.Turn).AI = True And tData.RuleVar(914) = 1) = False And regnr > -1 Then
                 tData.RegimeObj(regnr).ResPts -= tData.RuleVar(904)
-                If tData.HistoricalUnitObj(his1).PP < 0 Then tData.RegimeObj(regnr).ResPts -= Math.Abs(tData.HistoricalUnitObj(his1).PP)
+                If his1 > -1 Then If tData.HistoricalUnitObj(his1).PP < 0 Then tData.RegimeObj(regnr).ResPts -= Math.Abs(tData.HistoricalUnitObj(his1).PP)
                 If his2 > -1 Then If tData.HistoricalUnitObj(his2).PP > 0 Then tData.RegimeObj(regnr).ResPts -= Math.Abs(tData.HistoricalUnitObj(his2).PP)
             End If
 
@@ -290,11 +292,13 @@ Partial Public Class ProcessingClass
             ' The history variable of the type set in rule 907 is zeroed on both units before the
             ' swap, so neither carries that value over.
             If tData.RuleVar(907) > 0 Then
-                For i1 = 0 To tData.HistoricalUnitObj(his1).HisVarCount
-                    If tData.HistoricalUnitObj(his1).HisVarType(i1) = tData.RuleVar(907) Then
-                        tData.HistoricalUnitObj(his1).HisVarValue(i1) = 0
-                    End If
-                Next
+                If his1 > -1 Then
+                    For i1 = 0 To tData.HistoricalUnitObj(his1).HisVarCount
+                        If tData.HistoricalUnitObj(his1).HisVarType(i1) = tData.RuleVar(907) Then
+                            tData.HistoricalUnitObj(his1).HisVarValue(i1) = 0
+                        End If
+                    Next
+                End If
                 If his2 > -1 Then
                     For i1 = 0 To tData.HistoricalUnitObj(his2).HisVarCount
                         If tData.HistoricalUnitObj(his2).HisVarType(i1) = tData.RuleVar(907) Then
