@@ -123,9 +123,10 @@ Partial Public Class ProcessingClass
 
                         ' The cap is last run's total on this hex (saved from LISpoints(6) above)
                         ' against the summed start weight, as a percentage. Example: cap 300 and
-                        ' weights 400 give 75. A cap of 600 gives 150, which raises weights above
-                        ' their listed values.
+                        ' weights 400 give 75. A cap of 600 gives 150, which is held at 100 so
+                        ' weights stay at their listed values.
                         RangeReduction = Floor(AddOn * 100 / TotalStartWeight)
+                        If RangeReduction > 100 Then RangeReduction = 100
                     End If
                 End If
 
