@@ -310,8 +310,8 @@ NextI:
                                     totalProduction = game.HandyFunctionsObj.GetPowerPtsAbsolute(c, True, True)
                                     'when staff is short, reduce the experience of the staff units by the ratio below
                                     If game.Data.SFTypeObj(game.Data.ItemTypeObj(k).IsSFType).Theater = 0 Then
+                                        SFTick = game.Data.ItemTypeObj(k).IsSFType
                                         If game.Data.SFTypeObj(SFTick).StaffPts < 1 And Not game.Data.RegimeObj(game.Data.Turn).AI Then
-                                            SFTick = game.Data.ItemTypeObj(k).IsSFType
                                             staffPts = game.HandyFunctionsObj.GetStaffPoints(c)
                                             l = game.HandyFunctionsObj.GetGroupPowerPoints(c)
                                             If game.Data.SFTypeObj(SFTick).Theater = 0 Then
@@ -568,10 +568,10 @@ NextI:
                     If g > 0 Then
                         game.Data.LocObj(j).TempProdPredict(k) = g
                         If game.Data.ItemTypeObj(v).IsRegimeSlot > -1 Then
-                            df1(game.Data.ItemTypeObj(v).IsRegimeSlot) += game.Data.ItemTypeObj(v).Multiplier * g
+                            df1(game.Data.ItemTypeObj(v).IsRegimeSlot) += g
                         End If
                         If game.Data.ItemTypeObj(v).IsResPt Then
-                            game.Data.RegimeObj(dd).TempPPIncrease += game.Data.ItemTypeObj(v).Multiplier * g
+                            game.Data.RegimeObj(dd).TempPPIncrease += g
                         End If
                     End If
                     ' Slots are debited by ct as the real pass checks, so later locations see what
