@@ -322,6 +322,9 @@ Partial Public Class ProcessingClass
 					MovePathfindTemp.BattleY = CameFromTemp(cont1).y
 					MovePathfindTemp.BattleMap = CameFromTemp(cont1).map
 					MovePathfindTemp.BattleIntercept = True
+					x2 = x3
+					y2 = y3
+					map2 = map3
 					Exit For
 				ElseIf game.Data.MapObj(map3).HexObj(x3, y3).CardUponConquest > -1 And (game.HandyFunctionsObj.HasUnitlandSF(unr) = True Or game.HandyFunctionsObj.HasUnitNavySF(unr) = True) Then
 					game.EditObj.AreaX = x3
@@ -438,7 +441,7 @@ Partial Public Class ProcessingClass
 								' Weight holds the total capacity, CarryCap times Qty, and Data1
 								' holds the readiness loss. SortOnData5 orders carriers on
 								' ReadinessLoss before the capacity is handed out.
-								transport1.Add(SFindex, game.Data.SFTypeObj(SFType).CarryCap * game.Data.SFObj(SFindex).Qty, game.Data.SFTypeObj(SFType).ReadinessLoss, game.Data.SFTypeObj(SFType).CarryCap, SFType, 0, game.Data.SFTypeObj(SFType).ReadinessLoss, False, False)
+								transport1.Add(SFindex, game.Data.SFTypeObj(SFType).CarryCap * game.Data.SFObj(SFindex).Qty, RL, game.Data.SFTypeObj(SFType).CarryCap, SFType, 0, RL, False, False)
 							End If
 						End If
 					Next
@@ -477,6 +480,9 @@ Partial Public Class ProcessingClass
 								If e > 99 Then Exit Do
 							Loop
 
+							If IsNothing(game.Data.UnitObj(unr).items) Then
+								game.Data.UnitObj(unr).items = New ItemList
+							End If
 							If e > 0 Then
 								Dim item As Integer = game.Data.SFTypeObj(tempUnit).SFTypeVar(CInt(CSng(game.Data.RuleVar(407) + 0)))
 								cont2 = game.Data.SFTypeObj(tempUnit).SFTypeVar(CInt(CSng(game.Data.RuleVar(407) + 1)))
@@ -508,9 +514,6 @@ Partial Public Class ProcessingClass
 
 									End If
 								End If
-							End If
-							If IsNothing(game.Data.UnitObj(unr).items) Then
-								game.Data.UnitObj(unr).items = New ItemList
 							End If
 							game.Data.UnitObj(unr).items.list.removeWeight0orLower()
 
