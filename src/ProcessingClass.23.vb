@@ -592,12 +592,12 @@ end2:
                                         ' Each staff subformation keeps XP * (1 - hqfactor),
                                         ' rounded by chance. XP 47 with factor 0.1 gives 42.3, so
                                         ' the ceiling is 43, and it drops to 42 when the random
-                                        ' draw divided by 100 exceeds the fraction 0.3. Whole
+                                        ' draw between 0 and 1 exceeds the fraction 0.3. Whole
                                         ' results such as 45.0 are kept as they are.
                                         movefix = Math.Ceiling(movefix * (1 - hqfactor))
                                         movefix2 = (movefix2 * (1 - hqfactor)) Mod 1
                                         If movefix2 > 0 Then
-                                            If DrawMod.RandyNumber.Next / 100 > movefix2 Then
+                                            If DrawMod.RandyNumber.NextDouble() > movefix2 Then
                                                 movefix -= 1
                                             End If
                                         End If
