@@ -97,8 +97,8 @@ Partial Public Class ProcessingClass
                 ' HistoricalUnitCounter is read right after AddHistoricalUnit, so it points at the
                 ' new record.
                 game.Data.UnitObj(nUnit).Historical = game.Data.HistoricalUnitCounter
-                game.Data.HistoricalUnitObj(game.Data.HistoricalUnitCounter).TempRegime = game.Data.Turn
-                game.ProcessingObj.RecruitOfficer(game.Data.Turn, False, game.Data.HistoricalUnitCounter, -1)
+                game.Data.HistoricalUnitObj(game.Data.HistoricalUnitCounter).TempRegime = regime
+                game.ProcessingObj.RecruitOfficer(regime, False, game.Data.HistoricalUnitCounter, -1)
             End If
         End If
 
