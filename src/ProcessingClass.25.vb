@@ -419,14 +419,14 @@ Partial Public Class ProcessingClass
                             If game.Data.SFTypeObj(category).FuelForMove > h And game.EditObj.TempValue(x).Value(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y) > 0 Then
                                 h = game.Data.SFTypeObj(category).FuelForMove
                             End If
-                            h = h * game.Data.SFObj(SfNr).Qty
+                            h = h * Qty
                             game.Data.UnitObj(unr).Fuel = game.Data.UnitObj(unr).Fuel - h
                             If game.Data.UnitObj(unr).Fuel < 0 Then game.Data.UnitObj(unr).Fuel = 0
                             game.Data.UnitObj(unr).FuelUsedMove = game.Data.UnitObj(unr).FuelUsedMove + h
                         Else
                             qty1 = game.Data.SFTypeObj(category).FuelRegimeVar
                             If game.Data.RuleVar(949) > 0 Then
-                                qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(staffid).RealX(game), game.Data.UnitObj(staffid).RealY(game))
+                                qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealX(game), game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealY(game))
                             End If
 
                             h = game.Data.SFTypeObj(category).FuelForMove * (game.EditObj.TempValue(x).Value(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y) / 10)
@@ -456,7 +456,7 @@ Partial Public Class ProcessingClass
                     slots = Math.Max(1, Int(CInt(cp / 1000) * game.Data.RuleVar(852)))
                     qty1 = game.Data.RuleVar(851)
                     If game.Data.RuleVar(949) > 0 Then
-                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(staffid).RealX(game), game.Data.UnitObj(staffid).RealY(game))
+                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealX(game), game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealY(game))
                     End If
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) - slots
                 End If
@@ -468,7 +468,7 @@ Partial Public Class ProcessingClass
                     End If
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) - slots
                 End If
-                If game.Data.RuleVar(856) > 0 And theater = 0 And cp > 0 Then
+                If game.Data.RuleVar(856) > 0 And theater = 2 And cp > 0 Then
                     slots = Math.Max(1, Int(CInt(cp / 1000) * game.Data.RuleVar(856)))
                     qty1 = game.Data.RuleVar(851)
                     If game.Data.RuleVar(949) > 0 Then
