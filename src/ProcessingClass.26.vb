@@ -87,7 +87,7 @@ Partial Public Class ProcessingClass
                 AntiSupPercent2 = game.HandyFunctionsObj.GetAntiSupply(game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y, game.Data.UnitObj(unrS).Map)
 
                 If AntiSupPercent2 > 0 Then
-                    game.EditObj.TransferLostQty = game.HandyFunctionsObj.DoDestroyRandom(unrS, -1, AntiSupPercent2, game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y, game.Data.UnitObj(unrS).Map)
+                    game.EditObj.TransferLostQty = If(AntiSupPercent1 > 0, game.EditObj.TransferLostQty, 0) + game.HandyFunctionsObj.DoDestroyRandom(unrS, -1, AntiSupPercent2, game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y, game.Data.UnitObj(unrS).Map)
                 End If
 
             End If
@@ -222,9 +222,8 @@ Partial Public Class ProcessingClass
                 game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(GasReduce)) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(GasReduce)) - GasReduce854
             End If
 
-            ' This is a second land charge. With both RuleVar(852) and RuleVar(856) set, a land
-            ' transfer is charged twice.
-            If game.Data.RuleVar(856) > 0 And theater = 0 And NrHexesMoved > 0 Then
+            ' This is the air charge, applied to air transfers when RuleVar(856) is set.
+            If game.Data.RuleVar(856) > 0 And theater = 2 And NrHexesMoved > 0 Then
                 Dim GasReduce856 As Integer = Math.Max(1, Int(CInt(NrHexesMoved / 1000) * game.Data.RuleVar(856)))
                 GasReduce = game.Data.RuleVar(851)
                 If game.Data.RuleVar(949) > 0 Then
