@@ -359,7 +359,7 @@ Partial Public Class ProcessingClass
 			End If
 		End If
 		
-		loc = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location
+		loc = game.Data.MapObj(map).HexObj(x, y).Location
         oldPeople = -1
 		If loc > -1 Then
             ' The people of a replaced location are kept and restored further down, overriding
