@@ -169,7 +169,7 @@ Partial Public Class ProcessingClass
             If game.Data.Product >= 6 Then
                 game.EditObj.FeedBackString = "Bridge constructed! Cost was " & Trim(Str(BridgeCost)) & " engineer points."
             Else
-                game.EditObj.FeedBackString = "Bridge constructed! Cost was " & Trim(Str(ap1)) & " action points and " & Trim(Str(BridgeCost)) & " engineer points."
+                game.EditObj.FeedBackString = "Bridge constructed! Cost was " & strTmp & " action points and " & Trim(Str(BridgeCost)) & " engineer points."
             End If
         End If
 
