@@ -24,9 +24,10 @@ Partial Public Class ProcessingClass
             ' Str puts a leading space before positive numbers, and Trim drops it. For example,
             ' counter 2 gives "2nd" followed by the regime's unit name.
             txt = Trim(Str(game.Data.RegimeObj(para).UnitNumber))
-            If game.Data.RegimeObj(para).UnitNumber = 1 Then txt += "st"
-            If game.Data.RegimeObj(para).UnitNumber = 2 Then txt += "nd"
-            If game.Data.RegimeObj(para).UnitNumber > 2 Then txt += "th"
+            If game.Data.RegimeObj(para).UnitNumber Mod 10 = 1 And game.Data.RegimeObj(para).UnitNumber Mod 100 <> 11 Then txt += "st"
+            If game.Data.RegimeObj(para).UnitNumber Mod 10 = 2 And game.Data.RegimeObj(para).UnitNumber Mod 100 <> 12 Then txt += "nd"
+            If game.Data.RegimeObj(para).UnitNumber Mod 10 = 3 And game.Data.RegimeObj(para).UnitNumber Mod 100 <> 13 Then txt += "rd"
+            If game.Data.RegimeObj(para).UnitNumber > 2 And (game.Data.RegimeObj(para).UnitNumber Mod 10 > 3 Or game.Data.RegimeObj(para).UnitNumber Mod 10 = 0 Or (game.Data.RegimeObj(para).UnitNumber Mod 100 >= 11 And game.Data.RegimeObj(para).UnitNumber Mod 100 <= 13)) Then txt += "th"
             txt += " " & game.Data.RegimeObj(para).UnitName
             game.Data.UnitObj(unr).Name = txt
 
@@ -41,9 +42,10 @@ Partial Public Class ProcessingClass
             'Make an HQ
             game.Data.RegimeObj(para).HQNumber += 1
             txt = Trim(Str(game.Data.RegimeObj(para).HQNumber))
-            If game.Data.RegimeObj(para).HQNumber = 1 Then txt += "st"
-            If game.Data.RegimeObj(para).HQNumber = 2 Then txt += "nd"
-            If game.Data.RegimeObj(para).HQNumber > 2 Then txt += "th"
+            If game.Data.RegimeObj(para).HQNumber Mod 10 = 1 And game.Data.RegimeObj(para).HQNumber Mod 100 <> 11 Then txt += "st"
+            If game.Data.RegimeObj(para).HQNumber Mod 10 = 2 And game.Data.RegimeObj(para).HQNumber Mod 100 <> 12 Then txt += "nd"
+            If game.Data.RegimeObj(para).HQNumber Mod 10 = 3 And game.Data.RegimeObj(para).HQNumber Mod 100 <> 13 Then txt += "rd"
+            If game.Data.RegimeObj(para).HQNumber > 2 And (game.Data.RegimeObj(para).HQNumber Mod 10 > 3 Or game.Data.RegimeObj(para).HQNumber Mod 10 = 0 Or (game.Data.RegimeObj(para).HQNumber Mod 100 >= 11 And game.Data.RegimeObj(para).HQNumber Mod 100 <= 13)) Then txt += "th"
             txt += " " & game.Data.RegimeObj(para).HQName
             game.Data.UnitObj(unr).Name = txt
         End If
