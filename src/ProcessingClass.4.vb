@@ -230,7 +230,7 @@ Partial Public Class ProcessingClass
                     If game.Data.UnitObj(Unr).IsHQ = True Then
                         If game.Data.UnitObj(Unr).Historical > -1 Then
                             If game.Data.HistoricalUnitObj(game.Data.UnitObj(Unr).Historical).Type > game.Data.HistoricalUnitObj(HisContainer).Type Then
-                                dist = game.HandyFunctionsObj.Distance(game.Data.UnitObj(Unr).X, game.Data.UnitObj(Unr).Y, game.Data.UnitObj(Unr).Map, x, y, game.EditObj.EventMap, 9999)
+                                dist = game.HandyFunctionsObj.Distance(game.Data.UnitObj(Unr).X, game.Data.UnitObj(Unr).Y, game.Data.UnitObj(Unr).Map, x, y, map, 9999)
                                 If dist < PRV Then
                                     PRV = dist
                                     NewUnitHQ = Unr
