@@ -348,7 +348,7 @@ Partial Public Class ProcessingClass
                                         movetype = game.Data.SFObj(SFID).MoveType
                                         people = game.Data.SFObj(SFID).People
                                         cnt4 = s.FindNr(reinftype, movetype, people, -1, -1, -1)
-                                        StaffSOpct = CInt(100 * (game.HandyFunctionsObj.GetStaffPoints(PredefUnit) / game.HandyFunctionsObj.GetStaffNeeded(cnt)))
+                                        StaffSOpct = CInt(100 * (game.HandyFunctionsObj.GetStaffPoints(PredefUnit) / Math.Max(1, game.HandyFunctionsObj.GetStaffNeeded(cnt))))
                                         qty = game.Data.SFObj(SFID).Qty
                                         If game.Data.UnitObj(PredefUnit).IsHQ AndAlso game.Data.SFTypeObj(SFTID).StaffPts > 0 AndAlso game.HandyFunctionsObj.GetStaffPercent(cnt, False, 0, 0) < 100 Then
                                             ' Staff items of an HQ template are scaled by
@@ -1151,7 +1151,7 @@ Partial Public Class ProcessingClass
                                                         ' After any threshold crossing the HQ prediction is
                                                         ' rebuilt, so later path walks and reach checks for
                                                         ' this HQ use one made after the new traffic.
-                                                        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, preveqty, 99, game.Data.RuleVar(3), game.Data.UnitObj(cnt).X, game.Data.UnitObj(cnt).Y, game.Data.UnitObj(cnt).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, weubo, False, 0, 1.0F, 0, 0, False, 0, dme)
+                                                        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(339), game.Data.UnitObj(cnt).X, game.Data.UnitObj(cnt).Y, game.Data.UnitObj(cnt).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, weubo, False, 0, 1.0F, 0, 0, False, 0, dme)
                                                     End If
 
                                                     Exit For
@@ -1272,7 +1272,11 @@ Partial Public Class ProcessingClass
                                                     End If
                                                 Else
                                                     HistSubParts = game.Data.UnitObj(cnt10).HistoricalSubPart
-                                                    PredefUnit = game.Data.HistoricalUnitObj(HistNr).SubParts(HistSubParts)
+                                                    If HistSubParts > -1 Then
+                                                        PredefUnit = game.Data.HistoricalUnitObj(HistNr).SubParts(HistSubParts)
+                                                    Else
+                                                        PredefUnit = game.Data.HistoricalUnitObj(HistNr).SubParts(0)
+                                                    End If
                                                 End If
                                             Else
                                                 PredefUnit = -1
