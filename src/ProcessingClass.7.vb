@@ -242,9 +242,9 @@ Partial Public Class ProcessingClass
                                 If game.Data.RuleVar(455) > 0 Then
 
                                     game.HandyFunctionsObj.MakeFuzzyOwner(True, False, game.Data.Turn, False)
-                                    For m = 0 To game.Data.MapObj(j).MapWidth
-                                        For o = 0 To game.Data.MapObj(j).MapHeight
-                                            game.EditObj.TempValue2(j).Value(m, o) = game.Data.MapObj(0).HexObj(m, o).Regime
+                                    For m = 0 To game.Data.MapObj(0).MapWidth
+                                        For o = 0 To game.Data.MapObj(0).MapHeight
+                                            game.EditObj.TempValue2(0).Value(m, o) = game.Data.MapObj(0).HexObj(m, o).Regime
                                         Next o
                                     Next m
                                     game.HandyFunctionsObj.MakeFuzzyOwner(False, False, game.Data.Turn, False)
@@ -320,7 +320,7 @@ Partial Public Class ProcessingClass
                                                 If path.counter > -1 Then
                                                     retry = False
                                                     For pathNr = path.counter To 0 Step -1
-                                                        If game.EditObj.TempValue2(j).Value(path.coord(pathNr).x, path.coord(pathNr).y) <> game.Data.Turn Then
+                                                        If game.EditObj.TempValue2(0).Value(path.coord(pathNr).x, path.coord(pathNr).y) <> game.Data.Turn Then
                                                             game.Data.MapObj(0).HexObj(path.coord(pathNr).x, path.coord(pathNr).y).FuzzyBlock = 1
                                                             game.HandyFunctionsObj.MakeFuzzyOwner(False, False, game.Data.Turn, False)
                                                             moveLimit = CInt(game.Data.RuleVar(99))
