@@ -773,7 +773,7 @@ Partial Public Class ProcessingClass
                                                                 PredictionList = game.HandyFunctionsObj.MakeMovePrediction2_multiStart(StartList, game.Data.Turn, Value8, 99, MaxRange, game.Data.LocObj(SourceLoc).X, game.Data.LocObj(SourceLoc).Y, game.Data.LocObj(SourceLoc).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, ImprovedSupply, True, 0, 1, 0, 0, False, 0, -1)
                                                             End If
                                                         ElseIf supplySourceMode = True Or buildUpMode = True Or evacuateMode = True Then
-                                                            PredictionList = game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, Value8, 99, MaxRange, game.Data.LocObj(SourceLoc).X, game.Data.LocObj(SourceLoc).Y, game.Data.LocObj(SourceLoc).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, ImprovedSupply, False, 0, 1, 0, 0, False, ExtraAP, -1)
+                                                            PredictionList = game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, Value8, 99, MaxRange, game.Data.LocObj(SourceLoc).X, game.Data.LocObj(SourceLoc).Y, game.Data.LocObj(SourceLoc).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, ImprovedSupply, False, 0, 1, 0, 0, False, 0, ExtraAP)
                                                         Else
                                                             PredictionList = game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, Value8, 99, MaxRange, game.Data.LocObj(SourceLoc).X, game.Data.LocObj(SourceLoc).Y, game.Data.LocObj(SourceLoc).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, ImprovedSupply, True, 0, 1, 0, 0, False, 0, ExtraAP)
                                                         End If
@@ -1066,7 +1066,7 @@ Partial Public Class ProcessingClass
                                         Value2 = TotalSupplyRequest
                                         If Value < TotalSupplyRequest Then
                                             TotalSupplyRequest = Value
-                                            FuelText = FuelText & "Limited stocks at source limit this to " & TotalSupplyRequest.ToString & ". "
+                                            SupplyText = SupplyText & "Limited stocks at source limit this to " & TotalSupplyRequest.ToString & ". "
                                         End If
                                         If Value2 > Value Then SupplyShortage = Value2 - Value
 
@@ -1151,7 +1151,7 @@ Partial Public Class ProcessingClass
                                         If TotalSupplyRequest > SupplyWanted Then TotalSupplyRequest = SupplyWanted
                                         If TotalFuelRequest > FuelWanted Then TotalFuelRequest = FuelWanted
 
-                                        If SupplyWanted > 0 Or FuelWanted > 0 And Use_New_Delivery_System Then
+                                        If (SupplyWanted > 0 Or FuelWanted > 0) And Use_New_Delivery_System Then
 
                                             ' A unit gets one spoke per phase, from the first
                                             ' supplier that reaches it in that phase. The spoke
@@ -1727,6 +1727,7 @@ Partial Public Class ProcessingClass
                                             Value = CInt(Math.Ceiling(SupplyTotalReq * SupplySpeed))
                                             Value -= SupplyShortage2
                                             If SupplyShortage2 > Math.Ceiling(SupplyTotalReq * SupplySpeed) Then SupplyShortage2 = CInt(Math.Ceiling(SupplyTotalReq * SupplySpeed))
+                                            If Value < 0 Then Value = 0
                                             ' The share is capped at SupplyWanted, the amount
                                             ' this phase would have carried, so the booked
                                             ' history matches what was missed.
@@ -1737,6 +1738,7 @@ Partial Public Class ProcessingClass
                                             Value2 = CInt(Math.Ceiling(FuelTotalReq * SupplySpeed))
                                             Value2 -= FuelShortage2
                                             If FuelShortage2 > Math.Ceiling(FuelTotalReq * SupplySpeed) Then FuelShortage2 = CInt(Math.Ceiling(FuelTotalReq * SupplySpeed))
+                                            If Value2 < 0 Then Value2 = 0
                                             If Value2 > FuelWanted Then Value2 = FuelWanted
                                             FromBaseSuppliedUnit(TargetId, Phase) += Value2
                                             FuelPhaseSent = Value2
