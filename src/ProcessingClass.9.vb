@@ -519,6 +519,7 @@ EndLoop01:
 
                                             If tempLisPointsNeeded > hqStock Then
                                                 tempLisPointsNeeded = hqStock
+                                                actualTransfer = Math.Min(actualTransfer, tempLisPointsNeeded * itemCost)
                                                 If noStockList(unitID) = False Then
                                                     noStockList(unitID) = True
                                                     game.Data.UnitObj(unitID).AddLog(703, 0, 0, 0)
@@ -609,6 +610,7 @@ EndLoop01:
                                                             If tempLisPointsNeeded < 0 Then
                                                                 tempLisPointsNeeded = 0
                                                             End If
+                                                            actualTransfer = Math.Min(actualTransfer, tempLisPointsNeeded * itemCost)
                                                         End If
                                                     End If
 
