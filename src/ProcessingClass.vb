@@ -48,7 +48,7 @@ Partial Public Class ProcessingClass
 
         For unr2 As Integer = 0 To game.Data.UnitCounter
             ' For a non-HQ unit, subordinates means every unit under the same HQ.
-            If unr2 = unr Or (game.Data.UnitObj(unr2).HQ = hqUnr And subordinates = True) Then
+            If unr2 = unr Or (hqUnr > -1 And game.Data.UnitObj(unr2).HQ = hqUnr And subordinates = True) Then
                 If game.Data.UnitObj(unr2).PreDef = -1 And game.Data.UnitObj(unr2).X > -1 Then
                     If setAutoMove = True Then 'Set AutoMoveToX and Y
 
