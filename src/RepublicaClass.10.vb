@@ -863,7 +863,8 @@ Partial Public Class RepublicaClass
 
                         tempvar2 = tempsimplelist9.FindNr(tempnum5, -1, -1, -1, -1, -1)
                         If tempvar2 = -1 Then
-                            tempvar2 = tempsimplelist6.FindNr(tempnum5, -1, -1, -1, -1, -1)
+                            tempsimplelist9 = tempsimplelist6
+                            tempvar2 = tempsimplelist9.FindNr(tempnum5, -1, -1, -1, -1, -1)
                         End If
                         If tempvar2 > -1 Then
 
@@ -948,7 +949,8 @@ Partial Public Class RepublicaClass
 
                                 tempvar2 = tempsimplelist9.FindNr(tempnum5, -1, -1, -1, -1, -1)
                                 If tempvar2 = -1 Then
-                                    tempvar2 = tempsimplelist10.FindWeight(tempnum5, -1, -1, -1, -1, -1)
+                                    tempsimplelist9 = tempsimplelist10
+                                    tempvar2 = tempsimplelist9.FindNr(tempnum5, -1, -1, -1, -1, -1)
                                 End If
                                 ' The buyer is the predefined head of the owner's dynasty,
                                 ' limited by its buy allocation (column 23) capped at its
@@ -1049,7 +1051,8 @@ Partial Public Class RepublicaClass
 
                             tempvar2 = tempsimplelist7.FindNr(tempnum5, -1, -1, -1, -1, -1)
                             If tempvar2 = -1 Then
-                                tempvar2 = tempsimplelist10.FindWeight(tempnum5, -1, -1, -1, -1, -1)
+                                tempsimplelist7 = tempsimplelist10
+                                tempvar2 = tempsimplelist7.FindNr(tempnum5, -1, -1, -1, -1, -1)
                             End If
                             If tempvar2 > -1 Then
 
@@ -1288,7 +1291,7 @@ Partial Public Class RepublicaClass
                 Next i2
 
                 ' The weight at this index is the price of the chosen SSF.
-                If tempnum4 > 0 Then
+                If tempnum4 > -1 Then
                     tempnum12 = tempsimplelist7.Weight(tempnum4)
                     ' The price must fit both the buy allocation (column 23) and the credits
                     ' (column 40), and both are clamped at 0 afterwards.
@@ -1426,7 +1429,7 @@ Partial Public Class RepublicaClass
                         tempvar2 = Val(game.Data.StringListObj(facID_s_var).GetData(0, tempnum5, 4))
                         If tempnum8 = recID_player Then
                             If tempnum16 > 0 And tempnum15 > 0 And tempnum15 <> recID_player And tempvar2 <> 4 And tempvar2 > 0 Then
-                                tempvar2 = Val(game.Data.StringListObj(racID_main).FindRow3(0, tempnum15, 1, tempvar2, 2, tempnum6))
+                                tempvar2 = Val(game.Data.StringListObj(racID_main).FindRow3(0, tempnum15, 1, tempnum5, 2, tempnum6))
                                 If tempvar2 > -1 Then
                                     game.Data.StringListObj(racID_main).RemoveRow(x)
                                 Else
