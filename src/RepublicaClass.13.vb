@@ -151,6 +151,8 @@ Partial Public Class RepublicaClass
                     grpMind = CInt(Val(game.Data.StringListObj(listGroups).GetData2(0, groupId, 1, "mind", 2)))
                     grpFist = CInt(Val(game.Data.StringListObj(listGroups).GetData2(0, groupId, 1, "fist", 2)))
                     grpHeart = CInt(Val(game.Data.StringListObj(listGroups).GetData2(0, groupId, 1, "heart", 2)))
+                Else
+                    grpFist = 0 : grpAutocracy = 0
                 End If
                 ' --- long term politics score
                 score = fanaticScore + invStat46 + charTech
@@ -196,7 +198,7 @@ Partial Public Class RepublicaClass
                 ' the score moves slowly towards its new value
                 If ltpOld > 0 Then
                     If ltp > ltpOld Then
-                        ltp = Math.Min(ltp, ltpOld + Math.Min(3, CInt(ltp * 0.05)))
+                        ltp = Math.Min(ltp, ltpOld + Math.Min(3, Math.Max(1, CInt(ltp * 0.05))))
                     ElseIf ltp < ltpOld Then
                         ltp = Math.Max(ltp, ltpOld - Math.Max(1, CInt(ltpOld * 0.05)))
                     End If
