@@ -150,7 +150,7 @@ Partial Public Class RepublicaClass
         totRegWeight = regsEff.totalWeight()
 
         For i = 0 To regsEff.Counter
-            tempRegionProfEffOS = (regsEff.Weight(i) / totRegWeight) * efficiencyFactor
+            tempRegionProfEffOS = (regsEff.Weight(i) / totRegWeight)
             regionOwnerLordId = Val(game.Data.StringListObj(posStrListId_SE_workerEffSM).GetData2(6, 5, 7, regsEff.Id(i), 0))    'oligarch that owns region
             ' Each region's share is taken from the points still left after earlier regions, and
             ' Math.Ceiling rounds it up, so the order of regsEff changes the result.
