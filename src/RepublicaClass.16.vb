@@ -95,6 +95,7 @@ Partial Public Class RepublicaClass
 											' The leader only counts when its unit stands in the
 											' province being rewarded.
 											If scriptUnitProvId = scriptShadyEventProvId Then
+												scriptIntegerB = Val(game.Data.StringListObj(scriptRebelHeroStringListId).Data(scriptRebelProvCurrentId, 1))
 												scriptRebelHeroCount = Val(game.Data.StringListObj(scriptProvListStringListId).GetData(0, scriptIntegerB, 11))
 												' Only a column 11 value of exactly 3 adds the
 												' entry.
