@@ -103,15 +103,16 @@ Partial Public Class RepublicaClass
         success = False
         Dim chanceRevolt As Integer = 0
         lookup1 = 0
-        ' Samples the same roll range as the real roll below to estimate the share of rolls above
-        ' weight. This estimate is only stored; the outcome comes from the single roll.
+        ' Samples the same roll range as the real roll below to estimate the percent of rolls
+        ' above weight, stored like the other revolt chances. This estimate is only stored; the
+        ' outcome comes from the single roll.
         For ii = 1 To 1000
             lookup28 = RandyNumber.Next(0, 150 + feudalLevel * 10)
             If lookup28 > weight Then
                 lookup1 += 1
             End If
         Next ii
-        chanceRevolt = lookup1 / 1000
+        chanceRevolt = CInt(lookup1 / 10)
         Dim roll As Integer = RandyNumber.Next(0, 150 + feudalLevel * 10)
         ' A higher weight lowers the chance. Example: with feudalLevel 3 the roll range tops out
         ' near 180, and with weight 140 roughly a fifth of rolls exceed it.
@@ -128,7 +129,7 @@ Partial Public Class RepublicaClass
         Dim v2 As SimpleList
         v2 = New SimpleList
         Dim v7 As Integer
-        ' v7 serves both as a location ID and as a zone value compared with hex zones.
+        ' v7 is the capital location ID; v9 is the zone whose capital is v7.
         v7 = Val(game.Data.StringListObj(stringId143).GetData(0, regId, 12))
         Dim v9 As Integer
         Dim hexLib7 As Integer
@@ -177,8 +178,8 @@ Partial Public Class RepublicaClass
                             i = Val(game.Data.StringListObj(stringId196e).GetData(0, lookup1, 13))
                             If i = dynastyWinnerId Or c = dynastyWinnerId Then
                                 a = game.Data.MapObj(0).HexObj(game.Data.UnitObj(unit3).X, game.Data.UnitObj(unit3).Y).GetHexLibVarValue(hexLib7)
-                                If a = v7 Then
-                                    ' Units standing in zone v7 get only a token weight, so they
+                                If a = v9 Then
+                                    ' Units standing in zone v9 get only a token weight, so they
                                     ' add little to rebel strength there.
                                     b = 2
                                 Else
@@ -244,8 +245,8 @@ Partial Public Class RepublicaClass
                     End If
                 Next i
                 b = 0
-                If v7 <> b2 Then
-                    ' The zone v7 never rebels. Any other zone rebels when rebel strength c is at
+                If v9 <> b2 Then
+                    ' The zone v9 never rebels. Any other zone rebels when rebel strength c is at
                     ' least loyal strength d, or when d is below 1, even if c is 0.
                     If c >= d Or d < 1 Then
                         b = 1
@@ -278,18 +279,20 @@ Partial Public Class RepublicaClass
                     ' tests need opposite weights.
                     For i = 0 To game.Data.MapObj(0).HexObj(b2, a3).UnitCounter
                         aHis = game.Data.UnitObj(game.Data.MapObj(0).HexObj(b2, a3).UnitList(i)).Historical
-                        a31 = game.Data.HistoricalUnitObj(aHis).ID
-                        loc3 = -1
-                        For i2 = 0 To v2.Counter
-                            If v2.Data5(i2) = a31 Then
-                                If v2.Weight(i2) > 0 And v2.Weight(unit3) <= 0 Then
-                                    f2 = True
+                        If aHis > -1 Then
+                            a31 = game.Data.HistoricalUnitObj(aHis).ID
+                            loc3 = -1
+                            For i2 = 0 To v2.Counter
+                                If v2.Data5(i2) = a31 Then
+                                    If v2.Weight(i2) > 0 And v2.Weight(unit3) <= 0 Then
+                                        f2 = True
+                                    End If
+                                    If v2.Weight(i2) <= 0 And v2.Weight(unit3) > 0 Then
+                                        f2 = True
+                                    End If
                                 End If
-                                If v2.Weight(i2) <= 0 And v2.Weight(unit3) > 0 Then
-                                    f2 = True
-                                End If
-                            End If
-                        Next i2
+                            Next i2
+                        End If
                     Next i
                     ' A unit is marked only when it is on the losing side of its zone and it
                     ' either shares its hex with the other side or stands on the zone's capital
