@@ -643,7 +643,7 @@ Partial Public Class RepublicaClass
                             ' lose 20, are quartered and floored at 0. All others gain (100 -
                             ' virtus/10) × 2, which is +100 at virtus 500.
                             If oligarchyScore >= 3 Then
-                                If oligarchyTraitRow > 0 Then
+                                If oligarchyTraitRow > -1 Then
                                     leaderPCS -= 20
                                     leaderPCS = CInt(leaderPCS / 4)
                                     If leaderPCS < 0 Then
@@ -940,6 +940,7 @@ Partial Public Class RepublicaClass
                                             End If
                                         End If
                                     Next
+                                    Exit For
                                 End If
                             Next
                             unitPCS = 0
@@ -1167,7 +1168,7 @@ Partial Public Class RepublicaClass
                                         zonePop = CInt(Val(game.Data.StringListObj(r_SE_ZoneVars).GetData2(0, unitZoneID, 1, "pop", 2)))
                                         zonePop += unitPowerPts
                                         If zonePop > 0 Then
-                                            loyalistUnitsReceivingDisbanded.Add(game.Data.StringListObj(r_SE_Agenda_misc_Scripts_Minutes).GetData(0, unitZoneID, 7) & " gains " & zonePop.ToString() & "00 from disbanded Unit.", 1, 0, 0, 0, 0, 0, False, False)
+                                            loyalistUnitsReceivingDisbanded.Add(game.Data.StringListObj(r_SE_Agenda_misc_Scripts_Minutes).GetData(0, unitZoneID, 7) & " gains " & unitPowerPts.ToString() & "00 from disbanded Unit.", 1, 0, 0, 0, 0, 0, False, False)
                                         End If
                                         game.Data.StringListObj(r_SE_ZoneVars).SetData2(0, unitZoneID, 1, "pop", 2, zonePop, True)
                                     End If
@@ -1196,7 +1197,7 @@ Partial Public Class RepublicaClass
                             If leaderRegime = regId Then
                                 If (leaderJob = 3 Or leaderJob = 4) And leaderUnitHisId > 0 Then
                                     unitNr = game.HandyFunctionsObj.GetUnitByHistorical(game.HandyFunctionsObj.GetHistoricalUnitByID(leaderUnitHisId))
-                                    If unitNr > 0 Then
+                                    If unitNr > -1 Then
                                         tempInt1 = 0
                                         For n3 = 0 To unitList.Counter
                                             If unitList.Data5(n3) = leaderUnitHisId AndAlso unitList.Weight(n3) <= 0 Then
