@@ -110,7 +110,7 @@ Partial Public Class RepublicaClass
                 ' 749 the system stays put, so small swings do not flip it back and forth.
                 If dssCurrentSystem = 2 And virtusL >= 750 Then .EditObj.dssCustom1 = 1
 
-                If virtusL <= 650 And dssCurrentSystem = 1 And isMeritClass = False Then
+                If virtusL <= 650 And dssCurrentSystem = 1 Then
 
                     .EditObj.dssCustom1 = 2
                 End If
