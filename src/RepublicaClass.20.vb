@@ -69,7 +69,7 @@ Partial Public Class RepublicaClass
                                 Dim lVotesByMember As Integer = CInt(100 / (lFreeVotesFactionMembers.Counter + 1))
                                 Dim lRest As Integer = 100 - (lVotesByMember * (lFreeVotesFactionMembers.Counter + 1))
                                 For i As Integer = 0 To lFreeVotesFactionMembers.Counter
-                                    game.Data.StringListObj(stringListCouncilsId).AddRowWithData(lCharId.ToString, lFreeVotesFactionMembers.Id(i).ToString, (lVotesByMember + lRest).ToString, 0.ToString, 0.ToString)
+                                    game.Data.StringListObj(stringListCouncilsId).AddRowWithData(lCharId.ToString, lFreeVotesFactionMembers.Id(i).ToString, (lVotesByMember + If(i = 0, lRest, 0)).ToString, 0.ToString, 0.ToString)
                                 Next
                             End If
                         End If
