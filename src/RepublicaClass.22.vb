@@ -250,7 +250,7 @@ Partial Public Class RepublicaClass
                         If DrawMod.RandyNumber.Next(0, 100) < 20 Then
                             loyalCandidates = CheckBestFactionsOrZonesForFeudal(regId, decisionFeudalLevel + 1, True, False, False, True, False)
                             If loyalCandidates.Counter >= 1 Then
-                                DecisionMerchantMade = True
+                                decisionPositiveResult2 = True
                             End If
                         End If
                     End If
@@ -431,10 +431,10 @@ Partial Public Class RepublicaClass
                                     Helper_ZoneBecomeFief(coreZoneList2.Id(k))
 
                                     currentZoneAssignmentValue = game.Data.StringListObj(decisionFriendlyZoneStringId).GetData(0, coreZoneList2.Id(k), 7)
-                                    ' For a faction with Data2 above zero, the text continues the
-                                    ' sentence begun for it above. Otherwise the text starts with
+                                    ' When a sentence was begun for this faction above, the text
+                                    ' continues it. Otherwise the text starts with
                                     ' the faction name.
-                                    If loyalCandidates.Data2(i) > 0 Then
+                                    If loyalCandidates.Data2(i) > 0 And feudalLevelEverBeginning < 1 And useAi = False Then
                                         getDynastyString += " and has acquired fief '" + currentZoneAssignmentValue + "'"
                                     Else
                                         getDynastyString += regToDynastyString + " has acquired fief '" + currentZoneAssignmentValue + "'"
@@ -469,8 +469,7 @@ Partial Public Class RepublicaClass
 
                         Dim getString As String
 
-                        ' Level 1 shows the increase as it is, while later levels show it divided
-                        ' by 10 to one decimal, so 25 reads "+25" or "+2.5".
+                        ' Every level shows the increase as it is, so 25 reads "+25".
                         If decisionFeudalLevel = 1 Then
                             getString = "Feudal Code has been drawn up and signed by the Senate. "
                             If VirtusIncrease >= 40 Then
@@ -486,7 +485,7 @@ Partial Public Class RepublicaClass
                             ElseIf populaceChallenge >= 20 Then
                                 getString += "The Populace is enthusiatic. "
                             End If
-                            getString += "Virtus +" + Math.Round(VirtusIncrease / 10, 1).ToString + ". Allocation of more power to the great Dynasties will lead to a resurgence of strength, honor and unity for our great <nation>."
+                            getString += "Virtus +" + VirtusIncrease.ToString + ". Allocation of more power to the great Dynasties will lead to a resurgence of strength, honor and unity for our great <nation>."
                         End If
 
                         If getDynastyString.Length > 1 Then
