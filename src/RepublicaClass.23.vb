@@ -170,6 +170,7 @@ Partial Public Class RepublicaClass
                     If RandyNumber.Next(0, 100) < 20 Then
                         'now we have to check which faction is eligible for being the best fanatic ally
                         eligibleForFanatic = True
+                        conditionFulfilled = True
                     End If
                 End If
             End If
@@ -336,8 +337,8 @@ Partial Public Class RepublicaClass
                     game.Data.StringListObj(nationsStringListId).SetData(0, regId, 10, newTitle, False)
 
                     Dim pubAdminNamesStringListId As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(dataFolder, 266, 0, 0))
-                    game.Data.StringListObj(pubAdminNamesStringListId).SetData(0, "NATIONLEADER", 5, leaderName, True)
-                    game.Data.StringListObj(pubAdminNamesStringListId).SetData(0, "NATIONALLEADER", 5, leaderName, True)
+                    game.Data.StringListObj(pubAdminNamesStringListId).SetData(0, "NATIONLEADER", 5, newTitle, True)
+                    game.Data.StringListObj(pubAdminNamesStringListId).SetData(0, "NATIONALLEADER", 5, newTitle, True)
 
                     Dim tempId As Integer = game.HandyFunctionsObj.GetStringListByID(game.Data.RuleVar(971))
                     Dim RndvlocId As Integer = game.Data.StringListObj(tempId).GetHighestValue(0, False)
