@@ -368,7 +368,7 @@ Partial Public Class RepublicaClass
         ' Reverses both prefixes added in Helper_TransformIntoSyndicFaction. Mid(facPic, 2) drops
         ' the first character, matching the single "S" added there, so the two routines must
         ' change together.
-        newName = newName.Replace("Syndic ", "")
+        If newName.StartsWith("Syndic ", System.StringComparison.Ordinal) Then newName = Mid(newName, 8)
 
         facPic = Mid(facPic, 2)
         game.Data.StringListObj(stringFaction).SetData(0, facId, 4, newName, False)
