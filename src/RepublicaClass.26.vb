@@ -107,14 +107,14 @@ Partial Public Class RepublicaClass
 		
 		totalChange1 = 0
 		totalChange2 = 0
-		' Sums Data1 times Data3 over every faction entry. An empty list (Counter -1) leaves the
+		' Sums Data1, the weighted vote, over every faction entry. An empty list (Counter -1) leaves the
 		' total at 0, which lands in the 1350 band.
 		For i = 0 To attitude1.Counter
-			totalChange1 += (attitude1.Data1(i) * attitude1.Data3(i))
+			totalChange1 += attitude1.Data1(i)
 		Next i
 		
 		For i = 0 To attitude2.Counter
-			totalChange2 += (attitude2.Data1(i) * attitude2.Data3(i))
+			totalChange2 += attitude2.Data1(i)
 		Next i
 		
 		'--- change win1st
@@ -128,7 +128,7 @@ Partial Public Class RepublicaClass
 
             totalChange3 = 0
 			For i = 0 To attitude3.Counter
-				totalChange3 += (attitude3.Data1(i) * attitude3.Data3(i))
+				totalChange3 += attitude3.Data1(i)
 			Next i
 			
 			If totalChange3 > totalChange1 Then
@@ -398,6 +398,9 @@ Partial Public Class RepublicaClass
             End If
         End If
 
+        If voteGroup >= 201 And voteGroup <= 209 Then filteredVoteValueName = "democracy" 'not doing it autocracy to get positive bonus
+        If voteGroup >= 301 And voteGroup <= 309 Then filteredVoteValueName = "meritocracy"
+        If voteGroup >= 401 And voteGroup <= 409 Then filteredVoteValueName = "autocracy"
         For a = 0 To game.Data.StringListObj(factionsSLId).Length
             listNumber = Val(game.Data.StringListObj(factionsSLId).Data(a, 0))
             win2ndScore = Val(game.Data.StringListObj(factionsSLId).Data(a, 3))
@@ -437,20 +440,17 @@ Partial Public Class RepublicaClass
                     End If
                 End If
 
-                ' Tiered groups rate every faction on a fixed system and ally. These names stay
-                ' set for later factions in the loop too.
+                ' Tiered groups rate every faction on the fixed system set before the loop and
+                ' on a fixed ally.
                 If voteGroup >= 201 And voteGroup <= 209 Then
-                    filteredVoteValueName = "democracy" 'not doing it autocracy to get positive bonus
                     dataTxt2 = "government" 'dummy value
                 End If
 
                 If voteGroup >= 301 And voteGroup <= 309 Then
-                    filteredVoteValueName = "meritocracy"
                     dataTxt2 = "heart"
                 End If
 
                 If voteGroup >= 401 And voteGroup <= 409 Then
-                    filteredVoteValueName = "autocracy"
                     dataTxt2 = "enforcement"
                 End If
 
@@ -643,11 +643,11 @@ Partial Public Class RepublicaClass
                 Dim specSuccesList As Integer = Val(game.Data.StringListObj(dynastyMember_slId).FindRow2(0, relativeID, 1, 100938)) '100 yrs serv
                 ' Doubling comes before the division by 10, so a member on both lists ends at a
                 ' fifth of the base: 1000 becomes 200.
-                If specSuccesList > 0 Then
+                If specSuccesList > -1 Then
                     score = score * 2
                 End If
 
-                If negList > 0 Then
+                If negList > -1 Then
                     score = CInt(score / 10)
                 End If
 
