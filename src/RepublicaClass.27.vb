@@ -496,8 +496,8 @@ Partial Public Class RepublicaClass
                 End If
 
                 ' Meritocracy gains a flat +3 when either seDevFF lookup for this character (keys
-                ' 100902 or 100938) returns above zero.
-                If vO = "meritocracy" And (vX2 > 0 Or vX1 > 0) Then
+                ' 100902 or 100938) finds a row, that is returns 0 or more.
+                If vO = "meritocracy" And (vX2 > -1 Or vX1 > -1) Then
                     t3 += 3
                 End If
 
