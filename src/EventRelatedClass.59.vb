@@ -2246,7 +2246,7 @@ Partial Public Class EventRelatedClass
 
         heavymetalcode = CInt(Val(game.Data.StringListObj(mapcode).GetData(0, 68, 2)))
         heavymetalmod = GetHeavyMetalMod(heavymetalcode)
-        plantlevel = CInt(Math.Ceiling(plantlevel * (heavymetalmod / 1)))
+        If plantlevel > -1 Then plantlevel = CInt(Math.Ceiling(plantlevel * (heavymetalmod / 1)))
         If plantlevel > 4 Then plantlevel = 4
 
         Dim hazardlevel As Integer
