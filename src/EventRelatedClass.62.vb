@@ -1556,7 +1556,7 @@ Partial Public Class EventRelatedClass
             mountainCount = 0
             plainsCount = 0
             seaCount = 0
-            hexTotal = mapWidth * mapHeight
+            hexTotal = (mapWidth + 1) * (mapHeight + 1)
             For hx = 0 To mapWidth
                 For hy = 0 To mapHeight
                     If game.Data.MapObj(0).HexObj(hx, hy).LandscapeType = mountainTypeA Then
