@@ -540,4 +540,26 @@ Public Class EventTests
         Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
     End Function
 
+    ' Logic strings (check function 247) whose brackets leave a minus behind an operator, or a
+    ' comma behind a bracket: 10-(2-5) is 13, 5>=(0-3) is 1 and max(abs(0-4),2) is 4.
+    <Fact>
+    Public Sub LogicStringsKeepTheSignOfABracketAndListsAfterOne()
+        Dim g As GameClass = Game()
+        Dim a As Integer = NewList(g, 3)
+        Dim b As Integer = NewList(g, 3)
+        Dim ev As Integer = NewEvent(g, "logic")
+        Dim c As CommandClass
+        Dim i As Integer
+        Dim s() As String = New String() {"10-(2-5)", "5>=(0-3)", "max(abs(0-4),2)"}
+        For i = 0 To 2
+            c = Line(g, ev, 4)
+            c.Data(0, 1) = "1" : c.Data(0, 2) = (i + 1).ToString : c.Data(1, 1) = "1"
+            CheckFn(c, 2, 247, a, b, s(i), 0)
+        Next
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(13, g.Data.TempVar(1))
+        Assert.Equal(1, g.Data.TempVar(2))
+        Assert.Equal(4, g.Data.TempVar(3))
+    End Sub
+
 End Class
