@@ -562,4 +562,49 @@ Public Class EventTests
         Assert.Equal(4, g.Data.TempVar(3))
     End Sub
 
+    ' The biosphere simulation (exec 300) on one land zone with one species: a later call goes on
+    ' from the production the first call stored (times 100), instead of wiping it and marking the
+    ' species extinct.
+    <Fact>
+    Public Sub BiosphereSimulationGoesOnFromTheStoredProduction()
+        Dim g As GameClass = Game()
+        Dim rnd As Integer = NewLibrary(g, "SE_Random")
+        Dim dat As Integer = NewLibrary(g, "SE_Data")
+        Dim veg, zones, ev, x, y, i As Integer
+        Dim prod As StringListClass
+        g.DC2AIObj = New DC2AIClass(g)
+        For Each i In New Integer() {86, 91, 100, 101, 102, 103, 104, 105, 106, 109, 110, 111, 112, 113, 114, 117, 118, 119, 120, 121, 122}
+            NewList(g, 20, rnd, i)
+        Next
+        NewList(g, 5, dat, 123)
+        NewList(g, 3, dat, 156)
+        veg = NewHexVar(g, rnd, "VegetationMap")
+        zones = NewHexVar(g, dat, "Zones")
+        For x = 0 To g.Data.MapObj(0).MapWidth
+            For y = 0 To g.Data.MapObj(0).MapHeight
+                g.Data.MapObj(0).HexObj(x, y).SetHexLibVarValue(veg, 5)
+                g.Data.MapObj(0).HexObj(x, y).SetHexLibVarValue(zones, 1)
+            Next
+        Next
+        ' vegetation 5 is worth 3 a hex; zone 1 is land
+        List(g, CheckListId(g, "SE_Random", 100)).AddRowWithData("5", "", "3")
+        List(g, CheckListId(g, "SE_Data", 123)).AddRowWithData("1", "1", "0", "0")
+        ' species 7: carnivore rating 10, size 2, grade 1, land, seeded, not extinct
+        List(g, CheckListId(g, "SE_Random", 104)).AddRowWithData("7", "", "", "", "", "", "", "", "10", "100", "", "", "2", "1", "", "0", "1", "0")
+        ev = NewEvent(g, "biosphere")
+        Exec(g, ev, 300, "SE_Random", "SE_Data", 1, 1)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        ' 676 hexes of 3 give 20; the round grows it to 22 and the food of 20 takes it back to 20,
+        ' stored times 100
+        prod = List(g, CheckListId(g, "SE_Random", 103))
+        Assert.Equal("7", prod.Data(0, 1))
+        Assert.Equal("2000", prod.Data(0, 2))
+        ev = NewEvent(g, "later")
+        Exec(g, ev, 300, "SE_Random", "SE_Data", 0, 1)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(0, prod.Length)
+        Assert.Equal("2000", prod.Data(0, 2))
+        Assert.Equal("0", List(g, CheckListId(g, "SE_Random", 104)).Data(0, 17))
+    End Sub
+
 End Class
