@@ -1293,9 +1293,9 @@ Partial Public Class EventRelatedClass
                             If total8 > 0 Then
                                 unrest = Math.Max(0, unrest - total5)
 
-                                Helper_ZoneLog(z, "-" & total5.ToString & " Unrest because of Anima Circle's positivity projects.", LogType.Unrestchange, -1, 0)
+                                Helper_ZoneLog(z, "-" & total8.ToString & " Unrest because of Anima Circle's positivity projects.", LogType.Unrestchange, -1, 0)
 
-                                Col1.Add("-" & total5.ToString & " Unrest because of Anima Circle's positivity projects.", 1, z, 0, 0, 0, 0, False, False)
+                                Col1.Add("-" & total8.ToString & " Unrest because of Anima Circle's positivity projects.", 1, z, 0, 0, 0, 0, False, False)
                             End If
                         End If
 
@@ -1307,9 +1307,9 @@ Partial Public Class EventRelatedClass
                             If total8 > 0 Then
                                 fear = Math.Max(0, fear - total5)
 
-                                Helper_ZoneLog(z, "-" & total5.ToString & " Fear because of Anima Circle's positivity projects.", LogType.FearChange, -1, 0)
+                                Helper_ZoneLog(z, "-" & total8.ToString & " Fear because of Anima Circle's positivity projects.", LogType.FearChange, -1, 0)
 
-                                Col1.Add("-" & total5.ToString & " Fear because of Anima Circle's positivity projects.", 1, z, 0, 0, 0, 0, False, False)
+                                Col1.Add("-" & total8.ToString & " Fear because of Anima Circle's positivity projects.", 1, z, 0, 0, 0, 0, False, False)
                             End If
                         End If
 
@@ -1393,8 +1393,8 @@ Partial Public Class EventRelatedClass
                             If total8 > 0 Then
                                 worker_hap = Math.Min(100, worker_hap + total5)
 
-                                Helper_ZoneLog(z, "+" & total5.ToString & " Worker Happiness because of Syndic sessions.", LogType.WorkerHapinessChange, -1, 0)
-                                Col1.Add("+" & total5.ToString & " Worker Happiness because of Syndic sessions.", 1, z, 0, 0, 0, 0, False, False)
+                                Helper_ZoneLog(z, "+" & total8.ToString & " Worker Happiness because of Syndic sessions.", LogType.WorkerHapinessChange, -1, 0)
+                                Col1.Add("+" & total8.ToString & " Worker Happiness because of Syndic sessions.", 1, z, 0, 0, 0, 0, False, False)
 
                             End If
                         End If
@@ -1524,8 +1524,8 @@ Partial Public Class EventRelatedClass
                             If total8 > 0 Then
                                 pop_loyalty_value = Math.Min(100, pop_loyalty_value + total5)
 
-                                Helper_ZoneLog(z, "+" & total5.ToString & " Loyalty because of meditations by Eternity followers.", LogType.PopLoyaltyChange, -1, 0)
-                                Col1.Add("+" & total5.ToString & " Loyalty because of meditations by Eternity followers.", 1, z, 0, 0, 0, 0, False, False)
+                                Helper_ZoneLog(z, "+" & total8.ToString & " Loyalty because of meditations by Eternity followers.", LogType.PopLoyaltyChange, -1, 0)
+                                Col1.Add("+" & total8.ToString & " Loyalty because of meditations by Eternity followers.", 1, z, 0, 0, 0, 0, False, False)
 
                             End If
                         End If
@@ -1553,8 +1553,8 @@ Partial Public Class EventRelatedClass
                             If total8 > 0 Then
                                 pop_hap = Math.Min(100, pop_hap + total5)
 
-                                Helper_ZoneLog(z, "+" & total5.ToString & " Pop Happiness because of Mystic celebrations.", LogType.PopHapinessChange, -1, 0)
-                                Col1.Add("+" & total5.ToString & " Pop Happiness because of Mystic celebrations.", 1, z, 0, 0, 0, 0, False, False)
+                                Helper_ZoneLog(z, "+" & total8.ToString & " Pop Happiness because of Mystic celebrations.", LogType.PopHapinessChange, -1, 0)
+                                Col1.Add("+" & total8.ToString & " Pop Happiness because of Mystic celebrations.", 1, z, 0, 0, 0, 0, False, False)
 
                             End If
                         End If
