@@ -188,4 +188,15 @@ Public Class DataTests
         Assert.Equal(-1, pending.Length)
     End Sub
 
+    ' A script item of kind 5 (an inputted word) gives its text: the word is set in a temp string
+    ' as a script line sets it.
+    <Fact>
+    Public Sub InputtedWordInAScriptLineIsTakenAsText()
+        Dim g As GameClass = EventTests.Game()
+        Dim ev As Integer = EventTests.NewEvent(g, "word")
+        EventTests.SetVar(g, ev, 7, 3, 1, "Hello", 5)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal("Hello", g.Data.RealTempString(3))
+    End Sub
+
 End Class
