@@ -199,4 +199,15 @@ Public Class DataTests
         Assert.Equal("Hello", g.Data.RealTempString(3))
     End Sub
 
+    ' The corporate turn (HardcodedSet 39) of a regime that holds no zone with population stores
+    ' an average zone control of 0, not the conversion of 0 / 0.
+    <Fact>
+    Public Sub CorporateTurnWithoutZonePopulationStoresControl0()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        EventTests.NewList(g, 60, g.Data.FindLibrary("SE_Data"), 298)
+        PoliticsTests.SL(g, "SE_Data", 210).SetData2(0, "1", 1, "corp_control", 2, "25", True)
+        g.EventRelatedObj.ExecHardcodedSet(39, 1, 0, 0, "")
+        Assert.Equal("0", PoliticsTests.SL(g, "SE_Data", 210).GetData2(0, "1", 1, "corp_control", 2))
+    End Sub
+
 End Class
