@@ -166,6 +166,7 @@ Partial Public Class ProcessingClass
             ' Columns 11 and 12 are written to below.
             game.Data.StringListObj(transportIds).AddCol(10, "New Col")
             game.Data.StringListObj(transportIds).AddCol(11, "New Col")
+            game.Data.StringListObj(transportIds).AddCol(12, "New Col")
         End If
 
 
