@@ -162,13 +162,14 @@ Partial Public Class EventRelatedClass
             game.Data.StringListObj(listID5).SetData(9, butZ, 5, tempVal, False)
         End If
         If butX > 0 Then game.Data.StringListObj(listID5).SetData(9, butX, 5, -2, False) 'close down asset
-        ' The price is the type's building cost in credits, not the nationalization cost read
-        ' into tempVal3. Laws 302 and 304 each double it, so with both a cost of 100 takes 400
-        ' credits. Credits are not checked here; the NAT. button below gets state 1 when the
-        ' same price exceeds them.
+        ' The asset takes the regime asset type from column 25 of its type (tempVal3). The price
+        ' is the type's building cost in credits. Laws 302 and 304 each double it, so with both
+        ' a cost of 100 takes 400 credits. Credits are not checked here; the NAT. button below
+        ' gets state 1 when the same price exceeds them.
         If butW2 > 0 Then 'nationalize asset
             tempVal = CInt(Val(game.Data.StringListObj(listID5).GetData(9, butW2, 1))) 'retrieve asset type ID
-            tempVal3 = CInt(Val(game.Data.StringListObj(listID8).GetData(0, tempVal, 25))) 'retrieve nationalization cost
+            tempVal3 = CInt(Val(game.Data.StringListObj(listID8).GetData(0, tempVal, 25))) 'retrieve regime asset type ID
+            game.Data.StringListObj(listID5).SetData(9, butW2, 1, tempVal3, False)
             tempVal2 = CInt(Val(game.Data.StringListObj(listID7).GetData3(0, tempVal, 1, 3, 2, "credits", 3))) 'retrieve building cost
             If game.EventRelatedObj.Helper_HasLaw(302, lt_id) = True Then tempVal2 = tempVal2 * 2
             If game.EventRelatedObj.Helper_HasLaw(304, lt_id) = True Then tempVal2 = tempVal2 * 2
