@@ -184,4 +184,26 @@ Public Class FaultTests
         Assert.Equal(1, g.EventRelatedObj.CheckAreaslotWaterLevel(0, 1, 0, 0))
     End Sub
 
+    ''' <summary>
+    ''' Public spending (ActualPublicSpending, as Helper_DivideCreditsOverPopPrivate calls it) of
+    ''' 100 credits over two zones with one worker point each: with no luxury part, both zones'
+    ''' treasury shares of 50 reach the regime's credits.
+    ''' </summary>
+    <Fact>
+    Public Sub PublicSpendingAddsTheTreasuryShareOfEveryZone()
+        Dim g As GameClass = SEScenario.MakeWar(4, 4)
+        Dim regId As String = g.Data.RegimeObj(0).id.ToString
+        Dim zone As String
+        For Each zone In New String() {"1", "2"}
+            SEScenario.List(g, 123).AddRowWithData(zone, "", "", "", "", "", "", "", regId)
+            SEScenario.List(g, 160).AddRowWithData(zone, "worker", "1")
+        Next
+        ' A culture level of 100 and a commerce of -100 leave no luxury part.
+        SEScenario.List(g, 210).AddRowWithData(regId, "credits", "1000")
+        SEScenario.List(g, 210).AddRowWithData(regId, "cultureLevel", "100")
+        SEScenario.List(g, 210).AddRowWithData(regId, "commerce", "-100")
+        g.EventRelatedObj.ActualPublicSpending(CInt(regId), 100)
+        Assert.Equal("1100", SEScenario.List(g, 210).GetData2(0, regId, 1, "credits", 2))
+    End Sub
+
 End Class
