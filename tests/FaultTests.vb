@@ -206,4 +206,27 @@ Public Class FaultTests
         Assert.Equal("1100", SEScenario.List(g, 210).GetData2(0, regId, 1, "credits", 2))
     End Sub
 
+    ''' <summary>
+    ''' Unit to table (hardcoded DC 7) on side 0's turn in round 1, with no unit yet tagged: the row
+    ''' naming historical unit 1 takes its unit off the map and deals the row's card to side 0.
+    ''' </summary>
+    <Fact>
+    Public Sub UnitToTableDealsTheCardOfTheFirstRemovedUnits()
+        Dim g As GameClass = SEScenario.MakeWar(4, 4)
+        Dim unr As Integer
+        SEScenario.AddTroops(g, 0, 1, 1, 0, 5)
+        unr = SEScenario.AddTroops(g, 0, 1, 2, 0, 5)
+        ' The template card that ExecHardcodedDC copies: card 2 of "VR Basic Lib".
+        g.Data.AddLibrary()
+        g.Data.LibraryObj(g.Data.LibraryCounter).name = "VR Basic Lib"
+        g.Data.AddActionCard()
+        g.Data.ActionCardObj(g.Data.ActionCardCounter).LibId.libSlot = g.Data.LibraryCounter
+        g.Data.ActionCardObj(g.Data.ActionCardCounter).LibId.id = 2
+        SEScenario.List(g, 76).AddRowWithData("", "", g.Data.UnitObj(unr).Historical.ToString, "0", "0", "1", "10", "Reserves", "They come.")
+        g.EventRelatedObj.ExecHardcodedDC("7", "SE_Data", "", "")
+        Assert.Equal(-1, g.Data.UnitObj(unr).X)
+        Assert.Equal(0, g.Data.RegimeObj(0).ActionCardCounter)
+        Assert.Equal("Reserves", g.Data.ActionCardObj(g.Data.RegimeObj(0).ActionCard(0)).Title)
+    End Sub
+
 End Class
