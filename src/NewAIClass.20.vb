@@ -872,9 +872,9 @@ Partial Public Class NewAIClass
                                                                     CalcY = CurrentMarkerList.Data2(MarkerNr)
                                                                     If DebugMode Then AddLog2(game.Data.UnitObj(CurrentUnit).Name & "!!! TO DEFEND AREA : " & CurrentMarkerList.Data1(MarkerNr).ToString & "," & CurrentMarkerList.Data2(MarkerNr).ToString & "=>" & CurrentMarkerList.Data3(MarkerNr).ToString & "," & CurrentMarkerList.Data4(MarkerNr).ToString)
                                                                     k = k + 1
-                                                                    CurrentMoveList.Add(k, 1, MoveMatrixUnit1, MarkerNr, CalcX, CalcY, 0, False, True)
+                                                                    CurrentMoveList.Add(k, 1, Move7, MarkerNr, CalcX, CalcY, 0, False, True)
                                                                     WithinGroupOverlap = False
-                                                                    MoveMatrixUnitMarker(MoveMatrixUnit1) = MarkerNr
+                                                                    MoveMatrixUnitMarker(Move7) = MarkerNr
                                                                     Move3 = -1
                                                                 End If
                                                             ElseIf Move8 = 1 And game.Data.UnitObj(CurrentUnit).AIFallback > -1 Then
@@ -885,22 +885,22 @@ Partial Public Class NewAIClass
                                                                     CalcY = CurrentMarkerList.Data2(MarkerNr)
                                                                     If DebugMode Then AddLog2(game.Data.UnitObj(CurrentUnit).Name & "!!! TO FALLBACK AREA : " & CurrentMarkerList.Data1(MarkerNr).ToString & "," & CurrentMarkerList.Data2(MarkerNr).ToString & "=>" & CurrentMarkerList.Data3(MarkerNr).ToString & "," & CurrentMarkerList.Data4(MarkerNr).ToString)
                                                                     k = k + 1
-                                                                    CurrentMoveList.Add(k, 1, MoveMatrixUnit1, MarkerNr, CalcX, CalcY, 0, False, True)
+                                                                    CurrentMoveList.Add(k, 1, Move7, MarkerNr, CalcX, CalcY, 0, False, True)
                                                                     WithinGroupOverlap = False
-                                                                    MoveMatrixUnitMarker(MoveMatrixUnit1) = MarkerNr
+                                                                    MoveMatrixUnitMarker(Move7) = MarkerNr
                                                                     Move3 = -1
                                                                 End If
                                                             Else
-                                                                Move5 = GetMarkerForCoordinate(CurrentUnit, game.Data.UnitObj(CurrentUnit).X, game.Data.UnitObj(CurrentUnit).Y)
+                                                                Move5 = GetMarkerForCoordinate(CurrentUnit, game.Data.UnitObj(MoveMatrixUnit(Move7)).X, game.Data.UnitObj(MoveMatrixUnit(Move7)).Y)
                                                                 If Move5 > -1 Then
                                                                     MarkerNr = Move5
                                                                     CalcX = CurrentMarkerList.Data1(MarkerNr)
                                                                     CalcY = CurrentMarkerList.Data2(MarkerNr)
                                                                     If DebugMode Then AddLog2(game.Data.UnitObj(CurrentUnit).Name & "!!! TO DO-NOT-MOVE : " & CurrentMarkerList.Data1(MarkerNr).ToString & "," & CurrentMarkerList.Data2(MarkerNr).ToString & "=>" & CurrentMarkerList.Data3(MarkerNr).ToString & "," & CurrentMarkerList.Data4(MarkerNr).ToString)
                                                                     k = k + 1
-                                                                    CurrentMoveList.Add(k, 1, MoveMatrixUnit1, MarkerNr, CalcX, CalcY, 0, False, True)
+                                                                    CurrentMoveList.Add(k, 1, Move7, MarkerNr, CalcX, CalcY, 0, False, True)
                                                                     WithinGroupOverlap = False
-                                                                    MoveMatrixUnitMarker(MoveMatrixUnit1) = MarkerNr
+                                                                    MoveMatrixUnitMarker(Move7) = MarkerNr
                                                                     Move3 = -1
                                                                 End If
                                                             End If
@@ -911,9 +911,9 @@ Partial Public Class NewAIClass
                                                             CalcY = CurrentMarkerList.Data2(MarkerNr)
                                                             If DebugMode Then AddLog2(game.Data.UnitObj(CurrentUnit).Name & "!!! RANDOM Bottlenec(type1) : " & CurrentMarkerList.Data1(MarkerNr).ToString & "," & CurrentMarkerList.Data2(MarkerNr).ToString & "=>" & CurrentMarkerList.Data3(MarkerNr).ToString & "," & CurrentMarkerList.Data4(MarkerNr).ToString)
                                                             k = k + 1
-                                                            CurrentMoveList.Add(k, 1, MoveMatrixUnit1, MarkerNr, CalcX, CalcY, 0, False, True)
+                                                            CurrentMoveList.Add(k, 1, Move7, MarkerNr, CalcX, CalcY, 0, False, True)
                                                             WithinGroupOverlap = False
-                                                            MoveMatrixUnitMarker(MoveMatrixUnit1) = MarkerNr
+                                                            MoveMatrixUnitMarker(Move7) = MarkerNr
                                                             Move3 = -1
                                                         End If
                                                     End If
