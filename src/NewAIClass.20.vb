@@ -81,7 +81,7 @@ Partial Public Class NewAIClass
         Next
         Dim TotalSupplyIn As Integer = 0
         Dim TotalSupplyReq As Integer = 0
-        For MoveMatrixUnit1 = 0 To MoveMatrixCounter
+        For MoveMatrixUnit1 = 1 To MoveMatrixCounter
             x = MoveMatrixUnit(MoveMatrixUnit1)
             TotalSupplyIn = TotalSupplyIn + game.Data.UnitObj(x).SupplyIn
             TotalSupplyReq = TotalSupplyReq + game.Data.UnitObj(x).SupplyInReq
@@ -101,7 +101,7 @@ Partial Public Class NewAIClass
         Dim CurrentHistoricalMoveList As New SimpleList
 
         'Look if HISTORY has identical moves for each unit. If found, add them to the list and mark them as resolved.
-        For MoveMatrixUnit1 = 0 To MoveMatrixCounter
+        For MoveMatrixUnit1 = 1 To MoveMatrixCounter
             CurrentUnit = MoveMatrixUnit(MoveMatrixUnit1)
             If game.Data.UnitObj(CurrentUnit).Historical > -1 Then
                 x = game.Data.UnitObj(CurrentUnit).Historical
@@ -779,20 +779,20 @@ Partial Public Class NewAIClass
                                                 End If
                                                 Dim TempMarkerList As New SimpleList
                                                 ' Modes 0 and 2 cover only this unit half the time;
-                                                ' otherwise the loop spans slots 0 to
+                                                ' otherwise the loop spans slots 1 to
                                                 ' MoveMatrixCounter. Mode 1 always resets to the
                                                 ' full span below.
                                                 If Rnd() > 0.5 And (Move4 = 0 Or Move4 = 2) Then
                                                     Move5 = MoveMatrixUnit1
                                                     Move6 = MoveMatrixUnit1
                                                 Else
-                                                    Move5 = 0
+                                                    Move5 = 1
                                                     Move6 = MoveMatrixCounter
                                                 End If
                                                 If Move4 <> 0 Then
                                                     If Move4 = 1 Then
                                                         TempMarkerList = GetRandomAttackMarkers(MoveMatrixUnit1, CurrentMarkerList, AverageSupplyPercentage)
-                                                        Move5 = 0 : Move6 = MoveMatrixCounter
+                                                        Move5 = 1 : Move6 = MoveMatrixCounter
                                                         ' Support chances are percentages from 0 to 100,
                                                         ' drawn per use; a value of 0 turns that support
                                                         ' off.
@@ -924,7 +924,7 @@ Partial Public Class NewAIClass
                                                 ' so a chance of 40 brings in about 40% of them.
                                                 If Move4 = 1 Then
                                                     If ArtSupportChance > 0 Then
-                                                        For Move6 = 0 To MoveMatrixCounter
+                                                        For Move6 = 1 To MoveMatrixCounter
                                                             Move7 = MoveMatrixUnit(Move6)
                                                             If game.Data.UnitObj(Move7).TempCategory = 2 Then
                                                                 If CInt(Rnd() * 100) < ArtSupportChance Then
@@ -944,7 +944,7 @@ Partial Public Class NewAIClass
                                                         Next
                                                     End If
                                                     If AirSupportChance > 0 Then
-                                                        For Move6 = 0 To MoveMatrixCounter
+                                                        For Move6 = 1 To MoveMatrixCounter
                                                             Move7 = MoveMatrixUnit(Move6)
                                                             If game.Data.UnitObj(Move7).TempCategory = 3 Then
                                                                 If CInt(Rnd() * 100) < AirSupportChance Then
