@@ -145,7 +145,7 @@ Partial Public Class NewAIClass
         Next
 
         If tBest > 0 Then tBest = tBest
-        For k = 0 To MoveMatrixCounter
+        For k = 1 To MoveMatrixCounter
             ' Both branches give every listed unit of the side the same map-wide best, whatever
             ' its TempGroup.
             If game.Data.UnitObj(MoveMatrixUnit(k)).Regime = game.Data.Turn And game.Data.UnitObj(MoveMatrixUnit(k)).TempGroup = -1 Then
