@@ -189,6 +189,7 @@ Partial Public Class NewAIClass
 
                     Dim j As Integer
 
+                    tempcheck = 0
                     For j = 0 To 3
                         ' Supply source hexes are read from four 4-slot blocks that start at
                         ' RuleVar(335). In each block, slot +0 is x and slot +1 is y. The block
@@ -196,8 +197,6 @@ Partial Public Class NewAIClass
                         ' 100, block 2 uses slots 108, 109 and 111.
                         If game.Data.RegimeObj(locrel).RegimeSlot(game.Data.RuleVar(335) + 3 + j * 4) > 0 And game.Data.RegimeObj(locrel).RegimeSlot(game.Data.RuleVar(335) + 0 + j * 4) > -1 Then
                             temp = AreaMatrixWide(game.Data.RegimeObj(locrel).RegimeSlot(game.Data.RuleVar(335) + 0 + j * 4), game.Data.RegimeObj(locrel).RegimeSlot(game.Data.RuleVar(335) + 1 + j * 4))
-
-                            tempcheck = 0
 
                             If temp > 0 Then
                                 If GetRegime(AreaOwner(temp)) = locrel Then
