@@ -529,7 +529,7 @@ Partial Public Class NewAIClass
         If game.Data.Round = 1 Then
 
             hqnr = GetGroupHQ(grp)
-            If hqnr > -1 Then
+            If hqnr > -1 AndAlso game.Data.UnitObj(hqnr).X > -1 Then
                 tempa = AreaMatrixNarrow(game.Data.UnitObj(hqnr).X, game.Data.UnitObj(hqnr).Y)
             End If
         End If
