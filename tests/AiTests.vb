@@ -212,4 +212,29 @@ Public Class AiTests
         Assert.Equal(6, g.EventRelatedObj.Helper_GetSimilarityWithFaction(ideas, 1))
     End Sub
 
+    ''' <summary>
+    ''' Supply sources kept as regime slots (RuleVar 335: blocks of x, y, -, on): regime 1 has its
+    ''' city (8, 4) and a second source at (1, 4) that the enemy holds. Supply still spreads from the
+    ''' city to the own area next to it (x 5-7), when the groups are reordered and when the strategy
+    ''' scores supply.
+    ''' </summary>
+    <Fact>
+    Public Sub SupplySpreadsFromTheSourceHeldWhenAnotherIsLost()
+        Dim g As GameClass = MakeFront()
+        Dim ai As NewAIClass = g.NewAIObj
+        Dim r As RegimeClass = g.Data.RegimeObj(1)
+        Dim a As Integer
+
+        g.Data.RuleVar(335) = 100
+        r.RegimeSlot(100) = 8 : r.RegimeSlot(101) = 4 : r.RegimeSlot(103) = 1
+        r.RegimeSlot(104) = 1 : r.RegimeSlot(105) = 4 : r.RegimeSlot(107) = 1
+        InitAI(g)
+        a = ai.AreaMatrixWide(6, 4)
+        Assert.NotEqual(ai.AreaMatrixWide(8, 4), a)
+        ai.ReOrderGroups(False)
+        Assert.Equal(1, ai.FriendlySupply(a))
+        ai.GetStrategyScore_FriendlySupply(False, 0)
+        Assert.Equal(1, ai.FriendlySupply(a))
+    End Sub
+
 End Class
