@@ -21,7 +21,9 @@ Partial Public Class ProcessingClass
         ' EmptyPool depends on his1's name only, and a Nothing or zero-length CommanderName counts
         ' as empty. After the swap that empty record sits in his2, which is why his2 is the one
         ' removed at the end.
-        If IsNothing(game.Data.HistoricalUnitObj(his1).CommanderName) Then
+        If his1 = -1 Then
+            EmptyPool = False
+        ElseIf IsNothing(game.Data.HistoricalUnitObj(his1).CommanderName) Then
             EmptyPool = True
         Else
             If game.Data.HistoricalUnitObj(his1).CommanderName.Length < 1 Then EmptyPool = True
@@ -37,7 +39,7 @@ Partial Public Class ProcessingClass
                 ' points. A negative PP on his2 or a positive one on his1 adds nothing. ResPts is
                 ' not floored here and can drop below zero.
                 game.Data.RegimeObj(regnr).ResPts = game.Data.RegimeObj(regnr).ResPts - game.Data.RuleVar(904)
-                If game.Data.HistoricalUnitObj(his1).PP < 0 Then
+                If his1 > -1 AndAlso game.Data.HistoricalUnitObj(his1).PP < 0 Then
                     game.Data.RegimeObj(regnr).ResPts = game.Data.RegimeObj(regnr).ResPts - Math.Abs(game.Data.HistoricalUnitObj(his1).PP)
                 End If
                 If his2 > -1 Then
@@ -52,11 +54,13 @@ Partial Public Class ProcessingClass
         If game.Data.RuleVar(907) > 0 And game.Data.Round > 0 Then
             ' The rule 907 variable is cleared before the swap and on both leaders, so neither
             ' carries that value into its new slot. This only happens after round 0.
-            For i = 0 To game.Data.HistoricalUnitObj(his1).HisVarCount
-                If game.Data.HistoricalUnitObj(his1).HisVarType(i) = game.Data.RuleVar(907) Then
-                    game.Data.HistoricalUnitObj(his1).HisVarValue(i) = 0
-                End If
-            Next i
+            If his1 > -1 Then
+                For i = 0 To game.Data.HistoricalUnitObj(his1).HisVarCount
+                    If game.Data.HistoricalUnitObj(his1).HisVarType(i) = game.Data.RuleVar(907) Then
+                        game.Data.HistoricalUnitObj(his1).HisVarValue(i) = 0
+                    End If
+                Next i
+            End If
             If his2 > -1 Then
                 For i = 0 To game.Data.HistoricalUnitObj(his2).HisVarCount
                     If game.Data.HistoricalUnitObj(his2).HisVarType(i) = game.Data.RuleVar(907) Then
@@ -160,7 +164,7 @@ Partial Public Class ProcessingClass
         ' then is his2 resized and filled from the buffer. ReDim without Preserve discards
         ' contents, so resizing his2 before reading it would lose its entries. A counter of -1
         ' means empty: the arrays keep one slot and the copy loop does not run.
-        If game.Data.HistoricalUnitObj(his2).AutoEventCounter > -1 Then
+        If game.Data.HistoricalUnitObj(his1).AutoEventCounter > -1 Then
             ReDim game.Data.HistoricalUnitObj(his1).AutoEvent(game.Data.HistoricalUnitObj(his1).AutoEventCounter)
             ReDim game.Data.HistoricalUnitObj(his1).AutoChance(game.Data.HistoricalUnitObj(his1).AutoEventCounter)
         Else
@@ -364,10 +368,12 @@ Partial Public Class ProcessingClass
         tempint = game.HandyFunctionsObj.GetStringListByID(tempint)
         If tempint > -1 Then
             tempint2 = GetRandomFromStringList(tempint, 0)
-            game.Data.HistoricalUnitObj(RetNr).CommanderFileName = game.Data.StringListObj(tempint).Data(tempint2, 1)
-            'maybe also a overdraw file name
-            If game.Data.StringListObj(tempint).Data(tempint2, 2).Length > 1 Then
-                game.Data.HistoricalUnitObj(RetNr).OverdrawFileName = game.Data.StringListObj(tempint).Data(tempint2, 2)
+            If tempint2 > -1 Then
+                game.Data.HistoricalUnitObj(RetNr).CommanderFileName = game.Data.StringListObj(tempint).Data(tempint2, 1)
+                'maybe also a overdraw file name
+                If game.Data.StringListObj(tempint).Data(tempint2, 2).Length > 1 Then
+                    game.Data.HistoricalUnitObj(RetNr).OverdrawFileName = game.Data.StringListObj(tempint).Data(tempint2, 2)
+                End If
             End If
         End If
 
@@ -380,6 +386,7 @@ Partial Public Class ProcessingClass
             tempint = game.HandyFunctionsObj.GetStringListByID(tempint)
             If tempint > -1 Then
                 tempint2 = GetRandomFromStringList(tempint, 0)
+                If tempint2 = -1 Then Continue For
                 '--
                 game.Data.HistoricalUnitObj(RetNr).DeckCardCounter += 1
                 ReDim Preserve game.Data.HistoricalUnitObj(RetNr).DeckCard(game.Data.HistoricalUnitObj(RetNr).DeckCardCounter)
@@ -405,6 +412,7 @@ Partial Public Class ProcessingClass
             If tempint > -1 Then
                 tempint2 = GetRandomFromStringList(tempint, 0)
 
+                If tempint2 = -1 Then Continue For
                 '--
                 game.Data.HistoricalUnitObj(RetNr).AutoEventCounter += 1
                 ReDim Preserve game.Data.HistoricalUnitObj(RetNr).AutoEvent(game.Data.HistoricalUnitObj(RetNr).AutoEventCounter)
