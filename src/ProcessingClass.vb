@@ -163,7 +163,7 @@ Partial Public Class ProcessingClass
 
         For j3 = 0 To game.Data.UnitCounter
             ' Passing -1 for unr selects every unit.
-            If unr = -1 Or j3 = unr Or (game.Data.UnitObj(j3).HQ = hqUnr And alsoSubordinates = True) Then
+            If unr = -1 Or j3 = unr Or (hqUnr > -1 And game.Data.UnitObj(j3).HQ = hqUnr And alsoSubordinates = True) Then
                 ' Only on-map, non-predefined units of the regime whose turn it is are moved.
                 If game.Data.UnitObj(j3).PreDef = -1 And game.Data.UnitObj(j3).X > -1 And game.Data.UnitObj(j3).Regime = game.Data.Turn Then
                     If game.Data.UnitObj(j3).autoMoveX > -1 Then
