@@ -752,7 +752,7 @@ Partial Public Class ProcessingClass
                                                         pti = pti
                                                     End If
                                                     tempNeed = 0
-                                                ElseIf pti < bVal Then
+                                                ElseIf (tempTarget > 0 And pti < bVal * tempTarget) Or (tempTarget < 1 And pti < bVal) Then
                                                     'pti = availabe LTPTS over the trajectory
                                                     If tempTarget > 0 Then
                                                         ' This scales the same way as the budget cap.
@@ -766,7 +766,7 @@ Partial Public Class ProcessingClass
                                                     Else
                                                         tempNeed = tempNeed
                                                     End If
-                                                    bVal = pti
+                                                    If tempTarget > 0 Then bVal = tempNeed Else bVal = pti
                                                 ElseIf tempTarget > 0 And isLocHex = False And pti < 1 Then
                                                     pti = 0
                                                     tempNeed = 0
