@@ -728,6 +728,7 @@ Partial Public Class ProcessingClass
                                                     hqItemQty = game.Data.UnitObj(Hq).items.list.Weight(pti)
                                                     If hqItemQty < 0 Then hqItemQty = 0
                                                     If tempNeed > hqItemQty Then tempNeed = hqItemQty
+                                                    If bVal > tempNeed Then bVal = tempNeed
                                                 Else
                                                     tempNeed = 0
                                                 End If
