@@ -464,7 +464,7 @@ Partial Public Class ProcessingClass
                     slots = Math.Max(1, Int(CInt(cp / 1000) * game.Data.RuleVar(854)))
                     qty1 = game.Data.RuleVar(851)
                     If game.Data.RuleVar(949) > 0 Then
-                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(staffid).RealX(game), game.Data.UnitObj(staffid).RealY(game))
+                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealX(game), game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealY(game))
                     End If
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) - slots
                 End If
@@ -472,7 +472,7 @@ Partial Public Class ProcessingClass
                     slots = Math.Max(1, Int(CInt(cp / 1000) * game.Data.RuleVar(856)))
                     qty1 = game.Data.RuleVar(851)
                     If game.Data.RuleVar(949) > 0 Then
-                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(staffid).RealX(game), game.Data.UnitObj(staffid).RealY(game))
+                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealX(game), game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealY(game))
                     End If
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) - slots
                 End If
