@@ -24,6 +24,7 @@ Partial Public Class EventRelatedClass
             Do While stat < 100
                 stat = stat + 1
                 l = game.ProcessingObj.GetRandomFromStringList(strlist, 0)
+                If l = -1 Then Exit Do
 
                 found = 1
                 For j = 0 To game.Data.HistoricalUnitObj(unit).DeckCardCounter
@@ -204,6 +205,7 @@ Partial Public Class EventRelatedClass
             Do While stat < 100
                 stat = stat + 1
                 l = game.ProcessingObj.GetRandomFromStringList(strlist, 0)
+                If l = -1 Then Exit Do
 
                 found = 1
                 For j = 0 To game.Data.HistoricalUnitObj(unit).AutoEventCounter
