@@ -408,4 +408,30 @@ Public Class TurnTests
         Assert.Equal("960", SEScenario.List(g, 210).GetData2(0, rid, 1, "credits", 2))
     End Sub
 
+    ''' <summary>
+    ''' The officer pool's appoint for an HQ whose officer has no auto events, of a pool officer
+    ''' with two: the HQ's slot takes the pool officer's two events, the pool slot keeps none.
+    ''' </summary>
+    <Fact>
+    Public Sub SwappingInAPoolOfficerWithAutoEventsGivesTheHqHisEvents()
+        Dim g As GameClass = MakeScenario()
+        Dim his1, his2 As Integer
+
+        his1 = g.Data.UnitObj(0).Historical
+        g.Data.HistoricalUnitObj(his1).CommanderName = "Old officer"
+        g.Data.AddHistoricalUnit()
+        his2 = g.Data.HistoricalUnitCounter
+        g.Data.HistoricalUnitObj(his2).Pool = True
+        g.Data.HistoricalUnitObj(his2).TempRegime = 0
+        g.Data.HistoricalUnitObj(his2).CommanderName = "Pool officer"
+        g.Data.HistoricalUnitObj(his2).AutoEventCounter = 1
+        g.Data.HistoricalUnitObj(his2).AutoEvent = New Integer() {4, 7}
+        g.Data.HistoricalUnitObj(his2).AutoChance = New Integer() {50, 100}
+        g.ProcessingObj.SwapOfficer(g.Data.Turn, his1, his2, 0)
+        Assert.Equal("Pool officer", g.Data.HistoricalUnitObj(his1).CommanderName)
+        Assert.Equal(1, g.Data.HistoricalUnitObj(his1).AutoEventCounter)
+        Assert.Equal({4, 7}, g.Data.HistoricalUnitObj(his1).AutoEvent)
+        Assert.Equal(-1, g.Data.HistoricalUnitObj(his2).AutoEventCounter)
+    End Sub
+
 End Class
