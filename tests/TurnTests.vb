@@ -434,4 +434,25 @@ Public Class TurnTests
         Assert.Equal(-1, g.Data.HistoricalUnitObj(his2).AutoEventCounter)
     End Sub
 
+    ''' <summary>
+    ''' The transfer window's transfer of 5 infantry between two units without an HQ (no paying
+    ''' HQ), carried, with the land fuel rule (852, slot 851) and the oil hex rule 949 on: the
+    ''' load of 1 hex x 5 x weight 100 = 5000 costs 5 of regime slot 0, and 5 of the 10 men go.
+    ''' </summary>
+    <Fact>
+    Public Sub TransferBetweenUnitsWithoutAnHqPaysTheLandFuel()
+        Dim g As GameClass = MakeScenario()
+        Dim u As Integer
+
+        u = SEScenario.AddTroops(g, 0, 3, 4, 0, 10)
+        g.Data.SFTypeObj(0).Weight = 100
+        g.Data.RuleVar(851) = 0
+        g.Data.RuleVar(852) = 1
+        g.Data.RuleVar(949) = 1
+        g.Data.RegimeObj(0).RegimeSlot(0) = 100
+        g.ProcessingObj.DoTransfer(1, u, 0, g.Data.UnitObj(1).SFList(0), 5)
+        Assert.Equal(95, g.Data.RegimeObj(0).RegimeSlot(0))
+        Assert.Equal(5, g.Data.SFObj(g.Data.UnitObj(1).SFList(0)).Qty)
+    End Sub
+
 End Class
