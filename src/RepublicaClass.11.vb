@@ -513,7 +513,7 @@ Partial Public Class RepublicaClass
                                         game.Data.StringListObj(idLeaders).Data(nowaTitle, 26) = regId.ToString
                                         game.EventRelatedObj.Helper_RemoveAllTraceOfLeader(oldAssass)
                                     Else
-                                        Decsion = game.EventRelatedObj.GetLeaderName(oldAssass, True) & " attempted to assassinate " & game.EventRelatedObj.GetLeaderName(nowaID, True) & ". Because latter is seen as a potential traitor. Rolled " & tempN.ToString & " vs difficulty " & construct_Difficulty.ToString & ". FAILURE!"
+                                        Decsion = game.EventRelatedObj.GetLeaderName(nowaID, True) & " attempted to assassinate " & game.EventRelatedObj.GetLeaderName(oldAssass, True) & ". Because latter is seen as a potential traitor. Rolled " & tempN.ToString & " vs difficulty " & construct_Difficulty.ToString & ". FAILURE!"
 
                                         game.EventRelatedObj.Helper_AddCinematic(variable, "Failed Assassination", Decsion, "", "shadow/complex1/fanaticAssasinFailure.jpg", 3, -1, Nothing, -1, -1, "", "")
 
