@@ -203,7 +203,7 @@ Partial Public Class RepublicaClass
 
                             'remove aristocrat feat for that leader
                             foundVal = Val(game.Data.StringListObj(LeaderFeatsTable).FindRow2(0, checkLeaderId, 1, 100938))
-                            If foundVal > 0 Then Me.game.Data.StringListObj(LeaderFeatsTable).RemoveRow(foundVal)
+                            If foundVal > -1 Then Me.game.Data.StringListObj(LeaderFeatsTable).RemoveRow(foundVal)
 
                             'add report
                             game.EventRelatedObj.Helper_AddDetailedReport(DetailType.Faction, checkIsFactionId, game.EventRelatedObj.GetLeaderName(checkLeaderId, True) & " has left because the Leader considered the Dynastic nature of the Faction obsolete.", -1)
@@ -321,11 +321,11 @@ Partial Public Class RepublicaClass
                     ' roll. Because of the ElseIf chain, only one of Oligarch, Tyrant or Sadist is
                     ' tried per turn, in that order, so Tyrant is only tried when there is no
                     ' Oligarch row.
-                    If indexDiploThisLeader > 0 And checkRegId = checkLeaderId Then
+                    If indexDiploThisLeader > -1 And checkRegId = checkLeaderId Then
                         game.Data.StringListObj(LeaderFeatsTable).RemoveRow(indexDiploThisLeader)
                         game.EventRelatedObj.AddLeaderLog(checkLeaderId, "Lost 'Oligarch' Leader Feat because adapting to Dynastic thinking.")
                         dumLeaderOligarch = True
-                    ElseIf indexDiploThisLeader > 0 Then
+                    ElseIf indexDiploThisLeader > -1 Then
                         If Temp2 > 0 Then
                             ' The first two draws must each exceed the leader's column 42 value,
                             ' and the third must be above 50 (51..99 of 0..99). With column 42 at
@@ -338,7 +338,7 @@ Partial Public Class RepublicaClass
                                 dumLeaderOligarch = True
                             End If
                         End If
-                    ElseIf indexTyrant > 0 Then
+                    ElseIf indexTyrant > -1 Then
                         If Temp2 > 0 Then
                             If DrawMod.RandyNumber.Next(0, 100) > countOfCharismaticInFaction AndAlso DrawMod.RandyNumber.Next(0, 100) > countOfCharismaticInFaction AndAlso DrawMod.RandyNumber.Next(0, 100) > 50 Then
                                 game.Data.StringListObj(LeaderFeatsTable).RemoveRow(indexTyrant)
@@ -346,7 +346,7 @@ Partial Public Class RepublicaClass
                                 dumLeaderOligarch = True
                             End If
                         End If
-                    ElseIf indexRuthlessness > 0 Then
+                    ElseIf indexRuthlessness > -1 Then
                         If Temp2 > 0 Then
                             If DrawMod.RandyNumber.Next(0, 100) > countOfCharismaticInFaction AndAlso DrawMod.RandyNumber.Next(0, 100) > countOfCharismaticInFaction AndAlso DrawMod.RandyNumber.Next(0, 100) > 50 Then
                                 game.Data.StringListObj(LeaderFeatsTable).RemoveRow(indexRuthlessness)
@@ -365,7 +365,7 @@ Partial Public Class RepublicaClass
                         game.Data.StringListObj(LeaderFeatsTable).AddRowWithData(checkLeaderId.ToString, "100938", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                         game.EventRelatedObj.AddLeaderLog(checkLeaderId, "Gained 'Aristocrat' Leader Feat because member of Dynastic Faction.")
                         dumLeaderOligarch = True
-                    ElseIf foundRowValue > 0 And Temp2 < 1 And dumLeaderOligarch = False Then
+                    ElseIf foundRowValue > -1 And Temp2 < 1 And dumLeaderOligarch = False Then
                         'remove aristocrat feat if not member of dynastic faction
                         game.Data.StringListObj(LeaderFeatsTable).RemoveRow(foundRowValue)
                         game.EventRelatedObj.AddLeaderLog(checkLeaderId, "Lost 'Aristocrat' Leader Feat because no longer a member of Dynastic Faction.")
@@ -384,13 +384,13 @@ Partial Public Class RepublicaClass
                         ' failed. With round 14 and column 16 at 10 the difference is 4, so rolls
                         ' 1..3 kick: 60%. This also requires the faction's column 6 leader to hold
                         ' Aristocrat.
-                        If Temp2 > 0 And regAristocratRow > 0 AndAlso game.Data.Round - Temp2 > DrawMod.RandyNumber.Next(1, 6) AndAlso indexDiploThisLeader > 0 Then
+                        If Temp2 > 0 And regAristocratRow > -1 AndAlso game.Data.Round - Temp2 > DrawMod.RandyNumber.Next(1, 6) AndAlso indexDiploThisLeader > -1 Then
                             game.Data.StringListObj(leaderTableId1).Data(checkIsLeader, 13) = "0"
                             game.EventRelatedObj.AddLeaderLog(checkLeaderId, "Was kicked out of " & checkFac_Name & " for being an Oligarch.")
                             ' The Aristocrat row index found earlier is still valid, since any
                             ' earlier removal for this leader would have set the flag and skipped
                             ' this block.
-                            If foundRowValue > 0 Then Me.game.Data.StringListObj(LeaderFeatsTable).RemoveRow(foundRowValue)
+                            If foundRowValue > -1 Then Me.game.Data.StringListObj(LeaderFeatsTable).RemoveRow(foundRowValue)
 
                             'add report
                             game.EventRelatedObj.Helper_AddDetailedReport(DetailType.Faction, checkIsFactionId, game.EventRelatedObj.GetLeaderName(checkLeaderId, True) & " has been kicked out for being an Oligarch.", -1)
@@ -398,7 +398,7 @@ Partial Public Class RepublicaClass
                         End If
 
                         'kick leaders that are not oligarchic enough out
-                        If Temp2 < 1 And foundRowValue2 > 0 AndAlso (indexDiploThisLeader < 1 And countOfCharismaticInFaction < DrawMod.RandyNumber.Next(20, 60) And countOfCharismaticInFaction < DrawMod.RandyNumber.Next(20, 60)) Then
+                        If Temp2 < 1 And foundRowValue2 > -1 AndAlso (indexDiploThisLeader < 0 And countOfCharismaticInFaction < DrawMod.RandyNumber.Next(20, 60) And countOfCharismaticInFaction < DrawMod.RandyNumber.Next(20, 60)) Then
                             game.Data.StringListObj(leaderTableId1).Data(checkIsLeader, 13) = "0"
                             game.EventRelatedObj.AddLeaderLog(checkLeaderId, "Was kicked out of " & checkFac_Name & " for not being Oligarchic enough.")
 
@@ -414,7 +414,7 @@ Partial Public Class RepublicaClass
                         ' turn qualify. Both Next(60, 100) draws (60..99) must exceed the Dynastic
                         ' profile, so a profile below 60 always passes. At 80 each draw passes 19
                         ' times in 40, about 23% for both together. Meritocracy stops at 3.
-                        If foundRowValue > 0 Then
+                        If foundRowValue > -1 Then
                             profile_Dynastic = Val(game.Data.StringListObj(leaderTableId1).Data(checkIsLeader, 82))
                             If DrawMod.RandyNumber.Next(60, 100) > profile_Dynastic Then
                                 If DrawMod.RandyNumber.Next(60, 100) > profile_Dynastic Then
@@ -492,7 +492,7 @@ Partial Public Class RepublicaClass
 
                                     'remove aristocrat feat for that leader
                                     foundVal = Val(game.Data.StringListObj(LeaderFeatsTable).FindRow2(0, checkLeaderId, 1, 100938))
-                                    If foundVal > 0 Then Me.game.Data.StringListObj(LeaderFeatsTable).RemoveRow(foundVal)
+                                    If foundVal > -1 Then Me.game.Data.StringListObj(LeaderFeatsTable).RemoveRow(foundVal)
 
                                     'add report
                                     game.EventRelatedObj.Helper_AddDetailedReport(DetailType.Faction, checkIsFactionId, game.EventRelatedObj.GetLeaderName(checkLeaderId, True) & " has left " & checkText & " because the Dynasty has been disbanded.", -1)
