@@ -116,7 +116,7 @@ Partial Public Class RepublicaClass
                     ' Penalty
                     tInt = CInt(Val(game.Data.StringListObj(relitList).FindRow2(0, zoneId, 1, 100902)))
                     ' A relit entry 100902 on this zone halves the weight.
-                    If tInt > 0 Then
+                    If tInt > -1 Then
                         fac = CInt(fac / 2)
                     End If
                     ' Calc Char Quality
@@ -326,15 +326,15 @@ Partial Public Class RepublicaClass
                     ' Get Char of Fanatic of Target-Region
                     checkMayorDeityId = 100
                     tmpInt3 = CInt(Val(game.Data.StringListObj(relitList).FindRow2(0, zoneId, 1, 100902)))
-                    If tmpInt3 > 0 Then
+                    If tmpInt3 > -1 Then
                         checkMayorDeityId = CInt(checkMayorDeityId / 2)
                     End If
                     tmpInt3 = CInt(Val(game.Data.StringListObj(relitList).FindRow2(0, zoneId, 1, 100959)))
-                    If tmpInt3 > 0 Then
+                    If tmpInt3 > -1 Then
                         checkMayorDeityId = CInt(checkMayorDeityId / 2)
                     End If
                     tmpInt3 = CInt(Val(game.Data.StringListObj(relitList).FindRow2(0, zoneId, 1, 100960)))
-                    If tmpInt3 > 0 Then
+                    If tmpInt3 > -1 Then
                         checkMayorDeityId = CInt(checkMayorDeityId / 2)
                     End If
 
