@@ -189,8 +189,8 @@ Partial Public Class RepublicaClass
                     If isDissident = True Then suspicionDefense -= 100
 
                     ' Agency rows found for the city reduce the defense.
-                    If ownerAgencyRow > 0 Then suspicionDefense -= 50
-                    If ownerAgencyMinisterRow > 0 Then suspicionDefense -= 25
+                    If ownerAgencyRow > -1 Then suspicionDefense -= 50
+                    If ownerAgencyMinisterRow > -1 Then suspicionDefense -= 25
 
                     ' Three bands: suspicion above the defense sends the leader to the persuasion
                     ' check. A defense at least 50 above the suspicion makes a reward possible. A
