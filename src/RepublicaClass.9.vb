@@ -295,7 +295,7 @@ Partial Public Class RepublicaClass
                                         patronageScore = tempNr1
                                         score += tempNr1
 
-                                        If isSpecialFaction And candidateTraitA > 0 Then
+                                        If isSpecialFaction And candidateTraitA > -1 Then
                                             score = CInt(score * 0.1)
                                         End If
                                         If leaderCharId = candidateId Then
