@@ -419,7 +419,7 @@ Partial Public Class RepublicaClass
                 ' or more. The 100938 tag below works the other way, adding more as column 46
                 ' rises.
                 tempRow = CInt(Val(game.Data.StringListObj(ReactionaryInsurgentStringlistID).FindRow2(0, cNo, 1, 100902)))
-                If tempRow > 0 Then
+                If tempRow > -1 Then
                     If charscore_sabotage >= 90 Then
                         tempFac = tempFac + 0
                     ElseIf charscore_sabotage >= 80 Then
@@ -432,7 +432,7 @@ Partial Public Class RepublicaClass
                 End If
 
                 tempRow = CInt(Val(game.Data.StringListObj(ReactionaryInsurgentStringlistID).FindRow2(0, cNo, 1, 100959)))
-                If tempRow > 0 Then
+                If tempRow > -1 Then
                     If charscore_sabotage >= 90 Then
                         tempFac = tempFac + 0
                     ElseIf charscore_sabotage >= 80 Then
@@ -445,7 +445,7 @@ Partial Public Class RepublicaClass
                 End If
 
                 tempRow = CInt(Val(game.Data.StringListObj(ReactionaryInsurgentStringlistID).FindRow2(0, cNo, 1, 100960)))
-                If tempRow > 0 Then
+                If tempRow > -1 Then
                     If charscore_sabotage >= 90 Then
                         tempFac = tempFac + 0
                     ElseIf charscore_sabotage >= 80 Then
@@ -458,7 +458,7 @@ Partial Public Class RepublicaClass
                 End If
 
                 tempRow = CInt(Val(game.Data.StringListObj(ReactionaryInsurgentStringlistID).FindRow2(0, cNo, 1, 100938)))
-                If tempRow > 0 Then
+                If tempRow > -1 Then
                     If charscore_sabotage <= 10 Then
                         tempHeart2 = tempHeart2 + 0
                     ElseIf charscore_sabotage <= 20 Then
