@@ -1074,18 +1074,20 @@ Partial Public Class RepublicaClass
                                     mixedHex = False
                                     For n2 = 0 To game.Data.MapObj(0).HexObj(hexX, hexY).UnitCounter
                                         tempInt5 = game.Data.UnitObj(game.Data.MapObj(0).HexObj(hexX, hexY).UnitList(n2)).Historical
-                                        tempInt6 = game.Data.HistoricalUnitObj(tempInt5).ID
-                                        tempInt7 = -1
-                                        For n3 = 0 To unitList.Counter
-                                            If unitList.Data5(n3) = tempInt6 Then
-                                                If unitList.Weight(n3) > 0 And unitList.Weight(n) <= 0 Then
-                                                    mixedHex = True
+                                        If tempInt5 > -1 Then
+                                            tempInt6 = game.Data.HistoricalUnitObj(tempInt5).ID
+                                            tempInt7 = -1
+                                            For n3 = 0 To unitList.Counter
+                                                If unitList.Data5(n3) = tempInt6 Then
+                                                    If unitList.Weight(n3) > 0 And unitList.Weight(n) <= 0 Then
+                                                        mixedHex = True
+                                                    End If
+                                                    If unitList.Weight(n3) <= 0 And unitList.Weight(n) > 0 Then
+                                                        mixedHex = True
+                                                    End If
                                                 End If
-                                                If unitList.Weight(n3) <= 0 And unitList.Weight(n) > 0 Then
-                                                    mixedHex = True
-                                                End If
-                                            End If
-                                        Next
+                                            Next
+                                        End If
                                     Next
                                     If mixedHex AndAlso zoneResults.Weight(tempInt2) <= 0 Then
                                         If unitList.Weight(n) > DrawMod.RandyNumber.Next(0, 100) Then
