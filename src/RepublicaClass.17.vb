@@ -505,13 +505,15 @@ Partial Public Class RepublicaClass
                     'check if the hex holds units of the other side
                     For idx2 = 0 To game.Data.MapObj(0).HexObj(hexX, hexY).UnitCounter
                         unitHistorical = game.Data.UnitObj(game.Data.MapObj(0).HexObj(hexX, hexY).UnitList(idx2)).Historical
-                        historicalId = game.Data.HistoricalUnitObj(unitHistorical).ID
-                        For idx3 = 0 To unitList.Counter
-                            If unitList.Data5(idx3) = historicalId Then
-                                If unitList.Weight(idx3) > 0 And unitList.Weight(idx) <= 0 Then mixedHex = True
-                                If unitList.Weight(idx3) <= 0 And unitList.Weight(idx) > 0 Then mixedHex = True
-                            End If
-                        Next
+                        If unitHistorical > -1 Then
+                            historicalId = game.Data.HistoricalUnitObj(unitHistorical).ID
+                            For idx3 = 0 To unitList.Counter
+                                If unitList.Data5(idx3) = historicalId Then
+                                    If unitList.Weight(idx3) > 0 And unitList.Weight(idx) <= 0 Then mixedHex = True
+                                    If unitList.Weight(idx3) <= 0 And unitList.Weight(idx) > 0 Then mixedHex = True
+                                End If
+                            Next
+                        End If
                     Next
                     If mixedHex = True Then
                         ' In mixed hexes, the side that lost the zone loses the unit: loyalists in
