@@ -845,13 +845,15 @@ Partial Public Class RepublicaClass
                                 ' not in rebelList are ignored.
                                 For tmpId = 0 To game.Data.MapObj(0).HexObj(unitX, unitY).UnitCounter
                                     hexUnitHistorical = game.Data.UnitObj(game.Data.MapObj(0).HexObj(unitX, unitY).UnitList(tmpId)).Historical
-                                    hexUnitHistoricalId = game.Data.HistoricalUnitObj(hexUnitHistorical).ID
-                                    For innerNr = 0 To rebelList.Counter
-                                        If rebelList.Data5(innerNr) = hexUnitHistoricalId Then
-                                            If rebelList.Weight(innerNr) > 0 And rebelList.Weight(tmpI) <= 0 Then hexHasEnemies = True
-                                            If rebelList.Weight(innerNr) <= 0 And rebelList.Weight(tmpI) > 0 Then hexHasEnemies = True
-                                        End If
-                                    Next innerNr
+                                    If hexUnitHistorical > -1 Then
+                                        hexUnitHistoricalId = game.Data.HistoricalUnitObj(hexUnitHistorical).ID
+                                        For innerNr = 0 To rebelList.Counter
+                                            If rebelList.Data5(innerNr) = hexUnitHistoricalId Then
+                                                If rebelList.Weight(innerNr) > 0 And rebelList.Weight(tmpI) <= 0 Then hexHasEnemies = True
+                                                If rebelList.Weight(innerNr) <= 0 And rebelList.Weight(tmpI) > 0 Then hexHasEnemies = True
+                                            End If
+                                        Next innerNr
+                                    End If
                                 Next tmpId
                                 ' In a contested hex the side that lost the zone is destroyed.
                                 ' Loyalist units die in zones the rebels won, and rebel units
@@ -1035,7 +1037,7 @@ Partial Public Class RepublicaClass
                             ' the old regime and 25 the round.
                             If (leaderValue = 3 Or leaderValue = 4) And leaderUnitHistoricalId > 0 Then
                                 unitNr = game.HandyFunctionsObj.GetUnitByHistorical(game.HandyFunctionsObj.GetHistoricalUnitByID(leaderUnitHistoricalId))
-                                If unitNr > 0 Then
+                                If unitNr > -1 Then
                                     joinRebels = 0
                                     For innerNr = 0 To rebelList.Counter
                                         If rebelList.Data5(innerNr) = leaderUnitHistoricalId AndAlso rebelList.Weight(innerNr) <= 0 Then
