@@ -255,4 +255,21 @@ Public Class PoliticsTests
         Assert.Equal(4, g.Data.MapObj(0).HexObj(1, 1).RiverType(0))
     End Sub
 
+    ' After a shady revolution in a zone, a leader of the regime whose category-3 SSF (SE_Data 377
+    ' column 11, looked up by the SSF type the leader holds) stands in that zone becomes a
+    ' revolution hero.
+    <Fact>
+    Public Sub AShadyRevolutionMakesTheLeaderWithACategory3SsfInTheZoneARevolutionHero()
+        Dim g As GameClass = Scenario()
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "", "", "1")   ' zone 31 of regime 1
+        SL(g, "SE_Data", 160).AddRowWithData("31", "shadyPoints", "5")
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1", "3")          ' leader 11 of regime 1
+        SL(g, "SE_Data", 376).AddRowWithData("11", "500", "900")                      ' holds SSF 500 on asset 900
+        SL(g, "SE_Data", 148).AddRowWithData("31", "", "", "", "", "", "", "", "", "900")   ' asset 900 in zone 31
+        SL(g, "SE_Data", 377).AddRowWithData("500", "Cell", "", "", "", "", "", "", "", "", "", "3")
+        g.EventRelatedObj.republicaObj.ShadyRevolutionReward(1)
+        Assert.Equal("0", SL(g, "SE_Data", 160).GetData2(0, "31", 1, "shadyPoints", 2))
+        Assert.Equal("3", SL(g, "SE_Data", 340).GetData2(0, "11", 1, "revolutionHero", 2))
+    End Sub
+
 End Class
