@@ -272,4 +272,18 @@ Public Class PoliticsTests
         Assert.Equal("3", SL(g, "SE_Data", 340).GetData2(0, "11", 1, "revolutionHero", 2))
     End Sub
 
+    ' The monthly cost of a vote option follows the factions' support weighted by their vote
+    ' share. Under a parliament, option 1 (democracy 5, rival autocracy 4) scores 33 and costs
+    ' 150; option 0 (meritocracy 6, rival democracy 5, ally autocracy 4) scores 67 and costs 10.
+    <Fact>
+    Public Sub ASystemChangeOptionCostsByTheFactionsWeightedSupport()
+        Dim g As GameClass = Scenario()
+        SL(g, "SE_Data", 388).AddRowWithData("1", "11")
+        SL(g, "SE_Data", 200).AddRowWithData("7", "", "", "1", "", "", "", "", "", "", "", "100")   ' faction 7 has all votes
+        SL(g, "SE_Data", 202).AddRowWithData("7", "democracy", "5")
+        SL(g, "SE_Data", 202).AddRowWithData("7", "meritocracy", "6")
+        SL(g, "SE_Data", 202).AddRowWithData("7", "autocracy", "4")
+        Assert.Equal(150, g.EventRelatedObj.republicaObj.checkHardcodedIF(1, 1, 1, 0))
+    End Sub
+
 End Class
