@@ -193,4 +193,31 @@ Public Class UiTests
         Assert.Equal(40, g.Data.UnitObj(u).StockpileCurrent)
     End Sub
 
+    ' The officer pool opens with its first listed officer chosen: APPOINT is priced and checked
+    ' against the regime's PP with that officer's cost (10 base + 50), so 20 PP cannot pay it.
+    <Fact>
+    Public Sub OfficerPoolPricesAppointWithTheOfficerItShows()
+        Dim g As GameClass = SEScenario.MakeWar(6, 5)
+        Dim s As MessagePopUpScreenClass2
+        Dim hq As Integer
+        hq = SEScenario.AddTroops(g, 0, 2, 2, 0, 5)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.HistoricalUnitObj(0).CommanderName = "Old Guard"
+        g.Data.HistoricalUnitObj(0).TempRegime = 0
+        g.Data.AddHistoricalUnit()
+        g.Data.HistoricalUnitObj(1).CommanderName = "Young Blood"
+        g.Data.HistoricalUnitObj(1).Pool = True
+        g.Data.HistoricalUnitObj(1).TempRegime = 0
+        g.Data.HistoricalUnitObj(1).PP = 50
+        g.Data.RuleVar(904) = 10
+        g.Data.RegimeObj(0).ResPts = 20
+        g.EditObj.OrderUnit = hq
+        g.EditObj.PopupValue = 45
+        s = New MessagePopUpScreenClass2(g, g.FormRef)
+        ' APPOINT: 80 by 65 at 670,480 in the window.
+        s.HandleMouseClick(s.WindowX(0) + 710, s.WindowY(0) + 512, 1)
+        Assert.Equal("Old Guard", g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).CommanderName)
+        Assert.Equal(20, g.Data.RegimeObj(0).ResPts)
+    End Sub
+
 End Class
