@@ -220,4 +220,26 @@ Public Class UiTests
         Assert.Equal(20, g.Data.RegimeObj(0).ResPts)
     End Sub
 
+    ' A turn message of more than 20 lines opens when the player logs in and starts the turn, and
+    ' its Acknowledge begins the turn.
+    <Fact>
+    Public Sub TurnMessageWithManyLinesOpensAtTheStartOfTheTurn()
+        Dim g As GameClass = SEScenario.MakeWar(6, 5)
+        Dim w As GameLoopMainWindowClass
+        Dim text As String = "News"
+        Dim i As Integer
+        For i = 1 To 24
+            text &= "#Line " & i.ToString
+        Next
+        g.HandyFunctionsObj.AddMessageForOne(text, 0, -1, 0, "", "")
+        w = New GameLoopMainWindowClass(g, True)
+        w.EnterTurn()
+        ' LOGIN at 400,710, then START TURN at 455,710 (100 by 35).
+        w.HandleMouseClick(450, 727, 1)
+        w.HandleMouseClick(505, 727, 1)
+        ' Acknowledge (455,690) closes the last message and the turn begins.
+        w.HandleMouseClick(505, 707, 1)
+        Assert.True(g.Data.InTurn)
+    End Sub
+
 End Class
