@@ -242,4 +242,28 @@ Public Class UiTests
         Assert.True(g.Data.InTurn)
     End Sub
 
+    ' An HQ without an officer: the officer pool's APPOINT attaches the chosen pool officer to it,
+    ' and he stays, out of the pool.
+    <Fact>
+    Public Sub OfficerPoolAppointsToAnHqWithoutAnOfficer()
+        Dim g As GameClass = SEScenario.MakeWar(6, 5)
+        Dim s As MessagePopUpScreenClass2
+        Dim hq, his As Integer
+        hq = SEScenario.AddTroops(g, 0, 2, 2, 0, 5)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(hq).Historical = -1
+        g.Data.AddHistoricalUnit()
+        his = g.Data.HistoricalUnitCounter
+        g.Data.HistoricalUnitObj(his).CommanderName = "Young Blood"
+        g.Data.HistoricalUnitObj(his).Pool = True
+        g.Data.HistoricalUnitObj(his).TempRegime = 0
+        g.Data.RegimeObj(0).ResPts = 20
+        g.EditObj.OrderUnit = hq
+        g.EditObj.PopupValue = 45
+        s = New MessagePopUpScreenClass2(g, g.FormRef)
+        s.HandleMouseClick(s.WindowX(0) + 710, s.WindowY(0) + 512, 1)
+        Assert.Equal("Young Blood", g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).CommanderName)
+        Assert.False(g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Pool)
+    End Sub
+
 End Class
