@@ -142,15 +142,7 @@ Public Class OfficerPoolWindowClass
                         unr = HQ()
                         If unr = -1 Or detailHis = -1 Then Return wr
                         If SwapCost(game.Data.UnitObj(unr).Historical, detailHis) > game.Data.RegimeObj(game.Data.Turn).ResPts Then Return wr
-                        If game.Data.UnitObj(unr).Historical = -1 Then
-                            ' SwapOfficer reads the current officer first, so an HQ without one
-                            ' gets the pool officer here, for the same price.
-                            game.Data.RegimeObj(game.Data.Turn).ResPts -= SwapCost(-1, detailHis)
-                            game.Data.UnitObj(unr).Historical = detailHis
-                            game.Data.HistoricalUnitObj(detailHis).Pool = False
-                        Else
-                            game.ProcessingObj.SwapOfficer(game.Data.Turn, game.Data.UnitObj(unr).Historical, detailHis, unr)
-                        End If
+                        game.ProcessingObj.SwapOfficer(game.Data.Turn, game.Data.UnitObj(unr).Historical, detailHis, unr)
                         detailHis = -1
                         View()
                         wr.AddCommand(4, 18)
