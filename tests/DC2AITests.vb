@@ -468,4 +468,64 @@ Public Class DC2AITests
         Assert.Equal(2, g.Data.MapObj(0).HexObj(3, 6).GetHexLibVarValue(zones))
     End Sub
 
+    ''' <summary>
+    ''' A strategic transfer up a column (InitAI's InitStrategicTransfers, then
+    ''' ExecuteStrategicTransfers): AiTests' front in round 2, so the second HQ of regime 1, at
+    ''' (8, 9), gets a group of its own, with a road running up column 8 to HQ 2 at (8, 4), the
+    ''' centre of the area that group is to defend, and roads slow enough (cost 100) that five
+    ''' hexes count as far. HQ 2's land capacity carries it there, though it stands in the same
+    ''' column as its target.
+    ''' </summary>
+    <Fact>
+    Public Sub StrategicTransferCarriesAnHqUpItsColumn()
+        Dim g As GameClass = TurnTests.MakeScenario()
+        Dim d As DataClass = g.Data
+        Dim a, x, y, u, hq As Integer
+
+        For a = 0 To 3
+            d.AddArea()
+            d.AreaObj(a).Slot = 0
+            d.AreaObj(a).Code = a + 1
+        Next
+        For x = 0 To 9
+            For y = 0 To 9
+                d.MapObj(0).HexObj(x, y).AreaCode(0) = 1 + CInt(Int(x / 2.5))
+            Next
+        Next
+        For x = 0 To 8
+            d.MapObj(0).HexObj(x, 4).RoadType(g.HandyFunctionsObj.HexFacing(x, 4, 0, x + 1, 4, 0) - 1) = 0
+            d.MapObj(0).HexObj(x + 1, 4).RoadType(g.HandyFunctionsObj.HexFacing(x + 1, 4, 0, x, 4, 0) - 1) = 0
+        Next
+        For y = 4 To 8
+            d.MapObj(0).HexObj(8, y).RoadType(g.HandyFunctionsObj.HexFacing(8, y, 0, 8, y + 1, 0) - 1) = 0
+            d.MapObj(0).HexObj(8, y + 1).RoadType(g.HandyFunctionsObj.HexFacing(8, y + 1, 0, 8, y, 0) - 1) = 0
+        Next
+        For x = 0 To 19
+            d.RoadTypeObj(0).MoveCostOverrule(x) = 100
+        Next
+        d.MapObj(0).HexObj(1, 4).VP = 10
+        d.MapObj(0).HexObj(8, 4).VP = 10
+        For y = 3 To 5 Step 2
+            u = SEScenario.AddTroops(g, 1, 7, y, 0, 10)
+            d.UnitObj(u).HQ = 2
+        Next
+        hq = SEScenario.AddTroops(g, 1, 8, 9, 0, 10)
+        d.UnitObj(hq).IsHQ = True
+        d.UnitObj(2).LandCap = 100000
+        d.Turn = 1
+        d.Round = 2
+        IO.Directory.CreateDirectory(g.AppPath & "logs")
+        g.AIRunning = True
+        ReDim g.NewAIObj.LogTxt(1000)
+
+        g.NewAIObj.InitAI()
+        Assert.Equal(8, d.UnitObj(hq).FinalX)
+        Assert.Equal(4, d.UnitObj(hq).FinalY)
+        Assert.True(d.UnitObj(hq).TempStrategic)
+        g.NewAIObj.OpGroup = 0
+        g.NewAIObj.ExecuteStrategicTransfers(False)
+        Assert.Equal(8, d.UnitObj(hq).X)
+        Assert.Equal(4, d.UnitObj(hq).Y)
+    End Sub
+
 End Class
