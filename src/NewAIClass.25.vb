@@ -232,7 +232,7 @@ Later1:                         If hasmove = 1 Then 'one tempint has been added 
                                 counterstackscore = GetPrognosedDefendingPowerPointsOn(newx, newy, True, True, -1, True)
                                 realdefstack = counterstackscore
                             Else
-                                For i = 0 To MoveMatrixCounter
+                                For i = 1 To MoveMatrixCounter
                                     tempint = MoveMatrixUnit(i)
                                     counterrdn = 0
                                     realdefpower = 0
@@ -348,7 +348,7 @@ Later1:                         If hasmove = 1 Then 'one tempint has been added 
 
                                 'Battery bonus
                                 If stackscore > 0 Then
-                                    For i = 0 To MoveMatrixCounter
+                                    For i = 1 To MoveMatrixCounter
                                         tempint = MoveMatrixUnit(i)
                                         If game.Data.UnitObj(tempint).TempX = newx And game.Data.UnitObj(tempint).TempY = newy Then
                                             ' Each bonus scales with the unit's share of
