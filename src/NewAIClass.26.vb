@@ -50,7 +50,7 @@ Partial Public Class NewAIClass
         ' Starts at 1 so the total stays above zero with no counted units. Only non-HQ units with
         ' TempGroup -1 count.
         Dim totalunitpoints As Integer = 1
-        For i = 0 To MoveMatrixCounter
+        For i = 1 To MoveMatrixCounter
             TempUnit = MoveMatrixUnit(i)
             If game.Data.UnitObj(TempUnit).IsHQ = False And game.Data.UnitObj(TempUnit).TempGroup = -1 Then
 
@@ -204,7 +204,7 @@ Partial Public Class NewAIClass
 
         ' Only slow (hex speed 6 or less), non-HQ, category 1 units with TempGroup -1 count as
         ' garrison.
-        For j = 0 To MoveMatrixCounter
+        For j = 1 To MoveMatrixCounter
             TempUnit = MoveMatrixUnit(j)
             If game.Data.UnitObj(TempUnit).TempCategory = 1 And
                 Not game.Data.UnitObj(TempUnit).IsHQ And game.Data.UnitObj(TempUnit).TempGroup = -1 AndAlso
@@ -321,7 +321,7 @@ Partial Public Class NewAIClass
         If makelog = True Then
             Me.AddLog("DIVISIONAL STAY-CLOSE BONUS REWARD")
         End If
-        For j = 0 To MoveMatrixCounter
+        For j = 1 To MoveMatrixCounter
             TempUnit = MoveMatrixUnit(j)
             k2 = game.HandyFunctionsObj.GetDivBonusPrognosis(TempUnit)
             If k2 > 0 Then
