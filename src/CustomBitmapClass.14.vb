@@ -358,7 +358,7 @@ Partial Public Class CustomBitmapClass
             ' from clear to alpha 235. HQs get a full-height gradient up to alpha 205. Both need a
             ' historical Type below 8.
             If hqUnit > -1 And game.Data.UnitObj(nr).IsHQ = False Then
-                If game.Data.HistoricalUnitObj(game.Data.UnitObj(hqUnit).Historical).Type < 8 Then
+                If game.Data.UnitObj(hqUnit).Historical > -1 AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(hqUnit).Historical).Type < 8 Then
 
                     red = game.Data.UnitObj(hqUnit).Red
                     green = game.Data.UnitObj(hqUnit).Green
