@@ -266,4 +266,18 @@ Public Class UiTests
         Assert.False(g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Pool)
     End Sub
 
+    ' The map paints the units of an HQ without an officer (the case the officer pool's APPOINT
+    ' above is for).
+    <Fact>
+    Public Sub MapPaintsTheUnitsOfAnHqWithoutAnOfficer()
+        Dim g As GameClass = TurnTests.MakeScenario()
+        Dim map As MapPartClass
+        Dim u As Integer
+        For u = 0 To g.Data.UnitCounter
+            If g.Data.UnitObj(u).IsHQ Then g.Data.UnitObj(u).Historical = -1
+        Next
+        map = New MapPartClass(800, 600, g, False, -2, False)
+        map.Paint()
+    End Sub
+
 End Class
