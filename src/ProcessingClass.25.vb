@@ -37,6 +37,7 @@ Partial Public Class ProcessingClass
         ' These are cleared first so the caller reads losses from this transfer only.
         game.EditObj.SFSelected = -1
         Dim staffid As Integer = -1
+        Dim fuelunr As Integer
         game.EditObj.TransferLostQty = 0
         game.EditObj.TransferLostType = -1
         game.EditObj.TransferLostTransports = 0
@@ -57,6 +58,9 @@ Partial Public Class ProcessingClass
         If byHQ > -1 Then
             staffid = byHQ
         End If
+        ' The fuel slot is read at the paying HQ, or at the source unit when no HQ pays.
+        fuelunr = staffid
+        If fuelunr = -1 Then fuelunr = unr
 
         ' SfNr -2 moves a quantity of supply rather than troops.
         If SfNr = -2 Then
@@ -426,7 +430,7 @@ Partial Public Class ProcessingClass
                         Else
                             qty1 = game.Data.SFTypeObj(category).FuelRegimeVar
                             If game.Data.RuleVar(949) > 0 Then
-                                qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealX(game), game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealY(game))
+                                qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(fuelunr).RealX(game), game.Data.UnitObj(fuelunr).RealY(game))
                             End If
 
                             h = game.Data.SFTypeObj(category).FuelForMove * (game.EditObj.TempValue(x).Value(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y) / 10)
@@ -456,7 +460,7 @@ Partial Public Class ProcessingClass
                     slots = Math.Max(1, Int(CInt(cp / 1000) * game.Data.RuleVar(852)))
                     qty1 = game.Data.RuleVar(851)
                     If game.Data.RuleVar(949) > 0 Then
-                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealX(game), game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealY(game))
+                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(fuelunr).RealX(game), game.Data.UnitObj(fuelunr).RealY(game))
                     End If
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) - slots
                 End If
@@ -464,7 +468,7 @@ Partial Public Class ProcessingClass
                     slots = Math.Max(1, Int(CInt(cp / 1000) * game.Data.RuleVar(854)))
                     qty1 = game.Data.RuleVar(851)
                     If game.Data.RuleVar(949) > 0 Then
-                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealX(game), game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealY(game))
+                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(fuelunr).RealX(game), game.Data.UnitObj(fuelunr).RealY(game))
                     End If
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) - slots
                 End If
@@ -472,7 +476,7 @@ Partial Public Class ProcessingClass
                     slots = Math.Max(1, Int(CInt(cp / 1000) * game.Data.RuleVar(856)))
                     qty1 = game.Data.RuleVar(851)
                     If game.Data.RuleVar(949) > 0 Then
-                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealX(game), game.Data.UnitObj(If(staffid > -1, staffid, unr)).RealY(game))
+                        qty1 = game.HandyFunctionsObj.GetFuelSlot949(qty1, game.Data.UnitObj(fuelunr).RealX(game), game.Data.UnitObj(fuelunr).RealY(game))
                     End If
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(qty1) - slots
                 End If
