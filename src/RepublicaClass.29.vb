@@ -699,9 +699,9 @@ Partial Public Class RepublicaClass
         tmpVal1 = Val(game.Data.StringListObj(StringListPoliticalGroups).FindRow2(1, 11, 0, regId))
         tmpVal2 = Val(game.Data.StringListObj(StringListPoliticalGroups).FindRow2(1, 28, 0, regId))
         tmpVal3 = Val(game.Data.StringListObj(StringListPoliticalGroups).FindRow2(1, 29, 0, regId))
-        If tmpVal1 > -1 Then voteParliament = True
-        If tmpVal2 > -1 Then voteSenate = True
-        If tmpVal3 > -1 Then votePolitburo = True
+        voteParliament = (tmpVal1 > -1)
+        voteSenate = (tmpVal2 > -1)
+        votePolitburo = (tmpVal3 > -1)
 
         Dim compuLevel As Integer = CInt(Val(game.Data.StringListObj(StringListRegimeDataHelper).GetData2(0, regId, 1, "compuLevel", 2)))
         If voteParliament = False And compuLevel > 0 Then CompuUnplugEvent(regId, False, True)
