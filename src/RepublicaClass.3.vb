@@ -371,70 +371,74 @@ Partial Public Class RepublicaClass
         Dim HighIsteemValue As Integer = 0
 
         For t2 As Integer = 0 To game.Data.StringListObj(RelationDataID).Length
+            If CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 3))) = WhoID Then
 
-            ResistFacId = CInt(Val(game.Data.StringListObj(RelationDataID).GetData(0, SyndicFacID, 0)))
-            FacMilORInteger = CInt(Val(game.Data.StringListObj(RelationDataID).GetData(0, SyndicFacID, 12)))
-            Dim OldFacOrGov As Integer
-            OldFacOrGov = CInt(Val(game.Data.StringListObj(AIDataID).GetData2(0, WhoID, 1, "oldFacAiId" & ResistFacId.ToString, 2)))
+                ResistFacId = CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 0)))
+                FacMilORInteger = CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 12)))
+                Dim OldFacOrGov As Integer
+                OldFacOrGov = CInt(Val(game.Data.StringListObj(AIDataID).GetData2(0, WhoID, 1, "oldFacAiId" & ResistFacId.ToString, 2)))
 
-            If IsFeudal Then
+                If IsFeudal Then
 
-                ' A column 16 value above 0 forces system 52. Once it drops back to 0, a stored
-                ' oldFacAiId value other than 52 puts the earlier system back.
-                Dim SyndicIsteem As Integer = CInt(Val(game.Data.StringListObj(RelationDataID).GetData(0, SyndicFacID, 16)))
+                    ' A column 16 value above 0 forces system 52. Once it drops back to 0, a stored
+                    ' oldFacAiId value other than 52 puts the earlier system back.
+                    Dim SyndicIsteem As Integer = CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 16)))
 
-                If SyndicIsteem > 0 Then
-                    If FacMilORInteger <> 52 Then
-                        FacMilORInteger = 52
+                    If SyndicIsteem > 0 Then
+                        If FacMilORInteger <> 52 Then
+                            FacMilORInteger = 52
+                        End If
+                    ElseIf FacMilORInteger = 52 And OldFacOrGov > 0 Then
+                        If OldFacOrGov <> 52 Then
+                            FacMilORInteger = OldFacOrGov ' Return the fac to what is was before
+                        End If
                     End If
-                ElseIf FacMilORInteger = 52 And OldFacOrGov > 0 Then
-                    If OldFacOrGov <> 52 Then
-                        FacMilORInteger = OldFacOrGov ' Return the fac to what is was before
+                ElseIf IsFanatic Then
+                    Dim Isteem As Integer = CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 17)))
+                    If Isteem > 0 Then
+                        ' The comparison is strict, so on equal column 17 values the first row reached
+                        ' keeps the mark.
+                        If Isteem > HighIsteemValue Then
+                            HighIsteemValue = Isteem
+                            HighIsteemID = ResistFacId
+                        End If
                     End If
                 End If
-            ElseIf IsFanatic Then
-                Dim Isteem As Integer = CInt(Val(game.Data.StringListObj(RelationDataID).GetData(0, SyndicFacID, 17)))
-                If Isteem > 0 Then
-                    ' The comparison is strict, so on equal column 17 values the first row reached
-                    ' keeps the mark.
-                    If Isteem > HighIsteemValue Then
-                        HighIsteemValue = Isteem
-                        HighIsteemID = ResistFacId
-                    End If
-                End If
+
+                ' Column 12 is written back on every pass, even when it is unchanged.
+                game.Data.StringListObj(RelationDataID).Data(t2, 12) = FacMilORInteger.ToString
             End If
-
-            ' Column 12 is written back on every pass, even when it is unchanged.
-            game.Data.StringListObj(RelationDataID).SetData(0, SyndicFacID, 12, FacMilORInteger, False)
         Next t2
 
         '"'1. check BEFORE DUAL, if the REvolting fac is not the AI, if its there fac disposition is higher then the other factions
         '"'She needs to switch to a more liked state//
         '-------------------------------------------------------------------------------
         For t2 As Integer = 0 To game.Data.StringListObj(RelationDataID).Length
+            If CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 3))) = WhoID Then
 
-            ResistFacId = CInt(Val(game.Data.StringListObj(RelationDataID).GetData(0, SyndicFacID, 0)))
-            FacMilORInteger = CInt(Val(game.Data.StringListObj(RelationDataID).GetData(0, SyndicFacID, 12)))
-            Dim OldFacOrGov As Integer
-            OldFacOrGov = CInt(Val(game.Data.StringListObj(AIDataID).GetData2(0, WhoID, 1, "oldFacAiId" & ResistFacId.ToString, 2)))
+                ResistFacId = CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 0)))
+                FacMilORInteger = CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 12)))
+                Dim OldFacOrGov As Integer
+                OldFacOrGov = CInt(Val(game.Data.StringListObj(AIDataID).GetData2(0, WhoID, 1, "oldFacAiId" & ResistFacId.ToString, 2)))
 
-            ' HighIsteemID and HighIsteemValue are only final after the first loop finishes. That
-            ' is why system 22 is handed out in this second pass and not in the first.
-            If IsFanatic Then
-                Dim Isteem As Integer = CInt(Val(game.Data.StringListObj(RelationDataID).GetData(0, SyndicFacID, 17)))
-                If Isteem >= HighIsteemValue And HighIsteemID = ResistFacId Then
-                    If FacMilORInteger <> 22 Then
-                        FacMilORInteger = 22
-                    End If
-                ElseIf FacMilORInteger = 22 And OldFacOrGov > 0 Then
-                    If OldFacOrGov <> 22 Then
-                        FacMilORInteger = OldFacOrGov
+                ' HighIsteemID and HighIsteemValue are only final after the first loop finishes. That
+                ' is why system 22 is handed out in this second pass and not in the first.
+                If IsFanatic Then
+                    Dim Isteem As Integer = CInt(Val(game.Data.StringListObj(RelationDataID).Data(t2, 17)))
+                    If Isteem >= HighIsteemValue And HighIsteemID = ResistFacId Then
+                        If FacMilORInteger <> 22 Then
+                            FacMilORInteger = 22
+                        End If
+                    ElseIf FacMilORInteger = 22 And OldFacOrGov > 0 Then
+                        If OldFacOrGov <> 22 Then
+                            FacMilORInteger = OldFacOrGov
+                        End If
                     End If
                 End If
+
+                game.Data.StringListObj(RelationDataID).Data(t2, 12) = FacMilORInteger.ToString
+
             End If
-
-            game.Data.StringListObj(RelationDataID).SetData(0, SyndicFacID, 12, FacMilORInteger, False)
-
         Next t2
 
         '=============================================================================
@@ -512,8 +516,6 @@ Partial Public Class RepublicaClass
                     CoupStuff.Add(2, CoupOPL, 0, 0, 0, 0, 0, True, False)
                     CoupStuff.Add(1, UprisingPDL, 0, 0, 0, 0, 0, True, False)
                 End If
-                CoupStuff.Add(2, CoupOPL, 0, 0, 0, 0, 0, True, False)
-                CoupStuff.Add(1, UprisingPDL, 0, 0, 0, 0, 0, True, False)
             ElseIf IsFeudal And DSSvirtuslevel < RandyNumber.Next(0, 250) Then
                 CoupStuff.Add(2, CoupOPL, 0, 0, 0, 0, 0, True, False)
                 CoupStuff.Add(1, UprisingPDL, 0, 0, 0, 0, 0, True, False)
@@ -892,7 +894,7 @@ Partial Public Class RepublicaClass
             If CurrentSystem = 9 Then
                 szArray.Add(191, 10, 0, 0, 0, 0, 0, True, False)
                 szArray.Add(192, 50, 0, 0, 0, 0, 0, True, False)
-                szArray.Add(23, 100, 0, 0, 0, 0, 0, True, False)
+                szArray.Add(193, 100, 0, 0, 0, 0, 0, True, False)
             End If
             ' A current system outside 1 to 9 leaves the list empty, and no unit is upgraded.
             If szArray.Counter > -1 Then
@@ -912,7 +914,8 @@ Partial Public Class RepublicaClass
                             ' over every flag in list 402.
                             For x2 As Integer = 0 To game.Data.StringListObj(VarListId).Length
                                 UnitVariableFlag = CInt(Val(game.Data.StringListObj(VarListId).Data(x2, 0)))
-                                VarValue = game.Data.HistoricalUnitObj(HisID).GiveHisVarValue(UnitVariableFlag + 100)
+                                VarValue = 0
+                                If HisID > -1 Then VarValue = game.Data.HistoricalUnitObj(HisID).GiveHisVarValue(UnitVariableFlag + 100)
                                 FA = FA + VarValue
                             Next x2
 
