@@ -680,7 +680,7 @@ Partial Public Class RepublicaClass
             ' Example: attitude 30 on a block of 40 gives 12, and populism 50 then halves it to 6.
             ' Blocks with attitude 0 neither add to Score 2 nor appear in the text.
             s_secre = (attitude * s_pop) / 100
-            s_popBlock_perceived = (attitude * s_pop) / s_popBlock_base
+            If s_popBlock_base <> 0 Then s_popBlock_perceived = (attitude * s_pop) / s_popBlock_base Else s_popBlock_perceived = 0
             If attitude <> 0 Then
                 s_secre = (s_secre * PlogMod) / 100
                 s_text = s_text & blockNames(blockNr) & " Voter Block makes up " & Math.Round(popBlocks_faction.FindWeight(blockNr, -1, -1, -1, -1, -1) / 10, 1).ToString & "% of all the voters." & vbNewLine
@@ -936,7 +936,8 @@ Partial Public Class RepublicaClass
         Dim seed As Random = New Random(CInt(game.Data.GameID / 1000) * card)
 
 
-        s_stringlist_cardcost_row = Val(game.Data.StringListObj(s_stringlist_cardrandom).Data(s_stringlist_cardcost2, 30))
+        s_stringlist_cardcost2 = game.Data.StringListObj(s_stringlist_cardrandom).FindRow(0, card)
+        If s_stringlist_cardcost2 > -1 Then s_stringlist_cardcost_row = Val(game.Data.StringListObj(s_stringlist_cardrandom).Data(s_stringlist_cardcost2, 30))
         If s_stringlist_cardcost_row > 0 Then
             card = s_stringlist_cardcost_row
         End If
