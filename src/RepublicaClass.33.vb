@@ -295,8 +295,8 @@ Partial Public Class RepublicaClass
         End If
 
 
-        ' This is empty when every check passed or in mouse-over mode.
-        game.EventRelatedObj.localTempText = localError
+        ' In mouse-over mode this holds the requirement text; otherwise it is empty when every check passed.
+        If JustMouseOver Then game.EventRelatedObj.localTempText = localText Else game.EventRelatedObj.localTempText = localError
         Return result
 
     End Function
