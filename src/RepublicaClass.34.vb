@@ -250,7 +250,7 @@ Partial Public Class RepublicaClass
                         Rel_Faction = Val(game.Data.StringListObj(cardlist_finance).Data(z, 16))
                         If Rel_Faction >= 1 Then
                             regime_d_data = Val(game.Data.StringListObj(cardlist_finance).Data(z, 5))
-                            MaxTotal += faktor
+                            MaxTotal += regime_d_data
                             toomuch += 1
                         End If
                     End If
