@@ -480,7 +480,7 @@ Partial Public Class RepublicaClass
             ' the same kind again. Round 10, turn 2 and game id 8400 give 10 * 2 * 2 = 40.
             ' CInt throws an OverflowException if the product leaves the Integer range.
             ao = sl2.GetRandomSlotbasedOnWeightWithSeed(CInt(game.Data.Round * game.Data.Turn * (game.Data.GameID / 4200)))
-            If ao > 0 Then
+            If ao > -1 Then
                 ' This walks backwards so that RemoveNr does not shift entries not yet
                 ' visited. What stays is every candidate of the drawn type and level, so the
                 ' second draw only picks the target.
@@ -968,7 +968,7 @@ Partial Public Class RepublicaClass
 
             option1_comment = "We have to do what we can, sir."
             option1_pp = 10
-            option1_script = "ZONEKEY.cas=ZONEKEY.cas-(TEMP1/2); ZONEKEY.cas=min(0,ZONEKEY.cas);"
+            option1_script = "ZONEKEY.cas=ZONEKEY.cas-(TEMP1/2); ZONEKEY.cas=max(0,ZONEKEY.cas);"
             option1_result = "CAS has decreased, but not as much as expected. It's sad to see these other people look at us and consider us 'stagnant'."
 
             option2_text = "It is as it is"
@@ -977,7 +977,7 @@ Partial Public Class RepublicaClass
             option2_stat_value = 5
             option2_vote = 1
             option2_comment = "Its their choice, sir."
-            option2_script = "ZONEKEY.cas=ZONEKEY.cas-TEMP1; ZONEKEY.cas=min(0,ZONEKEY.cas);"
+            option2_script = "ZONEKEY.cas=ZONEKEY.cas-TEMP1; ZONEKEY.cas=max(0,ZONEKEY.cas);"
             option2_result = "CAS has decreased. It's sad to see our <NATION> lose hope sir..."
 
             picture_file = "virtusFx" & dsd_type.ToString & ".jpg"
