@@ -347,8 +347,8 @@ Partial Public Class RepublicaClass
             ' The second draw divides GameID by a different number so its seed differs from this
             ' one.
             tInt = CInt(tNewWList.GetRandomSlotbasedOnWeightWithSeed(CInt(game.Data.Round * game.Data.Turn * (game.Data.GameID / 4200))))
-            ' Only a draw above slot 0 narrows rList to the entries of the drawn kind.
-            If tInt > 0 Then
+            ' Any valid drawn slot narrows rList to the entries of the drawn kind.
+            If tInt > -1 Then
                 ' Walks backward because RemoveNr shifts later entries down. A forward walk would
                 ' skip the entry after each removal.
                 For a = rList.Counter To 0 Step -1
@@ -490,7 +490,7 @@ Partial Public Class RepublicaClass
             tdat6 = "commerce"
             tint11 = 3
             tGuide3 = "Let them get it out of their system, sir"
-            tdat9 = "ZONEKEY.unrest=ZONEKEY.unrest+dth(4,10); ZONEKEY=min(100,ZONEKEY.unrest);"
+            tdat9 = "ZONEKEY.unrest=ZONEKEY.unrest+dth(4,10); ZONEKEY.unrest=min(100,ZONEKEY.unrest);"
             tResult3 = "There was much Unrest, but eventually the protests died down."
 
             rImage = "virtusMorality.jpg"
@@ -667,7 +667,7 @@ Partial Public Class RepublicaClass
 
             tStr = "Technocrats to the rescue"
 
-            tRnd = CInt(DrawMod.RandyNumber.Next(CInt(tInequality / 2), tInequality) * tTrad / 25)
+            tRnd = CInt(DrawMod.RandyNumber.Next(Math.Min(CInt(tInequality / 2), tInequality), Math.Max(CInt(tInequality / 2), tInequality)) * tTrad / 25)
             tStr1 = "The huge resources available to our technocrats have been put to very good use. In parallel-research teams they have made some breakthroughs on the scientific front. "
 
             tRes = "What do we do?"
