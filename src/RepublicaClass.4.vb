@@ -157,6 +157,7 @@ Partial Public Class RepublicaClass
         Dim setval As Int32
         listy = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 197, 0, 0))
         setval = newValue + 3
+        If newValue < 0 Then setval = newValue + 4
         ' Results above 6 are capped at 6, and negative results become 1. Example: newValue 5
         ' stores 6.
         If setval < 0 Then setval = 1
