@@ -755,24 +755,24 @@ Partial Public Class RepublicaClass
                         End If
                     End If
 
+                    ' Clamps keep the stored counters in range, because the increments above check
+                    ' no upper bound. Threat and influence stay in 0 to 5, clearance in -3 to 5.
+                    threatLevel = Val(game.Data.StringListObj(tCompuThreatId).GetData2(0, loyalId, 1, "compuThreatCount", 2))
+                    If threatLevel > 5 Then threatLevel = 5
+                    If threatLevel < 0 Then threatLevel = 0
+                    game.Data.StringListObj(tCompuThreatId).SetData2(0, loyalId, 1, "compuThreatCount", 2, threatLevel, False)
+
+                    threatLevel = Val(game.Data.StringListObj(tCompuThreatId).GetData2(0, loyalId, 1, "compuInfluence", 2))
+                    If threatLevel > 5 Then threatLevel = 5
+                    If threatLevel < 0 Then threatLevel = 0
+                    game.Data.StringListObj(tCompuThreatId).SetData2(0, loyalId, 1, "compuInfluence", 2, threatLevel, False)
+
+                    threatLevel = Val(game.Data.StringListObj(tCompuThreatId).GetData2(0, loyalId, 1, "clearanceLevel", 2))
+                    If threatLevel > 5 Then threatLevel = 5
+                    If threatLevel < -3 Then threatLevel = -3
+                    game.Data.StringListObj(tCompuThreatId).SetData2(0, loyalId, 1, "clearanceLevel", 2, threatLevel, False)
+
                 End If
-
-                ' Clamps keep the stored counters in range, because the increments above check no
-                ' upper bound. Threat and influence stay in 0 to 5, clearance in -3 to 5.
-                threatLevel = Val(game.Data.StringListObj(tCompuThreatId).GetData2(0, loyalId, 1, "compuThreatCount", 2))
-                If threatLevel > 5 Then threatLevel = 5
-                If threatLevel < 0 Then threatLevel = 0
-                game.Data.StringListObj(tCompuThreatId).SetData2(0, loyalId, 1, "compuThreatCount", 2, threatLevel, True)
-
-                threatLevel = Val(game.Data.StringListObj(tCompuThreatId).GetData2(0, loyalId, 1, "compuInfluence", 2))
-                If threatLevel > 5 Then threatLevel = 5
-                If threatLevel < 0 Then threatLevel = 0
-                game.Data.StringListObj(tCompuThreatId).SetData2(0, loyalId, 1, "compuInfluence", 2, threatLevel, True)
-
-                threatLevel = Val(game.Data.StringListObj(tCompuThreatId).GetData2(0, loyalId, 1, "clearanceLevel", 2))
-                If threatLevel > 5 Then threatLevel = 5
-                If threatLevel < -3 Then threatLevel = -3
-                game.Data.StringListObj(tCompuThreatId).SetData2(0, loyalId, 1, "clearanceLevel", 2, threatLevel, True)
 
             End If
 
