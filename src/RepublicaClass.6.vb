@@ -36,7 +36,8 @@ Partial Public Class RepublicaClass
 
         ' The division is floating point, and the Integer assignment rounds half to even. So 1 of
         ' 8 weighted units gives 12.5 and returns 12, and 2 of 3 gives 66.67 and returns 67. When
-        ' no row has regId in column 3, totalSq is still 0 here and the division is 0 by 0.
+        ' no row has regId in column 3, or all their weights are 0, the result is 0.
+        If totalSq = 0 Then Return 0
         Dim output As Integer = 100 * (count / totalSq)
         Return output
     End Function
