@@ -46,7 +46,7 @@ Partial Public Class RepublicaClass
 
         'mind
         pereg = CInt(Val(game.Data.StringListObj(spid).GetData(0, charId, 43)))
-        pposId = 0
+        pposId = charId
 
         ' Below, a value above -1 for mon_1 or mon_2 counts as present.
         locId = CInt(Val(game.Data.StringListObj(spibid).FindRow2(0, pposId, 1, 100902)))
