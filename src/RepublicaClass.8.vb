@@ -145,7 +145,7 @@ Partial Public Class RepublicaClass
 
             'get asset string name description
             sl_name = CInt(Val(game.Data.StringListObj(sl_asset).GetData(9, assetId, 1)))
-            assetName = game.Data.StringListObj(sl_stringName).GetData(0, sl_name, 1) & " " & game.HandyFunctionsObj.GetRomanNumerical(CInt(Val(game.Data.StringListObj(sl_stringName).GetData(0, sl_name, 2)))) & " " & assetName
+            assetName = game.Data.StringListObj(sl_stringName).GetData(0, sl_name, 1) & " " & game.HandyFunctionsObj.GetRomanNumerical(CInt(Val(game.Data.StringListObj(sl_stringName).GetData(0, sl_name, 2))))
 
             'get trade zone of specified zone
             tradeZoneId = CInt(Val(game.Data.StringListObj(slguid_tradeZoneDemandSupplyAllZones).GetData(0, zoneId, 1)))
@@ -321,8 +321,8 @@ Partial Public Class RepublicaClass
                         ' in round 1 it is the current value alone.
                         leaderWorthPrevious = CInt(Math.Ceiling(((leaderWorthPrevious * (game.Data.Round - 1)) + (leaderPrevious * (11 - game.Data.Round))) / 10.0))
                     Else
-                        ' After round 10, current 55 and previous 44 give ceiling(99 / 11) = 9.
-                        leaderWorthPrevious = CInt(Math.Ceiling((leaderPrevious + leaderWorthPrevious) / 11.0))
+                        ' After round 10, current 55 and previous 44 give ceiling(495 / 11) = 45.
+                        leaderWorthPrevious = CInt(Math.Ceiling((leaderPrevious + (leaderWorthPrevious * 10)) / 11.0))
                     End If
                 End If
                 'new wealth row
