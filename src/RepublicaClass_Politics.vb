@@ -411,11 +411,10 @@ Partial Public Class RepublicaClass
                     ' more, are skipped. Event 5 writes that key on the yes choice.
                     If temp3 > 0 And temp4 > 0 And temp6 < 3 And temp5 < 1 Then
 
-                        ' The division applies to whatever the counter holds from the previous
-                        ' match, not to a fresh 100. With column 83 at 0 the weight stays 100. Two
-                        ' matches with column 83 = 1 get 50 and then 25. Assigning the Double
-                        ' result to an Integer rounds it, so 100 / 3 gives 33.
-                        simplelistOPEvents_Counter = simplelistOPEvents_Counter / Max(1, temp6 + 1)
+                        ' Each match starts from a fresh 100: column 83 at 0 keeps 100, and two
+                        ' matches with column 83 = 1 each get 50. Assigning the Double result to
+                        ' an Integer rounds it, so 100 / 3 gives 33.
+                        simplelistOPEvents_Counter = 100 / Max(1, temp6 + 1)
 
                         simplelistOPEvents.Add(5, simplelistOPEvents_Counter, 1, 0, temp3, 0, 0, False, False)
                     End If
@@ -464,9 +463,9 @@ Partial Public Class RepublicaClass
 
                                 If temp2 > 0 And temp15 + temp16 >= 10 Then
 
-                                    ' The feat check is run on the zone id here, not on the
-                                    ' official. A zone holding 100901 is skipped.
-                                    temp4 = game.EventRelatedObj.CheckHardHasFeat(temp1, 100901)
+                                    ' The feat check is run on the sitting governor found above.
+                                    ' A zone whose governor holds 100901 is skipped.
+                                    temp4 = game.EventRelatedObj.CheckHardHasFeat(temp2, 100901)
                                     If temp4 < 1 Then
                                         ' Weight grows with zone size and trouble. Example: pop
                                         ' 200, workers 50, unrest 6, danger 8 gives 250 * 0.14 =
@@ -542,15 +541,15 @@ Partial Public Class RepublicaClass
                     ' zone id in Data1, so its candidates for different zones get separate keys
                     ' (zone 37 gives 6037), while the other events share one key per event id.
                     ' Keys stay apart only while Data1 stays below 1000.
-                    simplelistControl.Add(simplelistOPEvents.Id(a) * 1000 + simplelistOPEvents.Data1(a), simplelistOPEvents.Data2(a) * 10, simplelistOPEvents.Id(a), simplelistOPEvents.Data1(a), 0, 0, 0, True, False)
+                    simplelistControl.Add(simplelistOPEvents.Id(a) * 1000 + simplelistOPEvents.Data1(a), simplelistOPEvents.Weight(a) * 10, simplelistOPEvents.Id(a), simplelistOPEvents.Data1(a), 0, 0, 0, True, False)
                 End If
             Next a
 
             '                                   seed, because we dont want to have *this* feeling like saveload manip
             c = simplelistControl.GetRandomSlotbasedOnWeightWithSeed(CInt(game.Data.Round * game.Data.Turn * (game.Data.GameID / 4200)))
-            ' Narrowing happens only when the first pick is above slot 0. A result of 0 or less
+            ' Narrowing happens whenever the first pick returns a valid slot. A negative result
             ' leaves every candidate in the list for the second pick.
-            If c > 0 Then
+            If c > -1 Then
 
                 ' Walks backwards so RemoveNr never shifts an entry that has not been visited yet.
                 ' Afterwards only candidates matching the picked key remain, and the second pick
@@ -676,15 +675,15 @@ Partial Public Class RepublicaClass
             If RandomNumber <= 17 Then
                 st11 = st11 + "I suggest that with limited discretionary authority I could restore alignment without requiring your direct involvement. "
             ElseIf RandomNumber <= 34 Then
-                st11 = "A modest allocation for informal consultations would allow me to facilitate consensus. "
+                st11 = st11 + "A modest allocation for informal consultations would allow me to facilitate consensus. "
             ElseIf RandomNumber <= 49 Then
-                st11 = "With a small analytical support staff, I could anticipate objections and prevent further fragmentation. "
+                st11 = st11 + "With a small analytical support staff, I could anticipate objections and prevent further fragmentation. "
             ElseIf RandomNumber <= 65 Then
-                st11 = "If it were clearly understood that I act with your confidence, resistance would diminish considerably. "
+                st11 = st11 + "If it were clearly understood that I act with your confidence, resistance would diminish considerably. "
             ElseIf RandomNumber <= 83 Then
-                st11 = "Authorization to streamline certain procedural steps would allow me to prevent further escalation. "
+                st11 = st11 + "Authorization to streamline certain procedural steps would allow me to prevent further escalation. "
             Else
-                st11 = "If granted formal coordination authority, I can contain factional maneuvering and restore order. "
+                st11 = st11 + "If granted formal coordination authority, I can contain factional maneuvering and restore order. "
             End If
             st12 = "Do you support his request?"
             st17 = "I do"
@@ -879,7 +878,7 @@ Partial Public Class RepublicaClass
 
             st3 = "Rewards keep cadres happy."
             st8 = 10
-            st9 = "CHARSTAT.83=CHARSTAT.83+1; CHARKEY.rankForLife=CHASTAT.83; CHARSTAT.83=min(4,CHARSTAT.83); CHARSTAT.19=CHARSTAT.19+20; CHARSTAT.19=min(100,CHARSTAT.19); CHARSTAT.20=CHARSTAT.20+20; CHARSTAT.20=min(100,CHARSTAT.20); CHARSTAT.47=CHARSTAT.47*2/3;"
+            st9 = "CHARSTAT.83=CHARSTAT.83+1; CHARKEY.rankForLife=CHARSTAT.83; CHARSTAT.83=min(4,CHARSTAT.83); CHARSTAT.19=CHARSTAT.19+20; CHARSTAT.19=min(100,CHARSTAT.19); CHARSTAT.20=CHARSTAT.20+20; CHARSTAT.20=min(100,CHARSTAT.20); CHARSTAT.47=CHARSTAT.47*2/3;"
             st13 = "Thank you, sir. This push to support the ideology of government planning, is strengthening itself as we speak."
             st16 = "No"
             st26 = "mind"
