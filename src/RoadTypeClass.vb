@@ -275,18 +275,22 @@
     End Sub
 
     ''' <summary>
-    ''' Removes the basic sprites. Layer sprites are removed only under the same condition
-    ''' LoadSprites uses to add them.
+    ''' Removes the basic, bridge, center6, road-clear and sheet sprites. Layer sprites are removed
+    ''' under the same condition LoadSprites uses to add them, or when their slot holds a loaded ID.
     ''' </summary>
     Sub Kill()
+        BitmapStore.RemoveBitmapNr(center6spriteId)
+        BitmapStore.RemoveBitmapNr(roadClearOverruleSpriteId)
         For n As Integer = 0 To 5
             BitmapStore.RemoveBitmapNr(BasicSpriteID(n))
+            BitmapStore.RemoveBitmapNr(BridgeOverruleSpriteID(n))
         Next
-        If SpecialLayer = True AndAlso UseSheet = False Then
-            For n As Integer = 1 To 64
+        For n As Integer = 1 To 64
+            If (SpecialLayer = True AndAlso UseSheet = False) OrElse LayerSpriteID(n) > 0 Then
                 BitmapStore.RemoveBitmapNr(LayerSpriteID(n))
-            Next
-        End If
+            End If
+        Next
+        BitmapStore.RemoveBitmapNr(SheetSpriteID)
     End Sub
 
 
