@@ -1194,8 +1194,8 @@ Partial Public Class SandAIClass
                         Dim linkPass As Integer
                         For linkPass = 1 To 5
                             For listNr = 0 To supplyRealLinkageList.Counter
-                                linkFrom = supplyRealLinkageList.Id(linkPass)
-                                linkTo = supplyRealLinkageList.Data1(linkPass)
+                                linkFrom = supplyRealLinkageList.Id(listNr)
+                                linkTo = supplyRealLinkageList.Data1(listNr)
                                 For listNr2 = 0 To supplyRealLinkageList.Counter
                                     linkFrom2 = supplyRealLinkageList.Id(listNr2)
                                     linkTo2 = supplyRealLinkageList.Data1(listNr2)
@@ -1282,7 +1282,7 @@ Partial Public Class SandAIClass
                                         bridgeMatrix.Value(i, j) = 0
                                         For d = 1 To 6
                                             coor = game.HandyFunctionsObj.HexNeighbour(i, j, 0, d)
-                                            If (coor.onmap And coor.x > 0 And coor.y >= 0 And coor.x <= localWidth And coor.y <= localHeight) AndAlso bridgeMatrix.Value(coor.x, coor.y) > 0 Then
+                                            If (coor.onmap And coor.x >= 0 And coor.y >= 0 And coor.x <= localWidth And coor.y <= localHeight) AndAlso bridgeMatrix.Value(coor.x, coor.y) > 0 Then
                                                 bridgeMatrix.Value(coor.x, coor.y) = 0
                                             End If
                                         Next
