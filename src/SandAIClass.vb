@@ -269,13 +269,15 @@ Partial Public Class SandAIClass
 
                             End If
 
-                            If bestUID > 0 Then
+                            If bestUID > -1 Then
                                 Dim areaOne As SandAreaClass = sandState.FindArea(highArandID)
-                                Dim areaTwo As SandAreaClass = sandState.FindArea(highDArandID)
-                                ' The unit is taken from the surplus area and added to the short
-                                ' one. sandAIGroup is updated too, so later HQs and the second run
-                                ' see the move.
-                                areaTwo.removeUnr(game.Data.HistoricalUnitObj(game.Data.UnitObj(bestUID).Historical).ID, game.Data.UnitObj(bestUID).HistoricalSubPart)
+                                Dim areaTwo As SandAreaClass = sandState.FindArea(game.Data.UnitObj(bestUID).sandAIGroup)
+                                ' The unit is taken from the area that currently holds it and added
+                                ' to the short one. sandAIGroup is updated too, so later HQs and the
+                                ' second run see the move.
+                                If IsNothing(areaTwo) = False Then
+                                    areaTwo.removeUnr(game.Data.HistoricalUnitObj(game.Data.UnitObj(bestUID).Historical).ID, game.Data.UnitObj(bestUID).HistoricalSubPart)
+                                End If
                                 areaOne.AddUnit(game.Data.HistoricalUnitObj(game.Data.UnitObj(bestUID).Historical).ID, game.Data.UnitObj(bestUID).HistoricalSubPart)
                                 game.Data.UnitObj(bestUID).sandAIGroup = areaOne.id
                             End If
