@@ -132,7 +132,7 @@ Partial Public Class SandAIClass
             sandState = New SandStateClass
             sandState.Initialize(Me)
             sandState.sandAreaMatrix = New MapMatrix2(map.MapWidth, map.MapHeight)
-            sandState.delegateHigherHQ = game.delegateHigherHQ
+            sandState.delegateHigherHQ = CInt(delegateHigherHQ)
 
             subFrontState = sandState.Clone
             sandState.sandAreaMatrixOrig = Nothing
