@@ -284,7 +284,7 @@
 
                         ' Area membership and the unit's sandAIGroup are updated together, so
                         ' lookups through either agree.
-                        If bestUnit > 0 Then
+                        If bestUnit > -1 Then
                             newArea = sandState.FindArea(shortArea)
                             oldArea = sandState.FindArea(surplusArea)
                             oldArea.removeUnr(game.Data.HistoricalUnitObj(game.Data.UnitObj(bestUnit).Historical).ID, game.Data.UnitObj(bestUnit).HistoricalSubPart)
@@ -714,8 +714,10 @@
                             End If
                             If tmp < tmp2 Then
                                 entryList.RemoveNr(ap)
+                                If ap < t Then t -= 1
                             Else
                                 entryList.RemoveNr(t)
+                                Exit For
                             End If
                         End If
                     End If
@@ -928,8 +930,7 @@
                         enemyPower = basePower.Clone()
                         enemyPower = enemyPower.AverageValuesForAnyRegime(7, False, False)
                         enemyPower.AddValue(basePower, 1)
-                        basePower = basePower.AverageValuesForAnyRegime(3, False, False)
-                        enemyPower.AddValue(basePower, 1)
+                        enemyPower.AddValue(basePower.AverageValuesForAnyRegime(3, False, False), 1)
                         enemyPower.ExpandValueForAnyRegimeOverRoadOnly_Dc4version(0.7F, Nothing, 0.4F, False)
                         For x = 0 To mapWidth
                             For y = 0 To mapHeight
@@ -1869,7 +1870,7 @@
             objectiveList.Weight(nr) += value
             objectiveList.Weight(nr) *= 100
             value = distanceList.FindWeight(objectiveList.Id(nr), -1, -1, -1, -1, -1)
-            objectiveList.Weight(nr) = CInt(objectiveList.Weight(nr) / value)
+            objectiveList.Weight(nr) = CInt(objectiveList.Weight(nr) / Math.Max(1, value))
         Next
         objectiveList.ReverseSort()
 
@@ -2849,7 +2850,7 @@
                     Next
                     ' An area with a short front compared with its neighbours' mean grows further.
                     ' Example: front 10 against a mean of 40 is under a third, so extra is 4.
-                    neighbourFront = CInt(Math.Ceiling(neighbourFront / neighbourCount))
+                    neighbourFront = CInt(Math.Ceiling(neighbourFront / Math.Max(1, neighbourCount)))
                     frontSize = frontList.Weight(f)
                     If frontSize < neighbourFront / 3 Then
                         If Not overRoad Then extra = 4
@@ -2948,7 +2949,7 @@
                 areaList.AddWeight(extraList.Id(u), 1, 0, 1, 0, 0, 0, True, False, False)
                 For x = 0 To mapWidth
                     For y = 0 To mapHeight
-                        If hqMatrixFull.Value(x, y) > 0 Then
+                        If hqMatrixFull.Value(x, y) = extraList.Id(u) Then
                             tmp2 = 1
                             If hqMatrix.Value(x, y) > 0 Then
                                 tmp3 = game.Data.UnitObj(hqMatrix.Value(x, y)).Historical
@@ -3163,7 +3164,7 @@
                                 If game.Data.HistoricalUnitObj(historical).Type = area.level Then
                                     hqGroupList = New SimpleList
                                     For u3 = 0 To game.Data.UnitCounter
-                                        If game.Data.UnitObj(u3).Regime = game.Data.Turn AndAlso (game.Data.UnitObj(u3).Historical > -1 And game.Data.UnitObj(u3).PreDef = -1) AndAlso (game.Data.UnitObj(u3).HQ = u2 Or u3 = u2) Then
+                                        If game.Data.UnitObj(u3).Regime = game.Data.Turn AndAlso (game.Data.UnitObj(u3).Historical > -1 And game.Data.UnitObj(u3).PreDef = -1 And game.Data.UnitObj(u3).X > -1) AndAlso (game.Data.UnitObj(u3).HQ = u2 Or u3 = u2) Then
                                             tileX = game.Data.UnitObj(u3).X
                                             tileY = game.Data.UnitObj(u3).Y
                                             tmp = hqMatrix.Value(tileX, tileY)
