@@ -112,10 +112,11 @@ Imports System.Runtime.Serialization.Formatters.Binary
                 For j = i To sandAreaCounter - 1
                     sandArea(j) = sandArea(j + 1)
                 Next
+                sandAreaCounter -= 1
+                ReDim Preserve sandArea(sandAreaCounter)
+                Exit Sub
             End If
         Next
-        sandAreaCounter -= 1
-        ReDim Preserve sandArea(sandAreaCounter)
     End Sub
 
     Public Function GetHighestAreaId() As Integer
