@@ -126,10 +126,11 @@ Public Class SeNewGfxPortraitClass
                                     End If
                                 End If
                             End If
-                            If mustHaveKey = "" Then allowed = True
+                            If mustHaveKey = "" And j = 0 Then allowed = True
 
-                            ' Each tag is checked in turn, and the allowed flag can change again
-                            ' on later tags of the same file.
+                            ' Each tag is checked in turn. A mintl, maxtl or variant tag that
+                            ' does not fit clears allowed; only a later required-key tag sets it
+                            ' again.
                             If Me.fileVars(i).Id(j).ToLower = "mintl" Then
                                 If Me.fileVars(i).Weight(j) > techLevel Then allowed = False
                             ElseIf Me.fileVars(i).Id(j).ToLower = "maxtl" Then
