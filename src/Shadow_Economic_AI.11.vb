@@ -158,7 +158,7 @@ Partial Public Class Shadow_Economic_AI
                             For j = 5 To 0 Step -1
                                 For k = 0 To repsForMe.Counter
                                     If repsForMe.Data1(k) = j AndAlso repsForMe.Id(k) = tempReinfArmor.Id(q) Then
-                                        tempQty = Math.Min(tempReinfArmor.Weight(q), repsForMe.GetRandomIdbasedOnWeightWithSeed(k))
+                                        tempQty = Math.Min(tempReinfArmor.Weight(q), repsForMe.Weight(k))
                                         If tempQty > 0 Then
                                             tempReinfArmor.Weight(q) -= tempQty
                                             repsForMe.Weight(k) -= tempQty
@@ -263,7 +263,7 @@ Partial Public Class Shadow_Economic_AI
                     slotFound *= 10
                     'total score for this oob
                     tempTypeCount = supportplaneSL.totalWeight * slotFound / supportplaneInt
-                    ai.AddLog("OOB Type score: " & DrawMod.TGame.Data.StringListObj(slotOobTypes).Data(i, 2) & " = " & tempTypeCount.ToString)
+                    ai.AddLog("OOB Type score: " & DrawMod.TGame.Data.StringListObj(slotOobTypes).Data(i, 1) & " = " & tempTypeCount.ToString)
 
 
                     plannedOOB.Add(oobTypeNr, tempTypeCount, 0, 0, 0, 0, 0, True, False)
