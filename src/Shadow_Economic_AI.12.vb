@@ -141,7 +141,6 @@ Partial Public Class Shadow_Economic_AI
             ElseIf poolImportance(i) > secondImp Then
                 secondImp = poolImportance(i)
             End If
-            maxCE += poolImportance(i)
         Next i
         ' medianImp stays 0 unless at least two pools have positive importance, so then any
         ' positive importance counts as above the median. With five such pools, Counter is 4 and
@@ -175,7 +174,7 @@ Partial Public Class Shadow_Economic_AI
         Next i
         poolOrder.ReverseSort()
 
-        newValue = maxCE / baseAverageBP
+        newValue = maxCE / Math.Max(1, baseAverageBP)
         ReDim poolDone(poolCounter)
         reinfList = New SimpleList
         For punR = 0 To data.UnitCounter
@@ -343,6 +342,7 @@ Partial Public Class Shadow_Economic_AI
 
                     'List wanted results (stockpiles)
                     If buildable = False Then
+                        workerPointsReq = 0
 
                         For j = 0 To data.StringListObj(slotConstructionCost).Length
                             assetTypeNr = Val(data.StringListObj(slotConstructionCost).Data(j, 0))
@@ -427,7 +427,7 @@ Partial Public Class Shadow_Economic_AI
                                 End If
                                 ' Second test: the pool's own stock divided by the construction
                                 ' time must cover the per-turn cost.
-                                cost = newValue / (pHisId)
+                                cost = newValue / (Math.Max(1, pHisId))
 
                                 ' A pool that has passed so far and ranks at least second-highest
                                 ' gets a bonus on its reserve. The bonus scales with the number of
@@ -846,7 +846,11 @@ Partial Public Class Shadow_Economic_AI
                             itemsReady = False
                         End If
                     Loop
-                    prepoolGoals(z) = preferedPoolItems.Clone
+                    If possibleSets > 0 Then
+                        prepoolGoals(z) = preferedPoolItemsCeiling.Clone
+                    Else
+                        prepoolGoals(z) = preferedPoolItems.Clone
+                    End If
 
                     If possibleSets > 0 Then
                         ai.AddLog(poolName(z) & " can execute.")
@@ -910,7 +914,7 @@ Partial Public Class Shadow_Economic_AI
                                     itemsReady = False
                                 End If
                             Loop
-                            prepoolGoals(z) = preferedPoolItems.Clone
+                            prepoolGoals(z) = preferedPoolItemsCeiling.Clone
 
                             If possibleSets > 0 Then
                                 ai.AddLog(poolName(z) & " can execute upgrade.")
@@ -978,7 +982,7 @@ Partial Public Class Shadow_Economic_AI
                                 End If
                             Loop
 
-                            prepoolGoals(z) = preferedPoolItems.Clone
+                            prepoolGoals(z) = preferedPoolItemsCeiling.Clone
 
                             If possibleSets > 0 Then
                                 ai.AddLog(poolName(z) & " can execute replace.")
