@@ -515,7 +515,7 @@ Partial Public Class Shadow_Economic_AI
                                     reduction = reduction * 0.6
                                 End If
 
-                                If reduction > 0 Then
+                                If reduction > 0 And DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled() And Not strategicAi.iNotUsingNavy Then
                                     data.HistoricalUnitObj(shqHisNr).AddHisVarValue(1025300 + itemId, reduction)
                                 End If
                             End If
@@ -551,7 +551,7 @@ Partial Public Class Shadow_Economic_AI
                 qty = oobSFlist.FindWeight(7)
                 avail = oobSFlist.FindWeight(9)
 
-                If poolImportance(7) > poolImportance(9) / 3 And poolImportance(7) > 500 Then
+                If poolImportance(9) <> 0 AndAlso poolImportance(7) > poolImportance(9) / 3 And poolImportance(7) > 500 Then
                     used = avail * (poolImportance(7) / poolImportance(9))
                     reduction = poolImportance(9) * (poolImportance(7) / poolImportance(9))
                     If poolRequest(7).FindWeight(14) > poolItems(9).FindWeight(14) Then
@@ -919,6 +919,7 @@ Partial Public Class Shadow_Economic_AI
                 repOob = avail - adjInt
                 ' Weights are rebuilt for each item, sized by pool number.
                 ReDim usedPoolItems(poolCounter)
+                totalAvail = 0
                 For i = 1 To poolCounter
                     oob = Val(data.StringListObj(slotPoolItems).GetData4(0, shqHisId, 1, i, 2, 1, 3, itemId, 4))
                     If oob > 0 Then
