@@ -39,7 +39,7 @@ Partial Public Class Shadow_Economic_AI
             ' Example: an average of 120 hexes now 100 gives 120.
             GetWarSuccesPercentage = CInt((100 * Total) / CurrentNationSize)
         End If
-        ' The ratio assigned above is not what the function returns; it always returns 100.
-        Return 100
+        ' The ratio assigned above is what the function returns.
+        Return GetWarSuccesPercentage
     End Function
 End Class
