@@ -433,15 +433,15 @@ Partial Public Class Shadow_Economic_AI
                 ' value of 0.05 or less adds 9500, and at stage 5 or above it adds 12000.
                 If var_worstOOBoilMod < 1 Then
                     If var_siTank >= 3 Then
-                        var_worstOOBoilMod = CInt(var_worstOOBoilMod * 0.8)
+                        var_worstOOBoilMod = CSng(var_worstOOBoilMod * 0.8)
                     ElseIf var_siTank >= 2 Then
-                        var_worstOOBoilMod = CInt(var_worstOOBoilMod * 0.9)
+                        var_worstOOBoilMod = CSng(var_worstOOBoilMod * 0.9)
                     ElseIf var_siTank >= 1.25F Then
-                        var_worstOOBoilMod = CInt(var_worstOOBoilMod * 1)
+                        var_worstOOBoilMod = CSng(var_worstOOBoilMod * 1)
                     ElseIf var_siTank >= 1 Then
-                        var_worstOOBoilMod = CInt(var_worstOOBoilMod * 1.5)
+                        var_worstOOBoilMod = CSng(var_worstOOBoilMod * 1.5)
                     ElseIf var_siTank >= 0.75F Then
-                        var_worstOOBoilMod = CInt(var_worstOOBoilMod * 2)
+                        var_worstOOBoilMod = CSng(var_worstOOBoilMod * 2)
                     ElseIf var_siTank >= 0.5F Then
                         var_worstOOBoilMod = var_worstOOBoilMod * 3
                     ElseIf var_siTank >= 0.05F Then
@@ -585,13 +585,13 @@ Partial Public Class Shadow_Economic_AI
                     tmpImportance = tmpImportance * 2
                 End If
 
-                sl.Add(6, tmpImportance, 0, 0, 0, 0, 0, True, False)
-
                 If thereIsEnoughOilProductionForSomePlane(5) = True Then
                     tmpImportance = 0
                 End If
 
                 tmpImportance = CInt(tmpImportance * strategicAi.pathEco_American / 33)
+
+                sl.Add(6, tmpImportance, 0, 0, 0, 0, 0, True, False)
             End If
 
             ' Runs only when pool 6 scored 1000 or more in this pass and its flag is not set.
@@ -820,7 +820,7 @@ Partial Public Class Shadow_Economic_AI
                             tmpImportance = CInt(tmpImportance / 6)
                         ElseIf poolOrigImportance(1) > 900 Or poolOrigImportance(6) > 900 Then
                             tmpImportance = CInt(tmpImportance / 3)
-                        ElseIf poolOrigImportance(1) > 500 Or poolImportance(6) > 500 Then
+                        ElseIf poolOrigImportance(1) > 500 Or poolOrigImportance(6) > 500 Then
                             tmpImportance = CInt(tmpImportance * 0.66)
                         ElseIf poolOrigImportance(1) > 200 Or poolOrigImportance(6) > 200 Then
                             tmpImportance = CInt(tmpImportance * 0.8)
