@@ -1523,7 +1523,11 @@ Partial Public Class Shadow_Economic_AI
         ' 53 and 54 are zeroed only after this return, so the percentage list still carries their
         ' values.
         If returnReinfTypePercentagesInstead Then
-            ai.ClearLog()
+            ai.LogCounter = oldLogCounter
+            ReDim ai.LogTxt(ai.LogCounter + 10)
+            For i = 0 To ai.LogCounter
+                ai.LogTxt(i) = oldLog(i)
+            Next i
             tempResult = New SimpleList
             For i = 0 To 99
                 tempResult.Add(i, CInt(reinfTypeMod(i) * 100.0F), 0, 0, 0, 0, 0, True, False)
@@ -1832,7 +1836,7 @@ Partial Public Class Shadow_Economic_AI
                                     boostAir = False
                                     boostTank = False
                                 ElseIf tVar2 * 1 > tVar3 Then
-                                    finalReinfMod = CInt(finalReinfMod * 0.6)
+                                    finalReinfMod = CInt(finalReinfMod * 0.65)
                                     lastLog2 = lastLog2 & "OilConsume = 0.65. "
                                     If oobClass = 3 And oobIndep > 0 And 0.65 < var_worstOOBoilMod Then
                                         var_worstOOBoilMod = 0.65F
@@ -2170,6 +2174,7 @@ Partial Public Class Shadow_Economic_AI
                                         tVar3 = VAR_IdealSoldier - VAR_CurrentSoldier
 
                                         If oobIndep = 0 Then
+                                            tVar5 = CInt(Math.Sqrt(shqUnits + 1))
                                             If ohqPower < CInt(shqPower / 2) And tVar5 >= 4 Then
                                                 tVar3 = tVar3 + 70
                                             ElseIf ohqPower < (shqPower * 1) And tVar5 >= 3 Then
@@ -2609,7 +2614,7 @@ Partial Public Class Shadow_Economic_AI
 
         For i4 = 0 To data.UnitCounter
             ' hqNr is the unit's HQ, or the unit itself when it is an HQ.
-            If data.UnitObj(i4).Regime = data.Turn And data.UnitObj(i4).PreDef = -1 And data.UnitObj(i4).HQ > -1 Then
+            If data.UnitObj(i4).Regime = data.Turn And data.UnitObj(i4).PreDef = -1 And data.UnitObj(i4).HQ > -1 And data.UnitObj(i4).Historical > -1 Then
                 hqNr = data.UnitObj(i4).HQ
                 If data.UnitObj(i4).IsHQ = True Then
                     hqNr = i4
@@ -2843,7 +2848,7 @@ Partial Public Class Shadow_Economic_AI
                                         If tVar > -1 AndAlso (bestOob.Weight(tVar) > 0 And bestOob.Data3(tVar) < 1) Then
                                             bestOob.Add(bestOob.Id(tVar), bestOob.Weight(tVar), bestOob.Data1(tVar), bestOob.Data2(tVar), bestOob.Data3(tVar), bestOob.Data4(tVar), bestOob.Data5(tVar), False, False)
                                             tVar = bestOob.Counter 'so now we can replace index
-                                            If hqHistNr > -1 Then
+                                            If histNr > -1 Then
                                                 bestOob.Data3(tVar) = data.HistoricalUnitObj(histNr).ID
                                             ElseIf hqHistNr > -1 Then
                                                 bestOob.Data3(tVar) = data.HistoricalUnitObj(hqHistNr).ID
@@ -2853,7 +2858,7 @@ Partial Public Class Shadow_Economic_AI
                                                 indepBonus = 0.2F
                                             End If
 
-                                            If oobId >= 1500 And oobId <= 1599 Then
+                                            If bestOob.Id(tVar) >= 1500 And bestOob.Id(tVar) <= 1599 Then
                                                 'normal airbonus
                                                 bestOob.Weight(tVar) = CInt(bestOob.Weight(tVar) * 0.5F)
                                                 oobPriorityList.Add("Air UpgradeMod=0.5", 1, bestOob.Id(tVar), bestOob.Data1(tVar), 1, 0, 0, False, False)
