@@ -226,7 +226,8 @@ Partial Public Class Shadow_Economic_AI
             S = zones.Value(X, Y)
             LocationId = Val(data.StringListObj(slotZones).GetData(0, S, 6))
             ' A zero or negative location id in column 6 of the zone row means the zone has no
-            ' location. In that case Leader is not set here.
+            ' location. In that case Leader stays -1.
+            Leader = -1
             If LocationId > 0 Then
                 Leader = TGame.HandyFunctionsObj.GetLocationByID(LocationId)
             End If
