@@ -88,7 +88,7 @@ Partial Public Class Shadow_Economic_AI
                 bestFarmPos.onmap = True
                 bestFarmPos.data1 = preferencedFarmList.Weight(0)
                 bestFarmPos.x = preferencedFarmList.Data1(0)
-                bestFarmPos.y = preferencedFarmList.Data1(0)
+                bestFarmPos.y = preferencedFarmList.Data2(0)
             End If
         Next
 
@@ -133,8 +133,8 @@ Partial Public Class Shadow_Economic_AI
 
                         'Only calculate BestFarmZone
 
-                        If bestSpot.onmap = True Then
-                            If bestSpot.x = i2 And bestSpot.y = i3 Then
+                        If bestFarmPos.onmap = True Then
+                            If bestFarmPos.x = i2 And bestFarmPos.y = i3 Then
                                 If tempRainSummerMatrix.Value(i2, i3) > bestFarmZoneSummer Then
                                     bestFarmZoneSummer = tempRainSummerMatrix.Value(i2, i3)
                                 End If
