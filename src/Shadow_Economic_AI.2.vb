@@ -72,6 +72,9 @@ Partial Public Class Shadow_Economic_AI
                 zonestat_currentworker = CInt(Val(ts))
                 zonestat_currentworker = zonestat_currentworker + tempint
                 VAR_WorkerShortage = VAR_WorkerShortage - tempint
+                If totalNeed > VAR_WorkerShortage Then
+                    totalNeed = System.Math.Max(0, VAR_WorkerShortage)
+                End If
                 data.StringListObj(slotZoneKeys).SetData2(0, shqZoneId, 1, "worker", 2, zonestat_currentworker, False)
                 data.UnitObj(shqUnitNr).items.list.RemoveWeight(9, tempint, 0, 0, 0, 0, 0, True, False, True)
             End If
@@ -588,7 +591,7 @@ Partial Public Class Shadow_Economic_AI
             ai.AddLog("Block new city due low food")
         End If
 
-        If itemNeed(7) * 1.2 + 50 < itemProduction(7) Then
+        If itemNeed(7) * 1.2 + 50 > itemProduction(7) Then
             check(0) = True
             ai.AddLog("Block new city due low food")
         End If
