@@ -32,7 +32,7 @@ Partial Public Class Shadow_Economic_AI
         For i = 0 To data.StringListObj(slotZones).Length
             hqLoc = CInt(Val(data.StringListObj(slotZones).Data(i, 6)))
             regimeID = CInt(Val(data.StringListObj(slotZones).Data(i, 8)))
-            If regimeID = RegimeId AndAlso hqLoc > 0 Then
+            If regimeID = Me.RegimeId AndAlso hqLoc > 0 Then
                 locI = ai.game.HandyFunctionsObj.GetLocationByID(hqLoc)
                 If locI > -1 Then
                     ' The hex under the location must belong to the regime numbered data.Turn.
@@ -65,8 +65,11 @@ Partial Public Class Shadow_Economic_AI
                 HistID = CInt(Val(data.StringListObj(slotZones).Data(locJ, 0)))
                 hqLoc = CInt(Val(data.StringListObj(slotZones).Data(locJ, 6)))
                 regimeID = CInt(Val(data.StringListObj(slotZones).Data(locJ, 8)))
-                If regimeID = RegimeId AndAlso hqLoc > 0 Then
+                If regimeID = Me.RegimeId AndAlso hqLoc > 0 Then
                     locID = ai.game.HandyFunctionsObj.GetLocationByID(hqLoc)
+                    hqHistorical = -1
+                    If locID > -1 AndAlso data.LocObj(locID).HQ > -1 Then hqHistorical = data.UnitObj(data.LocObj(locID).HQ).Historical
+                    If hqHistorical = -1 OrElse data.HistoricalUnitObj(hqHistorical).ID <> ShqList.Id(i) Then Continue For
                     AP = Nothing
                     AP2 = Nothing
                     ' The asset presentation list read below is used right after this call for
