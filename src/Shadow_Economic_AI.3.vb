@@ -78,7 +78,7 @@ Partial Public Class Shadow_Economic_AI
                                     supplylimit += 1
 
                                     If TGame.EditObj.TempValue(0).Value(newpos.x, newpos.y) > roadrange Then
-
+                                        roadrange = TGame.EditObj.TempValue(0).Value(newpos.x, newpos.y)
                                     End If
 
                                     newpos = TGame.EditObj.TempCameFrom(0).Value(newpos.x, newpos.y)
@@ -187,6 +187,7 @@ Partial Public Class Shadow_Economic_AI
             End If
         Next
 
+        Dim AssetRoadDone(data.StringListObj(slotAssets).Length) As Boolean
         Loop1 = True
 
         ' After each road the scan restarts so the next prediction includes it.
@@ -208,7 +209,8 @@ Partial Public Class Shadow_Economic_AI
                             y = Val(data.StringListObj(slotAssets).Data(i, 4))
                             ' Costs 0 and 999 or more are skipped, so only assets the prediction
                             ' reached with a positive cost get a road.
-                            If TGame.EditObj.TempValue(0).Value(x, y) > 0 And TGame.EditObj.TempValue(0).Value(x, y) < 999 Then
+                            If TGame.EditObj.TempValue(0).Value(x, y) > 0 And TGame.EditObj.TempValue(0).Value(x, y) < 999 And AssetRoadDone(i) = False Then
+                                AssetRoadDone(i) = True
                                 ai.AddLog("Make road from " + x.ToString + "," + y.ToString + " to " + tx.ToString + "," + ty.ToString + ".")
                                 TGame.EventRelatedObj.Helper_MakeRoad(8, 400, tx, ty, x, y, 0, False)
 
