@@ -66,6 +66,7 @@ Partial Public Class Shadow_Economic_AI
         ai.AddLog("ROAD CLEANUP OPERATION")
         If found = True Then
             ai.AddLog("No road cleanup first 3 rounds after Political System Change.")
+            ai.WriteLog(vstr)
             Return
         End If
 
@@ -467,7 +468,7 @@ Partial Public Class Shadow_Economic_AI
                         If values8.Id(t2) = CInt(Val(data.StringListObj(slotAssets).Data(t4, 0))) Then
                             currx = Val(data.StringListObj(slotAssets).Data(t4, 3))
                             curry = Val(data.StringListObj(slotAssets).Data(t4, 4))
-                            If TGame.EditObj.TempValue(0).Value(currx, curry) < 999 Then
+                            If currx >= 0 AndAlso curry >= 0 AndAlso TGame.EditObj.TempValue(0).Value(currx, curry) < 999 Then
                                 actualLoc.x = currx
                                 actualLoc.y = curry
                                 actualLoc.onmap = False
