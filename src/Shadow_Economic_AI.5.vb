@@ -210,10 +210,12 @@ Partial Public Class Shadow_Economic_AI
 
             Next
 
-            assetMaxCount = assetMaxCount / 2
+            If testCount = 2 Then
+                assetMaxCount = assetMaxCount / 2
 
-            If zoneList.Counter > -1 Then
-                assetMaxCount = assetMaxCount / (zoneList.Counter + 1)
+                If zoneList.Counter > -1 Then
+                    assetMaxCount = assetMaxCount / (zoneList.Counter + 1)
+                End If
             End If
 
             If testCount = 1 Then
@@ -361,7 +363,8 @@ Partial Public Class Shadow_Economic_AI
                 If ai.game.HandyFunctionsObj.IsUnitInHQChain(unitNr, shqUnitNr) Then
 
                     historical = data.UnitObj(unitNr).Historical
-                    unitHisVar = data.HistoricalUnitObj(historical).GiveHisVarValue(11)
+                    unitHisVar = 0
+                    If historical > -1 Then unitHisVar = data.HistoricalUnitObj(historical).GiveHisVarValue(11)
 
                     ' A regime whose group column is 1 also counts units whose historical variable
                     ' 11 is 1 or more.
@@ -476,7 +479,7 @@ Partial Public Class Shadow_Economic_AI
                         VAR_UnitsCurrentAtomics += ai.game.Data.UnitObj(unitNr).items.list.FindWeight(4, -1, -1, -1, -1, -1)
 
                         ' The hunger value of the unit's historical, weighted by its soldiers.
-                        totalSoldierHunger += data.HistoricalUnitObj(legion).GiveHisVarValue(81) * tSQty
+                        If legion > -1 Then totalSoldierHunger += data.HistoricalUnitObj(legion).GiveHisVarValue(81) * tSQty
 
                     End If
                 End If
@@ -536,16 +539,16 @@ Partial Public Class Shadow_Economic_AI
         ' Change in percent of the current size: (now - past) x 100 / now. Now 200 and 250 twenty
         ' rounds ago gives -25, so negative means shrinking. A past size of 0 leaves the value at
         ' 0.
-        If roundTwoSize > 0 Then
+        If roundTwoSize > 0 And roundOneSize > 0 Then
             tSizeMin2 = Math.Round(((roundOneSize - roundTwoSize) * 100) / roundOneSize)
         End If
-        If roundFiveSize > 0 Then
+        If roundFiveSize > 0 And roundOneSize > 0 Then
             tSizeMin5 = Math.Round(((roundOneSize - roundFiveSize) * 100) / roundOneSize)
         End If
-        If roundTenSize > 0 Then
+        If roundTenSize > 0 And roundOneSize > 0 Then
             tSizeMin10 = Math.Round(((roundOneSize - roundTenSize) * 100) / roundOneSize)
         End If
-        If roundTwentySize > 0 Then
+        If roundTwentySize > 0 And roundOneSize > 0 Then
             tSizeMin20 = Math.Round(((roundOneSize - roundTwentySize) * 100) / roundOneSize)
         End If
 
@@ -880,8 +883,9 @@ Partial Public Class Shadow_Economic_AI
         Dim setingValue As Integer = Val(data.StringListObj(slotGameKeys).GetData(0, 42, 2))
         ' Runs only when targets exceed a positive manpower.
         If totalManpower < (idealWorker + idealSoldier) And totalManpower > 0 Then
-            idealWorker = CInt(idealWorker * (totalManpower / (idealWorker + idealSoldier)))
-            idealSoldier = CInt(idealSoldier * (totalManpower / (idealWorker + idealSoldier)))
+            Dim manpowerScale As Double = totalManpower / (idealWorker + idealSoldier)
+            idealWorker = CInt(idealWorker * manpowerScale)
+            idealSoldier = CInt(idealSoldier * manpowerScale)
         End If
 
         ' Row 41 is the role count and row 40 the turns before recruiting.
@@ -1133,23 +1137,23 @@ Partial Public Class Shadow_Economic_AI
             End If
         ElseIf data.Round <= 40 Then
             If VAR_FreeWorkerReserve < VAR_CurrentPop * 0.15 Then
-                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.1) - VAR_FreeWorkerReserve)
+                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.15) - VAR_FreeWorkerReserve)
             End If
         ElseIf data.Round <= 70 Then
             If VAR_FreeWorkerReserve < VAR_CurrentPop * 0.2 Then
-                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.1) - VAR_FreeWorkerReserve)
+                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.2) - VAR_FreeWorkerReserve)
             End If
         ElseIf data.Round <= 110 Then
             If VAR_FreeWorkerReserve < VAR_CurrentPop * 0.25 Then
-                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.1) - VAR_FreeWorkerReserve)
+                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.25) - VAR_FreeWorkerReserve)
             End If
         ElseIf data.Round <= 150 Then
             If VAR_FreeWorkerReserve < VAR_CurrentPop * 0.3 Then
-                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.1) - VAR_FreeWorkerReserve)
+                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.3) - VAR_FreeWorkerReserve)
             End If
         Else
             If VAR_FreeWorkerReserve < VAR_CurrentPop * 0.35 Then
-                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.1) - VAR_FreeWorkerReserve)
+                VAR_FreeWorkerReserve += Math.Round((VAR_CurrentPop * 0.35) - VAR_FreeWorkerReserve)
             End If
         End If
         VAR_FreeWorkerReservePlus = VAR_FreeWorkerReserve
