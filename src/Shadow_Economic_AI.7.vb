@@ -116,7 +116,7 @@ Partial Public Class Shadow_Economic_AI
                         ' Strain is twice the far-to-near ratio, capped at 100. For example,
                         ' nonNatMil 30 and natMil 100 give 60. Only far assets give 100, and no
                         ' assets give 0.
-                        If natCount > 0 Then
+                        If natCount > 0 AndAlso natMil <> 0 Then
                             dist = CInt(nonNatMil * 200 / natMil)
                             If dist > 100 Then dist = 100
                         Else
