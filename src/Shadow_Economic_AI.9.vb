@@ -42,7 +42,7 @@ Partial Public Class Shadow_Economic_AI
         Next
         ' Divides by the count of pools with positive importance only, so zero pools do not pull
         ' the average down. CInt rounds halves to even.
-        importanceAverage = CInt(importanceTotal / importanceNr)
+        If importanceNr > 0 Then importanceAverage = CInt(importanceTotal / importanceNr)
 
 
         Dim buildItems(99) As Boolean
@@ -274,7 +274,7 @@ Partial Public Class Shadow_Economic_AI
                 data.StringListObj(slotAssets).Data(i, 5) = CStr(-1)
 
                 Dim note As String = data.StringListObj(slotAssetTypes).GetData(0, assetType, 1)
-                ai.AddLog("MOTBALLED a less or non-vital asset in zone  " & zone.ToString & ". Concerns Asset Type: " & note)
+                ai.AddLog("MOTBALLED a less or non-vital asset in zone  " & data.StringListObj(slotAssets).Data(i, 0) & ". Concerns Asset Type: " & note)
             End If
         End If
 
@@ -483,7 +483,7 @@ Partial Public Class Shadow_Economic_AI
                                         ' makes a below-average item, then divided by the summed
                                         ' open-site count typeNr. Example: cost 50 with typeNr 4
                                         ' gives 12500, or 1250 for a below-average item.
-                                        assetTypeValue = CInt(assetTypeValue / typeNr)
+                                        assetTypeValue = CInt(assetTypeValue / Math.Max(1, typeNr))
                                         list.Add(a, assetTypeValue, 0, 0, 0, 0, 0, True, False)
 
                                     End If
@@ -498,9 +498,10 @@ Partial Public Class Shadow_Economic_AI
                     Dim i As Integer = list.Id(0)
                     Dim assetType As Integer = CInt(Val(data.StringListObj(slotAssets).Data(i, 1)))
                     ' The row is deleted outright rather than given a state.
+                    Dim assetZone As String = data.StringListObj(slotAssets).Data(i, 0)
                     data.StringListObj(slotAssets).RemoveRow(i)
                     Dim note As String = data.StringListObj(slotAssetTypes).GetData(0, assetType, 1)
-                    ai.AddLog("Found non-vital construction in zone " & zone.ToString & ". Removed Asset Type: " & note)
+                    ai.AddLog("Found non-vital construction in zone " & assetZone & ". Removed Asset Type: " & note)
                 End If
 
 
@@ -571,7 +572,7 @@ Partial Public Class Shadow_Economic_AI
                     ' State -1 also keeps this site out of later rounds, since step 3 needs state
                     ' > 0.
                     data.StringListObj(slotAssets).Data(i, 5) = CStr(-1)
-                    ai.AddLog("MOTBALLED a less or non-vital asset in zone  " & zone.ToString & ". Concerns Asset Type: " & note)
+                    ai.AddLog("MOTBALLED a less or non-vital asset in zone  " & data.StringListObj(slotAssets).Data(i, 0) & ". Concerns Asset Type: " & note)
                     motballed = True
 
                 End If
@@ -625,7 +626,7 @@ Partial Public Class Shadow_Economic_AI
                                             ' count, then doubled for sites serving a blocked
                                             ' item. Example: cost 60 with typeNr 2 gives 3000, or
                                             ' 1000 for a below-average item.
-                                            assetTypeValue = CInt(assetTypeValue / typeNr)
+                                            assetTypeValue = CInt(assetTypeValue / Math.Max(1, typeNr))
                                             If buildAssistent = True Then
                                                 assetTypeValue = assetTypeValue * 2
                                             End If
@@ -644,7 +645,7 @@ Partial Public Class Shadow_Economic_AI
                         Dim assetType As Integer = CInt(Val(data.StringListObj(slotAssets).Data(i, 1)))
                         data.StringListObj(slotAssets).Data(i, 5) = CStr(-2)
                         Dim note As String = data.StringListObj(slotAssetTypes).GetData(0, assetType, 1)
-                        ai.AddLog("CLOSED a less or non-vital construction in zone  " & zone.ToString & ". Concerns Asset Type: " & note)
+                        ai.AddLog("CLOSED a less or non-vital construction in zone  " & data.StringListObj(slotAssets).Data(i, 0) & ". Concerns Asset Type: " & note)
                         motballed = True
 
                     End If
