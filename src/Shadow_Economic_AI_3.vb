@@ -25,6 +25,7 @@ Partial Public Class Shadow_Economic_AI
         ' nothing.
         For i = 0 To zoneList.Counter
             zoneId = zoneList.Id(i)
+            bestZoneList = New SimpleList
 
             Coordlist = MakeCoordListFamilyAssetPresent(zoneId, 3251)
             coord = ai.game.EventRelatedObj.Helper_GetBestMine("SE_Data", "SE_Random", zoneId, 4, -1, -1, 999, CoordList, False)
