@@ -290,6 +290,7 @@ Public Class SimpleDynamicGfxWindow
         q += 35
         landUp = AddSubPart(New TextButtonPartClass(">", 30, "", OwnBitmap, q, 10, False, False), q, 10, 30, 35)
         q += 35
+        g.Dispose()
 
     End Sub
 
@@ -892,7 +893,7 @@ Public Class SimpleDynamicGfxWindow
                                                 dy = CInt(dy * 100 / Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data3(a))
 
                                                 'mirror
-                                                If (Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data4(a) = 1 And Me.mirroring = False) Or (Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data4(a) = 1 And Me.mirroring = False) Then
+                                                If (Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data4(a) = 1 And Me.mirroring = False) Or (Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data4(a) = 0 And Me.mirroring = True) Then
                                                     dx = bmpw - dx
                                                 End If
 
@@ -939,7 +940,7 @@ Public Class SimpleDynamicGfxWindow
                                                 dy = CInt(dy * 100 / Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data3(a))
 
                                                 'mirror
-                                                If (Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data4(a) = 1 And Me.mirroring = False) Or (Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data4(a) = 1 And Me.mirroring = False) Then
+                                                If (Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data4(a) = 1 And Me.mirroring = False) Or (Me.game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList.Data4(a) = 0 And Me.mirroring = True) Then
                                                     dx = bmpw - dx
                                                 End If
 
@@ -1267,7 +1268,9 @@ Public Class SimpleDynamicGfxWindow
                                 retvar.SetFlag(True)
                                 Return retvar
                             Case Me.copyId
-                                a = CInt(Val(InputBox("Which Trooptype Slot# to copy? -1=cancel", "Shadow Empire : Planetary Conquest")))
+                                w = InputBox("Which Trooptype Slot# to copy? -1=cancel", "Shadow Empire : Planetary Conquest")
+                                a = -1
+                                If w.Trim.Length > 0 Then a = CInt(Val(w))
                                 If a >= 0 And a <= game.Data.SFTypeCounter Then
 
                                     ' The whole figurine list is replaced by a clone of the other
@@ -1277,6 +1280,7 @@ Public Class SimpleDynamicGfxWindow
                                     game.Data.SFTypeObj(Me.sfTypeNr).FigurinesList = game.Data.SFTypeObj(a).FigurinesList.Clone
 
                                     Me.figurineNr = -1
+                                    Me.figurineNrList = New SimpleList
 
                                 End If
                                 DoStuff()
