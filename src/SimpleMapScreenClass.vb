@@ -30,6 +30,7 @@ Public Class SimpleMapScreenClass
         ' a screen 768 high the panel is 718 tall.
         WEditMenu = AddWindow(New SimpleEditMapOptionsWindowClass(tgame, OwnBackground, 0, 0), 0, 0, Game.ScreenWidth, 50)
         Wmiddle = AddWindow(New SimpleMapDashboardWindowClass(tgame), 0, 50, Game.ScreenWidth, Game.ScreenHeight - 50)
+        wdown = -1
 
     End Sub
     ''' <summary>
@@ -163,7 +164,7 @@ Public Class SimpleMapScreenClass
                                     WindowList(GetNr(Wmiddle)).DoRefresh()
                                     WindowFlag(GetNr(Wmiddle)) = True
                                 End If
-                                If WRC.CommandData(i2) = 12 And Wmiddle > -1 Then
+                                If WRC.CommandData(i2) = 12 And wdown > -1 Then
                                     WindowList(GetNr(wdown)).DoRefresh()
                                     WindowFlag(GetNr(wdown)) = True
                                 End If
@@ -350,7 +351,7 @@ Public Class SimpleMapScreenClass
                                 WindowList(GetNr(Wmiddle)).DoRefresh()
                                 WindowFlag(GetNr(Wmiddle)) = True
                             End If
-                            If WRC.CommandData(I2) = 12 And Wmiddle > -1 Then
+                            If WRC.CommandData(I2) = 12 And wdown > -1 Then
                                 WindowList(GetNr(wdown)).DoRefresh()
                                 WindowFlag(GetNr(wdown)) = True
                             End If
