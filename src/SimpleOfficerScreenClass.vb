@@ -11,7 +11,7 @@ Public Class SimpleOfficerScreenClass
     ''' </summary>
     Dim WEditMenu As Integer
     Dim Wmiddle As Integer
-    Dim wdown As Integer
+    Dim wdown As Integer = -1
     Dim wleft As Integer
     Dim worder As Integer
     Dim wup As Integer
@@ -155,7 +155,7 @@ Public Class SimpleOfficerScreenClass
                                     WindowList(GetNr(Wmiddle)).DoRefresh()
                                     WindowFlag(GetNr(Wmiddle)) = True
                                 End If
-                                If WRC.CommandData(i2) = 12 And Wmiddle > -1 Then
+                                If WRC.CommandData(i2) = 12 And wdown > -1 Then
                                     WindowList(GetNr(wdown)).DoRefresh()
                                     WindowFlag(GetNr(wdown)) = True
                                 End If
@@ -327,7 +327,7 @@ Public Class SimpleOfficerScreenClass
                                 WindowList(GetNr(Wmiddle)).DoRefresh()
                                 WindowFlag(GetNr(Wmiddle)) = True
                             End If
-                            If WRC.CommandData(I2) = 12 And Wmiddle > -1 Then
+                            If WRC.CommandData(I2) = 12 And wdown > -1 Then
                                 WindowList(GetNr(wdown)).DoRefresh()
                                 WindowFlag(GetNr(wdown)) = True
                             End If
