@@ -25,6 +25,7 @@ Public Class SimpleTroopTypeScreenClass
         ' Set before the window below is created, so the value is already in place while that
         ' window is built.
         Game.EditObj.SimpleEditWindow = 103
+        wdown = -1
         Wmiddle = AddWindow(New SimpleTroopTypeWindowClass(tgame), 0, 0, Game.ScreenWidth, Game.ScreenHeight)
     End Sub
     Overrides Function HandleTimer() As ScreenReturnClass
@@ -167,7 +168,7 @@ Public Class SimpleTroopTypeScreenClass
                                     WindowList(GetNr(Wmiddle)).DoRefresh()
                                     WindowFlag(GetNr(Wmiddle)) = True
                                 End If
-                                If wret.CommandData(j) = 12 And Wmiddle > -1 Then
+                                If wret.CommandData(j) = 12 And Wmiddle > -1 And wdown > -1 Then
                                     WindowList(GetNr(wdown)).DoRefresh()
                                     WindowFlag(GetNr(wdown)) = True
                                 End If
@@ -365,7 +366,7 @@ Public Class SimpleTroopTypeScreenClass
                                 WindowList(GetNr(Wmiddle)).DoRefresh()
                                 WindowFlag(GetNr(Wmiddle)) = True
                             End If
-                            If value.CommandData(j) = 12 And Wmiddle > -1 Then
+                            If value.CommandData(j) = 12 And Wmiddle > -1 And wdown > -1 Then
                                 WindowList(GetNr(wdown)).DoRefresh()
                                 WindowFlag(GetNr(wdown)) = True
                             End If
