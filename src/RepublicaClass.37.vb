@@ -711,7 +711,7 @@ Partial Public Class RepublicaClass
 
             tStr = "Capitalize on high Violency"
 
-            tRnd = CInt(DrawMod.RandyNumber.Next(CInt(tInequality / 2), tInequality) * tTrad / 25)
+            tRnd = CInt(DrawMod.RandyNumber.Next(Math.Min(CInt(tInequality / 2), tInequality), Math.Max(CInt(tInequality / 2), tInequality)) * tTrad / 25)
             tStr1 = "The Unrest in <ZONENAME> is open to severe reduction by capitalizing on our reputation for Violency. Note that if we sent in the troops we don't expect many causalties on either side. Our reputation will do our job for us. Mostly..."
 
 
