@@ -61,11 +61,10 @@ Partial Public Class RepublicaClass
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         'random identical cards
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-        rowNr = 0
-        ' This always reads column 30 of row 0, not the card's own row. A positive value
-        ' replaces every card with that number. A blank or non-numeric cell gives 0, and the
-        ' card is kept.
-        rowNr = CInt(Val(game.Data.StringListObj(EXPforTECHSID).Data(rowNr, 30)))
+        rowNr = game.Data.StringListObj(EXPforTECHSID).FindRow(0, card)
+        ' A positive column 30 in the card's own row replaces the card with that number. A
+        ' blank or non-numeric cell gives 0, and the card is kept.
+        If rowNr > -1 Then rowNr = CInt(Val(game.Data.StringListObj(EXPforTECHSID).Data(rowNr, 30)))
         If rowNr > 0 Then card = rowNr
 
         ' A card with no row fails with no reason text.
