@@ -34,8 +34,9 @@ Partial Public Class RepublicaClass
         keysId = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 210, 0, 0))
         regRegId = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 275, 0, 0))
 
-        ' The same card remapping as the IF checks: a positive column 30 in row 0 replaces the card.
-        rowNr = CInt(Val(game.Data.StringListObj(deckId).Data(0, 30)))
+        ' The same card remapping as the IF checks: a positive column 30 in the card's row replaces the card.
+        rowNr = game.Data.StringListObj(deckId).FindRow(0, card)
+        If rowNr > -1 Then rowNr = CInt(Val(game.Data.StringListObj(deckId).Data(rowNr, 30)))
         If rowNr > 0 Then card = rowNr
         rowNr = game.Data.StringListObj(deckId).FindRow(0, card)
         If rowNr = -1 Then Return ""
