@@ -286,4 +286,19 @@ Public Class PoliticsTests
         Assert.Equal(150, g.EventRelatedObj.republicaObj.checkHardcodedIF(1, 1, 1, 0))
     End Sub
 
+    ' The unit upgrade pass of a regime's turn (system 1, MinGov 10) meets a unit with no
+    ' historical unit and passes it by.
+    <Fact>
+    Public Sub TheUnitUpgradePassPassesAUnitWithoutAHistoricalUnit()
+        Dim g As GameClass = Scenario()
+        Dim u As Integer
+        RegVar(g, "currentSystem", 1)
+        SL(g, "SE_Data", 156).AddRowWithData("42", "", "10")
+        SL(g, "SE_Data", 402).AddRowWithData("5")
+        u = g.Data.AddUnit(1, 1, 0)
+        g.Data.UnitObj(u).Regime = 0
+        g.EventRelatedObj.republicaObj.aiRules()
+        Assert.Equal("1", GetRegVar(g, "currentSystemLastVidcom"))
+    End Sub
+
 End Class
