@@ -301,4 +301,13 @@ Public Class PoliticsTests
         Assert.Equal("1", GetRegVar(g, "currentSystemLastVidcom"))
     End Sub
 
+    ' In mouse-over mode the card check leaves the card's requirement text.
+    <Fact>
+    Public Sub TheCardCheckInMouseOverModeGivesTheRequirementText()
+        Dim g As GameClass = Scenario()
+        SL(g, "SE_Data", 277).AddRowWithData("2105")
+        Assert.Equal(1, g.EventRelatedObj.republicaObj.CheckRepublicaCard_TargetLogicIF(0, 2105, 1, True))
+        Assert.Contains("Major must have a line of communications open with you.", g.EventRelatedObj.localTempText)
+    End Sub
+
 End Class
