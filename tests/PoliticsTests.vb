@@ -310,4 +310,19 @@ Public Class PoliticsTests
         Assert.Contains("Major must have a line of communications open with you.", g.EventRelatedObj.localTempText)
     End Sub
 
+    ' A technocracy score of 500 in the doctrine zone always brings the technocracy event, also
+    ' while the inequality score is negative.
+    <Fact>
+    Public Sub TheTechnocracyEventComesWithANegativeInequalityScore()
+        Dim g As GameClass = Scenario()
+        g.Data.Round = 5
+        SL(g, "SE_Data", 143).AddRowWithData("1", "", "", "", "", "", "", "", "", "", "", "", "77")
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "77", "", "1")   ' zone 31 of regime 1
+        SL(g, "SE_Data", 388).AddRowWithData("1", "28")
+        RegVar(g, "technocracyScore", 500)
+        RegVar(g, "inequalityScore", -10)
+        g.EventRelatedObj.republicaObj.MakePoliticsDSD_Momentum_Imperfection(1)
+        Assert.Equal(0, SL(g, "SE_Data", 191).Length)
+    End Sub
+
 End Class
