@@ -190,10 +190,10 @@ Partial Public Class RepublicaClass
                 If cBaseStaff > 0 Then
                     If temp2 > cBaseStaff Then
                         tempcounter = cBaseStaff + CInt(System.Math.Ceiling((temp2 - cBaseStaff) * 0.1))
-                        cBaseStaff = temp2
+                        cBaseStaff = tempcounter
                     ElseIf temp2 < cBaseStaff Then
                         tempcounter = cBaseStaff - CInt(System.Math.Ceiling((cBaseStaff - temp2) * 0.1))
-                        cBaseStaff = temp2
+                        cBaseStaff = tempcounter
                     Else
                         cBaseStaff = temp2
                     End If
@@ -471,7 +471,7 @@ Partial Public Class RepublicaClass
                 End If
 
                 Dim tempCloak As Integer = CInt(Val(game.Data.StringListObj(CloakSabotageListId).FindRow2(1, 565, 0, regId)))
-                If tempCloak > 0 Then
+                If tempCloak > -1 Then
                     tempHeart2 = tempHeart2 + 3
                 End If
 
