@@ -229,4 +229,18 @@ Public Class FaultTests
         Assert.Equal("Reserves", g.Data.ActionCardObj(g.Data.RegimeObj(0).ActionCard(0)).Title)
     End Sub
 
+    ''' <summary>
+    ''' A leader's profile set to -1 or -3 (as the loyalty and computer rules change it) reads back
+    ''' as set.
+    ''' </summary>
+    <Fact>
+    Public Sub ANegativeProfileReadsBackAsSet()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        PoliticsTests.SL(g, "SE_Data", 197).AddRowWithData("5", "democracy", "4")
+        g.EventRelatedObj.republicaObj.Helper_SetCharProfilePlusMinus3(5, "democracy", -1)
+        Assert.Equal(-1, g.EventRelatedObj.republicaObj.Helper_CharProfilePlusMinus3(5, "democracy"))
+        g.EventRelatedObj.republicaObj.Helper_SetCharProfilePlusMinus3(5, "democracy", -3)
+        Assert.Equal(-3, g.EventRelatedObj.republicaObj.Helper_CharProfilePlusMinus3(5, "democracy"))
+    End Sub
+
 End Class
