@@ -243,4 +243,20 @@ Public Class FaultTests
         Assert.Equal(-3, g.EventRelatedObj.republicaObj.Helper_CharProfilePlusMinus3(5, "democracy"))
     End Sub
 
+    ''' <summary>
+    ''' After round 10 a leader's average worth (SE_Data 196, column 43) takes this turn's proceeds
+    ''' (column 41) at a weight of 1 in 11: 55 on an average of 44 gives 45.
+    ''' </summary>
+    <Fact>
+    Public Sub LeaderWorthAverageAfterRoundTenKeepsItsWeight()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Dim leaders As StringListClass = PoliticsTests.SL(g, "SE_Data", 196)
+        g.Data.Round = 11
+        leaders.AddRowWithData("5", "", "", "", "", g.Data.RegimeObj(0).id.ToString, "1")
+        leaders.Data(0, 41) = "55"
+        leaders.Data(0, 43) = "44"
+        g.EventRelatedObj.republicaObj.DowealthStats_WealthGainCalc()
+        Assert.Equal("45", leaders.Data(0, 43))
+    End Sub
+
 End Class
