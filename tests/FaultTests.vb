@@ -259,4 +259,14 @@ Public Class FaultTests
         Assert.Equal("45", leaders.Data(0, 43))
     End Sub
 
+    ''' <summary>
+    ''' The share of a faction's seats that backs it (the unplug and install rules) is 0 when no
+    ''' region sits with the faction.
+    ''' </summary>
+    <Fact>
+    Public Sub SyndicSupportOfAFactionWithoutRegionsIsZero()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Assert.Equal(0, g.EventRelatedObj.republicaObj.Helper_FactionsSyndicSupportPerc(1))
+    End Sub
+
 End Class
