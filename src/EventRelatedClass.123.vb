@@ -325,11 +325,11 @@ Partial Public Class EventRelatedClass
 
         'CHECK IF THERE IS A RELOCATION, AND IF SO, IF IT HAS FINISHED:
         stRiq = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(c, 388, 0, 0))
-        ' stRiq now points at list 388 instead of the quality list. A positive result for 566 adds
-        ' 15 to every entry's Data3, and one for 572 adds 10. Both can apply, giving 25 from the
+        ' stRiq now points at list 388 instead of the quality list. A row for 566, at any index,
+        ' adds 15 to every entry's Data3, and one for 572 adds 10. Both can apply, giving 25 from the
         ' starting 0, with a cap of 100.
         q = Val(game.Data.StringListObj(stRiq).FindRow2(1, 566, 0, regId))
-        If q > 0 Then
+        If q > -1 Then
 
             For r = 0 To sl.Counter
                 sl.Data3(r) += 15
@@ -340,7 +340,7 @@ Partial Public Class EventRelatedClass
         End If
 
         q = Val(game.Data.StringListObj(stRiq).FindRow2(1, 572, 0, regId))
-        If q > 0 Then
+        If q > -1 Then
 
             For r = 0 To sl.Counter
                 sl.Data3(r) += 10
