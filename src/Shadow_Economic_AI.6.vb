@@ -332,12 +332,12 @@ Partial Public Class Shadow_Economic_AI
                 If DrawMod.TGame.HandyFunctionsObj.IsUnitInHQChain(lZonePop, shqUnitNr) Then
                     LatestAmount = 0
                     'Check If HQ or not in sea
-                    If data.UnitObj(lZonePop).IsHQ Or data.HistoricalUnitObj(data.UnitObj(lZonePop).Historical).GiveHisVarValue(11) < 1 Or shqSea < 3 Then
+                    If data.UnitObj(lZonePop).IsHQ Or data.UnitObj(lZonePop).Historical < 0 OrElse data.HistoricalUnitObj(data.UnitObj(lZonePop).Historical).GiveHisVarValue(11) < 1 Or shqSea < 3 Then
                         For t = 0 To data.UnitObj(lZonePop).SFCount
                             LatestAmount += data.SFObj(data.UnitObj(lZonePop).SFList(t)).Qty
                         Next
                     End If
-                    If data.HistoricalUnitObj(data.UnitObj(lZonePop).Historical).Type = 8 Then
+                    If data.UnitObj(lZonePop).Historical > -1 AndAlso data.HistoricalUnitObj(data.UnitObj(lZonePop).Historical).Type = 8 Then
                         LatestAmount += data.UnitObj(lZonePop).items.list.FindWeight(9, -1, -1, -1, -1, -1)
                         LatestAmount += data.UnitObj(lZonePop).items.list.FindWeight(12, -1, -1, -1, -1, -1)
                     End If
