@@ -413,6 +413,29 @@ Public Class DC2AITests
     End Sub
 
     ''' <summary>
+    ''' The economy of an SHQ runs on when a unit under it has no historical unit.
+    ''' </summary>
+    <Fact>
+    Public Sub AiEconomyRunsWithAUnitThatHasNoHistorical()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim shq As Integer = MakeZone(g)
+        Dim shqId As Integer = g.Data.HistoricalUnitObj(g.Data.UnitObj(shq).Historical).ID
+        Dim scr As GameLoopScreenClass2
+        Dim unr As Integer = SEScenario.AddTroops(g, 0, 3, 3, 0, 5)
+        g.Data.UnitObj(unr).HQ = shq
+        g.Data.UnitObj(unr).Historical = -1
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(0).AI = True
+        g.Data.InTurn = False
+        g.HandyFunctionsObj.RedimTempValue(9999)
+        scr = New GameLoopScreenClass2(g, g.FormRef, True)
+
+        scr.HandleTimer()
+
+        Assert.True(Val(SEScenario.List(g, 210).GetData2(0, g.Data.RegimeObj(0).id, 1, "aiShq" & shqId & "_food", 2)) > 0, "no food target")
+    End Sub
+
+    ''' <summary>
     ''' Advice for a human regime at the start of its first round: the welcome advice in the
     ''' advisor list (SE_Data 502) and a news page on its SHQ (SE_Present 79), made with the
     ''' strategic and economic AI's view of the regime.
