@@ -436,6 +436,25 @@ Public Class DC2AITests
     End Sub
 
     ''' <summary>
+    ''' The war success percentage (SE_Data 292) is the regime's average size over the earlier rounds
+    ''' against its size last round: 120 hexes on average, now 100, give 120.
+    ''' </summary>
+    <Fact>
+    Public Sub WarSuccessComparesTheAverageSizeWithTheLastRound()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim sizes As StringListClass = SEScenario.List(g, 292)
+        Dim eco As Shadow_Economic_AI
+        g.Data.Round = 5
+        sizes.AddRowWithData("National", "0", "SizeHex", "2", "110")
+        sizes.AddRowWithData("National", "0", "SizeHex", "3", "130")
+        sizes.AddRowWithData("National", "0", "SizeHex", "4", "100")
+        g.DC2AIObj = New DC2AIClass(g)
+        eco = New Shadow_Economic_AI(g.DC2AIObj, New Shadow_Strategic_AI(g.DC2AIObj))
+
+        Assert.Equal(120, eco.GetWarSuccesPercentage())
+    End Sub
+
+    ''' <summary>
     ''' Advice for a human regime at the start of its first round: the welcome advice in the
     ''' advisor list (SE_Data 502) and a news page on its SHQ (SE_Present 79), made with the
     ''' strategic and economic AI's view of the regime.
