@@ -853,7 +853,7 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                                         tempHqNrList = New SimpleList
                                         For by = 0 To game.Data.UnitCounter
                                             If game.Data.UnitObj(by).Regime = game.Data.Turn Then
-                                                If game.Data.UnitObj(by).Historical > -1 And game.Data.UnitObj(by).PreDef = -1 Then
+                                                If game.Data.UnitObj(by).Historical > -1 And game.Data.UnitObj(by).PreDef = -1 And game.Data.UnitObj(by).X > -1 Then
                                                     If game.Data.UnitObj(by).HQ = bx Or by = bx Then
                                                         area1 = game.Data.UnitObj(by).X
                                                         area2 = game.Data.UnitObj(by).Y
@@ -868,7 +868,7 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
 
                                         area1 = game.Data.UnitObj(bx).X
                                         area2 = game.Data.UnitObj(bx).Y
-                                        tx = centerStackUnit.Value(area1, area2)
+                                        If area1 > -1 Then tx = centerStackUnit.Value(area1, area2)
 
                                         If tx <> tz Then tx = tx
 
