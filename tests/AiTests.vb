@@ -237,4 +237,33 @@ Public Class AiTests
         Assert.Equal(1, ai.FriendlySupply(a))
     End Sub
 
+    ''' <summary>
+    ''' The sand table of a regime whose corps HQ (historical type 5) has a unit aboard another of
+    ''' its units, off the map (LoadUnit, X -1): AutoSetup gives the corps its area with the unit
+    ''' on the map in it.
+    ''' </summary>
+    <Fact>
+    Public Sub SandTableSetsUpACorpsWithAUnitAboard()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim sand As SandAIClass
+        Dim hq, unr, aboard As Integer
+        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQ must not be unit 0.
+        SEScenario.AddTroops(g, 1, 9, 5, 0, 1)
+        hq = SEScenario.AddTroops(g, 0, 2, 1, 0, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+        unr = SEScenario.AddTroops(g, 0, 4, 1, 0, 4)
+        g.Data.UnitObj(unr).HQ = hq
+        aboard = SEScenario.AddTroops(g, 0, 4, 1, 0, 4)
+        g.Data.UnitObj(aboard).HQ = hq
+        g.ProcessingObj.LoadUnit(aboard, unr)
+        Assert.Equal(-1, g.Data.UnitObj(aboard).X)
+        SEScenario.AddTroops(g, 1, 6, 1, 0, 4)
+        g.Data.RegimeObj(0).AI = True
+        sand = New SandAIClass(False)
+        sand.AutoSetup(5)
+        Assert.Equal(0, sand.sandState.sandAreaCounter)
+        Assert.True(sand.sandState.sandArea(0).HasUnit(unr))
+    End Sub
+
 End Class
