@@ -600,8 +600,10 @@ Partial Public Class SandAIClass
                             End If
                             If supplyValue1 < supplyValue2 Then
                                 expandAreaHexList.RemoveNr(n)
+                                If n < m Then m -= 1
                             Else
                                 expandAreaHexList.RemoveNr(m)
+                                Exit For
                             End If
                         End If
                     End If
