@@ -286,8 +286,10 @@
                         ' lookups through either agree.
                         If bestUnit > -1 Then
                             newArea = sandState.FindArea(shortArea)
-                            oldArea = sandState.FindArea(surplusArea)
-                            oldArea.removeUnr(game.Data.HistoricalUnitObj(game.Data.UnitObj(bestUnit).Historical).ID, game.Data.UnitObj(bestUnit).HistoricalSubPart)
+                            oldArea = sandState.FindArea(game.Data.UnitObj(bestUnit).sandAIGroup)
+                            If Not IsNothing(oldArea) Then
+                                oldArea.removeUnr(game.Data.HistoricalUnitObj(game.Data.UnitObj(bestUnit).Historical).ID, game.Data.UnitObj(bestUnit).HistoricalSubPart)
+                            End If
                             newArea.AddUnit(game.Data.HistoricalUnitObj(game.Data.UnitObj(bestUnit).Historical).ID, game.Data.UnitObj(bestUnit).HistoricalSubPart)
                             game.Data.UnitObj(bestUnit).sandAIGroup = newArea.id
                         End If
