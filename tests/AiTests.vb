@@ -266,4 +266,53 @@ Public Class AiTests
         Assert.True(sand.sandState.sandArea(0).HasUnit(unr))
     End Sub
 
+    ''' <summary>
+    ''' An army HQ (historical type 6) shares its units out over its corps' areas, as each DC2 AI
+    ''' turn begins (higherHQassignments): its weak unit 0 stands in the army's own area, its two
+    ''' strong units in the first corps' area and none in the second's. The weak unit moves to the
+    ''' second corps' area and leaves the army's.
+    ''' </summary>
+    <Fact>
+    Public Sub ArmyHqMovesItsUnitToTheEmptyCorpsArea()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim sand As New SandAIClass(False)
+        Dim area(2) As SandAreaClass
+        Dim hq(2) As Integer
+        Dim unr(2) As Integer
+        Dim i As Integer
+        For i = 0 To 2
+            unr(i) = SEScenario.AddTroops(g, 0, 4, 1 + i, 0, 1)
+        Next
+        sand.sandState = New SandStateClass
+        For i = 0 To 2
+            hq(i) = SEScenario.AddTroops(g, 0, 2, 1 + i, 0, 1)
+            g.Data.UnitObj(hq(i)).IsHQ = True
+            g.Data.HistoricalUnitObj(g.Data.UnitObj(hq(i)).Historical).Type = 5
+            If i > 0 Then g.Data.UnitObj(hq(i)).HQ = hq(0)
+            area(i) = New SandAreaClass
+            area(i).id = 1
+            area(i).level = 5
+            sand.sandState.AddArea(area(i))
+            area(i).AddUnit(hq(i))
+            g.Data.UnitObj(hq(i)).sandAIGroup = area(i).id
+        Next
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(hq(0)).Historical).Type = 6
+        area(0).level = 6
+        For i = 0 To 2
+            g.Data.UnitObj(unr(i)).HQ = hq(0)
+            g.Data.UnitObj(unr(i)).TempUnitPowerAbs = 45
+            area(Math.Min(i, 1)).AddUnit(unr(i))
+            g.Data.UnitObj(unr(i)).sandAIGroup = area(Math.Min(i, 1)).id
+        Next
+        g.Data.UnitObj(unr(0)).TempUnitPowerAbs = 10
+        Assert.Equal(0, unr(0))
+
+        sand.higherHQassignments()
+
+        Assert.Equal(area(2).id, g.Data.UnitObj(0).sandAIGroup)
+        Assert.True(area(2).HasUnit(0))
+        Assert.False(area(0).HasUnit(0))
+        Assert.Equal(2, area(1).unitCounter)
+    End Sub
+
 End Class
