@@ -762,4 +762,51 @@ Public Class WindowTests
         Assert.Equal(g.Data.UnitCounter, g.EditObj.UnitSelected)
     End Sub
 
+    ''' <summary>
+    ''' Two figurines of one sheet row (60x120, opaque on its left half only), the second 30 px right
+    ''' of the first, both shown mirrored by Show mirrored: where they overlap only the first is
+    ''' drawn opaque, so a click there picks it and dragging moves it.
+    ''' </summary>
+    <Fact>
+    Public Sub FigurineEditorPicksTheFigurineDrawnUnderTheClickWhenAllAreMirrored()
+        Dim w As SimpleDynamicGfxWindow
+        Dim gfx As StringListClass
+        Dim dir As String = BitmapStore.GraphicsPath & "twfig/"
+        Dim sheet As New Bitmap(60, 120, Imaging.PixelFormat.Format32bppArgb)
+        Dim gr As Graphics
+        Dim c As Integer
+        IO.Directory.CreateDirectory(dir)
+        Try
+            gr = Graphics.FromImage(sheet)
+            gr.FillRectangle(Brushes.Black, 0, 0, 30, 120)
+            gr.Dispose()
+            sheet.Save(dir & "half.png", Imaging.ImageFormat.Png)
+            g.Data = New DataClass(4, 4)
+            g.Data.Product = 6
+            g.Data.AddSFType()
+            g.Data.AddEventPic("twfig/half.png")
+            g.Data.AddStringList()
+            g.Data.AddStringList()
+            gfx = g.Data.StringListObj(g.Data.StringListCounter)
+            For c = 0 To 10
+                gfx.AddCol(c, "c" & c.ToString)
+            Next
+            gfx.AddRowWithData("101", "1", "0", "0", "60", "120", "1", "15", "1", "", "half.png")
+            g.Data.RuleVar(728) = g.Data.StringListCounter
+            g.Data.SFTypeObj(0).FigurinesList.Add(101, 0, 100, 200, 100, 0, 0, False, False)
+            g.Data.SFTypeObj(0).FigurinesList.Add(101, 0, 130, 200, 100, 0, 0, False, False)
+            g.EditObj.TempSFType = 0
+            w = New SimpleDynamicGfxWindow(g)
+            ' Show mirrored (450,94), then a click in the preview (20,70) at 145,140 and a drag of 10.
+            w.HandleMouseClick(460, 100, 1)
+            w.HandleMouseClick(20 + 145, 70 + 140, 1)
+            w.HandleMouseMove(20 + 155, 70 + 140)
+            Assert.Equal(110, g.Data.SFTypeObj(0).FigurinesList.Data1(0))
+            Assert.Equal(130, g.Data.SFTypeObj(0).FigurinesList.Data1(1))
+            w.Dispose()
+        Finally
+            IO.Directory.Delete(dir, True)
+        End Try
+    End Sub
+
 End Class
