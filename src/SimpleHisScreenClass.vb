@@ -29,6 +29,7 @@ Public Class SimpleHisScreenClass
         Me.AllowRightMouse = True
 
         Game.EditObj.SimpleEditWindow = 104
+        wdown = -1
         ' The history window goes in the Wmiddle slot, so a close command with data 3 or 4 removes
         ' it like any other middle window.
         Me.Wmiddle = Me.AddWindow(New SimpleHisWindowClass(tgame), 0, 0, Game.ScreenWidth, Game.ScreenHeight)
@@ -187,7 +188,7 @@ Public Class SimpleHisScreenClass
                                     WindowList(GetNr(Wmiddle)).DoRefresh()
                                     WindowFlag(GetNr(Wmiddle)) = True
                                 End If
-                                If WReturn.CommandData(I) = 12 And Wmiddle > -1 Then
+                                If WReturn.CommandData(I) = 12 And wdown > -1 Then
                                     WindowList(GetNr(wdown)).DoRefresh()
                                     WindowFlag(GetNr(wdown)) = True
                                 End If
@@ -407,7 +408,7 @@ Public Class SimpleHisScreenClass
                                 WindowList(GetNr(Wmiddle)).DoRefresh()
                                 WindowFlag(GetNr(Wmiddle)) = True
                             End If
-                            If WReturn1.CommandData(I) = 12 And Wmiddle > -1 Then
+                            If WReturn1.CommandData(I) = 12 And wdown > -1 Then
                                 WindowList(GetNr(wdown)).DoRefresh()
                                 WindowFlag(GetNr(wdown)) = True
                             End If
