@@ -207,9 +207,10 @@ Partial Public Class Shadow_Economic_AI
                         If todopoint.Id(nextzone) = CInt(Val(data.StringListObj(slotAssets).Data(i, 0))) Then
                             x = Val(data.StringListObj(slotAssets).Data(i, 3))
                             y = Val(data.StringListObj(slotAssets).Data(i, 4))
-                            ' Costs 0 and 999 or more are skipped, so only assets the prediction
-                            ' reached with a positive cost get a road.
-                            If TGame.EditObj.TempValue(0).Value(x, y) > 0 And TGame.EditObj.TempValue(0).Value(x, y) < 999 And AssetRoadDone(i) = False Then
+                            ' Assets without a hex (a negative coordinate) and costs 0 and 999 or
+                            ' more are skipped, so only assets the prediction reached with a
+                            ' positive cost get a road.
+                            If x >= 0 AndAlso y >= 0 AndAlso TGame.EditObj.TempValue(0).Value(x, y) > 0 AndAlso TGame.EditObj.TempValue(0).Value(x, y) < 999 AndAlso AssetRoadDone(i) = False Then
                                 AssetRoadDone(i) = True
                                 ai.AddLog("Make road from " + x.ToString + "," + y.ToString + " to " + tx.ToString + "," + ty.ToString + ".")
                                 TGame.EventRelatedObj.Helper_MakeRoad(8, 400, tx, ty, x, y, 0, False)
