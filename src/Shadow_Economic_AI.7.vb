@@ -219,6 +219,8 @@ Partial Public Class Shadow_Economic_AI
                     ElseIf CInt(Val(data.StringListObj(slotAssets).Data(i, 14))) = zoneId Then
                         found = True
                     End If
+                    ' An asset without a hex (a negative coordinate) is no candidate.
+                    If Val(data.StringListObj(slotAssets).Data(i, 3)) < 0 Or Val(data.StringListObj(slotAssets).Data(i, 4)) < 0 Then found = False
                     If found Then
                         cas2 = Val(data.StringListObj(slotAssets).Data(i, 8))
                         locXS = Val(data.StringListObj(slotAssets).Data(i, 3))
