@@ -211,41 +211,44 @@ Public Class Shadow_Strategic_AI
             End If
         Next
 
-        ' Stage from the asset presentation totals of all the regime's zones. The same rules as the
-        ' economic AI: every SHQ of the regime gets this stage.
-        ReDim APvalue(99)
-        If ShqList.Counter > -1 Then
+        ' Stage of each SHQ from the asset presentation totals of its own zones, by the same rules
+        ' as the economic AI.
+        ReDim shqUnit(Math.Max(0, ShqList.Counter))
+        ReDim shqArea(Math.Max(0, ShqList.Counter))
+        For s = 0 To ShqList.Counter
+            ReDim APvalue(99)
             For i = 0 To data.StringListObj(slotZones).Length
                 zoneId = CInt(Val(data.StringListObj(slotZones).Data(i, 0)))
                 hqLoc = CInt(Val(data.StringListObj(slotZones).Data(i, 6)))
                 zoneRegime = CInt(Val(data.StringListObj(slotZones).Data(i, 8)))
                 If zoneRegime = RegimeId AndAlso hqLoc > 0 Then
-                    AP = Nothing
-                    AP2 = Nothing
-                    game.EventRelatedObj.ExecMakeAssetPresentation("SE_Data", 0, -1, zoneId, "", False, False, False, False, False, False, False, AP, AP2, False, False, False)
-                    For j = 0 To data.StringListObj(slotAssetPresentation).Length
-                        APtype = CInt(Val(data.StringListObj(slotAssetPresentation).Data(j, 0)))
-                        If APtype > 0 And APtype <= 99 Then
-                            APvalue(APtype) += CInt(Val(data.StringListObj(slotAssetPresentation).Data(j, 4)))
-                        End If
-                    Next
+                    locNr = game.HandyFunctionsObj.GetLocationByID(hqLoc)
+                    hisNr = -1
+                    If locNr > -1 AndAlso data.LocObj(locNr).HQ > -1 Then hisNr = data.UnitObj(data.LocObj(locNr).HQ).Historical
+                    If hisNr > -1 AndAlso data.HistoricalUnitObj(hisNr).ID = ShqList.Id(s) Then
+                        AP = Nothing
+                        AP2 = Nothing
+                        game.EventRelatedObj.ExecMakeAssetPresentation("SE_Data", 0, -1, zoneId, "", False, False, False, False, False, False, False, AP, AP2, False, False, False)
+                        For j = 0 To data.StringListObj(slotAssetPresentation).Length
+                            APtype = CInt(Val(data.StringListObj(slotAssetPresentation).Data(j, 0)))
+                            If APtype > 0 And APtype <= 99 Then
+                                APvalue(APtype) += CInt(Val(data.StringListObj(slotAssetPresentation).Data(j, 4)))
+                            End If
+                        Next
+                    End If
                 End If
             Next
-        End If
-        shqStage = 2
-        If shqStage = 2 And APvalue(2) >= 150 And APvalue(1) >= 80 And APvalue(8) >= 40 Then shqStage = 3
-        If shqStage = 2 And navyEnabled And APvalue(2) >= 125 And APvalue(8) >= 40 Then shqStage = 3
-        If shqStage = 3 And APvalue(15) >= 100 And APvalue(3) >= 30 And APvalue(8) >= 150 Then shqStage = 4
-        If shqStage = 4 And APvalue(13) > 0 Then shqStage = 5
-        If shqStage = 5 And APvalue(14) > 0 Then shqStage = 6
-        If shqStage = 6 And APvalue(4) > 0 Then shqStage = 7
-
-        ' Area of each SHQ: its own zones (weight 1) and the zones next to them (weight 2, Data1 1
-        ' when a hostile regime owns that zone).
-        ReDim shqUnit(Math.Max(0, ShqList.Counter))
-        ReDim shqArea(Math.Max(0, ShqList.Counter))
-        For s = 0 To ShqList.Counter
+            shqStage = 2
+            If shqStage = 2 And APvalue(2) >= 150 And APvalue(1) >= 80 And APvalue(8) >= 40 Then shqStage = 3
+            If shqStage = 2 And navyEnabled And APvalue(2) >= 125 And APvalue(8) >= 40 Then shqStage = 3
+            If shqStage = 3 And APvalue(15) >= 100 And APvalue(3) >= 30 And APvalue(8) >= 150 Then shqStage = 4
+            If shqStage = 4 And APvalue(13) > 0 Then shqStage = 5
+            If shqStage = 5 And APvalue(14) > 0 Then shqStage = 6
+            If shqStage = 6 And APvalue(4) > 0 Then shqStage = 7
             ShqList.Data1(s) = shqStage
+
+            ' Area of each SHQ: its own zones (weight 1) and the zones next to them (weight 2, Data1
+            ' 1 when a hostile regime owns that zone).
             shqUnit(s) = game.HandyFunctionsObj.GetUnitByHistorical(game.HandyFunctionsObj.GetHistoricalUnitByID(ShqList.Id(s)))
             shqArea(s) = New SimpleList
         Next
