@@ -64,6 +64,7 @@ Partial Public Class Shadow_Economic_AI
         BestZonesForThatAssetType = New SimpleList
         For I = 0 To zoneList.Counter
             zoneid = zoneList.Id(I)
+            BestZonesForThatAssetType = New SimpleList
 
             ' The hexes already counted for family 231 in this zone go to Helper_GetBestMine
             ' together with the zone.
@@ -332,6 +333,7 @@ Partial Public Class Shadow_Economic_AI
         BestZonesForThatAssetType = New SimpleList
         For I = 0 To zoneList.Counter
             zoneid = zoneList.Id(I)
+            BestZonesForThatAssetType = New SimpleList
 
             HandlerZones2 = Me.MakeCoordListFamilyAssetPresent(zoneid, 241)
 
@@ -665,6 +667,7 @@ Partial Public Class Shadow_Economic_AI
         BestZonesForThatAssetType = New SimpleList
         For I = 0 To zoneList.Counter
             zoneid = zoneList.Id(I)
+            BestZonesForThatAssetType = New SimpleList
 
             HandlerZones = Me.MakeCoordListFamilyAssetPresent(zoneid, 205)
 
@@ -800,6 +803,7 @@ Partial Public Class Shadow_Economic_AI
         BestZonesForThatAssetType = New SimpleList
         For I = 0 To zoneList.Counter
             zoneid = zoneList.Id(I)
+            BestZonesForThatAssetType = New SimpleList
 
             HandlerZones = Me.MakeCoordListFamilyAssetPresent(zoneid, 211)
 
