@@ -570,4 +570,61 @@ Public Class DC2AITests
         Assert.Equal(4, d.UnitObj(hq).Y)
     End Sub
 
+    ''' <summary>
+    ''' Free roads (DoFreeRoads, in a round whose roll gives them) for an asset of the SHQ's zone on
+    ''' 4,4: one road is laid to it and the step ends.
+    ''' </summary>
+    <Fact>
+    Public Sub FreeRoadsEndAfterTheRoadToAnAsset()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim shq As Integer = MakeZone(g)
+        Dim eco As Shadow_Economic_AI
+        Dim t As System.Threading.Thread
+        Dim i As Integer
+        Dim road As Boolean
+        For i = 0 To 99
+            g.Data.LandscapeTypeObj(0).MoveCost(i) = 10
+        Next
+        ' SE_Data 148: zone, asset type, count, x, y.
+        SEScenario.List(g, 148).AddRowWithData("1", "1", "1", "4", "4")
+        g.DC2AIObj = New DC2AIClass(g)
+        eco = New Shadow_Economic_AI(g.DC2AIObj, New Shadow_Strategic_AI(g.DC2AIObj))
+        eco.shqUnitNr = shq
+        eco.shqName = "SHQ"
+        ' The first roll of this seed is 77: roads are given this round.
+        DrawMod.RandyNumber = New Random(2)
+
+        t = New System.Threading.Thread(Sub() eco.DoFreeRoads(eco.shqName))
+        t.IsBackground = True
+        t.Start()
+
+        Assert.True(t.Join(20000), "free roads did not end")
+        For i = 0 To 5
+            If g.Data.MapObj(0).HexObj(4, 4).RoadType(i) > -1 Then road = True
+        Next
+        Assert.True(road, "no road to 4,4")
+    End Sub
+
+    ''' <summary>
+    ''' The road cleanup (CleanUpRoads) passes over an asset of the SHQ's zone that has no hex (-1,-1)
+    ''' and clears the road that leads nowhere between 0,5 and 1,5.
+    ''' </summary>
+    <Fact>
+    Public Sub RoadCleanupPassesAnAssetWithoutAHex()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim eco As Shadow_Economic_AI
+        Dim side As Integer
+        MakeZone(g)
+        SEScenario.List(g, 148).AddRowWithData("1", "1", "1", "-1", "-1")
+        side = g.HandyFunctionsObj.HexFacing(0, 5, 0, 1, 5, 0) - 1
+        g.Data.MapObj(0).HexObj(0, 5).RoadType(side) = 0
+        g.DC2AIObj = New DC2AIClass(g)
+        eco = New Shadow_Economic_AI(g.DC2AIObj, New Shadow_Strategic_AI(g.DC2AIObj))
+        eco.GetSHQgroupsAndStages()
+
+        eco.CleanUpRoads("ForAllSHQ")
+
+        Assert.Equal(-1, g.Data.MapObj(0).HexObj(0, 5).RoadType(side))
+    End Sub
+
 End Class
