@@ -41,7 +41,7 @@ Public Class DC2AITurnTests
     End Function
 
     ''' <summary>
-    ''' The issue's input: Amber (regime 0, human) against Cobalt (regime 1, AI under UseAI 2) on
+    ''' A front line: Amber (regime 0, human) against Cobalt (regime 1, AI under UseAI 2) on
     ''' 15 x 9 hexes, Cobalt holding x 7 and up, every hex 10 AP. Cobalt: a depot HQ (historical type
     ''' 8) on its supply city at 12,3, a corps HQ (historical type 5) under it on 12,4 and two
     ''' 12-strong units under the corps on 7,3 and 7,4 (units 5 and 6), two hexes from Amber's two
@@ -107,7 +107,7 @@ Public Class DC2AITurnTests
     End Function
 
     ''' <summary>
-    ''' Five rounds of the issue's input with a unit in reserve and troops that kill what they hit:
+    ''' Five rounds of that front line with a unit in reserve and troops that kill what they hit:
     ''' the reserve front moves the unit up by the troop type SetTemp gives it, and the corps front
     ''' attacks on after its battles have killed Amber's troops.
     ''' </summary>
