@@ -639,7 +639,7 @@ Partial Public Class EventRelatedClass
                 maxi = game.ScreenHeight - 800
 
                 If game.EditObj.GuiDown = True Then
-                    maxi += CInt(220)
+                    maxi += 220
                 End If
 
                 If maxi < 200 Then maxi = 200
