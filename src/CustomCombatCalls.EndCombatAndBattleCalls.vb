@@ -265,13 +265,13 @@ Partial Public Class CustomCombatCalls
 
         ' Column indices are shifted by RuleVar(407). Each pair gives an item id column and a
         ' per-troop allowance: allowance 2 with Qty 5 adds weight 10 for that item.
-        Dim military As Integer = 5 + Math.Round(game.Data.RuleVar(407))
-        Dim job As Integer = 9 + Math.Round(game.Data.RuleVar(407))
-        Dim leadership As Integer = 0 + Math.Round(game.Data.RuleVar(407))
-        Dim maintenance As Integer = 7 + Math.Round(game.Data.RuleVar(407))
-        Dim upkeep As Integer = 2 + Math.Round(game.Data.RuleVar(407))
+        Dim military As Integer = 5 + Math.Round(game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup))
+        Dim job As Integer = 9 + Math.Round(game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup))
+        Dim leadership As Integer = 0 + Math.Round(game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup))
+        Dim maintenance As Integer = 7 + Math.Round(game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup))
+        Dim upkeep As Integer = 2 + Math.Round(game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup))
 
-        Dim supply As Integer = 8 + Math.Round(game.Data.RuleVar(407))
+        Dim supply As Integer = 8 + Math.Round(game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup))
 
         Dim unitfeat As Integer = 0
         Dim unitfeatUnits As Integer = 0

@@ -593,7 +593,7 @@ Public Class DC2AIClass
     ''' </summary>
     Public Sub AppendLog(ByVal name As String, ByVal s As String)
         Dim tfile As StreamWriter
-        If game.Data.RuleVar(948) < 1 Then Exit Sub
+        If game.Data.RuleVar(EventRelatedClass.eInt.LogWriteDuringGame) < 1 Then Exit Sub
         tfile = File.AppendText(game.AppPath & "logs/DC2AIlog_" & name & ".txt")
         tfile.WriteLine(s)
         tfile.Close()

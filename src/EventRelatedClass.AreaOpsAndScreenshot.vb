@@ -232,7 +232,7 @@ Partial Public Class EventRelatedClass
     ''Graafix
     Public Sub ExecScreenshot(ByVal slot As Integer, ByVal filename As String, ByVal tval2 As Integer, ByVal tmode As Integer, ByVal datastring As String)
         ' Nothing is written unless rule 948 is at least 1.
-        If game.Data.RuleVar(948) < 1 Then Exit Sub
+        If game.Data.RuleVar(eInt.LogWriteDuringGame) < 1 Then Exit Sub
         ' The file is created before drawing starts. If drawing or saving throws, the exception is
         ' caught and the stream closed, so an empty or partial file may remain in logs.
         Dim fs As New IO.FileStream(game.AppPath & "logs/" & filename & ".jpg", IO.FileMode.Create)

@@ -22,7 +22,7 @@ Partial Public Class EventRelatedClass
         If fromPhase = False And functioncall = False And profileFunctionCall = False Then
             Profiling_Clear()
         End If
-        If game.Data.RuleVar(445) = 1 Then
+        If game.Data.RuleVar(eInt.EnableProfiling) = 1 Then
             Dim d As DateTime = DateTime.Now
             m = d.Ticks
             profileThis = True
@@ -327,7 +327,7 @@ Partial Public Class EventRelatedClass
             logCounter = -1
         End If
 
-        If game.Data.RuleVar(445) = 1 And profileThis = True Then
+        If game.Data.RuleVar(eInt.EnableProfiling) = 1 And profileThis = True Then
             profileThis = False
 
             Dim d As DateTime = DateTime.Now
@@ -381,13 +381,13 @@ Partial Public Class EventRelatedClass
         Dim profileThis As Boolean = False
         Dim d3 As DateTime
         Dim m3 As Long
-        If game.Data.RuleVar(445) = 1 Then
+        If game.Data.RuleVar(eInt.EnableProfiling) = 1 Then
             d3 = DateTime.Now
             m3 = d3.Ticks
             profileThis = True
         End If
         GetItemValue = GetItemValue2(enr, linenr, itemnr)
-        If game.Data.RuleVar(445) = 1 And profileThis = True Then
+        If game.Data.RuleVar(eInt.EnableProfiling) = 1 And profileThis = True Then
             profileThis = False
             ' Only check-function items are timed. They are keyed as check id + 10000 * enr, so
             ' check 12 in event 3 is stored under 30012.

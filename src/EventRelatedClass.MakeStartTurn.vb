@@ -681,15 +681,15 @@ Partial Public Class EventRelatedClass
             ' Each sub-formation type has three column pairs relative to RuleVar(407): a type
             ' column (offsets 5, 2, 0) and an amount column (offsets 9, 8, 7). Only pairs
             ' whose type column is 15 add amount times Qty to akc.
-            info = CInt(game.Data.RuleVar(407)) + 5
-            arm = CInt(game.Data.RuleVar(407)) + 9
-            x2 = CInt(game.Data.RuleVar(407)) + 0
-            y2 = CInt(game.Data.RuleVar(407)) + 7
-            relcapacity = CInt(game.Data.RuleVar(407)) + 2
-            cargo = CInt(game.Data.RuleVar(407)) + 8
-            carmor = CInt(game.Data.RuleVar(407)) + 6
-            battle = CInt(game.Data.RuleVar(407)) + 1
-            demora = CInt(game.Data.RuleVar(407)) + 3
+            info = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 5
+            arm = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 9
+            x2 = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 0
+            y2 = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 7
+            relcapacity = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 2
+            cargo = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 8
+            carmor = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 6
+            battle = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 1
+            demora = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 3
 
             hc = 7
 

@@ -514,7 +514,7 @@ Partial Public Class EventRelatedClass
         Dim str1 As String = game.Data.EventObj(enr).CommandList(linenr).DataString
         If IsNothing(str1) Then str1 = ""
         With game.Data.EventObj(enr).CommandList(linenr)
-            If game.Data.RuleVar(445) = 1 Then
+            If game.Data.RuleVar(eInt.EnableProfiling) = 1 Then
                 Dim time1 = System.DateTime.Now
                 texec2 = time1.Ticks()
                 pklbc = True
@@ -546,7 +546,7 @@ Partial Public Class EventRelatedClass
             End If
             ' Timing is recorded only when RuleVar(445) was on both before and after DoExec; pklbc
             ' shows a start time was actually taken.
-            If game.Data.RuleVar(445) = 1 And pklbc Then
+            If game.Data.RuleVar(eInt.EnableProfiling) = 1 And pklbc Then
                 pklbc = False
                 texec = .Data(0, 1)
                 ' The profile key packs event and exec type together, e.g. event 3 running exec

@@ -1311,7 +1311,7 @@ Partial Public Class EventRelatedClass
 
                         ' Two rows are logged, one from the attacker's view and one from the
                         ' defender's. Nothing is logged when the RuleVar(485) list does not exist.
-                        strikeLogListID = Me.game.HandyFunctionsObj.GetStringListByID(CInt(Me.game.Data.RuleVar(485)))
+                        strikeLogListID = Me.game.HandyFunctionsObj.GetStringListByID(CInt(Me.game.Data.RuleVar(eInt.DynamicInterceptValues)))
                         If strikeLogListID > -1 Then
                             strikeDefRegime = Me.game.Data.MapObj(0).HexObj(opChoiceVar, OpTType).Regime
                             strikeAttRegime = Me.game.Data.Turn

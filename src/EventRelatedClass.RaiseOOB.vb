@@ -511,7 +511,7 @@ Partial Public Class EventRelatedClass
                                 tempListForTraining.Add(3, game.Data.SFTypeObj(peopleId).SFTypeVar(67), 0, 0, 0, 0, 0, True, False)
                             End If
                             If game.Data.RegimeObj(game.Data.UnitObj(shqUnit).Regime).AI = False Then
-                                Dim pd As Integer = CInt(game.Data.RuleVar(407))
+                                Dim pd As Integer = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup))
                                 Dim tpOfficerSkill As Integer = pd + 5
                                 Dim tpOfficerLvl As Integer = pd + 2
                                 Dim tpSpecSkill As Integer = pd + 0

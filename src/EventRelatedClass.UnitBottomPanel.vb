@@ -464,12 +464,12 @@ Partial Public Class EventRelatedClass
         '-------------------------------------------------------
 
         'calculate maximum item stocks of the troops in the unit
-        SFItemVarA = CInt(game.Data.RuleVar(407)) + 5
-        SFItemVarB = CInt(game.Data.RuleVar(407)) + 2
-        SFItemVarC = CInt(game.Data.RuleVar(407)) + 0
-        SFWeightVarA = CInt(game.Data.RuleVar(407)) + 9
-        SFWeightVarB = CInt(game.Data.RuleVar(407)) + 8
-        SFWeightVarC = CInt(game.Data.RuleVar(407)) + 7
+        SFItemVarA = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 5
+        SFItemVarB = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 2
+        SFItemVarC = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 0
+        SFWeightVarA = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 9
+        SFWeightVarB = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 8
+        SFWeightVarC = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 7
         TempItems = New ItemList
         ' SFCount is the last index; -1 means the unit has no troops and the loop does not run.
         ' The "-" displays elsewhere check the same value.

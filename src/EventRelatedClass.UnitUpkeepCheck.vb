@@ -429,15 +429,15 @@ Partial Public Class EventRelatedClass
                     ' +0 fuel item, +1 fuel amount, +2 ammo item, +3 ammo amount, +5 upkeep
                     ' item, +6 upkeep amount, +7 fuel stock, +8 ammo stock, +9 upkeep stock.
                     ' Each item slot must stay paired with its amount and stock slots.
-                    upkeepItemVar = CInt(game.Data.RuleVar(407)) + 5
-                    upkeepStockVar = CInt(game.Data.RuleVar(407)) + 9
-                    fuelItemVar = CInt(game.Data.RuleVar(407)) + 0
-                    fuelStockVar = CInt(game.Data.RuleVar(407)) + 7
-                    ammoItemVar = CInt(game.Data.RuleVar(407)) + 2
-                    ammoStockVar = CInt(game.Data.RuleVar(407)) + 8
-                    upkeepAmountVar = CInt(game.Data.RuleVar(407)) + 6
-                    fuelAmountVar = CInt(game.Data.RuleVar(407)) + 1
-                    ammoAmountVar = CInt(game.Data.RuleVar(407)) + 3
+                    upkeepItemVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 5
+                    upkeepStockVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 9
+                    fuelItemVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 0
+                    fuelStockVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 7
+                    ammoItemVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 2
+                    ammoStockVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 8
+                    upkeepAmountVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 6
+                    fuelAmountVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 1
+                    ammoAmountVar = CInt(game.Data.RuleVar(eRuleVar.itemClassSetup)) + 3
                     upkeepCategory = 7
                     fuelCategory = 1
                     fuelWeighted = 0

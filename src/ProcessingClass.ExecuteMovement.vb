@@ -464,7 +464,7 @@ Partial Public Class ProcessingClass
 						End If
 						game.Data.SFObj(tempSF).Ap = CInt(game.Data.SFObj(tempSF).Ap - game.EditObj.TempValue(map2).Value(x2, y2))
 
-						If game.Data.RuleVar(407) > 0 Then
+						If game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup) > 0 Then
 							'+ make ammo items for the unit stack
 							'ha starting from a hex the came from array gives a bigger value then the unit loses ammo items
 							e = 0
@@ -484,8 +484,8 @@ Partial Public Class ProcessingClass
 								game.Data.UnitObj(unr).items = New ItemList
 							End If
 							If e > 0 Then
-								Dim item As Integer = game.Data.SFTypeObj(tempUnit).SFTypeVar(CInt(CSng(game.Data.RuleVar(407) + 0)))
-								cont2 = game.Data.SFTypeObj(tempUnit).SFTypeVar(CInt(CSng(game.Data.RuleVar(407) + 1)))
+								Dim item As Integer = game.Data.SFTypeObj(tempUnit).SFTypeVar(CInt(CSng(game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup) + 0)))
+								cont2 = game.Data.SFTypeObj(tempUnit).SFTypeVar(CInt(CSng(game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup) + 1)))
 								If item > 0 And cont2 > 0 Then
 									Dim ItemNr As Integer
 									Dim ItemNrExact As Single

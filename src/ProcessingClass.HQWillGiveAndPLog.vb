@@ -158,7 +158,7 @@ Partial Public Class ProcessingClass
 
     Public Sub WritePLog(s As String)
         ' Logging happens only for super-admin, rule 948 set, or debug sessions.
-        If game.SuperAdminRights = False And game.Data.RuleVar(948) < 1 And game.EventRelatedObj.Helper_IsDebug = False Then Exit Sub
+        If game.SuperAdminRights = False And game.Data.RuleVar(EventRelatedClass.eInt.LogWriteDuringGame) < 1 And game.EventRelatedObj.Helper_IsDebug = False Then Exit Sub
         Dim file As System.IO.StreamWriter
         ' CreateText replaces any existing log of the same name. The in-memory log is kept.
         file = System.IO.File.CreateText(game.AppPath + "logs/" + s + ".txt")
@@ -171,7 +171,7 @@ Partial Public Class ProcessingClass
     End Sub
 
     Public Sub AddPLog(s As String)
-        If game.SuperAdminRights = False And game.Data.RuleVar(948) < 1 And game.EventRelatedObj.Helper_IsDebug = False Then Exit Sub
+        If game.SuperAdminRights = False And game.Data.RuleVar(EventRelatedClass.eInt.LogWriteDuringGame) < 1 And game.EventRelatedObj.Helper_IsDebug = False Then Exit Sub
         plogcounter = plogcounter + 1
         ReDim Preserve plog(plogcounter)
         plog(plogcounter) = s

@@ -244,12 +244,12 @@ Partial Public Class Shadow_Economic_AI
         '==============================================================================================
         'Variables.
         '==============================================================================================
-        checkFood = CInt(ai.game.Data.RuleVar(407)) + 5
-        checkAmmo = CInt(ai.game.Data.RuleVar(407)) + 2
-        checkFuel = CInt(ai.game.Data.RuleVar(407)) + 0
-        requiredFood = CInt(ai.game.Data.RuleVar(407)) + 9
-        requiredAmmo = CInt(ai.game.Data.RuleVar(407)) + 8
-        requiredFuel = CInt(ai.game.Data.RuleVar(407)) + 7
+        checkFood = CInt(ai.game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup)) + 5
+        checkAmmo = CInt(ai.game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup)) + 2
+        checkFuel = CInt(ai.game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup)) + 0
+        requiredFood = CInt(ai.game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup)) + 9
+        requiredAmmo = CInt(ai.game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup)) + 8
+        requiredFuel = CInt(ai.game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup)) + 7
         Dim itemType As Integer = 0
         Dim itemAmount As Integer = 0
         VAR_UnitsCurrentAmmo = 0
