@@ -67,7 +67,7 @@ Partial Public Class EventRelatedClass
 
         If game.Data.UnitObj(unr).Historical = -1 Then Exit Sub
         ' Any type of 8 or higher skips trimming entirely.
-        If game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).Type >= 8 Then Exit Sub '8 climbingequip , 9 sleeping is acceptable item
+        If game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).Type >= tHistUnitType.SHQ Then Exit Sub '8 climbingequip , 9 sleeping is acceptable item
 
         Dim a As Integer
         Dim Suq As New SimpleList 'acceptable stuff quantity

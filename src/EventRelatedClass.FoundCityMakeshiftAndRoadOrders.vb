@@ -346,7 +346,7 @@ Partial Public Class EventRelatedClass
             For i As Integer = 0 To game.Data.UnitCounter
                 If game.Data.UnitObj(i).Regime = game.Data.Turn AndAlso game.Data.UnitObj(i).PreDef = -1 AndAlso game.Data.UnitObj(i).IsHQ = True Then
                     ii = game.Data.UnitObj(i).Historical
-                    If game.Data.HistoricalUnitObj(ii).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(ii).Type = tHistUnitType.SHQ Then
                         namn = i
                         ' IP is the prediction cost at the HQ's hex, so HQs farther from the road
                         ' start score worse.
@@ -534,7 +534,7 @@ Partial Public Class EventRelatedClass
         For ii = 0 To game.Data.UnitCounter
             If game.Data.UnitObj(ii).Regime = game.Data.Turn AndAlso game.Data.UnitObj(ii).PreDef = -1 AndAlso game.Data.UnitObj(ii).IsHQ = True Then
                 hist = game.Data.UnitObj(ii).Historical
-                If game.Data.HistoricalUnitObj(hist).Type = 8 Then
+                If game.Data.HistoricalUnitObj(hist).Type = tHistUnitType.SHQ Then
                     namn = ii
                     IP = game.EditObj.TempValue(0).Value(game.Data.UnitObj(namn).X, game.Data.UnitObj(namn).Y)
                     If IsNothing(game.Data.UnitObj(namn).items) Then

@@ -56,7 +56,7 @@ Partial Public Class EventRelatedClass
         game.Data.HistoricalUnitObj(histUnitId).People = 0
         game.Data.HistoricalUnitObj(histUnitId).TempRegime = regNr
         game.Data.HistoricalUnitObj(histUnitId).SmallGfx = -1
-        game.Data.HistoricalUnitObj(histUnitId).Type = 8
+        game.Data.HistoricalUnitObj(histUnitId).Type = tHistUnitType.SHQ
         ' The counter label uses the bare number, e.g. "S-3", while the name reads "3rd SHQ".
         game.Data.HistoricalUnitObj(histUnitId).CounterString = "S-" & shqCreateCountInt.ToString
         game.Data.HistoricalUnitObj(histUnitId).StartSize = 0

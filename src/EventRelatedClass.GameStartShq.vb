@@ -2212,7 +2212,7 @@ Partial Public Class EventRelatedClass
                 If game.Data.UnitObj(i).Regime = hed.reg And game.Data.UnitObj(i).IsHQ = True And game.Data.UnitObj(i).PreDef = -1 Then
                     hisIndex = game.Data.UnitObj(i).Historical
                     calcIndex = game.Data.HistoricalUnitObj(hisIndex).ID
-                    If calcIndex > 0 And game.Data.HistoricalUnitObj(hisIndex).Type < 8 Then
+                    If calcIndex > 0 And game.Data.HistoricalUnitObj(hisIndex).Type < tHistUnitType.SHQ Then
 
                         calcIndex2 = Val(game.Data.StringListObj(characterIndex).GetData2(6, 3, 7, calcIndex, 0))
                         If calcIndex2 < 1 Then

@@ -269,7 +269,7 @@ Partial Public Class EventRelatedClass
                 histid = game.Data.HistoricalUnitObj(game.Data.UnitObj(n).Historical).ID
                 ' Historical type below 8 asks for role 3, otherwise role 4; the next HQ up swaps
                 ' the two.
-                If game.Data.HistoricalUnitObj(game.Data.UnitObj(n).Historical).Type < 8 Then
+                If game.Data.HistoricalUnitObj(game.Data.UnitObj(n).Historical).Type < tHistUnitType.SHQ Then
                     Helper_GetFirstCommander = Helper_GetCharacterId(regimeid, 3, histid, 0, -1)
                 Else
                     Helper_GetFirstCommander = Helper_GetCharacterId(regimeid, 4, histid, 0, -1)
@@ -278,7 +278,7 @@ Partial Public Class EventRelatedClass
                     n = game.Data.UnitObj(n).HQ
                     If n > -1 Then
                         histid = game.Data.HistoricalUnitObj(game.Data.UnitObj(n).Historical).ID
-                        If game.Data.HistoricalUnitObj(game.Data.UnitObj(n).Historical).Type < 8 Then
+                        If game.Data.HistoricalUnitObj(game.Data.UnitObj(n).Historical).Type < tHistUnitType.SHQ Then
                             Helper_GetFirstCommander = Helper_GetCharacterId(regimeid, 4, histid, 0, -1)
                         Else
                             Helper_GetFirstCommander = Helper_GetCharacterId(regimeid, 3, histid, 0, -1)

@@ -332,7 +332,7 @@ Partial Public Class EventRelatedClass
             For temp1 = 0 To game.Data.UnitCounter
                 temp2 = game.Data.UnitObj(temp1).Historical
                 If temp2 > -1 And game.Data.UnitObj(temp1).PreDef = -1 And game.Data.UnitObj(temp1).Regime = game.Data.Turn Then
-                    If game.Data.HistoricalUnitObj(temp2).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(temp2).Type = tHistUnitType.SHQ Then
 
                         For itemnr = 16 To 22
 
@@ -537,7 +537,7 @@ Partial Public Class EventRelatedClass
         For temp1 = 0 To game.Data.UnitCounter
             temp2 = game.Data.UnitObj(temp1).Historical
             If temp2 > -1 And game.Data.UnitObj(temp1).PreDef = -1 And game.Data.UnitObj(temp1).Regime = game.Data.Turn Then
-                If game.Data.HistoricalUnitObj(temp2).Type = 8 Then
+                If game.Data.HistoricalUnitObj(temp2).Type = tHistUnitType.SHQ Then
 
                     foundvar = game.Data.FindLibVar("Zones", libname)
                     ' The zone of the unit's hex is passed to each sale.

@@ -491,7 +491,7 @@ Partial Public Class EventRelatedClass
             For a As Integer = 0 To DrawMod.TGame.Data.UnitCounter
                 If ((DrawMod.TGame.Data.UnitObj(a).PreDef = -1) And (DrawMod.TGame.Data.UnitObj(a).Regime = DrawMod.TGame.Data.Turn)) Then
                     Dim unitHis As Integer = DrawMod.TGame.Data.UnitObj(a).Historical
-                    If ((unitHis > -1)) AndAlso (DrawMod.TGame.Data.HistoricalUnitObj(unitHis).Type = 8) Then
+                    If ((unitHis > -1)) AndAlso (DrawMod.TGame.Data.HistoricalUnitObj(unitHis).Type = tHistUnitType.SHQ) Then
                         Dim ward_ID As Integer = DrawMod.TGame.Data.HistoricalUnitObj(unitHis).GiveHisVarValue(1025005)
                         ' Only on the round stored in the unit's history variable 1025005 does the
                         ' unit hand out supplies.

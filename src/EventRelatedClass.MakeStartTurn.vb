@@ -93,7 +93,7 @@ Partial Public Class EventRelatedClass
             For a = 0 To game.Data.UnitCounter
                 HistUnitID = game.Data.UnitObj(a).Historical
                 If HistUnitID > -1 And game.Data.UnitObj(a).PreDef = -1 And game.Data.UnitObj(a).Regime = game.Data.Turn Then
-                    If game.Data.HistoricalUnitObj(HistUnitID).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(HistUnitID).Type = tHistUnitType.SHQ Then
                         hx += 1
                     End If
 
@@ -150,7 +150,7 @@ Partial Public Class EventRelatedClass
                                 For b = 0 To game.Data.UnitCounter
                                     HistUnitID = game.Data.UnitObj(b).Historical
                                     If HistUnitID > -1 And game.Data.UnitObj(b).PreDef = -1 And game.Data.UnitObj(b).Regime = game.Data.Turn Then
-                                        If game.Data.HistoricalUnitObj(HistUnitID).Type = 8 Then
+                                        If game.Data.HistoricalUnitObj(HistUnitID).Type = tHistUnitType.SHQ Then
 
                                             bv.Add(b, game.EditObj.TempValue(0).Value(game.Data.UnitObj(b).X, game.Data.UnitObj(b).Y), 0, 0, 0, 0, 0, True, False)
 
@@ -178,7 +178,7 @@ Partial Public Class EventRelatedClass
                     ' Only non-HQ units without an HQ are given one, picked the same way from
                     ' the unit's own hex.
                     If game.Data.UnitObj(b).HQ = -1 Then
-                        If game.Data.HistoricalUnitObj(HistUnitID).Type <> 8 Then
+                        If game.Data.HistoricalUnitObj(HistUnitID).Type <> tHistUnitType.SHQ Then
 
                             bv = New SimpleList
                             game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, 8, 0, 200, game.Data.UnitObj(b).X, game.Data.UnitObj(b).Y, 0, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, False, False, 0, 1.0F, 0, 0, False, 0, -1)
@@ -186,7 +186,7 @@ Partial Public Class EventRelatedClass
                             For a = 0 To game.Data.UnitCounter
                                 x = game.Data.UnitObj(a).Historical
                                 If x > -1 And game.Data.UnitObj(a).PreDef = -1 And game.Data.UnitObj(a).Regime = game.Data.Turn Then
-                                    If game.Data.HistoricalUnitObj(x).Type = 8 Then
+                                    If game.Data.HistoricalUnitObj(x).Type = tHistUnitType.SHQ Then
 
                                         bv.Add(a, game.EditObj.TempValue(0).Value(game.Data.UnitObj(a).X, game.Data.UnitObj(a).Y), 0, 0, 0, 0, 0, True, False)
 
@@ -432,7 +432,7 @@ Partial Public Class EventRelatedClass
                 If game.Data.UnitObj(a).Regime = aa Then
                     y = game.Data.UnitObj(a).Historical
                     If y > -1 And game.Data.UnitObj(a).X > -1 And game.Data.UnitObj(a).PreDef = -1 Then
-                        If game.Data.HistoricalUnitObj(y).Type = 8 Then
+                        If game.Data.HistoricalUnitObj(y).Type = tHistUnitType.SHQ Then
                             db += 1
                             ' db keeps counting past 3, but only the first four points are
                             ' stored.

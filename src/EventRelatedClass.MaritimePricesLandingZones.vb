@@ -115,7 +115,7 @@ Partial Public Class EventRelatedClass
             For j = 0 To game.Data.UnitCounter
                 If game.Data.UnitObj(j).Regime = played And game.Data.UnitObj(j).PreDef = -1 Then
                     If game.Data.UnitObj(j).Historical > -1 Then
-                        If game.Data.HistoricalUnitObj(game.Data.UnitObj(j).Historical).Type > 5 Then
+                        If game.Data.HistoricalUnitObj(game.Data.UnitObj(j).Historical).Type > tHistUnitType.OHQ Then
                             For k = 0 To game.Data.UnitObj(j).items.list.Counter
                                 helpList3.AddWeight(game.Data.UnitObj(j).items.list.Id(k), game.Data.UnitObj(j).items.list.Weight(k), 0, 0, 0, 0, 0, True, False, False)
                             Next

@@ -163,7 +163,7 @@ Partial Public Class EventRelatedClass
         ' The higher HQ is the parent HQ itself when its historical Type is 8, and otherwise the
         ' parent's own HQ. It stays -1 when the unit has no HQ.
         If UnitHQ > -1 Then
-            If game.Data.HistoricalUnitObj(UnitHQ).Type = 8 Then 'the UnitHQ is HHQ
+            If game.Data.HistoricalUnitObj(UnitHQ).Type = tHistUnitType.SHQ Then 'the UnitHQ is HHQ
                 lCON191 = lCoH
             Else
                 lCON191 = game.Data.UnitObj(lCoH).HQ
@@ -283,7 +283,7 @@ Partial Public Class EventRelatedClass
                             TempList.AddWeight(SFC, game.Data.SFObj(SFC).Qty, 0, 0, 0, 0, 0, True, False, False)
                             TempList2.AddWeight(HistUnr, game.Data.SFObj(SFC).Qty, 0, 0, 0, 0, 0, True, False, False)
                             If game.Data.UnitObj(HistUnr).IsHQ Then
-                                If game.Data.HistoricalUnitObj(game.Data.UnitObj(HistUnr).Historical).Type = 5 Then
+                                If game.Data.HistoricalUnitObj(game.Data.UnitObj(HistUnr).Historical).Type = tHistUnitType.OHQ Then
                                     HLHistUnrList.AddWeight(HistUnr, game.Data.SFObj(SFC).Qty, 0, 0, 0, 0, 0, True, False, False)
                                 End If
                             End If
@@ -598,7 +598,7 @@ Partial Public Class EventRelatedClass
         End If
         UnitHQ = -1
         If OHQ > -1 Then
-            If game.Data.HistoricalUnitObj(OHQ).Type = 8 Then 'the OHQ is SHQ
+            If game.Data.HistoricalUnitObj(OHQ).Type = tHistUnitType.SHQ Then 'the OHQ is SHQ
                 UnitHQ = cislctemp
             Else
                 UnitHQ = game.Data.UnitObj(cislctemp).HQ

@@ -54,7 +54,7 @@ Partial Public Class EventRelatedClass
         If aunithistno > -1 Then
             ' An HQ whose historical type is 8 is treated as the upper HQ itself. Otherwise its
             ' parent HQ is used. If there is no HQ, aboveshqno stays -1.
-            If game.Data.HistoricalUnitObj(aunithistno).Type = 8 Then
+            If game.Data.HistoricalUnitObj(aunithistno).Type = tHistUnitType.SHQ Then
                 aboveshqno = hqno
             Else
                 aboveshqno = game.Data.UnitObj(hqno).HQ
@@ -191,7 +191,7 @@ Partial Public Class EventRelatedClass
                                 targets.AddWeight(sfnr2, game.Data.SFObj(sfnr2).Qty, 0, 0, 0, 0, 0, True, False, False)
                                 targetsunit.AddWeight(i, game.Data.SFObj(sfnr2).Qty, 0, 0, 0, 0, 0, True, False, False)
                                 If game.Data.UnitObj(i).IsHQ Then
-                                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(i).Historical).Type = 5 Then
+                                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(i).Historical).Type = tHistUnitType.OHQ Then
                                         targetsOHQ.AddWeight(i, game.Data.SFObj(sfnr2).Qty, 0, 0, 0, 0, 0, True, False, False)
                                     End If
                                 Else

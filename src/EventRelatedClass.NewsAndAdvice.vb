@@ -207,7 +207,7 @@ If game.Data.RegimeObj(game.Data.Turn).AI = False Then
 
                 ' A historical Type of 8 marks this HQ as a force. That switches the subordinate
                 ' weights below and labels the HQ itself SHQ instead of OHQ.
-                If game.Data.HistoricalUnitObj(RecruitLeaderID).Type = 8 Then
+                If game.Data.HistoricalUnitObj(RecruitLeaderID).Type = tHistUnitType.SHQ Then
                     Force = True
                 End If
 
@@ -394,7 +394,7 @@ zoning = -1
 For ThisAid = 0 To game.Data.UnitCounter
     If game.Data.UnitObj(ThisAid).PreDef = -1 And game.Data.UnitObj(ThisAid).Regime = game.Data.Turn Then
         If game.Data.UnitObj(ThisAid).Historical > -1 Then
-            If game.Data.HistoricalUnitObj(game.Data.UnitObj(ThisAid).Historical).Type = 5 Then
+            If game.Data.HistoricalUnitObj(game.Data.UnitObj(ThisAid).Historical).Type = tHistUnitType.OHQ Then
                 FormationCountTotal += 1
             End If
 

@@ -227,7 +227,7 @@ Partial Public Class EventRelatedClass
         If HQ1ID > -1 Then
             ' Type 8 marks an SHQ. UnitisHQ2 is the SHQ at the top of the chain. Only two levels
             ' are followed: the HQ itself, then the HQ's own HQ.
-            If game.Data.HistoricalUnitObj(HQ1ID).Type = 8 Then 'found SHQ
+            If game.Data.HistoricalUnitObj(HQ1ID).Type = tHistUnitType.SHQ Then 'found SHQ
                 UnitisHQ2 = UnitisHQ
             Else
                 UnitisHQ2 = game.Data.UnitObj(UnitisHQ).HQ
@@ -281,10 +281,10 @@ Partial Public Class EventRelatedClass
             If game.Data.UnitObj(UnitisHQ).IsHQ = True Then
                 UnitisHQLevel = True
             End If
-            If game.Data.HistoricalUnitObj(HQ1ID).Type = 8 Then UnitisHQLevel = False
+            If game.Data.HistoricalUnitObj(HQ1ID).Type = tHistUnitType.SHQ Then UnitisHQLevel = False
         End If
 
-        If game.Data.HistoricalUnitObj(tv1).Type = 8 Then UnitisSHQ = True
+        If game.Data.HistoricalUnitObj(tv1).Type = tHistUnitType.SHQ Then UnitisSHQ = True
 
         If ztest13 = True Then UnitisHQLevel = False
         tempbool2 = False
@@ -302,7 +302,7 @@ Partial Public Class EventRelatedClass
         For loopvar2 = 0 To game.Data.UnitCounter
             If game.Data.UnitObj(loopvar2).PreDef = -1 And game.Data.UnitObj(loopvar2).Regime = game.Data.Turn And game.Data.UnitObj(loopvar2).IsHQ = True Then
                 tiref0 = game.Data.UnitObj(loopvar2).Historical
-                If (game.Data.HistoricalUnitObj(tiref0).Type >= 8) Then HQCount = HQCount + 1
+                If (game.Data.HistoricalUnitObj(tiref0).Type >= tHistUnitType.SHQ) Then HQCount = HQCount + 1
             End If
 
         Next
@@ -318,7 +318,7 @@ Partial Public Class EventRelatedClass
         ' Replacement orders are offered only to non-SHQ (Type < 8), non-militia units.
         Dim ZWrepl0 As Boolean = True
         'hq can have reinforcement
-        If (game.Data.HistoricalUnitObj(tv1).Type >= 8) Then ZWrepl0 = False
+        If (game.Data.HistoricalUnitObj(tv1).Type >= tHistUnitType.SHQ) Then ZWrepl0 = False
         If (ztest13 = True) Then ZWrepl0 = False
 
         Dim ZWDisband0 As Boolean = False
@@ -343,7 +343,7 @@ Partial Public Class EventRelatedClass
             ' 22 for the Sea Dam% row. FLAG7 goes to key 12 and FLAG16 goes to key 22. FLAG13..15
             ' go to keys 13..15, and FLAG17..19 go to keys 23..25. Key 4 is never written, just as
             ' row 4 is never drawn.
-            If game.Data.HistoricalUnitObj(tv1).Type >= 8 Then
+            If game.Data.HistoricalUnitObj(tv1).Type >= tHistUnitType.SHQ Then
                 game.Data.UnitObj(oldzone).lisInstructions.Add(2, tv2, 0, 0, 0, 0, 0, True, False)
                 game.Data.UnitObj(oldzone).lisInstructions.Add(3, tv3, 0, 0, 0, 0, 0, True, False)
                 game.Data.UnitObj(oldzone).lisInstructions.Add(5, tv5, 0, 0, 0, 0, 0, True, False)
@@ -683,7 +683,7 @@ Partial Public Class EventRelatedClass
             tv7 = startY
 
             ' The SHQ logistics rows test Type = 8, while the action pass tests Type >= 8.
-            If (game.Data.HistoricalUnitObj(tv1).Type = 8) Then
+            If (game.Data.HistoricalUnitObj(tv1).Type = tHistUnitType.SHQ) Then
                 zwreplallowed0 = True
                 tv6 = 50
                 'truthfully I should move it to a separate tab as it is long............ 
@@ -1072,7 +1072,7 @@ Partial Public Class EventRelatedClass
                     'now add the color
                     tv6 = 50
                     ' Only operational HQs (IsHQ and Type < 8) get a colour code.
-                    If (game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True And game.Data.HistoricalUnitObj(tv1).Type < 8) Then
+                    If (game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True And game.Data.HistoricalUnitObj(tv1).Type < tHistUnitType.SHQ) Then
 
                         tv7 = tv7 + 10
                         IO_AddText("OHQ Color Code", tv6, tv7, 650, IO_ColNr.Black, IO_FontNr.RegularBiggerBold, False, False, False, False)
@@ -1285,7 +1285,7 @@ Partial Public Class EventRelatedClass
                                         ' For an OHQ, Data1 holds the slot capacity: column 28 of
                                         ' its formation, or 8 for an HQ with TempVar1 = 1. SHQs go
                                         ' to list1 instead.
-                                        If game.Data.HistoricalUnitObj(tempint1).Type <> 8 Then
+                                        If game.Data.HistoricalUnitObj(tempint1).Type <> tHistUnitType.SHQ Then
                                             tiref1 = CInt(Val(game.Data.StringListObj(sriRRCountersId).GetData(0, tiref0, 28)))
                                             ' An HQ may already be in the list, added earlier with
                                             ' Data1 0 by one of its attached units. In that case

@@ -370,7 +370,7 @@ Partial Public Class EventRelatedClass
             ' ID. It is ByRef but is not changed here.
             If game.Data.UnitObj(u).PreDef = -1 And game.Data.UnitObj(u).Regime = regimeId Then
                 t = game.Data.UnitObj(u).Historical
-                If game.Data.HistoricalUnitObj(t).Type < 5 And game.Data.HistoricalUnitObj(t).GiveHisVarValue(11) > 0 Then 'has limited supply
+                If game.Data.HistoricalUnitObj(t).Type < tHistUnitType.OHQ And game.Data.HistoricalUnitObj(t).GiveHisVarValue(11) > 0 Then 'has limited supply
                     temp = game.Data.HistoricalUnitObj(t).GiveHisVarValue(51)
                     If temp >= 9999 Then 'infinite supply (note how only enemy can perform 'destruction)
                         Helper_MakeListForUnitRequests(datalib, game.Data.HistoricalUnitObj(t).ID, True, False, False)

@@ -954,7 +954,7 @@ Partial Public Class EventRelatedClass
                     For unitNr = 0 To game.Data.UnitCounter
                         If game.Data.UnitObj(unitNr).PreDef = -1 And game.Data.UnitObj(unitNr).Regime = useRegNr Then
                             Dim hmilId As Integer = game.Data.UnitObj(unitNr).Historical
-                            If ((game.Data.HistoricalUnitObj(hmilId).Type = 8 And y = 2) Or (game.Data.HistoricalUnitObj(hmilId).Type <= 5 And y = 1)) AndAlso game.Data.UnitObj(unitNr).IsHQ = True Then
+                            If ((game.Data.HistoricalUnitObj(hmilId).Type = tHistUnitType.SHQ And y = 2) Or (game.Data.HistoricalUnitObj(hmilId).Type <= 5 And y = 1)) AndAlso game.Data.UnitObj(unitNr).IsHQ = True Then
                                 Dim historicalCommanderId As Integer = game.Data.UnitObj(unitNr).Historical
                                 Dim persistentSupportBonusSource As String = ""
                                 Dim debug(game.Data.StringListObj(origVoteBlockDiplo).GetHighestValue(0, False) + 100) As String

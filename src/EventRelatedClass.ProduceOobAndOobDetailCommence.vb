@@ -446,7 +446,7 @@ Partial Public Class EventRelatedClass
             ' The readiness penalty depends on the unit's historical type. Type 5 costs the unit
             ' and every unit attached to it 15% (80 becomes 68). Types below 5 cost only the unit
             ' 30% (80 becomes 56). Higher types keep their readiness.
-            If game.Data.HistoricalUnitObj(oldbaseType).Type = 5 Then
+            If game.Data.HistoricalUnitObj(oldbaseType).Type = tHistUnitType.OHQ Then
                 For x As Integer = 0 To game.Data.UnitCounter
                     If game.Data.UnitObj(x).HQ = unit Or x = unit Then
                         ' SFCount is the last valid index, so -1 means no subformations and the
@@ -457,7 +457,7 @@ Partial Public Class EventRelatedClass
                         Next
                     End If
                 Next
-            ElseIf game.Data.HistoricalUnitObj(oldbaseType).Type < 5 Then
+            ElseIf game.Data.HistoricalUnitObj(oldbaseType).Type < tHistUnitType.OHQ Then
                 For n As Integer = 0 To game.Data.UnitObj(unit).SFCount
                     Dim sf5 As Integer = game.Data.UnitObj(unit).SFList(n)
                     game.Data.SFObj(sf5).Rdn = game.Data.SFObj(sf5).Rdn * 0.7
@@ -544,7 +544,7 @@ Partial Public Class EventRelatedClass
             game.Data.UnitObj(choice4).SOReplacementPercent = 0
 
             ' Removal depends on the selected unit's historical type, not on choice4's.
-            If game.Data.HistoricalUnitObj(oldType).Type = 8 Then
+            If game.Data.HistoricalUnitObj(oldType).Type = tHistUnitType.SHQ Then
 
                 Dim characterID2 As Integer = Helper_GetCharacterId(game.Data.RegimeObj(game.Data.Turn).id, 4, game.Data.HistoricalUnitObj(oldType).ID, -1, -1)
                 ' Only a character ID above 0 updates the prestige list.

@@ -887,7 +887,7 @@ Partial Public Class EventRelatedClass
             TempValue = 0
             For counter1 = 0 To game.Data.UnitCounter
                 HisNr = game.Data.UnitObj(counter1).Historical
-                If HisNr > -1 And game.Data.UnitObj(counter1).PreDef = -1 And game.Data.UnitObj(counter1).Regime = game.Data.Turn AndAlso game.Data.HistoricalUnitObj(HisNr).Type = 8 Then
+                If HisNr > -1 And game.Data.UnitObj(counter1).PreDef = -1 And game.Data.UnitObj(counter1).Regime = game.Data.Turn AndAlso game.Data.HistoricalUnitObj(HisNr).Type = tHistUnitType.SHQ Then
                     TempValue += 1
                 End If
             Next
@@ -959,7 +959,7 @@ Partial Public Class EventRelatedClass
                 HisNr3 = game.Data.UnitObj(counter1).Historical
                 ' Only this regime's live HQs below SHQ level (historical type < 8) that have a
                 ' formation type are checked for missing sub-units.
-                If HisNr3 > -1 And game.Data.UnitObj(counter1).PreDef = -1 And game.Data.UnitObj(counter1).Regime = game.Data.Turn AndAlso (game.Data.UnitObj(counter1).IsHQ And game.Data.HistoricalUnitObj(HisNr3).Type < 8) Then
+                If HisNr3 > -1 And game.Data.UnitObj(counter1).PreDef = -1 And game.Data.UnitObj(counter1).Regime = game.Data.Turn AndAlso (game.Data.UnitObj(counter1).IsHQ And game.Data.HistoricalUnitObj(HisNr3).Type < tHistUnitType.SHQ) Then
                     FormationTypeId3 = game.Data.HistoricalUnitObj(HisNr3).GiveHisVarValue(1)
                     If FormationTypeId3 > 0 Then
                         HQType3 = game.Data.HistoricalUnitObj(HisNr3).GiveHisVarValue(3)

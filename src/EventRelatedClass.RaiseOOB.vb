@@ -115,7 +115,7 @@ Partial Public Class EventRelatedClass
             For tempCounter = 0 To game.data.mapobj(0).hexobj(x, y).unitcounter
                 tempCounter2 = game.Data.MapObj(0).HexObj(x, y).UnitList(tempCounter)
                 If game.Data.UnitObj(tempCounter2).Historical > -1 And game.Data.UnitObj(tempCounter2).IsHQ = True Then
-                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(tempCounter2).Historical).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(tempCounter2).Historical).Type = tHistUnitType.SHQ Then
                         tempUnit = tempCounter2
                     End If
                 End If
@@ -338,7 +338,7 @@ Partial Public Class EventRelatedClass
                         End If
                         If atype > 0 Then game.Data.HistoricalUnitObj(newHis).SmallGfx = atype
                         ' Historical type 5 marks an HQ, and 1 marks any other unit.
-                        If toeType = 1 Then game.Data.HistoricalUnitObj(newHis).Type = 5 Else game.Data.HistoricalUnitObj(newHis).Type = 1
+                        If toeType = 1 Then game.Data.HistoricalUnitObj(newHis).Type = tHistUnitType.OHQ Else game.Data.HistoricalUnitObj(newHis).Type = 1
                         game.Data.UnitObj(newUnit).Name = nameShort
                         game.Data.UnitObj(newUnit).Regime = targetRegime
                         If toeType = 1 Or minDis = 1 Then

@@ -249,7 +249,7 @@ Partial Public Class EventRelatedClass
             If UnitHistIndex > -1 And game.Data.UnitObj(StrSlot).PreDef = -1 Then
                 If game.Data.UnitObj(StrSlot).Regime = game.Data.Turn Then
 
-                    If game.Data.HistoricalUnitObj(UnitHistIndex).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(UnitHistIndex).Type = tHistUnitType.SHQ Then
                         game.Data.UnitObj(StrSlot).items.list.Remove(16)
                         game.Data.UnitObj(StrSlot).items.list.Remove(17)
                         game.Data.UnitObj(StrSlot).items.list.Remove(18)

@@ -69,7 +69,7 @@ Partial Public Class EventRelatedClass
         Dim DistributionUnit As Integer = -1
         If LIS_SHQ_HisID > -1 Then
             ' A type 8 HQ hands out its own troops. Any other HQ defers to its parent HQ.
-            If game.Data.HistoricalUnitObj(LIS_SHQ_HisID).Type = 8 Then
+            If game.Data.HistoricalUnitObj(LIS_SHQ_HisID).Type = tHistUnitType.SHQ Then
                 DistributionUnit = LIS_SHQ_ID
             Else
                 DistributionUnit = game.Data.UnitObj(LIS_SHQ_ID).HQ

@@ -196,11 +196,11 @@ Partial Public Class EventRelatedClass
     Public Function GetOHQ(unr As Integer) As Integer
         If game.Data.UnitObj(unr).Historical > -1 Then
 
-            If game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).Type = 5 Then
+            If game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).Type = tHistUnitType.OHQ Then
                 Return unr
             ElseIf game.Data.UnitObj(unr).HQ > -1 Then
                 If game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical > -1 Then
-                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical).Type = 5 Then
+                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical).Type = tHistUnitType.OHQ Then
                         Return game.Data.UnitObj(unr).HQ
                     End If
                 End If
@@ -218,13 +218,13 @@ Partial Public Class EventRelatedClass
 
         If game.Data.UnitObj(unr).Historical > -1 Then
 
-            If game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).Type = 8 Then
+            If game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).Type = tHistUnitType.SHQ Then
                 Return unr
             ElseIf game.Data.UnitObj(unr).HQ > -1 Then
 
                 If game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical > -1 Then
 
-                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical).Type = tHistUnitType.SHQ Then
                         Return game.Data.UnitObj(unr).HQ
                     ElseIf game.Data.UnitObj(game.Data.UnitObj(unr).HQ).HQ > -1 Then
 
@@ -382,7 +382,7 @@ Partial Public Class EventRelatedClass
         ' Only the unit's own historical type decides SHQ handling. Units that are merely under an
         ' SHQ are treated as ordinary units.
         If game.Data.UnitObj(unr).Historical > -1 Then
-            If game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).Type = 8 Then isSHQ = True
+            If game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical).Type = tHistUnitType.SHQ Then isSHQ = True
         End If
 
         Dim SFToLose As New SimpleList

@@ -409,13 +409,13 @@ Partial Public Class EventRelatedClass
                     'add atm hq to unit list
                     unitList.AddWeight(999999, 1, 0, 0, 0, 0, 0, True, False, False)
                 Else
-                    If game.Data.HistoricalUnitObj(tId).Type >= 8 Then
+                    If game.Data.HistoricalUnitObj(tId).Type >= tHistUnitType.SHQ Then
                         unitList.AddWeight(999998, 1, 0, 0, 0, 0, 0, True, False, False)
                     Else
                         If game.Data.HistoricalUnitObj(tId).BattleGroup > 0 Then
                             unitList.AddWeight(999997, 1, 0, 0, 0, 0, 0, True, False, False)
                         Else
-                            If game.Data.HistoricalUnitObj(tId).Type = 5 _
+                            If game.Data.HistoricalUnitObj(tId).Type = tHistUnitType.OHQ _
                             And game.Data.HistoricalUnitObj(tId).TempVar1 = 1 Then
                                 unitList.AddWeight(999996, 1, 0, 0, 0, 0, 0, True, False, False)
                             Else

@@ -347,7 +347,7 @@ Partial Public Class EventRelatedClass
                 Dim leaderId As Integer = game.Data.HistoricalUnitObj(historicalId).ID
                 Dim unitgroup As Integer
                 ' Type 8 puts the HQ in group 1, which shows as SHQ when it has no leader.
-                If game.Data.HistoricalUnitObj(historicalId).Type = 8 Then unitgroup = 1 Else unitgroup = 2
+                If game.Data.HistoricalUnitObj(historicalId).Type = tHistUnitType.SHQ Then unitgroup = 1 Else unitgroup = 2
                 Dim totcount As Integer = 0
                 Dim inftot As Integer = 0
                 Dim inftotspend As Integer = 0

@@ -1007,7 +1007,7 @@ Partial Public Class EventRelatedClass
         For h = 0 To game.Data.UnitCounter
             If game.Data.UnitObj(h).Regime = game.Data.Turn Then
                 If game.Data.UnitObj(h).Historical > -1 Then
-                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(h).Historical).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(h).Historical).Type = tHistUnitType.SHQ Then
                         For logIndex = 0 To game.Data.UnitObj(h).LogCounter
                             ' In a 304 entry, LogData3 is the count and LogData1 is the unit type,
                             ' named from the plural list.

@@ -471,7 +471,7 @@ Partial Public Class EventRelatedClass
             End If
             Dim UnitDummy3 As Integer = -1
             If Hist2 > -1 Then
-                If game.Data.HistoricalUnitObj(Hist2).Type = 8 Then
+                If game.Data.HistoricalUnitObj(Hist2).Type = tHistUnitType.SHQ Then
                     UnitDummy3 = UnitDummmy_HQ1
                 Else
                     UnitDummy3 = game.Data.UnitObj(UnitDummmy_HQ1).HQ

@@ -169,7 +169,7 @@ Partial Public Class EventRelatedClass
                     Dim isSHQ As Boolean = False
                     ' Historical type 8 counts as an SHQ here. It skips the HQ Power check on
                     ' subordinates and uses a different commander lookup.
-                    If game.Data.HistoricalUnitObj(hisID).Type = 8 Then isSHQ = True
+                    If game.Data.HistoricalUnitObj(hisID).Type = tHistUnitType.SHQ Then isSHQ = True
                     Dim foundPoints As Integer = 0
                     Dim actualValue As Integer
                     Dim tempID As Integer = -1
@@ -490,7 +490,7 @@ Partial Public Class EventRelatedClass
             If hisID > -1 And game.Data.UnitObj(i).PreDef = -1 And game.Data.UnitObj(i).Regime = game.Data.Turn Then
                 If game.Data.UnitObj(i).IsHQ = True Then
                     Dim isSHQ As Boolean = False
-                    If game.Data.HistoricalUnitObj(hisID).Type = 8 Then isSHQ = True
+                    If game.Data.HistoricalUnitObj(hisID).Type = tHistUnitType.SHQ Then isSHQ = True
                     If isSHQ = True Then
                         Dim foundPoints As Integer = 0
                         Dim fromZoneSent As Integer = 0, fromZone As Integer = 0

@@ -805,7 +805,7 @@ Partial Public Class EventRelatedClass
         game.Data.HistoricalUnitObj(newHisUnitNr).TempVar1 = 1 'This means that the unit is an air command
         game.Data.HistoricalUnitObj(newHisUnitNr).TempRegime = regNr
         game.Data.HistoricalUnitObj(newHisUnitNr).SmallGfx = -1
-        game.Data.HistoricalUnitObj(newHisUnitNr).Type = 5
+        game.Data.HistoricalUnitObj(newHisUnitNr).Type = tHistUnitType.OHQ
         game.Data.HistoricalUnitObj(newHisUnitNr).CounterString = "Air." & character.ToString
         game.Data.HistoricalUnitObj(newHisUnitNr).StartSize = 0
         game.Data.HistoricalUnitObj(newHisUnitNr).SubParts(0) = game.Data.UnitObj(unitNr).PreDef

@@ -83,7 +83,7 @@ Partial Public Class EventRelatedClass
                                 If ZoneLoop > -1 Then
                                     ' Only HQs whose historical unit has a value above -1 in var 1
                                     ' and is type 8 are listed as targets.
-                                    If .HistoricalUnitObj(LocId).Type = 8 Then
+                                    If .HistoricalUnitObj(LocId).Type = tHistUnitType.SHQ Then
                                         'This unit could be presented
                                         Me2.Add(RegimeLoop, 1, 0, 0, 0, 0, 0, True, False)
                                     End If

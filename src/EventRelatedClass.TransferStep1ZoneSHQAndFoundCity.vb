@@ -459,7 +459,7 @@ Partial Public Class EventRelatedClass
                 If SHQ_HistNr > -1 Then
                     SHQ_HisVar = game.Data.HistoricalUnitObj(SHQ_HistNr).GiveHisVarValue(1)
                     If SHQ_HisVar > -1 Then
-                        If game.Data.HistoricalUnitObj(SHQ_HistNr).Type = 8 Then
+                        If game.Data.HistoricalUnitObj(SHQ_HistNr).Type = tHistUnitType.SHQ Then
                             'That SHQ exists, is owned by my regime, is active, has a hist nr and is a regular SHQ. Let's add it's details to the List.
                             SHQList.Add(SHQ_UnitNr, 1, 0, 0, 0, 0, 0, True, False)
 
@@ -816,7 +816,7 @@ Partial Public Class EventRelatedClass
                 UnitHistoricalNr = game.Data.UnitObj(SHQNr).Historical
                 ' This list checks only historical Type 8. It applies no GiveHisVarValue check, so
                 ' it can differ from the zone SHQ list.
-                If UnitHistoricalNr > -1 AndAlso game.Data.HistoricalUnitObj(UnitHistoricalNr).Type = 8 Then
+                If UnitHistoricalNr > -1 AndAlso game.Data.HistoricalUnitObj(UnitHistoricalNr).Type = tHistUnitType.SHQ Then
                     'OK SHQ found
                     DiTlisT.Add(SHQNr, 1, 0, 0, 0, 0, 0, True, False)
                     FoundSHQ += 1

@@ -149,7 +149,7 @@ Partial Public Class EventRelatedClass
             End If
             ' Historical type 8 marks the SHQ. It switches the lower panel to logistics flows and
             ' enables the production and trade buttons.
-            If game.Data.HistoricalUnitObj(Historical).Type = 8 Then
+            If game.Data.HistoricalUnitObj(Historical).Type = tHistUnitType.SHQ Then
                 ShqUnit = UnitID
             End If
         End If
@@ -232,7 +232,7 @@ Partial Public Class EventRelatedClass
         Else
             TempStr = "Unknown"
         End If
-        If game.Data.HistoricalUnitObj(Historical).Type = 8 Then
+        If game.Data.HistoricalUnitObj(Historical).Type = tHistUnitType.SHQ Then
             TempStr = "Unit is a SHQ"
         ElseIf HQ_Unit > -1 Then
             TempStr = game.Data.UnitObj(HQ_Unit).Name
@@ -712,7 +712,7 @@ Partial Public Class EventRelatedClass
                         If A1 > 0 Then
 
                             ValueD = TempItems.list.FindWeight(ValueA, -1, -1, -1, -1, -1)
-                            If game.Data.HistoricalUnitObj(Historical).Type <> 8 AndAlso KnownStart.Data1(i) > 0 Then
+                            If game.Data.HistoricalUnitObj(Historical).Type <> tHistUnitType.SHQ AndAlso KnownStart.Data1(i) > 0 Then
                                 ' ValueA is reused here and no longer holds the item id. The code
                                 ' below reads KnownStart.Id(i) for the item.
                                 ValueA = CInt((KnownStart.Data2(i) * 100) / KnownStart.Data1(i))

@@ -66,7 +66,7 @@ Partial Public Class EventRelatedClass
 
         ' Units of Type 8 or above, and units whose his var 11 is above 0, never get the OHQ
         ' quality and replacement section.
-        If allowOHQ AndAlso game.Data.HistoricalUnitObj(thisHistoricalID).Type >= 8 Then
+        If allowOHQ AndAlso game.Data.HistoricalUnitObj(thisHistoricalID).Type >= tHistUnitType.SHQ Then
             allowOHQ = False
         End If
 
@@ -102,7 +102,7 @@ Partial Public Class EventRelatedClass
             ' A unit of Type 8 or above keeps its logistics limits as instructions on itself,
             ' keyed by flag number. Key 4 is not written here, matching the drawing loop, which
             ' skips 4.
-            If game.Data.HistoricalUnitObj(thisHistoricalID).Type >= 8 Then
+            If game.Data.HistoricalUnitObj(thisHistoricalID).Type >= tHistUnitType.SHQ Then
                 'Logistics of an individual SHQ only for now
                 'Remember that operation is against the unit itself, not OHQ
                 game.Data.UnitObj(unit_to_show).lisInstructions.Add(2, flag2, 0, 0, 0, 0, 0, True, False)
@@ -260,7 +260,7 @@ Partial Public Class EventRelatedClass
 
             If activeTabID = 1 Then
                 'order flags for HQ logistics, and with slider the replacement percentage.
-                If thisHistoricalID > -1 AndAlso game.Data.HistoricalUnitObj(thisHistoricalID).Type = 8 Then
+                If thisHistoricalID > -1 AndAlso game.Data.HistoricalUnitObj(thisHistoricalID).Type = tHistUnitType.SHQ Then
                     startX = 50
                     IO_AddText("SHQ Logistics limitations", startX, startY, 650, IO_ColNr.Black, IO_FontNr.RegularBiggerBold, False, False, False, False)
                     startY = startY + 40
@@ -496,7 +496,7 @@ Partial Public Class EventRelatedClass
                     startX = 50
                     ' The colour selector is shown only for HQ units below Type 8. The swatch is
                     ' drawn at alpha 150 over the unit's RGB.
-                    If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True And game.Data.HistoricalUnitObj(thisHistoricalID).Type < 8 Then
+                    If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True And game.Data.HistoricalUnitObj(thisHistoricalID).Type < tHistUnitType.SHQ Then
                         startY = startY + 10
                         IO_AddText("OHQ Color Code", startX, startY, 650, IO_ColNr.Black, IO_FontNr.RegularBiggerBold, False, False, False, False)
                         startY = startY + 40

@@ -233,7 +233,7 @@ Partial Public Class EventRelatedClass
                             game.Data.UnitObj(UnitIDc).PreDef = -1
                             ' Remembers an HQ of historical type 5 that was placed. When several
                             ' are placed, the last one found is kept.
-                            If game.Data.UnitObj(UnitIDc).IsHQ AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(UnitIDc).Historical).Type = 5 Then
+                            If game.Data.UnitObj(UnitIDc).IsHQ AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(UnitIDc).Historical).Type = tHistUnitType.OHQ Then
                                 PlId = UnitIDc
                             End If
                             For SF = 0 To game.Data.UnitObj(UnitIDc).SFCount

@@ -292,14 +292,14 @@ Partial Public Class EventRelatedClass
                     ' its direct HQ, else that HQ's own HQ. When the direct HQ is not type 8,
                     ' ohqHis is its historical record. Its his vars 28–41 then modify this
                     ' unit's needs, morale, readiness, XP, AP and entrenchment.
-                    If game.Data.HistoricalUnitObj(tmp1).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(tmp1).Type = tHistUnitType.SHQ Then
                         shqHisId = game.Data.HistoricalUnitObj(tmp1).ID
                     Else
                         tmp2 = game.Data.UnitObj(unitNr).HQ
                         If tmp2 > -1 Then
                             tmp1 = game.Data.UnitObj(tmp2).Historical
                             If tmp1 > -1 Then
-                                If game.Data.HistoricalUnitObj(tmp1).Type = 8 Then
+                                If game.Data.HistoricalUnitObj(tmp1).Type = tHistUnitType.SHQ Then
                                     shqHisId = game.Data.HistoricalUnitObj(tmp1).ID
                                 Else
                                     tmp2 = game.Data.UnitObj(tmp2).HQ
@@ -308,7 +308,7 @@ Partial Public Class EventRelatedClass
                                     If tmp2 > -1 Then
                                         ohqUnit = tmp2
                                         tmp1 = game.Data.UnitObj(tmp2).Historical
-                                        If tmp1 > -1 AndAlso game.Data.HistoricalUnitObj(tmp1).Type = 8 Then
+                                        If tmp1 > -1 AndAlso game.Data.HistoricalUnitObj(tmp1).Type = tHistUnitType.SHQ Then
                                             shqHisId = game.Data.HistoricalUnitObj(tmp1).ID
                                         End If
                                     End If
@@ -698,9 +698,9 @@ Partial Public Class EventRelatedClass
                     While walkUnit > -1
                         walkHis = game.Data.UnitObj(walkUnit).Historical
                         If game.Data.UnitObj(walkUnit).IsHQ Then
-                            If game.Data.HistoricalUnitObj(walkHis).Type = 8 Then
+                            If game.Data.HistoricalUnitObj(walkHis).Type = tHistUnitType.SHQ Then
                                 shqId = game.Data.HistoricalUnitObj(walkHis).ID
-                            ElseIf game.Data.HistoricalUnitObj(walkHis).Type = 5 Then
+                            ElseIf game.Data.HistoricalUnitObj(walkHis).Type = tHistUnitType.OHQ Then
                                 regimentId = game.Data.HistoricalUnitObj(walkHis).ID
                             End If
                         End If
@@ -1097,13 +1097,13 @@ Partial Public Class EventRelatedClass
                     tmp1 = game.Data.UnitObj(unitNr).Historical
                     ' armyHqId is the unit itself when it is an HQ of type below 8, else its
                     ' direct HQ when that HQ qualifies; otherwise −1.
-                    If game.Data.HistoricalUnitObj(tmp1).Type < 8 And game.Data.UnitObj(unitNr).IsHQ Then
+                    If game.Data.HistoricalUnitObj(tmp1).Type < tHistUnitType.SHQ And game.Data.UnitObj(unitNr).IsHQ Then
                         armyHqId = game.Data.HistoricalUnitObj(tmp1).ID
                     Else
                         tmp2 = game.Data.UnitObj(unitNr).HQ
                         If tmp2 > -1 Then
                             tmp1 = game.Data.UnitObj(tmp2).Historical
-                            If tmp1 > -1 AndAlso (game.Data.HistoricalUnitObj(tmp1).Type < 8 And game.Data.UnitObj(tmp2).IsHQ) Then
+                            If tmp1 > -1 AndAlso (game.Data.HistoricalUnitObj(tmp1).Type < tHistUnitType.SHQ And game.Data.UnitObj(tmp2).IsHQ) Then
                                 armyHqId = game.Data.HistoricalUnitObj(tmp1).ID
                             End If
                         End If
@@ -1127,9 +1127,9 @@ Partial Public Class EventRelatedClass
                     While walkUnit > -1
                         walkHis = game.Data.UnitObj(walkUnit).Historical
                         If game.Data.UnitObj(walkUnit).IsHQ Then
-                            If game.Data.HistoricalUnitObj(walkHis).Type = 8 Then
+                            If game.Data.HistoricalUnitObj(walkHis).Type = tHistUnitType.SHQ Then
                                 shqId = game.Data.HistoricalUnitObj(walkHis).ID
-                            ElseIf game.Data.HistoricalUnitObj(walkHis).Type = 5 Then
+                            ElseIf game.Data.HistoricalUnitObj(walkHis).Type = tHistUnitType.OHQ Then
                                 regimentId = game.Data.HistoricalUnitObj(walkHis).ID
                             End If
                         End If
@@ -1379,7 +1379,7 @@ Partial Public Class EventRelatedClass
                     ' Type-8 units start at −1. That extra pass treats the unit's recruits
                     ' (item 9) and colonists (item 12) as one pseudo-SF, so hazards can thin
                     ' them too.
-                    If game.Data.HistoricalUnitObj(hisNr).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(hisNr).Type = tHistUnitType.SHQ Then
                         startSf = -1
                     End If
                     For nr = startSf To game.Data.UnitObj(unitNr).SFCount
@@ -2711,7 +2711,7 @@ Partial Public Class EventRelatedClass
                             statList.AddWeight(24, sfAp * qty, 0, 0, 0, 0, 0, True, False, False)
                             ' Type-8 units always end with 0 AP, after every bonus; stat 25
                             ' records this.
-                            If hisNr > -1 AndAlso game.Data.HistoricalUnitObj(hisNr).Type = 8 Then
+                            If hisNr > -1 AndAlso game.Data.HistoricalUnitObj(hisNr).Type = tHistUnitType.SHQ Then
                                 sfAp = 0
                             End If
                             statList.AddWeight(25, sfAp * qty, 0, 0, 0, 0, 0, True, False, False)
@@ -3027,7 +3027,7 @@ Partial Public Class EventRelatedClass
                         unitNr = nr
                         hisNr = game.Data.UnitObj(nr).Historical
                         If (pass = 1 And game.Data.UnitObj(unitNr).IsHQ) Or (pass = 2 And Not game.Data.UnitObj(unitNr).IsHQ) Then
-                            If game.Data.UnitObj(unitNr).SFCount = -1 And (Not game.Data.UnitObj(unitNr).IsHQ Or game.Data.HistoricalUnitObj(hisNr).Type < 8) Then
+                            If game.Data.UnitObj(unitNr).SFCount = -1 And (Not game.Data.UnitObj(unitNr).IsHQ Or game.Data.HistoricalUnitObj(hisNr).Type < tHistUnitType.SHQ) Then
                                 skipRemove = False
                                 For nr2 = 0 To game.Data.UnitObj(unitNr).LogCounter
                                     If game.Data.UnitObj(unitNr).LogType(nr2) = 10 Then
@@ -3068,14 +3068,14 @@ Partial Public Class EventRelatedClass
                     entrenchUnitId = -1
                     unitNr = nr
                     tmp1 = game.Data.UnitObj(unitNr).Historical
-                    If game.Data.HistoricalUnitObj(tmp1).Type = 8 Then
+                    If game.Data.HistoricalUnitObj(tmp1).Type = tHistUnitType.SHQ Then
                         entrenchShqId = game.Data.HistoricalUnitObj(tmp1).ID
                     Else
                         tmp2 = game.Data.UnitObj(unitNr).HQ
                         If tmp2 > -1 Then
                             tmp1 = game.Data.UnitObj(tmp2).Historical
                             If tmp1 > -1 Then
-                                If game.Data.HistoricalUnitObj(tmp1).Type = 8 Then
+                                If game.Data.HistoricalUnitObj(tmp1).Type = tHistUnitType.SHQ Then
                                     entrenchShqId = game.Data.HistoricalUnitObj(tmp1).ID
                                 Else
                                     entrenchOhqUnit = tmp2
@@ -3084,7 +3084,7 @@ Partial Public Class EventRelatedClass
                                     If tmp2 > -1 Then
                                         entrenchOhqUnit = tmp2
                                         tmp1 = game.Data.UnitObj(tmp2).Historical
-                                        If tmp1 > -1 AndAlso game.Data.HistoricalUnitObj(tmp1).Type = 8 Then
+                                        If tmp1 > -1 AndAlso game.Data.HistoricalUnitObj(tmp1).Type = tHistUnitType.SHQ Then
                                             entrenchShqId = game.Data.HistoricalUnitObj(tmp1).ID
                                         End If
                                     End If
@@ -3099,9 +3099,9 @@ Partial Public Class EventRelatedClass
                     While unitNr > -1
                         hisNr = game.Data.UnitObj(unitNr).Historical
                         If game.Data.UnitObj(unitNr).IsHQ Then
-                            If game.Data.HistoricalUnitObj(hisNr).Type = 8 Then
+                            If game.Data.HistoricalUnitObj(hisNr).Type = tHistUnitType.SHQ Then
                                 shqId = game.Data.HistoricalUnitObj(hisNr).ID
-                            ElseIf game.Data.HistoricalUnitObj(hisNr).Type >= 5 Then
+                            ElseIf game.Data.HistoricalUnitObj(hisNr).Type >= tHistUnitType.OHQ Then
                                 regimentId = game.Data.HistoricalUnitObj(hisNr).ID
                             End If
                         End If
@@ -3250,7 +3250,7 @@ Partial Public Class EventRelatedClass
                         If xp < 25 Then
                             xp += 5
                         End If
-                        If hisNr > -1 AndAlso game.Data.HistoricalUnitObj(hisNr).Type = 8 Then
+                        If hisNr > -1 AndAlso game.Data.HistoricalUnitObj(hisNr).Type = tHistUnitType.SHQ Then
                             sfAp = 0
                         End If
                         game.Data.SFObj(sfNr).Ap = sfAp
@@ -3310,7 +3310,7 @@ Partial Public Class EventRelatedClass
                             allowed = True
                             hisNr = game.Data.UnitObj(unitNr).Historical
                             If game.Data.UnitObj(unitNr).IsHQ Then
-                                If game.Data.HistoricalUnitObj(hisNr).Type = 8 Then
+                                If game.Data.HistoricalUnitObj(hisNr).Type = tHistUnitType.SHQ Then
                                     If allowShq < 1 Then
                                         allowed = False
                                     End If
@@ -3450,7 +3450,7 @@ Partial Public Class EventRelatedClass
                             allowed2 = True
                             hisNr = game.Data.UnitObj(unitNr).Historical
                             If game.Data.UnitObj(unitNr).IsHQ Then
-                                If game.Data.HistoricalUnitObj(hisNr).Type = 8 Then
+                                If game.Data.HistoricalUnitObj(hisNr).Type = tHistUnitType.SHQ Then
                                     If allowShq < 1 Then
                                         allowed2 = False
                                     End If

@@ -62,7 +62,7 @@ Partial Public Class EventRelatedClass
             ' their var-1 row have compareOOBs cleared. That blocks every downgrade after this
             ' point.
             If isIndependent = True And hqHisNr > -1 Then
-                If game.Data.HistoricalUnitObj(hqHisNr).Type < 8 Then
+                If game.Data.HistoricalUnitObj(hqHisNr).Type < tHistUnitType.SHQ Then
                     lvl = game.Data.HistoricalUnitObj(hqHisNr).GiveHisVarValue(1)
                     minLvlOOB = CInt(Val(game.Data.StringListObj(uStrList).GetData(0, lvl, 2)))
                     If strngth >= minLvlOOB Then compareOOBs = False

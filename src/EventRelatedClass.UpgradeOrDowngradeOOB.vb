@@ -226,7 +226,7 @@ Partial Public Class EventRelatedClass
 
 
                             If desFlag = 1 Then
-                                game.Data.HistoricalUnitObj(historicalId).Type = 5
+                                game.Data.HistoricalUnitObj(historicalId).Type = tHistUnitType.OHQ
                             Else
                                 game.Data.HistoricalUnitObj(historicalId).Type = 1
                             End If

@@ -82,7 +82,7 @@ Partial Public Class EventRelatedClass
         ' A leader of historical type 8 makes the HQ itself the supply source; otherwise the
         ' supply source is that HQ's own HQ. GrandUpgradingUnit stays -1 when the unit has no HQ.
         If UnitLeader > -1 Then
-            If game.Data.HistoricalUnitObj(UnitLeader).Type = 8 Then
+            If game.Data.HistoricalUnitObj(UnitLeader).Type = tHistUnitType.SHQ Then
                 GrandUpgradingUnit = USHQ
             Else
                 GrandUpgradingUnit = game.Data.UnitObj(USHQ).HQ

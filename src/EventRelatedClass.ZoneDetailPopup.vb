@@ -332,7 +332,7 @@ Partial Public Class EventRelatedClass
                                 weight = game.Data.HistoricalUnitObj(ID).GiveHisVarValue(1)
                                 If weight > -1 Then
                                     'perhaps later add range and speed
-                                    If game.Data.HistoricalUnitObj(ID).Type = 8 Then
+                                    If game.Data.HistoricalUnitObj(ID).Type = tHistUnitType.SHQ Then
                                         potCommUnit.Add(i, 1, 0, 0, 0, 0, 0, True, False)
                                     End If
                                 End If
