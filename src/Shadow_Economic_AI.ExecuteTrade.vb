@@ -250,7 +250,7 @@ Partial Public Class Shadow_Economic_AI
             iCostDifference = Val(data.StringListObj(slotTraderZones).GetData(0, zoneList.Id(0), 1))
 
 
-            lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))
+            lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))
 
             ' Capped to the trader's stock in column 3.
             If lIsWeight < iHasTradedInCurrentSub Then
@@ -261,10 +261,10 @@ Partial Public Class Shadow_Economic_AI
             If iHasTradedInCurrentSub > 0 Then
                 'get cost
 
-                lCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 4))
+                lCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 4))
 
                 'update log
-                sTempLogString = data.StringListObj(slotItemType).GetData(0, CInt(ItemId), 1)
+                sTempLogString = data.StringListObj(slotItemType).GetData(0, ItemId, 1)
 
                 iTraderCredits = Val(data.StringListObj(slotTraders).GetData(0, iCostDifference, 1))
 
@@ -273,12 +273,12 @@ Partial Public Class Shadow_Economic_AI
                 iFinalCost = CInt(Math.Ceiling(lCost * iHasTradedInCurrentSub / 100))
 
 
-                AI.AddLog("Is missing" & iHasTradedInCurrentSub.ToString & "x " & itemName(CInt(ItemId)) & ". Price is at " & lCost.ToString & " => total cost: " & iFinalCost.ToString & " credits.")
+                AI.AddLog("Is missing" & iHasTradedInCurrentSub.ToString & "x " & itemName(ItemId) & ". Price is at " & lCost.ToString & " => total cost: " & iFinalCost.ToString & " credits.")
 
 
                 ' Flagged before the purchase is known to succeed, so even an unaffordable item is
                 ' kept out of selling.
-                lHasTradedItem(CInt(ItemId)) = True
+                lHasTradedItem(ItemId) = True
 
                 If iFinalCost > iAvailableCredits Then
                     ' Scales the amount to the credits, minus 1 to absorb the rounding up of the
@@ -296,11 +296,11 @@ Partial Public Class Shadow_Economic_AI
                     ' The trader's stock, the headquarters stock, the regime's credits and the
                     ' trader's credits change together. Skipping any of them breaks the balance
                     ' between the two sides.
-                    lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))
+                    lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))
                     lIsWeight = lIsWeight - iHasTradedInCurrentSub
-                    data.StringListObj(slotTraderItems).SetData2(0, iCostDifference, 1, CInt(ItemId), 3, lIsWeight, False)
+                    data.StringListObj(slotTraderItems).SetData2(0, iCostDifference, 1, ItemId, 3, lIsWeight, False)
 
-                    data.UnitObj(shqUnitNr).items.list.AddWeight(CInt(ItemId), iHasTradedInCurrentSub, 0, 0, 0, 0, 0, True, False, False)
+                    data.UnitObj(shqUnitNr).items.list.AddWeight(ItemId, iHasTradedInCurrentSub, 0, 0, 0, 0, 0, True, False, False)
                     iAvailableCredits = iAvailableCredits - iFinalCost
 
                     iTraderCredits = iTraderCredits + iFinalCost
@@ -309,8 +309,8 @@ Partial Public Class Shadow_Economic_AI
 
                     data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits, False)
 
-                    AI.AddLog("Just bought " & iHasTradedInCurrentSub.ToString & "x " & itemName(CInt(ItemId)) & " for " & iFinalCost.ToString & " credits.")
-                    lHasTradedItem(CInt(ItemId)) = True
+                    AI.AddLog("Just bought " & iHasTradedInCurrentSub.ToString & "x " & itemName(ItemId) & " for " & iFinalCost.ToString & " credits.")
+                    lHasTradedItem(ItemId) = True
 
 
                     If slotTradeLog > 0 Then
@@ -393,7 +393,7 @@ Partial Public Class Shadow_Economic_AI
             iCostDifference = Val(data.StringListObj(slotTraderZones).GetData(0, zoneList.Id(0), 1))
 
 
-            lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))
+            lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))
 
             If lIsWeight < iHasTradedInCurrentSub Then
                 iHasTradedInCurrentSub = lIsWeight
@@ -403,20 +403,20 @@ Partial Public Class Shadow_Economic_AI
             If iHasTradedInCurrentSub > 0 Then
                 'get cost
 
-                lCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 4))
+                lCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 4))
 
                 'update log
-                sTempLogString = data.StringListObj(slotItemType).GetData(0, CInt(ItemId), 1)
+                sTempLogString = data.StringListObj(slotItemType).GetData(0, ItemId, 1)
 
                 iTraderCredits = Val(data.StringListObj(slotTraders).GetData(0, iCostDifference, 1))
 
                 iFinalCost = CInt(Math.Ceiling(lCost * iHasTradedInCurrentSub / 100))
 
 
-                AI.AddLog("Is missing" & iHasTradedInCurrentSub.ToString & "x " & itemName(CInt(ItemId)) & ". Price is at " & lCost.ToString & " => total cost: " & iFinalCost.ToString & " credits.")
+                AI.AddLog("Is missing" & iHasTradedInCurrentSub.ToString & "x " & itemName(ItemId) & ". Price is at " & lCost.ToString & " => total cost: " & iFinalCost.ToString & " credits.")
 
 
-                lHasTradedItem(CInt(ItemId)) = True
+                lHasTradedItem(ItemId) = True
 
                 If iFinalCost > iAvailableCredits Then
                     iHasTradedInCurrentSub = CInt(Math.Floor(iHasTradedInCurrentSub * (iAvailableCredits / iFinalCost))) - 1
@@ -426,11 +426,11 @@ Partial Public Class Shadow_Economic_AI
 
                 If iFinalCost <= iAvailableCredits And iHasTradedInCurrentSub > 0 Then
 
-                    lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))
+                    lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))
                     lIsWeight = lIsWeight - iHasTradedInCurrentSub
-                    data.StringListObj(slotTraderItems).SetData2(0, iCostDifference, 1, CInt(ItemId), 3, lIsWeight, False)
+                    data.StringListObj(slotTraderItems).SetData2(0, iCostDifference, 1, ItemId, 3, lIsWeight, False)
 
-                    data.UnitObj(shqUnitNr).items.list.AddWeight(CInt(ItemId), iHasTradedInCurrentSub, 0, 0, 0, 0, 0, True, False, False)
+                    data.UnitObj(shqUnitNr).items.list.AddWeight(ItemId, iHasTradedInCurrentSub, 0, 0, 0, 0, 0, True, False, False)
                     iAvailableCredits = iAvailableCredits - iFinalCost
 
                     iTraderCredits = iTraderCredits + iFinalCost
@@ -439,8 +439,8 @@ Partial Public Class Shadow_Economic_AI
 
                     data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits, False)
 
-                    AI.AddLog("Just bought " & iHasTradedInCurrentSub.ToString & "x " & itemName(CInt(ItemId)) & " for " & iFinalCost.ToString & " credits.")
-                    lHasTradedItem(CInt(ItemId)) = True
+                    AI.AddLog("Just bought " & iHasTradedInCurrentSub.ToString & "x " & itemName(ItemId) & " for " & iFinalCost.ToString & " credits.")
+                    lHasTradedItem(ItemId) = True
 
 
                     If slotTradeLog > 0 Then
@@ -519,7 +519,7 @@ Partial Public Class Shadow_Economic_AI
             iCostDifference = Val(data.StringListObj(slotTraderZones).GetData(0, zoneList.Id(0), 1))
 
 
-            lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))
+            lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))
 
             If lIsWeight < iHasTradedInCurrentSub Then
                 iHasTradedInCurrentSub = lIsWeight
@@ -529,20 +529,20 @@ Partial Public Class Shadow_Economic_AI
             If iHasTradedInCurrentSub > 0 Then
                 'get cost
 
-                lCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 4))
+                lCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 4))
 
                 'update log
-                sTempLogString = data.StringListObj(slotItemType).GetData(0, CInt(ItemId), 1)
+                sTempLogString = data.StringListObj(slotItemType).GetData(0, ItemId, 1)
 
                 iTraderCredits = Val(data.StringListObj(slotTraders).GetData(0, iCostDifference, 1))
 
                 iFinalCost = CInt(Math.Ceiling(lCost * iHasTradedInCurrentSub / 100))
 
 
-                AI.AddLog("Is missing" & iHasTradedInCurrentSub.ToString & "x " & itemName(CInt(ItemId)) & ". Price is at " & lCost.ToString & " => total cost: " & iFinalCost.ToString & " credits.")
+                AI.AddLog("Is missing" & iHasTradedInCurrentSub.ToString & "x " & itemName(ItemId) & ". Price is at " & lCost.ToString & " => total cost: " & iFinalCost.ToString & " credits.")
 
 
-                lHasTradedItem(CInt(ItemId)) = True
+                lHasTradedItem(ItemId) = True
 
                 If iFinalCost > iAvailableCredits Then
                     iHasTradedInCurrentSub = CInt(Math.Floor(iHasTradedInCurrentSub * (iAvailableCredits / iFinalCost))) - 1
@@ -552,11 +552,11 @@ Partial Public Class Shadow_Economic_AI
 
                 If iFinalCost <= iAvailableCredits And iHasTradedInCurrentSub > 0 Then
 
-                    lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))
+                    lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))
                     lIsWeight = lIsWeight - iHasTradedInCurrentSub
-                    data.StringListObj(slotTraderItems).SetData2(0, iCostDifference, 1, CInt(ItemId), 3, lIsWeight, False)
+                    data.StringListObj(slotTraderItems).SetData2(0, iCostDifference, 1, ItemId, 3, lIsWeight, False)
 
-                    data.UnitObj(shqUnitNr).items.list.AddWeight(CInt(ItemId), iHasTradedInCurrentSub, 0, 0, 0, 0, 0, True, False, False)
+                    data.UnitObj(shqUnitNr).items.list.AddWeight(ItemId, iHasTradedInCurrentSub, 0, 0, 0, 0, 0, True, False, False)
                     iAvailableCredits = iAvailableCredits - iFinalCost
 
                     iTraderCredits = iTraderCredits + iFinalCost
@@ -565,8 +565,8 @@ Partial Public Class Shadow_Economic_AI
 
                     data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits, False)
 
-                    AI.AddLog("Just bought " & iHasTradedInCurrentSub.ToString & "x " & itemName(CInt(ItemId)) & " for " & iFinalCost.ToString & " credits.")
-                    lHasTradedItem(CInt(ItemId)) = True
+                    AI.AddLog("Just bought " & iHasTradedInCurrentSub.ToString & "x " & itemName(ItemId) & " for " & iFinalCost.ToString & " credits.")
+                    lHasTradedItem(ItemId) = True
 
 
                     If slotTradeLog > 0 Then
@@ -729,7 +729,7 @@ Partial Public Class Shadow_Economic_AI
                                 ' amount for workshopping.
                                 iCostDifference = Val(data.StringListObj(slotTraderZones).GetData(0, zoneList.Id(0), 1))
 
-                                lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))
+                                lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))
                                 'dont buy everything!
                                 lIsWeight = Math.Ceiling(lIsWeight * 0.25)
                                 LimitWeight2 = LimitWeight
@@ -742,19 +742,19 @@ Partial Public Class Shadow_Economic_AI
                                 If LimitWeight > 0 And bIsMetMin = False Then
 
                                     'get cost
-                                    lCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 4))
+                                    lCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 4))
 
                                     ' The trader's price of item 3 is compared with the machinery
                                     ' price below.
                                     iWsCost = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, 3, 4))
                                     'update log
-                                    sTempLogString = data.StringListObj(slotItemType).GetData(0, CInt(ItemId), 1)
+                                    sTempLogString = data.StringListObj(slotItemType).GetData(0, ItemId, 1)
 
                                     iTraderCredits = Val(data.StringListObj(slotTraders).GetData(0, iCostDifference, 1))
 
                                     iFinalCost = CInt(Math.Ceiling(lCost * LimitWeight / 100))
 
-                                    AI.AddLog("Is missing" & LimitWeight.ToString & "x " & itemName(CInt(ItemId)) & ". Price is at " & lCost.ToString & " => total cost: " & iFinalCost.ToString & " credits.")
+                                    AI.AddLog("Is missing" & LimitWeight.ToString & "x " & itemName(ItemId) & ". Price is at " & lCost.ToString & " => total cost: " & iFinalCost.ToString & " credits.")
 
 
                                     'MOD for contracts
@@ -797,7 +797,7 @@ Partial Public Class Shadow_Economic_AI
                                     ' still below its price. The item is still flagged.
                                     If ItemId = CInt(Item.Machines) And iWsCost * 30 < lCost Then
                                         'do not buy machinery in this case
-                                        lHasTradedItem(CInt(ItemId)) = True
+                                        lHasTradedItem(ItemId) = True
                                         AI.AddLog("Did not buy Machinery because Rare Metals buying is cheaper")
 
 
@@ -805,16 +805,16 @@ Partial Public Class Shadow_Economic_AI
 
                                         ' A second cap limits the purchase to a third of the
                                         ' trader's current stock, rounded up.
-                                        lIsWeight = Math.Ceiling(CInt(Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))) / 3)
+                                        lIsWeight = Math.Ceiling(CInt(Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))) / 3)
                                         LimitWeight = Math.Min(LimitWeight, lIsWeight)
 
                                         If LimitWeight > 0 Then
 
-                                            lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, CInt(ItemId), 3))
+                                            lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iCostDifference, 1, ItemId, 3))
                                             lIsWeight = lIsWeight - LimitWeight
-                                            data.StringListObj(slotTraderItems).SetData2(0, iCostDifference, 1, CInt(ItemId), 3, lIsWeight, False)
+                                            data.StringListObj(slotTraderItems).SetData2(0, iCostDifference, 1, ItemId, 3, lIsWeight, False)
 
-                                            data.UnitObj(shqUnitNr).items.list.AddWeight(CInt(ItemId), LimitWeight, 0, 0, 0, 0, 0, True, False, False)
+                                            data.UnitObj(shqUnitNr).items.list.AddWeight(ItemId, LimitWeight, 0, 0, 0, 0, 0, True, False, False)
                                             iAvailableCredits = iAvailableCredits - iFinalCost
 
                                             iTraderCredits = iTraderCredits + iFinalCost
@@ -822,13 +822,13 @@ Partial Public Class Shadow_Economic_AI
                                             data.StringListObj(slotTraders).SetData(0, iCostDifference, 1, iTraderCredits, False)
 
                                             data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits, False)
-                                            lHasTradedItem(CInt(ItemId)) = True
+                                            lHasTradedItem(ItemId) = True
 
-                                            AI.AddLog("Just bought " & LimitWeight.ToString & "x " & itemName(CInt(ItemId)) & " for " & iFinalCost.ToString & " credits.")
+                                            AI.AddLog("Just bought " & LimitWeight.ToString & "x " & itemName(ItemId) & " for " & iFinalCost.ToString & " credits.")
                                             If slotTradeLog > 0 Then
 
 
-                                                AI.game.Data.StringListObj(slotTradeLog).AddRowWithData(iCostDifference.ToString, AI.game.Data.Round.ToString, AI.game.Data.Turn.ToString, "24", "", CInt(ItemId).ToString, LimitWeight.ToString, iFinalCost.ToString, zoneList.Id(0).ToString, RegimeId.ToString, "-1", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                                                AI.game.Data.StringListObj(slotTradeLog).AddRowWithData(iCostDifference.ToString, AI.game.Data.Round.ToString, AI.game.Data.Turn.ToString, "24", "", ItemId.ToString, LimitWeight.ToString, iFinalCost.ToString, zoneList.Id(0).ToString, RegimeId.ToString, "-1", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                                             End If
 
                                             ' What stays in LimitWeight2 is the amount left for
@@ -838,17 +838,17 @@ Partial Public Class Shadow_Economic_AI
 
                                         Else
 
-                                            lHasTradedItem(CInt(ItemId)) = True
-                                            AI.AddLog("Traders did not have sufficient " & itemName(CInt(ItemId)) & " to sell to Regime.")
+                                            lHasTradedItem(ItemId) = True
+                                            AI.AddLog("Traders did not have sufficient " & itemName(ItemId) & " to sell to Regime.")
 
                                         End If
 
                                     Else
                                         'did not have enough cash
 
-                                        lHasTradedItem(CInt(ItemId)) = True
+                                        lHasTradedItem(ItemId) = True
 
-                                        AI.AddLog("Did not have enough credits (" & iAvailableCredits.ToString & " to buy " & itemName(CInt(ItemId)))
+                                        AI.AddLog("Did not have enough credits (" & iAvailableCredits.ToString & " to buy " & itemName(ItemId))
 
                                     End If
 
@@ -1100,8 +1100,8 @@ Partial Public Class Shadow_Economic_AI
 
             iTraderNr = Val(data.StringListObj(slotTraderZones).GetData(0, zoneList.Id(0), 1))
             ' The trader pays 75% of its column 7 price. lCost is the item's base value.
-            iItemPrice = CInt(0.75 * Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, CInt(ItemId), 7)))
-            lCost = Val(data.StringListObj(slotBaseValues).GetData(0, CInt(ItemId), 5))
+            iItemPrice = CInt(0.75 * Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, ItemId, 7)))
+            lCost = Val(data.StringListObj(slotBaseValues).GetData(0, ItemId, 5))
 
             lCostDifference = lCostDifference - iCostDifference
 
@@ -1186,7 +1186,7 @@ Partial Public Class Shadow_Economic_AI
                     lContractCreditsMissing = ai.se1ai.iContractCreditsMissing
                     ' This is the amount whose sale would cover the contract shortfall at this
                     ' price. For example, 300 credits missing at price 60 needs 500 units.
-                    If itemNeedFromOther(CInt(ItemId)) > 0 And lContractCreditsMissing > 0 Then
+                    If itemNeedFromOther(ItemId) > 0 And lContractCreditsMissing > 0 Then
                         'need funds to pay for this..
                         lTempSearch3Weight = CInt(Math.Ceiling(ai.se1ai.iContractCreditsMissing / (iItemPrice / 100)))
 
@@ -1198,10 +1198,10 @@ Partial Public Class Shadow_Economic_AI
                     ' These five items keep 1.3 times their need. All other items keep 3 times
                     ' their need.
                     If ItemId = CInt(Item.Metal) Or ItemId = CInt(Item.Radio) Or ItemId = CInt(Item.Rare) Or ItemId = CInt(Item.Machines) Or ItemId = CInt(Item.HiTech) Then
-                        lCostDifference = lCostDifference - CInt(itemNeed(CInt(ItemId)) * 1.3)
+                        lCostDifference = lCostDifference - CInt(itemNeed(ItemId) * 1.3)
 
                     Else
-                        lCostDifference = lCostDifference - (itemNeed(CInt(ItemId)) * 3)
+                        lCostDifference = lCostDifference - (itemNeed(ItemId) * 3)
 
                     End If
 
@@ -1233,7 +1233,7 @@ Partial Public Class Shadow_Economic_AI
 
             ' Items bought this turn, found in this turn's buy log, or flagged after a failed or
             ' skipped buy are never sold back in the same pass.
-            If lHasTradedItem(CInt(ItemId)) = True Then lCostDifference = 0
+            If lHasTradedItem(ItemId) = True Then lCostDifference = 0
 
             If lCostDifference > 0 And lCost > 0 Then
                 ' Only half is offered, with CInt rounding halves to even. For example, 350 gives
@@ -1248,18 +1248,18 @@ Partial Public Class Shadow_Economic_AI
 
                 iTraderNr = Val(data.StringListObj(slotTraderZones).GetData(0, zoneList.Id(0), 1))
 
-                iItemPrice = CInt(0.75 * Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, CInt(ItemId), 7)))
+                iItemPrice = CInt(0.75 * Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, ItemId, 7)))
                 If bWorkShopping Then
                     ' A price-driven sale accepts a lower price. For example, 188 divided by 2.5
                     ' gives 76.
                     iItemPrice = CInt(Math.Ceiling(iItemPrice / lTraderSharePercentMulti))
                 End If
 
-                sTempLogString = data.StringListObj(slotItemType).GetData(0, CInt(ItemId), 1)
+                sTempLogString = data.StringListObj(slotItemType).GetData(0, ItemId, 1)
 
                 iTraderCredits = Val(data.StringListObj(slotTraders).GetData(0, iTraderNr, 1))
 
-                lIsWeight = CInt(Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, CInt(ItemId), 5))) - CInt(Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, CInt(ItemId), 3)))
+                lIsWeight = CInt(Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, ItemId, 5))) - CInt(Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, ItemId, 3)))
 
                 If iItemPrice > 0 Then
 
@@ -1284,7 +1284,7 @@ Partial Public Class Shadow_Economic_AI
 
                     ' Sales of consumables are limited around the production surplus plus half the
                     ' contract units.
-                    iProdWeight = itemProduction(CInt(ItemId)) - itemNeed(CInt(ItemId))
+                    iProdWeight = itemProduction(ItemId) - itemNeed(ItemId)
 
                     If iProdWeight < 0 Then
                         iProdWeight = 0
@@ -1313,11 +1313,11 @@ Partial Public Class Shadow_Economic_AI
 
                     ' Items the trader pays less than 10 for are never sold.
                     If lSellWeight > 0 And iItemPrice >= 10 Then
-                        lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, CInt(ItemId), 3))
+                        lIsWeight = Val(data.StringListObj(slotTraderItems).GetData2(0, iTraderNr, 1, ItemId, 3))
                         lIsWeight = lIsWeight + lSellWeight
-                        data.StringListObj(slotTraderItems).SetData2(0, iTraderNr, 1, CInt(ItemId), 3, lIsWeight, False)
+                        data.StringListObj(slotTraderItems).SetData2(0, iTraderNr, 1, ItemId, 3, lIsWeight, False)
 
-                        data.UnitObj(shqUnitNr).items.list.RemoveWeight(CInt(ItemId), lSellWeight, 0, 0, 0, 0, 0, True, False, True)
+                        data.UnitObj(shqUnitNr).items.list.RemoveWeight(ItemId, lSellWeight, 0, 0, 0, 0, 0, True, False, True)
 
                         ' The proceeds are rounded up.
                         lContractCreditsMissing = CInt(Math.Ceiling(iItemPrice * lSellWeight / 100))
@@ -1331,13 +1331,13 @@ Partial Public Class Shadow_Economic_AI
 
                         data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits, False)
 
-                        AI.AddLog("Just sold " & lSellWeight.ToString & "x " & itemName(CInt(ItemId)) & " and gained " & lContractCreditsMissing.ToString & " credits.")
+                        AI.AddLog("Just sold " & lSellWeight.ToString & "x " & itemName(ItemId) & " and gained " & lContractCreditsMissing.ToString & " credits.")
 
 
                         If slotTradeLog > 0 Then
 
                             ' Sell rows use type "23" in the same layout as buy rows.
-                            AI.game.Data.StringListObj(slotTradeLog).AddRowWithData(iTraderNr.ToString, AI.game.Data.Round.ToString, AI.game.Data.Turn.ToString, "23", "", CInt(ItemId).ToString, lSellWeight.ToString, lContractCreditsMissing.ToString, zoneList.Id(0).ToString, RegimeId.ToString, "-1", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                            AI.game.Data.StringListObj(slotTradeLog).AddRowWithData(iTraderNr.ToString, AI.game.Data.Round.ToString, AI.game.Data.Turn.ToString, "23", "", ItemId.ToString, lSellWeight.ToString, lContractCreditsMissing.ToString, zoneList.Id(0).ToString, RegimeId.ToString, "-1", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                         End If
 
                         'sold for contracts: reduce what is missing
