@@ -341,7 +341,7 @@ Partial Public Class EventRelatedClass
         ids3 = ""
 
         For i = 0 To CCL.Counter
-            If CCL.Id(i) = 402 Then ids2 = CStr(ids2) & CCL.Weight(i).ToString & " Metal. "
+            If CCL.Id(i) = 402 Then ids2 = ids2 & CCL.Weight(i).ToString & " Metal. "
             If CCL.Id(i) = 403 Then ids2 = ids2 + CCL.Weight(i).ToString + " IP. "
             If CCL.Id(i) = 404 Then ids2 = ids2 + CCL.Weight(i).ToString + " Machines. "
             If CCL.Id(i) = 405 Then ids2 = ids2 + CCL.Weight(i).ToString + " Hi-Tech. "
@@ -381,14 +381,14 @@ Partial Public Class EventRelatedClass
             If CCL2.Id(i) = 501 Then ids3 = ids3 & CCL2.Weight(i).ToString & " Total Max Weight" & vbNewLine
         Next
         ' The separator line is added only when at least one weight total was written above it.
-        If Len(ids3) > 1 Then ids3 = CStr(ids3) + "---------------------------------------" & vbNewLine
+        If Len(ids3) > 1 Then ids3 = ids3 + "---------------------------------------" & vbNewLine
         For i = 0 To CCL2.Counter
-            If CCL2.Id(i) = 402 Then ids3 = CStr(ids3) & CCL2.Weight(i).ToString & " Total Metal. " & vbNewLine
-            If CCL2.Id(i) = 403 Then ids3 = CStr(ids3) + CCL2.Weight(i).ToString + " Total IP. " & vbNewLine
-            If CCL2.Id(i) = 404 Then ids3 = CStr(ids3) + CCL2.Weight(i).ToString + " Total Machines. " & vbNewLine
-            If CCL2.Id(i) = 405 Then ids3 = CStr(ids3) + CCL2.Weight(i).ToString + " Total Hi-Tech. " & vbNewLine
-            If CCL2.Id(i) = 406 Then ids3 = CStr(ids3) + CCL2.Weight(i).ToString + " Total Radioactives. " & vbNewLine
-            If CCL2.Id(i) = 407 Then ids3 = CStr(ids3) + CCL2.Weight(i).ToString + " Total Rare Metals. " & vbNewLine
+            If CCL2.Id(i) = 402 Then ids3 = ids3 & CCL2.Weight(i).ToString & " Total Metal. " & vbNewLine
+            If CCL2.Id(i) = 403 Then ids3 = ids3 + CCL2.Weight(i).ToString + " Total IP. " & vbNewLine
+            If CCL2.Id(i) = 404 Then ids3 = ids3 + CCL2.Weight(i).ToString + " Total Machines. " & vbNewLine
+            If CCL2.Id(i) = 405 Then ids3 = ids3 + CCL2.Weight(i).ToString + " Total Hi-Tech. " & vbNewLine
+            If CCL2.Id(i) = 406 Then ids3 = ids3 + CCL2.Weight(i).ToString + " Total Radioactives. " & vbNewLine
+            If CCL2.Id(i) = 407 Then ids3 = ids3 + CCL2.Weight(i).ToString + " Total Rare Metals. " & vbNewLine
         Next
         ' If no weight or cost totals exist, the third string becomes "No total costs." in place
         ' of a headed block.
