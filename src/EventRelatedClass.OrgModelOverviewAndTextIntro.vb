@@ -756,7 +756,7 @@ Partial Public Class EventRelatedClass
             'Call Character AI event if this is the player.
             If Not sentfromcharacterID = 1 And playerRID = sentfromcharacterID2 And Not sentfromcharacterID = 12 Then
                 Dim tev As Integer = CheckGetEventByLib("SE_Present", 546, 0, 0)
-                IO_AddButton("Call", 720, 15 + r2, 80, "CHOICE", CInt(characterRID), 0, "Click to call this Leader.", CInt(tev), 3)
+                IO_AddButton("Call", 720, 15 + r2, 80, "CHOICE", characterRID, 0, "Click to call this Leader.", tev, 3)
             End If
 
 
@@ -785,7 +785,7 @@ Partial Public Class EventRelatedClass
             'Call Character AI event if this is the player.
             If Not sentfromcharacterID = 1 And playerRID = sentfromcharacterID2 And Not sentfromcharacterID = 12 Then
                 Dim tev As Integer = CheckGetEventByLib("SE_Present", 546, 0, 0)
-                IO_AddButton("Call", 755, -10, 60, "CHOICE", CInt(characterRID), 0, "Click to call this Leader.", CInt(tev), 3)
+                IO_AddButton("Call", 755, -10, 60, "CHOICE", characterRID, 0, "Click to call this Leader.", tev, 3)
             End If
 
         End If
