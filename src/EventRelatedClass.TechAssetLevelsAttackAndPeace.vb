@@ -192,8 +192,8 @@ Partial Public Class EventRelatedClass
                         ' With no lower type, the whole building is removed and counts as all its
                         ' ranks. A request for 1 level on a rank 3 building removes it and adds 3,
                         ' so levelsToDecrease can go below zero.
-                        levelsToDecrease = levelsToDecrease - CInt(lastLevel)
-                        removedBuildings = removedBuildings + CInt(lastLevel)
+                        levelsToDecrease = levelsToDecrease - lastLevel
+                        removedBuildings = removedBuildings + lastLevel
                         buildingTypeXPPriority.Data1(0) = 0
                         rowIndex = game.Data.StringListObj(assetTblSlot).FindRow(9, lastBuildingId)
                         game.Data.StringListObj(assetTblSlot).RemoveRow(rowIndex)
@@ -282,7 +282,7 @@ Partial Public Class EventRelatedClass
                         levelsToDecrease -= 1
                         buildingTypeXPPriority.Data1(0) -= 1
                     Else
-                        levelsToDecrease = levelsToDecrease - CInt(lastLevel)
+                        levelsToDecrease = levelsToDecrease - lastLevel
                         buildingTypeXPPriority.Data1(0) = 0
                         rowIndex = game.Data.StringListObj(assetTblSlot).FindRow(9, lastBuildingId)
                         game.Data.StringListObj(assetTblSlot).RemoveRow(rowIndex)
