@@ -318,7 +318,7 @@ Partial Public Class CustomBitmapClass
                 realX = offsetX + (widthCount * widthCofficient)
                 realY = offsetY + (heightCount * heightCofficient)
                 If ((misc4 + 2) Mod 2 = 1) Then
-                    realY = realY + CInt(topY)
+                    realY = realY + topY
                 End If
 
                 ' With shroud on, the current regime's last seen landscape is used. -1 means the
@@ -389,7 +389,7 @@ Partial Public Class CustomBitmapClass
                     realX = offsetX + (misc4 * widthCofficient)
                     realY = offsetY + (misc5 * heightCofficient)
                     If ((misc4 + 2) Mod 2 = 1) Then
-                        realY = realY + CInt(topY)
+                        realY = realY + topY
                     End If
 
                     offset = game.Data.MapObj(0).HexObj(widthCount, heightCount).LastLT(game.Data.Turn)
