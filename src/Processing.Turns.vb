@@ -152,7 +152,7 @@ Partial Public Class ProcessingClass
                     Next
                 Next
             ElseIf tunr > -1 Then
-                Dim utoch As Integer = CInt(tunr)
+                Dim utoch As Integer = tunr
                 Dim mx As Integer = game.Data.UnitObj(utoch).X
                 Dim my As Integer = game.Data.UnitObj(utoch).Y
                 Dim regreconpts As Integer
