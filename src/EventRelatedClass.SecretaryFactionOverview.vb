@@ -117,7 +117,7 @@ Partial Public Class EventRelatedClass
         ' Holds the selected faction id read from the FACTIONID key. A positive id is passed on as
         ' a hidden FACTIONID value.
         republicMaxTerm = Val(CheckUDSKey("FACTIONID", "", 0, 0))
-        If CInt(republicMaxTerm) > 0 Then IO_AddHidden("FACTIONID", republicMaxTerm)
+        If republicMaxTerm > 0 Then IO_AddHidden("FACTIONID", republicMaxTerm)
 
         Dim tempSL As New SimpleList
         Dim is_choosen_in_official_faction_list As Boolean = False
