@@ -363,7 +363,7 @@ Partial Public Class EventRelatedClass
                             If mytempvar = "KEY_NOT_FOUND" Then mytempvar = ""
                             mytempvar &= "* " & Name
                             mytempvar &= vbCrLf
-                            Call ExecKey(ListPointerCL, "cards_message", CStr(mytempvar), "", "")
+                            Call ExecKey(ListPointerCL, "cards_message", mytempvar, "", "")
                         End If
 
                     End If
