@@ -170,7 +170,7 @@ Partial Public Class RepublicaClass
 
             ' Next(10, 25) returns 10 to 24, so a buyPrice of 25 or more always passes and 10 or
             ' less never does.
-            If CInt(buyPrice) > DrawMod.RandyNumber.Next(10, 25) Then
+            If buyPrice > DrawMod.RandyNumber.Next(10, 25) Then
                 'max qty buy policy for trader at ZONE  
                 itemId = CInt(Math.Floor(ssfCost / (buyPrice / 100.0)))
                 If itemId > qty Then itemId = qty
