@@ -11,9 +11,9 @@ Partial Public Class EventRelatedClass
         Dim listName2 As String = "SE_Data"
         Dim listName3 As String = "SE_Politics"
         Dim listID3 As Integer, listID5 As Integer, listID10 As Integer
-        Dim i As Integer, int0 As Integer, int1 As Integer, int2 As Integer, int3 As Integer
+        Dim i As Integer, int0 As Integer, int1 As Integer, scaleIndex As Integer, seatIndex As Integer
         Dim t0 As Integer, t1 As Integer, t9 As Integer, section As Integer
-        Dim temp9 As Integer, temp66 As Integer, temp88 As Integer, temp91 As Integer, lastScore As Integer
+        Dim temp9 As Integer, temp66 As Integer, temp88 As Integer, defectRoll As Integer, lastScore As Integer
         Dim tempDicScore As Integer
         Dim str As String, txt As String = ""
         Dim managedString As String
@@ -394,13 +394,13 @@ Partial Public Class EventRelatedClass
                     If temp9 > 0 Then
                         'if supports the law more than against it
                         temp88 = 0
-                        For int3 = 1 To int1
+                        For seatIndex = 1 To int1
                             ' Each seat of the faction rolls one die with temp9 + 6 sides and
                             ' breaks from the faction's leaning on 3 or less, so a stronger intent
                             ' means fewer defectors. Intent +24 uses a 30-sided die, where 3 of 30
                             ' faces defect.
-                            temp91 = Helper_RollDice(temp9 + 6, 1)
-                            If temp91 <= 3 Then temp88 += 1
+                            defectRoll = Helper_RollDice(temp9 + 6, 1)
+                            If defectRoll <= 3 Then temp88 += 1
                         Next
                         vote_MinoritySupport += temp88
                         int1 -= temp88
@@ -414,9 +414,9 @@ Partial Public Class EventRelatedClass
                         ' Intent 0 lands here and counts as leaning against. Each seat then rolls
                         ' a six-sided die, so half its faces defect to favor.
                         temp88 = 0
-                        For int3 = 1 To int1
-                            temp91 = Helper_RollDice(Math.Abs(temp9) + 6, 1)
-                            If temp91 <= 3 Then temp88 += 1
+                        For seatIndex = 1 To int1
+                            defectRoll = Helper_RollDice(Math.Abs(temp9) + 6, 1)
+                            If defectRoll <= 3 Then temp88 += 1
                         Next
                         vote_MajoritySuport += temp88
                         int1 -= temp88
@@ -595,8 +595,8 @@ Partial Public Class EventRelatedClass
         ' Columns 13..20 of the law row hold the law's weight on scales 1..8. Slots 0 and 9 of
         ' arrInt stay 0.
         t0 = 8 'max scale
-        For int2 = 1 To t0
-            arrInt(int2) = CInt(Val(game.Data.StringListObj(factionLawEnactStatusStringlistId).Data(vectorScorePerIntent, int2 + 12)))
+        For scaleIndex = 1 To t0
+            arrInt(scaleIndex) = CInt(Val(game.Data.StringListObj(factionLawEnactStatusStringlistId).Data(vectorScorePerIntent, scaleIndex + 12)))
         Next
         Dim tempScore3 As Integer, playaId As Integer, hasAssumed As Boolean, doUpdate As Boolean
         ' For each faction that voted, moves its attitude on every scale 1..8. A faction that
@@ -607,9 +607,9 @@ Partial Public Class EventRelatedClass
             lastScore = tempList9x.Weight(i)
             hasAssumed = True
             If lastScore > 1 Then hasAssumed = False
-            For int2 = 1 To t0
-                vectorScorePerIntent = game.Data.StringListObj(factionTheoryAttitudeStringlistId).FindRow2(0, playaId, 1, int2)
-                tempScore3 = arrInt(int2)
+            For scaleIndex = 1 To t0
+                vectorScorePerIntent = game.Data.StringListObj(factionTheoryAttitudeStringlistId).FindRow2(0, playaId, 1, scaleIndex)
+                tempScore3 = arrInt(scaleIndex)
                 ' Both branches come down to ic3 = weight for a faction that leaned in favor and
                 ' ic3 = -weight for one that leaned against. A zero weight gives zero.
                 If tempScore3 > 0 Then
@@ -677,7 +677,7 @@ Partial Public Class EventRelatedClass
                         If int0 < -100 Then int0 = -100
                         If int0 > 100 Then int0 = 100
                         int1 = 1
-                        game.Data.StringListObj(factionTheoryAttitudeStringlistId).AddRowWithData(playaId.ToString, int2.ToString, int0.ToString, int1.ToString,
+                        game.Data.StringListObj(factionTheoryAttitudeStringlistId).AddRowWithData(playaId.ToString, scaleIndex.ToString, int0.ToString, int1.ToString,
                                                                                                   "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                     End If
                 End If
