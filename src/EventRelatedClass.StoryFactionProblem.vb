@@ -19,10 +19,10 @@ Partial Public Class EventRelatedClass
         Dim factionId As Integer
         Dim title As String
         Dim cText As String
-        Dim cText2 As String
+        Dim letterTitle As String
         Dim valueSet As String
         Dim text1 As String
-        Dim text2 As String = Nothing
+        Dim profileTitle As String = Nothing
         Dim text3 As String
         Dim reasonKey As String
         Dim profileKey As String
@@ -224,7 +224,7 @@ Partial Public Class EventRelatedClass
                                     reason3 = Val(game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(5, reasonKey, 0))
 
                                     If reason3 > 0 And reasonType >= 4 Then
-                                        text2 = game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, reason3, 3)
+                                        profileTitle = game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, reason3, 3)
                                         ' Weight is 10000 minus the square of the regime's stored
                                         ' value for this profile key. A value of 30 gives 10000 -
                                         ' 900 = 9100, and lower values weigh more. Type 5 doubles
@@ -261,14 +261,14 @@ Partial Public Class EventRelatedClass
                         ' becomes the action code reason1.
                         henchLeaderId = toz.GetRandomIdbasedOnWeight()
                         profileKey = game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, henchLeaderId, 5)
-                        text2 = game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, henchLeaderId, 3)
+                        profileTitle = game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, henchLeaderId, 3)
                         reason1 = Val(game.Data.StringListObj(slId_FactionStructureTypeDefinition).GetData(0, henchLeaderId, 19))
                     End If
 
 
                 End If
 
-                ' text2 is set again from the row drawn at 228, so it names the drawn profile. It is
+                ' profileTitle is set again from the row drawn at 228, so it names the drawn profile. It is
                 ' only refreshed when this faction's roll passed, so it is set whenever reason1 >
                 ' 0.
                 If reason1 > 0 Then
@@ -357,7 +357,7 @@ Partial Public Class EventRelatedClass
                         game.Data.StringListObj(slId_FactionAssignments).SetData3(0, regimeId, 1, henchRegimeId, 2, "relation", 3, reason3, False)
                         game.Data.StringListObj(slId_FactionAssignments).SetData3(0, henchRegimeId, 1, regimeId, 2, "relation", 3, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed the followers of '" & text2 & "' to "
+                        cText = "The dissatisfied faction '" & title & "' has pushed the followers of '" & profileTitle & "' to "
                         cText &= "participate in an unauthorized raid into " & game.Data.RegimeObj(henchLeaderId).Name & ". "
                         cText &= vbNewLine & vbNewLine
                         cText &= "Our relation with that regime dropped with " & changeAmount.ToString & " points."
@@ -377,7 +377,7 @@ Partial Public Class EventRelatedClass
                         game.Data.StringListObj(slId_FactionAssignments).SetData3(0, regimeId, 1, henchRegimeId, 2, "relation", 3, reason3, False)
                         game.Data.StringListObj(slId_FactionAssignments).SetData3(0, henchRegimeId, 1, regimeId, 2, "relation", 3, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed the adherents to '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed the adherents to '" & profileTitle & "' to, "
                         cText &= "without your authorization, send infiltrants into " & game.Data.RegimeObj(henchLeaderId).Name & ". "
                         cText &= vbNewLine & vbNewLine
                         cText &= "Our relation with that regime dropped with " & changeAmount.ToString & " points."
@@ -397,7 +397,7 @@ Partial Public Class EventRelatedClass
                         changeAmount = reason3 - reason4
                         game.Data.StringListObj(slId_FactionCharacterDefinitions).SetData2(0, henchRegimeId, 1, "unrest", 2, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed adherents in '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed adherents in '" & profileTitle & "' to, "
                         cText &= "without your authorization, execute disciplinary actions in zone '" & game.Data.StringListObj(slId_StructureDefinitions).GetData(0, henchRegimeId, 7) & "'. "
                         cText &= vbNewLine & vbNewLine
                         cText &= "Unrest in zone increased with " & changeAmount.ToString & " points."
@@ -415,7 +415,7 @@ Partial Public Class EventRelatedClass
                         changeAmount = reason3 - reason4
                         game.Data.StringListObj(slId_FactionCharacterDefinitions).SetData2(0, henchRegimeId, 1, "danger", 2, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed scientific supporters of '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed scientific supporters of '" & profileTitle & "' to, "
                         cText &= "without your authorization, do medical and genetical experiments on the populace of '" & game.Data.StringListObj(slId_StructureDefinitions).GetData(0, henchRegimeId, 7) & "'. "
 
                         cText &= vbNewLine & vbNewLine
@@ -434,7 +434,7 @@ Partial Public Class EventRelatedClass
                         changeAmount = reason4 - reason3
                         game.Data.StringListObj(slId_FactionCharacterDefinitions).SetData2(0, henchRegimeId, 1, "workerHapiness", 2, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed supervisors supportive of '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed supervisors supportive of '" & profileTitle & "' to, "
                         cText &= "without your authorization, start experiments to replace workers by machines in zone '" & game.Data.StringListObj(slId_StructureDefinitions).GetData(0, henchRegimeId, 7) & "'. "
 
                         cText &= vbNewLine & vbNewLine
@@ -453,7 +453,7 @@ Partial Public Class EventRelatedClass
                         changeAmount = reason4 - reason3
                         game.Data.StringListObj(slId_FactionCharacterDefinitions).SetData2(0, henchRegimeId, 1, "popHapiness", 2, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has influenced the adherents of '" & text2 & "' in zone '" & game.Data.StringListObj(slId_StructureDefinitions).GetData(0, henchRegimeId, 7) & "' to distrust you. "
+                        cText = "The dissatisfied faction '" & title & "' has influenced the adherents of '" & profileTitle & "' in zone '" & game.Data.StringListObj(slId_StructureDefinitions).GetData(0, henchRegimeId, 7) & "' to distrust you. "
                         cText &= vbNewLine & vbNewLine
                         cText &= "Population Happiness in Zone decreased with " & changeAmount.ToString & " points."
 
@@ -473,7 +473,7 @@ Partial Public Class EventRelatedClass
                         game.Data.StringListObj(slId_FactionAssignments).SetData3(0, regimeId, 1, henchRegimeId, 2, "relation", 3, reason3, False)
                         game.Data.StringListObj(slId_FactionAssignments).SetData3(0, henchRegimeId, 1, regimeId, 2, "relation", 3, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed the militant followers of '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed the militant followers of '" & profileTitle & "' to, "
                         cText &= "without your authorization, start raiding into " & game.Data.RegimeObj(henchLeaderId).Name & ". "
                         cText &= vbNewLine & vbNewLine
                         cText &= "Our relation with that regime dropped with " & changeAmount.ToString & " points."
@@ -502,7 +502,7 @@ Partial Public Class EventRelatedClass
                         reason2 = reason4 - reason3
                         game.Data.StringListObj(slId_FactionCharacterDefinitions).SetData2(0, henchRegimeId, 1, "popCredits", 2, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed the supporters of '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed the supporters of '" & profileTitle & "' to, "
                         cText &= "without your authorization, start collecting special taxes for their own agenda in zone '" & game.Data.StringListObj(slId_StructureDefinitions).GetData(0, henchRegimeId, 7) & "'. "
                         cText &= vbNewLine & vbNewLine
                         cText &= "Unrest in zone increased with " & changeAmount.ToString & " points."
@@ -530,7 +530,7 @@ Partial Public Class EventRelatedClass
                         game.Data.StringListObj(slId_FactionCharacterDefinitions).SetData2(0, henchRegimeId, 1, "pop", 2, reason3, False)
                         ExecHardcodedSet(11, henchRegimeId, 9, 0, "", -1)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed the adherents of '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed the adherents of '" & profileTitle & "' to, "
                         cText &= "without your authorization, start drafting new recruits in '" & game.Data.StringListObj(slId_StructureDefinitions).GetData(0, henchRegimeId, 7) & "'. "
                         cText &= vbNewLine & vbNewLine
                         cText &= "Unrest in zone increased with " & changeAmount.ToString & " points."
@@ -552,7 +552,7 @@ Partial Public Class EventRelatedClass
                         game.Data.StringListObj(slId_FactionAssignments).SetData3(0, regimeId, 1, henchRegimeId, 2, "relation", 3, reason3, False)
                         game.Data.StringListObj(slId_FactionAssignments).SetData3(0, henchRegimeId, 1, regimeId, 2, "relation", 3, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed followers of '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed followers of '" & profileTitle & "' to, "
                         cText &= "without your authorization, form and start sending exploration parties into " & game.Data.RegimeObj(henchLeaderId).Name & ". "
                         cText &= vbNewLine & vbNewLine
                         cText &= "Our relation with that regime dropped with " & changeAmount.ToString & " points."
@@ -564,7 +564,7 @@ Partial Public Class EventRelatedClass
                         cText = ""
                         henchRegimeId = targetList2.GetRandomIdbasedOnWeight()
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed some of the followers of '" & text2 & "' to turn rebel. "
+                        cText = "The dissatisfied faction '" & title & "' has pushed some of the followers of '" & profileTitle & "' to turn rebel. "
 
                         reason2 = Val(game.Data.StringListObj(slId_RegimeDefinitions).GetData(0, regimeId, 11))
                         DoExec(-1, 346, "8", henchRegimeId.ToString, reason2.ToString, "1", "")
@@ -675,7 +675,7 @@ Partial Public Class EventRelatedClass
                             Helper_RemoveAllTraceOfLeader(leaderId)
                             foundHook = True
 
-                            cText = "The dissatisfied faction '" & title & "' has rallied the adherents of '" & text2 & "' to push our leader " & game.Data.StringListObj(slId_CharacterAssignment).Data(rowNr, 3) & " " & game.Data.StringListObj(slId_CharacterAssignment).Data(rowNr, 4) & " to leave you."
+                            cText = "The dissatisfied faction '" & title & "' has rallied the adherents of '" & profileTitle & "' to push our leader " & game.Data.StringListObj(slId_CharacterAssignment).Data(rowNr, 3) & " " & game.Data.StringListObj(slId_CharacterAssignment).Data(rowNr, 4) & " to leave you."
                         End If
                     End If
 
@@ -690,7 +690,7 @@ Partial Public Class EventRelatedClass
                         changeAmount = reason4 - reason3
                         game.Data.StringListObj(slId_FactionPersonalrelationDefinitions).SetData2(0, regimeId, 1, "bp", 2, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed civil servants adherents of '" & text2 & "' to, "
+                        cText = "The dissatisfied faction '" & title & "' has pushed civil servants adherents of '" & profileTitle & "' to, "
                         cText &= "without your authorization, "
                         cText &= "start reforms of the bureaucracy. "
                         cText &= vbNewLine & vbNewLine
@@ -714,7 +714,7 @@ Partial Public Class EventRelatedClass
 
                         If toz2.Counter > -1 Then
                             n = toz2.GetRandomIdbasedOnWeight()
-                            cText = "The dissatisfied faction '" & title & "' has pushed some our soldiers, in " & game.Data.UnitObj(n).Name & ", adhering to the ideology of '" & text2 & "' to turn rebel. "
+                            cText = "The dissatisfied faction '" & title & "' has pushed some our soldiers, in " & game.Data.UnitObj(n).Name & ", adhering to the ideology of '" & profileTitle & "' to turn rebel. "
                             u = Val(game.Data.StringListObj(slId_RegimeDefinitions).GetData(0, regimeId, 11))
                             ' The unit index n, not a unit id, is passed as text to DoExec.
                             DoExec(-1, 346, "13", n.ToString, u.ToString, "1", "")
@@ -755,7 +755,7 @@ Partial Public Class EventRelatedClass
                         ' The heading is prepended only after the per-regime lines exist, so it
                         ' appears only when at least one drop was written.
                         If foundHook = True Then
-                            cText = "The dissatisfied faction '" & title & "' has pushed the followers of '" & text2 & "' to, without your authorization, start antagonzing some of our neighbours. " & vbNewLine & vbNewLine & cText
+                            cText = "The dissatisfied faction '" & title & "' has pushed the followers of '" & profileTitle & "' to, without your authorization, start antagonzing some of our neighbours. " & vbNewLine & vbNewLine & cText
                         End If
                     End If
 
@@ -772,7 +772,7 @@ Partial Public Class EventRelatedClass
                             changeAmount = reason4 - reason3
                             game.Data.StringListObj(slId_FactionCharacterDefinitions).SetData2(0, henchRegimeId, 1, "workerHapiness", 2, reason3, False)
 
-                            cText = "The dissatisfied faction '" & title & "' has pushed the militants adhering to '" & text2 & "' to "
+                            cText = "The dissatisfied faction '" & title & "' has pushed the militants adhering to '" & profileTitle & "' to "
                             cText &= "start agitating the Workers in zone '" & game.Data.StringListObj(slId_StructureDefinitions).GetData(0, henchRegimeId, 7) & "'. "
                             cText &= vbNewLine & vbNewLine
                             cText &= "Worker Happiness in Zone decreased with " & changeAmount.ToString & " points."
@@ -793,7 +793,7 @@ Partial Public Class EventRelatedClass
                         changeAmount = reason4 - reason3
                         game.Data.StringListObj(slId_FactionPersonalrelationDefinitions).SetData2(0, regimeId, 1, "credits", 2, reason3, False)
 
-                        cText = "The dissatisfied faction '" & title & "' has pushed the followers '" & text2 & "' to take profits and "
+                        cText = "The dissatisfied faction '" & title & "' has pushed the followers '" & profileTitle & "' to take profits and "
                         cText &= "cause a small financial crisis. "
                         cText &= vbNewLine & vbNewLine
                         cText &= "You lose " & changeAmount.ToString & " Credits."
@@ -850,9 +850,9 @@ Partial Public Class EventRelatedClass
 
                         IO_AddClear()
 
-                        cText2 = title & " is dissatisfied"
+                        letterTitle = title & " is dissatisfied"
 
-                        Helper_TextIntro(cText2, 0, -1, 0)
+                        Helper_TextIntro(letterTitle, 0, -1, 0)
                         mainKey = text3 & " " & valueSet
 
                         ' paragraphCount is the running vertical position. It starts at 100, grows
@@ -881,9 +881,9 @@ Partial Public Class EventRelatedClass
                         n = 30
 
 
-                        ' m and n are written into columns 2 and 3 of the stored row, and cText2
+                        ' m and n are written into columns 2 and 3 of the stored row, and letterTitle
                         ' becomes its title.
-                        game.Data.StringListObj(slId_FactionCompetenceDefinitions).AddRowWithData(storyRowId.ToString, "3", m.ToString, n.ToString, cText2, "0", "0", "-1", text3, "0", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                        game.Data.StringListObj(slId_FactionCompetenceDefinitions).AddRowWithData(storyRowId.ToString, "3", m.ToString, n.ToString, letterTitle, "0", "0", "-1", text3, "0", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
 
                     End If
                 End If
