@@ -50,7 +50,7 @@ Partial Public Class EventRelatedClass
         Dim TradeLogStr As New SimpleStringList
         ' Loops here run 0 To Length inclusive, like every string list loop in this routine.
         For R1 As Integer = 0 To game.Data.StringListObj(twTradeHousesShops).Length
-            Dim Ctr1 As Integer = 0
+            Dim ImportCount As Integer = 0
             Dim Ctr2 As Integer = 0
             Dim ToId As Integer = -1
             ' Val gives 0 for empty or non-numeric cells, so blank rows read as id 0 and match no
@@ -71,9 +71,9 @@ Partial Public Class EventRelatedClass
                 End If
                 ToId = ContainingZoneId2
                 ' Import rows are matched on column 1, the house id. Every matching zone name goes
-                ' into the house label, and Ctr1 counts the matches.
+                ' into the house label, and ImportCount counts the matches.
                 If TradeHouse = ZoneId Then
-                    Ctr1 += 1
+                    ImportCount += 1
                     ToSkip = True
                 End If
                 If ToSkip Then
@@ -88,7 +88,7 @@ Partial Public Class EventRelatedClass
             ContainedByZone += "[" & ZoneId.ToString & "]"
             ' A house is listed only if at least one import row names it. Houses in the shops list
             ' without such a row are skipped entirely.
-            If Ctr1 > 0 Then
+            If ImportCount > 0 Then
                 strTitle += vbCrLf
                 strTitle += "Trade House #" & ZoneId.ToString & " of " & ContainedByZone
                 IsData = True
@@ -110,7 +110,7 @@ Partial Public Class EventRelatedClass
                         ' turns 0 to 2, which is one full cycle of turns ending now. Type 15 is
                         ' kept only when it comes from round 4.
                         If (EventType = 15 And TurnNr = game.Data.Round - 1) Or (TurnNr = game.Data.Round - 1 And FromTurn > game.Data.Turn And Not EventType = 15 Or TurnNr = game.Data.Round And FromTurn <= game.Data.Turn And Not EventType = 15) Then
-                            Dim TextVar1 As String = game.Data.StringListObj(cellTrader).Data(R2, 4)
+                            Dim EventNote As String = game.Data.StringListObj(cellTrader).Data(R2, 4)
                             Dim ResourceId As Integer = Val(game.Data.StringListObj(cellTrader).Data(R2, 5))
                             Dim NPCAmount As Integer = Val(game.Data.StringListObj(cellTrader).Data(R2, 6))
                             Dim TradeCredits As Integer = Val(game.Data.StringListObj(cellTrader).Data(R2, 7))
@@ -165,7 +165,7 @@ Partial Public Class EventRelatedClass
                             If EventType = 12 Then str0 = "Invests " & TradeCredits.ToString & " Credits in " & ToHouseStr & "."
                             If EventType = 13 Then str0 = "Bought " & NPCAmount.ToString & "x " & ResourceName & " from " & ToHouseStr & " for " & TradeCredits.ToString & " Credits."
                             If EventType = 14 Then str0 = "Sold " & NPCAmount.ToString & "x " & ResourceName & " to " & ToHouseStr & " for " & TradeCredits.ToString & " Credits."
-                            If EventType = 15 Then str0 = TextVar1
+                            If EventType = 15 Then str0 = EventNote
                             If EventType = 21 Then str0 = "Bought " & NPCAmount.ToString & "x " & ResourceName & " from Private economy in " & ContainedByZoneStr & " for " & TradeCredits.ToString & " Cr."
                             If EventType = 22 Then str0 = "Sold " & NPCAmount.ToString & "x " & ResourceName & " to Private economy in " & ContainedByZoneStr & " for " & TradeCredits.ToString & " Cr."
                             If EventType = 23 Then str0 = "Bought " & NPCAmount.ToString & "x " & ResourceName & " from " & TradeHouseStr & " for " & TradeCredits.ToString & " Cr."
