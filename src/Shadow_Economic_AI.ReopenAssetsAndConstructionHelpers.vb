@@ -73,8 +73,8 @@ Partial Public Class Shadow_Economic_AI
             zoneCount = CInt(Val(data.StringListObj(slotZones).Data(hisZoneId, 8)))
             ' Zones not owned by RegimeId, per column 8 of the zone row, are skipped entirely.
             If (zoneCount = RegimeId) Then
-                Dim length2 As Integer = data.StringListObj(slotAssets).Length
-                a = length2
+                Dim lastAssetRow As Integer = data.StringListObj(slotAssets).Length
+                a = lastAssetRow
                 While (a >= 0)
                     emptyAssetIdA = CInt(Val(data.StringListObj(slotAssets).Data(a, 0)))
                     assetStatus = CInt(Val(data.StringListObj(slotAssets).Data(a, 5)))
@@ -227,8 +227,8 @@ Partial Public Class Shadow_Economic_AI
         workerFamilyId = Val(data.StringListObj(slotAssetTypes).GetData(0, assetTypeId, 13))
         workerFamilyLevel = Val(data.StringListObj(slotAssetTypes).GetData(0, assetTypeId, 14))
         Dim j As Integer = 0
-        Dim num5 As Integer = data.StringListObj(slotConstructionCost).Length
-        For def As Integer = 0 To num5
+        Dim lastCostRow As Integer = data.StringListObj(slotConstructionCost).Length
+        For def As Integer = 0 To lastCostRow
             hisAssetTypeId = CInt((Val(data.StringListObj(slotConstructionCost).Data(def, 0))))
             If hisAssetTypeId = assetTypeId Then
                 i = CInt(Val(data.StringListObj(slotConstructionCost).Data(def, 1)))
@@ -266,8 +266,8 @@ Partial Public Class Shadow_Economic_AI
         workerFamilyId = Val(data.StringListObj(slotAssetTypes).GetData(0, assetTypeId, 13))
         workerFamilyLevel = Val(data.StringListObj(slotAssetTypes).GetData(0, assetTypeId, 14))
         Dim j As Integer = 0
-        Dim num5 As Integer = data.StringListObj(slotProdCost).Length
-        For def As Integer = 0 To num5
+        Dim lastCostRow As Integer = data.StringListObj(slotProdCost).Length
+        For def As Integer = 0 To lastCostRow
             hisAssetTypeId = CInt((Val(data.StringListObj(slotProdCost).Data(def, 0))))
             If hisAssetTypeId = assetTypeId Then
                 i = CInt(Val(data.StringListObj(slotProdCost).Data(def, 1)))
@@ -307,8 +307,8 @@ Partial Public Class Shadow_Economic_AI
         workerFamilyId = Val(data.StringListObj(slotAssetTypes).GetData(0, assetTypeId, 13))
         workerFamilyLevel = Val(data.StringListObj(slotAssetTypes).GetData(0, assetTypeId, 14))
         Dim num3 As Integer = 0
-        Dim num5 As Integer = data.StringListObj(slotConstructionCost).Length
-        For def As Integer = 0 To num5
+        Dim lastCostRow As Integer = data.StringListObj(slotConstructionCost).Length
+        For def As Integer = 0 To lastCostRow
             hisAssetTypeId = CInt((Val(data.StringListObj(slotConstructionCost).Data(def, 0))))
             If hisAssetTypeId = assetTypeId Then
                 i = CInt(Val(data.StringListObj(slotConstructionCost).Data(def, 1)))
@@ -352,8 +352,8 @@ Partial Public Class Shadow_Economic_AI
         hAssetTypeId = CInt((Val(data.StringListObj(slotAssetTypes).GetData(0, assetTypeId, 13))))
         hAssetLevel = CInt((Val(data.StringListObj(slotAssetTypes).GetData(0, assetTypeId, 14))))
         Dim buildpoints As Integer = 0
-        Dim num5 As Integer = data.StringListObj(slotConstructionCost).Length
-        For def As Integer = 0 To num5
+        Dim lastCostRow As Integer = data.StringListObj(slotConstructionCost).Length
+        For def As Integer = 0 To lastCostRow
             hisAssetTypeId = CInt((Val(data.StringListObj(slotConstructionCost).Data(def, 0))))
             If hisAssetTypeId = assetTypeId Then
                 i = CInt(Val(data.StringListObj(slotConstructionCost).Data(def, 1)))
@@ -370,8 +370,8 @@ Partial Public Class Shadow_Economic_AI
         missingItems = 0
         allItemsFound = True
         Dim num10 As Integer = 0
-        Dim num11 As Integer = data.StringListObj(slotPoolItems).Length
-        For def As Integer = 0 To num11
+        Dim lastPoolItemRow As Integer = data.StringListObj(slotPoolItems).Length
+        For def As Integer = 0 To lastPoolItemRow
             hisAssetTypeId = CInt((Val(data.StringListObj(slotPoolItems).Data(def, 0))))
             If hisAssetTypeId = shqHisId Then
                 hisPoolNr = CInt((Val(data.StringListObj(slotPoolItems).Data(def, 1))))
@@ -402,8 +402,8 @@ Partial Public Class Shadow_Economic_AI
             allItemsFound = True
             missingItems = missingItems + 1
             Dim num12 As Integer = 0
-            Dim num13 As Integer = tmpBuildNeeds.Counter
-            For def As Integer = 0 To num13
+            Dim lastNeedIndex As Integer = tmpBuildNeeds.Counter
+            For def As Integer = 0 To lastNeedIndex
                 tmpAddToNewItems = newItems.FindWeight(tmpBuildNeeds.Id(def), -1, -1, -1, -1, -1)
                 ' CInt rounds halves to even, so a weight of 5 gives 2 and a weight of 7 gives
                 ' 4. The +1 on the next line makes every need shrink by at least 1 per pass,
@@ -482,11 +482,11 @@ Partial Public Class Shadow_Economic_AI
                             flag = False
                         End If
                         If flag = True Then
-                            Dim num5 As Integer = 0
-                            Dim num6 As Integer = data.UnitObj(unitIndex).SFCount
+                            Dim firstSFIndex As Integer = 0
+                            Dim unitSFCount As Integer = data.UnitObj(unitIndex).SFCount
 
-                            sfCount = num6
-                            i = num5
+                            sfCount = unitSFCount
+                            i = firstSFIndex
                             While (i <= sfCount)
                                 hisSFNr = data.UnitObj(unitIndex).SFList(i)
                                 hisSFTypeId = data.SFObj(hisSFNr).Type
@@ -632,11 +632,11 @@ Partial Public Class Shadow_Economic_AI
 
 
                         If flag = True Then
-                            Dim num5 As Integer = 0
-                            Dim num6 As Integer = data.UnitObj(unitIndex).SFCount
+                            Dim firstSFIndex As Integer = 0
+                            Dim unitSFCount As Integer = data.UnitObj(unitIndex).SFCount
 
-                            sfCount = num6
-                            i = num5
+                            sfCount = unitSFCount
+                            i = firstSFIndex
                             While (i <= sfCount)
                                 hisSFNr = data.UnitObj(unitIndex).SFList(i)
                                 hisSFTypeId = data.SFObj(hisSFNr).Type
