@@ -102,7 +102,7 @@ Partial Public Class ProcessingClass
         Dim tempAttack As MapMatrix2Plus6
         Dim tempString As String
         tempString = ""
-        Dim i2 As Integer
+        Dim walkSteps As Integer
         Dim point As SimpleList
         Dim destination As SimpleList
         Dim hqUnr As Integer
@@ -110,12 +110,12 @@ Partial Public Class ProcessingClass
         Dim desty As Integer
         Dim startx As Integer
         Dim starty As Integer
-        Dim long3 As AIMatrix
+        Dim longRangeMatrix As AIMatrix
         Dim questRes2 As Boolean
         Dim pathLength As Integer
         Dim midX As Integer
         Dim midY As Integer
-        Dim tempValue1 As Integer
+        Dim unitLowestAp As Integer
         Dim targetTemp As Boolean
         Dim ResultOfCommand As OrderResult
 
@@ -194,7 +194,7 @@ Partial Public Class ProcessingClass
         For j = 0 To destination.Counter
             destx = destination.Data1(j)
             desty = destination.Data2(j)
-            long3 = game.HandyFunctionsObj.AutoMoveLongRangeMatrix(destx, desty, game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
+            longRangeMatrix = game.HandyFunctionsObj.AutoMoveLongRangeMatrix(destx, desty, game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
             For i = 0 To point.Counter
                 i3 = game.HandyFunctionsObj.GetHistoricalUnitByID(point.Id(i))
                 unr = game.HandyFunctionsObj.GetUnitByHistorical(i3, point.Data1(i))
@@ -215,7 +215,7 @@ Partial Public Class ProcessingClass
                                 pathLength = 99999
                                 midX = -1
                                 questRes2 = False
-                                tempValue1 = game.HandyFunctionsObj.GetLowestAp(unr, False)
+                                unitLowestAp = game.HandyFunctionsObj.GetLowestAp(unr, False)
                                 ' Picks the hex with the lowest long-range value that the unit can
                                 ' reach with its lowest AP and that holds fewer than 15 units.
                                 ' questRes2 records that a better hex exists but costs too much AP
@@ -225,11 +225,11 @@ Partial Public Class ProcessingClass
                                     For y = 0 To game.Data.MapObj(0).MapHeight
                                         ' Hexes with a long-range value of 0 or below are never
                                         ' candidates.
-                                        If long3.Value(x, y) > 0 Then
-                                            If long3.Value(x, y) < pathLength Then
-                                                If game.EditObj.TempValue(0).Value(x, y) <= tempValue1 Then
+                                        If longRangeMatrix.Value(x, y) > 0 Then
+                                            If longRangeMatrix.Value(x, y) < pathLength Then
+                                                If game.EditObj.TempValue(0).Value(x, y) <= unitLowestAp Then
                                                     If game.Data.MapObj(0).HexObj(x, y).UnitCounter < 15 Then
-                                                        pathLength = long3.Value(x, y)
+                                                        pathLength = longRangeMatrix.Value(x, y)
                                                         midX = x
                                                         midY = y
                                                     End If
@@ -249,10 +249,10 @@ Partial Public Class ProcessingClass
                                         hex.y = midY
                                         hex.onmap = True
                                         targetTemp = False
-                                        i2 = 0
+                                        walkSteps = 0
                                         Do While hex.onmap = True
-                                            i2 = i2 + 1
-                                            If tempValue1 >= game.EditObj.TempValue(0).Value(hex.x, hex.y) Then
+                                            walkSteps = walkSteps + 1
+                                            If unitLowestAp >= game.EditObj.TempValue(0).Value(hex.x, hex.y) Then
                                                 hex.onmap = False
                                                 targetTemp = True
                                             Else
@@ -261,7 +261,7 @@ Partial Public Class ProcessingClass
 
                                             ' Caps the walk so a looping came-from chain cannot
                                             ' hang the turn.
-                                            If i2 > 9999 Then Exit Do
+                                            If walkSteps > 9999 Then Exit Do
                                         Loop
 
                                         If targetTemp = True Then
@@ -335,7 +335,7 @@ Partial Public Class ProcessingClass
         Dim foundNew As Integer = 0
         Dim random As Integer
         Dim counter As Integer = 0
-        Dim counter2 As Integer
+        Dim nameUsedBy As Integer
         ' Makes up to 999 random draws for a model name that no SF type uses yet. If every draw is
         ' taken, the last name drawn is used anyway.
         Do While foundNew = 0 And counter < 999
@@ -343,14 +343,14 @@ Partial Public Class ProcessingClass
             If random = -1 Then Exit Sub
             counter = counter + 1
             ModelString = game.Data.StringListObj(smallListNr).Data(random, 1)
-            counter2 = -1
+            nameUsedBy = -1
             For i = 0 To game.Data.SFTypeCounter
                 If game.Data.SFTypeObj(i).ModelName = ModelString Then
-                    counter2 = i
+                    nameUsedBy = i
                     Exit For
                 End If
             Next i
-            If counter2 = -1 Then
+            If nameUsedBy = -1 Then
                 foundNew = 1
             End If
         Loop
@@ -486,30 +486,30 @@ Partial Public Class ProcessingClass
         End If
         Dim int5 As Integer
         Dim int6 As Integer
-        Dim temp3 As Integer
+        Dim newModelNr As Integer
 
         ' The initial event runs only for IDs above -1, while improve events need IDs above 0.
         If game.Data.SFTypeObj(sftypenr).ModelInitialEvent > -1 Then
-            temp3 = game.Data.SFTypeCounter
+            newModelNr = game.Data.SFTypeCounter
             int5 = 0
             int6 = 0
-            game.EventRelatedObj.DoCheckSpecificEvent(game.Data.SFTypeObj(sftypenr).ModelInitialEvent, 0, 0, 0, 0, temp3, int5, int6, itemtypenr, False) 'temp3 we can use here for something else
+            game.EventRelatedObj.DoCheckSpecificEvent(game.Data.SFTypeObj(sftypenr).ModelInitialEvent, 0, 0, 0, 0, newModelNr, int5, int6, itemtypenr, False) 'newModelNr we can use here for something else
         End If
-        temp3 = game.Data.SFTypeCounter
+        newModelNr = game.Data.SFTypeCounter
         int5 = 0
         int6 = 0
 
-        Dim temp2 As Integer
+        Dim researchNr As Integer
         ' Same as for new models, but checks the research of regnr rather than the regime whose
         ' turn it is.
-        For temp2 = 0 To game.Data.ResearchCounter
-            If game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelLastState(temp2) = 0 And game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelImproveEvent(temp2) > 0 Then
-                If game.Data.RegimeObj(regnr).ResField(temp2) = True Then
-                    game.EventRelatedObj.DoCheckSpecificEvent(game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelImproveEvent(temp2), 0, 0, 0, 0, temp3, int5, int6, itemtypenr, False)
-                    game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelLastState(temp2) = 1
+        For researchNr = 0 To game.Data.ResearchCounter
+            If game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelLastState(researchNr) = 0 And game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelImproveEvent(researchNr) > 0 Then
+                If game.Data.RegimeObj(regnr).ResField(researchNr) = True Then
+                    game.EventRelatedObj.DoCheckSpecificEvent(game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelImproveEvent(researchNr), 0, 0, 0, 0, newModelNr, int5, int6, itemtypenr, False)
+                    game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelLastState(researchNr) = 1
                 End If
             End If
-        Next temp2
+        Next researchNr
         game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelRegime = regnr
         game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelIsBase = False
         game.Data.SFTypeObj(game.Data.SFTypeCounter).LoadSprites()
@@ -546,11 +546,11 @@ Partial Public Class ProcessingClass
         game.Data.SFTypeObj(game.Data.SFTypeCounter) = game.Data.SFTypeObj(sftypenr).Clone
         Dim itemtypenr As Integer = -1
         If game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelItemType > -1 Then 'we need to add a new itemtype
-            Dim i2 As Integer = game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelItemType
+            Dim baseItemType As Integer = game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelItemType
 
             game.Data.AddItemType()
 
-            game.Data.ItemTypeObj(game.Data.ItemTypeCounter) = game.Data.ItemTypeObj(i2).Clone
+            game.Data.ItemTypeObj(game.Data.ItemTypeCounter) = game.Data.ItemTypeObj(baseItemType).Clone
             game.Data.ItemTypeObj(game.Data.ItemTypeCounter).RegimeSpecific = game.Data.Turn 'max tech level is that of the current regime
             game.Data.ItemTypeObj(game.Data.ItemTypeCounter).IsSFType = game.Data.SFTypeCounter 'indicate it is an sftype
 
@@ -562,37 +562,37 @@ Partial Public Class ProcessingClass
             itemtypenr = game.Data.ItemTypeCounter
 
         End If
-        Dim int5 As Integer
+        Dim newModelNr As Integer
         Dim int6 As Integer
         Dim int7 As Integer
 
-        int5 = game.Data.SFTypeCounter
+        newModelNr = game.Data.SFTypeCounter
         int6 = 0
         int7 = 0
 
-        Dim temp3 As Integer
-        temp3 = 0
-        Dim temp2 As Integer
+        Dim totalUpgradeCost As Integer
+        totalUpgradeCost = 0
+        Dim researchNr As Integer
         ' Sums UpgradeCost over the research newly applied to this model. A single -1 stays at -1
         ' and rules out the upgrade. Example: costs 10 and 25 with ModelSFTypeUpgrade 1.5 give
         ' CInt(52.5) = 52, because CInt rounds halves to even. With no new research the base still
         ' gets UpgradeToo, at cost 0.
-        For temp2 = 0 To game.Data.ResearchCounter
-            If game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelLastState(temp2) = 0 And game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelImproveEvent(temp2) > 0 Then
-                If game.Data.RegimeObj(game.Data.Turn).ResField(temp2) = True Then
-                    If game.Data.ResearchObj(temp2).UpgradeCost = -1 Then
-                        temp3 = -1 ' upgrades will not be possible at all
-                    ElseIf temp3 > -1 Then
-                        temp3 = temp3 + game.Data.ResearchObj(temp2).UpgradeCost
+        For researchNr = 0 To game.Data.ResearchCounter
+            If game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelLastState(researchNr) = 0 And game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelImproveEvent(researchNr) > 0 Then
+                If game.Data.RegimeObj(game.Data.Turn).ResField(researchNr) = True Then
+                    If game.Data.ResearchObj(researchNr).UpgradeCost = -1 Then
+                        totalUpgradeCost = -1 ' upgrades will not be possible at all
+                    ElseIf totalUpgradeCost > -1 Then
+                        totalUpgradeCost = totalUpgradeCost + game.Data.ResearchObj(researchNr).UpgradeCost
                     End If
-                    game.EventRelatedObj.DoCheckSpecificEvent(game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelImproveEvent(temp2), 0, 0, 0, 0, int5, int6, int7, itemtypenr, False)
-                    game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelLastState(temp2) = 1
+                    game.EventRelatedObj.DoCheckSpecificEvent(game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelImproveEvent(researchNr), 0, 0, 0, 0, newModelNr, int6, int7, itemtypenr, False)
+                    game.Data.SFTypeObj(game.Data.SFTypeCounter).ModelLastState(researchNr) = 1
                 End If
             End If
-        Next temp2
-        If temp3 > -1 Then
+        Next researchNr
+        If totalUpgradeCost > -1 Then
             game.Data.SFTypeObj(sftypenr).UpgradeToo = game.Data.SFTypeCounter
-            game.Data.SFTypeObj(sftypenr).UpgradeCost = CInt(temp3 * game.Data.SFTypeObj(sftypenr).ModelSFTypeUpgrade)
+            game.Data.SFTypeObj(sftypenr).UpgradeCost = CInt(totalUpgradeCost * game.Data.SFTypeObj(sftypenr).ModelSFTypeUpgrade)
         Else
             game.Data.SFTypeObj(sftypenr).UpgradeToo = -1
             game.Data.SFTypeObj(sftypenr).UpgradeCost = 0
