@@ -252,17 +252,17 @@ Partial Public Class EventRelatedClass
         End If
         IO_AddButton("DETAILS", x + ButtonWidth + 10, y, ButtonWidth, "TAB", 4, enhId, "Click to inspect more detailed reports on this zone.", CPGui, 0)
         If tab = 4 Or (tab > 40 And tab < 45) Then
-            Dim tab2 As Integer
-            If tab = 4 Then tab2 = 1 Else tab2 = 0
-            IO_AddButton("ASSETS", x, y + 50, 150, "TAB", 4, tab2, "Click to view assets in detail", CPGui, 0)
-            If tab = 41 Then tab2 = 1 Else tab2 = 0
-            IO_AddButton("PRODUCE", x + 150 + 10, y + 50, 150, "TAB", 41, tab2, "Click to view assets in detail", CPGui, 0)
-            If tab = 42 Then tab2 = 1 Else tab2 = 0
-            IO_AddButton("CONSUME", x + 150 + 150 + 10 * 2, y + 50, 150, "TAB", 42, tab2, "Click to view assets in detail", CPGui, 0)
-            If tab = 43 Then tab2 = 1 Else tab2 = 0
-            IO_AddButton("ITEMS", x + 150 + 150 + 150 + 10 * 3, y + 50, 150, "TAB", 43, tab2, "Click to view assets in detail", CPGui, 0)
-            If tab = 44 Then tab2 = 1 Else tab2 = 0
-            IO_AddButton("CURRENT", x + 150 + 150 + 150 + 150 + 10 * 4, y + 50, 150, "TAB", 44, tab2, "Click to view assets in detail", CPGui, 0)
+            Dim tabSelected As Integer
+            If tab = 4 Then tabSelected = 1 Else tabSelected = 0
+            IO_AddButton("ASSETS", x, y + 50, 150, "TAB", 4, tabSelected, "Click to view assets in detail", CPGui, 0)
+            If tab = 41 Then tabSelected = 1 Else tabSelected = 0
+            IO_AddButton("PRODUCE", x + 150 + 10, y + 50, 150, "TAB", 41, tabSelected, "Click to view assets in detail", CPGui, 0)
+            If tab = 42 Then tabSelected = 1 Else tabSelected = 0
+            IO_AddButton("CONSUME", x + 150 + 150 + 10 * 2, y + 50, 150, "TAB", 42, tabSelected, "Click to view assets in detail", CPGui, 0)
+            If tab = 43 Then tabSelected = 1 Else tabSelected = 0
+            IO_AddButton("ITEMS", x + 150 + 150 + 150 + 10 * 3, y + 50, 150, "TAB", 43, tabSelected, "Click to view assets in detail", CPGui, 0)
+            If tab = 44 Then tabSelected = 1 Else tabSelected = 0
+            IO_AddButton("CURRENT", x + 150 + 150 + 150 + 150 + 10 * 4, y + 50, 150, "TAB", 44, tabSelected, "Click to view assets in detail", CPGui, 0)
         End If
         If tab = 5 Then
             enhId = 1
@@ -609,7 +609,7 @@ Partial Public Class EventRelatedClass
             y += 60
             Dim lineCount As Integer
             Dim int1 As Integer
-            Dim str1 As String
+            Dim amountLabel As String
 
             lineCount = 0
             For i = 0 To game.Data.StringListObj(SlId_Treaty).Length
@@ -690,18 +690,18 @@ Partial Public Class EventRelatedClass
                                 ' column 4 above zero as a positive one, otherwise column 2 as it
                                 ' is.
                                 If int1 > 0 Then
-                                    str1 = "-" & int1.ToString
-                                    IO_AddText(str1, xtra_X + 160, xtra_Y + i2 * 16, 55, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
+                                    amountLabel = "-" & int1.ToString
+                                    IO_AddText(amountLabel, xtra_X + 160, xtra_Y + i2 * 16, 55, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
                                 Else
                                     int1 = Val(game.Data.StringListObj(SlId_AssetPres).Data(i2, 4))
                                     If int1 > 0 Then
-                                        str1 = int1.ToString
-                                        If int1 > 0 Then str1 = "+" & str1
-                                        IO_AddText(str1, xtra_X + 160, xtra_Y + i2 * 16, 55, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
+                                        amountLabel = int1.ToString
+                                        If int1 > 0 Then amountLabel = "+" & amountLabel
+                                        IO_AddText(amountLabel, xtra_X + 160, xtra_Y + i2 * 16, 55, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
                                     Else
                                         int1 = Val(game.Data.StringListObj(SlId_AssetPres).Data(i2, 2))
-                                        str1 = int1.ToString
-                                        IO_AddText(str1, xtra_X + 160, xtra_Y + i2 * 16, 55, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
+                                        amountLabel = int1.ToString
+                                        IO_AddText(amountLabel, xtra_X + 160, xtra_Y + i2 * 16, 55, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
                                     End If
                                 End If
                             Next i2
