@@ -16,20 +16,20 @@ Partial Public Class EventRelatedClass
         Dim regID2 As Integer
         Dim regFound As Integer
 
-        Dim text1 As String = "SE_Data"
-        Dim text2 As String = "SE_Trade"
+        Dim dataLibrary As String = "SE_Data"
+        Dim tradeLibrary As String = "SE_Trade"
 
-        Dim stringlistOP As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text1, 123, 0, 0))
-        Dim stringlistStat As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text1, 143, 0, 0))
-        Dim stringlist29 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text1, 308, 0, 0))
-        Dim stringlist30 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text1, 156, 0, 0))
-        Dim stringlist73 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text1, 160, 0, 0))
-        Dim stringlist67 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text1, 157, 0, 0))
+        Dim stringlistOP As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLibrary, 123, 0, 0))
+        Dim stringlistStat As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLibrary, 143, 0, 0))
+        Dim stringlist29 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLibrary, 308, 0, 0))
+        Dim stringlist30 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLibrary, 156, 0, 0))
+        Dim stringlist73 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLibrary, 160, 0, 0))
+        Dim stringlist67 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLibrary, 157, 0, 0))
 
-        Dim stringlistEld As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text2, 251, 0, 0))
-        Dim stringlistHouse As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text2, 252, 0, 0))
-        Dim stringlistHouseRel As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text2, 253, 0, 0))
-        Dim stringlistHouseStats As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text2, 254, 0, 0))
+        Dim stringlistEld As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(tradeLibrary, 251, 0, 0))
+        Dim stringlistHouse As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(tradeLibrary, 252, 0, 0))
+        Dim stringlistHouseRel As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(tradeLibrary, 253, 0, 0))
+        Dim stringlistHouseStats As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(tradeLibrary, 254, 0, 0))
         Dim stringlistRetinueMembers As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Random", 86, 0, 0))
         Dim stringlistHouseScripts As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Trade", 549, 0, 0))
         Dim stringlistH As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Trade", 550, 0, 0))
@@ -40,7 +40,7 @@ Partial Public Class EventRelatedClass
         Dim randomLoyaltyValueat102 As Integer = Val(game.Data.StringListObj(stringlistRandom).GetData(0, 102, 2))
 
         Dim stringlist36 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Trade", 558, 0, 0))
-        Dim stringlist4 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(text1, 196, 0, 0))
+        Dim stringlist4 As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(dataLibrary, 196, 0, 0))
 
         'First: init values
         Dim gold As Integer = Val(game.Data.StringListObj(stringlistHouse).GetData(0, tradeHouseID, 1))
@@ -171,15 +171,15 @@ Partial Public Class EventRelatedClass
         game.Data.StringListObj(stringlistH).SetData2(0, theHouseID, 1, "leader", 2, newLeaderID, True)
 
 
-        Dim regID0 As Integer
+        Dim houseFlag As Integer
 
-        Dim tempList1 As SimpleList
+        Dim visibleSeas As SimpleList
         If playerCreated Then
             ' A player house takes its sea from what the current turn's regime can see; other
             ' houses pass -1.
-            tempList1 = OceanStories_CanRegSee(game.Data.RegimeObj(game.Data.Turn).id, theHouseID, True, False)
+            visibleSeas = OceanStories_CanRegSee(game.Data.RegimeObj(game.Data.Turn).id, theHouseID, True, False)
         Else
-            tempList1 = OceanStories_CanRegSee(-1, theHouseID, True, False)
+            visibleSeas = OceanStories_CanRegSee(-1, theHouseID, True, False)
         End If
 
         Dim seaStringOne As String
@@ -187,7 +187,7 @@ Partial Public Class EventRelatedClass
         ' falling back to the house's stored name when the sea reads "-" or is shorter than three
         ' characters.
         If seaName.Length < 1 Then
-            seaStringOne = game.Data.StringListObj(stringlistOP).GetData(0, tempList1.Id(0), 7)
+            seaStringOne = game.Data.StringListObj(stringlistOP).GetData(0, visibleSeas.Id(0), 7)
             'If sea is unknown,get from town data
             If seaStringOne = "-" Or seaStringOne.Length < 3 Then seaStringOne = game.Data.StringListObj(stringlistHouse).GetData(0, theHouseID, 3)
             ' This cuts the bracketed part and the character before it, so "Red Sea (North)"
@@ -244,10 +244,10 @@ Partial Public Class EventRelatedClass
         Dim govTrait As Integer
 
 
-        Dim feature1 As Integer = 1
+        Dim traitDrawCount As Integer = 1
         Dim featIsBasicallySet As Integer = 0
         ' There are two trait draws about two thirds of the time, otherwise one.
-        If DrawMod.RandyNumber.Next(0, 100) < 66 Then feature1 = 2
+        If DrawMod.RandyNumber.Next(0, 100) < 66 Then traitDrawCount = 2
         ' All nine trait flags are zeroed first, so a rebuilt house does not keep traits from an
         ' earlier roll.
         game.Data.StringListObj(stringlistH).SetData2(0, tradeHouseID, 1,
@@ -283,7 +283,7 @@ Partial Public Class EventRelatedClass
         ' Traits come in three groups of three (1-3, 4-6, 7-9), and featIsBasicallySet holds the
         ' group last taken. A second draw from the same group therefore sets nothing, so a house
         ' ends with at most one trait per group.
-        For q = 1 To feature1
+        For q = 1 To traitDrawCount
             leftRight = ""
             govTrait = DrawMod.RandyNumber.Next(1, 10)
 
@@ -418,14 +418,14 @@ Partial Public Class EventRelatedClass
 
         'Relations with the other ship houses
         For p = 0 To game.Data.StringListObj(stringlistHouse).Length
-            regID0 = Val(game.Data.StringListObj(stringlistHouse).Data(p,
+            houseFlag = Val(game.Data.StringListObj(stringlistHouse).Data(p,
                                                                        2))
 
             regID1 = Val(game.Data.StringListObj(stringlistHouse).Data(p, 0))
             ' Only rows with column 2 equal to 1 count as houses, and the house itself is skipped.
             ' The same value is written in both directions, so these relations are symmetric. Each
             ' value ranges from -20 to 19 after the two 10% shifts.
-            If regID0 = 1 And regID1 <> tradeHouseID Then
+            If houseFlag = 1 And regID1 <> tradeHouseID Then
                 newPiracy = -10 + DrawMod.RandyNumber.Next(0, 20)
                 If DrawMod.RandyNumber.Next(0, 100) < 10 Then
                     newPiracy -= 10
@@ -467,8 +467,8 @@ Partial Public Class EventRelatedClass
                     teeList.Add(w, 100, 0, 0, 0, 0, 0, True, False)
                 Next w
                 For w = 0 To game.Data.StringListObj(stringlistHouse).Length
-                    regID0 = Val(game.Data.StringListObj(stringlistHouse).Data(w, 2))
-                    If regID0 = 1 Then
+                    houseFlag = Val(game.Data.StringListObj(stringlistHouse).Data(w, 2))
+                    If houseFlag = 1 Then
                         chosenOneHasBeen = Val(game.Data.StringListObj(stringlistHouse).Data(w, 5))
                         regID1 = Val(game.Data.StringListObj(stringlistHouse).Data(w, 6))
                         If chosenOneHasBeen > 0 Then
