@@ -281,35 +281,35 @@ If game.Data.RegimeObj(game.Data.Turn).AI = False Then
                     tx = tx.Replace(vbNewLine, " ")
 
 
-                    Dim text1 As String = game.Data.UnitObj(ThisAidId).Name
-                    Dim text2 As String = ""
+                    Dim aidUnitName As String = game.Data.UnitObj(ThisAidId).Name
+                    Dim unitKindLabel As String = ""
                     If ME_list.Weight(ThisAid2) = 1 And Force = True Then
-                        text2 = "SHQ"
+                        unitKindLabel = "SHQ"
                     End If
                     If ME_list.Weight(ThisAid2) = 1 And Force = False Then
-                        text2 = "OHQ"
+                        unitKindLabel = "OHQ"
                     End If
 
                     If ME_list.Weight(ThisAid2) = 2 Then
-                        text2 = "Regular Formation"
+                        unitKindLabel = "Regular Formation"
                     End If
                     If ME_list.Weight(ThisAid2) = 3 Then
-                        text2 = "Auxilliary Formation"
+                        unitKindLabel = "Auxilliary Formation"
                     End If
 
                     If ME_list.Weight(ThisAid2) = 4 Then
-                        text2 = "Regular Unit"
+                        unitKindLabel = "Regular Unit"
                     End If
                     If ME_list.Weight(ThisAid2) = 5 Then
-                        text2 = "Militia Unit"
+                        unitKindLabel = "Militia Unit"
                     End If
-                    text2 = "(" + text2 + ")"
+                    unitKindLabel = "(" + unitKindLabel + ")"
 
                     ' The name is drawn bold, and the type label is placed 2 pixels left of the
                     ' name's right edge on the same line. Only the label's height moves ty, so
                     ' both share one line.
-                    Dim txtLength As Integer = IO_AddTextAndReturnWidth(text1, 0, ty, 750, IO_ColNr.Black, IO_FontNr.RegularBiggerBold)
-                    ty += IO_AddTextAndReturnHeight(text2, txtLength - 2, ty, 300, IO_ColNr.GrayDark, IO_FontNr.RegularBigger)
+                    Dim txtLength As Integer = IO_AddTextAndReturnWidth(aidUnitName, 0, ty, 750, IO_ColNr.Black, IO_FontNr.RegularBiggerBold)
+                    ty += IO_AddTextAndReturnHeight(unitKindLabel, txtLength - 2, ty, 300, IO_ColNr.GrayDark, IO_FontNr.RegularBigger)
                     ty += 4
                     ty += IO_AddTextAndReturnHeight(tx, 0, ty, 750, IO_ColNr.Black, IO_FontNr.Regular)
                     ty += 20
