@@ -70,7 +70,7 @@ Partial Public Class EventRelatedClass
         list167 = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 167, 0, 0))
         reportList = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(MiningLib, 361, 0, 0))
 
-        Dim eventId4 As Integer
+        Dim reportTableListId As Integer
         Dim tableHeight As Integer
         Dim actLvl As Integer
         Dim coords As CoordList
@@ -83,7 +83,7 @@ Partial Public Class EventRelatedClass
         Dim assetState As Integer
         Dim constNumRem As Integer
         Dim assetNote As String
-        Dim str1 As String
+        Dim assetTypeTitle As String
         Dim assetName As String
         Dim miningEase As Integer
         Dim assetDisco As Integer
@@ -145,8 +145,8 @@ Partial Public Class EventRelatedClass
                             miningDisco = CInt(Val(game.Data.StringListObj(assetTypeList).GetData(0, resTotal, 2)))
                             lastProgress = CInt(Val(game.Data.StringListObj(assetList).GetData(9, resRem, 11)))
 
-                            str1 = game.Data.StringListObj(assetTypeList).GetData(0, resTotal, 1)
-                            ZoneArray(num) = str1
+                            assetTypeTitle = game.Data.StringListObj(assetTypeList).GetData(0, resTotal, 1)
+                            ZoneArray(num) = assetTypeTitle
 
                             If miningDisco > 0 Then
                                 ZoneArray(num) += " " + game.HandyFunctionsObj.GetRomanNumerical(miningDisco)
@@ -283,10 +283,10 @@ Partial Public Class EventRelatedClass
         hexX = oldX
         curPos = OldY + 20
 
-        eventId4 = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_IO", 391, 0, 0))
+        reportTableListId = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_IO", 391, 0, 0))
         ' SE_IO 391 is shared with the air bridge report. It is cleared first, so the table holds
         ' only this report's rows.
-        With game.Data.StringListObj(eventId4)
+        With game.Data.StringListObj(reportTableListId)
 
             ' Prep
             .Clear()
@@ -338,7 +338,7 @@ Partial Public Class EventRelatedClass
 
             ' This places the table at 40 + 25 + 20 - 10 = 75 pixels.
             curPos = curPos - 10
-            IO_AddTable(eventId4, 0, curPos, 820, tableHeight, 25)
+            IO_AddTable(reportTableListId, 0, curPos, 820, tableHeight, 25)
 
         End With
 
