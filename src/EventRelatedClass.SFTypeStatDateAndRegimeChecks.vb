@@ -612,28 +612,28 @@ Partial Public Class EventRelatedClass
 
         ' Returns difference in days between the current date and the given date (current date - given date)
 
-        Dim ds1, ds2 As System.DateTime
+        Dim turnDate, givenDate As System.DateTime
         Dim ts As TimeSpan
         Dim DiffDays As Int32
         If game.Data.AlternateRound = -1 Then
             If game.Data.AlternateRound2 > 0 Then
-                ds1 = New System.DateTime
+                turnDate = New System.DateTime
 
-                ds1 = ds1.AddYears(game.Data.StartData.Year - 1)
-                ds1 = ds1.AddMonths(game.Data.StartData.Month - 1)
-                ds1 = ds1.AddDays(game.Data.StartData.Day - 1)
-                ds1 = ds1.AddHours(game.Data.StartData.Hour)
+                turnDate = turnDate.AddYears(game.Data.StartData.Year - 1)
+                turnDate = turnDate.AddMonths(game.Data.StartData.Month - 1)
+                turnDate = turnDate.AddDays(game.Data.StartData.Day - 1)
+                turnDate = turnDate.AddHours(game.Data.StartData.Hour)
 
-                ds2 = New System.DateTime
+                givenDate = New System.DateTime
 
-                ds2 = ds2.AddYears(yr - 1)
-                ds2 = ds2.AddMonths(mh - 1)
-                ds2 = ds2.AddDays(dy - 1)
+                givenDate = givenDate.AddYears(yr - 1)
+                givenDate = givenDate.AddMonths(mh - 1)
+                givenDate = givenDate.AddDays(dy - 1)
 
                 ts = New System.TimeSpan(0, (game.Data.Round - 1) * game.Data.AlternateRound2, 0, 0)
-                ds1 = ds1.Add(ts)
+                turnDate = turnDate.Add(ts)
 
-                ts = ds1.Subtract(ds2)
+                ts = turnDate.Subtract(givenDate)
                 ' Assigning TotalDays to an Int32 rounds to the nearest whole day, with halves
                 ' going to the even number. Any positive gap then gets one more day: a 30-hour gap
                 ' gives 1, then 2. Zero and negative gaps get no extra day.
@@ -648,26 +648,26 @@ Partial Public Class EventRelatedClass
             End If
         End If
 
-        ds1 = New System.DateTime
+        turnDate = New System.DateTime
 
-        ds1 = ds1.AddYears(game.Data.StartData.Year - 1)
-        ds1 = ds1.AddMonths(game.Data.StartData.Month - 1)
-        ds1 = ds1.AddDays(game.Data.StartData.Day - 1)
+        turnDate = turnDate.AddYears(game.Data.StartData.Year - 1)
+        turnDate = turnDate.AddMonths(game.Data.StartData.Month - 1)
+        turnDate = turnDate.AddDays(game.Data.StartData.Day - 1)
 
-        ds2 = New System.DateTime
+        givenDate = New System.DateTime
 
-        ds2 = ds2.AddYears(yr - 1)
-        ds2 = ds2.AddMonths(mh - 1)
-        ds2 = ds2.AddDays(dy - 1)
+        givenDate = givenDate.AddYears(yr - 1)
+        givenDate = givenDate.AddMonths(mh - 1)
+        givenDate = givenDate.AddDays(dy - 1)
 
         If game.Data.AlternateRound = 31 Then
-            ds1 = ds1.AddMonths((game.Data.Round - 1) * 1) ' make it add a month per round (for months per round game)
+            turnDate = turnDate.AddMonths((game.Data.Round - 1) * 1) ' make it add a month per round (for months per round game)
         Else
             ts = New System.TimeSpan((game.Data.Round - 1) * game.Data.AlternateRound, 0, 0, 0)
-            ds1 = ds1.Add(ts)
+            turnDate = turnDate.Add(ts)
         End If
 
-        ts = ds1.Subtract(ds2)
+        ts = turnDate.Subtract(givenDate)
         ' In the day and month modes both dates fall at midnight, so TotalDays is whole and
         ' converts without rounding.
         Return ts.TotalDays()
