@@ -12,8 +12,8 @@ Partial Public Class EventRelatedClass
         Dim ss3 As String
         Dim ss1a As String
         Dim reasonText As String
-        Dim text2 As String
-        Dim text3 As String
+        Dim percentText As String
+        Dim orgTypeName As String
         Dim text4 As String
         Dim input As String
         Dim i As Integer
@@ -22,14 +22,14 @@ Partial Public Class EventRelatedClass
         Dim n3 As Integer
         Dim n6 As Integer
         Dim i1 As Integer
-        Dim i2 As Integer
+        Dim valueChange As Integer
         Dim i3 As Integer
-        Dim i5 As Integer
+        Dim prevSoldierSupport As Integer
         Dim i9 As Integer
-        Dim i10 As Integer
-        Dim i11 As Integer
-        Dim i12 As Integer
-        Dim i14 As Integer
+        Dim i_decrease As Integer
+        Dim i_increase As Integer
+        Dim i_apparatchikDecrease As Integer
+        Dim modLibraryCount As Integer
         Dim i_noChange As Integer
         Dim playerRegimeId As Integer = -1
         Dim characterId As Integer
@@ -98,8 +98,8 @@ Partial Public Class EventRelatedClass
             addTxt &= vbCrLf
             ' Only super admins see the DLC line. Any stored value of 1 or more counts as
             ' using it.
-            Dim i123 As Integer = CInt(Val(game.Data.StringListObj(mainListId).GetData(0, 79, 2)))
-            If i123 >= 1 Then
+            Dim dlcValue As Integer = CInt(Val(game.Data.StringListObj(mainListId).GetData(0, 79, 2)))
+            If dlcValue >= 1 Then
                 addTxt &= "Uses Republica DLC"
             Else
                 addTxt &= "DOES NOT use Republica DLC"
@@ -132,10 +132,10 @@ Partial Public Class EventRelatedClass
         addTxt3 = ""
         For i = 0 To game.Data.LibraryCounter
             ' Libraries past index 28 whose name does not contain "SE" are listed as mods;
-            ' InStr returns 0 when the text is absent. i14 counts them and decides whether the
+            ' InStr returns 0 when the text is absent. modLibraryCount counts them and decides whether the
             ' list is added after the difficulty lines.
             If i > 28 And InStr(game.Data.LibraryObj(i).name, "SE") <= 0 Then
-                i14 = i14 + 1
+                modLibraryCount = modLibraryCount + 1
                 addTxt3 &= vbCrLf & "Mod Library used: '" & game.Data.LibraryObj(i).name & "', version: " & game.Data.LibraryObj(i).version.ToString & ", creator: " & game.Data.LibraryObj(i).creator & "."
             End If
         Next i
@@ -174,7 +174,7 @@ Partial Public Class EventRelatedClass
             End If
         End If
 
-        If i14 > 0 Then
+        If modLibraryCount > 0 Then
             addTxt &= vbCrLf & addTxt3
         End If
 
@@ -185,40 +185,40 @@ Partial Public Class EventRelatedClass
         Call Me.IO_AddTemporaryPic(541, 10, 260, 373, "shadow/random/illu3.png", Color.White, 0)
 
         ' standard BP display:
-        Dim X7 As Integer
-        Dim X8 As Integer
-        Dim X9 As Integer
-        Dim X10 As Integer
-        Dim X17 As Integer
-        Dim X18 As Integer
-        Dim X20 As Integer
-        Dim X21 As Integer
-        Dim X22 As Integer
-        Dim X24 As Integer
+        Dim prevTurnValue As Integer
+        Dim workerSupport As Integer
+        Dim soldierSupport As Integer
+        Dim leaderSupport As Integer
+        Dim scoreWidth As Integer
+        Dim i_apparatchikIncrease As Integer
+        Dim prevWorkerSupport As Integer
+        Dim prevLeaderSupport As Integer
+        Dim prevSupportValue As Integer
+        Dim thermometerOffset As Integer
 
         i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "popularity", 2)))
-        X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "popularity", 2)))
+        prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "popularity", 2)))
         i9 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "popSup", 2)))
-        X8 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "workerSup", 2)))
-        X9 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "soldiersMorale", 2)))
-        X10 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "espritDeCorps", 2)))
+        workerSupport = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "workerSup", 2)))
+        soldierSupport = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "soldiersMorale", 2)))
+        leaderSupport = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "espritDeCorps", 2)))
         i3 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "popSup", 2)))
-        X20 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "workerSup", 2)))
-        i5 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "soldiersMorale", 2)))
-        X21 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "espritDeCorps", 2)))
+        prevWorkerSupport = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "workerSup", 2)))
+        prevSoldierSupport = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "soldiersMorale", 2)))
+        prevLeaderSupport = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "espritDeCorps", 2)))
 
         Dim xPopularityScore As Integer
         Dim xWordScore As Integer
-        Dim x0 As Integer
+        Dim supportValue As Integer
         ' Offset passed as the last argument of the second thermometer picture, which is drawn
         ' over the first. Above 50 it runs from 0 to 150: popularity 75 gives 150 * 25 / 50 =
         ' 75, and 100 gives 150. Below 50 it runs from 210 to 360: 25 gives 210 + 75 = 285,
-        ' and 0 gives 210. At exactly 50 neither branch runs, so X24 keeps its default of 0.
+        ' and 0 gives 210. At exactly 50 neither branch runs, so thermometerOffset keeps its default of 0.
         If i1 > 50 Then
-            X24 = CInt(150 * (((i1 - 50) / 50)))
+            thermometerOffset = CInt(150 * (((i1 - 50) / 50)))
         End If
         If i1 < 50 Then
-            X24 = 210 + CInt(150 * ((i1 / 50)))
+            thermometerOffset = 210 + CInt(150 * ((i1 / 50)))
         End If
 
         startX = 0
@@ -260,32 +260,32 @@ Partial Public Class EventRelatedClass
         ' The change is the current value minus the previous-turn list's value. On round 1 it
         ' is forced to 0, so the no-change icon shows and no number is drawn. Every later
         ' delta follows the same rule.
-        i2 = i1 - X7
+        valueChange = i1 - prevTurnValue
         If game.Data.Round = 1 Then
-            i2 = 0
+            valueChange = 0
         End If
 
-        If i2 < 0 Then
+        If valueChange < 0 Then
             i_result = game.Data.FindEventPic("", 9, "SE_Present")
-        ElseIf i2 > 0 Then
+        ElseIf valueChange > 0 Then
             i_result = game.Data.FindEventPic("", 8, "SE_Present")
         Else
             i_result = game.Data.FindEventPic("", 11, "SE_Present")
         End If
         Call Me.IO_AddEventPic(startX + 315, startY + 16, 15, 15, i_result, "", -1)
-        If i2 <> 0 Then
-            Call Me.IO_AddText(Math.Abs(i2).ToString, startX + 330, startY + 11, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+        If valueChange <> 0 Then
+            Call Me.IO_AddText(Math.Abs(valueChange).ToString, startX + 330, startY + 11, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
         End If
 
         Call Me.IO_AddTemporaryPic(startX + 5, startY + 50, 187, 166, "shadow/random/termometer1.png", Color.White, 0)
-        Call Me.IO_AddTemporaryPic(startX + 5, startY + 50, 187, 166, "shadow/random/termometer2.png", Color.White, X24)
+        Call Me.IO_AddTemporaryPic(startX + 5, startY + 50, 187, 166, "shadow/random/termometer2.png", Color.White, thermometerOffset)
 
         Dim bottomY As Integer
         bottomY = startY
         game.EventRelatedObj.Helper_PolticsEnabled()
 
         i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "word", 2)))
-        X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "word", 2)))
+        prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "word", 2)))
         xWordScore = i1
         input = "WORD" & vbCrLf & "SCORE"
         Call Me.IO_AddText(input, startX + 10, startY + 226 + 40, 240, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
@@ -301,39 +301,39 @@ Partial Public Class EventRelatedClass
             input = "Truthful"
         End If
         Call Me.IO_AddText(input, startX + 110, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
-        X17 = Me.IO_AddTextAndReturnWidth(xWordScore.ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
-        i2 = i1 - X7
+        scoreWidth = Me.IO_AddTextAndReturnWidth(xWordScore.ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
+        valueChange = i1 - prevTurnValue
         If game.Data.Round = 1 Then
-            i2 = 0
+            valueChange = 0
         End If
         ' The decrease, increase and no-change icon ids are looked up once here. Every later
         ' row on the page reuses them: Virtus, Oligarch, Tyrant, the support rows, the three
         ' levels, the treasury rows, the revolution rows and the momentum rows. They must stay
         ' above all of those uses. The 124 and 123 pictures are used only by the Apparatchik
         ' row.
-        i10 = game.Data.FindEventPic("", 9, "SE_Present")
-        i11 = game.Data.FindEventPic("", 8, "SE_Present")
-        i12 = game.Data.FindEventPic("", 124, "SE_Present")
-        X18 = game.Data.FindEventPic("", 123, "SE_Present")
+        i_decrease = game.Data.FindEventPic("", 9, "SE_Present")
+        i_increase = game.Data.FindEventPic("", 8, "SE_Present")
+        i_apparatchikDecrease = game.Data.FindEventPic("", 124, "SE_Present")
+        i_apparatchikIncrease = game.Data.FindEventPic("", 123, "SE_Present")
         i_noChange = game.Data.FindEventPic("", 11, "SE_Present")
-        If i2 < 0 Then
-            i_result = i10
-        ElseIf i2 > 0 Then
-            i_result = i11
+        If valueChange < 0 Then
+            i_result = i_decrease
+        ElseIf valueChange > 0 Then
+            i_result = i_increase
         Else
             i_result = i_noChange
         End If
         ' The icon goes 2 px after the measured width of the score text, and the delta number
         ' goes 17 px further. This keeps both clear of scores of any length.
-        Call Me.IO_AddEventPic(startX + 278 + X17 + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
-        If i2 <> 0 Then
-            Call Me.IO_AddText(Math.Abs(i2).ToString, startX + 278 + X17 + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+        Call Me.IO_AddEventPic(startX + 278 + scoreWidth + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
+        If valueChange <> 0 Then
+            Call Me.IO_AddText(Math.Abs(valueChange).ToString, startX + 278 + scoreWidth + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
         End If
 
         If game.EventRelatedObj.Helper_PolticsEnabled() = True Then
             Dim xVirtus As Integer
             i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "virtus", 2)))
-            X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "virtus", 2)))
+            prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "virtus", 2)))
             input = "VIRTUS" & vbCrLf & "SCORE"
             reasonText = ""
             ' Collects the reason lines stored for this regime under category 5, one bullet
@@ -376,28 +376,28 @@ Partial Public Class EventRelatedClass
 
             ' Virtus is stored in tenths and shown with one decimal, so 654 reads 65.4.
             ' ToString follows the current culture, so the decimal mark may be a comma.
-            X17 = Me.IO_AddTextAndReturnWidth(Math.Round(xVirtus / 10, 1).ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
-            i2 = i1 - X7
+            scoreWidth = Me.IO_AddTextAndReturnWidth(Math.Round(xVirtus / 10, 1).ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
+            valueChange = i1 - prevTurnValue
             If game.Data.Round = 1 Then
-                i2 = 0
+                valueChange = 0
             End If
-            If i2 < 0 Then
-                i_result = i10
-            ElseIf i2 > 0 Then
-                i_result = i11
+            If valueChange < 0 Then
+                i_result = i_decrease
+            ElseIf valueChange > 0 Then
+                i_result = i_increase
             Else
                 i_result = i_noChange
             End If
-            Call Me.IO_AddEventPic(startX + 278 + X17 + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
-            If i2 <> 0 Then
+            Call Me.IO_AddEventPic(startX + 278 + scoreWidth + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
+            If valueChange <> 0 Then
                 ' The delta is in tenths, like the score. A change of 100 tenths or more is
                 ' shown as a whole number; anything smaller is shown with one decimal. So -137
                 ' shows as 14 and 45 shows as 4.5. The sign is dropped and the icon gives the
                 ' direction.
-                If i2 > 99 Or i2 < -99 Then
-                    Call Me.IO_AddText(Math.Round(Math.Abs(i2 / 10), 0).ToString, startX + 278 + X17 + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+                If valueChange > 99 Or valueChange < -99 Then
+                    Call Me.IO_AddText(Math.Round(Math.Abs(valueChange / 10), 0).ToString, startX + 278 + scoreWidth + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                 Else
-                    Call Me.IO_AddText(Math.Round(Math.Abs(i2) / 10, 1).ToString, startX + 278 + X17 + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+                    Call Me.IO_AddText(Math.Round(Math.Abs(valueChange) / 10, 1).ToString, startX + 278 + scoreWidth + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                 End If
             End If
         End If
@@ -406,7 +406,7 @@ Partial Public Class EventRelatedClass
             input = "APPARATCHIK" & vbCrLf & "SCORE"
             Dim xScore As Integer
             i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "apparatchik", 2)))
-            X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "apparatchik", 2)))
+            prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "apparatchik", 2)))
             xScore = i1
 
             reasonText = ""
@@ -460,34 +460,34 @@ Partial Public Class EventRelatedClass
                 input = "Zero"
             End If
             Call Me.IO_AddText(input, startX + 110, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
-            X17 = Me.IO_AddTextAndReturnWidth(Math.Round(xScore / 10, 1).ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
-            i2 = i1 - X7
+            scoreWidth = Me.IO_AddTextAndReturnWidth(Math.Round(xScore / 10, 1).ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
+            valueChange = i1 - prevTurnValue
             If game.Data.Round = 1 Then
-                i2 = 0
+                valueChange = 0
             End If
-            If i2 < 0 Then
-                i_result = i12
+            If valueChange < 0 Then
+                i_result = i_apparatchikDecrease
                 ' For scenario numbers 238 and below, the Apparatchik row uses the same
                 ' decrease and increase icons as every other row; above 238 it uses its own
                 ' pair. Val turns a non-numeric Designer into 0, which also takes the shared
                 ' icons.
                 If CInt(Val(game.Data.Designer)) <= 238 Then
-                    i_result = i10
+                    i_result = i_decrease
                 End If
-            ElseIf i2 > 0 Then
-                i_result = X18
+            ElseIf valueChange > 0 Then
+                i_result = i_apparatchikIncrease
                 If CInt(Val(game.Data.Designer)) <= 238 Then
-                    i_result = i11
+                    i_result = i_increase
                 End If
             Else
                 i_result = i_noChange
             End If
-            Call Me.IO_AddEventPic(startX + 278 + X17 + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
-            If i2 <> 0 Then
-                If i2 > 99 Or i2 < -99 Then
-                    Call Me.IO_AddText(Math.Round(Math.Abs(i2 / 10), 0).ToString, startX + 278 + X17 + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+            Call Me.IO_AddEventPic(startX + 278 + scoreWidth + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
+            If valueChange <> 0 Then
+                If valueChange > 99 Or valueChange < -99 Then
+                    Call Me.IO_AddText(Math.Round(Math.Abs(valueChange / 10), 0).ToString, startX + 278 + scoreWidth + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                 Else
-                    Call Me.IO_AddText(Math.Round(Math.Abs(i2) / 10, 1).ToString, startX + 278 + X17 + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+                    Call Me.IO_AddText(Math.Round(Math.Abs(valueChange) / 10, 1).ToString, startX + 278 + scoreWidth + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                 End If
             End If
         End If
@@ -505,7 +505,7 @@ Partial Public Class EventRelatedClass
         If game.EventRelatedObj.Helper_PolticsEnabled() = True And ((i_system = 4) Or (i_system = 5)) Then
             diffY = 45
             i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "oligarchyScore", 2)))
-            X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "oligarchyScore", 2)))
+            prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "oligarchyScore", 2)))
 
             input = "OLIGARCH" & vbCrLf & "SCORE"
             reasonText = ""
@@ -536,31 +536,31 @@ Partial Public Class EventRelatedClass
             End If
             Call Me.IO_AddText(input, startX + 110, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
 
-            X17 = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
-            i2 = i1 - X7
+            scoreWidth = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
+            valueChange = i1 - prevTurnValue
             If game.Data.Round = 1 Then
-                i2 = 0
+                valueChange = 0
             End If
-            If i2 < 0 Then
-                i_result = i10
-            ElseIf i2 > 0 Then
-                i_result = i11
+            If valueChange < 0 Then
+                i_result = i_decrease
+            ElseIf valueChange > 0 Then
+                i_result = i_increase
             Else
                 i_result = i_noChange
             End If
 
-            Call Me.IO_AddEventPic(startX + 278 + X17 + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
-            If i2 <> 0 Then
+            Call Me.IO_AddEventPic(startX + 278 + scoreWidth + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
+            If valueChange <> 0 Then
                 ' Unlike the rows above, this delta keeps its sign, so a drop of 2 shows as -2
                 ' next to the down icon.
-                Call Me.IO_AddText(i2.ToString, startX + 278 + X17 + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+                Call Me.IO_AddText(valueChange.ToString, startX + 278 + scoreWidth + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
             End If
         End If
 
         If game.EventRelatedObj.Helper_PolticsEnabled() = True And ((i_system = 7) Or (i_system = 8)) Then
             diffY = 45
             i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "tyrannyScore", 2)))
-            X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "tyrannyScore", 2)))
+            prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "tyrannyScore", 2)))
 
             input = "TYRANT" & vbCrLf & "SCORE"
             reasonText = ""
@@ -589,22 +589,22 @@ Partial Public Class EventRelatedClass
             End If
             Call Me.IO_AddText(input, startX + 110, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
 
-            X17 = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
-            i2 = i1 - X7
+            scoreWidth = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 278, startY + 221 + 40, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
+            valueChange = i1 - prevTurnValue
             If game.Data.Round = 1 Then
-                i2 = 0
+                valueChange = 0
             End If
-            If i2 < 0 Then
-                i_result = i10
-            ElseIf i2 > 0 Then
-                i_result = i11
+            If valueChange < 0 Then
+                i_result = i_decrease
+            ElseIf valueChange > 0 Then
+                i_result = i_increase
             Else
                 i_result = i_noChange
             End If
 
-            Call Me.IO_AddEventPic(startX + 278 + X17 + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
-            If i2 <> 0 Then
-                Call Me.IO_AddText(i2.ToString, startX + 278 + X17 + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+            Call Me.IO_AddEventPic(startX + 278 + scoreWidth + 2, startY + 221 + 11 + 40, 15, 15, i_result, "", -1)
+            If valueChange <> 0 Then
+                Call Me.IO_AddText(valueChange.ToString, startX + 278 + scoreWidth + 2 + 17, startY + 221 + 7 + 40, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
             End If
         End If
         ' end of section
@@ -622,46 +622,46 @@ Partial Public Class EventRelatedClass
         ' The four support rows each compare the current value with the previous-turn value
         ' read above. Each row is 40 px below the last, starting at y 120.
         For i = 1 To 4
-            x0 = 0
-            X22 = 0
+            supportValue = 0
+            prevSupportValue = 0
             If i = 1 Then
                 input = "Pop Support"
-                x0 = i9
-                X22 = i3
+                supportValue = i9
+                prevSupportValue = i3
             End If
             If i = 2 Then
                 input = "Worker Support"
-                x0 = X8
-                X22 = X20
+                supportValue = workerSupport
+                prevSupportValue = prevWorkerSupport
             End If
             If i = 3 Then
                 input = "Soldier Support"
-                x0 = X9
-                X22 = i5
+                supportValue = soldierSupport
+                prevSupportValue = prevSoldierSupport
             End If
             If i = 4 Then
                 input = "Leader Support"
-                x0 = X10
-                X22 = X21
+                supportValue = leaderSupport
+                prevSupportValue = prevLeaderSupport
             End If
 
             Call Me.IO_AddText(input, startX, startY, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
-            Call Me.IO_AddText(x0.ToString, startX, startY + 12, 240, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
-            i2 = x0 - X22
+            Call Me.IO_AddText(supportValue.ToString, startX, startY + 12, 240, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
+            valueChange = supportValue - prevSupportValue
             If game.Data.Round = 1 Then
-                i2 = 0
+                valueChange = 0
             End If
-            If i2 < 0 Then
-                i_result = i10
-            ElseIf i2 > 0 Then
-                i_result = i11
+            If valueChange < 0 Then
+                i_result = i_decrease
+            ElseIf valueChange > 0 Then
+                i_result = i_increase
             Else
                 i_result = i_noChange
             End If
 
             Call Me.IO_AddEventPic(startX + 40, startY + 11 + 13, 15, 15, i_result, "", -1)
-            If i2 <> 0 Then
-                Call Me.IO_AddText(Math.Abs(i2).ToString, startX + 40 + 20, startY + 11 + 8, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+            If valueChange <> 0 Then
+                Call Me.IO_AddText(Math.Abs(valueChange).ToString, startX + 40 + 20, startY + 11 + 8, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
             End If
             startY = startY + 40
         Next i
@@ -802,7 +802,7 @@ Partial Public Class EventRelatedClass
         End If
 
         i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "techLevel", 2)))
-        X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "techLevel", 2)))
+        prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "techLevel", 2)))
         i9 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "techLevelFraction", 2)))
         i3 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "techLevelFraction", 2)))
         Dim xTextWidth As Integer
@@ -822,14 +822,14 @@ Partial Public Class EventRelatedClass
 
         ' Change in hundredths of a level, combining the whole part and the fraction. Example:
         ' 3.07 now against 2.95 before gives 307 - 295 = 12.
-        i2 = i1 * 100 - X7 * 100 + i9 - i3
+        valueChange = i1 * 100 - prevTurnValue * 100 + i9 - i3
         If game.Data.Round = 1 Then
-            i2 = 0
+            valueChange = 0
         End If
-        If i2 < 0 Then
-            i_result = i10
-        ElseIf i2 > 0 Then
-            i_result = i11
+        If valueChange < 0 Then
+            i_result = i_decrease
+        ElseIf valueChange > 0 Then
+            i_result = i_increase
         Else
             i_result = i_noChange
         End If
@@ -840,7 +840,7 @@ Partial Public Class EventRelatedClass
         xTemp5 = CInt(400 * Math.Min(6, i1) / 10)
         Call Me.IO_AddTemporaryPic(startX + 80, startY + 110, xTemp5, 25, "shadow/random/whiteblock2.png", Color.White, 0)
 
-        Call Me.Helper_AddDeltaTextAndGraphic(startX + 95, startY + 115, i2, "", False)
+        Call Me.Helper_AddDeltaTextAndGraphic(startX + 95, startY + 115, valueChange, "", False)
 
         text4 = "Tech Level is the square root of the number of Techs you have researched."
         Call Me.IO_AddEventPic(startX, startY + 84, 330, 44, -1, text4, -1)
@@ -848,7 +848,7 @@ Partial Public Class EventRelatedClass
         startY = startY + 45
 
         i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "adminLevel", 2)))
-        X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "adminLevel", 2)))
+        prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "adminLevel", 2)))
         i9 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "adminLevelFraction", 2)))
         i3 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "adminLevelFraction", 2)))
         xTextWidth = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 45, startY + 100, 240, IO_ColNr.Black, IO_FontNr.SmallerHeader)
@@ -863,21 +863,21 @@ Partial Public Class EventRelatedClass
         End If
         Call Me.IO_AddText("Admin Level", startX + 45, startY + 84, 240, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
 
-        i2 = i1 * 100 - X7 * 100 + i9 - i3
+        valueChange = i1 * 100 - prevTurnValue * 100 + i9 - i3
         If game.Data.Round = 1 Then
-            i2 = 0
+            valueChange = 0
         End If
-        If i2 < 0 Then
-            i_result = i10
-        ElseIf i2 > 0 Then
-            i_result = i11
+        If valueChange < 0 Then
+            i_result = i_decrease
+        ElseIf valueChange > 0 Then
+            i_result = i_increase
         Else
             i_result = i_noChange
         End If
 
         xTemp5 = CInt(400 * Math.Min(6, i1) / 10)
         Call Me.IO_AddTemporaryPic(startX + 80, startY + 110, xTemp5, 25, "shadow/random/whiteblock2.png", Color.White, 0)
-        Call Me.Helper_AddDeltaTextAndGraphic(startX + 95, startY + 115, i2, "", False)
+        Call Me.Helper_AddDeltaTextAndGraphic(startX + 95, startY + 115, valueChange, "", False)
 
         text4 = "Admin Level is the double square root of your BP increased with the square root of the number of Organisations you have."
         Call Me.IO_AddEventPic(startX, startY + 84, 330, 44, -1, text4, -1)
@@ -885,7 +885,7 @@ Partial Public Class EventRelatedClass
         startY = startY + 45
 
         i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "cultureLevel", 2)))
-        X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "cultureLevel", 2)))
+        prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "cultureLevel", 2)))
         i9 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, "cultureLevelFraction", 2)))
         i3 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, "cultureLevelFraction", 2)))
         xTextWidth = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 45, startY + 100, 240, IO_ColNr.Black, IO_FontNr.SmallerHeader)
@@ -900,21 +900,21 @@ Partial Public Class EventRelatedClass
         End If
         Call Me.IO_AddText("Civilisation Level", startX + 45, startY + 84, 240, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
 
-        i2 = i1 * 100 - X7 * 100 + i9 - i3
+        valueChange = i1 * 100 - prevTurnValue * 100 + i9 - i3
         If game.Data.Round = 1 Then
-            i2 = 0
+            valueChange = 0
         End If
-        If i2 < 0 Then
-            i_result = i10
-        ElseIf i2 > 0 Then
-            i_result = i11
+        If valueChange < 0 Then
+            i_result = i_decrease
+        ElseIf valueChange > 0 Then
+            i_result = i_increase
         Else
             i_result = i_noChange
         End If
 
         xTemp5 = CInt(400 * Math.Min(6, i1) / 10)
         Call Me.IO_AddTemporaryPic(startX + 80, startY + 110, xTemp5, 25, "shadow/random/whiteblock2.png", Color.White, 0)
-        Call Me.Helper_AddDeltaTextAndGraphic(startX + 95, startY + 115, i2, "", False)
+        Call Me.Helper_AddDeltaTextAndGraphic(startX + 95, startY + 115, valueChange, "", False)
         text4 = "Civilisation Level is the square root of your average Regular Zone Civilisation Levels and diminished with 1."
         Call Me.IO_AddEventPic(startX, startY + 84, 330, 44, -1, text4, -1)
 
@@ -1033,25 +1033,25 @@ Partial Public Class EventRelatedClass
             If i = 3 Then
                 ss2 = "credits"
             End If
-            X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, ss2, 2)))
+            prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, ss2, 2)))
 
             Call Me.IO_AddText(input, startX + 15, startY + 9, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
-            X17 = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 182 + 15, startY - 6 + 9, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
+            scoreWidth = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 182 + 15, startY - 6 + 9, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
 
-            i2 = i1 - X7
+            valueChange = i1 - prevTurnValue
             If game.Data.Round = 1 Then
-                i2 = 0
+                valueChange = 0
             End If
-            If i2 < 0 Then
-                i_result = i10
-            ElseIf i2 > 0 Then
-                i_result = i11
+            If valueChange < 0 Then
+                i_result = i_decrease
+            ElseIf valueChange > 0 Then
+                i_result = i_increase
             Else
                 i_result = i_noChange
             End If
-            Call Me.IO_AddEventPic(startX + 182 + X17 + 15, startY + 6 + 9, 15, 15, i_result, "", -1)
-            If i2 <> 0 Then
-                Call Me.IO_AddText(Math.Abs(i2).ToString, startX + 182 + X17 + 30, startY + 1 + 9, 80, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+            Call Me.IO_AddEventPic(startX + 182 + scoreWidth + 15, startY + 6 + 9, 15, 15, i_result, "", -1)
+            If valueChange <> 0 Then
+                Call Me.IO_AddText(Math.Abs(valueChange).ToString, startX + 182 + scoreWidth + 30, startY + 1 + 9, 80, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
             End If
             startY = startY + 28
 
@@ -1139,25 +1139,25 @@ Partial Public Class EventRelatedClass
 
                 i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, ss1, 2)))
                 ss2 = ss1
-                X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, ss2, 2)))
+                prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, ss2, 2)))
 
                 Call Me.IO_AddText(input, startX + 15, startY + 9, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
-                X17 = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 182 + 15, startY - 6 + 9, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
+                scoreWidth = Me.IO_AddTextAndReturnWidth(i1.ToString, startX + 182 + 15, startY - 6 + 9, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
 
-                i2 = i1 - X7
+                valueChange = i1 - prevTurnValue
                 If game.Data.Round = 1 Then
-                    i2 = 0
+                    valueChange = 0
                 End If
-                If i2 < 0 Then
-                    i_result = i10
-                ElseIf i2 > 0 Then
-                    i_result = i11
+                If valueChange < 0 Then
+                    i_result = i_decrease
+                ElseIf valueChange > 0 Then
+                    i_result = i_increase
                 Else
                     i_result = i_noChange
                 End If
-                Call Me.IO_AddEventPic(startX + 182 + X17 + 15, startY + 6 + 9, 15, 15, i_result, "", -1)
-                If i2 <> 0 Then
-                    Call Me.IO_AddText(Math.Abs(i2).ToString, startX + 182 + X17 + 30, startY + 1 + 9, 80, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+                Call Me.IO_AddEventPic(startX + 182 + scoreWidth + 15, startY + 6 + 9, 15, 15, i_result, "", -1)
+                If valueChange <> 0 Then
+                    Call Me.IO_AddText(Math.Abs(valueChange).ToString, startX + 182 + scoreWidth + 30, startY + 1 + 9, 80, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                 End If
                 startY = startY + 28
 
@@ -1267,28 +1267,28 @@ Partial Public Class EventRelatedClass
 
                     i1 = CInt(Val(game.Data.StringListObj(regimeListId).GetData2(0, playerRegimeId, 1, ss1, 2)))
                     ss2 = ss1
-                    X7 = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, ss2, 2)))
+                    prevTurnValue = CInt(Val(game.Data.StringListObj(regimePrevListId).GetData2(0, playerRegimeId, 1, ss2, 2)))
 
                     Call Me.IO_AddText(input, startX + 15, startY + 9, 240, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
-                    X17 = Me.IO_AddTextAndReturnWidth(Math.Round(i1 / divider, 1).ToString, startX + 182 + 15, startY - 6 + 9, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
+                    scoreWidth = Me.IO_AddTextAndReturnWidth(Math.Round(i1 / divider, 1).ToString, startX + 182 + 15, startY - 6 + 9, 240, IO_ColNr.Black, IO_FontNr.RegularBigger)
 
                     ' The three momentum rows show only their value. The change icon and delta
                     ' start at row 4.
                     If i >= 4 Then ' instead of "momentum"
-                        i2 = i1 - X7
+                        valueChange = i1 - prevTurnValue
                         If game.Data.Round = 1 Then
-                            i2 = 0
+                            valueChange = 0
                         End If
-                        If i2 < 0 Then
-                            i_result = i10
-                        ElseIf i2 > 0 Then
-                            i_result = i11
+                        If valueChange < 0 Then
+                            i_result = i_decrease
+                        ElseIf valueChange > 0 Then
+                            i_result = i_increase
                         Else
                             i_result = i_noChange
                         End If
-                        Call Me.IO_AddEventPic(startX + 182 + X17 + 15, startY + 6 + 9, 15, 15, i_result, "", -1)
-                        If i2 <> 0 Then
-                            Call Me.IO_AddText(Math.Abs(Math.Round(i2 / divider, 1)).ToString, startX + 182 + X17 + 30, startY + 1 + 9, 80, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+                        Call Me.IO_AddEventPic(startX + 182 + scoreWidth + 15, startY + 6 + 9, 15, 15, i_result, "", -1)
+                        If valueChange <> 0 Then
+                            Call Me.IO_AddText(Math.Abs(Math.Round(valueChange / divider, 1)).ToString, startX + 182 + scoreWidth + 30, startY + 1 + 9, 80, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                         End If
 
                     End If
@@ -1411,13 +1411,13 @@ Partial Public Class EventRelatedClass
                             orgPercent = CInt(Val(game.Data.StringListObj(propListId).Data(n3, 2)))
                             orgBP = CInt(Val(game.Data.StringListObj(propListId).Data(n3, 3)))
                             orgCol4 = CInt(Val(game.Data.StringListObj(propListId).Data(n3, 4)))
-                            text3 = game.Data.StringListObj(propTypesListId).GetData2(0, orgType, 2, orgBudgetType, 1)
-                            Call Me.IO_AddText(Space(4) & "• " & text3, startX + 5, startY + 3, 400, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+                            orgTypeName = game.Data.StringListObj(propTypesListId).GetData2(0, orgType, 2, orgBudgetType, 1)
+                            Call Me.IO_AddText(Space(4) & "• " & orgTypeName, startX + 5, startY + 3, 400, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                             ' An organisation's share of the total is the budget percent times
                             ' its own percent, divided by 100. Example: a 30% budget with an
                             ' organisation at 25% shows (7.5%).
-                            text2 = Math.Round(CSng(budgetPercent * orgPercent / 100), 1).ToString
-                            Call Me.IO_AddText("(" & text2 & "%)", startX + 305, startY + 3, 400, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
+                            percentText = Math.Round(CSng(budgetPercent * orgPercent / 100), 1).ToString
+                            Call Me.IO_AddText("(" & percentText & "%)", startX + 305, startY + 3, 400, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                             Call Me.IO_AddText("(" & orgBP.ToString & " BP)", startX + 390, startY + 3, 400, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                             input = ""
 
