@@ -18,7 +18,7 @@ Partial Public Class EventRelatedClass
         Dim txt As String
         Dim txt2 As String
         Dim str1 As String
-        Dim str2 As String
+        Dim picSheetName As String
 
         Dim regimeId As Integer = game.Data.RegimeObj(game.Data.Turn).id
         Dim evId As Integer
@@ -377,13 +377,13 @@ Partial Public Class EventRelatedClass
             If half = 1 Then str1 = "mind"
             If half = 2 Then str1 = "heart"
             If half = 3 Then str1 = "fist"
-            str2 = game.Data.StringListObj(listPic).GetData(0, str1, 4)
+            picSheetName = game.Data.StringListObj(listPic).GetData(0, str1, 4)
             foundB = Val(game.Data.StringListObj(listPic).GetData(0, str1, 5))
             struct3Id = Val(game.Data.StringListObj(listPic).GetData(0, str1, 6)) 'pic nr
             ' The icon and the profile number are drawn only when the sheet name is longer than
             ' one character and the sheet id is positive. The tooltip below is added either way.
-            If str2.Length > 1 And foundB > 0 Then
-                struct1Id = game.Data.FindEventPic(foundB, str2)
+            If picSheetName.Length > 1 And foundB > 0 Then
+                struct1Id = game.Data.FindEventPic(foundB, picSheetName)
                 ' Pictures sit in one row of 32-pixel cells, so pic nr 2 starts at x 64.
                 Call IO_AddEventPicFromSheet(struct3Id * 32, 0, 32, 32, loopC + 228 + 100 + 68, loopB + 28, 28, 28, struct1Id)
                 Call IO_AddText(struct2Id.ToString, loopC + 228 + 100 + 68 + 25, loopB + 28 + 9, 60, IO_ColNr.BlueDark, IO_FontNr.RegularBold, False, False, False, False)
@@ -413,7 +413,7 @@ Partial Public Class EventRelatedClass
         'new style story event
         Dim foundA As Boolean
         Dim txt As String
-        Dim txt2 As String
+        Dim councilName As String
 
         Dim regimeId As Integer = game.Data.RegimeObj(game.Data.Turn).id
         Dim evId As Integer
@@ -474,10 +474,10 @@ Partial Public Class EventRelatedClass
         If foundD > -1 Then foundPolitburo = True
 
         txt = ""
-        txt2 = ""
-        If foundParliament = True Then txt2 = "Parliament"
-        If foundSenate = True Then txt2 = "Senate"
-        If foundPolitburo = True Then txt2 = "Politburo"
+        councilName = ""
+        If foundParliament = True Then councilName = "Parliament"
+        If foundSenate = True Then councilName = "Senate"
+        If foundPolitburo = True Then councilName = "Politburo"
 
 
         Call IO_AddHidden("STORYID", storyId)
@@ -507,11 +507,11 @@ Partial Public Class EventRelatedClass
         'new style story event
         Dim foundA As Boolean
         Dim txt As String
-        Dim txt2 As String
+        Dim speakerJobTitle As String
         Dim nr As Integer
-        Dim str1 As String
-        Dim str2 As String
-        Dim str3 As String
+        Dim replyText As String
+        Dim speakerFirstName As String
+        Dim speakerLastName As String
         Dim techGroup As String
 
         Dim regimeId As Integer = game.Data.RegimeObj(game.Data.Turn).id
@@ -590,12 +590,12 @@ Partial Public Class EventRelatedClass
         If instance1 < 1 Then instance1 = charId
 
         txt = game.Data.StringListObj(listTypes).GetData(0, instance1, 2)
-        str2 = game.Data.StringListObj(listTypes).GetData(0, instance1, 3)
-        str3 = game.Data.StringListObj(listTypes).GetData(0, instance1, 4)
+        speakerFirstName = game.Data.StringListObj(listTypes).GetData(0, instance1, 3)
+        speakerLastName = game.Data.StringListObj(listTypes).GetData(0, instance1, 4)
 
-        txt2 = Helper_GetCharacterJobTitle(instance1, False, False)
+        speakerJobTitle = Helper_GetCharacterJobTitle(instance1, False, False)
 
-        txt = str2 & " " & str3
+        txt = speakerFirstName & " " & speakerLastName
 
         ' The event row keyed by this story (column 11) and instance (column 12) is removed for
         ' every choice, including 0.
@@ -606,20 +606,20 @@ Partial Public Class EventRelatedClass
         ' The message follows the sign of the choice: positive names the tech group, zero reports
         ' no change, and negative announces the broad approach.
         If discoveryFocus > 0 Then
-            str1 = "Acknowledged sir.  We are putting Discovery Focus on Tech Group '" & techGroup & "'. This is only one third as efficient though."
+            replyText = "Acknowledged sir.  We are putting Discovery Focus on Tech Group '" & techGroup & "'. This is only one third as efficient though."
 
 
         ElseIf discoveryFocus = 0 Then
-            str1 = "Acknowledged sir.  No changes made."
+            replyText = "Acknowledged sir.  No changes made."
         Else
-            str1 = "Acknowledged sir.  We'll do a broad Discovery approach. This will be most efficient."
+            replyText = "Acknowledged sir.  We'll do a broad Discovery approach. This will be most efficient."
         End If
 
 
         Call Helper_PlayWav_Acknowledged(instance1, False)
 
         Call Helper_Vidcom_Setup(instance1, False)
-        Call Helper_Vidcom_Text(str1, False)
+        Call Helper_Vidcom_Text(replyText, False)
         Call helper_vidcom_buttons(Nothing, False)
 
 
