@@ -30,7 +30,7 @@ Partial Public Class EventRelatedClass
         Dim labelZoneId, stockId As Integer
         Dim featureId, featureType, featureSub As Integer
         Dim featureName, coordString, altCoordString As String
-        Dim parts1(), altList(), parts2() As String
+        Dim coordParts(), altList(), altCoordParts() As String
         Dim labelPlaced As Boolean
         Dim sfIndex, sfId As Integer
         Dim politicsFlag As Integer
@@ -678,15 +678,15 @@ Partial Public Class EventRelatedClass
                     ' Type 9 features with a name are placed from stored coordinates. Column 5
                     ' holds "x,y", and column 4 holds optional alternatives as
                     ' "x,y,sub#x,y,sub". The coordinate text must contain a comma, or
-                    ' parts1(1) throws IndexOutOfRangeException.
+                    ' coordParts(1) throws IndexOutOfRangeException.
                     If featureType = 9 And featureName.Length > 0 Then
 
                         altCoordString = game.Data.StringListObj(featureListID).Data(i, 4)
                         coordString = game.Data.StringListObj(featureListID).Data(i, 5)
-                        parts1 = coordString.Split(CChar(","))
+                        coordParts = coordString.Split(CChar(","))
 
-                        labelCoord.x = CInt(Val(parts1(0)))
-                        labelCoord.y = CInt(Val(parts1(1)))
+                        labelCoord.x = CInt(Val(coordParts(0)))
+                        labelCoord.y = CInt(Val(coordParts(1)))
 
                         labelPlaced = False
                         If labelCoord.x <= game.Data.MapObj(0).MapWidth And labelCoord.y <= game.Data.MapObj(0).MapHeight Then
@@ -718,10 +718,10 @@ Partial Public Class EventRelatedClass
                                     altList = altCoordString.Split(CChar("#"))
 
                                     For k = 0 To altList.GetUpperBound(0)
-                                        parts2 = altList(k).Split(CChar(","))
-                                        labelCoord.x = CInt(Val(parts2(0)))
-                                        labelCoord.y = CInt(Val(parts2(1)))
-                                        featureSub = CInt(Val(parts2(2)))
+                                        altCoordParts = altList(k).Split(CChar(","))
+                                        labelCoord.x = CInt(Val(altCoordParts(0)))
+                                        labelCoord.y = CInt(Val(altCoordParts(1)))
+                                        featureSub = CInt(Val(altCoordParts(2)))
 
                                         If labelCoord.x >= 0 And labelCoord.x <= mapwidth And labelCoord.y >= 0 And labelCoord.y <= mapheight AndAlso labelPlaced = False AndAlso (labelarr(labelCoord.x, labelCoord.y) = False And game.Data.MapObj(0).HexObj(labelCoord.x, labelCoord.y).Location = -1) Then
                                             If featureSub = 1 Then
