@@ -67,12 +67,12 @@ Partial Public Class EventRelatedClass
         Dim text2 As String
         Dim yPos As Integer
 
-        Dim tmpInt1 As Integer
-        Dim tmpInt2 As Integer
-        Dim tmpInt3 As Integer
-        Dim tmpInt4 As Integer
+        Dim candidateTaskId As Integer
+        Dim candidateType As Integer
+        Dim candidateLeaderId As Integer
+        Dim candidateTownId As Integer
         Dim tmpInt6 As Integer
-        Dim tmpInt8 As Integer
+        Dim candidatePoints As Integer
         Dim tmpStr0 As String
 
         Dim possibleObjectives As SimpleList
@@ -89,39 +89,39 @@ Partial Public Class EventRelatedClass
         Dim defaultTargetId As Integer = 0
         possibleObjectives = New SimpleList
         For j = 0 To game.Data.StringListObj(mainLineKnowledges).Length
-            tmpInt1 = CInt(Val(game.Data.StringListObj(mainLineKnowledges).Data(j, 0))) 'tasks id
-            tmpInt2 = CInt(Val(game.Data.StringListObj(mainLineKnowledges).Data(j, 2))) 'tasks tasktype
-            tmpInt3 = CInt(Val(game.Data.StringListObj(mainLineKnowledges).Data(j, 3))) 'tasks leaderid linked to char object
-            tmpInt4 = CInt(Val(game.Data.StringListObj(mainLineKnowledges).Data(j, 4))) 'tasks town
+            candidateTaskId = CInt(Val(game.Data.StringListObj(mainLineKnowledges).Data(j, 0))) 'tasks id
+            candidateType = CInt(Val(game.Data.StringListObj(mainLineKnowledges).Data(j, 2))) 'tasks tasktype
+            candidateLeaderId = CInt(Val(game.Data.StringListObj(mainLineKnowledges).Data(j, 3))) 'tasks leaderid linked to char object
+            candidateTownId = CInt(Val(game.Data.StringListObj(mainLineKnowledges).Data(j, 4))) 'tasks town
 
 
             ' When a task has both a leader and a town, and the lookup on that leader gives a
             ' positive value, the town column is cleared unless this is the current target. That
             ' row can then match the village only through column 3, while the current target stays
             ' listed.
-            If tmpInt3 > 0 And tmpInt4 > 0 Then
-                tmpInt6 = CInt(Val(game.Data.StringListObj(mainLineTown).GetData2(2, regimeRow, 1, tmpInt3, 0))) 'if char is not from same regime as the task, dont allow it
+            If candidateLeaderId > 0 And candidateTownId > 0 Then
+                tmpInt6 = CInt(Val(game.Data.StringListObj(mainLineTown).GetData2(2, regimeRow, 1, candidateLeaderId, 0))) 'if char is not from same regime as the task, dont allow it
                 If tmpInt6 > 0 Then
-                    If currentTargetId <> tmpInt1 Then
-                        tmpInt4 = 0
+                    If currentTargetId <> candidateTaskId Then
+                        candidateTownId = 0
                     End If
                 End If
             End If
             ' A task qualifies when either column 3 or column 4 equals the village id.
-            If tmpInt3 = villageId Or tmpInt4 = villageId Then
+            If candidateLeaderId = villageId Or candidateTownId = villageId Then
                 ' A task without a history row for this regime is never offered. Column 2 of that
                 ' row is shown as the research points.
-                If game.Data.StringListObj(mainLineHistory).FindValue2(0, tmpInt1.ToString, 1, regimeRow.ToString) = True Then
-                    tmpInt8 = CInt(Val(game.Data.StringListObj(mainLineHistory).GetData2(0, tmpInt1, 1, regimeRow, 2)))
-                    If tmpInt2 = 1 Then
+                If game.Data.StringListObj(mainLineHistory).FindValue2(0, candidateTaskId.ToString, 1, regimeRow.ToString) = True Then
+                    candidatePoints = CInt(Val(game.Data.StringListObj(mainLineHistory).GetData2(0, candidateTaskId, 1, regimeRow, 2)))
+                    If candidateType = 1 Then
                         ' Only types 1 and 2 are listed, and only below 100 points, so a task at
                         ' exactly 100 is left out.
-                        If tmpInt8 < 100 Then
-                            possibleObjectives.Add(tmpInt1, tmpInt8, 0, 0, 0, 0, 0, True, False)
+                        If candidatePoints < 100 Then
+                            possibleObjectives.Add(candidateTaskId, candidatePoints, 0, 0, 0, 0, 0, True, False)
                         End If
-                    ElseIf tmpInt2 = 2 Then
-                        If tmpInt8 < 100 Then
-                            possibleObjectives.Add(tmpInt1, tmpInt8, 0, 0, 0, 0, 0, True, False)
+                    ElseIf candidateType = 2 Then
+                        If candidatePoints < 100 Then
+                            possibleObjectives.Add(candidateTaskId, candidatePoints, 0, 0, 0, 0, 0, True, False)
                         End If
                     End If
                 End If
@@ -293,14 +293,14 @@ Partial Public Class EventRelatedClass
         Dim text2 As String
         Dim yPos As Integer
 
-        Dim tmpInt1 As Integer
+        Dim candidateOobId As Integer
         Dim tmpInt2 As Integer
         Dim tmpInt3 As Integer
         Dim tmpInt4 As Integer
         Dim tmpInt5 As Integer
         Dim tmpInt6 As Integer
         Dim tmpInt8 As Integer
-        Dim tmpStr0 As String
+        Dim oobCondition As String
 
         Dim possibleObjectives As SimpleList
 
@@ -311,20 +311,20 @@ Partial Public Class EventRelatedClass
         'find possible Objectives
         possibleObjectives = New SimpleList
         For j = 0 To game.Data.StringListObj(mainLineCustomOOB).Length
-            tmpInt1 = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).Data(j, 0))) 'id
-            tmpStr0 = game.Data.StringListObj(mainLineCustomOOB).Data(j, 5)
+            candidateOobId = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).Data(j, 0))) 'id
+            oobCondition = game.Data.StringListObj(mainLineCustomOOB).Data(j, 5)
             tmpInt3 = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).Data(j, 9)))
             tmpInt4 = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).Data(j, 10)))
             If tmpInt3 = villageId Or tmpInt4 = villageId Then
                 tmpInt5 = 1
                 ' Rows with an empty condition string count as weight 1. Any non-positive result
                 ' from the condition check drops the row.
-                If tmpStr0.Length > 0 Then tmpInt5 = CheckLogicStringStart(game.Data.StringListObj(mainLineChaos).ID, game.Data.StringListObj(taskLine).ID, tmpStr0, 0, Nothing) 'returns weight as value for prob selection
+                If oobCondition.Length > 0 Then tmpInt5 = CheckLogicStringStart(game.Data.StringListObj(mainLineChaos).ID, game.Data.StringListObj(taskLine).ID, oobCondition, 0, Nothing) 'returns weight as value for prob selection
 
                 If tmpInt5 > 0 Then
-                    If game.Data.StringListObj(mainLineOobHistory).FindValue2(0, tmpInt1.ToString, 1, regimeRow.ToString) = True Then
-                        tmpInt2 = CInt(Val(game.Data.StringListObj(mainLineOobHistory).GetData2(0, tmpInt1, 1, regimeRow, 2)))
-                        tmpInt8 = CInt(Val(game.Data.StringListObj(mainLineOobHistory).GetData2(0, tmpInt1, 1, regimeRow, 4)))
+                    If game.Data.StringListObj(mainLineOobHistory).FindValue2(0, candidateOobId.ToString, 1, regimeRow.ToString) = True Then
+                        tmpInt2 = CInt(Val(game.Data.StringListObj(mainLineOobHistory).GetData2(0, candidateOobId, 1, regimeRow, 2)))
+                        tmpInt8 = CInt(Val(game.Data.StringListObj(mainLineOobHistory).GetData2(0, candidateOobId, 1, regimeRow, 4)))
                         ' This screen only offers rows whose history column 4 is below 1.
                         ' CreateCustomOOB requires the same column to be above 0, so one history
                         ' row never appears on both screens.
@@ -343,7 +343,7 @@ Partial Public Class EventRelatedClass
                             ' 15 rows the factor stays 1 and the weight is the plain BP value.
                             tmpInt2 = tmpInt2 * Math.Sqrt(tmpInt6)
 
-                            possibleObjectives.Add(tmpInt1, tmpInt2, 0, 0, 0, 0, 0, True, False)
+                            possibleObjectives.Add(candidateOobId, tmpInt2, 0, 0, 0, 0, 0, True, False)
                         End If
                     End If
                 End If
@@ -485,9 +485,9 @@ Partial Public Class EventRelatedClass
         Dim currentTargetId As Integer
         Dim pointsValue As Integer
         Dim text As String
-        Dim text2 As String
+        Dim firstTitle As String
         Dim yPos As Integer
-        Dim val1 As Integer
+        Dim bpValue As Integer
         Dim val2 As Integer
         Dim val3 As Integer
         Dim val4 As Integer
@@ -498,10 +498,10 @@ Partial Public Class EventRelatedClass
         Dim reqFlag As Integer
 
         Dim tmpInt0 As Integer
-        Dim tmpInt1 As Integer
-        Dim tmpInt2 As Integer
+        Dim candidateOobId As Integer
+        Dim candidateType As Integer
         Dim tmpInt3 As Integer
-        Dim tmpStr0 As String
+        Dim oobCondition As String
 
         charNr1 = instance1id
 
@@ -517,29 +517,29 @@ Partial Public Class EventRelatedClass
         With game.Data.StringListObj(mainLineCustomOOB)
 
             For j = 0 To .Length
-                tmpInt1 = CInt(Val(.Data(j, 0)))
-                tmpInt2 = CInt(Val(.Data(j, 2)))
-                tmpStr0 = .Data(j, 5)
+                candidateOobId = CInt(Val(.Data(j, 0)))
+                candidateType = CInt(Val(.Data(j, 2)))
+                oobCondition = .Data(j, 5)
                 val3 = CInt(Val(.Data(j, 9)))
                 val4 = CInt(Val(.Data(j, 10)))
-                val1 = CInt(Val(.Data(j, 11)))
+                bpValue = CInt(Val(.Data(j, 11)))
                 val2 = CInt(Val(.Data(j, 26)))
                 upgradeLevel = CInt(Val(.Data(j, 30)))
                 ' Only type 4 rows are customisable, and column 26 with the value 31 is excluded.
-                If tmpInt2 = 4 And val2 <> 31 Then
+                If candidateType = 4 And val2 <> 31 Then
 
                     tmpInt0 = 1
                     ' As in the OOB objective scan, an empty condition string passes with weight
                     ' 1.
-                    If tmpStr0.Length > 0 Then tmpInt0 = CheckLogicStringStart(game.Data.StringListObj(mainLineChaos).ID, game.Data.StringListObj(taskLine).ID, tmpStr0, 0, Nothing) 'returns weight as value for prob selection
+                    If oobCondition.Length > 0 Then tmpInt0 = CheckLogicStringStart(game.Data.StringListObj(mainLineChaos).ID, game.Data.StringListObj(taskLine).ID, oobCondition, 0, Nothing) 'returns weight as value for prob selection
 
                     If tmpInt0 > 0 Then
-                        If game.Data.StringListObj(mainLineOobHistory).FindValue2(0, tmpInt1.ToString, 1, regimeRow.ToString) = True Then
+                        If game.Data.StringListObj(mainLineOobHistory).FindValue2(0, candidateOobId.ToString, 1, regimeRow.ToString) = True Then
                             ' From here on, currentTargetId holds the history state and then the
                             ' scaled BP, not a target id. It is never read as a target in this
                             ' method.
-                            currentTargetId = CInt(Val(game.Data.StringListObj(mainLineOobHistory).GetData2(0, tmpInt1, 1, regimeRow, 2)))
-                            tmpInt3 = CInt(Val(game.Data.StringListObj(mainLineOobHistory).GetData2(0, tmpInt1, 1, regimeRow, 4)))
+                            currentTargetId = CInt(Val(game.Data.StringListObj(mainLineOobHistory).GetData2(0, candidateOobId, 1, regimeRow, 2)))
+                            tmpInt3 = CInt(Val(game.Data.StringListObj(mainLineOobHistory).GetData2(0, candidateOobId, 1, regimeRow, 4)))
                             If currentTargetId = 1 And tmpInt3 > 0 Then
                                 currentTargetId = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).Data(j, 11))) 'bp value
 
@@ -551,12 +551,12 @@ Partial Public Class EventRelatedClass
                                 If levelFactor < 1 Then levelFactor = 1
                                 currentTargetId = currentTargetId * Math.Sqrt(levelFactor)
 
-                                tmpInt0 = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).GetData2(3, tmpInt1, 2, 2, 0)))
-                                secondRequirement = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).GetData2(3, tmpInt1, 2, 3, 0)))
+                                tmpInt0 = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).GetData2(3, candidateOobId, 2, 2, 0)))
+                                secondRequirement = CInt(Val(game.Data.StringListObj(mainLineCustomOOB).GetData2(3, candidateOobId, 2, 3, 0)))
                                 ' Cost is four times the BP value, multiplied by upgrade level + 1
                                 ' when an upgrade level is set, with a floor of 80. BP 15 at level
                                 ' 0 gives 60, raised to 80. BP 30 at level 1 gives 120 × 2 = 240.
-                                costValue = val1 * 4
+                                costValue = bpValue * 4
                                 If upgradeLevel > 0 Then costValue = costValue * (upgradeLevel + 1) 'upgradecosts
                                 If costValue < 80 Then costValue = 80
 
@@ -567,7 +567,7 @@ Partial Public Class EventRelatedClass
                                     ' Data2 are the two related entries, and Data3 is the cost.
                                     ' The list below shows Data1 as the entry name and charges
                                     ' Data3.
-                                    possibleObjectives.Add(tmpInt1, currentTargetId, tmpInt0, secondRequirement, costValue, 0, 0, True, False)
+                                    possibleObjectives.Add(candidateOobId, currentTargetId, tmpInt0, secondRequirement, costValue, 0, 0, True, False)
                                 End If
                             End If
                         End If
@@ -597,11 +597,11 @@ Partial Public Class EventRelatedClass
         tmpInt0 = 0
 
         For j = 0 To possibleObjectives.Counter
-            text2 = game.Data.StringListObj(mainLineCustomOOB).GetData(0, possibleObjectives.Data1(j), 1) 'first entry
+            firstTitle = game.Data.StringListObj(mainLineCustomOOB).GetData(0, possibleObjectives.Data1(j), 1) 'first entry
             secondTitle = game.Data.StringListObj(mainLineCustomOOB).GetData(0, possibleObjectives.Data2(j), 1) 'second entry
             parentTitle = game.Data.StringListObj(mainLineCustomOOB).GetData(0, possibleObjectives.Id(j), 1) 'the potential known parent
 
-            text = text2
+            text = firstTitle
 
             ' Names are cut to 35 characters plus an ellipsis to fit the 400-px half column.
             If text.Length > 35 Then
@@ -635,12 +635,12 @@ Partial Public Class EventRelatedClass
 
             Else
                 If (j + 2) Mod 2 = 0 Then
-                    IO_AddButton("Cust", 0, yPos, 80, "CHOICE", possibleObjectives.Id(j), 0, "Start customization process of " & text2 & ". But also " & secondTitle & " and " & parentTitle & ".", eventId, 0)
+                    IO_AddButton("Cust", 0, yPos, 80, "CHOICE", possibleObjectives.Id(j), 0, "Start customization process of " & firstTitle & ". But also " & secondTitle & " and " & parentTitle & ".", eventId, 0)
 
                     yPos = yPos + IO_AddText(text, 84, yPos - 5, 400, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                     If j = possibleObjectives.Counter Then yPos = yPos + 45
                 Else
-                    IO_AddButton("Cust", 400, yPos, 80, "CHOICE", possibleObjectives.Id(j), 0, "Start customization process of " & text2 & ". But also " & secondTitle & " and " & parentTitle & ".", eventId, 0)
+                    IO_AddButton("Cust", 400, yPos, 80, "CHOICE", possibleObjectives.Id(j), 0, "Start customization process of " & firstTitle & ". But also " & secondTitle & " and " & parentTitle & ".", eventId, 0)
 
                     yPos = yPos + IO_AddText(text, 484, yPos - 5, 400, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
 
