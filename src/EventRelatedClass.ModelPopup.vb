@@ -26,10 +26,10 @@ Partial Public Class EventRelatedClass
         Dim x As Integer
         Dim regimeslot As Integer
         Dim key1 As String
-        Dim key2 As String
+        Dim bonusCondition As String
         Dim txt2 As String
-        Dim txt3 As String
-        Dim text1 As String
+        Dim shipTypeName As String
+        Dim sumTerm As String
         Dim text2 As String
         Dim modelname As String
         Dim sql As String
@@ -37,8 +37,8 @@ Partial Public Class EventRelatedClass
         Dim ship_object As Integer
         Dim source As Integer
         Dim stringlist As Integer
-        Dim obj1 As Integer
-        Dim obj2 As Integer
+        Dim rowStatId As Integer
+        Dim listedStatId As Integer
         Dim keystring As String
         Dim secondlevel As Integer
         Dim modeltab As Integer
@@ -48,7 +48,7 @@ Partial Public Class EventRelatedClass
         Dim hidestat As Integer
         Dim value1_nr As Integer
         Dim value2_nr As Integer
-        Dim stat1 As Integer
+        Dim statPosition As Integer
         Dim scalx As Integer
         Dim scaly As Integer
         Dim picresult As Bitmap
@@ -318,18 +318,18 @@ Partial Public Class EventRelatedClass
 
                                 key1 = game.Data.StringListObj(stringlistid_modelscriptbase_var).Data(sourceV, 0)
                                 linkedstat = CInt(Val(game.Data.StringListObj(stringlistid_modelscriptbase_var).Data(sourceV, 1)))
-                                text1 = game.Data.StringListObj(stringlistid_modelscriptbase_var).Data(sourceV, 2)
+                                sumTerm = game.Data.StringListObj(stringlistid_modelscriptbase_var).Data(sourceV, 2)
                                 text2 = game.Data.StringListObj(stringlistid_modelscriptbase_var).Data(sourceV, 3)
 
                                 ' The brackets in txt stop a model type from matching a longer
                                 ' one: "[5]" is not found in "[15]".
                                 If linkedstat = str_col AndAlso InStr(key1, txt) > 0 Then
 
-                                    If secondlevel = 1 And Trim(text1).Length > 0 Then
+                                    If secondlevel = 1 And Trim(sumTerm).Length > 0 Then
 
                                         If text.Length > 0 Then text += " + "
 
-                                        text += text1
+                                        text += sumTerm
 
                                     End If
 
@@ -446,7 +446,7 @@ Partial Public Class EventRelatedClass
 
                                 If hidestat < 1 Then
 
-                                    obj2 = modelsize
+                                    listedStatId = modelsize
                                     txt2 = game.Data.StringListObj(stringlistid_modelscriptmod_generalid).Data(str_row, 2)
 
 
@@ -455,9 +455,9 @@ Partial Public Class EventRelatedClass
                                     If value1_nr > 0 And txt2.Length > 1 Then
 
                                         ' The stat id goes in as the entry the later
-                                        ' FindWeight(obj1) looks up. A stat's position in IntList
+                                        ' FindWeight(rowStatId) looks up. A stat's position in IntList
                                         ' is therefore its table column minus 2.
-                                        IntList.Add(txt2, obj2, 0, 0, 0, 0, 0, True, False)
+                                        IntList.Add(txt2, listedStatId, 0, 0, 0, 0, 0, True, False)
 
                                     End If
 
@@ -526,7 +526,7 @@ Partial Public Class EventRelatedClass
                             lblblue = ""
                             lblred = ""
 
-                            txt3 = game.Data.SFTypeObj(ship_object).Name
+                            shipTypeName = game.Data.SFTypeObj(ship_object).Name
 
                             For str_row = 0 To game.Data.StringListObj(stringlistid_modelscriptmod_generalid).Length
 
@@ -534,7 +534,7 @@ Partial Public Class EventRelatedClass
                                 modelsize = CInt(Val(game.Data.StringListObj(stringlistid_modelscriptmod_generalid).Data(str_row, 0)))
                                 hidestat = CInt(Val(game.Data.StringListObj(stringlistid_modelscriptmod_generalid).Data(str_row, 4)))
 
-                                obj1 = modelsize
+                                rowStatId = modelsize
                                 txt2 = game.Data.StringListObj(stringlistid_modelscriptmod_generalid).Data(str_row, 1)
 
 
@@ -543,29 +543,29 @@ Partial Public Class EventRelatedClass
                                 If hidestat < 1 And value1_nr > 0 And txt2.Length > 1 Then
 
 
-                                    stat1 = IntList.FindWeight(obj1)
+                                    statPosition = IntList.FindWeight(rowStatId)
 
-                                    If stat1 > -1 Then
+                                    If statPosition > -1 Then
 
-                                        value2_nr = IntList.Data1(stat1)
+                                        value2_nr = IntList.Data1(statPosition)
 
 
                                         ' Only the first 12 IntList positions have a slot, so a
                                         ' row never carries more than 12 stat values. Positions
                                         ' 8-11 go to lblred, lblyellow, lblorange and lblblue,
                                         ' which AddRowWithData passes in that same order.
-                                        If stat1 = 0 Then lbl0 = value1_nr.ToString
-                                        If stat1 = 1 Then lbl1 = value1_nr.ToString
-                                        If stat1 = 2 Then lbl2 = value1_nr.ToString
-                                        If stat1 = 3 Then lbl3 = value1_nr.ToString
-                                        If stat1 = 4 Then lbl4 = value1_nr.ToString
-                                        If stat1 = 5 Then lbl5 = value1_nr.ToString
-                                        If stat1 = 6 Then lbl6 = value1_nr.ToString
-                                        If stat1 = 7 Then lbl7 = value1_nr.ToString
-                                        If stat1 = 8 Then lblred = value1_nr.ToString
-                                        If stat1 = 9 Then lblyellow = value1_nr.ToString
-                                        If stat1 = 10 Then lblorange = value1_nr.ToString
-                                        If stat1 = 11 Then lblblue = value1_nr.ToString
+                                        If statPosition = 0 Then lbl0 = value1_nr.ToString
+                                        If statPosition = 1 Then lbl1 = value1_nr.ToString
+                                        If statPosition = 2 Then lbl2 = value1_nr.ToString
+                                        If statPosition = 3 Then lbl3 = value1_nr.ToString
+                                        If statPosition = 4 Then lbl4 = value1_nr.ToString
+                                        If statPosition = 5 Then lbl5 = value1_nr.ToString
+                                        If statPosition = 6 Then lbl6 = value1_nr.ToString
+                                        If statPosition = 7 Then lbl7 = value1_nr.ToString
+                                        If statPosition = 8 Then lblred = value1_nr.ToString
+                                        If statPosition = 9 Then lblyellow = value1_nr.ToString
+                                        If statPosition = 10 Then lblorange = value1_nr.ToString
+                                        If statPosition = 11 Then lblblue = value1_nr.ToString
 
                                     End If
 
@@ -618,7 +618,7 @@ Partial Public Class EventRelatedClass
                             Else
 
 
-                                string_lib.AddRowWithData(keystring, txt3, lbl0, lbl1, lbl2, lbl3, lbl4, lbl5, lbl6, lbl7, lblred, lblyellow, lblorange, lblblue, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                                string_lib.AddRowWithData(keystring, shipTypeName, lbl0, lbl1, lbl2, lbl3, lbl4, lbl5, lbl6, lbl7, lblred, lblyellow, lblorange, lblblue, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                                 ' Length is used as the index of the row just added. Its column 0
                                 ' is overwritten with "sfid,0,theater,turn", and the row is given
                                 ' TempBmp 1000001.
@@ -703,7 +703,7 @@ Partial Public Class EventRelatedClass
                 For str_col = 0 To game.Data.StringListObj(stringlistid_modelscriptbase_generalid).Length
 
                     modelsize = CInt(Val(game.Data.StringListObj(stringlistid_modelscriptbase_generalid).Data(str_col, 0)))
-                    obj1 = modelsize
+                    rowStatId = modelsize
                     txt2 = game.Data.StringListObj(stringlistid_modelscriptbase_generalid).Data(str_col, 1)
 
                     writtenbylogic = False
@@ -735,11 +735,11 @@ Partial Public Class EventRelatedClass
                     Next
 
                     value1_nr = CInt(Val(game.Data.StringListObj(stringlistid_modelcorevartemp).GetData2(0, str_ModelID, 1, modelsize, 2)))
-                    ' modelsize is reused here for the total from the general stat list. obj1
+                    ' modelsize is reused here for the total from the general stat list. rowStatId
                     ' keeps the stat id for the checks below. Tot. shows this total, Base shows
                     ' value1_nr from the temp list, and a stat is listed when either is positive.
                     modelsize = CInt(Val(game.Data.StringListObj(stringlistid_generalstat).GetData2(0, str_ModelID, 1, modelsize, 2)))
-                    If obj1 > 0 And txt2.Length > 1 And (modelsize > 0 Or value1_nr > 0) Then
+                    If rowStatId > 0 And txt2.Length > 1 And (modelsize > 0 Or value1_nr > 0) Then
                         If writtenbylogic = True Then txt2 += "*"
                         IO_AddText(txt2, imgx, imgy, 400, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                         IO_AddText(modelsize.ToString, imgx + 350, imgy, 100, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
@@ -754,7 +754,7 @@ Partial Public Class EventRelatedClass
                             topicalmodifier = game.Data.StringListObj(stringlistid_modelstat_theater).Data(sourceV, 1)
                             modeltab = CInt(Val(game.Data.StringListObj(stringlistid_modelstat_theater).Data(sourceV, 2)))
                             key1 = game.Data.StringListObj(stringlistid_modelstat_theater).Data(sourceV, 3)
-                            key2 = game.Data.StringListObj(stringlistid_modelstat_theater).Data(sourceV, 5)
+                            bonusCondition = game.Data.StringListObj(stringlistid_modelstat_theater).Data(sourceV, 5)
 
 
                             value2_nr = CInt(Val(game.Data.StringListObj(stringlistid_modelstattype_var).GetData2(0, str_ModelID, 1, modeloperational, 2)))
@@ -762,7 +762,7 @@ Partial Public Class EventRelatedClass
                             ' A bonus row applies when its column 1 equals the theater tag or
                             ' contains the model type tag, and its column 2 links it to this
                             ' design stat.
-                            If (topicalmodifier.ToLower = seaterraintag Or InStr(topicalmodifier, "[" + modeltype1.ToString + "]") > 0) And modeltab = obj1 Then
+                            If (topicalmodifier.ToLower = seaterraintag Or InStr(topicalmodifier, "[" + modeltype1.ToString + "]") > 0) And modeltab = rowStatId Then
 
 
                                 ' REGIMEID and MODELID are written into the construct var list
@@ -774,8 +774,8 @@ Partial Public Class EventRelatedClass
 
                                 logicresult = 1
 
-                                If key2.Length > 0 Then
-                                    logicresult = CheckLogicStringStart(game.Data.StringListObj(stringlistid_modelvar_var).ID, game.Data.StringListObj(stringlistid_modelcorevarconstruct_var).ID, key2, 0, Nothing)
+                                If bonusCondition.Length > 0 Then
+                                    logicresult = CheckLogicStringStart(game.Data.StringListObj(stringlistid_modelvar_var).ID, game.Data.StringListObj(stringlistid_modelcorevarconstruct_var).ID, bonusCondition, 0, Nothing)
                                 End If
 
                                 If logicresult = 1 Then
