@@ -133,7 +133,7 @@ Partial Public Class EventRelatedClass
         ypos += 40
 
         Dim text2 As String = ""
-        Dim text3 As String = ""
+        Dim rowTooltip As String = ""
 
         temp = ""
 
@@ -174,37 +174,37 @@ Partial Public Class EventRelatedClass
                     Call IO_AddText("• " & str, 0, ypos, 800, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
                     ' Bonuses are shown as percentages at x 250, next to the name.
                     Call IO_AddText(p.ToString & "%", 250, ypos, 100, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
-                    text3 = ""
+                    rowTooltip = ""
                     For c = 0 To game.Data.StringListObj(slDesignTech2).Length
                         ' The match uses str after it was swapped for its display name from
                         ' slBonusCat. Moving that lookup below this loop changes which
                         ' slDesignTech2 rows match. The match ignores case and joins every hit
                         ' with a new line.
                         If regimeCNr.ToString = game.Data.StringListObj(slDesignTech2).Data(c, 0) AndAlso LCase(str) = LCase(game.Data.StringListObj(slDesignTech2).Data(c, 1)) Then
-                            If text3.Length > 0 Then
-                                text3 = text3 & vbNewLine
+                            If rowTooltip.Length > 0 Then
+                                rowTooltip = rowTooltip & vbNewLine
                             End If
-                            text3 = text3 & game.Data.StringListObj(slDesignTech2).Data(c, 3)
+                            rowTooltip = rowTooltip & game.Data.StringListObj(slDesignTech2).Data(c, 3)
                         End If
                     Next
 
                     ' Invisible area with no picture, placed over the value, that carries the
                     ' matching design names as its tooltip.
-                    Call IO_AddEventPic(250, ypos, 150, 20, -1, text3, -1)
+                    Call IO_AddEventPic(250, ypos, 150, 20, -1, rowTooltip, -1)
                     ' display change as well
                     i = p - lastPoint
 
                     If i < 0 Then
                         picNr = game.Data.FindEventPic("", 9, "SE_Present")
-                        Call IO_AddEventPic(300, ypos + 5, 15, 15, picNr, text3, -1)
+                        Call IO_AddEventPic(300, ypos + 5, 15, 15, picNr, rowTooltip, -1)
                         Call IO_AddText(Math.Abs(i).ToString, 315, ypos + 7, 100, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
                     ElseIf i > 0 Then
                         picNr = game.Data.FindEventPic("", 8, "SE_Present")
-                        Call IO_AddEventPic(300, ypos + 5, 15, 15, picNr, text3, -1)
+                        Call IO_AddEventPic(300, ypos + 5, 15, 15, picNr, rowTooltip, -1)
                         Call IO_AddText(Math.Abs(i).ToString, 315, ypos + 7, 100, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
                     Else
                         picNr = game.Data.FindEventPic("", 11, "SE_Present")
-                        Call IO_AddEventPic(300, ypos + 5, 15, 15, picNr, text3, -1)
+                        Call IO_AddEventPic(300, ypos + 5, 15, 15, picNr, rowTooltip, -1)
                     End If
                     ypos += 20
                 End If
@@ -226,7 +226,7 @@ Partial Public Class EventRelatedClass
         ypos += 40
 
         text2 = ""
-        text3 = ""
+        rowTooltip = ""
 
         temp = ""
 
@@ -261,21 +261,21 @@ Partial Public Class EventRelatedClass
 
 
                     ' A fixed tooltip, since bonus points have no design names to list.
-                    text3 = "The change in Bonus Points acquired compared to previous turn."
+                    rowTooltip = "The change in Bonus Points acquired compared to previous turn."
 
                     ' display change as well
                     i = p - lastPoint
                     If i < 0 Then
                         picNr = game.Data.FindEventPic("", 9, "SE_Present")
-                        Call IO_AddEventPic(450, ypos + 5, 15, 15, picNr, text3, -1)
+                        Call IO_AddEventPic(450, ypos + 5, 15, 15, picNr, rowTooltip, -1)
                         Call IO_AddText(Math.Abs(i).ToString, 465, ypos + 7, 100, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
                     ElseIf i > 0 Then
                         picNr = game.Data.FindEventPic("", 8, "SE_Present")
-                        Call IO_AddEventPic(450, ypos + 5, 15, 15, picNr, text3, -1)
+                        Call IO_AddEventPic(450, ypos + 5, 15, 15, picNr, rowTooltip, -1)
                         Call IO_AddText(Math.Abs(i).ToString, 465, ypos + 7, 100, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
                     Else
                         picNr = game.Data.FindEventPic("", 11, "SE_Present")
-                        Call IO_AddEventPic(450, ypos + 5, 15, 15, picNr, text3, -1)
+                        Call IO_AddEventPic(450, ypos + 5, 15, 15, picNr, rowTooltip, -1)
                     End If
                     ypos += 20
                 End If
