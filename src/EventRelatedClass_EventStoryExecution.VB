@@ -14,13 +14,13 @@ Partial Public Class EventRelatedClass
         Dim iempire As Integer
         Dim arrayempire As Integer
         Dim str As String
-        Dim str2 As String
-        Dim str3 As String
-        Dim s1 As String
-        Dim s2 As String
-        Dim s4 As String
-        Dim a1 As Integer
-        Dim i0 As Integer
+        Dim targetText As String
+        Dim stratagemDesc As String
+        Dim stratName As String
+        Dim needsText As String
+        Dim needsCondition As String
+        Dim selectedSubTab As Integer
+        Dim scopeType As Integer
         Dim i1 As Integer
         Dim i2 As Integer
         Dim i3 As Integer
@@ -46,50 +46,50 @@ Partial Public Class EventRelatedClass
         featListref = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(ABC, 387, 0, 0))
 
         '--*--*--*--*--*--READ TAB
-        a1 = 1
-        a1 = CInt(Val(CheckUDSKey("SUBTAB3", "", 0, 0)))
+        selectedSubTab = 1
+        selectedSubTab = CInt(Val(CheckUDSKey("SUBTAB3", "", 0, 0)))
 
-        Dim exists3 As Boolean
+        Dim subTabKnown As Boolean
 
-        exists3 = False
-        If a1 = 0 Then
-            exists3 = True
+        subTabKnown = False
+        If selectedSubTab = 0 Then
+            subTabKnown = True
         End If
-        If a1 = 1 Then
-            exists3 = True
+        If selectedSubTab = 1 Then
+            subTabKnown = True
         End If
-        If a1 = 14 Then
-            exists3 = True
+        If selectedSubTab = 14 Then
+            subTabKnown = True
         End If
-        If a1 = 33 Then
-            exists3 = True
+        If selectedSubTab = 33 Then
+            subTabKnown = True
         End If
-        If a1 = 18 Then
-            exists3 = True
+        If selectedSubTab = 18 Then
+            subTabKnown = True
         End If
-        If a1 = 30 Then
-            exists3 = True
+        If selectedSubTab = 30 Then
+            subTabKnown = True
         End If
-        If a1 = 31 Then
-            exists3 = True
+        If selectedSubTab = 31 Then
+            subTabKnown = True
         End If
-        If a1 = 32 Then
-            exists3 = True
+        If selectedSubTab = 32 Then
+            subTabKnown = True
         End If
-        If a1 = 108 Then
-            exists3 = True
+        If selectedSubTab = 108 Then
+            subTabKnown = True
         End If
-        If a1 = 109 Then
-            exists3 = True
+        If selectedSubTab = 109 Then
+            subTabKnown = True
         End If
-        If a1 = 110 Then
-            exists3 = True
+        If selectedSubTab = 110 Then
+            subTabKnown = True
         End If
-        If a1 = 111 Then
-            exists3 = True
+        If selectedSubTab = 111 Then
+            subTabKnown = True
         End If
-        If exists3 = False Then
-            a1 = 0
+        If subTabKnown = False Then
+            selectedSubTab = 0
         End If
 
 
@@ -101,8 +101,8 @@ Partial Public Class EventRelatedClass
         IO_AddTextAndReturnHeight(str, -3, 12, 500, IO_ColNr.Black, IO_FontNr.SmallHeader)
 
 
-        Dim slist1 As SimpleList
-        slist1 = New SimpleList
+        Dim stratagemList As SimpleList
+        stratagemList = New SimpleList
 
 
         For i = 0 To Game.Data.StringListObj(stragListref).Length
@@ -166,7 +166,7 @@ Partial Public Class EventRelatedClass
             End If
 
             If i7 > 0 Or teilerid > 0 Then
-                slist1.Add(a, i2, i7, teilerid, 0, 0, 0, True, False)
+                stratagemList.Add(a, i2, i7, teilerid, 0, 0, 0, True, False)
             Else
                 i7 = i7
             End If
@@ -174,23 +174,23 @@ Partial Public Class EventRelatedClass
         Next
 
 
-        slist1.Sort()
+        stratagemList.Sort()
 
         j = 40
 
-        str = "There are " + (slist1.Counter + 1).ToString + " Stratagems in this Encyclopedia."
+        str = "There are " + (stratagemList.Counter + 1).ToString + " Stratagems in this Encyclopedia."
         IO_AddText(str, 0, j, 800, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
         j += 30
 
 
         t = 0
 
-        Dim t0 As Integer
-        Dim t1 As Integer
+        Dim tabStartX As Integer
+        Dim tabStartY As Integer
 
 
-        t0 = t
-        t1 = j
+        tabStartX = t
+        tabStartY = j
 
         Dim GrowTabSupressed As Integer
         Dim TabCounter As Integer
@@ -201,7 +201,7 @@ Partial Public Class EventRelatedClass
         Game.EditObj.udsInsideTabOpenModeList = New SimpleList
         Game.EditObj.udsInsideTabOpenModeList.Add(GrowTabSupressed, 1, 0, 0, 0, 0, 0, True, False)
 
-        If a1 = 1 Then
+        If selectedSubTab = 1 Then
             TabCounter = 1
         Else
             TabCounter = 0
@@ -209,7 +209,7 @@ Partial Public Class EventRelatedClass
         IO_AddButton("Economic C.", t, j, 185, "SUBTAB3", 1, TabCounter, "Economic Council", GrowTabSupressed, 3)
         j += 28
 
-        If a1 = 31 Then
+        If selectedSubTab = 31 Then
             TabCounter = 1
         Else
             TabCounter = 0
@@ -217,17 +217,17 @@ Partial Public Class EventRelatedClass
         IO_AddButton("Interior C.", t, j, 185, "SUBTAB3", 31, TabCounter, "Interior Council", GrowTabSupressed, 3)
         j += 28
 
-        If a1 = 0 Then
+        If selectedSubTab = 0 Then
             TabCounter = 1
         Else
             TabCounter = 0
         End If
         IO_AddButton("All Councils", t, j, 185, "SUBTAB3", 0, TabCounter, "All Councils", GrowTabSupressed, 3)
 
-        j = t1
+        j = tabStartY
         t += 200
 
-        If a1 = 32 Then
+        If selectedSubTab = 32 Then
             TabCounter = 1
         Else
             TabCounter = 0
@@ -235,7 +235,7 @@ Partial Public Class EventRelatedClass
         IO_AddButton("Supreme Com. C.", t, j, 185, "SUBTAB3", 32, TabCounter, "Supreme Command Council", GrowTabSupressed, 3)
         j += 28
 
-        If a1 = 14 Then
+        If selectedSubTab = 14 Then
             TabCounter = 1
         Else
             TabCounter = 0
@@ -244,17 +244,17 @@ Partial Public Class EventRelatedClass
         j += 28
 
 
-        If a1 = 109 Then
+        If selectedSubTab = 109 Then
             TabCounter = 1
         Else
             TabCounter = 0
         End If
         IO_AddButton("Fate", t, j, 185, "SUBTAB3", 109, TabCounter, "Fate Stratagems", GrowTabSupressed, 3)
 
-        j = t1
+        j = tabStartY
         t += 200
 
-        If a1 = 18 Then
+        If selectedSubTab = 18 Then
             TabCounter = 1
         Else
             TabCounter = 0
@@ -262,7 +262,7 @@ Partial Public Class EventRelatedClass
         IO_AddButton("Secret Service C.", t, j, 185, "SUBTAB3", 18, TabCounter, "Secret Service Council", GrowTabSupressed, 3)
         j += 28
 
-        If a1 = 30 Then
+        If selectedSubTab = 30 Then
             TabCounter = 1
         Else
             TabCounter = 0
@@ -270,19 +270,19 @@ Partial Public Class EventRelatedClass
         IO_AddButton("Foreign Aff. C.", t, j, 185, "SUBTAB3", 30, TabCounter, "Foreign Affairs Council", GrowTabSupressed, 3)
         j += 28
 
-        If a1 = 110 Then
+        If selectedSubTab = 110 Then
             TabCounter = 1
         Else
             TabCounter = 0
         End If
         IO_AddButton("Artifacts", t, j, 185, "SUBTAB3", 110, TabCounter, "Archeological Artifact Stratagems", GrowTabSupressed, 3)
 
-        j = t1
+        j = tabStartY
         t += 200
         j = j + 28
 
         If game.EventRelatedObj.Helper_PolticsEnabled() Then
-            If a1 = 108 Then
+            If selectedSubTab = 108 Then
                 TabCounter = 1
             Else
                 TabCounter = 0
@@ -291,7 +291,7 @@ Partial Public Class EventRelatedClass
         End If
         j += 28
 
-        If a1 = 111 Then
+        If selectedSubTab = 111 Then
             TabCounter = 1
         Else
             TabCounter = 0
@@ -300,224 +300,224 @@ Partial Public Class EventRelatedClass
 
 
 
-        t = t0
-        j = t1 + 100
+        t = tabStartX
+        j = tabStartY + 100
 
         Dim seven As Integer
-        Dim lb1 As StringListClass
+        Dim overviewTable As StringListClass
         seven = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_IO", 391, 0, 0))
-        lb1 = game.Data.StringListObj(seven)
-        lb1.Clear()
+        overviewTable = game.Data.StringListObj(seven)
+        overviewTable.Clear()
 
-        lb1.AddCol(0, "Stratagem Name".ToUpper)
-        lb1.AddCol(1, "Source".ToUpper)
-        lb1.AddCol(2, "Needs".ToUpper)
-        lb1.AddCol(3, "Cost".ToUpper)
+        overviewTable.AddCol(0, "Stratagem Name".ToUpper)
+        overviewTable.AddCol(1, "Source".ToUpper)
+        overviewTable.AddCol(2, "Needs".ToUpper)
+        overviewTable.AddCol(3, "Cost".ToUpper)
 
-        lb1.ColValueType(0) = NewEnums.LibVarValueType.Text
-        lb1.ColValueType(1) = NewEnums.LibVarValueType.Text
-        lb1.ColValueType(2) = NewEnums.LibVarValueType.Text
-        lb1.ColValueType(3) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(0) = NewEnums.LibVarValueType.Text
+        overviewTable.ColValueType(1) = NewEnums.LibVarValueType.Text
+        overviewTable.ColValueType(2) = NewEnums.LibVarValueType.Text
+        overviewTable.ColValueType(3) = NewEnums.LibVarValueType.Number
 
-        lb1.ColWidth(0) = 220
-        lb1.ColWidth(1) = 180
-        lb1.ColWidth(2) = 360
-        lb1.ColWidth(3) = 40
-        For i = 0 To slist1.Counter
-            a = slist1.Id(i)
+        overviewTable.ColWidth(0) = 220
+        overviewTable.ColWidth(1) = 180
+        overviewTable.ColWidth(2) = 360
+        overviewTable.ColWidth(3) = 40
+        For i = 0 To stratagemList.Counter
+            a = stratagemList.Id(i)
             If a = 2101 Then
                 a = a
             End If
 
-            If slist1.Data1(i) = a1 Or (a1 = 0 And slist1.Data1(i) > 0 And slist1.Data1(i) < 100) Or (slist1.Data2(i) = a1 And a1 <> 0) Then
+            If stratagemList.Data1(i) = selectedSubTab Or (selectedSubTab = 0 And stratagemList.Data1(i) > 0 And stratagemList.Data1(i) < 100) Or (stratagemList.Data2(i) = selectedSubTab And selectedSubTab <> 0) Then
 
-                s1 = Game.Data.StringListObj(stragListref).GetData(0, a, 1)
-                s4 = Game.Data.StringListObj(stragListref).GetData(0, a, 6)
+                stratName = Game.Data.StringListObj(stragListref).GetData(0, a, 1)
+                needsCondition = Game.Data.StringListObj(stragListref).GetData(0, a, 6)
 
-                i0 = CInt(Val(Game.Data.StringListObj(stragListref).GetData(0, a, 7)))
+                scopeType = CInt(Val(Game.Data.StringListObj(stragListref).GetData(0, a, 7)))
 
 
                 i4 = CInt(Val(Game.Data.StringListObj(stragListref).GetData(0, a, 9)))
                 i6 = CInt(Val(Game.Data.StringListObj(stragListref).GetData(0, a, 11)))
 
-                str3 = Game.Data.StringListObj(stragListref).GetData(0, a, 4)
-                str2 = Game.Data.StringListObj(stragListref).GetData(0, a, 8)
+                stratagemDesc = Game.Data.StringListObj(stragListref).GetData(0, a, 4)
+                targetText = Game.Data.StringListObj(stragListref).GetData(0, a, 8)
 
-                s2 = "-"
-                If slist1.Data1(i) = 111 Then
+                needsText = "-"
+                If stratagemList.Data1(i) = 111 Then
                     teilerid = CInt(Val(Game.Data.StringListObj(stragListref).GetData(0, a, 10)))
                     If teilerid > 0 Then
                         s = Game.Data.StringListObj(featListref).GetData(0, teilerid, 3)
                         s = s + " (" + Game.Data.StringListObj(featListref).GetData(0, teilerid, 5) + "-" + Game.Data.StringListObj(featListref).GetData(0, teilerid, 20) + ")"
-                        s2 = s
+                        needsText = s
                     Else
                         '-/- doesnt happen
                     End If
-                ElseIf slist1.Data1(i) = 110 Then
+                ElseIf stratagemList.Data1(i) = 110 Then
                     teilerid = CInt(Val(Game.Data.StringListObj(stragListref).GetData(0, a, 10)))
                     If teilerid > 0 Then
                         If i4 = 1 Then
-                            s2 = "Very Rare"
+                            needsText = "Very Rare"
                         End If
                         If i4 = 2 Then
-                            s2 = "Rare"
+                            needsText = "Rare"
                         End If
                         If i4 = 3 Then
-                            s2 = "Uncommon"
+                            needsText = "Uncommon"
                         End If
                         If i4 = 4 Then
-                            s2 = "Common"
+                            needsText = "Common"
                         End If
-                        s2 = s2 + " archeology finds"
+                        needsText = needsText + " archeology finds"
                     Else
                         '-/- doesnt happen
                     End If
-                ElseIf slist1.Data1(i) = 108 Then
+                ElseIf stratagemList.Data1(i) = 108 Then
                     teilerid = CInt(Val(Game.Data.StringListObj(stragListref).GetData(0, a, 39)))
 
                     If teilerid > 0 Then
                         If teilerid = 1 Then
-                            s2 = "[1] Common"
+                            needsText = "[1] Common"
                         End If
                         If teilerid = 2 Then
-                            s2 = "[2] Uncommon"
+                            needsText = "[2] Uncommon"
                         End If
                         If teilerid = 3 Then
-                            s2 = "[3] Rare"
+                            needsText = "[3] Rare"
                         End If
                         If teilerid = 4 Then
-                            s2 = "[4] Very Rare"
+                            needsText = "[4] Very Rare"
                         End If
                         If teilerid = 5 Then
-                            s2 = "[5] Legendary"
+                            needsText = "[5] Legendary"
                         End If
                     End If
 
                     teilerid = CInt(Val(Game.Data.StringListObj(stragListref).GetData(0, a, 38)))
                     If teilerid > 0 Then
-                        s2 = game.EventRelatedObj.republicaObj.Helper_GetSystemName2(teilerid) + " - " + s2
+                        needsText = game.EventRelatedObj.republicaObj.Helper_GetSystemName2(teilerid) + " - " + needsText
                     End If
 
 
-                ElseIf s4.Length > 2 Then
-                    If InStr(s4, "REGIMEFEAT.") > 0 Then
-                        i2 = InStr(s4, "REGIMEFEAT.")
-                        i7 = InStr(s4, ">")
+                ElseIf needsCondition.Length > 2 Then
+                    If InStr(needsCondition, "REGIMEFEAT.") > 0 Then
+                        i2 = InStr(needsCondition, "REGIMEFEAT.")
+                        i7 = InStr(needsCondition, ">")
                         If i2 > 0 And i7 > 0 Then
-                            str = Mid(s4, i2 + 11, i7 - (i2 + 11))
+                            str = Mid(needsCondition, i2 + 11, i7 - (i2 + 11))
                             str = System.Text.RegularExpressions.Regex.Replace(str, "[^\d]", " ")
                             teilerid = CInt(Val(str))
                             If teilerid > 0 Then
                                 s = Game.Data.StringListObj(featListref).GetData(0, teilerid, 3)
                                 s = s + " (" + Game.Data.StringListObj(featListref).GetData(0, teilerid, 5) + "-" + Game.Data.StringListObj(featListref).GetData(0, teilerid, 20) + ")"
-                                s2 = s
+                                needsText = s
                             End If
                         End If
-                    ElseIf slist1.Data1(i) = 109 And InStr(s4, ".techLevel") > 0 Then
-                        i2 = InStr(s4, ".techLevel")
-                        i7 = InStr(s4, ";")
+                    ElseIf stratagemList.Data1(i) = 109 And InStr(needsCondition, ".techLevel") > 0 Then
+                        i2 = InStr(needsCondition, ".techLevel")
+                        i7 = InStr(needsCondition, ";")
                         If i7 > 1 Then
                             If i7 < i2 Then
-                                i7 = InStr(i2, s4, ";")
+                                i7 = InStr(i2, needsCondition, ";")
                                 If i7 > i2 Then
-                                    s2 = Mid(s4, i2 + 1, i7 - (i2 + 1))
+                                    needsText = Mid(needsCondition, i2 + 1, i7 - (i2 + 1))
                                 Else
-                                    s2 = Mid(s4, i2 + 1)
+                                    needsText = Mid(needsCondition, i2 + 1)
                                 End If
                             Else
-                                s2 = Mid(s4, i2 + 1, i7 - (i2 + 1))
+                                needsText = Mid(needsCondition, i2 + 1, i7 - (i2 + 1))
                             End If
                         Else
-                            s2 = Mid(s4, i2 + 1)
+                            needsText = Mid(needsCondition, i2 + 1)
                         End If
-                    ElseIf slist1.Data1(i) = 109 And InStr(s4, ".cultureLevel") > 0 Then
-                        i2 = InStr(s4, ".cultureLevel")
-                        i7 = InStr(i2, s4, ";")
+                    ElseIf stratagemList.Data1(i) = 109 And InStr(needsCondition, ".cultureLevel") > 0 Then
+                        i2 = InStr(needsCondition, ".cultureLevel")
+                        i7 = InStr(i2, needsCondition, ";")
                         If i7 > 1 Then
-                            s2 = Mid(s4, i2 + 1, i7 - (i2 + 1))
+                            needsText = Mid(needsCondition, i2 + 1, i7 - (i2 + 1))
                         Else
-                            s2 = Mid(s4, i2 + 1)
+                            needsText = Mid(needsCondition, i2 + 1)
                         End If
                     End If
                 End If
 
 
                 str = "Unknown"
-                If slist1.Data1(i) = 1 Then
+                If stratagemList.Data1(i) = 1 Then
                     str = "Economic C."
                 End If
-                If slist1.Data1(i) = 2 Then
+                If stratagemList.Data1(i) = 2 Then
                     str = "Mil.Research C."
                 End If
-                If slist1.Data1(i) = 13 Then
+                If stratagemList.Data1(i) = 13 Then
                     str = "Model C."
                 End If
-                If slist1.Data1(i) = 14 Then
+                If stratagemList.Data1(i) = 14 Then
                     str = "Staff C."
                 End If
-                If slist1.Data1(i) = 18 Then
+                If stratagemList.Data1(i) = 18 Then
                     str = "Secret Service C."
                 End If
-                If slist1.Data1(i) = 30 Then
+                If stratagemList.Data1(i) = 30 Then
                     str = "Foreign Aff. C."
                 End If
-                If slist1.Data1(i) = 31 Then
+                If stratagemList.Data1(i) = 31 Then
                     str = "Interior C."
                 End If
-                If slist1.Data1(i) = 32 Then
+                If stratagemList.Data1(i) = 32 Then
                     str = "Supreme Com. C."
                 End If
-                If slist1.Data1(i) = 108 Then
+                If stratagemList.Data1(i) = 108 Then
                     str = "Political Packs"
                 End If
-                If slist1.Data1(i) = 109 Then
+                If stratagemList.Data1(i) = 109 Then
                     str = "Fate Packs"
                 End If
-                If slist1.Data1(i) = 110 Then
+                If stratagemList.Data1(i) = 110 Then
                     str = "Archeology"
                 End If
-                If slist1.Data1(i) = 111 Then
+                If stratagemList.Data1(i) = 111 Then
                     str = "Factions"
                 End If
 
 
-                If slist1.Data2(i) > 0 Then
+                If stratagemList.Data2(i) > 0 Then
                     str = str + "*"
                 End If
 
 
-                lb1.AddRowWithData(s1, str, s2, slist1.Weight(i).ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                overviewTable.AddRowWithData(stratName, str, needsText, stratagemList.Weight(i).ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
 
-                If i0 = 0 Then
-                    str2 = "GLOBAL EFFECT STRATAGEM"
+                If scopeType = 0 Then
+                    targetText = "GLOBAL EFFECT STRATAGEM"
                 End If
-                If i0 = 1 Then
-                    str2 = "PLAY ON ANOTHER REGIME"
+                If scopeType = 1 Then
+                    targetText = "PLAY ON ANOTHER REGIME"
                 End If
-                If i0 = 2 Then
-                    str2 = "PLAY ON A ZONE"
+                If scopeType = 2 Then
+                    targetText = "PLAY ON A ZONE"
                 End If
-                If i0 = 3 Then
-                    str2 = "PLAY ON A HQ"
+                If scopeType = 3 Then
+                    targetText = "PLAY ON A HQ"
                 End If
-                If i0 = 4 Then
-                    str2 = "PLAY ON A LEADER"
+                If scopeType = 4 Then
+                    targetText = "PLAY ON A LEADER"
                 End If
-                If i0 = 5 Then
-                    str2 = "PLAY ON A UNIT"
+                If scopeType = 5 Then
+                    targetText = "PLAY ON A UNIT"
                 End If
-                str2 = str2 + " "
+                targetText = targetText + " "
                 If i6 = 1 Then
-                    str2 = str2 + "(Major Diplomatics)"
+                    targetText = targetText + "(Major Diplomatics)"
                 End If
                 If i6 = 2 Then
-                    str2 = str2 + "(Minor Diplomatics)"
+                    targetText = targetText + "(Minor Diplomatics)"
                 End If
                 If i6 = 3 Then
-                    str2 = str2 + "(Covert Ops)"
+                    targetText = targetText + "(Covert Ops)"
                 End If
 
-                lb1.TempDesc(lb1.Length, 0) = str2 + ChrW(13) + ChrW(10) + str3
+                overviewTable.TempDesc(overviewTable.Length, 0) = targetText + ChrW(13) + ChrW(10) + stratagemDesc
 
             End If
         Next
@@ -548,14 +548,14 @@ Partial Public Class EventRelatedClass
         Dim iempire As Integer
         Dim arrayempire As Integer
         Dim str As String
-        Dim s1 As String
+        Dim zoneLabel As String
         Dim s2 As String
-        Dim a1 As Integer
+        Dim selectedSubTab As Integer
         Dim i0 As Integer
         Dim i1 As Integer
         Dim i2 As Integer
         Dim i3 As Integer
-        Dim i4 As Integer
+        Dim zoneOwnerRegime As Integer
         Dim i5 As Integer
         Dim i6 As Integer
         Dim i7 As Integer
@@ -594,17 +594,17 @@ Partial Public Class EventRelatedClass
         locrefList = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(ABC, 160, 0, 0))
 
         '--*--*--*--*--*--READ TAB
-        a1 = 1
-        a1 = CInt(Val(CheckUDSKey("SUBTAB4", "", 0, 0)))
+        selectedSubTab = 1
+        selectedSubTab = CInt(Val(CheckUDSKey("SUBTAB4", "", 0, 0)))
 
-        Dim exists3 As Boolean
+        Dim subTabKnown As Boolean
 
-        exists3 = False
-        If a1 = 0 Then
-            exists3 = True
+        subTabKnown = False
+        If selectedSubTab = 0 Then
+            subTabKnown = True
         End If
-        If exists3 = False Then
-            a1 = 0
+        If subTabKnown = False Then
+            selectedSubTab = 0
         End If
 
         '*- HEADER 
@@ -615,36 +615,36 @@ Partial Public Class EventRelatedClass
         IO_AddTextAndReturnHeight(str, -3, 12, 500, IO_ColNr.Black, IO_FontNr.SmallHeader)
 
 
-        Dim slist1 As SimpleList
-        slist1 = New SimpleList
+        Dim ownedZones As SimpleList
+        ownedZones = New SimpleList
 
 
         For i = 0 To Game.Data.StringListObj(zoneListRef).Length
             a = CInt(Val(Game.Data.StringListObj(zoneListRef).Data(i, 0)))
-            i4 = CInt(Val(Game.Data.StringListObj(zoneListRef).Data(i, 8)))
-            If i4 = iRegime Then
-                slist1.Add(a, 1, 0, 0, 0, 0, 0, True, False)
+            zoneOwnerRegime = CInt(Val(Game.Data.StringListObj(zoneListRef).Data(i, 8)))
+            If zoneOwnerRegime = iRegime Then
+                ownedZones.Add(a, 1, 0, 0, 0, 0, 0, True, False)
             End If
         Next
 
 
-        slist1.Sort()
+        ownedZones.Sort()
 
         j = 40
 
-        str = "There are " + (slist1.Counter + 1).ToString + " Zones in your control."
+        str = "There are " + (ownedZones.Counter + 1).ToString + " Zones in your control."
         IO_AddText(str, 0, j, 800, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
         j += 25
 
 
         t = 0
 
-        Dim t0 As Integer
-        Dim t1 As Integer
+        Dim tabStartX As Integer
+        Dim tabStartY As Integer
 
 
-        t0 = t
-        t1 = j
+        tabStartX = t
+        tabStartY = j
 
         Dim GrowTabSupressed As Integer
         Dim TabCounter As Integer
@@ -655,7 +655,7 @@ Partial Public Class EventRelatedClass
         Game.EditObj.udsInsideTabOpenModeList = New SimpleList
         Game.EditObj.udsInsideTabOpenModeList.Add(GrowTabSupressed, 1, 0, 0, 0, 0, 0, True, False)
 
-        If a1 = 0 Then
+        If selectedSubTab = 0 Then
             TabCounter = 1
         Else
             TabCounter = 0
@@ -663,141 +663,141 @@ Partial Public Class EventRelatedClass
         IO_AddButton("Core Data", t, j, 185, "SUBTAB4", 0, TabCounter, "Present Core Data on our Zones", GrowTabSupressed, 3)
 
 
-        t = t0
-        j = t1 + 50
+        t = tabStartX
+        j = tabStartY + 50
 
 
         Dim seven As Integer
-        Dim lb1 As StringListClass
+        Dim overviewTable As StringListClass
         seven = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_IO", 391, 0, 0))
-        lb1 = game.Data.StringListObj(seven)
-        lb1.Clear()
+        overviewTable = game.Data.StringListObj(seven)
+        overviewTable.Clear()
 
         success = False
         If game.EventRelatedObj.Helper_PolticsEnabled() Then
             success = True
         End If
 
-        lb1.AddCol(0, "Zone Name".ToUpper)
-        lb1.AddCol(1, "Pop".ToUpper)
-        lb1.AddCol(2, "Worker".ToUpper)
-        lb1.AddCol(3, "Pop Hap.".ToUpper)
-        lb1.AddCol(4, "Work.Hap.".ToUpper)
-        lb1.AddCol(5, "Loyalty".ToUpper)
-        lb1.AddCol(6, "CAS".ToUpper)
+        overviewTable.AddCol(0, "Zone Name".ToUpper)
+        overviewTable.AddCol(1, "Pop".ToUpper)
+        overviewTable.AddCol(2, "Worker".ToUpper)
+        overviewTable.AddCol(3, "Pop Hap.".ToUpper)
+        overviewTable.AddCol(4, "Work.Hap.".ToUpper)
+        overviewTable.AddCol(5, "Loyalty".ToUpper)
+        overviewTable.AddCol(6, "CAS".ToUpper)
         If success = False Then
-            lb1.AddCol(7, "Pop Hung.".ToUpper)
-            lb1.AddCol(8, "Work.Hung.".ToUpper)
+            overviewTable.AddCol(7, "Pop Hung.".ToUpper)
+            overviewTable.AddCol(8, "Work.Hung.".ToUpper)
         Else
-            lb1.AddCol(7, "P.hun".ToUpper)
-            lb1.AddCol(8, "W.hun".ToUpper)
-            lb1.AddCol(9, "Fief".ToUpper)
+            overviewTable.AddCol(7, "P.hun".ToUpper)
+            overviewTable.AddCol(8, "W.hun".ToUpper)
+            overviewTable.AddCol(9, "Fief".ToUpper)
         End If
 
 
-        lb1.ColValueType(0) = NewEnums.LibVarValueType.Text
-        lb1.ColValueType(1) = NewEnums.LibVarValueType.Number
-        lb1.ColValueType(2) = NewEnums.LibVarValueType.Number
-        lb1.ColValueType(3) = NewEnums.LibVarValueType.Number
-        lb1.ColValueType(4) = NewEnums.LibVarValueType.Number
-        lb1.ColValueType(5) = NewEnums.LibVarValueType.Number
-        lb1.ColValueType(6) = NewEnums.LibVarValueType.Number
-        lb1.ColValueType(7) = NewEnums.LibVarValueType.Number
-        lb1.ColValueType(8) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(0) = NewEnums.LibVarValueType.Text
+        overviewTable.ColValueType(1) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(2) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(3) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(4) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(5) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(6) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(7) = NewEnums.LibVarValueType.Number
+        overviewTable.ColValueType(8) = NewEnums.LibVarValueType.Number
         If success = True Then
-            lb1.ColValueType(9) = NewEnums.LibVarValueType.Text
+            overviewTable.ColValueType(9) = NewEnums.LibVarValueType.Text
         End If
 
 
-        lb1.ColWidth(0) = 160
-        lb1.ColWidth(1) = 80
-        lb1.ColWidth(2) = 80
-        lb1.ColWidth(3) = 80
-        lb1.ColWidth(4) = 80
-        lb1.ColWidth(5) = 80
-        lb1.ColWidth(6) = 80
+        overviewTable.ColWidth(0) = 160
+        overviewTable.ColWidth(1) = 80
+        overviewTable.ColWidth(2) = 80
+        overviewTable.ColWidth(3) = 80
+        overviewTable.ColWidth(4) = 80
+        overviewTable.ColWidth(5) = 80
+        overviewTable.ColWidth(6) = 80
         If success = False Then
-            lb1.ColWidth(7) = 80
-            lb1.ColWidth(8) = 80
+            overviewTable.ColWidth(7) = 80
+            overviewTable.ColWidth(8) = 80
         Else
-            lb1.ColWidth(7) = 50
-            lb1.ColWidth(8) = 50
-            lb1.ColWidth(9) = 60
+            overviewTable.ColWidth(7) = 50
+            overviewTable.ColWidth(8) = 50
+            overviewTable.ColWidth(9) = 60
         End If
 
         Dim zone_z As String
         Dim replacementString2 As String
         Dim ev_indcit As Integer
-        Dim s3 As String
+        Dim dynastyName As String
         Dim iDynLeader As Integer
 
         dynListRef = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(ABC, 200, 0, 0))
 
         Dim zid As Integer
-        Dim z1 As Integer
-        Dim z2 As Integer
-        Dim z3 As Integer
-        Dim z4 As Integer
-        Dim z5 As Integer
-        Dim z6 As Integer
-        Dim z7 As Integer
-        Dim z8 As Integer
-        Dim z9 As Integer
-        Dim z10 As Integer
+        Dim zonePopValue As Integer
+        Dim zoneWorkerValue As Integer
+        Dim zonePopHap As Integer
+        Dim zoneWorkerHap As Integer
+        Dim zoneLoyaltyValue As Integer
+        Dim zoneCasValue As Integer
+        Dim zonePopHunger As Integer
+        Dim zoneWorkerHunger As Integer
+        Dim dynastyId As Integer
+        Dim capitalCityId As Integer
         Dim lidx As Integer
 
-        For i = 0 To slist1.Counter
-            a = slist1.Id(i)
+        For i = 0 To ownedZones.Counter
+            a = ownedZones.Id(i)
 
-            If slist1.Data1(i) = a1 Or (a1 = 0 And slist1.Data1(i) > 0 And slist1.Data1(i) < 100) Or (slist1.Data2(i) = a1 And a1 <> 0) Then
+            If ownedZones.Data1(i) = selectedSubTab Or (selectedSubTab = 0 And ownedZones.Data1(i) > 0 And ownedZones.Data1(i) < 100) Or (ownedZones.Data2(i) = selectedSubTab And selectedSubTab <> 0) Then
 
                 'zone name
-                s1 = Game.Data.StringListObj(zoneListRef).GetData(0, a, 7)
+                zoneLabel = Game.Data.StringListObj(zoneListRef).GetData(0, a, 7)
 
                 'pop
-                z1 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "pop", 2))) * 100
+                zonePopValue = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "pop", 2))) * 100
                 'worker
-                z2 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "worker", 2))) * 100
+                zoneWorkerValue = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "worker", 2))) * 100
                 'hapPop
-                z3 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "popHapiness", 2)))
+                zonePopHap = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "popHapiness", 2)))
                 'hapWork
-                z4 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "workerHapiness", 2)))
+                zoneWorkerHap = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "workerHapiness", 2)))
                 'loyalty
-                z5 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "popLoyalty", 2)))
+                zoneLoyaltyValue = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "popLoyalty", 2)))
                 'cas
-                z6 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "cas", 2)))
+                zoneCasValue = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "cas", 2)))
 
-                z7 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "popHunger", 2)))
-                z8 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "workerHunger", 2)))
+                zonePopHunger = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "popHunger", 2)))
+                zoneWorkerHunger = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "workerHunger", 2)))
 
 
-                s3 = ""
+                dynastyName = ""
 
                 'capital city
-                z10 = CInt(Val(Game.Data.StringListObj(zoneListRef).GetData(0, a, 6)))
+                capitalCityId = CInt(Val(Game.Data.StringListObj(zoneListRef).GetData(0, a, 6)))
                 ev_indcit = -1
-                If z10 > 0 Then
-                    ev_indcit = game.HandyFunctionsObj.GetLocationByID(z10)
+                If capitalCityId > 0 Then
+                    ev_indcit = game.HandyFunctionsObj.GetLocationByID(capitalCityId)
                 End If
 
                 If success = False Then
-                    lb1.AddRowWithData(s1, z1.ToString, z2.ToString, z3.ToString, z4.ToString, z5.ToString, z6.ToString, z7.ToString, z8.ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                    overviewTable.AddRowWithData(zoneLabel, zonePopValue.ToString, zoneWorkerValue.ToString, zonePopHap.ToString, zoneWorkerHap.ToString, zoneLoyaltyValue.ToString, zoneCasValue.ToString, zonePopHunger.ToString, zoneWorkerHunger.ToString, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                 Else
                     'dynname
-                    z9 = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "dynasty", 2)))
-                    If z9 > 0 Then
-                        s3 = Game.Data.StringListObj(dynListRef).GetData(0, z9, 10)
+                    dynastyId = CInt(Val(Game.Data.StringListObj(locrefList).GetData2(0, a, 1, "dynasty", 2)))
+                    If dynastyId > 0 Then
+                        dynastyName = Game.Data.StringListObj(dynListRef).GetData(0, dynastyId, 10)
                     Else
-                        s3 = "none"
+                        dynastyName = "none"
                     End If
 
-                    lb1.AddRowWithData(s1, z1.ToString, z2.ToString, z3.ToString, z4.ToString, z5.ToString, z6.ToString, z7.ToString, z8.ToString, s3, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+                    overviewTable.AddRowWithData(zoneLabel, zonePopValue.ToString, zoneWorkerValue.ToString, zonePopHap.ToString, zoneWorkerHap.ToString, zoneLoyaltyValue.ToString, zoneCasValue.ToString, zonePopHunger.ToString, zoneWorkerHunger.ToString, dynastyName, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
                 End If
 
                 If ev_indcit > -1 Then
-                    lb1.TempDesc(lb1.Length, 0) = "Click to go to Zone#HARDXY#" + game.Data.LocObj(ev_indcit).X.ToString + "#" + game.Data.LocObj(ev_indcit).Y.ToString + "#1"
+                    overviewTable.TempDesc(overviewTable.Length, 0) = "Click to go to Zone#HARDXY#" + game.Data.LocObj(ev_indcit).X.ToString + "#" + game.Data.LocObj(ev_indcit).Y.ToString + "#1"
                 Else
-                    lb1.TempDesc(lb1.Length, 0) = "Zone has no City"
+                    overviewTable.TempDesc(overviewTable.Length, 0) = "Zone has no City"
                 End If
 
             End If
