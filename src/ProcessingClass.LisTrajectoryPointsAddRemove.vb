@@ -197,10 +197,10 @@ Partial Public Class ProcessingClass
             End If
 
             Dim myValue3 As Integer
-            Dim myValue1 As Integer
-            Dim myValue2 As Integer
-            Dim myValue4 As Integer
-            Dim simvalue1 As Integer ' = pts
+            Dim fromOwnAmount As Integer
+            Dim fromSideAmount As Integer
+            Dim toSideAmount As Integer
+            Dim chanceRoll As Integer ' = pts
 
             myValue3 = pts
 
@@ -213,53 +213,53 @@ Partial Public Class ProcessingClass
                 ' never add a point.
                 myValue3 = Floor(pts / navalCostDivider)
                 If pts Mod navalCostDivider = 2 - 1 Then
-                    simvalue1 = RandyNumber.Next(0, 100)
-                    If simvalue1 < 25 Then
+                    chanceRoll = RandyNumber.Next(0, 100)
+                    If chanceRoll < 25 Then
                         myValue3 += 1
                     End If
                 ElseIf pts Mod navalCostDivider = 3 - 1 Then
-                    simvalue1 = RandyNumber.Next(0, 100)
-                    If simvalue1 < 50 Then
+                    chanceRoll = RandyNumber.Next(0, 100)
+                    If chanceRoll < 50 Then
                         myValue3 += 1
                     End If
                 ElseIf pts Mod navalCostDivider = 4 - 1 Then
-                    simvalue1 = RandyNumber.Next(0, 100)
-                    If simvalue1 < 75 Then
+                    chanceRoll = RandyNumber.Next(0, 100)
+                    If chanceRoll < 75 Then
                         myValue3 += 1
                     End If
                 End If
             End If
             'als de basecost 1 was, deze aanpassing
             If Not cfIsSea And mycoordIsSea Then						'van land naar sea
-                myValue1 = myValue3
-                myValue2 = myValue3
-                myValue4 = myValue3
+                fromOwnAmount = myValue3
+                fromSideAmount = myValue3
+                toSideAmount = myValue3
                 myValue3 = myValue3
             ElseIf cfIsSea And mycoordIsSea Then						'van sea naar sea, alles mee.
-                myValue1 = myValue3
-                myValue2 = myValue3
-                myValue4 = myValue3
+                fromOwnAmount = myValue3
+                fromSideAmount = myValue3
+                toSideAmount = myValue3
             ElseIf cfIsSea And Not mycoordIsSea Then					'van sea naar land, alles kan mee de richting op.
-                myValue1 = myValue3
-                myValue2 = myValue3
-                myValue4 = myValue3
+                fromOwnAmount = myValue3
+                fromSideAmount = myValue3
+                toSideAmount = myValue3
             Else                                                        'van land naar land, alles kan mee.
-                myValue1 = pts
-                myValue2 = pts
-                myValue4 = pts
+                fromOwnAmount = pts
+                fromSideAmount = pts
+                toSideAmount = pts
                 myValue3 = pts
             End If
 
             ' Every amount removed from LISpoints here is added to the same slot of LIShistory
             ' below. The two blocks must stay paired.
-            If isfirst Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LISpoints(6) -= myValue1
-            If Not unitdam Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LISpoints(facing) -= myValue2
-            If Not unitdam Then game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LISpoints(facingNext) -= myValue4
+            If isfirst Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LISpoints(6) -= fromOwnAmount
+            If Not unitdam Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LISpoints(facing) -= fromSideAmount
+            If Not unitdam Then game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LISpoints(facingNext) -= toSideAmount
             game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LISpoints(6) -= myValue3   'kan best zijn dat dit waarden zijn van de hex waar je uitkomt (voor waarden > grenzend op huidige pos)
 
-            If isfirst Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LIShistory(6) += myValue1
-            If Not unitdam Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LIShistory(facing) += myValue2
-            If Not unitdam Then game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LIShistory(facingNext) += myValue4
+            If isfirst Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LIShistory(6) += fromOwnAmount
+            If Not unitdam Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LIShistory(facing) += fromSideAmount
+            If Not unitdam Then game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LIShistory(facingNext) += toSideAmount
             game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LIShistory(6) += myValue3  'kan best zijn dat dit waarden zijn van de hex waar je uitkomt (voor waarden > grenzend op huidige pos)
 
 
@@ -299,20 +299,20 @@ Partial Public Class ProcessingClass
         Dim success As Boolean
         Dim totalDamage As Integer = 0
         Dim result As OrderResult
-        Dim i1 As Integer
+        Dim storedShare As Integer
         Dim i2 As Long
         Dim i3 As Long
-        Dim i4 As Long
-        Dim i5 As Integer
-        Dim i6 As Integer
-        Dim i7 As Integer
+        Dim pathSrcKey As Long
+        Dim srcKey As Integer
+        Dim rowSrcKey As Integer
+        Dim wholePoints As Integer
         Dim i9 As Long
         Dim runnr As Integer
         Dim val1 As Integer
         Dim val2 As Integer
-        Dim id2 As Integer        'stringlist id
-        Dim arg1 As Integer
-        Dim arg2 As Integer
+        Dim lisLogListId As Integer        'stringlist id
+        Dim rowType As Integer
+        Dim cachedRowType As Integer
         Dim num1 As Integer
         Dim i10 As Long
         Dim newpercentage As Single
@@ -326,9 +326,9 @@ Partial Public Class ProcessingClass
         Dim log(,,) As Integer
 
         Dim counter As Integer
-        Dim random1 As Integer
+        Dim extraPointThreshold As Integer
 
-        id2 = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 505, 0, 0))
+        lisLogListId = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 505, 0, 0))
 
         'cache
         If Not cacheMidSet Then
@@ -339,24 +339,24 @@ Partial Public Class ProcessingClass
             ReDim cacheMidSourceId(1)
             ReDim cacheMidSourceHex(1)
 
-            ReDim cacheMidLogInt(game.Data.StringListObj(id2).Length + 1, 10)
-            ReDim cacheMidLogLong(game.Data.StringListObj(id2).Length + 1, 10)
-            For runnr = 0 To game.Data.StringListObj(id2).Length
-                arg1 = Val(game.Data.StringListObj(id2).Data(runnr, 2))
+            ReDim cacheMidLogInt(game.Data.StringListObj(lisLogListId).Length + 1, 10)
+            ReDim cacheMidLogLong(game.Data.StringListObj(lisLogListId).Length + 1, 10)
+            For runnr = 0 To game.Data.StringListObj(lisLogListId).Length
+                rowType = Val(game.Data.StringListObj(lisLogListId).Data(runnr, 2))
                 ' Only rows of type 1 or 2 (column 2) are indexed per hex. Columns 0 and 1 are the
                 ' hex and column 3 is the slot, which must lie within 0 to 9.
-                If arg1 = 2 Or arg1 = 1 Then
+                If rowType = 2 Or rowType = 1 Then
                     'log
                     For ind = 0 To 9
                         If ind < 8 Then
-                            cacheMidLogInt(runnr, ind) = Val(game.Data.StringListObj(id2).Data(runnr, ind))
+                            cacheMidLogInt(runnr, ind) = Val(game.Data.StringListObj(lisLogListId).Data(runnr, ind))
                         Else
-                            cacheMidLogLong(runnr, ind) = CLng(Val(game.Data.StringListObj(id2).Data(runnr, ind)))
+                            cacheMidLogLong(runnr, ind) = CLng(Val(game.Data.StringListObj(lisLogListId).Data(runnr, ind)))
                         End If
                     Next ind
-                    gx = Val(game.Data.StringListObj(id2).Data(runnr, 0))
-                    gy = Val(game.Data.StringListObj(id2).Data(runnr, 1))
-                    gz = Val(game.Data.StringListObj(id2).Data(runnr, 3))
+                    gx = Val(game.Data.StringListObj(lisLogListId).Data(runnr, 0))
+                    gy = Val(game.Data.StringListObj(lisLogListId).Data(runnr, 1))
+                    gz = Val(game.Data.StringListObj(lisLogListId).Data(runnr, 3))
 
                     If IsNothing(cacheMidHex(gx, gy, gz)) Then
                         cacheMidHex(gx, gy, gz) = New SimpleList
@@ -366,9 +366,9 @@ Partial Public Class ProcessingClass
             Next runnr
 
             cacheLog = New SimpleListLONG
-            For runnr = 0 To game.Data.StringListObj(id2).Length
-                arg1 = Val(game.Data.StringListObj(id2).Data(runnr, 2))
-                If arg1 = 2 Or arg1 = 1 Or arg1 = 4 Then
+            For runnr = 0 To game.Data.StringListObj(lisLogListId).Length
+                rowType = Val(game.Data.StringListObj(lisLogListId).Data(runnr, 2))
+                If rowType = 2 Or rowType = 1 Or rowType = 4 Then
 
                     num1 = cacheMidLogInt(runnr, 6)
                     val2 = cacheMidLogInt(runnr, 5)
@@ -380,14 +380,14 @@ Partial Public Class ProcessingClass
                         ' The key packs columns 7, 5, 6 and column 9 divided by 100 into one
                         ' number. For example, 2, 3, 4 and 12345 give 2003004 * 1000 + 123 =
                         ' 2003004123. Rows with equal keys are treated as one source.
-                        i5 = (val1 * 1000000) + (val2 * 1000) + num1
-                        i5 = (i5 * 1000) + (i10 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
+                        srcKey = (val1 * 1000000) + (val2 * 1000) + num1
+                        srcKey = (srcKey * 1000) + (i10 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
 
-                        fnr = cacheLog.FindNr(i5, -1, -1, -1, -1, -1)
+                        fnr = cacheLog.FindNr(srcKey, -1, -1, -1, -1, -1)
                         i10 = i10 * 100000
                         If fnr = -1 Then
                             'not present yet
-                            cacheLog.Add(i5, 1, 0, 0, 0, 0, 0, True, False)
+                            cacheLog.Add(srcKey, 1, 0, 0, 0, 0, 0, True, False)
                         End If
                     End If
 
@@ -403,12 +403,12 @@ Partial Public Class ProcessingClass
                 ReDim cacheMidSourceId(cacheLog.Counter + 1)
                 ReDim cacheMidSourceHex(cacheLog.Counter + 1)
                 For fid = 0 To cacheLog.Counter
-                    i5 = cacheLog.Id(fid)
-                    cacheMidSourceId(fid) = i5
+                    srcKey = cacheLog.Id(fid)
+                    cacheMidSourceId(fid) = srcKey
                     cacheMidSourceHex(fid) = New SimpleList
-                    For runnr = 0 To game.Data.StringListObj(id2).Length
-                        arg1 = Val(game.Data.StringListObj(id2).Data(runnr, 2))
-                        If arg1 = 2 Or arg1 = 1 Or arg1 = 4 Then
+                    For runnr = 0 To game.Data.StringListObj(lisLogListId).Length
+                        rowType = Val(game.Data.StringListObj(lisLogListId).Data(runnr, 2))
+                        If rowType = 2 Or rowType = 1 Or rowType = 4 Then
 
                             num1 = cacheMidLogInt(runnr, 6)
                             val2 = cacheMidLogInt(runnr, 5)
@@ -417,9 +417,9 @@ Partial Public Class ProcessingClass
                             i10 = cacheMidLogLong(runnr, 9)
                             If i9 > 0 And i10 > 0 Then     'only lis points have influence.
                                 i9 = (i9 * pts) / game.Data.MapObj(0).HexObj(cf.x, cf.y).LIStotalHistory(facing)
-                                i6 = (val1 * 1000000) + (val2 * 1000) + num1
-                                i6 = (i6 * 1000) + (i10 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
-                                If i6 = i5 Then
+                                rowSrcKey = (val1 * 1000000) + (val2 * 1000) + num1
+                                rowSrcKey = (rowSrcKey * 1000) + (i10 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
+                                If rowSrcKey = srcKey Then
                                     cacheMidSourceHex(fid).Add(runnr, 1, 0, 0, 0, 0, 0, True, False)
                                 End If
                             End If
@@ -439,7 +439,7 @@ Partial Public Class ProcessingClass
 
         ' One threshold is drawn per call, and every remainder then gets the same chance of an
         ' extra point. This differs from the fixed 25, 50 and 75 percent in the other path.
-        random1 = RandyNumber.Next(0, 100)
+        extraPointThreshold = RandyNumber.Next(0, 100)
 
         result = New OrderResult
         result.OK = False
@@ -489,9 +489,9 @@ Partial Public Class ProcessingClass
 
 
             Dim myValue3 As Integer
-            Dim myValue1 As Integer
-            Dim myValue2 As Integer
-            Dim myValue4 As Integer
+            Dim fromOwnAmount As Integer
+            Dim fromSideAmount As Integer
+            Dim toSideAmount As Integer
 
             myValue3 = pts
 
@@ -502,48 +502,48 @@ Partial Public Class ProcessingClass
                 ' example, 7 / 4 gives 2, not 1.
                 myValue3 = pts / navalCostDivider
                 If pts Mod navalCostDivider = 2 - 1 Then
-                    If RandyNumber.Next(0, 100) < random1 Then
+                    If RandyNumber.Next(0, 100) < extraPointThreshold Then
                         myValue3 += 1
                     End If
                 ElseIf pts Mod navalCostDivider = 3 - 1 Then
-                    If RandyNumber.Next(0, 100) < random1 Then
+                    If RandyNumber.Next(0, 100) < extraPointThreshold Then
                         myValue3 += 1
                     End If
                 ElseIf pts Mod navalCostDivider = 4 - 1 Then
-                    If RandyNumber.Next(0, 100) < random1 Then
+                    If RandyNumber.Next(0, 100) < extraPointThreshold Then
                         myValue3 += 1
                     End If
                 End If
             End If
             'als de basecost 1 was, deze aanpassing
             If Not cfIsSea And mycoordIsSea Then						'van land naar sea
-                myValue1 = myValue3
-                myValue2 = myValue3
-                myValue4 = myValue3
+                fromOwnAmount = myValue3
+                fromSideAmount = myValue3
+                toSideAmount = myValue3
                 myValue3 = myValue3
             ElseIf cfIsSea And mycoordIsSea Then						'van sea naar sea, alles mee.
-                myValue1 = myValue3
-                myValue2 = myValue3
-                myValue4 = myValue3
+                fromOwnAmount = myValue3
+                fromSideAmount = myValue3
+                toSideAmount = myValue3
             ElseIf cfIsSea And Not mycoordIsSea Then					'van sea naar land, alles kan mee de richting op.
-                myValue1 = myValue3
-                myValue2 = myValue3
-                myValue4 = myValue3
+                fromOwnAmount = myValue3
+                fromSideAmount = myValue3
+                toSideAmount = myValue3
             Else                                                        'van land naar land, alles kan mee.
-                myValue1 = pts
-                myValue2 = pts
-                myValue4 = pts
+                fromOwnAmount = pts
+                fromSideAmount = pts
+                toSideAmount = pts
                 myValue3 = pts
             End If
 
-            If isfirst Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LISpoints(6) -= myValue1
-            If Not unitdam Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LISpoints(facing) -= myValue2
-            If Not unitdam Then game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LISpoints(facingNext) -= myValue4
+            If isfirst Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LISpoints(6) -= fromOwnAmount
+            If Not unitdam Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LISpoints(facing) -= fromSideAmount
+            If Not unitdam Then game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LISpoints(facingNext) -= toSideAmount
             game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LISpoints(6) -= myValue3   'kan best zijn dat dit waarden zijn van de hex waar je uitkomt (voor waarden > grenzend op huidige pos)
 
-            If isfirst Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LIShistory(6) += myValue1
-            If Not unitdam Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LIShistory(facing) += myValue2
-            If Not unitdam Then game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LIShistory(facingNext) += myValue4
+            If isfirst Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LIShistory(6) += fromOwnAmount
+            If Not unitdam Then game.Data.MapObj(0).HexObj(cf.x, cf.y).LIShistory(facing) += fromSideAmount
+            If Not unitdam Then game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LIShistory(facingNext) += toSideAmount
             game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LIShistory(6) += myValue3  'kan best zijn dat dit waarden zijn van de hex waar je uitkomt (voor waarden > grenzend op huidige pos)
 
 
@@ -575,19 +575,19 @@ Partial Public Class ProcessingClass
                             ' column 8 times pts over the slot's total history. For example, 30 *
                             ' 100000 * 5 / 150 gives 1000000.
                             i2 = (i2 * pts) / game.Data.MapObj(0).HexObj(mycoord.x, mycoord.y).LIStotalHistory(facingNext)
-                            i4 = ((val1 * 1000000) + (val2 * 1000) + num1) * 1000 + (i3 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
-                            i1 = cacheLog.FindWeight(i4, -1, -1, -1, -1, -1)
+                            pathSrcKey = ((val1 * 1000000) + (val2 * 1000) + num1) * 1000 + (i3 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
+                            storedShare = cacheLog.FindWeight(pathSrcKey, -1, -1, -1, -1, -1)
                             i3 = i3 * 100000
                             If i2 <= 0 Then
                                 i2 = i2
                             End If
                             ' Per source key, the entry is added when the key is first seen or
                             ' when this share is larger than the stored value.
-                            If i1 = 0 Then
+                            If storedShare = 0 Then
                                 'not present yet
-                                cacheLog.Add(i4, i2, val2, num1, val1, i2, i3, True, False)
-                            ElseIf i2 > i1 Then
-                                cacheLog.Add(i4, i2, val2, num1, val1, i2, i3, True, False)
+                                cacheLog.Add(pathSrcKey, i2, val2, num1, val1, i2, i3, True, False)
+                            ElseIf i2 > storedShare Then
+                                cacheLog.Add(pathSrcKey, i2, val2, num1, val1, i2, i3, True, False)
                             End If
                         End If
 
@@ -607,17 +607,17 @@ Partial Public Class ProcessingClass
                         i3 = cacheMidLogLong(runnr, 9)
                         If i2 > 0 And i3 > 0 Then     'only lis points have influence.
                             i2 = (i2 * pts) / game.Data.MapObj(0).HexObj(cf.x, cf.y).LIStotalHistory(facing)
-                            i4 = ((val1 * 1000000) + (val2 * 1000) + num1) * 1000 + (i3 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
-                            i1 = cacheLog.FindWeight(i4, -1, -1, -1, -1, -1)
+                            pathSrcKey = ((val1 * 1000000) + (val2 * 1000) + num1) * 1000 + (i3 \ 100)  '5 decimale plaats spaart 3 nullen uit betere orde resulataat te hebben
+                            storedShare = cacheLog.FindWeight(pathSrcKey, -1, -1, -1, -1, -1)
                             i3 = i3 * 100000
                             If i2 <= 0 Then
                                 i2 = i2
                             End If
-                            If i1 = 0 Then
+                            If storedShare = 0 Then
                                 'not present yet
-                                cacheLog.Add(i4, i2, val2, num1, val1, i2, i3, True, False)
-                            ElseIf i2 > i1 Then
-                                cacheLog.Add(i4, i2, val2, num1, val1, i2, i3, True, False)
+                                cacheLog.Add(pathSrcKey, i2, val2, num1, val1, i2, i3, True, False)
+                            ElseIf i2 > storedShare Then
+                                cacheLog.Add(pathSrcKey, i2, val2, num1, val1, i2, i3, True, False)
                             End If
                         End If
 
@@ -653,11 +653,11 @@ Partial Public Class ProcessingClass
 
                         For counter = 0 To cacheMidSourceHex(fnr).Counter
                             runnr = cacheMidSourceHex(fnr).Id(counter)
-                            arg2 = cacheMidLogInt(runnr, 2)
+                            cachedRowType = cacheMidLogInt(runnr, 2)
                             gx = cacheMidLogInt(runnr, 0)
                             gy = cacheMidLogInt(runnr, 1)
                             gz = cacheMidLogInt(runnr, 3)
-                            If arg2 = 4 Then
+                            If cachedRowType = 4 Then
                                 ' Type 4 rows always act on the hex's own slot.
                                 gz = 6
                             End If
@@ -671,9 +671,9 @@ Partial Public Class ProcessingClass
                                 ' Half of column 8 times the ratio is removed, and the fraction
                                 ' becomes a chance of one extra point. For example, 30 * 0.25 / 2
                                 ' = 3.75 gives 3, and 4 with a 75 percent chance.
-                                i7 = Floor(i9 * newpercentage / 2)
+                                wholePoints = Floor(i9 * newpercentage / 2)
 
-                                val1 = i7
+                                val1 = wholePoints
                                 dummy = (i9 * newpercentage / 2) - val1
 
                                 If dummy > 0 Then
@@ -697,11 +697,11 @@ Partial Public Class ProcessingClass
                                     ' slot and for type 4 rows, unless the path already touched
                                     ' that slot.
                                     If log(gx, gy, 6) < 1 And (gz = 6 Or fw(gx, gy, 6) < 1) Then
-                                        If 1 = arg2 And gz < 6 Then
+                                        If 1 = cachedRowType And gz < 6 Then
                                             game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) -= val1
                                             If game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) < 0 Then game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) = 0
 
-                                        ElseIf 4 = arg2 Then
+                                        ElseIf 4 = cachedRowType Then
                                             game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) -= val1
                                             If game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) < 0 Then game.Data.MapObj(0).HexObj(gx, gy).LISpoints(6) = 0
 
