@@ -10,7 +10,7 @@ Partial Public Class EventRelatedClass
         Dim stringlistIdOnlySF As Integer
         Dim templateId As Integer
         Dim sfType As Integer
-        Dim rnd1 As Integer
+        Dim troopQty As Integer
         Dim rgId As Integer
         Dim cId As Integer
         Dim heId As Integer
@@ -46,11 +46,11 @@ Partial Public Class EventRelatedClass
         game.Data.HistoricalUnitObj(hisNr).Name = Namey
         game.Data.UnitObj(UnitCounter).HQ = hqNr
 
-        rnd1 = 1
+        troopQty = 1
         Dim typeId As Integer = game.HandyFunctionsObj.GetSFTypeByID(sfType)
         If game.Data.SFTypeObj(typeId).UnitGroup = 0 Then
             ' UnitGroup 0 types get 2 to 4 units; all other types get 1.
-            rnd1 = DrawMod.RandyNumber.Next(2, 5)
+            troopQty = DrawMod.RandyNumber.Next(2, 5)
         End If
 
         people = Helper_GetPeople(cId, PeopleType.Regular, True, typeId)
@@ -60,10 +60,10 @@ Partial Public Class EventRelatedClass
         Dim erLevel As Integer = 100
         Dim setOil As Integer = 0
         Dim setSecretLevel As Integer = 0
-        game.HandyFunctionsObj.AddTroops3(UnitCounter, typeId, people, rnd1, setManaPool, etLevel, 0, setMorale, erLevel, 0, setOil, setSecretLevel, -1, 0, 100)
+        game.HandyFunctionsObj.AddTroops3(UnitCounter, typeId, people, troopQty, setManaPool, etLevel, 0, setMorale, erLevel, 0, setOil, setSecretLevel, -1, 0, 100)
 
         Dim slist As New SimpleList
-        slist.Add(typeId, rnd1, 0, 0, 0, 0, 0, True, False)
+        slist.Add(typeId, troopQty, 0, 0, 0, 0, 0, True, False)
         Dim requestItems As SimpleList = Helper_SupplyItemList_ForSFTypeList(slist)
         ' Entries with weight 0 or below are dropped before merging into the unit's items.
         requestItems.removeWeight0orLower()
@@ -88,7 +88,7 @@ Partial Public Class EventRelatedClass
         Dim numTroops As Integer
         Dim people As Integer
         Dim strId As String = "SE_Data"
-        Dim rn2 As Integer
+        Dim troopQty As Integer
         Dim hasTechPerk As Boolean
 
         Dim stringlistId As Integer
@@ -107,7 +107,7 @@ Partial Public Class EventRelatedClass
         Dim curHexSiteValue As Integer
         Dim treasureValue As Integer
         Dim str As String
-        Dim str2 As String
+        Dim nearHexName As String
         Dim treasureId As Integer
         Dim zonesVarId As Integer
         Dim zoneHistoricalId As Integer
@@ -216,8 +216,8 @@ Partial Public Class EventRelatedClass
                                         If rn = 1 Then str = str & "ancient and still functional weaponry"
                                         If rn = 2 Then str = str & "operational GR weapons"
                                         If rn = 3 Then str = str & "a sealed silo with intact Galactic Republic equipment"
-                                        str2 = ""
-                                        If hexNameId > 0 Then str2 = game.Data.StringListObj(stringlistIdZones).GetData(0, hexNameId, 1)
+                                        nearHexName = ""
+                                        If hexNameId > 0 Then nearHexName = game.Data.StringListObj(stringlistIdZones).GetData(0, hexNameId, 1)
 
                                         ' The message says "in" the location when the hex is the
                                         ' location's own hex. Otherwise it names the nearby hex
@@ -229,8 +229,8 @@ Partial Public Class EventRelatedClass
 
                                         Else
 
-                                            If str2.Length > 0 Then
-                                                str = str & " near " & str2 & " in the Zone " & locationName & ". "
+                                            If nearHexName.Length > 0 Then
+                                                str = str & " near " & nearHexName & " in the Zone " & locationName & ". "
                                             Else
                                                 str = str & " in the Zone " & locationName & " on hex " & i.ToString & "," & j.ToString & ". "
                                             End If
@@ -275,12 +275,12 @@ Partial Public Class EventRelatedClass
                                         ' zone, not from any unit on the hex.
                                         game.Data.UnitObj(UnitCounter).HQ = game.Data.LocObj(locationHistoricalByID).HQ
 
-                                        rn2 = 1
+                                        troopQty = 1
                                         Dim typeId As Integer = game.HandyFunctionsObj.GetSFTypeByID(sf)
                                         ' Types with UnitGroup 0 get 2 to 4 units, since Next(2,
                                         ' 5) excludes 5. All other types get exactly 1.
                                         If game.Data.SFTypeObj(typeId).UnitGroup = 0 Then
-                                            rn2 = DrawMod.RandyNumber.Next(2, 5)
+                                            troopQty = DrawMod.RandyNumber.Next(2, 5)
                                         End If
 
                                         numTroops = Helper_GetPeople(people, PeopleType.Regular, True, typeId)
@@ -290,11 +290,11 @@ Partial Public Class EventRelatedClass
                                         Dim erLevel As Integer = 100
                                         Dim setOil As Integer = 0
                                         Dim setSecretLevel As Integer = 0
-                                        game.HandyFunctionsObj.AddTroops3(UnitCounter, typeId, numTroops, rn2, setManaPool,
+                                        game.HandyFunctionsObj.AddTroops3(UnitCounter, typeId, numTroops, troopQty, setManaPool,
                                                                           etLevel, 0, setMorale, erLevel, 0, setOil, setSecretLevel, -1, 0, 100)
 
                                         Dim slist As New SimpleList
-                                        slist.Add(typeId, rn2, 0, 0, 0, 0, 0, True, False)
+                                        slist.Add(typeId, troopQty, 0, 0, 0, 0, 0, True, False)
                                         Dim requestItems As SimpleList = Helper_SupplyItemList_ForSFTypeList(slist)
                                         requestItems.removeWeight0orLower()
                                         game.Data.UnitObj(game.Data.UnitCounter).items.list.AddWeight(requestItems)
@@ -302,7 +302,7 @@ Partial Public Class EventRelatedClass
 
                                         ' The message reports the count times the type's Ratio.
                                         ' For example, 3 units with Ratio 10 report 30 recruits.
-                                        Dim rk As Integer = rn2 * game.Data.SFTypeObj(typeId).Ratio
+                                        Dim rk As Integer = troopQty * game.Data.SFTypeObj(typeId).Ratio
                                         str &= "This allowed us to let our reserve Recruits form: " & rk.ToString & " " & game.Data.SFTypeObj(typeId).Name & "."
 
                                         ' Units, items and credits are granted to AI regimes as
@@ -362,14 +362,14 @@ Partial Public Class EventRelatedClass
                                         If rn = 1 Then str = str & "ancient storage"
                                         If rn = 2 Then str = str & "a stockpile"
                                         If rn = 3 Then str = str & "a sealed silo"
-                                        str2 = ""
-                                        If hexNameId > 0 Then str2 = game.Data.StringListObj(stringlistIdZones).GetData(0, hexNameId, 1)
+                                        nearHexName = ""
+                                        If hexNameId > 0 Then nearHexName = game.Data.StringListObj(stringlistIdZones).GetData(0, hexNameId, 1)
                                         If treasureId > 0 Then
                                             If game.Data.MapObj(0).HexObj(i, j).Location = locationHistoricalByID Then
                                                 str = str & " in " & locationName & ". "
                                             Else
-                                                If str2.Length > 0 Then
-                                                    str = str & " near " & str2 & " in the Zone " & locationName & ". "
+                                                If nearHexName.Length > 0 Then
+                                                    str = str & " near " & nearHexName & " in the Zone " & locationName & ". "
                                                 Else
                                                     str = str & " in the Zone " & locationName & " on hex " & i.ToString & "," & j.ToString & ". "
                                                 End If
@@ -447,14 +447,14 @@ Partial Public Class EventRelatedClass
                                         If rn = 1 Then str = str & "ancient storage"
                                         If rn = 2 Then str = str & "a stockpile"
                                         If rn = 3 Then str = str & "a sealed silo"
-                                        str2 = ""
-                                        If hexNameId > 0 Then str2 = game.Data.StringListObj(stringlistIdZones).GetData(0, hexNameId, 1)
+                                        nearHexName = ""
+                                        If hexNameId > 0 Then nearHexName = game.Data.StringListObj(stringlistIdZones).GetData(0, hexNameId, 1)
 
                                         If game.Data.MapObj(0).HexObj(i, j).Location = locationHistoricalByID Then
                                             str = str & " in " & locationName & ". "
                                         Else
-                                            If str2.Length > 0 Then
-                                                str = str & " near " & str2 & " in the Zone " & locationName & ". "
+                                            If nearHexName.Length > 0 Then
+                                                str = str & " near " & nearHexName & " in the Zone " & locationName & ". "
                                             Else
                                                 str = str & " in the Zone " & locationName & " on hex " & i.ToString & "," & j.ToString & ". "
                                             End If
