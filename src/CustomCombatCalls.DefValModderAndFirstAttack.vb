@@ -5,13 +5,13 @@ Partial Public Class CustomCombatCalls
     ''' messages never show a blank name.
     ''' </summary>
     Public Function GetUnitFeatName(ByVal game As GameClass, ByVal id As Integer) As String
-        Dim x2$
-        x2 = game.Data.StringListObj(slotUnitFeats).GetData(0, id, 2)
-        If x2.Length < 1 Then
-            x2 = "Unknown Unit Feat"
+        Dim unitFeatName$
+        unitFeatName = game.Data.StringListObj(slotUnitFeats).GetData(0, id, 2)
+        If unitFeatName.Length < 1 Then
+            unitFeatName = "Unknown Unit Feat"
         End If
 
-        Return x2$
+        Return unitFeatName$
     End Function
     ''' <summary>
     ''' modNr selects the modifier: 12 feat defence values, 8 entrenchment, 1 land bombardment, 2
@@ -21,7 +21,7 @@ Partial Public Class CustomCombatCalls
     ''' </summary>
     Public Function IndividualCombatCall_DefValModder(modNr As Integer, ByRef cc As CombatClass, game As GameClass, attnr2 As Integer, defnr As Integer, isCounterAttack As Boolean, defval As Single, ByRef s9 As String) As Single
         Dim transferID As Integer = -1
-        Dim transferID2 As Integer = -1
+        Dim topHqHistoricalId As Integer = -1
         Dim UnitFeatId As Integer
         Dim UType As Integer
         Dim UBGType As Integer
@@ -30,10 +30,10 @@ Partial Public Class CustomCombatCalls
         Dim dummy As Integer
         Dim test As Integer
         Dim test2 As Integer
-        Dim text1 As String
-        Dim text2 As String
+        Dim unitFeatName As String
+        Dim skillScopeText As String
         Dim snr As Single
-        Dim snr2 As Integer
+        Dim entrenchDefBonus As Integer
         Dim sv As Integer
 
         Dim curunr As Integer = cc.IList(defnr).IUnr
@@ -58,7 +58,7 @@ Partial Public Class CustomCombatCalls
         If game.Data.UnitObj(curunr).HQ = curunr Then game.Data.UnitObj(curunr).HQ = -1
         ' Walks up the HQ chain until HQ is -1, and the chain must not loop. Clearing a
         ' self-referencing HQ just above this stops a unit that is its own HQ from looping. Later
-        ' hits overwrite earlier ones, so AttackerId and transferID2 end up as the topmost
+        ' hits overwrite earlier ones, so AttackerId and topHqHistoricalId end up as the topmost
         ' matching HQs.
         Do While curunr > -1
 
@@ -67,7 +67,7 @@ Partial Public Class CustomCombatCalls
                 If game.Data.HistoricalUnitObj(sv2).Type = 8 Then
                     AttackerId = game.Data.HistoricalUnitObj(sv2).ID
                 ElseIf game.Data.HistoricalUnitObj(sv2).Type >= 5 Then
-                    transferID2 = game.Data.HistoricalUnitObj(sv2).ID
+                    topHqHistoricalId = game.Data.HistoricalUnitObj(sv2).ID
                 End If
             End If
 
@@ -78,14 +78,14 @@ Partial Public Class CustomCombatCalls
         Dim hqLevel = -1
         ' hqLevel is the index of that HQ's historical unit, or -1 when none was found; the modNr
         ' 10 branch needs it.
-        If transferID2 > -1 Then hqLevel = game.HandyFunctionsObj.GetHistoricalUnitByID(transferID2)
+        If topHqHistoricalId > -1 Then hqLevel = game.HandyFunctionsObj.GetHistoricalUnitByID(topHqHistoricalId)
 
         Dim regimeLeaderID As Integer
         Dim unitLeaderID As Integer
         ' Utemp1 caches the leader lookup for each UList entry, so the character searches run once
         ' per unit and later calls reuse Utemp2 and Utemp3. Utemp1 must start at 0.
         If cc.UList(cc.IList(defnr).IUlistNr).Utemp1 = 0 Then
-            regimeLeaderID = game.EventRelatedObj.Helper_GetCharacterId(hq, 3, transferID2, -1, slotChar)
+            regimeLeaderID = game.EventRelatedObj.Helper_GetCharacterId(hq, 3, topHqHistoricalId, -1, slotChar)
             unitLeaderID = game.EventRelatedObj.Helper_GetCharacterId(hq, 4, AttackerId, -1, slotChar)
             cc.UList(cc.IList(defnr).IUlistNr).Utemp2 = regimeLeaderID
             cc.UList(cc.IList(defnr).IUlistNr).Utemp3 = unitLeaderID
@@ -122,7 +122,7 @@ Partial Public Class CustomCombatCalls
                         If (cc.IList(cc.FindISlot(cc.IList(ourunit).IunitFeat.Data1(ui))).IKilled = 0 And cc.IList(cc.FindISlot(cc.IList(ourunit).IunitFeat.Data1(ui))).IRetreated = 0 And cc.IList(cc.FindISlot(cc.IList(ourunit).IunitFeat.Data1(ui))).IRetreat = 0) = True Then
                             UnitFeatId = cc.IList(ourunit).IunitFeat.Id(ui)
                             'Find IT
-                            text1 = game.Data.StringListObj(slotUnitFeats).GetData(0, UnitFeatId, 2)
+                            unitFeatName = game.Data.StringListObj(slotUnitFeats).GetData(0, UnitFeatId, 2)
                             ' Every behaviour row is scanned, so one feat can match several rows,
                             ' and each matching row applies in turn.
                             For ie = 0 To game.Data.StringListObj(slotBehaviour).Length
@@ -177,12 +177,12 @@ Partial Public Class CustomCombatCalls
                                                     ' with 15% and 10 gives 230 and then 240.
                                                     test = CInt(defval * val_pct / 100)
                                                     defval += test
-                                                    s9 = text1 & " provided " & val_pct.ToString & "% extra defensive points. "
+                                                    s9 = unitFeatName & " provided " & val_pct.ToString & "% extra defensive points. "
                                                 End If
                                                 If val_val > 0 Then
                                                     test = val_val
                                                     defval += test
-                                                    s9 &= text1 & " provided " & val_val.ToString & " extra defensive points."
+                                                    s9 &= unitFeatName & " provided " & val_val.ToString & " extra defensive points."
                                                 End If
                                             End If
 
@@ -194,10 +194,10 @@ Partial Public Class CustomCombatCalls
                                                     ' The added amount scales with the entrenchment
                                                     ' level. Example: defval 200 at IEntrench 40 adds
                                                     ' 80.
-                                                    snr2 = CInt(defval * test / 100)
-                                                    defval += snr2
+                                                    entrenchDefBonus = CInt(defval * test / 100)
+                                                    defval += entrenchDefBonus
 
-                                                    s9 = text1 & " provided " & snr2.ToString & "% extra defensive points. "
+                                                    s9 = unitFeatName & " provided " & entrenchDefBonus.ToString & "% extra defensive points. "
 
                                                 End If
                                             End If
@@ -216,7 +216,7 @@ Partial Public Class CustomCombatCalls
                                                     test2 = test - cc.IList(defnr).IRdn
                                                     If cc.IList(defnr).IRdn < test Then cc.IList(defnr).IRdn = test
                                                     If test2 > 0 Then
-                                                        s9 = text1 & " increased our readiness with " & test2.ToString & "points back to " & val_pct.ToString & "% of original readiness."
+                                                        s9 = unitFeatName & " increased our readiness with " & test2.ToString & "points back to " & val_pct.ToString & "% of original readiness."
                                                     End If
 
                                                 End If
@@ -230,14 +230,14 @@ Partial Public Class CustomCombatCalls
                                             If val_type = 12 And ourunit = defnr Then
 
                                                 If val_pct > 0 Then
-                                                    text2 = "on skill '" & game.Data.StringListObj(slotSkillTypes).GetData(0, val_pct, 1) & "'"
+                                                    skillScopeText = "on skill '" & game.Data.StringListObj(slotSkillTypes).GetData(0, val_pct, 1) & "'"
                                                 Else
-                                                    text2 = "on all skills."
+                                                    skillScopeText = "on all skills."
                                                 End If
 
                                                 If modNr = 1 Then
                                                     'modify skill values
-                                                    s9 = text1 & " gives a skill modification of " & val_val.ToString & " points " & text2
+                                                    s9 = unitFeatName & " gives a skill modification of " & val_val.ToString & " points " & skillScopeText
                                                 End If
 
 
@@ -652,14 +652,14 @@ Partial Public Class CustomCombatCalls
         ' are more than 4 hexes away.
         For x2 = cc.TargetX - 4 To cc.TargetX + 4
             For y = cc.TargetY - 4 To cc.TargetY + 4
-                Dim x3 = x2
-                Dim y2 = y
+                Dim nearX = x2
+                Dim nearY = y
                 ' X wraps around the map while Y is clipped. MapWidth is the highest column index,
                 ' so with MapWidth 99, x 101 becomes 1 and x -2 becomes 98.
-                If x3 > game.Data.MapObj(0).MapWidth Then x3 -= game.Data.MapObj(0).MapWidth + 1
-                If x3 < 0 Then x3 = game.Data.MapObj(0).MapWidth + 1 + x3
-                If y2 >= 0 And y2 <= game.Data.MapObj(0).MapHeight Then
-                    CombatValue = game.HandyFunctionsObj.Distance(cc.TargetX, cc.TargetY, 0, x3, y2, 0, 5)
+                If nearX > game.Data.MapObj(0).MapWidth Then nearX -= game.Data.MapObj(0).MapWidth + 1
+                If nearX < 0 Then nearX = game.Data.MapObj(0).MapWidth + 1 + nearX
+                If nearY >= 0 And nearY <= game.Data.MapObj(0).MapHeight Then
+                    CombatValue = game.HandyFunctionsObj.Distance(cc.TargetX, cc.TargetY, 0, nearX, nearY, 0, 5)
                     Dim radinhex As Integer = 0
                     ' Falloff is a quarter per hex of distance. Example: RadDmg 1000 gives 1000,
                     ' 250, 62, 16 and 4 from the centre out to distance 4; anything at distance 5
@@ -673,7 +673,7 @@ Partial Public Class CustomCombatCalls
                     End If
 
                     If radinhex > 0 Then
-                        snr = game.Data.MapObj(0).HexObj(x3, y2).GetHexLibVarValue(hv)
+                        snr = game.Data.MapObj(0).HexObj(nearX, nearY).GetHexLibVarValue(hv)
                         test = snr + radinhex
                         Dim radremainder = 0
                         ' Radiation below 1000 in a hex is added at full strength; only the part
@@ -724,7 +724,7 @@ Partial Public Class CustomCombatCalls
                         End If
                         radinhex += radremainder
                         snr += radinhex
-                        game.Data.MapObj(0).HexObj(x3, y2).SetHexLibVarValue(hv, snr)
+                        game.Data.MapObj(0).HexObj(nearX, nearY).SetHexLibVarValue(hv, snr)
                     End If
                 End If
             Next
