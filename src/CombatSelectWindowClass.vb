@@ -71,8 +71,8 @@ Public Class CombatSelectWindowClass
         Dim unitnr As Integer
         Dim j As Integer
         Dim k As Integer
-        Dim x1 As Integer
-        Dim y1 As Integer
+        Dim scanX As Integer
+        Dim scanY As Integer
         Dim mdist As Integer
         Dim tx2 As Integer
         Dim ty2 As Integer
@@ -84,7 +84,7 @@ Public Class CombatSelectWindowClass
         Dim acttemplength As Integer
         Dim unitgroup As Integer
         Dim tempBoolean As Boolean
-        Dim temp1 As Integer
+        Dim minAirfieldLevel As Integer
         Dim facing As Integer
 
 
@@ -123,16 +123,16 @@ Public Class CombatSelectWindowClass
             ' height. Only hexes of the current regime that hold units are examined.
             For tx = 0 To game.Data.MapObj(0).MapWidth
                 For ty = 0 To game.Data.MapObj(0).MapHeight
-                    x1 = tx
-                    y1 = ty
-                    If game.Data.MapObj(0).HexObj(x1, y1).Regime = game.Data.Turn And game.Data.MapObj(0).HexObj(x1, y1).UnitCounter > -1 Then
-                        For j = 0 To game.Data.MapObj(0).HexObj(x1, y1).UnitCounter
-                            unitnr = game.Data.MapObj(0).HexObj(x1, y1).UnitList(j)
+                    scanX = tx
+                    scanY = ty
+                    If game.Data.MapObj(0).HexObj(scanX, scanY).Regime = game.Data.Turn And game.Data.MapObj(0).HexObj(scanX, scanY).UnitCounter > -1 Then
+                        For j = 0 To game.Data.MapObj(0).HexObj(scanX, scanY).UnitCounter
+                            unitnr = game.Data.MapObj(0).HexObj(scanX, scanY).UnitList(j)
                             If game.Data.UnitObj(unitnr).Regime = game.Data.Turn Then
                                 k = game.HandyFunctionsObj.GetMaxArtRange(unitnr, 0)
                                 ' A range of 0 means the unit cannot fire at range.
                                 If k > 0 Then
-                                    mdist = game.HandyFunctionsObj.Distance(tx1, ty1, 0, x1, y1, 0, 899)
+                                    mdist = game.HandyFunctionsObj.Distance(tx1, ty1, 0, scanX, scanY, 0, 899)
                                     If mdist <= k Then
                                         If game.HandyFunctionsObj.CanDoArtAttack(unitnr, originhex, False) = True Then
                                             Me.EL.add(unitnr, -1, -1, -1)
@@ -151,25 +151,25 @@ Public Class CombatSelectWindowClass
             tx2 = originhex.x : ty2 = originhex.y
             For tx1 = 0 To game.Data.MapObj(0).MapWidth
                 For ty1 = 0 To game.Data.MapObj(0).MapHeight
-                    x1 = tx1 : y1 = ty1
-                    If game.Data.MapObj(0).HexObj(x1, y1).Regime = game.Data.Turn And game.Data.MapObj(0).HexObj(x1, y1).UnitCounter > -1 Then
-                        For j = 0 To game.Data.MapObj(0).HexObj(x1, y1).UnitCounter
-                            unitnr = game.Data.MapObj(0).HexObj(x1, y1).UnitList(j)
+                    scanX = tx1 : scanY = ty1
+                    If game.Data.MapObj(0).HexObj(scanX, scanY).Regime = game.Data.Turn And game.Data.MapObj(0).HexObj(scanX, scanY).UnitCounter > -1 Then
+                        For j = 0 To game.Data.MapObj(0).HexObj(scanX, scanY).UnitCounter
+                            unitnr = game.Data.MapObj(0).HexObj(scanX, scanY).UnitList(j)
                             If game.Data.UnitObj(unitnr).Regime = game.Data.Turn Then
                                 k = game.HandyFunctionsObj.GetMaxAirRange(unitnr)
                                 If k > 0 Then
-                                    mdist = game.HandyFunctionsObj.Distance(tx2, ty2, 0, x1, y1, 0, 899)
+                                    mdist = game.HandyFunctionsObj.Distance(tx2, ty2, 0, scanX, scanY, 0, 899)
                                     If mdist <= k Then
                                         If game.HandyFunctionsObj.CanDoAirStrike(unitnr, originhex) = True Then
                                             tempBoolean = False
-                                            temp1 = game.HandyFunctionsObj.SE1_GetUnitMinimumAirfieldLevel(unitnr)
+                                            minAirfieldLevel = game.HandyFunctionsObj.SE1_GetUnitMinimumAirfieldLevel(unitnr)
                                             ' A minimum airfield level of 0 means no airfield is
                                             ' needed. Otherwise the unit's hex must hold a
                                             ' location with a tempAirfieldLevel at least that
                                             ' high; a hex with no location rules the unit out.
-                                            If temp1 > 0 Then
-                                                If game.Data.MapObj(0).HexObj(x1, y1).Location > -1 Then
-                                                    If game.Data.LocObj(game.Data.MapObj(0).HexObj(x1, y1).Location).tempAirfieldLevel < temp1 Then tempBoolean = True
+                                            If minAirfieldLevel > 0 Then
+                                                If game.Data.MapObj(0).HexObj(scanX, scanY).Location > -1 Then
+                                                    If game.Data.LocObj(game.Data.MapObj(0).HexObj(scanX, scanY).Location).tempAirfieldLevel < minAirfieldLevel Then tempBoolean = True
                                                 Else
                                                     tempBoolean = True
                                                 End If
@@ -249,7 +249,7 @@ Public Class CombatSelectWindowClass
         Dim l As Integer
         Dim m As Integer
         Dim str1 As String
-        Dim str2 As String
+        Dim tooltipBody As String
         Dim tempint As Integer
         Dim unitxy1 As Coordinate
         Dim tc As Coordinate
@@ -581,7 +581,7 @@ Public Class CombatSelectWindowClass
                     j = InStr(outp.Id(i), "#")
                     ' Each Id must contain "#". The text before it becomes the tooltip title and
                     ' the text after it the tooltip body.
-                    str1 = Left(outp.Id(i), j - 1) : str2 = Mid(outp.Id(i), j + 1)
+                    str1 = Left(outp.Id(i), j - 1) : tooltipBody = Mid(outp.Id(i), j + 1)
                     bitm = BitmapStore.GetBitmap(Me.game.COMBATICONS, 0)
                     ' Data1 picks a 32-pixel icon from the COMBATICONS strip; icon n starts at x =
                     ' 32 × (n − 1).
@@ -623,7 +623,7 @@ Public Class CombatSelectWindowClass
                         End If
                     End If
 
-                    Me.AddMouse(New Rectangle(tey, tex, 70, 32), str1.ToUpper, str2, -1, -1)
+                    Me.AddMouse(New Rectangle(tey, tex, 70, 32), str1.ToUpper, tooltipBody, -1, -1)
                     ' Entries are laid out four per row, 80 pixels apart (83, 163, 243, 323 for
                     ' attackers), then a new row starts 32 pixels lower.
                     If colcounter = 1 Then
