@@ -203,7 +203,7 @@ Partial Public Class EventRelatedClass
     End Function
 
     Function CheckCapitalize(ByVal s1 As String, ByVal modey As Integer, ByVal dat3 As Integer, ByVal dat4 As Integer) As String
-        Dim i2 As Integer
+        Dim spacePos As Integer
         Dim tstr As String
         If s1 = "" And (modey = 0 Or modey = 1) Then Return ""
         If modey = 0 Then
@@ -214,17 +214,17 @@ Partial Public Class EventRelatedClass
             tstr = s1.Substring(0, 1)
             tstr = tstr.ToUpper
             tstr += s1.Substring(1)
-            i2 = 1
-            Dim tstr2 As String
-            ' InStr is 1-based, so the space position i2 is also the 0-based index of the letter
-            ' after it; CheckAppendString in mode 1 overwrites that letter. Searching from i2 + 1
+            spacePos = 1
+            Dim nextLetter As String
+            ' InStr is 1-based, so the space position spacePos is also the 0-based index of the letter
+            ' after it; CheckAppendString in mode 1 overwrites that letter. Searching from spacePos + 1
             ' skips the space just found, and the loop ends when InStr returns 0.
-            Do While i2 < tstr.Length And i2 > 0
-                i2 = InStr(i2 + 1, tstr, " ")
-                If i2 > 0 And i2 < tstr.Length Then
-                    tstr2 = tstr.Substring(i2, 1)
-                    tstr2 = tstr2.ToUpper()
-                    tstr = CheckAppendString(tstr, i2 + 1, tstr2, 1)
+            Do While spacePos < tstr.Length And spacePos > 0
+                spacePos = InStr(spacePos + 1, tstr, " ")
+                If spacePos > 0 And spacePos < tstr.Length Then
+                    nextLetter = tstr.Substring(spacePos, 1)
+                    nextLetter = nextLetter.ToUpper()
+                    tstr = CheckAppendString(tstr, spacePos + 1, nextLetter, 1)
                 End If
             Loop
         ElseIf modey = 2 Then
@@ -236,96 +236,96 @@ Partial Public Class EventRelatedClass
     End Function
 
     Function CheckStringPart(ByVal tempstr As String, ByVal party As Integer, ByVal dat3 As Integer, ByVal modey As Integer) As String
-        Dim ts2 As String()
+        Dim partTexts As String()
 
-        Dim ts1 As String = tempstr
-        If ts1 = "" Then Return ""
-        ts2 = ts1.Split("@"c)
-        If ts2.GetUpperBound(0) < 0 Then Return ""
+        Dim fullText As String = tempstr
+        If fullText = "" Then Return ""
+        partTexts = fullText.Split("@"c)
+        If partTexts.GetUpperBound(0) < 0 Then Return ""
         ' party is 1-based; any out-of-range part gives "".
-        If party - 1 > ts2.GetUpperBound(0) Then Return ""
+        If party - 1 > partTexts.GetUpperBound(0) Then Return ""
         If party < 1 Then Return ""
-        Return ts2(party - 1)
+        Return partTexts(party - 1)
     End Function
 
     Function CheckLogicPart(ByVal tempstr As String, ByVal party As Integer, ByVal dat3 As Integer, ByVal modey As Integer) As String
-        Dim ts2() As String
-        Dim ts1 As String = tempstr
-        If ts1 = "" Then Return ""
+        Dim partTexts() As String
+        Dim fullText As String = tempstr
+        If fullText = "" Then Return ""
         Dim tcomp As String = "="
         ' Later checks override earlier ones, so the operator chosen follows the order + - / * > <
         ' =. IndexOf > 0 ignores a sign in the first position, so "-5<3" splits on "<".
-        If ts1.IndexOf("<") > 0 Then
+        If fullText.IndexOf("<") > 0 Then
             tcomp = "<"
         End If
-        If ts1.IndexOf(">") > 0 Then
+        If fullText.IndexOf(">") > 0 Then
             tcomp = ">"
         End If
-        If ts1.IndexOf("*") > 0 Then
+        If fullText.IndexOf("*") > 0 Then
             tcomp = "*"
         End If
-        If ts1.IndexOf("/") > 0 Then
+        If fullText.IndexOf("/") > 0 Then
             tcomp = "/"
         End If
-        If ts1.IndexOf("-") > 0 Then
+        If fullText.IndexOf("-") > 0 Then
             tcomp = "-"
         End If
-        If ts1.IndexOf("+") > 0 Then
+        If fullText.IndexOf("+") > 0 Then
             tcomp = "+"
         End If
-        ts2 = ts1.Split(CChar(tcomp))
-        If ts2.GetUpperBound(0) < 0 Then Return ""
+        partTexts = fullText.Split(CChar(tcomp))
+        If partTexts.GetUpperBound(0) < 0 Then Return ""
         ' Only the first two pieces are used: party 1 returns the left side, 2 the operator, any
         ' other value the right side, e.g. "a<5" gives "a", "<", "5".
-        If 1 > ts2.GetUpperBound(0) Then Return ""
-        If party = 1 Then Return ts2(0)
+        If 1 > partTexts.GetUpperBound(0) Then Return ""
+        If party = 1 Then Return partTexts(0)
         If party = 2 Then Return tcomp
-        Return ts2(1)
+        Return partTexts(1)
     End Function
 
     Function CheckStringPartCounter(ByVal tempstr As String, ByVal party As Integer, ByVal dat3 As Integer, ByVal modey As Integer) As Integer
-        Dim ts2() As String
-        Dim ts1 As String = tempstr
-        If ts1 = "" Then Return 0
-        ts2 = ts1.Split("@"c)
+        Dim partTexts() As String
+        Dim fullText As String = tempstr
+        If fullText = "" Then Return 0
+        partTexts = fullText.Split("@"c)
         ' Empty parts count, e.g. "a@@b" gives 3.
-        Return ts2.GetUpperBound(0) + 1
+        Return partTexts.GetUpperBound(0) + 1
     End Function
 
     Sub ExecSetStringPart(ByVal tempstr As Integer, ByVal party As Integer, ByVal dat3 As String, ByVal modey As Integer, ByVal datastring As String)
-        Dim ts2() As String
+        Dim partTexts() As String
         Dim i2 As Integer
-        Dim ts1 As String = game.Data.RealTempString(tempstr)
-        If ts1 = "" And party <= 1 Then
+        Dim fullText As String = game.Data.RealTempString(tempstr)
+        If fullText = "" And party <= 1 Then
             game.Data.RealTempString(tempstr) = dat3
             Exit Sub
         End If
-        ts2 = ts1.Split("@"c)
+        partTexts = fullText.Split("@"c)
         ' Writing beyond the last part pads with empty parts, e.g. "a@b" with party 4 and "x"
         ' gives "a@b@@x"; ReDim leaves the new slots as Nothing, which the loop below turns into
         ' "".
-        If ts2.GetUpperBound(0) < party - 1 Then
-            ReDim Preserve ts2(party - 1)
-            ts2(party - 1) = dat3
+        If partTexts.GetUpperBound(0) < party - 1 Then
+            ReDim Preserve partTexts(party - 1)
+            partTexts(party - 1) = dat3
         Else
-            ts2(party - 1) = dat3
+            partTexts(party - 1) = dat3
         End If
-        ts1 = ""
-        For i2 = 0 To ts2.GetUpperBound(0)
-            If IsNothing(ts2(i2)) Then
-                ts2(i2) = ""
+        fullText = ""
+        For i2 = 0 To partTexts.GetUpperBound(0)
+            If IsNothing(partTexts(i2)) Then
+                partTexts(i2) = ""
             End If
-            ts1 += ts2(i2)
-            If i2 < ts2.GetUpperBound(0) Then
-                ts1 += "@"
+            fullText += partTexts(i2)
+            If i2 < partTexts.GetUpperBound(0) Then
+                fullText += "@"
             End If
         Next
-        game.Data.RealTempString(tempstr) = ts1
+        game.Data.RealTempString(tempstr) = fullText
     End Sub
 
     Sub ExecStringPartAdd(ByVal tempstr As Integer, ByVal dat2 As String, ByVal dat3 As Integer, ByVal modey As Integer, ByVal datastring As String)
-        Dim ts1 As String = game.Data.RealTempString(tempstr)
-        If ts1 = "" Then
+        Dim fullText As String = game.Data.RealTempString(tempstr)
+        If fullText = "" Then
             game.Data.RealTempString(tempstr) = dat2
         Else
             ' A first part is stored without a leading "@".
@@ -346,11 +346,11 @@ Partial Public Class EventRelatedClass
                 tstr = ""
             End If
             tstr += s2
-            Dim pos1, pos2 As Integer
-            pos1 = tstr.Length
-            pos2 = s1.Length
-            If pos2 > pos1 Then
-                tstr += s1.Substring(pos1, pos2 - pos1)
+            Dim builtLength, sourceLength As Integer
+            builtLength = tstr.Length
+            sourceLength = s1.Length
+            If sourceLength > builtLength Then
+                tstr += s1.Substring(builtLength, sourceLength - builtLength)
             End If
         ElseIf modey = 0 Then
             If pos > 1 Then
@@ -372,44 +372,44 @@ Partial Public Class EventRelatedClass
         ' Only hexes of map 0 whose code in slot slotnr lies in startval..endval count; the share
         ' owned is rounded to a whole percent, e.g. 1 of 3 gives 33. No matching hex gives 0.
         owner = game.HandyFunctionsObj.GetRegime(owner)
-        Dim counter1, counterall As Integer
-        Dim i1, i2 As Integer
-        For i1 = 0 To game.Data.MapObj(0).MapWidth
-            For i2 = 0 To game.Data.MapObj(0).MapHeight
-                If game.Data.MapObj(0).HexObj(i1, i2).AreaCode(slotnr) >= startval Then
-                    If game.Data.MapObj(0).HexObj(i1, i2).AreaCode(slotnr) <= endval Then
+        Dim ownedCount, counterall As Integer
+        Dim hexCol, hexRow As Integer
+        For hexCol = 0 To game.Data.MapObj(0).MapWidth
+            For hexRow = 0 To game.Data.MapObj(0).MapHeight
+                If game.Data.MapObj(0).HexObj(hexCol, hexRow).AreaCode(slotnr) >= startval Then
+                    If game.Data.MapObj(0).HexObj(hexCol, hexRow).AreaCode(slotnr) <= endval Then
                         counterall += 1
-                        If game.Data.MapObj(0).HexObj(i1, i2).Regime = owner Then
-                            counter1 += 1
+                        If game.Data.MapObj(0).HexObj(hexCol, hexRow).Regime = owner Then
+                            ownedCount += 1
                         End If
                     End If
                 End If
             Next
         Next
         If counterall > 0 Then
-            Dim tpercent As Single = counter1 / counterall
-            Dim tpercent2 As Integer = CInt(tpercent * 100)
-            Return tpercent2
+            Dim tpercent As Single = ownedCount / counterall
+            Dim wholePercent As Integer = CInt(tpercent * 100)
+            Return wholePercent
         End If
         Return 0
     End Function
 
     Function CheckSlotFirstXY(ByVal slotnr As Integer, ByVal vally As Integer, ByVal mode As Integer, ByVal t4 As Integer) As Integer
-        Dim i1, i2 As Integer
+        Dim hexCol, hexRow As Integer
         If vally < 1 Then Return -1
         ' x is the outer loop, so the first match has the lowest x, then the lowest y. Modes other
         ' than 1, 2 and 3 never return early and end with -1.
-        For i1 = 0 To game.Data.MapObj(0).MapWidth
-            For i2 = 0 To game.Data.MapObj(0).MapHeight
-                If game.Data.MapObj(0).HexObj(i1, i2).AreaCode(slotnr) = vally Then
+        For hexCol = 0 To game.Data.MapObj(0).MapWidth
+            For hexRow = 0 To game.Data.MapObj(0).MapHeight
+                If game.Data.MapObj(0).HexObj(hexCol, hexRow).AreaCode(slotnr) = vally Then
                     If mode = 1 Then
-                        Return i1
+                        Return hexCol
                     End If
                     If mode = 2 Then
-                        Return i2
+                        Return hexRow
                     End If
                     If mode = 3 Then
-                        Return game.Data.MapObj(0).HexObj(i1, i2).Regime
+                        Return game.Data.MapObj(0).HexObj(hexCol, hexRow).Regime
                     End If
                 End If
             Next
@@ -418,7 +418,7 @@ Partial Public Class EventRelatedClass
     End Function
 
     Function CheckSlotNotInAIList(ByVal slotnr As Integer, ByVal startval As Integer, ByVal endval As Integer, ByVal maxDist As Integer) As Integer
-        Dim i1, i2, i3, i4, regnr As Integer
+        Dim i1, i2, histUnitNr, areaIndex, regnr As Integer
         Dim tx As Integer = game.EditObj.AreaX
         Dim ty As Integer = game.EditObj.AreaY
         Dim templist As New SimpleList
@@ -433,17 +433,17 @@ Partial Public Class EventRelatedClass
                     If game.Data.MapObj(0).HexObj(i1, i2).AreaCode(slotnr) <= endval Then
                         If game.Data.MapObj(0).HexObj(i1, i2).Regime = regnr Then
                             If game.EditObj.TempValue(0).Value(i1, i2) <= game.Data.RuleVar(3) Then
-                                Dim templist1 As Integer = game.Data.MapObj(0).HexObj(i1, i2).AreaCode(slotnr)
+                                Dim hexAreaCode As Integer = game.Data.MapObj(0).HexObj(i1, i2).AreaCode(slotnr)
                                 Dim tdist As Integer = game.HandyFunctionsObj.Distance(tx, ty, 0, i1, i2, 0, 9999)
-                                i4 = templist.FindNr(templist1, -1, -1, -1, -1, -1)
-                                If i4 = -1 Then
+                                areaIndex = templist.FindNr(hexAreaCode, -1, -1, -1, -1, -1)
+                                If areaIndex = -1 Then
                                     ' Per area code, Weight sums the distances and Data1 counts
                                     ' the hexes, so the loop below turns Weight into an average,
                                     ' e.g. distances 2, 4 and 6 give 4.
-                                    templist.Add(templist1, tdist, 1, 0, 0, 0, 0, True, False)
+                                    templist.Add(hexAreaCode, tdist, 1, 0, 0, 0, 0, True, False)
                                 Else
-                                    templist.Weight(i4) += tdist
-                                    templist.Data1(i4) += 1
+                                    templist.Weight(areaIndex) += tdist
+                                    templist.Data1(areaIndex) += 1
                                 End If
                             End If
                         End If
@@ -462,9 +462,9 @@ Partial Public Class EventRelatedClass
             If templist.Weight(i1) <= maxDist Then
                 hasalist = True
                 For i2 = 0 To game.Data.HistoricalUnitCounter
-                    i3 = game.HandyFunctionsObj.GetUnitByHistorical(i2)
-                    If i3 > -1 Then
-                        If game.Data.UnitObj(i3).PreDef = -1 And game.Data.UnitObj(i3).Regime = regnr And game.Data.UnitObj(i3).IsHQ = True Then
+                    histUnitNr = game.HandyFunctionsObj.GetUnitByHistorical(i2)
+                    If histUnitNr > -1 Then
+                        If game.Data.UnitObj(histUnitNr).PreDef = -1 And game.Data.UnitObj(histUnitNr).Regime = regnr And game.Data.UnitObj(histUnitNr).IsHQ = True Then
                             If game.Data.HistoricalUnitObj(i2).AIlist = templist.Id(i1) Then
                                 hasalist = False
                             End If
@@ -511,8 +511,8 @@ Partial Public Class EventRelatedClass
         Dim tval2 As String = "0"
         Dim tval3 As String = "0"
         Dim tval4 As String = "0"
-        Dim str1 As String = game.Data.EventObj(enr).CommandList(linenr).DataString
-        If IsNothing(str1) Then str1 = ""
+        Dim execDataString As String = game.Data.EventObj(enr).CommandList(linenr).DataString
+        If IsNothing(execDataString) Then execDataString = ""
         With game.Data.EventObj(enr).CommandList(linenr)
             If game.Data.RuleVar(eInt.EnableProfiling) = 1 Then
                 Dim time1 = System.DateTime.Now
@@ -539,7 +539,7 @@ Partial Public Class EventRelatedClass
                 tval4 = GetVarValue(enr, linenr, 0, 12)
             End If
             AddLog("EXECFUNCTION: " & game.Data.ExecTypeNames(CInt(.Data(0, 1))) & " ( " & tval1 & "," & tval2 & "," & tval3 & "," & tval4 & ")")
-            DoExec(enr, CInt(.Data(0, 1)), tval1, tval2, tval3, tval4, str1)
+            DoExec(enr, CInt(.Data(0, 1)), tval1, tval2, tval3, tval4, execDataString)
             Dim tx As Integer = game.EventRelatedObj.CheckStringlistID("SE_Data", 189, 0, 0)
             If game.Data.MapObj(0).HexObj(0, 0).Location2 > -1 Then
                 texec = texec
