@@ -17,7 +17,7 @@ Partial Public Class EventRelatedClass
         Dim StIO_ID As Integer = CheckStringlistID("SE_IO", 158, 0, 0)
         Dim StIOID As Integer = game.HandyFunctionsObj.GetStringListByID(StIO_ID)
 
-        Dim nr As Integer, nr2 As Integer
+        Dim nr As Integer, factionTypeNr As Integer
         Dim stPresentID As Integer = CheckStringlistID("SE_Present", 165, 0, 0)
 
         Dim infoDataID As Integer = CheckStringlistID("SE_Data", 143, 0, 0)
@@ -511,9 +511,9 @@ Partial Public Class EventRelatedClass
                     ' list shows Unknown instead of factions.
                     If game.Data.StringListObj(infoDataIDID).Width >= 13 Then
 
-                        Dim list1 As New SimpleList
-                        Dim regNr2 As Integer
-                        regNr2 = Val(game.Data.StringListObj(infoDataIDID).GetData(0, rec, 13))
+                        Dim rankedFactions As New SimpleList
+                        Dim regimeFactionType As Integer
+                        regimeFactionType = Val(game.Data.StringListObj(infoDataIDID).GetData(0, rec, 13))
 
                         Dim target As Integer
 
@@ -522,7 +522,7 @@ Partial Public Class EventRelatedClass
                         For i = 0 To game.Data.StringListObj(stFactionsMainIDID).Length
                             If Val(game.Data.StringListObj(stFactionsMainIDID).Data(i, 3)) = rec Then
                                 nr = Val(game.Data.StringListObj(stFactionsMainIDID).Data(i, 0))
-                                nr2 = Val(game.Data.StringListObj(stFactionsMainIDID).Data(i, 12))
+                                factionTypeNr = Val(game.Data.StringListObj(stFactionsMainIDID).Data(i, 12))
 
                                 target = Val(game.Data.StringListObj(stFactionsMainIDID).Data(i, 11))
 
@@ -531,8 +531,8 @@ Partial Public Class EventRelatedClass
                                 ' added to their sort key, so the descending sort puts them first.
                                 ' Example: a matching faction at 12 ranks as 1012, above an
                                 ' unmatched faction at 80.
-                                If nr2 = regNr2 Then found2 += 1000
-                                list1.Add(nr, found2, 0, 0, 0, 0, 0, True, False)
+                                If factionTypeNr = regimeFactionType Then found2 += 1000
+                                rankedFactions.Add(nr, found2, 0, 0, 0, 0, 0, True, False)
                             End If
                         Next
 
@@ -543,24 +543,24 @@ Partial Public Class EventRelatedClass
                         Dim num As Integer
 
                         Dim num2 As Integer
-                        Dim nr5 As Integer
+                        Dim factionLeaderChar As Integer
 
-                        list1.ReverseSort()
+                        rankedFactions.ReverseSort()
 
                         ' After the descending sort, only the first three entries (i from 0 to 2)
                         ' are listed.
-                        For i = 0 To list1.Counter
+                        For i = 0 To rankedFactions.Counter
                             If i <= 2 Then
-                                nr = list1.Id(i)
+                                nr = rankedFactions.Id(i)
 
-                                nr2 = Val(game.Data.StringListObj(stFactionsMainIDID).GetData(0, nr, 12))
+                                factionTypeNr = Val(game.Data.StringListObj(stFactionsMainIDID).GetData(0, nr, 12))
                                 num = Val(game.Data.StringListObj(stFactionsMainIDID).GetData(0, nr, 11))
                                 sup = Val(game.Data.StringListObj(stFactionsMainIDID).GetData(0, nr, 13))
 
                                 desc = game.Data.StringListObj(stFactionsMainIDID).GetData(0, nr, 4)
                                 code = game.Data.StringListObj(stFactionsMainIDID).GetData(0, nr, 10)
 
-                                nr5 = Val(game.Data.StringListObj(stFactionsMainIDID).GetData(0, nr, 6))
+                                factionLeaderChar = Val(game.Data.StringListObj(stFactionsMainIDID).GetData(0, nr, 6))
 
 
                                 st &= vbNewLine
@@ -571,18 +571,18 @@ Partial Public Class EventRelatedClass
                                 ' note on the recon needed.
                                 If recon >= 6 Then
 
-                                    If nr2 > 0 Then
-                                        Dim facType As String = game.Data.StringListObj(stFacTypeIDID).GetData(1, nr2, 3)
+                                    If factionTypeNr > 0 Then
+                                        Dim facType As String = game.Data.StringListObj(stFacTypeIDID).GetData(1, factionTypeNr, 3)
                                         st2 = st2 & "This is a faction composed of " & facType & "." & vbNewLine & vbNewLine
 
                                         ' Foreign support is shown only for factions with a type
-                                        ' (nr2 > 0).
+                                        ' (factionTypeNr > 0).
                                         If sup > 0 Then st2 = st2 & "This faction is enjoying " & sup.ToString & " points of Foreign Support," & vbNewLine & vbNewLine
 
                                     End If
 
-                                    If nr5 > 0 Then
-                                        st2 = st2 & "Faction leader is " & (game.Data.StringListObj(stMainListIDID).GetData(0, nr5, 3) & " " & game.Data.StringListObj(stMainListIDID).GetData(0, nr5, 4) & " (" & Helper_GetCharacterJobTitle(nr5, False, False) & ").") & vbNewLine & vbNewLine
+                                    If factionLeaderChar > 0 Then
+                                        st2 = st2 & "Faction leader is " & (game.Data.StringListObj(stMainListIDID).GetData(0, factionLeaderChar, 3) & " " & game.Data.StringListObj(stMainListIDID).GetData(0, factionLeaderChar, 4) & " (" & Helper_GetCharacterJobTitle(factionLeaderChar, False, False) & ").") & vbNewLine & vbNewLine
                                     End If
 
                                     st2 &= "FACTION PROFILE"
