@@ -575,10 +575,10 @@ Partial Public Class EventRelatedClass
             popFactor += defaultChanceToResign
 
             If game.EventRelatedObj.Helper_HasLaw(214, hed.regid) = True Then
-                Dim str2 As String = game.EventRelatedObj.republicaObj.Helper_GetLawName(214)
+                Dim lawName As String = game.EventRelatedObj.republicaObj.Helper_GetLawName(214)
                 ' The result rounds to Integer: 10 becomes 3. Law 214 also doubles hiring below.
                 popFactor = popFactor / 3
-                str = str & str2 & " divided departures by 3. "
+                str = str & lawName & " divided departures by 3. "
             End If
 
             If popFactor > 0 Then
