@@ -1044,7 +1044,7 @@ Partial Public Class EventRelatedClass
 
         Dim loopend As Integer
         Dim tempstring As String
-        Dim text2 As String
+        Dim ohqIdText As String
         Dim tint As Integer
         Dim tint2 As Integer
         Dim tint3 As Integer
@@ -1135,8 +1135,8 @@ Partial Public Class EventRelatedClass
         IO_AddHidden("INSTANCE1ID", instance1id)
         i = instance1id
 
-        text2 = game.Data.StringListObj(SE_Turn).GetData(0, i, 1)
-        ohqid = Val(text2)
+        ohqIdText = game.Data.StringListObj(SE_Turn).GetData(0, i, 1)
+        ohqid = Val(ohqIdText)
         'see if this council should be considered at all, must be over ohqstays layers
         Foundword = False
 
