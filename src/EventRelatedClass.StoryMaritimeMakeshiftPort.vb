@@ -20,7 +20,7 @@ Partial Public Class EventRelatedClass
         Dim tmp3 As Integer, tmp4 As Integer
         Dim tmp5 As Integer, tmp6 As Integer
         Dim tmp7 As Integer, tmp8 As Integer
-        Dim text As String, text2 As String
+        Dim text As String, hexInfoText As String
         Dim buttonText As String
         Dim mthName As String
         Dim popName As String
@@ -129,21 +129,21 @@ Partial Public Class EventRelatedClass
         ' The loop includes hextis.counter itself, so it runs counter+1 times.
         For i = 0 To hextis.counter
             buttonText = "Click to select " & hextis.coord(i).x.ToString & "," & hextis.coord(i).y.ToString & " as the target hex for the Transport Contract." & "<MAP," & hextis.coord(i).x.ToString & "," & hextis.coord(i).y.ToString & ",5,0>"
-            text2 = ""
+            hexInfoText = ""
             Dim eligibleLocZone As Integer = game.Data.MapObj(0).HexObj(hextis.coord(i).x, hextis.coord(i).y).GetHexLibVarValue(makeShiftLibID)
-            text2 = "(Zone: " + game.Data.StringListObj(zoneListId).GetData(0, eligibleLocZone, 7)
+            hexInfoText = "(Zone: " + game.Data.StringListObj(zoneListId).GetData(0, eligibleLocZone, 7)
             ' A zone value below 1 replaces the looked-up name with "None".
             If eligibleLocZone < 1 Then
-                text2 = "(Zone: None"
+                hexInfoText = "(Zone: None"
             End If
             ' Regime -1 means the hex has no owner, and then the owner part is left out.
             If game.Data.MapObj(0).HexObj(hextis.coord(i).x, hextis.coord(i).y).Regime > -1 Then
-                text2 += ", Owner: " + game.Data.RegimeObj(game.Data.MapObj(0).HexObj(hextis.coord(i).x, hextis.coord(i).y).Regime).Name
+                hexInfoText += ", Owner: " + game.Data.RegimeObj(game.Data.MapObj(0).HexObj(hextis.coord(i).x, hextis.coord(i).y).Regime).Name
             End If
-            text2 += ")"
+            hexInfoText += ")"
             ' An asterisk after the closing bracket marks a hex with MaxRecon below 1.
             If game.Data.MapObj(0).HexObj(hextis.coord(i).x, hextis.coord(i).y).MaxRecon < 1 Then
-                text2 += "*"
+                hexInfoText += "*"
             End If
             If game.Data.MapObj(0).HexObj(hextis.coord(i).x, hextis.coord(i).y).Location > -1 Then
                 If Maritime_Ports_Hex_Has_Port(hextis.coord(i).x, hextis.coord(i).y) = True Then
@@ -154,7 +154,7 @@ Partial Public Class EventRelatedClass
             Else
                 text = "Makeshift Port in " + hextis.coord(i).x.ToString + "," + hextis.coord(i).y.ToString + "."
             End If
-            text += text2
+            text += hexInfoText
             ' Credits are read once before the loop, so every hex button is either enabled or
             ' disabled together. A disabled button gets event -1 and an explanation in place of
             ' the map link.
