@@ -19,7 +19,7 @@ Partial Public Class EventRelatedClass
         Dim numb As Integer
         Dim numd As Integer
         Dim nume As Integer
-        Dim num5 As Integer
+        Dim sliKnownTechBase As Integer
         Dim fl As Integer
         Dim logicString As String
         Dim logicStringr As String
@@ -37,7 +37,7 @@ Partial Public Class EventRelatedClass
 
         fl = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 190, 0, 0))
         nume = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 443, 0, 0))
-        num5 = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 187, 0, 0))
+        sliKnownTechBase = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 187, 0, 0))
         sliRegimeBase = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 169, 0, 0))
         sliDBase = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 168, 0, 0))
         simpleList = New SimpleList
@@ -77,13 +77,13 @@ Partial Public Class EventRelatedClass
                     ' With a level in column 10, the regime's value for that level must be
                     ' positive. Otherwise up to four alternative entries from the nume list are
                     ' tried, and the first with a positive regime value is used.
-                    id = Val(game.Data.StringListObj(num5).GetData2(0, currentTechLevel, 1, regimeId, 2))
+                    id = Val(game.Data.StringListObj(sliKnownTechBase).GetData2(0, currentTechLevel, 1, regimeId, 2))
                     If id < 1 Then
                         'altList can contain various alternative tech books instead of the regime own list
                         For iRow = 2 To 5
                             weight = Val(game.Data.StringListObj(nume).GetData(iRow, currentTechLevel, 0))
                             If weight > 0 Then
-                                highest = Val(game.Data.StringListObj(num5).GetData2(0, weight, 1, regimeId, 2))
+                                highest = Val(game.Data.StringListObj(sliKnownTechBase).GetData2(0, weight, 1, regimeId, 2))
                                 If highest > 0 Then
                                     id = highest
                                     Exit For
@@ -98,14 +98,14 @@ Partial Public Class EventRelatedClass
                     ' regime row holds 0. For example, column 6 = 3 gives 300, or 1200 for a known
                     ' row at 0.
                     numb = numb * 100
-                    numd = Val(game.Data.StringListObj(num5).GetData2(0, v1, 1, regimeId, 2))
+                    numd = Val(game.Data.StringListObj(sliKnownTechBase).GetData2(0, v1, 1, regimeId, 2))
 
                     If numd > 0 And numd < 100 Then
                         numd = numd
                     End If
                     ' An absent row becomes -1 so it can be told apart from a row that holds 0.
                     ' The two modes in the test below depend on that difference.
-                    If (game.Data.StringListObj(num5).FindRow2(0, v1, 1, regimeId) = -1) Then
+                    If (game.Data.StringListObj(sliKnownTechBase).FindRow2(0, v1, 1, regimeId) = -1) Then
                         numd = -1
                     End If
 
@@ -707,7 +707,7 @@ Partial Public Class EventRelatedClass
         Dim result As SimpleList
         Dim i As Integer
         Dim num As Integer
-        Dim num1 As Integer
+        Dim zonePop As Integer
         Dim sliZoneUrban As Integer
         Dim sliZoneBase As Integer
         Dim canBeUsed As Boolean
@@ -755,10 +755,10 @@ Partial Public Class EventRelatedClass
                         ' The weight is city times pop, so city 3 and pop 20 give 60. A zone with
                         ' either value at 0 is left out.
                         num = Val(game.Data.StringListObj(sliZoneUrban).GetData2(0, zoneId, 1, "city", 2))
-                        num1 = Val(game.Data.StringListObj(sliZoneUrban).GetData2(0, zoneId, 1, "pop", 2))
-                        If num > 0 And num1 > 0 Then
+                        zonePop = Val(game.Data.StringListObj(sliZoneUrban).GetData2(0, zoneId, 1, "pop", 2))
+                        If num > 0 And zonePop > 0 Then
 
-                            result.Add(zoneId, num * num1, 0, 0, 0, 0, 0, True, False)
+                            result.Add(zoneId, num * zonePop, 0, 0, 0, 0, 0, True, False)
                         End If
                     ElseIf mode = 1 Then
                         result.Add(zoneId, 10, 0, 0, 0, 0, 0, True, False)
@@ -975,7 +975,7 @@ Partial Public Class EventRelatedClass
         Dim slZoneBase As Integer
         Dim slMiningEase As Integer
         Dim slMiningType As Integer
-        Dim num7 As Integer
+        Dim encodedCoords As Integer
         Dim slMiningReserve As Integer
         Dim regimeId As Integer
 
@@ -1028,8 +1028,8 @@ Partial Public Class EventRelatedClass
                                             If miningType = 5 Then solmaid = 12000
 
                                             If miningReserve < solmaid Then
-                                                num7 = i * 1000 + j
-                                                Return num7
+                                                encodedCoords = i * 1000 + j
+                                                Return encodedCoords
                                             End If
                                         End If
                                     End If
