@@ -41,7 +41,7 @@ Partial Public Class EventRelatedClass
         Dim counter As Integer
         Dim counter2 As Integer
         Dim text As String
-        Dim text2 As String
+        Dim sponsorKey As String
         Dim text3 As String
         Dim difference As Integer
         Dim characterId As Integer
@@ -1212,14 +1212,14 @@ Partial Public Class EventRelatedClass
                         text3 = Me.game.Data.StringListObj(unitSponsorLT).Data(counter, 3)
                         temp2 = CInt(Val(Me.game.Data.StringListObj(unitSponsorLT).Data(counter, 4)))
                         maxType = CInt(Val(Me.game.Data.StringListObj(unitSponsorLT).Data(counter, 5)))
-                        text2 = Me.game.Data.StringListObj(unitSponsorLT).Data(counter, 6)
+                        sponsorKey = Me.game.Data.StringListObj(unitSponsorLT).Data(counter, 6)
 
 
                         displayText = ""
-                        If text2.Length > 0 Then
-                            zoneRegimeID = Math.Max(0, CInt(Me.game.Data.StringListObj(manpowerLT).GetData2(0, zone, 1, text2, 2)))
+                        If sponsorKey.Length > 0 Then
+                            zoneRegimeID = Math.Max(0, CInt(Me.game.Data.StringListObj(manpowerLT).GetData2(0, zone, 1, sponsorKey, 2)))
                             If zoneRegimeID > 0 Then
-                                displayText = text2.ToUpper & ": " & zoneRegimeID.ToString
+                                displayText = sponsorKey.ToUpper & ": " & zoneRegimeID.ToString
                                 Me.IO_AddText(displayText, offsetY - 2, NonLTImage, 270, IO_ColNr.Black, IO_FontNr.RegularBigger, False, False, False, False)
                                 NonLTImage += 30
 
@@ -1243,7 +1243,7 @@ Partial Public Class EventRelatedClass
                                                     idString = Me.game.Data.StringListObj(intellignecLT).Data(counter2, 5)
                                                     ' Column 5 must have at least two characters before
                                                     ' it is compared.
-                                                    If idString.Length > 1 And idString.ToLower = text2.ToLower Then
+                                                    If idString.Length > 1 And idString.ToLower = sponsorKey.ToLower Then
                                                         displayText = Me.game.Data.StringListObj(intellignecLT).Data(counter2, 2)
                                                         Me.IO_AddText(displayText, offsetY - 4, NonLTImage, 290, IO_ColNr.Black, IO_FontNr.Small, False, False, False, False)
                                                         NonLTImage += 14
@@ -1769,12 +1769,12 @@ Partial Public Class EventRelatedClass
                 text3 = Me.game.Data.StringListObj(unitSponsorLT).Data(counter2, 3)
                 temp2 = CInt(Val(Me.game.Data.StringListObj(unitSponsorLT).Data(counter2, 4)))
                 maxType = CInt(Val(Me.game.Data.StringListObj(unitSponsorLT).Data(counter2, 5)))
-                text2 = Me.game.Data.StringListObj(unitSponsorLT).Data(counter2, 6)
+                sponsorKey = Me.game.Data.StringListObj(unitSponsorLT).Data(counter2, 6)
 
 
                 displayText = ""
-                If text2.Length > 0 Then
-                    zoneRegimeID = Math.Max(0, CInt(Me.game.Data.StringListObj(manpowerLT).GetData2(0, zone, 1, text2, 2)))
+                If sponsorKey.Length > 0 Then
+                    zoneRegimeID = Math.Max(0, CInt(Me.game.Data.StringListObj(manpowerLT).GetData2(0, zone, 1, sponsorKey, 2)))
                     If zoneRegimeID > 0 Then
                         offsetY += 50
                         ' Each sponsor row supplies its own icon: column 1 is the picture library
@@ -1783,7 +1783,7 @@ Partial Public Class EventRelatedClass
                         displayText = idString & " = " & zoneRegimeID.ToString
                         ' idString is reused for the log text only after the label has been built
                         ' from it.
-                        idString = Me.Helper_GetLogsOfZoneForType(zoneSightValue, zone, LogType.None, text2)
+                        idString = Me.Helper_GetLogsOfZoneForType(zoneSightValue, zone, LogType.None, sponsorKey)
                         If idString.Length > 1 Then
                             displayText = displayText & vbNewLine & "Changes:" & vbNewLine & idString
                         End If
