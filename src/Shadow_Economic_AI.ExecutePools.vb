@@ -51,7 +51,7 @@ Partial Public Class Shadow_Economic_AI
         Dim upgradeGoals As SimpleList
         Dim workerPointsReq As Integer
         Dim logName As String
-        Dim str0 As String
+        Dim assetTypeName As String
         Dim str1 As String
         Dim coordinates1 As SimpleList
         Dim oobSl As SimpleList
@@ -1009,7 +1009,7 @@ Partial Public Class Shadow_Economic_AI
                 stepNr += 1
 
                 qual = poolPreferedOob(i)
-                str0 = data.StringListObj(slotAssetTypes).GetData(0, poolPreferedAssetType(i), 1)
+                assetTypeName = data.StringListObj(slotAssetTypes).GetData(0, poolPreferedAssetType(i), 1)
                 str1 = data.StringListObj(slotAssetTypes).GetData(0, poolPreferedOob(i), 1)
 
                 preferedPoolItems = New SimpleList
@@ -1083,8 +1083,8 @@ Partial Public Class Shadow_Economic_AI
                         If x > 0 Then
                             preferedPoolItems = New SimpleList
                             ai.AddLog("!!xxxx-----------------xxxx!!")
-                            str0 = data.StringListObj(slotAssetTypes).GetData(0, tim, 1)
-                            ai.AddLog(poolName(i) & " ABORTED construction of " & str0 & " in zone#" & zoneList.Id(j).ToString & ". DUE TO EXACTLY THE SAME CONSTRUCTION still in progress.")
+                            assetTypeName = data.StringListObj(slotAssetTypes).GetData(0, tim, 1)
+                            ai.AddLog(poolName(i) & " ABORTED construction of " & assetTypeName & " in zone#" & zoneList.Id(j).ToString & ". DUE TO EXACTLY THE SAME CONSTRUCTION still in progress.")
                             ai.AddLog("!!xxxx-----------------xxxx!!")
                             poolPreferedAssetType(i) = -1
 
@@ -1120,9 +1120,9 @@ Partial Public Class Shadow_Economic_AI
                         End If
                         If shqConstructionBlock = False Or itemsReady Then
 
-                            str0 = data.StringListObj(slotAssetTypes).GetData(0, tim, 1)
+                            assetTypeName = data.StringListObj(slotAssetTypes).GetData(0, tim, 1)
                             ai.AddLog("-------------------")
-                            ai.AddLog(poolName(i) & " executed construction of " & str0 & " on " & x1.ToString & "," & y1.ToString & " in zone#" & z.ToString & ".")
+                            ai.AddLog(poolName(i) & " executed construction of " & assetTypeName & " on " & x1.ToString & "," & y1.ToString & " in zone#" & z.ToString & ".")
                             ai.AddLog("-------------------")
                             ai.game.EventRelatedObj.Helper_StartAssetConstruction(z, x1, y1, tim)
 
@@ -1160,7 +1160,7 @@ Partial Public Class Shadow_Economic_AI
                             'Action is blocked by another construction, cannot create order and set type to -1
                             ai.AddLog("!!xxxx-----------------xxxx!!")
 
-                            ai.AddLog(poolName(i) & " CUED construction of " & str0 & " on " & x1.ToString & "," & y1.ToString & " in zone#" & z.ToString & ". DUE TO OTHER CONSTRUCTION still in progress.")
+                            ai.AddLog(poolName(i) & " CUED construction of " & assetTypeName & " on " & x1.ToString & "," & y1.ToString & " in zone#" & z.ToString & ". DUE TO OTHER CONSTRUCTION still in progress.")
 
                             ai.AddLog("!!xxxx-----------------xxxx!!")
                             preferedPoolItems = New SimpleList
@@ -1174,7 +1174,7 @@ Partial Public Class Shadow_Economic_AI
                         'An asset of the same family can be reopened, cannot create order and set type to -1
                         ai.AddLog("!!xxxx-----------------xxxx!!")
 
-                        ai.AddLog(poolName(i) & " ABORTED construction of " & str0 & " on " & x1.ToString & "," & y1.ToString & " in zone#" & z.ToString & ". DUE TO POSSIBILITY TO RE-OPEN ASSET OF SAME FAMILY")
+                        ai.AddLog(poolName(i) & " ABORTED construction of " & assetTypeName & " on " & x1.ToString & "," & y1.ToString & " in zone#" & z.ToString & ". DUE TO POSSIBILITY TO RE-OPEN ASSET OF SAME FAMILY")
 
                         ai.AddLog("!!xxxx-----------------xxxx!!")
                         preferedPoolItems = New SimpleList
