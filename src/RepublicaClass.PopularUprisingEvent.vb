@@ -82,7 +82,7 @@ Partial Public Class RepublicaClass
         Dim roundValue As Integer
         Dim currentValue As Integer
         Dim text As String
-        Dim text2 As String
+        Dim lossesText As String
         Dim virtusFactor As Single
         Dim roundsSinceChange As Integer
 
@@ -971,11 +971,11 @@ Partial Public Class RepublicaClass
                                 ' Strengths and losses are shown with "00" appended, that is, in
                                 ' hundreds.
                                 text = game.Data.StringListObj(r_SE_Agenda_misc_Scripts_Minutes).GetData(0, zoneID, 7) & " had " & tempInt1.ToString() & "00 strength pts of civilians VS " & tempInt2.ToString() & "00 loyalist troops."
-                                text2 = game.Data.StringListObj(r_SE_Agenda_misc_Scripts_Minutes).GetData(0, zoneID, 7) & " had " & game.EventRelatedObj.localTempVariableInt2.ToString() & "00 civilian casualties and " & game.EventRelatedObj.localTempVariableInt1.ToString() & "00 soldiers KIA."
+                                lossesText = game.Data.StringListObj(r_SE_Agenda_misc_Scripts_Minutes).GetData(0, zoneID, 7) & " had " & game.EventRelatedObj.localTempVariableInt2.ToString() & "00 civilian casualties and " & game.EventRelatedObj.localTempVariableInt1.ToString() & "00 soldiers KIA."
                             Else
                                 game.EventRelatedObj.localTempVariableBoolean1 = False
                                 text = game.Data.StringListObj(r_SE_Agenda_misc_Scripts_Minutes).GetData(0, zoneID, 7) & " had " & tempInt1.ToString() & "00 strength pts of civilians and zero loyalist troops."
-                                text2 = "No losses"
+                                lossesText = "No losses"
                             End If
                             If Not game.EventRelatedObj.localTempVariableBoolean1 Then
                                 successfulZoneCount += 1
@@ -983,12 +983,12 @@ Partial Public Class RepublicaClass
                                 ' Data1 and Data2 keep the two strengths.
                                 zoneResults.Add(zoneID, 1, tempInt1, tempInt2, 0, 0, 0, True, False)
                                 rebelZonesGained.Add(text, 1, 0, 0, 0, 0, 0, False, False)
-                                rebelZonesGained.Add(text2, 1, 0, 0, 0, 0, 0, False, False)
+                                rebelZonesGained.Add(lossesText, 1, 0, 0, 0, 0, 0, False, False)
                             Else
                                 failedZoneCount += 1
                                 zoneResults.Add(zoneID, 0, tempInt1, tempInt2, 0, 0, 0, True, False)
                                 loyalistZonesGained.Add(text, 1, 0, 0, 0, 0, 0, False, False)
-                                loyalistZonesGained.Add(text2, 1, 0, 0, 0, 0, 0, False, False)
+                                loyalistZonesGained.Add(lossesText, 1, 0, 0, 0, 0, 0, False, False)
                             End If
                             totalCasualtiesCivilian += game.EventRelatedObj.localTempVariableInt2
                             totalCasualtiesSoldier += game.EventRelatedObj.localTempVariableInt1
