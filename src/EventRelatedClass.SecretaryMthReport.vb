@@ -162,7 +162,7 @@ Partial Public Class EventRelatedClass
             Dim itemId As Integer
             Dim id2 As String
             Dim price As Integer
-            Dim text3 As String
+            Dim priceColumnText As String
             Dim height1 As Integer
             Dim height2 As Integer
 
@@ -177,9 +177,9 @@ Partial Public Class EventRelatedClass
                 'last sell prices
                 id = "MARKET" & vbCrLf & "SELL PRICES:*"
                 ' Both columns start with two lines: two header lines in id, and an empty start
-                ' plus vbCrLf in text3. Items without a price are skipped in both, so each name
+                ' plus vbCrLf in priceColumnText. Items without a price are skipped in both, so each name
                 ' stays on the same row as its price.
-                text3 = vbCrLf
+                priceColumnText = vbCrLf
 
                 For icount = 0 To game.Data.StringListObj(stringlistItems).Length
                     itemId = CInt(Val(game.Data.StringListObj(stringlistItems).Data(icount, 0)))
@@ -193,22 +193,22 @@ Partial Public Class EventRelatedClass
                         ' below that two decimals (42 gives 0.42). Math.Round rounds halves to
                         ' even by default, so 1250 shows 12.
                         If price >= 1000 Then
-                            text3 = text3 & vbCrLf & Math.Round(price / 100, 0).ToString & " Cr"
+                            priceColumnText = priceColumnText & vbCrLf & Math.Round(price / 100, 0).ToString & " Cr"
                         ElseIf price >= 100 Then
-                            text3 = text3 & vbCrLf & Math.Round(price / 100, 1).ToString & " Cr"
+                            priceColumnText = priceColumnText & vbCrLf & Math.Round(price / 100, 1).ToString & " Cr"
                         Else
-                            text3 = text3 & vbCrLf & Math.Round(price / 100, 2).ToString & " Cr"
+                            priceColumnText = priceColumnText & vbCrLf & Math.Round(price / 100, 2).ToString & " Cr"
                         End If
                     End If
                 Next
                 height1 = IO_AddTextAndReturnHeight(id, color1, color2, 150, IO_ColNr.Black, IO_FontNr.Regular)
-                height2 = IO_AddTextAndReturnHeight(text3, color1 + 60, color2, 100, IO_ColNr.Black, IO_FontNr.Regular)
+                height2 = IO_AddTextAndReturnHeight(priceColumnText, color1 + 60, color2, 100, IO_ColNr.Black, IO_FontNr.Regular)
                 ' The next block starts below the taller of the two columns, plus 20 px.
                 color2 += Math.Max(height1, height2) + 20
 
                 'last buy prices
                 id = "MARKET" & vbCrLf & "BUY PRICES:*"
-                text3 = vbCrLf
+                priceColumnText = vbCrLf
 
                 For icount = 0 To game.Data.StringListObj(stringlistItems).Length
                     itemId = CInt(Val(game.Data.StringListObj(stringlistItems).Data(icount, 0)))
@@ -218,17 +218,17 @@ Partial Public Class EventRelatedClass
                     If price > 0 Then
                         id = id & vbCrLf & id2
                         If price >= 1000 Then
-                            text3 = text3 & vbCrLf & Math.Round(price / 100, 0).ToString & " Cr"
+                            priceColumnText = priceColumnText & vbCrLf & Math.Round(price / 100, 0).ToString & " Cr"
                         ElseIf price >= 100 Then
-                            text3 = text3 & vbCrLf & Math.Round(price / 100, 1).ToString & " Cr"
+                            priceColumnText = priceColumnText & vbCrLf & Math.Round(price / 100, 1).ToString & " Cr"
                         Else
-                            text3 = text3 & vbCrLf & Math.Round(price / 100, 2).ToString & " Cr"
+                            priceColumnText = priceColumnText & vbCrLf & Math.Round(price / 100, 2).ToString & " Cr"
                         End If
                     End If
                 Next
                 id = id & vbCrLf & vbCrLf & "*=Greed + Trade Policy can still infuence these prices."
                 height1 = IO_AddTextAndReturnHeight(id, color1, color2, 150, IO_ColNr.Black, IO_FontNr.Regular)
-                height2 = IO_AddTextAndReturnHeight(text3, color1 + 60, color2, 100, IO_ColNr.Black, IO_FontNr.Regular)
+                height2 = IO_AddTextAndReturnHeight(priceColumnText, color1 + 60, color2, 100, IO_ColNr.Black, IO_FontNr.Regular)
                 color2 += Math.Max(height1, height2) + 20
             End If
 
@@ -1154,7 +1154,7 @@ Partial Public Class EventRelatedClass
             Dim points As Integer
             Dim regNr As Integer
             Dim percentage As Integer
-            Dim text3 As String
+            Dim holdingTooltip As String
             Dim holder As Integer
             Dim shareTxt As String
 
@@ -1188,22 +1188,22 @@ Partial Public Class EventRelatedClass
                     ' Percentages are taken against twice totalStock. With totalStock 50, a holder
                     ' of 20 shares shows 100*20/100 = 20%.
                     percentage = CInt(100 * (points / (totalStock * 2)))
-                    text3 = ""
+                    holdingTooltip = ""
                     id = ""
                     holder = 0
                     ' Id -1 is the MTH itself. Regimes hidden from lists are shown as unknown.
                     If slShares.Id(icount) > -1 Then
                         If Not game.Data.RegimeObj(slShares.Id(icount)).hideFromList Then
-                            text3 = text3 & game.Data.RegimeObj(slShares.Id(icount)).Name & " owns " & points.ToString & " shares (" & percentage.ToString & "% of total)"
+                            holdingTooltip = holdingTooltip & game.Data.RegimeObj(slShares.Id(icount)).Name & " owns " & points.ToString & " shares (" & percentage.ToString & "% of total)"
                             id = game.Data.RegimeObj(slShares.Id(icount)).Name
                             holder = slShares.Id(icount)
                         Else
-                            text3 = text3 & "Unknown Regime owns " & points.ToString & " shares (" & percentage.ToString & "% of total)"
+                            holdingTooltip = holdingTooltip & "Unknown Regime owns " & points.ToString & " shares (" & percentage.ToString & "% of total)"
                             id = "Unknown"
                             holder = -1
                         End If
                     Else
-                        text3 = text3 & "MTH itself owns " & points.ToString & " shares (" & percentage.ToString & "% of total)"
+                        holdingTooltip = holdingTooltip & "MTH itself owns " & points.ToString & " shares (" & percentage.ToString & "% of total)"
                         id = "MTH"
                         holder = 0
                     End If
@@ -1212,9 +1212,9 @@ Partial Public Class EventRelatedClass
                     statustxt = points.ToString
                     If regNr > 0 Then idstring2 = "+" & idstring2
                     If charLevel < 1 Then
-                        statustxt = "?" : idstring2 = "?" : text3 = fwLoggedOut : holder = -1
+                        statustxt = "?" : idstring2 = "?" : holdingTooltip = fwLoggedOut : holder = -1
                     ElseIf charLevel < 2 And slShares.Id(icount) > -1 Then
-                        idstring2 = "?" : text3 = fwLoggedOutShare : holder = -1
+                        idstring2 = "?" : holdingTooltip = fwLoggedOutShare : holder = -1
                     End If
                     IO_AddTemporaryPic(color1, color2, 152, 50, "shadow/random/whiteblock4.png", Color.FromArgb(100, 255, 255, 255), 0)
 
@@ -1229,11 +1229,11 @@ Partial Public Class EventRelatedClass
                     End If
                     shareTxt = "share"
                     If points > 1 Then shareTxt &= "s"
-                    IO_AddEventPic(color1, color2, 152, 50, -1, text3, -1)
+                    IO_AddEventPic(color1, color2, 152, 50, -1, holdingTooltip, -1)
 
                     IO_AddTextCenter(shareTxt, color1, color2 + 29, 153, IO_ColNr.Black, IO_FontNr.Regular)
 
-                    IO_AddEventPic(color1, color2, 154, 50, -1, text3, -1)
+                    IO_AddEventPic(color1, color2, 154, 50, -1, holdingTooltip, -1)
                     color2 += 54
                 Next
             End If
