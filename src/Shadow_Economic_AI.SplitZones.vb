@@ -429,17 +429,17 @@ Partial Public Class Shadow_Economic_AI
                                         End If
                                         Dim goOn As Int32 = 0
 
-                                        Dim str1 As String = ""
+                                        Dim mergeNotes As String = ""
                                         Dim targetPopFact As Int32 = Val(TGame.Data.StringListObj(slotZones).GetData(0, targetZoneId, 6)) 'locationId
                                         Dim targetPopFactNr As Int32 = -1
                                         If targetPopFact > 0 Then
                                             targetPopFactNr = TGame.HandyFunctionsObj.GetLocationByID(targetPopFact)
                                         End If
-                                        ' Only goOn blocks a target. Text added to str1 without
+                                        ' Only goOn blocks a target. Text added to mergeNotes without
                                         ' setting goOn, such as the 12-hex note, does not block.
                                         If targetPopFactNr < 0 Then
-                                            If str1.Length > 0 Then str1 &= vbCrLf
-                                            str1 &= "• Target Zone does not have a City. It must have."
+                                            If mergeNotes.Length > 0 Then mergeNotes &= vbCrLf
+                                            mergeNotes &= "• Target Zone does not have a City. It must have."
                                             goOn = 1
                                         End If
 
@@ -451,8 +451,8 @@ Partial Public Class Shadow_Economic_AI
                                             wResult = 5
                                         End If
                                         If wResult > 12 Then
-                                            If str1.Length > 0 Then str1 &= vbCrLf
-                                            str1 &= "• Zone Cities are to far away (" & wResult.ToString & " hex instead of the maximum 12 hex)"
+                                            If mergeNotes.Length > 0 Then mergeNotes &= vbCrLf
+                                            mergeNotes &= "• Zone Cities are to far away (" & wResult.ToString & " hex instead of the maximum 12 hex)"
 
                                         End If
 
@@ -461,10 +461,10 @@ Partial Public Class Shadow_Economic_AI
                                         ' SHQ.
                                         If targetWorkers + targetPopulation < workerAss + zonePop And workerAss + zonePop > 150 And targetPopFactNr > -1 Then
                                             If data.UnitObj(shqUnitNr).X = data.LocObj(targetPopFactNr).X AndAlso data.UnitObj(shqUnitNr).Y = data.LocObj(targetPopFactNr).Y Then
-                                                str1 &= "• You cannot merge a larger Populace Zone , well AI can, if target Zone has the SHQ"
+                                                mergeNotes &= "• You cannot merge a larger Populace Zone , well AI can, if target Zone has the SHQ"
                                             Else
-                                                If str1.Length > 0 Then str1 &= vbCrLf
-                                                str1 &= "• You cannot merge a larger Populace Zone (" & (workerAss + zonePop).ToString & "00) into a smaller (" & (targetWorkers + targetPopulation).ToString & "00)."
+                                                If mergeNotes.Length > 0 Then mergeNotes &= vbCrLf
+                                                mergeNotes &= "• You cannot merge a larger Populace Zone (" & (workerAss + zonePop).ToString & "00) into a smaller (" & (targetWorkers + targetPopulation).ToString & "00)."
                                                 goOn = 1
                                             End If
                                         End If
@@ -475,17 +475,17 @@ Partial Public Class Shadow_Economic_AI
                                         ' size. For example, a target of 300 at 6 hexes gives 50,
                                         ' which allows a source of 50 but not 60.
                                         If (targetWorkers + targetPopulation) / Max(1, wResult) < workerAss + zonePop Then
-                                            str1 &= "• Does not seem opportune, we want to keep our small Zone. Its just not tiny enough or close enough."
+                                            mergeNotes &= "• Does not seem opportune, we want to keep our small Zone. Its just not tiny enough or close enough."
                                             goOn = 1
                                         End If
                                         If ownDynasty > 0 OrElse targetDynasty > 0 Then
-                                            str1 &= "• Feudal Fiefs cannot be merged."
+                                            mergeNotes &= "• Feudal Fiefs cannot be merged."
                                             goOn = 1
                                         End If
                                         dist = 0
 
 
-                                        If str1.Length > 0 Then str1 &= vbCrLf
+                                        If mergeNotes.Length > 0 Then mergeNotes &= vbCrLf
 
                                         Dim revolt As Boolean = False
                                         ' Transfer percent by culture. For example, different
@@ -494,49 +494,49 @@ Partial Public Class Shadow_Economic_AI
                                         ' 30. Every case except a national source sets revolt.
                                         If supp2Nr = suppos And targetHQ = suppos Then
                                             dist = 100
-                                            str1 &= "• Both Zones national culture: " & dist.ToString & "% of population will transfer."
+                                            mergeNotes &= "• Both Zones national culture: " & dist.ToString & "% of population will transfer."
                                         ElseIf supp2Nr = suppos Then
                                             dist = 100
-                                            str1 &= "• Only source Zone is national culture: " & dist.ToString & "% of population will transfer."
+                                            mergeNotes &= "• Only source Zone is national culture: " & dist.ToString & "% of population will transfer."
                                         ElseIf targetHQ = suppos Then
                                             'only target is nat
                                             dist = cas
                                             revolt = True
-                                            str1 &= "• Only target Zone is national culture: " & dist.ToString & "% of population will transfer."
+                                            mergeNotes &= "• Only target Zone is national culture: " & dist.ToString & "% of population will transfer."
                                         ElseIf supp2Nr <> targetHQ Then
                                             'both nonnat but not same
                                             dist = cas * targetCas / 100
                                             revolt = True
-                                            str1 &= "• Both Zones are different non-national cultures: " & dist.ToString & "% of population will transfer."
+                                            mergeNotes &= "• Both Zones are different non-national cultures: " & dist.ToString & "% of population will transfer."
                                         ElseIf supp2Nr = targetHQ Then
                                             'both nonnat and same
                                             dist = (100 - cas) * (100 - targetCas) / 100
                                             revolt = True
-                                            str1 &= "• Source and Target zone are same non-national culture: " & dist.ToString & "% of population will transfer."
+                                            mergeNotes &= "• Source and Target zone are same non-national culture: " & dist.ToString & "% of population will transfer."
                                         End If
 
                                         military = Min(dist, zoneLoyalty)
                                         Dim revoltPercTarget As Int32 = 0
                                         If military < 100 AndAlso revolt Then
                                             military = 100 - military
-                                            If str1.Length > 0 Then str1 &= vbCrLf
+                                            If mergeNotes.Length > 0 Then mergeNotes &= vbCrLf
                                             revoltPercTarget = military
-                                            str1 &= "• " & military.ToString & "% on a revolt instead of a merger (loyalty is " & zoneLoyalty.ToString & ")."
+                                            mergeNotes &= "• " & military.ToString & "% on a revolt instead of a merger (loyalty is " & zoneLoyalty.ToString & ")."
                                         End If
                                         If zoneLoyalty < 100 Then
                                             military = 100 - zoneLoyalty
                                             military *= 2
                                             If military > 75 Then military = 75
-                                            If str1.Length > 0 Then str1 &= vbCrLf
-                                            str1 &= "• Maximum " & military.ToString & "% happiness drop for moving population."
+                                            If mergeNotes.Length > 0 Then mergeNotes &= vbCrLf
+                                            mergeNotes &= "• Maximum " & military.ToString & "% happiness drop for moving population."
                                         End If
 
                                         If workerAss > 0 Then
                                             natMil = supported - targetSupport
                                             If natMil > 0 Then
                                                 nonNatMil = natMil / supported * 50
-                                                If str1.Length > 0 Then str1 &= vbCrLf
-                                                str1 &= "• Maximum " & military.ToString & "% happiness drop for moving workers. (sal " & supported.ToString & " > " & targetSupport.ToString & ")"
+                                                If mergeNotes.Length > 0 Then mergeNotes &= vbCrLf
+                                                mergeNotes &= "• Maximum " & military.ToString & "% happiness drop for moving workers. (sal " & supported.ToString & " > " & targetSupport.ToString & ")"
                                             End If
                                         End If
                                         ' If either side has no people, revolt is cleared, so
