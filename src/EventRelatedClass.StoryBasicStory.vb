@@ -57,7 +57,7 @@ Partial Public Class EventRelatedClass
         Dim rightCharCharOpinion, wrongCharCharOpinion, charCharRel, charCharRel2, targchar_targcharrel, targchar_targcharrel2 As Integer
         Dim targChrImpress, targChrDepress, stRiseCorn, stLowerCorn, zoneCohesion, zoneDecohesion, zonFear, zoneCalm As Integer
         Dim zonePop, zonDepop, zonRebels, zonDeRebels, org_ideologyRelation, word_Incr, word_Decr As Integer
-        Dim tempString, str1, amountText As String
+        Dim tempString, compactLine, amountText As String
         Dim localText As String
         Dim lineCounter, instanceCounter2, criticalDimensionsAllowed As Integer
         Dim rand As System.Random
@@ -1059,20 +1059,20 @@ Partial Public Class EventRelatedClass
                                         ' Lowercased and stripped of spaces so every pattern
                                         ' below matches regardless of case or spacing in the
                                         ' data.
-                                        str1 = line.ToLower()
-                                        str1 = str1.Replace(" ", "")
+                                        compactLine = line.ToLower()
+                                        compactLine = compactLine.Replace(" ", "")
 
                                         ' Pulls the skill id out of a check.
                                         ' "che(249,1,charid,3)" yields "3": the text after the
                                         ' comma that follows "charid", up to the next ")". The
                                         ' entry keeps a character of 0, so the roll uses
                                         ' charId at 1101.
-                                        If InStr(str1, "che(249,1,charid") > 0 Then
-                                            tempInt = InStr(str1, "che(249,1,charid")
-                                            tempInt = InStr(tempInt, str1, "charid")
-                                            tempInt = InStr(tempInt, str1, ",")
-                                            tempInt2 = InStr(tempInt, str1, ")")
-                                            tempString = Mid(str1, tempInt + 1, tempInt2 - tempInt - 1)
+                                        If InStr(compactLine, "che(249,1,charid") > 0 Then
+                                            tempInt = InStr(compactLine, "che(249,1,charid")
+                                            tempInt = InStr(tempInt, compactLine, "charid")
+                                            tempInt = InStr(tempInt, compactLine, ",")
+                                            tempInt2 = InStr(tempInt, compactLine, ")")
+                                            tempString = Mid(compactLine, tempInt + 1, tempInt2 - tempInt - 1)
                                             targetCharactersList.AddWeight(CInt(Val(tempString)), 1, 1, 0, 0, 0, 0, True, False, False)
                                         End If
 
@@ -1080,12 +1080,12 @@ Partial Public Class EventRelatedClass
                                         ' The target id is stored with the entry and read back
                                         ' as Data5 at 1096, so the roll text names that
                                         ' character and uses their skill.
-                                        If InStr(str1, "che(249,1,targetcharid") > 0 And targetcharid > 0 Then
-                                            tempInt = InStr(str1, "che(249,1,targetcharid")
-                                            tempInt = InStr(tempInt, str1, "targetcharid")
-                                            tempInt = InStr(tempInt, str1, ",")
-                                            tempInt2 = InStr(tempInt, str1, ")")
-                                            tempString = Mid(str1, tempInt + 1, tempInt2 - tempInt - 1)
+                                        If InStr(compactLine, "che(249,1,targetcharid") > 0 And targetcharid > 0 Then
+                                            tempInt = InStr(compactLine, "che(249,1,targetcharid")
+                                            tempInt = InStr(tempInt, compactLine, "targetcharid")
+                                            tempInt = InStr(tempInt, compactLine, ",")
+                                            tempInt2 = InStr(tempInt, compactLine, ")")
+                                            tempString = Mid(compactLine, tempInt + 1, tempInt2 - tempInt - 1)
                                             targetCharactersList.AddWeight(CInt(Val(tempString)), 1, 1, 0, 0, 0, targetcharid, True, False, False)
                                         End If
 
@@ -1094,18 +1094,18 @@ Partial Public Class EventRelatedClass
                                         ' "roll=chk(249,1,charid,3)+10;" adds 10. A
                                         ' non-numeric bonus counts as 1 and shows "?". The
                                         ' bonus is read only when a ";" follows it.
-                                        If InStr(str1, "roll=chk(249,1,charid") > 0 Then
-                                            tempInt = InStr(str1, "roll=chk(249,1,charid")
-                                            tempInt = InStr(tempInt, str1, "charid")
-                                            tempInt = InStr(tempInt, str1, ",")
-                                            tempInt2 = InStr(tempInt, str1, ")")
-                                            tempString = Mid(str1, tempInt + 1, tempInt2 - tempInt - 1)
+                                        If InStr(compactLine, "roll=chk(249,1,charid") > 0 Then
+                                            tempInt = InStr(compactLine, "roll=chk(249,1,charid")
+                                            tempInt = InStr(tempInt, compactLine, "charid")
+                                            tempInt = InStr(tempInt, compactLine, ",")
+                                            tempInt2 = InStr(tempInt, compactLine, ")")
+                                            tempString = Mid(compactLine, tempInt + 1, tempInt2 - tempInt - 1)
                                             targetCharactersList.AddWeight(CInt(Val(tempString)), 1, 1, 0, 0, 0, 0, True, False, False)
                                             'Check if use has an attached roll bonus
-                                            If Mid(str1, tempInt2, 2) = ")+" Then
-                                                tempInt3 = InStr(tempInt2 + 2, str1, ";")
+                                            If Mid(compactLine, tempInt2, 2) = ")+" Then
+                                                tempInt3 = InStr(tempInt2 + 2, compactLine, ";")
                                                 If tempInt3 > 0 Then
-                                                    tempString = Mid(str1, tempInt2 + 2, tempInt3 - (tempInt2 + 2))
+                                                    tempString = Mid(compactLine, tempInt2 + 2, tempInt3 - (tempInt2 + 2))
                                                     tempInt = CInt(Val(tempString))
                                                     If tempInt.ToString() = tempString Then
                                                         dynamicRollFollowRelationShip += 1
@@ -1150,8 +1150,8 @@ Partial Public Class EventRelatedClass
                                                 smallTextLabel = "Morality"
                                                 typeText = "regkey"
                                             End If
-                                            If InStr(str1.ToLower(), "." + typeString2) > 0 Then
-                                                tempText = Trim(str1).ToLower()
+                                            If InStr(compactLine.ToLower(), "." + typeString2) > 0 Then
+                                                tempText = Trim(compactLine).ToLower()
 
                                                 ' "+inv(zonekey.unrest,5)" shows "Unrest+5", with "
                                                 ' possible" when the line has a condition in column
@@ -1219,7 +1219,7 @@ Partial Public Class EventRelatedClass
 
                                         ' "roll=roll+temp)" cannot be evaluated ahead of time,
                                         ' so it counts as one rule with an unknown bonus of 1.
-                                        If InStr(Trim(str1), "roll=roll+temp)") > 0 Then
+                                        If InStr(Trim(compactLine), "roll=roll+temp)") > 0 Then
                                             tempInt = 1
                                             dynamicRollFollowRelationShip += 1
                                             dynamicRollFollowBonus += tempInt
@@ -1227,7 +1227,7 @@ Partial Public Class EventRelatedClass
                                             If dynamicRollFollowRelationShip > 1 Then
                                                 protectedRollInfoString = protectedRollInfoString + " (from " + dynamicRollFollowRelationShip.ToString() + " different rules)"
                                             End If
-                                        ElseIf InStr(str1, "roll=roll+") > 0 Then
+                                        ElseIf InStr(compactLine, "roll=roll+") > 0 Then
                                             ' Other "roll=roll+" lines are run for real with
                                             ' ROLL and TEMP6 cleared first. Only a positive ROLL
                                             ' is added to the bonus.
