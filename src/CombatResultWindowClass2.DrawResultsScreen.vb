@@ -22,7 +22,7 @@ Partial Public Class CombatResultWindowClass2
         If detailid > 0 Then RemoveSubPart(detailid) : detailid = 0
         If resolveId > 0 Then RemoveSubPart(resolveId) : resolveId = 0
 
-        Dim num1, num2, num3, num4 As Integer
+        Dim num1, slashWidth, hitsWidth, textOffX As Integer
         Dim leftRect As Rectangle
         Dim leftWidth As Integer
         Dim leftBar As Rectangle
@@ -1632,40 +1632,40 @@ Partial Public Class CombatResultWindowClass2
                                     textSize = g.MeasureString(txt, game.BradatroFont4, 76)
                                     num1 = CInt(textSize.Width - 2)
                                     textSize = g.MeasureString(tip, game.BradatroFont4, 76)
-                                    num2 = CInt(textSize.Width - 2)
+                                    slashWidth = CInt(textSize.Width - 2)
                                     textSize = g.MeasureString(txt2, game.BradatroFont4, 76)
-                                    num3 = CInt(textSize.Width - 2)
+                                    hitsWidth = CInt(textSize.Width - 2)
                                     If side = 0 Then
-                                        num4 = 72 - (num1 + num2 + num3)
+                                        textOffX = 72 - (num1 + slashWidth + hitsWidth)
                                     End If
                                     If side = 1 Then
-                                        num4 = 8
+                                        textOffX = 8
                                     End If
-                                    DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont4, posX + offX + num4, posY + 6, Color.Red, False)
-                                    DrawMod.DrawTextColouredBradatro(g, tip, game.BradatroFont4, posX + offX + num4 + num1, posY + 6, Color.LightGray, False)
-                                    DrawMod.DrawTextColouredBradatro(g, txt2, game.BradatroFont4, posX + offX + num4 + num1 + num2, posY + 6, Color.White, False)
+                                    DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont4, posX + offX + textOffX, posY + 6, Color.Red, False)
+                                    DrawMod.DrawTextColouredBradatro(g, tip, game.BradatroFont4, posX + offX + textOffX + num1, posY + 6, Color.LightGray, False)
+                                    DrawMod.DrawTextColouredBradatro(g, txt2, game.BradatroFont4, posX + offX + textOffX + num1 + slashWidth, posY + 6, Color.White, False)
                                 ElseIf game.TempCombat.IList(nr3).ItotalKills > 0 Then
                                     txt = game.TempCombat.IList(nr3).ItotalKills.ToString()
                                     textSize = g.MeasureString(txt, game.BradatroFont4, 76)
                                     num1 = CInt(textSize.Width - 2)
                                     If side = 0 Then
-                                        num4 = 72 - num1
+                                        textOffX = 72 - num1
                                     End If
                                     If side = 1 Then
-                                        num4 = 8
+                                        textOffX = 8
                                     End If
-                                    DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont4, posX + offX + num4, posY + 6, Color.Red, False)
+                                    DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont4, posX + offX + textOffX, posY + 6, Color.Red, False)
                                 ElseIf game.TempCombat.IList(nr3).ItotalHits > 0 Then
                                     txt = game.TempCombat.IList(nr3).ItotalHits.ToString()
                                     textSize = g.MeasureString(txt, game.BradatroFont4, 76)
                                     num1 = CInt(textSize.Width - 2)
                                     If side = 0 Then
-                                        num4 = 72 - num1
+                                        textOffX = 72 - num1
                                     End If
                                     If side = 1 Then
-                                        num4 = 8
+                                        textOffX = 8
                                     End If
-                                    DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont4, posX + offX + num4, posY + 6, Color.White, False)
+                                    DrawMod.DrawTextColouredBradatro(g, txt, game.BradatroFont4, posX + offX + textOffX, posY + 6, Color.White, False)
                                 End If
                             End If
                             If useZoom = 1 AndAlso game.Data.SFTypeObj(game.TempCombat.IList(nr3).ISFType).DepletingHitpointRule > 0 Then
