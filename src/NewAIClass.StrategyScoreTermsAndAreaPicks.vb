@@ -246,7 +246,7 @@ Partial Public Class NewAIClass
         Next i
 
         ' Example: 300 in totusestr and 100 in the other total give 300 / 400 = 0.75.
-        f = totusestr / Math.Max(CInt(1), CInt(totusestr + totnotusestr))
+        f = totusestr / Math.Max(1, totusestr + totnotusestr)
         If f = 0 Then f = 1
         Return f
 
