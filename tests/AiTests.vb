@@ -1,5 +1,5 @@
 ''' <summary>
-''' The classic AI (job J51, NewAIClass with UseAI 1) on TurnTests' scenario, in regime 1's turn.
+''' The classic AI (NewAIClass, with UseAI 1) on TurnTests' scenario, in regime 1's turn.
 ''' </summary>
 Public Class AiTests
 

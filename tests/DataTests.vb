@@ -4,7 +4,7 @@ Public Class DataTests
         Return TestGame.MakeGame()
     End Function
 
-    ' A blank 25x25 scenario built through DataClass's own calls (J8, J11): two regimes, one SF
+    ' A blank 25x25 scenario built through DataClass's own calls: two regimes, one SF
     ' type and a unit of regime 1 holding one SF of that type on hex (3, 4).
     Friend Shared Function MakeScenario(g As GameClass) As DataClass
         Dim d As New DataClass(25, 25, True)
@@ -26,7 +26,7 @@ Public Class DataTests
         Return d
     End Function
 
-    ' J6 + J7: the program's save path (serialize, ZipFile) and load path (Unzip, deserialize).
+    ' The program's save path (serialize, ZipFile) and load path (Unzip, deserialize).
     <Fact>
     Public Sub NewScenarioSavesAsSe1AndLoadsBackEqual()
         Dim g As GameClass = Game()
@@ -61,7 +61,7 @@ Public Class DataTests
         Assert.Equal(1, l.MapObj(0).HexObj(3, 4).Regime)
     End Sub
 
-    ' J7 refusal: DataClass.New(info, context) refuses a file whose Product is not 7 with a MsgBox
+    ' Load refusal: DataClass.New(info, context) refuses a file whose Product is not 7 with a MsgBox
     ' and End, which would block and then stop the test process, so that call is not reached
     ' here. What is tested is what decides it: a save without SuperAdminRights stamps Product 7
     ' (so every file the program writes passes), and with SuperAdminRights the Product of the
@@ -84,7 +84,7 @@ Public Class DataTests
         Assert.Equal("Blue", l.RegimeObj(1).Name)
     End Sub
 
-    ' J11: removing a regime removes its units, and the units, hexes, relations and per-regime hex
+    ' Removing a regime removes its units, and the units, hexes, relations and per-regime hex
     ' data of the later regimes move down one number.
     <Fact>
     Public Sub RemoveRegimeRenumbersWhatLaterRegimesOwn()

@@ -73,7 +73,7 @@ Public Class HandyFunctionsTests
         Assert.Equal(-1, g.HandyFunctionsObj.GetStringListByID(firstId))
     End Sub
 
-    ' J7 as the windows call it: a zipped save named by Data.LoadGame is loaded by LoadGameNow,
+    ' Loading as the windows call it: a zipped save named by Data.LoadGame is loaded by LoadGameNow,
     ' which replaces game.Data and leaves the saved file in place.
     <Fact>
     Public Sub LoadGameNowLoadsTheSaveNamedByLoadGame()

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' Online play (J57 PBEM3 client Pbem3Class, J58 PBEM++ client ServerClass) against the stand-in
+''' Online play (the PBEM3 client Pbem3Class and the PBEM++ client ServerClass) against the stand-in
 ''' servers in stubs/, on 127.0.0.1 and a free port per test.
 ''' </summary>
 Public Class OnlineTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The PBEM++ server pop-up (J30 → PopupValue 15) against the stand-in server in stubs/.
+''' The PBEM++ server pop-up (PopupValue 15) against the stand-in server in stubs/.
 ''' </summary>
 Public Class ServerPopupTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Unit orders, turn processing and the game loop (jobs J4, J9, J17, J47-J49), on a small scenario
+''' Unit orders, turn processing and the game loop, on a small scenario
 ''' built through DataClass's own Add calls.
 ''' </summary>
 Public Class TurnTests
