@@ -239,8 +239,8 @@ Partial Public Class AIMatrix
                 Dim xy As Integer = x * height1 + y
                 location.CellStarts(xy) = spanLoBuilder.Count
                 'Determine ranges to search for
-                Dim yLo = Math.Max(0, CInt(y - radius))
-                Dim yHi = Math.Min(matHeight, CInt(y + radius))
+                Dim yLo = Math.Max(0, y - radius)
+                Dim yHi = Math.Min(matHeight, y + radius)
                 Dim xLo = x - radius, xHi = x + radius
                 ' On a looping map, columns are not clamped here. They are wrapped by one map
                 ' width below, so a radius must not exceed MapWidth + 1.
