@@ -527,7 +527,7 @@ Partial Public Class AITheater
                                             ElseIf Defend1.Value(moveX, moveY) < minimum * 3.5 Then
                                                 tempi = CInt(tempi * 0.5)
                                             ElseIf Defend1.Value(moveX, moveY) < minimum * 4.5 Then
-                                                tempi = CInt(tempi * 1)
+                                                tempi = tempi * 1
                                             ElseIf Defend1.Value(moveX, moveY) < minimum * 6 Then
                                                 tempi = CInt(tempi * 1.5)
                                             ElseIf Defend1.Value(moveX, moveY) < minimum * 8 Then

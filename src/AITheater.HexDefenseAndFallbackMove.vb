@@ -289,7 +289,7 @@ Partial Public Class AITheater
 
             'Neighbour Advance Evaluation
             If front.Stance = Stance.Ambush Then
-                bestTargetHexScore = CInt(bestTargetHexScore * 2 + 75)
+                bestTargetHexScore = bestTargetHexScore * 2 + 75
             End If
 
         End If
@@ -379,7 +379,7 @@ Partial Public Class AITheater
         End If
 
         If emphasisOnDistance = True And enemyDistance.Value(x, y) > 1 Then
-            totalScore = CInt(totalScore * Min(9, Max(1, enemyDistance.Value(x, y))))
+            totalScore = totalScore * Min(9, Max(1, enemyDistance.Value(x, y)))
         ElseIf enemyDistance.Value(x, y) > 1 Then
             ' Without distance emphasis the multiplier is the square root of the distance capped
             ' at 9. Example: distance 4 gives x2. With emphasis the multiplier is linear, up to
@@ -442,14 +442,14 @@ Partial Public Class AITheater
         Dim tempEvac As Boolean = EvacuateHex(x, y)
         If tempEvac Then
             If front.Stance = Stance.Ambush Then
-                totalScore -= CInt(150)
+                totalScore -= 150
             Else
-                totalScore -= CInt(250)
+                totalScore -= 250
             End If
         End If
 
         If Not FrontArea.Value(x, y) = front.FrontID And Not FrontAreaForAttack.Value(x, y) = front.FrontID Then
-            totalScore -= CInt(200)
+            totalScore -= 200
         End If
 
         Dim vpScore As Integer

@@ -440,7 +440,7 @@ Partial Public Class AITheater
         InitTotalTroops = GetInitialTotalTroops(temppublicthreatmatrix, temppublicownermatrix, 1)
         initFrontTroops = GetInitialFrontTroops(temppublicthreatmatrix, temppublicownermatrix, 1)
 
-        Setsupplymatrix(Me.FriendlySupplyAfterEnemyMove, temppublicownermatrix, CInt(1), False)
+        Setsupplymatrix(Me.FriendlySupplyAfterEnemyMove, temppublicownermatrix, 1, False)
 
         initEncRatio1 = GetTroopsRatioOutOfSupply(Me.FriendlySupplyAfterEnemyMove, temppublicthreatmatrix, temppublicownermatrix, 1)
         initEncRatio2 = GetTroopsFrontRatioOutOfSupply(Me.FriendlySupplyAfterEnemyMove, temppublicthreatmatrix, temppublicownermatrix, 1)
