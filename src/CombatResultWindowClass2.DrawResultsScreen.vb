@@ -1820,10 +1820,10 @@ Partial Public Class CombatResultWindowClass2
                                 End If
                                 If useZoom = 1 Then
                                     tmpBmp = BitmapStore.GetBitmap(picNr2, 0)
-                                    DrawMod.Draw(g, tmpBmp, posX + boxX + CInt((boxW - picW) / 2), posY + boxY + CInt((boxH - picH) * 0) - 12, -1 + CSng(iconColor.R / 255), -1 + CSng(iconColor.G / 255), -1 + CSng(iconColor.B / 255), CSng(iconColor.A / 255))
+                                    DrawMod.Draw(g, tmpBmp, posX + boxX + CInt((boxW - picW) / 2), posY + boxY + (boxH - picH) * 0 - 12, -1 + CSng(iconColor.R / 255), -1 + CSng(iconColor.G / 255), -1 + CSng(iconColor.B / 255), CSng(iconColor.A / 255))
                                 ElseIf useZoom = 0 Then
                                     tmpBmp = BitmapStore.GetBitmap(picNr2, 0)
-                                    DrawMod.DrawScaledColorized2(g, tmpBmp, posX + boxX + CInt((boxW - picW) / 2), posY + boxY + CInt((boxH - picH) * 0) - 4, boxW, boxH, 80, 80, CSng(iconColor.R / 255), CSng(iconColor.G / 255), CSng(iconColor.B / 255), CSng(iconColor.A / 255))
+                                    DrawMod.DrawScaledColorized2(g, tmpBmp, posX + boxX + CInt((boxW - picW) / 2), posY + boxY + (boxH - picH) * 0 - 4, boxW, boxH, 80, 80, CSng(iconColor.R / 255), CSng(iconColor.G / 255), CSng(iconColor.B / 255), CSng(iconColor.A / 255))
                                 End If
                                 If statusIcon > -1 Then
                                     flip2 = side = 1
