@@ -505,7 +505,7 @@ Partial Public Class CustomBitmapClass
         End If
 
         If characterAgeGroup > 25 Then
-            beardMod += (0.2 * (Math.Min(CInt(20), characterAgeGroup - 25) / 20))
+            beardMod += (0.2 * (Math.Min(20, characterAgeGroup - 25) / 20))
         End If
 
         ' Everything above 0.4 is halved, so 0.5 becomes 0.45.
@@ -619,7 +619,7 @@ Partial Public Class CustomBitmapClass
 
         ' Office 3 adds up to 0.25, reached from age group 31 ((31 - 18) / 50 = 0.26, capped).
         If plLeaderOffice = 3 Then
-            attitudeTemp += Math.Min(0.25, System.Math.Max(CInt(0), characterAgeGroup - 18) / 50)
+            attitudeTemp += Math.Min(0.25, System.Math.Max(0, characterAgeGroup - 18) / 50)
         End If
         If Not isMage Then
             If characterAgeGroup < 70 Then

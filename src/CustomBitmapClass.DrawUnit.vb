@@ -938,7 +938,7 @@ Partial Public Class CustomBitmapClass
                     If green = 0 Then green = blue
                     If green = 0 Then green = 1
                     Dim percf As Integer = Int(blue / green * 100)
-                    red = CInt(CInt(34) - Int(blue / green * 34))
+                    red = CInt(34 - Int(blue / green * 34))
                     If red < 0 Then red = 0
                     If blue > 0 Then
                         If bestsec >= 75 Then

@@ -68,7 +68,7 @@ Partial Public Class CustomBitmapClass
         seNewGfxPortraitCounter = -1
 
         For Each itm In dInfos
-            dInfo = CType(itm, IO.DirectoryInfo)
+            dInfo = itm
             Dim folderCode As String = dInfo.Name.ToLower
 
             ' The prefix may appear anywhere in the lower-cased folder name.
@@ -89,7 +89,7 @@ Partial Public Class CustomBitmapClass
                     Dim obj As New SeNewGfxPortraitClass(0, pGroup, fInfos.Length)
 
                     For Each step1 In fInfos
-                        Dim fInfo As IO.FileInfo = CType(step1, IO.FileInfo)
+                        Dim fInfo As IO.FileInfo = step1
                         Dim fileSplitId As Integer
                         Dim fileCode As String, fileCodeNoExt() As String
                         Dim fileInfoString() As String
@@ -192,7 +192,7 @@ Partial Public Class CustomBitmapClass
                     Dim obj As New SeNewGfxPortraitClass(pGroup, 0, fInfos.Length)
 
                     For Each step1 In fInfos
-                        Dim fInfo As IO.FileInfo = CType(step1, IO.FileInfo)
+                        Dim fInfo As IO.FileInfo = step1
                         Dim fileSplitId As Integer
                         Dim fileCode As String, fileCodeNoExt() As String
                         Dim fileInfoString() As String
