@@ -165,7 +165,7 @@ Public Class DynamicArea
                     textarea1 = New TextAreaClass2(game, de.element(i).w, CInt(de.element(i).h / de.element(i).lineHeight), game.BradatroFont4b, de.element(i).texty, de.element(i).lineHeight, Nothing, -1, -1, True, True, 0, False, de.element(i).color.R, de.element(i).color.G, de.element(i).color.B, de.element(i).color.A, False, True)
                     temp = textarea1.HeightUsed + de.element(i).y
                     If temp > textHeight Then
-                        textHeight = temp + CInt(de.element(i).lineHeight * 1) + 48
+                        textHeight = temp + de.element(i).lineHeight * 1 + 48
                     End If
                     ' The element's h is replaced by its measured wrapped height + one line + 48.
                     ' The maxY pass below and the row count in the drawing pass both depend on
@@ -180,7 +180,7 @@ Public Class DynamicArea
                         End If
                         temp = textarea2.HeightUsed + de.element(i).y
                         If temp > textHeight Then
-                            textHeight = temp + CInt(de.element(i).lineHeight * 1) + 48
+                            textHeight = temp + de.element(i).lineHeight * 1 + 48
                         End If
                         de.element(i).h = textarea2.HeightUsed + de.element(i).lineHeight * 1 + 48
                     End If
