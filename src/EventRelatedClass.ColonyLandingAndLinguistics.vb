@@ -267,7 +267,7 @@ Partial Public Class EventRelatedClass
             ' sea above about 83 %. With the 0.75 factor the bar is about 87.5 %, with the
             ' halving about 91.7 %, and at 30 or more never. Example: 95 % sea gives 20 / 6 -
             ' 1 = 2.33, so zoneHight 10 becomes 10 + 23 = 33.
-            currentNavyModifier = CSng(100 / CInt(Math.Max(5, (100 - zoneSeaPercentage)))) ' 1=100/100  0,5=100/200  0,25 =100/400
+            currentNavyModifier = CSng(100 / Math.Max(5, (100 - zoneSeaPercentage))) ' 1=100/100  0,5=100/200  0,25 =100/400
             currentNavyModifier = currentNavyModifier / 6 'x hier wird der unterteiler in sechs teile zerlegt
 
             If zoneErstellung = 10 Then
@@ -850,7 +850,7 @@ Partial Public Class EventRelatedClass
 
                         If InnerCounter = 0 Then
                             If BaseLandId > 0 Then
-                                allEnergy = CInt(allEnergy * BaseLandId)
+                                allEnergy = allEnergy * BaseLandId
                             End If
 
                             CurrentSorter.Add((CounterZ * 1000) + CounterI, allEnergy, CounterZ, CounterI, 0, 0, 0, True, False)

@@ -126,7 +126,7 @@ Partial Public Class EventRelatedClass
 
 
                         For Grass = 0 To game.Data.LandscapeTypeObj(HexRGB).BasicSpriteCounter
-                            Grass = CInt(Grass)
+                            Grass = Grass
 
                             ' Same test as for the pre hex picture, done for each of the three
                             ' variants of a basic sprite; a variant is only touched when its ID is

@@ -167,7 +167,7 @@ Partial Public Class EventRelatedClass
                     ' types 11 to 14 stay fixed for the whole game.
                     If usiNum1 < 10 Then strPosition1 += game.Data.Round
                     Dim TmpRand As New Random(strPosition1)
-                    ud = CInt(TmpRand.Next(0, 1000))
+                    ud = TmpRand.Next(0, 1000)
                 Else
                     ' Column 4 at 0 or below uses the shared generator, so the pick is not
                     ' repeatable.

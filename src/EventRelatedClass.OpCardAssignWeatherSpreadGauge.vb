@@ -174,21 +174,21 @@ Partial Public Class EventRelatedClass
 
                         ' The gun/HQ list is keyed by card type id in column 0. Columns 12-17 mean
                         ' different things per HQ type, as the mouseover texts below show.
-                        dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(1)))
-                        dUnitType1 = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(8)))
-                        dUnitType2 = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(9)))
+                        dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 1))
+                        dUnitType1 = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 8))
+                        dUnitType2 = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 9))
                         dHUID = 0
-                        dAirCraft = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(12)))
-                        dSoftAttack = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(13)))
-                        dHardAttack = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(14)))
-                        dFlakNeed = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(15)))
-                        dPotentialDamage = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(16)))
-                        dTrafficPoints = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(17)))
+                        dAirCraft = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 12))
+                        dSoftAttack = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 13))
+                        dHardAttack = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 14))
+                        dFlakNeed = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 15))
+                        dPotentialDamage = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 16))
+                        dTrafficPoints = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 17))
 
-                        dFormationClass = VB.Val(game.Data.StringListObj(dCheckLibID).GetData(0, dHQType, CInt(0)))
-                        dHQMinRange = VB.Val(game.Data.StringListObj(dCheckLibID).GetData(0, dHQType, CInt(2)))
-                        dHQMaxRange = VB.Val(game.Data.StringListObj(dCheckLibID).GetData(0, dHQType, CInt(3)))
-                        tempEventPicNr = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(6)))
+                        dFormationClass = VB.Val(game.Data.StringListObj(dCheckLibID).GetData(0, dHQType, 0))
+                        dHQMinRange = VB.Val(game.Data.StringListObj(dCheckLibID).GetData(0, dHQType, 2))
+                        dHQMaxRange = VB.Val(game.Data.StringListObj(dCheckLibID).GetData(0, dHQType, 3))
+                        tempEventPicNr = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 6))
 
                         ' Picture priority: column 6 if positive. Otherwise defaultEventPicNr ≤1
                         ' uses the column-2 value of the check list, 2 uses the column-3 value,
@@ -209,12 +209,12 @@ Partial Public Class EventRelatedClass
                             End If
                         End If
 
-                        Name = game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(2))
-                        Text = game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(3))
+                        Name = game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 2)
+                        Text = game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 3)
 
                         mouseover = ""
                         If game.Data.StringListObj(dGunHQType).Width >= 18 Then
-                            mouseover &= game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(18))
+                            mouseover &= game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 18)
                         End If
 
                         ' The blank-line separator follows the column-18 text only for types 1-8,
@@ -333,11 +333,11 @@ Partial Public Class EventRelatedClass
                             mouseover &= "• Each unit will receive portion of the toal equal to their manpower."
                         End If
 
-                        dCardPPCost = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(4)))
-                        dCardColorScheme = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(5)))
+                        dCardPPCost = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 4))
+                        dCardColorScheme = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 5))
                         ' dCardCat is reused: the cap from the card-type list has already been
                         ' applied for this row, and column 7 here is the display category.
-                        dCardCat = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, CInt(7)))
+                        dCardCat = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, dCardTypeID, 7))
 
                         game.Data.ActionCardObj(dActionCardID).Title = Name
                         game.Data.ActionCardObj(dActionCardID).Text = Text
@@ -421,7 +421,7 @@ Partial Public Class EventRelatedClass
             Dim c3 As Integer = game.Data.RegimeObj(game.Data.Turn).ActionCard(q2)
             Dim cardid As Integer = game.Data.ActionCardObj(c3).TempVar0
             If game.Data.ActionCardObj(c3).TempVar1 = 999888 And cardid > 0 Then
-                Dim type As Integer = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, CInt(1)))
+                Dim type As Integer = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, 1))
                 If type = 1 Then
                     game.Data.ActionCardObj(c3).AILabel = 3
                     game.Data.ActionCardObj(c3).AILabel2 = 1
@@ -441,12 +441,12 @@ Partial Public Class EventRelatedClass
                 ElseIf type = 6 Then
 
                     game.Data.ActionCardObj(c3).AILabel = 8
-                    dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, CInt(11)))
+                    dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, 11))
                     game.Data.ActionCardObj(c3).AILabel2 = dHQType
                 ElseIf type = 7 Then
 
-                    dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, CInt(12)))
-                    dGunDefense = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, CInt(13)))
+                    dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, 12))
+                    dGunDefense = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, 13))
 
                     ' Label 6 needs column 12 or column 13 positive, and label 7 needs both. With
                     ' neither, the label copied from the template stays.
@@ -464,9 +464,9 @@ Partial Public Class EventRelatedClass
                     game.Data.ActionCardObj(c3).AILabel = 1
                     ' Here column 8 is tried first and column 9 is the fallback, while the
                     ' mouseover text lets column 9 win over column 8.
-                    dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, CInt(8)))
+                    dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, 8))
                     If dHQType < 1 Then
-                        dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, CInt(9)))
+                        dHQType = VB.Val(game.Data.StringListObj(dGunHQType).GetData(0, cardid, 9))
                     End If
                     game.Data.ActionCardObj(c3).AILabel2 = dHQType
                 End If
@@ -729,8 +729,8 @@ Partial Public Class EventRelatedClass
 
         ' A dayType outside 1..4 leaves temperatureType as passed in, subject only to the final
         ' -6..16 clamp.
-        If dayType = 2 Then temperatureType = CInt(sdayLower + newAvgc)
-        If dayType = 4 Then temperatureType = CInt(sdayPerc + newAvgc)
+        If dayType = 2 Then temperatureType = sdayLower + newAvgc
+        If dayType = 4 Then temperatureType = sdayPerc + newAvgc
         If dayType = 3 Or dayType = 1 Then temperatureType = CInt((sdayLower + sdayPerc) / 2) + newAvgc
 
         If temperatureType > 16 Then temperatureType = 16

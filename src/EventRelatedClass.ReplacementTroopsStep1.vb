@@ -443,7 +443,7 @@ Partial Public Class EventRelatedClass
         ' With a zero slider, the button is added with flag 1 and a tooltip explaining why.
         If tmpSliderValue > 0 Then
             ' On click, the button sets CHOICE to column 0 of the chosen row.
-            Call IO_AddButton("Produce", mX1, mY1, 260, "CHOICE", tmpVal1, 0, "Order " & (CInt(tmpSliderValue * game.Data.ReinfRatio(tmpVal3))).ToString & " " & tmpText & " produced", i, 4)
+            Call IO_AddButton("Produce", mX1, mY1, 260, "CHOICE", tmpVal1, 0, "Order " & (tmpSliderValue * game.Data.ReinfRatio(tmpVal3)).ToString & " " & tmpText & " produced", i, 4)
         Else
             Call IO_AddButton("Produce", mX1, mY1, 260, "CHOICE", tmpVal1, 1, "You must move the slider to a non-zero number to allow a production order", i, 4)
         End If

@@ -228,7 +228,7 @@ Partial Public Class EventRelatedClass
                  & ", Difficulty to Extend: " & diceroll.ToString
             ' The button carries the mine as x * 1000 + y, so hex (12,7) becomes 12007; splitting
             ' it back only works while y stays below 1000.
-            data1 = CInt(MinesList.Id(counter) * 1000) + MinesList.Weight(counter)
+            data1 = MinesList.Id(counter) * 1000 + MinesList.Weight(counter)
 
             IO_AddText(story, xpos_icons, yheader_start, 1000, IO_ColNr.Black, IO_FontNr.Regular, False, False, False, False)
             IO_AddButton("Extend Mine", xpos_icons, yheader_start + 22, 220, "CHOICE", data1, 0, "Choose this Mine!", clickevent, 0)

@@ -232,7 +232,7 @@ Partial Public Class EventRelatedClass
                 ' the percentage applied to all three arrays.
                 For i2 = 0 To 99
                     If i2 = dat3 Or dat3 = -1 Then
-                        game.Data.SFTypeObj(i).AttackArt(i2) = CInt(game.Data.SFTypeObj(i).AttackArt(i2)) * (dat4 / 100)
+                        game.Data.SFTypeObj(i).AttackArt(i2) = game.Data.SFTypeObj(i).AttackArt(i2) * (dat4 / 100)
                         game.Data.SFTypeObj(i).AttackPower(i2) = game.Data.SFTypeObj(i).AttackPower(i2) * (dat4 / 100)
                         game.Data.SFTypeObj(i).AttackPowerDef(i2) = game.Data.SFTypeObj(i).AttackPowerDef(i2) * (dat4 / 100)
                     End If
@@ -250,7 +250,7 @@ Partial Public Class EventRelatedClass
                 If dat2 = 1 Then
                     For i2 = 0 To 99
                         If i2 = dat3 Or dat3 = -1 Then
-                            game.Data.SFTypeObj(i).AttackArt(i2) = CInt(game.Data.SFTypeObj(i).AttackArt(i2)) * dat4 / 100
+                            game.Data.SFTypeObj(i).AttackArt(i2) = game.Data.SFTypeObj(i).AttackArt(i2) * dat4 / 100
                             game.Data.SFTypeObj(i).AttackPower(i2) = game.Data.SFTypeObj(i).AttackPower(i2) * dat4 / 100
                         End If
                     Next
@@ -272,7 +272,7 @@ Partial Public Class EventRelatedClass
             If (i = dat1 Or dat1 = -1) AndAlso dat2 = 1 Then
                 For i2 = 0 To 99
                     If i2 = dat3 Or dat3 = -1 Then
-                        game.Data.SFTypeObj(i).AttackArt(i2) = CInt(game.Data.SFTypeObj(i).AttackArt(i2)) * dat4 / 100
+                        game.Data.SFTypeObj(i).AttackArt(i2) = game.Data.SFTypeObj(i).AttackArt(i2) * dat4 / 100
                     End If
                 Next
             End If

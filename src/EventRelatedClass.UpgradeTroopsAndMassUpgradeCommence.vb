@@ -87,7 +87,7 @@ Partial Public Class EventRelatedClass
         Dim soldiers1 As Integer = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(62)
         Dim soldiers2 As Integer = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(62)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             ' IL holds the need for one troop and IL_cost the need times curQty. Both lists get
@@ -98,7 +98,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(63)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(63)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(8, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -107,7 +107,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(64)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(64)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(13, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -116,7 +116,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(65)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(65)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(14, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -125,7 +125,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(66)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(66)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(4, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -134,7 +134,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(67)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(67)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(3, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -229,7 +229,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(62)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(62)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(2, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -238,7 +238,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(63)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(63)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(8, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -247,7 +247,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(64)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(64)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(13, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -256,7 +256,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(65)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(65)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(14, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -265,7 +265,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(66)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(66)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(4, soldiers, 0, 0, 0, 0, 0, True, False, False)
@@ -274,7 +274,7 @@ Partial Public Class EventRelatedClass
         soldiers1 = game.Data.SFTypeObj(ChoiceNr).SFTypeVar(67)
         soldiers2 = game.Data.SFTypeObj(SFTypeFromNR).SFTypeVar(67)
         If (soldiers1 > 0) Or (soldiers2 > 0) Then
-            Dim soldiers As Integer = Math.Max(0, CInt(soldiers1 - soldiers2))
+            Dim soldiers As Integer = Math.Max(0, soldiers1 - soldiers2)
             If soldiers1 > 0 Then soldiers += Math.Max(1, CInt(Math.Ceiling(soldiers1 / 3)))
             If soldiers > soldiers1 Then soldiers = soldiers1
             IL.AddWeight(3, soldiers, 0, 0, 0, 0, 0, True, False, False)

@@ -499,7 +499,7 @@ Partial Public Class EventRelatedClass
                     t4 = CInt(t4 * 2.5)
                 ElseIf t6 > 9800 Then
                     t5 = CInt(t5 / 3)
-                    t4 = CInt(t4 * 2)
+                    t4 = t4 * 2
                 ElseIf t6 > 7200 Then
                     t5 = CInt(t5 / 2)
                     t4 = CInt(t4 * 1.66)

@@ -269,7 +269,7 @@ Partial Public Class EventRelatedClass
                     ' Each day a quarter of the excess is removed, rounded, with at least 1 point.
                     ' Happiness 98 against a target of 90 loses 2, and an excess of 2 still loses
                     ' 1.
-                    counter = CInt(hed.workerHapiness - tempValue) * 0.25
+                    counter = (hed.workerHapiness - tempValue) * 0.25
                     If 1 > counter Then counter = 1
                     hed.workerHapiness -= counter
                     If 0 > hed.workerHapiness Then hed.workerHapiness = 0
