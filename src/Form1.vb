@@ -1412,7 +1412,7 @@ Public Class Form1
             Found = True
         End If
 
-        If e.KeyChar >= CChar(ChrW(128)) And e.KeyChar <= CChar(ChrW(165)) Then
+        If e.KeyChar >= ChrW(128) And e.KeyChar <= ChrW(165) Then
             Found = True
 
         End If
@@ -1935,10 +1935,10 @@ Public Class Form1
                 End If
             Else
                 Game.EditObj.ScrollDir = 0
-                If tempX >= CType(Game.ScreenWidth - tempedgeBigger, Integer) Then
+                If tempX >= Game.ScreenWidth - tempedgeBigger Then
                     Game.EditObj.ScrollDir = 2
                 End If
-                If tempY >= CType(Game.ScreenHeight - tempedgeBigger, Integer) Then
+                If tempY >= Game.ScreenHeight - tempedgeBigger Then
                     Game.EditObj.ScrollDir = 3
                 End If
                 If tempY <= 1 Then
