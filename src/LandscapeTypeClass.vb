@@ -305,7 +305,7 @@ Imports System.Runtime.Serialization
             End Try
 
             Try
-                SpecialLayer6 = CType(info.GetBoolean("SpecialLayer6"), Boolean)
+                SpecialLayer6 = info.GetBoolean("SpecialLayer6")
             Catch
                 SpecialLayer6 = False
             End Try
@@ -320,13 +320,13 @@ Imports System.Runtime.Serialization
         CheckUpperBound(OverIsTop, BasicSpriteCounter)
         CheckUpperBound(BasicSpriteRandom, BasicSpriteCounter)
 
-        SpecialLayer = CType(info.GetBoolean("SpecialLayer"), Boolean)
+        SpecialLayer = info.GetBoolean("SpecialLayer")
         LayerSpriteFileName = CType(info.GetValue("LayerSpriteFileName", LayerSpriteFileName.GetType), String())
         ' Forces exactly 65 entries whatever length was stored, so the loops over indices 1..64
         ' stay in range. Entries past the stored length become Nothing.
         ReDim Preserve LayerSpriteFileName(64)
-        OverridesCount = CType(info.GetInt32("OverridesCount"), Integer)
-        OverridesZ = CType(info.GetInt32("OverridesZ"), Integer)
+        OverridesCount = info.GetInt32("OverridesCount")
+        OverridesZ = info.GetInt32("OverridesZ")
 
 
         ' When OverridesCount is -1 the OverridesType key is not read at all, and a single-entry
@@ -348,7 +348,7 @@ Imports System.Runtime.Serialization
             ' OverridesCount2 and its array are read in one Try, so a failure in either resets the
             ' list to empty (count -1).
             Try
-                OverridesCount2 = CType(info.GetInt32("OverridesCount2"), Integer)
+                OverridesCount2 = info.GetInt32("OverridesCount2")
 
                 If (OverridesCount2 > -1) Then
                     OverridesType2 = CType(info.GetValue("OverridesType2", OverridesType2.GetType), Integer())
@@ -369,8 +369,8 @@ Imports System.Runtime.Serialization
         ' tail.
         ReDim Preserve MoveCost(99)
 
-        BuildGround = CType(info.GetInt32("BuildGround"), Integer)
-        IsSea = CType(info.GetBoolean("IsSea"), Boolean)
+        BuildGround = info.GetInt32("BuildGround")
+        IsSea = info.GetBoolean("IsSea")
 
         DefBonus = CType(info.GetValue("DefBonus", DefBonus.GetType), Single())
         DefBonusMax = CType(info.GetValue("DefBonusMax", DefBonusMax.GetType), Single())
@@ -383,16 +383,16 @@ Imports System.Runtime.Serialization
         ' Boolean to 0 or 1, and CType turns that back into False or True.
         CanBuildRoad = CType(info.GetInt32("CanBuildRoad"), Boolean)
 
-        HidePts = CType(info.GetInt32("HidePts"), Integer)
+        HidePts = info.GetInt32("HidePts")
         RoadCostModifier = CType(info.GetSingle("RoadCostModifier"), Single)
 
-        PreHexPicFileName = CType(info.GetString("PreHexPicFileName"), String)
-        AIBlock = CType(info.GetInt32("AIBlock"), Integer)
-        CanParadrop = CType(info.GetBoolean("CanParadrop"), Boolean)
+        PreHexPicFileName = info.GetString("PreHexPicFileName")
+        AIBlock = info.GetInt32("AIBlock")
+        CanParadrop = info.GetBoolean("CanParadrop")
 
         ' Unlike most flags, a missing CanAmph defaults to True.
         Try
-            CanAmph = CType(info.GetBoolean("CanAmph"), Boolean)
+            CanAmph = info.GetBoolean("CanAmph")
         Catch ex As Exception
             CanAmph = True
         End Try
@@ -400,9 +400,9 @@ Imports System.Runtime.Serialization
         ' One Try covers all three colour values, so if any one is missing, all three become -1
         ' together.
         Try
-            Red = CType(info.GetInt32("Red"), Integer)
-            Green = CType(info.GetInt32("Green"), Integer)
-            Blue = CType(info.GetInt32("Blue"), Integer)
+            Red = info.GetInt32("Red")
+            Green = info.GetInt32("Green")
+            Blue = info.GetInt32("Blue")
 
         Catch ex As Exception
             Red = -1
@@ -415,7 +415,7 @@ Imports System.Runtime.Serialization
         ' Otherwise they are forced to 0 and False even if the keys exist.
         If (TGame.Data.Product >= 6) Then
             Try
-                Obstruction = CType(info.GetInt32("Obstruction"), Integer)
+                Obstruction = info.GetInt32("Obstruction")
             Catch ex As Exception
                 Obstruction = 0
             End Try
@@ -469,7 +469,7 @@ Imports System.Runtime.Serialization
         Else
 
             Try
-                Interior = CType(info.GetBoolean("Interior"), Boolean)
+                Interior = info.GetBoolean("Interior")
             Catch
                 Interior = False
             End Try
@@ -489,25 +489,25 @@ Imports System.Runtime.Serialization
             End Try
 
             Try
-                ExtraExterior = CType(info.GetInt32("ExtraExterior"), Integer)
+                ExtraExterior = info.GetInt32("ExtraExterior")
             Catch
                 ExtraExterior = -1
             End Try
 
             Try
-                ExtraExteriorSame = CType(info.GetBoolean("ExtraExteriorSame"), Boolean)
+                ExtraExteriorSame = info.GetBoolean("ExtraExteriorSame")
             Catch
                 ExtraExteriorSame = False
             End Try
 
             Try
-                BlackedOut = CType(info.GetBoolean("BlackedOut"), Boolean)
+                BlackedOut = info.GetBoolean("BlackedOut")
             Catch
                 BlackedOut = False
             End Try
 
             Try
-                PreHexBorder = CType(info.GetInt32("PreHexBorder"), Integer)
+                PreHexBorder = info.GetInt32("PreHexBorder")
             Catch
                 PreHexBorder = -1
             End Try
@@ -535,9 +535,9 @@ Imports System.Runtime.Serialization
                 ' 0..BasicSpriteCounter. If even the string form is missing, every slot gets the
                 ' transparent placeholder.
                 Try
-                    SidewaysSpriteFileName1(0) = CType(info.GetString("SidewaysSpriteFileName1"), String)
-                    SidewaysSpriteFileName2(0) = CType(info.GetString("SidewaysSpriteFileName2"), String)
-                    SidewaysSpriteFileName3(0) = CType(info.GetString("SidewaysSpriteFileName3"), String)
+                    SidewaysSpriteFileName1(0) = info.GetString("SidewaysSpriteFileName1")
+                    SidewaysSpriteFileName2(0) = info.GetString("SidewaysSpriteFileName2")
+                    SidewaysSpriteFileName3(0) = info.GetString("SidewaysSpriteFileName3")
 
                     For i As Integer = 1 To BasicSpriteCounter
                         SidewaysSpriteFileName1(i) = SidewaysSpriteFileName1(0)
@@ -560,47 +560,47 @@ Imports System.Runtime.Serialization
             CheckUpperBound(SidewaysSpriteFileName3, BasicSpriteCounter)
 
             Try
-                SheetFileName = CType(info.GetString("SheetFileName"), String)
-                UseSheet = CType(info.GetBoolean("UseSheet"), Boolean)
+                SheetFileName = info.GetString("SheetFileName")
+                UseSheet = info.GetBoolean("UseSheet")
             Catch ex As Exception
                 SheetFileName = "systemgraphics/trans.bmp"
                 UseSheet = False
             End Try
 
             Try
-                Description = CType(info.GetString("Description"), String)
+                Description = info.GetString("Description")
             Catch
                 Description = ""
             End Try
 
             Try
-                DontShowInList = CType(info.GetBoolean("DontShowInList"), Boolean)
+                DontShowInList = info.GetBoolean("DontShowInList")
             Catch
                 DontShowInList = False
             End Try
 
             Try
-                NavyOverride = CType(info.GetInt32("NavyOverride"), Integer)
-                AirOverride = CType(info.GetInt32("AirOverride"), Integer)
+                NavyOverride = info.GetInt32("NavyOverride")
+                AirOverride = info.GetInt32("AirOverride")
             Catch
                 NavyOverride = -1
                 AirOverride = -1
             End Try
 
             Try
-                Transparent = CType(info.GetBoolean("Transparent"), Boolean)
+                Transparent = info.GetBoolean("Transparent")
             Catch ex As Exception
                 Transparent = False
             End Try
 
             Try
-                NoPortReq = CType(info.GetBoolean("NoPortReq"), Boolean)
+                NoPortReq = info.GetBoolean("NoPortReq")
             Catch ex As Exception
                 NoPortReq = False
             End Try
 
             Try
-                PreHexTextureFileName = CType(info.GetString("PreHexTextureFileName"), String)
+                PreHexTextureFileName = info.GetString("PreHexTextureFileName")
                 UsePreHexTexture = info.GetBoolean("UsePreHexTexture")
             Catch ex As Exception
                 PreHexTextureFileName = "systemgraphics/trans.bmp"
@@ -611,8 +611,8 @@ Imports System.Runtime.Serialization
             End Try
 
             Try
-                SheetTextureFileName = CType(info.GetString("SheetTextureFileName"), String)
-                useSheetTexture = CType(info.GetBoolean("useSheetTexture"), Boolean)
+                SheetTextureFileName = info.GetString("SheetTextureFileName")
+                useSheetTexture = info.GetBoolean("useSheetTexture")
 
             Catch ex As Exception
                 SheetTextureFileName = "systemgraphics/trans.bmp"
@@ -622,7 +622,7 @@ Imports System.Runtime.Serialization
 
 
             Try
-                UsePreHexBorderTexture = CType(info.GetBoolean("UsePreHexBorderTexture"), Boolean)
+                UsePreHexBorderTexture = info.GetBoolean("UsePreHexBorderTexture")
 
             Catch
                 UsePreHexBorderTexture = False
@@ -630,7 +630,7 @@ Imports System.Runtime.Serialization
             End Try
 
             Try
-                usePreHexBorderOwnZ = CType(info.GetBoolean("UsePreHexBorderOwnZ"), Boolean)
+                usePreHexBorderOwnZ = info.GetBoolean("UsePreHexBorderOwnZ")
 
             Catch
                 usePreHexBorderOwnZ = False
@@ -639,7 +639,7 @@ Imports System.Runtime.Serialization
 
 
             Try
-                UsePreHexTextureAndRegularPreHex = CType(info.GetBoolean("UsePreHexTextureAndRegularPreHex"), Boolean)
+                UsePreHexTextureAndRegularPreHex = info.GetBoolean("UsePreHexTextureAndRegularPreHex")
 
             Catch
                 UsePreHexTextureAndRegularPreHex = False
@@ -670,19 +670,19 @@ Imports System.Runtime.Serialization
 
 
             Try
-                fwBlocked = CType(info.GetInt32("fwBlocked"), Integer)
+                fwBlocked = info.GetInt32("fwBlocked")
             Catch
                 fwBlocked = 0
             End Try
 
             Try
-                useRoadClear = CType(info.GetBoolean("useRoadClear"), Boolean)
+                useRoadClear = info.GetBoolean("useRoadClear")
             Catch ex As Exception
                 useRoadClear = False
             End Try
 
             Try
-                interConnectRoadType = CType(info.GetInt32("interConnectRoadType"), Integer)
+                interConnectRoadType = info.GetInt32("interConnectRoadType")
             Catch ex As Exception
                 interConnectRoadType = -1
             End Try
