@@ -430,7 +430,7 @@ Later1:                         If hasmove = 1 Then 'one tempint has been added 
             If TempUnitScore(i) > 1 Then
                 powerpart = game.Data.UnitObj(i).TempUnitPower / AllUnitPower
                 stackpart = 1 / TempUnitScore(i) 'TotScore stores the amount of times a unit has been able to be counted as supporting?  Is used as power in AllUnitPower later so the less times a unit is counted the more its power will be! 
-                greatness = ((CInt(TScoreJustThisUnitPotent(i)) / CInt(TempUnitScore(i)) + 100) / 100)
+                greatness = ((TScoreJustThisUnitPotent(i) / TempUnitScore(i) + 100) / 100)
                 ' For example, a score of 1000, a power share of 0.25, a count of 2 and an average
                 ' potent of 50 (greatness 1.5) give 1000 * 0.25 * 0.5 / 1.5, which is about 83.
                 blockcount = CInt(ScoreCounter * powerpart * stackpart / greatness)

@@ -175,7 +175,7 @@ Partial Public Class NewAIClass
                             ElseIf game.Data.UnitObj(EnemyUnit).SupplyConsume > STRATEGY_MINIMUMEPATURN Then
                                 pScore = Max(ROLEARMOUR, game.HandyFunctionsObj.GetAverageRdn(EnemyUnit) - 25)
                             Else
-                                pScore = Max(ROLEARMOUR, game.HandyFunctionsObj.GetAverageRdn(EnemyUnit) - CInt(STRATEGY_MINIMUMEPATURN))
+                                pScore = Max(ROLEARMOUR, game.HandyFunctionsObj.GetAverageRdn(EnemyUnit) - STRATEGY_MINIMUMEPATURN)
                             End If
 
                             ' Adds a flat margin of 15 to the budget.

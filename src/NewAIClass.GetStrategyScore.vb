@@ -672,7 +672,7 @@ Partial Public Class NewAIClass
                 If game.Data.UnitObj(i).AIGroup = grp And game.Data.UnitObj(i).X > -1 And (game.Data.UnitObj(i).TempCategory = CatOnly Or CatOnly = -1) Then
                     For c = 0 To game.Data.UnitObj(i).SFCount
                         h = game.Data.UnitObj(i).SFList(c)
-                        t = CInt((game.Data.SFTypeObj(game.Data.SFObj(h).Type).PowerPts) * game.Data.SFObj(h).Qty)
+                        t = (game.Data.SFTypeObj(game.Data.SFObj(h).Type).PowerPts) * game.Data.SFObj(h).Qty
                         total += t * game.Data.SFObj(h).CurrentEntrench
                         tot += t
 
@@ -700,7 +700,7 @@ Partial Public Class NewAIClass
                         If (game.Data.UnitObj(i).TempCategory = CatOnly Or CatOnly = -1) Then
                             For c = 0 To game.Data.UnitObj(i).SFCount
                                 h = game.Data.UnitObj(i).SFList(c)
-                                t = CInt((game.Data.SFTypeObj(game.Data.SFObj(h).Type).PowerPts) * game.Data.SFObj(h).Qty)
+                                t = (game.Data.SFTypeObj(game.Data.SFObj(h).Type).PowerPts) * game.Data.SFObj(h).Qty
                                 total += t * game.Data.SFObj(h).CurrentEntrench
                                 tot += t
                             Next c

@@ -486,7 +486,7 @@ Partial Public Class NewAIClass
                             'is field we are checking within supply distance of unit
                             If SupplyMatrixOpHQReal(pos.x, pos.y) <= game.Data.RuleVar(53) Then
                                 posCameFrom = SupplyMatrixOpHQRealCameFrom(pos.x, pos.y)
-                                If CInt(ptemp3(posCameFrom.x, posCameFrom.y)) = 0 Then
+                                If ptemp3(posCameFrom.x, posCameFrom.y) = 0 Then
                                     If GetGameDataTurn() = GetRegime(TempCounterOwner(posCameFrom.x, posCameFrom.y)) Or game.Data.MapObj(0).HexObj(posCameFrom.x, posCameFrom.y).Regime = -1 Then
                                         pos = posCameFrom
 
@@ -506,7 +506,7 @@ Partial Public Class NewAIClass
                             'check if we can use free supply from an enemy unit or allied unit we go through (but only when within 0.5 range of supply unit)
                             If CurrentData = 0 And SupplyMatrixOpHQPrognosis(pos.x, pos.y) <= game.Data.RuleVar(53) Then
                                 posCameFrom = SupplyMatrixOpHQPrognosisCameFrom(pos.x, pos.y)
-                                If CInt(ptemp3(posCameFrom.x, posCameFrom.y)) = 0 Then
+                                If ptemp3(posCameFrom.x, posCameFrom.y) = 0 Then
                                     If GetGameDataTurn() = GetRegime(TempCounterOwner(posCameFrom.x, posCameFrom.y)) Or game.Data.MapObj(0).HexObj(posCameFrom.x, posCameFrom.y).Regime = -1 Then
                                         pos = posCameFrom
                                         CurrentData = 1
@@ -522,7 +522,7 @@ Partial Public Class NewAIClass
                                     tmpCoord = game.HandyFunctionsObj.HexNeighbour(pos.x, pos.y, 0, j)
                                     If tmpCoord.onmap Then
                                         If GetRegime(game.Data.Turn) = GetRegime(TempCounterOwner(tmpCoord.x, tmpCoord.y)) Then
-                                            If CInt(ptemp3(tmpCoord.x, tmpCoord.y)) = 0 Then
+                                            If ptemp3(tmpCoord.x, tmpCoord.y) = 0 Then
                                                 If SupplyMatrixOpHQPrognosis(tmpCoord.x, tmpCoord.y) < game.Data.RuleVar(53) Then
                                                     If posCameFrom.onmap = False Then
                                                         posCameFrom = tmpCoord
