@@ -152,7 +152,7 @@ Partial Public Class ProcessingClass
                             RemoveBase = False
                             If game.Data.LocTypeObj(game.Data.LocObj(.Location2).Type).isSupplySource = True Then
 
-                                SourceLoc = CInt(.Location2)
+                                SourceLoc = .Location2
                                 ' A source is removed only when it received nothing (supplyIn
                                 ' and fuelIn not above zero) and also holds no supply and no
                                 ' fuel. The deplete-mode reset below leaves supplyIn and

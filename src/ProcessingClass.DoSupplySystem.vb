@@ -272,7 +272,7 @@ Partial Public Class ProcessingClass
                                 For p = 0 To subUnits.Counter
                                     ' Data2 = 1 marks a unit beyond RuleVar(3). Units marked 1 get
                                     ' nothing from this HQ this turn.
-                                    If CInt(game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y)) > game.Data.RuleVar(3) Then
+                                    If game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y) > game.Data.RuleVar(3) Then
                                         subUnits.Data2(p) = 1
                                     Else
                                         subUnits.Data2(p) = 0
@@ -337,7 +337,7 @@ Partial Public Class ProcessingClass
                                                 End If
 
                                                 If retry = False Then
-                                                    If CInt(game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y)) > game.Data.RuleVar(3) Then
+                                                    If game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y) > game.Data.RuleVar(3) Then
                                                         subUnits.Data2(p) = 1
                                                     End If
                                                 End If
@@ -355,7 +355,7 @@ Partial Public Class ProcessingClass
 
 
                                         unitNr = subUnits.Id(p)
-                                        amount = CInt(subUnits.Data1(p))
+                                        amount = subUnits.Data1(p)
 
                                         requested = amount
 
@@ -366,9 +366,9 @@ Partial Public Class ProcessingClass
                                         deliveryPercent = 100
 
 
-                                        If CInt(game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y)) > game.Data.RuleVar(51) Then deliveryPercent = 75
-                                        If CInt(game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y)) > game.Data.RuleVar(52) Then deliveryPercent = 50
-                                        If CInt(game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y)) > game.Data.RuleVar(53) Then deliveryPercent = 25
+                                        If game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y) > game.Data.RuleVar(51) Then deliveryPercent = 75
+                                        If game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y) > game.Data.RuleVar(52) Then deliveryPercent = 50
+                                        If game.EditObj.TempValue(game.Data.UnitObj(subUnits.Id(p)).Map).Value(game.Data.UnitObj(subUnits.Id(p)).X, game.Data.UnitObj(subUnits.Id(p)).Y) > game.Data.RuleVar(53) Then deliveryPercent = 25
                                         ' Rule 434 rescales the distance percent against the
                                         ' unit's own request percent. Example: 50 percent against
                                         ' SOSupReqPercent 80 gives Int(5000/80) = 62. A request
@@ -523,7 +523,7 @@ Partial Public Class ProcessingClass
         For i = 0 To game.Data.UnitCounter
             If game.Data.UnitObj(i).Regime = game.Data.Turn Then
                 If supplyRequested(i) > 0 Then
-                    game.Data.UnitObj(i).LastSupplyPercent = CInt(Int((CInt(supplyReceived(i)) / CInt(supplyRequested(i))) * 100))
+                    game.Data.UnitObj(i).LastSupplyPercent = CInt(Int((supplyReceived(i) / supplyRequested(i)) * 100))
                 Else
                     game.Data.UnitObj(i).LastSupplyPercent = -1
                 End If

@@ -414,7 +414,7 @@ Partial Public Class ProcessingClass
 
 				' The pathfinder's cost to reach the stop hex is charged once for the whole path,
 				' not per step.
-				game.Data.UnitObj(unr).MoveAPSpent += CInt(game.EditObj.TempValue(map2).Value(x2, y2))
+				game.Data.UnitObj(unr).MoveAPSpent += game.EditObj.TempValue(map2).Value(x2, y2)
 
 				Dim transport1 As New SimpleList
 				If game.Data.Product >= 5 Then
@@ -462,7 +462,7 @@ Partial Public Class ProcessingClass
 						If game.Data.RuleVar(321) = 1 And game.Data.RegimeObj(game.Data.UnitObj(unr).Regime).AI = False Then
 							game.Data.SFObj(tempSF).EP = 0
 						End If
-						game.Data.SFObj(tempSF).Ap = CInt(game.Data.SFObj(tempSF).Ap - game.EditObj.TempValue(map2).Value(x2, y2))
+						game.Data.SFObj(tempSF).Ap = game.Data.SFObj(tempSF).Ap - game.EditObj.TempValue(map2).Value(x2, y2)
 
 						If game.Data.RuleVar(EventRelatedClass.eRuleVar.itemClassSetup) > 0 Then
 							'+ make ammo items for the unit stack
@@ -596,9 +596,9 @@ Partial Public Class ProcessingClass
 									tempCount = game.Data.SFObj(game.Data.UnitObj(c).SFList(e)).Qty
 									If game.Data.SFTypeObj(tempItemType).CarryCap > 0 Then
 										If game.Data.UnitObj(c).moveMode = 1 Then
-											transportreadinessloss += CInt(game.Data.SFTypeObj(tempItemType).ReadinessLoss * tempCount)
+											transportreadinessloss += game.Data.SFTypeObj(tempItemType).ReadinessLoss * tempCount
 										Else
-											transportreadinessloss += CInt(game.Data.SFTypeObj(tempItemType).ReadinessLoss * tempCount)
+											transportreadinessloss += game.Data.SFTypeObj(tempItemType).ReadinessLoss * tempCount
 										End If
 										count += tempCount
 									End If
@@ -667,7 +667,7 @@ Partial Public Class ProcessingClass
 							cont2 += 1
 						End If
 						If game.Data.RegimeObj(game.Data.UnitObj(unr).Regime).AI = False Or game.Data.RuleVar(995) = 0 Then
-							game.Data.SFObj(tempSF).Rdn = CInt(game.Data.SFObj(tempSF).Rdn - cont2)
+							game.Data.SFObj(tempSF).Rdn = game.Data.SFObj(tempSF).Rdn - cont2
 						ElseIf game.Data.RegimeObj(game.Data.UnitObj(unr).Regime).AI = True Or game.Data.RuleVar(995) = 2 Then
 							game.Data.SFObj(tempSF).Rdn = CInt(game.Data.SFObj(tempSF).Rdn - cont2 / 2)
 						End If

@@ -302,7 +302,7 @@ Partial Public Class ProcessingClass
 
                             compWeight = oldWeight
 
-                            bonusPortPtsFrom = CInt(game.Data.MapObj(0).HexObj(fromID, aPort).GetHexLibVarValue(portPtsLibVarID))
+                            bonusPortPtsFrom = game.Data.MapObj(0).HexObj(fromID, aPort).GetHexLibVarValue(portPtsLibVarID)
 
                             xl = "Hex " + fromID.ToString + "," + aPort.ToString + " had " + bonusPortPtsFrom.ToString + " Port Points and requests for " + oldWeight.ToString + " Logistical Points of usage."
 
@@ -332,7 +332,7 @@ Partial Public Class ProcessingClass
 
                             compWeight2 = oldWeight2
 
-                            bonusPortPtsTo = CInt(game.Data.MapObj(0).HexObj(toID, bPort).GetHexLibVarValue(portPtsLibVarID))
+                            bonusPortPtsTo = game.Data.MapObj(0).HexObj(toID, bPort).GetHexLibVarValue(portPtsLibVarID)
 
                             ' A target hex not held by the turn regime gives no port points, so
                             ' all arriving load counts as excess.
@@ -538,7 +538,7 @@ Partial Public Class ProcessingClass
 
                         compWeight = oldWeight
 
-                        bonusPortPtsFrom = CInt(game.Data.MapObj(0).HexObj(fromID, aPort).GetHexLibVarValue(portPtsLibVarID))
+                        bonusPortPtsFrom = game.Data.MapObj(0).HexObj(fromID, aPort).GetHexLibVarValue(portPtsLibVarID)
 
 
                         If oldWeight > bonusPortPtsFrom Then
@@ -565,7 +565,7 @@ Partial Public Class ProcessingClass
                         compWeight2 = oldWeight2
 
 
-                        bonusPortPtsTo = CInt(game.Data.MapObj(0).HexObj(toID, bPort).GetHexLibVarValue(portPtsLibVarID))
+                        bonusPortPtsTo = game.Data.MapObj(0).HexObj(toID, bPort).GetHexLibVarValue(portPtsLibVarID)
 
                         If game.Data.MapObj(0).HexObj(toID, bPort).Regime <> game.Data.Turn Then
                             bonusPortPtsTo = 0

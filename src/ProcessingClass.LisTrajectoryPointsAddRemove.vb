@@ -127,7 +127,7 @@ Partial Public Class ProcessingClass
         'het is hetzelfde als de movement, dus MovementCoords heeft dezelfde waardes.
 
         'foute navalcostdivider, de ingestelde waarde wordt op 1 gezet
-        If CInt(game.Data.Designer) < CInt(196) Then navalCostDivider = 1
+        If CInt(game.Data.Designer) < 196 Then navalCostDivider = 1
 
         ' Only human regimes take the cached path, and baseWeight is always passed on as 1 there.
         If SEuseMidcore And Not game.Data.RegimeObj(game.Data.Turn).AI And CInt(Val(game.Data.Designer)) >= 190 Then
@@ -435,7 +435,7 @@ Partial Public Class ProcessingClass
 
         End If
 
-        If CInt(game.Data.Designer) < CInt(196) Then navalCostDivider = 1
+        If CInt(game.Data.Designer) < 196 Then navalCostDivider = 1
 
         ' One threshold is drawn per call, and every remainder then gets the same chance of an
         ' extra point. This differs from the fixed 25, 50 and 75 percent in the other path.

@@ -286,7 +286,7 @@ Partial Public Class ProcessingClass
         ReDim FixedLogtRansfer(game.Data.StringListObj(LrStr).GetHighestValue(0, False) + 1)
 
 
-        For LisTransfer = 0 To CInt(game.Data.StringListObj(LrStr).Length)
+        For LisTransfer = 0 To game.Data.StringListObj(LrStr).Length
 
             FixedLogtRansfer(CInt(Val(game.Data.StringListObj(LrStr).Data(LisTransfer, 0)))) = CInt(Val(game.Data.StringListObj(LrStr).Data(LisTransfer, 3)))
 
