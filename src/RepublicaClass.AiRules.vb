@@ -263,7 +263,7 @@ Partial Public Class RepublicaClass
             If DemocraticIndex < DIndex Then
                 ' The chance to gain a point is (target - index) / 10. Target 60 with an index of
                 ' 55 gives Next(0,10) < 5, which is 50%. A gap of 10 or more always adds 1.
-                If CInt(RandyNumber.Next(0, 10)) < DIndex - DemocraticIndex Then
+                If RandyNumber.Next(0, 10) < DIndex - DemocraticIndex Then
                     DemocraticIndex = DemocraticIndex + 1
                     game.Data.StringListObj(AIDataID).SetData2(0, WhoID, 1, "democracy", 2, DemocraticIndex, False)
                 End If
@@ -316,7 +316,7 @@ Partial Public Class RepublicaClass
             If MeritocraticIndex < MIndex Then
                 ' Same rule as democracy: the target is 60 + feudal level * 10, and each gap point
                 ' adds 10% chance.
-                If CInt(RandyNumber.Next(0, 10)) < MIndex - MeritocraticIndex Then
+                If RandyNumber.Next(0, 10) < MIndex - MeritocraticIndex Then
                     MeritocraticIndex = MeritocraticIndex + 1
                     game.Data.StringListObj(AIDataID).SetData2(0, WhoID, 1, "meritocracy", 2, MeritocraticIndex, False)
                 End If
@@ -352,7 +352,7 @@ Partial Public Class RepublicaClass
             Dim AIndex As Integer = 60 + DSSfanaticLevel * 10
             If AutocraticIndex < AIndex Then
                 ' Same rule as democracy: the target is 60 + fanatic level * 10.
-                If CInt(RandyNumber.Next(0, 10)) < AIndex - AutocraticIndex Then
+                If RandyNumber.Next(0, 10) < AIndex - AutocraticIndex Then
                     AutocraticIndex = AutocraticIndex + 1
                     game.Data.StringListObj(AIDataID).SetData2(0, WhoID, 1, "autocracy", 2, AutocraticIndex, False)
                 End If

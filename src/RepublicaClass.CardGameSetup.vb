@@ -263,7 +263,7 @@ Partial Public Class RepublicaClass
                         Case Is < 90
                             tempWordScoreOrig = CInt((tempWordScoreOrig * 1.5))
                         Case Else
-                            tempWordScoreOrig = CInt((tempWordScoreOrig * 2))
+                            tempWordScoreOrig = tempWordScoreOrig * 2
                     End Select
                     ' The rolled cost replaces the base in column 36, and columns 2, 17 and 18 are
                     ' also overwritten. A second run over the same deck would roll from the rolled

@@ -328,7 +328,7 @@ Partial Public Class RepublicaClass
         vO = ""
         Dim min As Integer = 0
         If voteGroup < 99 Then
-            min = CInt(voteGroup)
+            min = voteGroup
         End If
 
 

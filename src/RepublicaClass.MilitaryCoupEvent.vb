@@ -585,7 +585,7 @@ Partial Public Class RepublicaClass
                     leaderVirtus = Val(game.Data.StringListObj(leaderListPointer).Data(tmpId, 46))
                     secondaryCabinetVirtus = Val(game.Data.StringListObj(leaderListPointer).Data(tmpId, 47))
                     If leaderRegimeId = regId Then
-                        game.Data.StringListObj(pointer).SetData2(0, leaderId, 1, "coupReady", 2, CInt(0).ToString, True)
+                        game.Data.StringListObj(pointer).SetData2(0, leaderId, 1, "coupReady", 2, 0.ToString, True)
                     End If
                 Next
             End If

@@ -87,9 +87,9 @@ Partial Public Class RepublicaClass
         help2 = CInt(Val(game.Data.StringListObj(voterblocksSlId).FindRow2(1, 28, 0, regimeNow)))
         powerTier = CInt(Val(game.Data.StringListObj(voterblocksSlId).FindRow2(1, 29, 0, regimeNow)))
         ' FindRow2 gives a row above -1 when the current regime has that head entry.
-        hasHeadParliament = CBool(help > -1)
-        hasHeadSenate = CBool(help2 > -1)
-        hasHeadPolitburo = CBool(powerTier > -1)
+        hasHeadParliament = help > -1
+        hasHeadSenate = help2 > -1
+        hasHeadPolitburo = powerTier > -1
 		
 		win1stPower = ""
 		win2ndScore = 0
@@ -330,9 +330,9 @@ Partial Public Class RepublicaClass
 
         Dim decree_parliamentlaw As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID(listSE_Politics, 574, 0, 0))
         Dim voterblocksSlId As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(listSE_data, 388, 0, 0))
-        Dim hasHeadParliament As Boolean = CBool(Val(game.Data.StringListObj(voterblocksSlId).FindRow2(1, 11, 0, regimeNow)) > -1)
-        Dim hasHeadSenate As Boolean = CBool(Val(game.Data.StringListObj(voterblocksSlId).FindRow2(1, 28, 0, regimeNow)) > -1)
-        Dim hasHeadPolitburo As Boolean = CBool(Val(game.Data.StringListObj(voterblocksSlId).FindRow2(1, 29, 0, regimeNow)) > -1)
+        Dim hasHeadParliament As Boolean = Val(game.Data.StringListObj(voterblocksSlId).FindRow2(1, 11, 0, regimeNow)) > -1
+        Dim hasHeadSenate As Boolean = Val(game.Data.StringListObj(voterblocksSlId).FindRow2(1, 28, 0, regimeNow)) > -1
+        Dim hasHeadPolitburo As Boolean = Val(game.Data.StringListObj(voterblocksSlId).FindRow2(1, 29, 0, regimeNow)) > -1
 
         win1stPower = ""
         loopa = 0

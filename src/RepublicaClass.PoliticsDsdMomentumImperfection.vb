@@ -339,14 +339,14 @@ Partial Public Class RepublicaClass
                     ' of the new entry carry the source row's kind and Data1, and the match below
                     ' compares against exactly these two. Zero-weight zones never enter the kind
                     ' draw.
-                    tNewWList.Add((1000 * (CInt(rList.Id(a)))) + (CInt(rList.Data1(a))), rList.Data2(a) * 10, rList.Id(a), CInt(rList.Data1(a)), 0, 0, 0, True, False)
+                    tNewWList.Add((1000 * (rList.Id(a))) + (rList.Data1(a)), rList.Data2(a) * 10, rList.Id(a), rList.Data1(a), 0, 0, 0, True, False)
                 End If
 
             Next
             ' Seeded from round, turn and game ID, so the same game state repeats the same pick.
             ' The second draw divides GameID by a different number so its seed differs from this
             ' one.
-            tInt = CInt(tNewWList.GetRandomSlotbasedOnWeightWithSeed(CInt(game.Data.Round * game.Data.Turn * (game.Data.GameID / 4200))))
+            tInt = tNewWList.GetRandomSlotbasedOnWeightWithSeed(CInt(game.Data.Round * game.Data.Turn * (game.Data.GameID / 4200)))
             ' Any valid drawn slot narrows rList to the entries of the drawn kind.
             If tInt > -1 Then
                 ' Walks backward because RemoveNr shifts later entries down. A forward walk would
@@ -381,10 +381,10 @@ Partial Public Class RepublicaClass
 
         ' Id is the event kind, 1 to 6. Data3 holds the zone ID passed to Add, read back as RowID
         ' by kinds 2 and 4.
-        tPoss = CInt(rList.Id(tRnd))
-        tSearch = CInt(rList.Data1(tRnd))
-        RowID = CInt(rList.Data3(tRnd))
-        RowID1 = CInt(rList.Data4(tRnd))
+        tPoss = rList.Id(tRnd)
+        tSearch = rList.Data1(tRnd)
+        RowID = rList.Data3(tRnd)
+        RowID1 = rList.Data4(tRnd)
 
         ' Turns the chosen entry's score into a percent chance of the event firing: x = CInt(15 *
         ' (CInt(Data2 / 10) - 30) / 70) + 5. Kinds 4 to 6 store their score times ten, so an

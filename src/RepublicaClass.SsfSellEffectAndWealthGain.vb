@@ -194,7 +194,7 @@ Partial Public Class RepublicaClass
 
                     'set traders zone buy record for buying PC at zone for leader
                     'zone local supply/demand from SSF 
-                    boughtQty = CInt(boughtQty + qty)
+                    boughtQty = boughtQty + qty
                     ' The bought record grows by the sold quantity even when trader funds are not
                     ' debited.
                     game.Data.StringListObj(slguid_tradeZoneDemandSupplyByItem).SetData2(0, tradeZoneId, 1, itemType, 3, boughtQty, False)
@@ -294,7 +294,7 @@ Partial Public Class RepublicaClass
         sl_turnNo = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 376, 0, 0))
         leaderItemPrices = False
 
-        For row = 0 To CInt(game.Data.StringListObj(sl_stats).Length)
+        For row = 0 To game.Data.StringListObj(sl_stats).Length
             leaderId = CInt(Val(game.Data.StringListObj(sl_stats).Data(row, 0)))
             leaderRegimeId = CInt(Val(game.Data.StringListObj(sl_stats).Data(row, 42)))
             leaderPolicy = CInt(Val(game.Data.StringListObj(sl_stats).Data(row, 5)))
