@@ -169,7 +169,7 @@ Public Class SeNewGfxPortraitClass
             ' found.
             If typeNr = 6000 Then 'hunter standard hair
                 Dim tGrayHairFileName As String
-                Dim tHairFileName As String = CStr(Me.fileName(tPotentialList.Id(tScore)))
+                Dim tHairFileName As String = Me.fileName(tPotentialList.Id(tScore))
                 tGrayHairFileName = tHairFileName.Replace("/hair-", "/grayhair-")
                 For j = 0 To Me.fileCounter Step 1
                     If Me.fileName(j) = tGrayHairFileName Then
@@ -184,7 +184,7 @@ Public Class SeNewGfxPortraitClass
             ' This is the same pairing for beards, where "/beard-" becomes "/graybeard-".
             If typeNr = 6200 Then 'hunter standard beards
                 Dim tGrayBeardFileName As String
-                Dim tBeardFileName As String = CStr(Me.fileName(tPotentialList.Id(tScore)))
+                Dim tBeardFileName As String = Me.fileName(tPotentialList.Id(tScore))
                 tGrayBeardFileName = tBeardFileName.Replace("/beard-", "/graybeard-")
                 For j = 0 To Me.fileCounter Step 1
                     If Me.fileName(j) = tGrayBeardFileName Then
@@ -197,7 +197,7 @@ Public Class SeNewGfxPortraitClass
             End If
 
 
-            tReturnValue.x = CInt(tPotentialList.Id(tScore))
+            tReturnValue.x = tPotentialList.Id(tScore)
             Return tReturnValue
         End If
 
@@ -247,7 +247,7 @@ Public Class SeNewGfxPortraitClass
             ' pass from recursing and from using the group bonus itself.
             Dim tFirstRound As Coordinate = Me.GetRandomUniformFile(typeNr, tcollect, randomSeed, uniformVariant, 0, 1, 0, 0, -1, True) 'make sure to find lowest group variant
             If tFirstRound.x > -1 Then
-                tGroupId = Me.FindFileVarValue(CStr(Me.fileName(tFirstRound.x)), "group")
+                tGroupId = Me.FindFileVarValue(Me.fileName(tFirstRound.x), "group")
                 ' A negative group value counts as group 0.
                 If tGroupId < 0 Then tGroupId = 0
             End If
@@ -372,7 +372,7 @@ Public Class SeNewGfxPortraitClass
         If tScore > -1 Then
             Dim tVAlt As Integer = -1
 
-            tReturnValue.x = CInt(tPotentialList.Id(tScore))
+            tReturnValue.x = tPotentialList.Id(tScore)
             Return tReturnValue
         End If
 
