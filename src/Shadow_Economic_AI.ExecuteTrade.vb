@@ -720,7 +720,7 @@ Partial Public Class Shadow_Economic_AI
                                 lIsWeight = 0
                                 lCost = 0
                                 iTraderCredits = 0
-                                ItemId = CInt(poolRequest(lShipyardId).Id(k))
+                                ItemId = poolRequest(lShipyardId).Id(k)
 
                                 LimitWeight = lTempCurrentSearchWeight
 

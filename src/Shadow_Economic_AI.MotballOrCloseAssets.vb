@@ -770,7 +770,7 @@ Partial Public Class Shadow_Economic_AI
             Dim i As Integer = list3.Id(0)
             Dim assetType As Integer = CInt(Val(data.StringListObj(slotAssets).Data(i, 1)))
 
-            Dim nr As Integer = CInt(list3.Data1(0))
+            Dim nr As Integer = list3.Data1(0)
             If nr = 100 Then nr = 0
             data.StringListObj(slotAssets).Data(i, 15) = nr.ToString
             Dim note As String = data.StringListObj(slotAssetTypes).GetData(0, assetType, 1)
@@ -783,7 +783,7 @@ Partial Public Class Shadow_Economic_AI
                 Dim i As Integer = list4.Id(s)
                 Dim assetType As Integer = CInt(Val(data.StringListObj(slotAssets).Data(i, 1)))
 
-                Dim nr As Integer = CInt(list4.Data1(s))
+                Dim nr As Integer = list4.Data1(s)
                 data.StringListObj(slotAssets).Data(i, 15) = nr.ToString
                 Dim note As String = data.StringListObj(slotAssetTypes).GetData(0, assetType, 1)
                 ai.AddLog("INCREASED production to  " & nr.ToString & ". Concerns Asset Type: " & note)

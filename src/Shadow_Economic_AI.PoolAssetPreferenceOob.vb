@@ -2061,7 +2061,7 @@ Partial Public Class Shadow_Economic_AI
                                         ElseIf unitsPerFrontHex < 1 Then
                                             tVar2 = CInt(tVar2 * 1.7)
                                         Else
-                                            tVar2 = CInt(tVar2 * 2)
+                                            tVar2 = tVar2 * 2
                                         End If
 
                                         cheapMod = 1
@@ -2405,7 +2405,7 @@ Partial Public Class Shadow_Economic_AI
                                             oobScore = oobScore * 1
                                         End If
                                         If oobClass = 2 Then
-                                            oobScore = CInt(oobScore * 2)
+                                            oobScore = oobScore * 2
                                         End If
                                         If oobClass = 3 Then
                                             oobScore = CInt(oobScore * 0.5)

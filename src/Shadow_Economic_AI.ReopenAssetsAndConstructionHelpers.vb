@@ -66,10 +66,10 @@ Partial Public Class Shadow_Economic_AI
         assetFound = False
         tmpTransportZones = New SimpleList()
         Dim n As Integer = 0
-        Dim o As Integer = CInt((zoneList.Counter))
+        Dim o As Integer = zoneList.Counter
         While (n <= o)
-            zoneid = CInt((zoneList.Id(n)))
-            hisZoneId = CInt((zoneList.Data3(n)))
+            zoneid = zoneList.Id(n)
+            hisZoneId = zoneList.Data3(n)
             zoneCount = CInt(Val(data.StringListObj(slotZones).Data(hisZoneId, 8)))
             ' Zones not owned by RegimeId, per column 8 of the zone row, are skipped entirely.
             If (zoneCount = RegimeId) Then
