@@ -96,7 +96,7 @@ Partial Public Class EventRelatedClass
         stringlistTOEsSize = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", 143, 0, 0))
         stringlistCapCost = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 388, 0, 0))
         hqMeleeWpn = Val(game.Data.StringListObj(stringlistCapCost).FindRow2(1, 566, 0, regId))
-        sOMeleeWpn = Val(game.Data.StringListObj(stringlistCapCost).FindRow2(1, 566, 0, regId))
+        sOMeleeWpn = Val(game.Data.StringListObj(stringlistCapCost).FindRow2(1, 572, 0, regId))
         Dim hasMedicAbs As Integer = 0
         If game.EventRelatedObj.Helper_HasLaw(202, regId) = True Then
             hasMedicAbs = 1

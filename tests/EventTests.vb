@@ -536,6 +536,35 @@ Public Class EventTests
         Assert.Equal(9, g.Data.UnitObj(u).X)
     End Sub
 
+    ' Raising an OOB (Helper_RaiseOOB) for a regime whose only melee weapon capability is 572
+    ' (list 388): its new troops get that capability's 10 experience.
+    <Fact>
+    Public Sub RaisedTroopsGetTheSecondMeleeWeaponBonus()
+        Dim g As GameClass = SEScenario.MakeWar(6, 4)
+        Dim regId As String = g.Data.RegimeObj(0).id.ToString
+        Dim shq, u As Integer
+        ' The raising SHQ on 1,1, without troops of its own to hand over.
+        shq = g.Data.AddUnit(1, 1, 0)
+        g.Data.AddHistoricalUnit()
+        g.Data.UnitObj(shq).Historical = g.Data.HistoricalUnitCounter
+        g.Data.UnitObj(shq).Regime = 0
+        g.Data.UnitObj(shq).IsHQ = True
+        g.Data.HistoricalUnitObj(g.Data.HistoricalUnitCounter).Type = 8
+        g.Data.Designer = "200"
+        ' Capabilities (list 388): another one first, then 572.
+        SEScenario.List(g, 388).AddRowWithData(regId, "1")
+        SEScenario.List(g, 388).AddRowWithData(regId, "572")
+        ' OOB 50 of one TOE (7): an HQ of 3 Infantry; the regime's Infantry model is Rifles.
+        SEScenario.List(g, 236).AddRowWithData("50", "Guard", "1", "", "0", "", "", "", "", "", "", "", "7")
+        SEScenario.List(g, 237).AddRowWithData("7", "HQ", "1", "", "", "", "", g.Data.ReinfId(0).ToString, "3")
+        SEScenario.List(g, 228).AddRowWithData("1", "", regId, "", "1", g.Data.SFTypeObj(0).Id.ToString)
+        g.EventRelatedObj.Helper_RaiseOOB(50, g.Data.RegimeObj(0).id, 0, 1, 1, True)
+        For u = shq + 1 To g.Data.UnitCounter
+            If g.Data.UnitObj(u).SFCount > -1 Then Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Xp)
+        Next
+        Assert.True(g.Data.UnitObj(g.Data.UnitCounter).SFCount > -1)
+    End Sub
+
     Private Shared Function CheckListId(g As GameClass, libName As String, id As Integer) As Integer
         Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
     End Function
