@@ -11,7 +11,7 @@ Partial Public Class EventRelatedClass
         Dim targethexid As Integer
         Dim targetlocidx As Integer
         Dim e As String = "SE_Data"
-        Dim maxproduction_idx As Integer
+        Dim maxproduction_idx As Integer = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(e, 143, 0, 0))
         Dim tpe As String = "SE_Trade"
 
 

@@ -565,6 +565,40 @@ Public Class EventTests
         Assert.True(g.Data.UnitObj(g.Data.UnitCounter).SFCount > -1)
     End Sub
 
+    ' Disbanding recruits into, and sending colonists as population to, a zone of the regime's
+    ' own people (list 143 column 2 equals zone column 9) leave its cultural score as it is.
+    <Fact>
+    Public Sub SettlersOfTheRegimesOwnPeopleLeaveTheCulturalScore()
+        Dim g As GameClass = SEScenario.MakeWar(6, 4)
+        Dim regId As String = g.Data.RegimeObj(0).id.ToString
+        Dim shq, loc As Integer
+        shq = SEScenario.AddTroops(g, 0, 2, 2, 0, 1)
+        g.Data.UnitObj(shq).items.list.Add(9, 5, 0, 0, 0, 0, 0, True, False)
+        g.Data.UnitObj(shq).items.list.Add(12, 5, 0, 0, 0, 0, 0, True, False)
+        g.Data.AddLoc(2, 2, 0)
+        loc = g.Data.LocCounter
+        g.Data.LocObj(loc).HQ = shq
+        ' Zone 5 of people 3 at that location, with 6 pop and a score of 40; the regime is people 3.
+        SEScenario.List(g, 123).AddRowWithData("5", "", "", "", "", "", g.Data.LocObj(loc).ID.ToString, "Dale", "", "3")
+        SEScenario.List(g, 160).AddRowWithData("5", "pop", "6")
+        SEScenario.List(g, 160).AddRowWithData("5", "cas", "40")
+        SEScenario.List(g, 143).AddRowWithData(regId, "", "3")
+        g.EventRelatedObj.ExecKey(g.EventRelatedObj.CheckStringlistID("SE_Present", 165, 0, 0), "ZONE", "5", "", "")
+        g.EditObj.UDSClearInput()
+        g.EditObj.UDSAddInput("CHOICE2", "1")
+        g.EditObj.UDSAddInput("SLIDER2", "2")
+        g.EventRelatedObj.Hardcoded_Gui_Colonist_Commence(0)
+        Assert.Equal("8", SEScenario.List(g, 160).GetData2(0, "5", 1, "pop", 2))
+        Assert.Equal("40", SEScenario.List(g, 160).GetData2(0, "5", 1, "cas", 2))
+        g.EditObj.UDSClearInput()
+        g.EditObj.UDSAddInput("CHOICE", "1")
+        g.EditObj.UDSAddInput("SLIDER", "2")
+        g.EditObj.UDSAddInput("JOINTYPE", "2")
+        g.EventRelatedObj.Hardcoded_Gui_Colonist_Commence(0)
+        Assert.Equal("10", SEScenario.List(g, 160).GetData2(0, "5", 1, "pop", 2))
+        Assert.Equal("40", SEScenario.List(g, 160).GetData2(0, "5", 1, "cas", 2))
+    End Sub
+
     Private Shared Function CheckListId(g As GameClass, libName As String, id As Integer) As Integer
         Return g.EventRelatedObj.CheckStringlistID(libName, id, 0, 0)
     End Function
