@@ -95,6 +95,7 @@ Partial Public Class DataClass
         streamX = New System.IO.FileStream(fileloc, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
         Try
             formatterX = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            formatterX.Binder = New SaveBinderClass
             GC.Collect()
             System.Windows.Forms.Application.DoEvents()
             tempdata = CType(formatterX.Deserialize(streamX), DataClass)

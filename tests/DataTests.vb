@@ -84,6 +84,52 @@ Public Class DataTests
         Assert.Equal("Blue", l.RegimeObj(1).Name)
     End Sub
 
+    ' Loading as the windows do (LoadGameNow): a game in progress with what a save holds (the
+    ' libraries and their string lists, events, units, historical units, a location, an item type
+    ' and an action card) loads back. A file whose object is of a type from outside the game is
+    ' refused as a damaged file is, with a SerializationException and game.Data left as it was.
+    <Fact>
+    Public Sub LoadGameNowTakesTheGamesOwnTypesAndRefusesOthersAsDamaged()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim file As String = Path.Combine(Path.GetTempPath(), "tdata_types.se1")
+        Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Dim kept As DataClass
+        SEScenario.AddTroops(g, 1, 7, 2, 0, 5)
+        g.Data.AddLocType()
+        g.Data.AddLoc(2, 2, 0)
+        g.Data.AddItemType()
+        g.Data.AddActionCard()
+        g.Data.ActionCardObj(0).Title = "Rally"
+        g.Data.Round = 3
+        g.Data.serialize(file)
+        g.HandyFunctionsObj.ZipFile(file)
+        g.Data = New DataClass(25, 25, True)
+        g.Data.LoadGame = file
+        g.HandyFunctionsObj.LoadGameNow()
+        Assert.Equal(3, g.Data.Round)
+        Assert.Equal("South", g.Data.RegimeObj(1).Name)
+        Assert.Equal(7, g.Data.UnitObj(0).X)
+        Assert.Equal(0, g.Data.LocCounter)
+        Assert.Equal("Rally", g.Data.ActionCardObj(0).Title)
+        Assert.Equal("SE_Trade", g.Data.LibraryObj(1).name)
+        Assert.Equal("37", SEScenario.List(g, 156).Data(0, 0))
+
+        kept = g.Data
+        System.IO.File.WriteAllBytes(file, New Byte() {0, 1, 0, 0, 0, 255, 255, 255})
+        g.Data.LoadGame = file
+        Assert.Throws(Of System.Runtime.Serialization.SerializationException)(Sub() g.HandyFunctionsObj.LoadGameNow())
+        Assert.Same(kept, g.Data)
+        Using s As New FileStream(file, FileMode.Create)
+            bf.Serialize(s, New List(Of String)({"Red", "Blue"}))
+        End Using
+        g.HandyFunctionsObj.ZipFile(file)
+        g.Data.LoadGame = file
+        Assert.Throws(Of System.Runtime.Serialization.SerializationException)(Sub() g.HandyFunctionsObj.LoadGameNow())
+        Assert.Same(kept, g.Data)
+        System.IO.File.Delete(file)
+        System.IO.File.Delete(Path.Combine(Path.GetTempPath(), "loadgame_tdata_types.se1"))
+    End Sub
+
     ' Removing a regime removes its units, and the units, hexes, relations and per-regime hex
     ' data of the later regimes move down one number.
     <Fact>
