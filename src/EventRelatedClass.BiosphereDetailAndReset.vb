@@ -527,8 +527,10 @@ Partial Public Class EventRelatedClass
         textdisplayphase2 = 0
         textdisplayphase3 = 0
         textdisplayphase4 = 0
-        ' Higher abundance gives a lower level: 90+ gives 0, 60..89 gives 1, 30..59 gives 2,
-        ' 10..29 gives 3, and below 10 gives 4.
+        ' The abundance is what ExecMakeBiosphereAndAtmosphere stored in row 1 of list 106. Higher
+        ' abundance gives a lower level: 90+ gives 0, 60..89 gives 1, 30..59 gives 2, 10..29 gives
+        ' 3, and below 10 gives 4.
+        biositeabundance = Val(game.Data.StringListObj(criteriatolerancedata).GetData(0, 1, 2))
         If biositeabundance >= 90 Then
             textdisplayphase3 = 0
         ElseIf biositeabundance >= 60 Then

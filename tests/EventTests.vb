@@ -625,6 +625,36 @@ Public Class EventTests
         Assert.Equal(4, g.Data.TempVar(3))
     End Sub
 
+    ' The atmosphere reset that colony history calls rates the phase 3 level (row 4 of list 156)
+    ' from the abundance the biosphere generation stored in row 1 of list 106: 95 gives level 0,
+    ' 40 gives level 2, for a world with one living species.
+    <Fact>
+    Public Sub AtmosphereResetRatesPhase3FromTheStoredAbundance()
+        Dim g As GameClass = Game()
+        Dim rnd As Integer = NewLibrary(g, "SE_Random")
+        Dim dat As Integer = NewLibrary(g, "SE_Data")
+        Dim i As Integer
+        Dim world As StringListClass
+        g.DC2AIObj = New DC2AIClass(g)
+        For Each i In New Integer() {86, 91, 100, 101, 102, 103, 104, 105, 106, 109, 110, 111, 112, 113, 114, 117, 118, 119, 120, 121, 122}
+            NewList(g, 20, rnd, i)
+        Next
+        NewList(g, 3, dat, 156)
+        world = List(g, CheckListId(g, "SE_Data", 156))
+        For Each i In New Integer() {1, 2, 3, 4, 5, 11, 68}
+            world.AddRowWithData(i.ToString, "", "0")
+        Next
+        world.SetData(0, 11, 2, 1)
+        ' species 7: living (type 2), not extinct
+        List(g, CheckListId(g, "SE_Random", 104)).AddRowWithData("7", "", "2", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "0")
+        List(g, CheckListId(g, "SE_Random", 106)).AddRowWithData("1", "100", "95")
+        g.EventRelatedObj.ExecMakeBiosphereAndAtmosphere_RESET("SE_Random", "SE_Data", 0, 0, "")
+        Assert.Equal("0", world.GetData(0, 4, 2))
+        List(g, CheckListId(g, "SE_Random", 106)).SetData(0, 1, 2, 40)
+        g.EventRelatedObj.ExecMakeBiosphereAndAtmosphere_RESET("SE_Random", "SE_Data", 0, 0, "")
+        Assert.Equal("2", world.GetData(0, 4, 2))
+    End Sub
+
     ' The biosphere simulation (exec 300) on one land zone with one species: a later call goes on
     ' from the production the first call stored (times 100), instead of wiping it and marking the
     ' species extinct.
