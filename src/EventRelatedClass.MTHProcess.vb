@@ -1302,6 +1302,8 @@ Partial Public Class EventRelatedClass
                                     LandPower = 0
                                     If FeatB2 = 10 Then FortBonus = 50
                                     If FeatA = 5 Or FeatB2 = 5 Then
+                                        MaxX = game.Data.MapObj(0).MapWidth
+                                        MaxY = game.Data.MapObj(0).MapHeight
                                         For HexX = 0 To MaxX
                                             For HexY = 0 To MaxY
                                                 Value12 = game.Data.MapObj(0).HexObj(HexX, HexY).GetHexLibVarValue(ZOC3)

@@ -625,6 +625,68 @@ Public Class EventTests
         Assert.Equal(4, g.Data.TempVar(3))
     End Sub
 
+    ' Every roll comes out at the top of its range.
+    Private Class HighRolls
+        Inherits Random
+        Public Overrides Function [Next](ByVal minValue As Integer, ByVal maxValue As Integer) As Integer
+            Return Math.Max(minValue, maxValue - 1)
+        End Function
+        Public Overrides Function [Next](ByVal maxValue As Integer) As Integer
+            Return Math.Max(0, maxValue - 1)
+        End Function
+    End Class
+
+    ' A naval battle of MTH Alpha (20 ships, feat 5, Fish Whisperer) against Beta (2 ships), at
+    ' war over sea zones 1 and 2: the land power of the troops on zone 2's hexes (100 * 100 per
+    ' troop, 30 troops) gives Alpha a bonus of sqrt(1 + 3) * 20 = 40 on its roll.
+    <Fact>
+    Public Sub NavalBattleGivesTheFishWhispererTheLandPowerOfTheBattleZone()
+        Dim g As GameClass = SEScenario.MakeWar(6, 6)
+        Dim zones, x, y As Integer
+        Dim mth, data As StringListClass
+        Dim logText As String = ""
+        g.Data.AddRegime()
+        g.Data.RegimeObj(2).AI = True
+        g.Data.Turn = 2
+        g.Data.Round = 20
+        zones = NewHexVar(g, 0, "Zones")
+        For x = 0 To g.Data.MapObj(0).MapWidth
+            For y = 0 To g.Data.MapObj(0).MapHeight
+                g.Data.MapObj(0).HexObj(x, y).SetHexLibVarValue(zones, If(x < 3, 1, 2))
+            Next
+        Next
+        SEScenario.List(g, 123).AddRowWithData("1")
+        SEScenario.List(g, 123).AddRowWithData("2")
+        SEScenario.List(g, 157).AddRowWithData("1", "2")
+        mth = SEScenario.List(g, 252, "SE_Trade")
+        mth.AddRowWithData("10", "", "1", "Alpha")
+        mth.AddRowWithData("20", "", "1", "Beta")
+        SEScenario.List(g, 253, "SE_Trade").AddRowWithData("1", "10")
+        SEScenario.List(g, 253, "SE_Trade").AddRowWithData("2", "20")
+        data = SEScenario.List(g, 550, "SE_Trade")
+        data.AddRowWithData("10", "ships", "20")
+        data.AddRowWithData("10", "aggression", "100")
+        data.AddRowWithData("10", "feat", "5")
+        data.AddRowWithData("20", "ships", "2")
+        SEScenario.List(g, 558, "SE_Trade").AddRowWithData("10", "20", "status", "1")
+        SEScenario.List(g, 558, "SE_Trade").AddRowWithData("20", "10", "status", "1")
+        g.Data.SFTypeObj(0).SFTypeVar(30) = 100
+        g.Data.SFTypeObj(0).SFTypeVar(34) = 100
+        SEScenario.AddTroops(g, 1, 4, 2, 0, 30)
+        DrawMod.RandyNumber = New HighRolls()
+        Try
+            g.EventRelatedObj.MTH_Process()
+        Finally
+            DrawMod.RandyNumber = New Random()
+        End Try
+        With SEScenario.List(g, 559, "SE_Navy")
+            For y = 0 To .Length
+                If .Data(y, 0) = "10" Then logText &= .Data(y, 3) & vbLf
+            Next
+        End With
+        Assert.Contains("Alpha MTH had +1d40 included in roll for Maritime Fish Whisperer Feat.", logText)
+    End Sub
+
     ' The atmosphere reset that colony history calls rates the phase 3 level (row 4 of list 156)
     ' from the abundance the biosphere generation stored in row 1 of list 106: 95 gives level 0,
     ' 40 gives level 2, for a world with one living species.
