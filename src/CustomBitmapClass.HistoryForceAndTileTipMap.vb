@@ -147,16 +147,16 @@ Partial Public Class CustomBitmapClass
     End Function
 
     Sub ThreadBlock()
-        If TGame.se1ThreadBlock = True Then
-            ' Polls every millisecond until ThreadRelease clears the flag.
-            Do Until TGame.se1ThreadBlock = False
-                Threading.Thread.Sleep(1)
-            Loop
-            TGame.se1ThreadBlock = True
-        End If
+        ' Polls every millisecond until no other thread holds the block, then takes it. The thread
+        ' that holds it may take it again; each ThreadBlock is ended by one ThreadRelease.
+        Do Until Threading.Monitor.TryEnter(TGame)
+            Threading.Thread.Sleep(1)
+        Loop
+        TGame.se1ThreadBlock = True
     End Sub
     Sub ThreadRelease()
         TGame.se1ThreadBlock = False
+        Threading.Monitor.Exit(TGame)
     End Sub
 
 #End Region

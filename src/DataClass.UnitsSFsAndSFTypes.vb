@@ -610,15 +610,15 @@ ContUnitChange:
 
 
     Sub ThreadBlock()
-        ' Spins without sleeping until ThreadRelease clears the flag.
-        If DrawMod.TGame.se1ThreadBlock Then
-            Do While DrawMod.TGame.se1ThreadBlock
-            Loop
-            DrawMod.TGame.se1ThreadBlock = True
-        End If
+        ' Spins without sleeping until no other thread holds the block, then takes it. The thread
+        ' that holds it may take it again; each ThreadBlock is ended by one ThreadRelease.
+        Do While Not Threading.Monitor.TryEnter(DrawMod.TGame)
+        Loop
+        DrawMod.TGame.se1ThreadBlock = True
     End Sub
     Sub ThreadRelease()
         DrawMod.TGame.se1ThreadBlock = False
+        Threading.Monitor.Exit(DrawMod.TGame)
     End Sub
 
 

@@ -130,6 +130,29 @@ Public Class DataTests
         System.IO.File.Delete(Path.Combine(Path.GetTempPath(), "loadgame_tdata_types.se1"))
     End Sub
 
+    ' The block that guards data changes between threads (DataClass and CustomBitmapClass share
+    ' it): while one thread holds it, another thread's ThreadBlock waits until ThreadRelease.
+    <Fact>
+    Public Sub ThreadBlockHoldsOffAnotherThreadUntilReleased()
+        Dim g As GameClass = Game()
+        Dim started As New System.Threading.ManualResetEvent(False)
+        Dim entered As New System.Threading.ManualResetEvent(False)
+        Dim other As System.Threading.Thread
+        g.Data.ThreadBlock()
+        other = New System.Threading.Thread(Sub()
+                                                started.Set()
+                                                g.CustomBitmapObj.ThreadBlock()
+                                                entered.Set()
+                                                g.CustomBitmapObj.ThreadRelease()
+                                            End Sub)
+        other.Start()
+        Assert.True(started.WaitOne(5000))
+        Assert.False(entered.WaitOne(300))
+        g.Data.ThreadRelease()
+        Assert.True(entered.WaitOne(5000))
+        other.Join()
+    End Sub
+
     ' Removing a regime removes its units, and the units, hexes, relations and per-regime hex
     ' data of the later regimes move down one number.
     <Fact>
