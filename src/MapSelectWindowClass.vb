@@ -144,6 +144,7 @@ Public Class MapSelectWindowClass
 
                                 ViewMessage()
                                 tReturn.SetFlag(True)
+                                Return tReturn
 
                             Case mapid
 

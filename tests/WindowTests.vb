@@ -307,6 +307,22 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub CardTargetMapMinimapClickSelectsTheHexAndRepaints()
+        Dim w As MapSelectWindowClass
+        Dim wr As WindowReturnClass
+        TwoRegimes()
+        g.Data.AddActionCard()
+        g.EditObj.HandCard = 0
+        g.EditObj.AreaSlot = 0
+        g.EditObj.AreaValue = 7
+        w = New MapSelectWindowClass(g)
+        ' The minimap sits at 720,50 (200x150); its centre lies on hex 2,2 of the 5x5 map.
+        wr = w.HandleMouseClick(820, 125, 1)
+        Assert.Equal(2, g.SelectX)
+        Assert.True(wr.Flag)
+    End Sub
+
+    <Fact>
     Public Sub TurnLoopStopsAtTheHumanWhoLogsInAndStartsOnTheMap()
         Dim s As GameLoopScreenClass2
         Dim sr As ScreenReturnClass
