@@ -136,6 +136,41 @@ Public Class FaultTests
     End Sub
 
     ''' <summary>
+    ''' The same move on the classic play screen by an air unit: a click on 3,4, a hex without a
+    ''' location, moves it there.
+    ''' </summary>
+    <Fact>
+    Public Sub ClassicMoveTakesAnAirUnitIntoAHexWithoutALocation()
+        Dim g As GameClass = TurnTests.MakeScenario()
+        Dim f As Form1 = g.FormRef
+        Dim s As PlayScreenClass
+        Dim i, m, o As Integer
+        Dim w As WindowClass
+        g.Data.RuleVar(839) = 0
+        g.Data.SFTypeObj(0).Theater = 2
+        g.EditObj.Zoom = 0
+        StartTests.StartedForm(f)
+        s = New PlayScreenClass(g, f)
+        f.Screeny = s
+        For i = 0 To s.WindowCounter
+            If TypeOf s.WindowList(i) Is MapWindowClass Then m = i
+            If TypeOf s.WindowList(i) Is OrderWindowClass Then o = i
+        Next
+        StartTests.MouseDown(f, s.WindowX(m) + 2 * 53 + 32, s.WindowY(m) + 4 * 48 + 24)
+        w = s.WindowList(o)
+        For i = 0 To w.SubPartCounter
+            If w.SubPartList(i).Descript = "Move the selected unit." Then
+                StartTests.MouseDown(f, s.WindowX(o) + w.SubPartX(i) + 10, s.WindowY(o) + w.SubPartY(i) + 10)
+                Exit For
+            End If
+        Next
+        Assert.Equal(1, g.EditObj.OrderType)
+        StartTests.MouseDown(f, s.WindowX(m) + 3 * 53 + 32, s.WindowY(m) + 4 * 48 + 48)
+        Assert.Equal(3, g.Data.UnitObj(1).X)
+        f.Dispose()
+    End Sub
+
+    ''' <summary>
     ''' The budget report (Secretary, Empire Budget) lists a category whose asset-6 share targets a
     ''' research the regime has made no progress on yet (no SE_Data 238 row): it shows 0% for it.
     ''' </summary>
