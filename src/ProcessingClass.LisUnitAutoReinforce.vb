@@ -287,9 +287,9 @@ Partial Public Class ProcessingClass
                                         UnitCost = UnitReinfQty
                                         If SHQInTrajectory = True Then UnitCost = 0
 
-                                        ' The charge is the matched SF type's Weight2, or 0 when
-                                        ' no SF type matched.
-                                        UnitCost = 1 * RealItemWeight
+                                        ' Off the SHQ hex the charge is the matched SF type's
+                                        ' Weight2, or 0 when no SF type matched.
+                                        If SHQInTrajectory = False Then UnitCost = 1 * RealItemWeight
 
                                         ' This shrinks the quantity in proportion to the budget.
                                         ' For example, a quantity of 4 at cost 10 with 5 available

@@ -455,4 +455,43 @@ Public Class TurnTests
         Assert.Equal(5, g.Data.SFObj(g.Data.UnitObj(1).SFList(0)).Qty)
     End Sub
 
+    ''' <summary>
+    ''' The logistics run's automatic reinforcement (LIS_UnitAutoReinforce): a unit on its SHQ's hex
+    ''' (HQ 0 at 1,4, historical type 8) has 4 of the 10 infantry its template (PreDef 1) holds.
+    ''' The SHQ may spend none of its points (no LIS instructions), yet on its own hex it hands
+    ''' over its infantry free of charge, though a carrier weighs 5 (Weight2).
+    ''' </summary>
+    <Fact>
+    Public Sub AutoReinforcementFeedsAUnitOnTheShqHexWithoutBudget()
+        Dim g As GameClass = MakeScenario()
+        Dim d As DataClass = g.Data
+        Dim u, t, sl As Integer
+
+        d.Designer = "200"
+        d.HistoricalUnitObj(d.UnitObj(0).Historical).Type = 8
+        d.PeopleObj(0).tv1 = 1
+        d.SFTypeObj(0).Weight2 = 5
+        ' The SHQ access list (RuleVar 412): code 0, open, for the infantry of regime 0.
+        d.AddStringList()
+        sl = d.StringListCounter
+        d.StringListObj(sl).ID = 9412
+        d.StringListObj(sl).AddCol(0, "sftype")
+        d.StringListObj(sl).AddCol(1, "regime")
+        d.StringListObj(sl).AddCol(2, "access")
+        d.StringListObj(sl).AddRowWithData(d.SFTypeObj(0).Id.ToString, d.RegimeObj(0).id.ToString, "0")
+        d.RuleVar(412) = 9412
+        t = SEScenario.AddTroops(g, 0, 0, 0, 0, 10)
+        d.UnitObj(t).PreDef = 1
+        u = SEScenario.AddTroops(g, 0, 1, 4, 0, 4)
+        d.UnitObj(u).HQ = 0
+        d.HistoricalUnitObj(d.UnitObj(u).Historical).SubParts(0) = 1
+        d.MapObj(0).HexObj(1, 4).LISpoints(6) = 50
+        ' As LoadGameNow leaves a loaded game.
+        g.HandyFunctionsObj.RedimTempValueSpecial(0)
+        g.ProcessingObj.LIS_UnitAutoReinforce()
+        ' The 6 missing come from the SHQ's 10 (a subformation of their own in the unit).
+        Assert.Equal(4, d.SFObj(d.UnitObj(0).SFList(0)).Qty)
+        Assert.Equal(6, d.SFObj(d.UnitObj(u).SFList(1)).Qty)
+    End Sub
+
 End Class
