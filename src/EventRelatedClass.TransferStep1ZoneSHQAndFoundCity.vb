@@ -628,7 +628,7 @@ Partial Public Class EventRelatedClass
     End Sub
 
     ''' <summary>
-    ''' Confirms founding a new zone at the hex stored by the Makeshift popup. It assigns the chosen
+    ''' Confirms founding a new zone at the hex stored by the Found City popup. It assigns the chosen
     ''' SHQ, deducts resource points and has the CO acknowledge. CHOICE 0 changes nothing.
     ''' </summary>
     Public Sub Hardcoded_Gui_FoundCity_Commence(ByVal feedback As Integer)
@@ -691,7 +691,7 @@ Partial Public Class EventRelatedClass
         ChoiceNr = Val(CheckUDSKey("CHOICE", "", 0, 0))
 
         ZoneNr = Val(game.Data.StringListObj(PresentNr).GetData(0, "ZONE", 1))
-        ' X and Y are the keys the Makeshift popup stored through ExecKey. Without them the zone
+        ' X and Y are the keys the Found City popup stored through ExecKey. Without them the zone
         ' would be founded at 0,0.
         ZoneTopLeftX = Val(game.Data.StringListObj(PresentNr).GetData(0, "X", 1))
         ZoneTopLeftY = Val(game.Data.StringListObj(PresentNr).GetData(0, "Y", 1))
