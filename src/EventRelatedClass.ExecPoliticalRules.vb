@@ -48,6 +48,7 @@ Partial Public Class EventRelatedClass
         tempIntAdd = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Random", 86, 0, 0))
         tempCountryVotes = TGame.HandyFunctionsObj.GetStringListByID(CheckStringlistID(stringname, 144, 0, 0))
         textListID = CheckStringlistID("SE_IO", 158, 0, 0)
+        votePresent = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Present", 79, 0, 0))
         ' Skips the whole step when this list has fewer than 28 columns, so nothing is read or
         ' written for the regime.
         If game.Data.StringListObj(tempCountryVotes).Width < 28 Then Exit Sub

@@ -205,6 +205,20 @@ Public Class PoliticsTests
         Assert.Equal("68", SL(g, "SE_Data", 160).GetData2(0, "31", 1, "popHapiness", 2))
     End Sub
 
+    ' At a due election a Senate whose populace has the vote becomes a Parliament, and the human
+    ' regime gets the news as a page of the present list (SE_Present 79).
+    <Fact>
+    Public Sub ASenateBecomesAParliamentWithANewsPage()
+        Dim g As GameClass = Scenario()
+        SL(g, "SE_Data", 388).AddRowWithData("1", "28")
+        RegVar(g, "voteLast", 1)
+        RegVar(g, "votePeriod", 2)
+        RegVar(g, "votePop", 1)
+        g.EventRelatedObj.ExecPoliticalRules(0)
+        Assert.Equal("11", SL(g, "SE_Data", 388).Data(0, 1))
+        Assert.Equal("Parliament replaces Senate", SL(g, "SE_Present", 79).GetData(0, "24002", 4))
+    End Sub
+
     ' The task priorities a council head confirms (sliders from 0 to 100) are scaled to 100; with
     ' every slider at 0 there is nothing to scale and the priorities stay as they were.
     <Fact>
