@@ -29,6 +29,7 @@ Partial Public Class EventRelatedClass
         hnCheckStringListIDSR = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(sPal, 84, 0, 0))
         hnStrIDA = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(sPal, 86, 0, 0))
         HexNameStrID = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(sData, 382, 0, 0))
+        zoneNameStrID = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(sData, 123, 0, 0))
         RuinsStrID = game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(sPal, 132, 0, 0))
         With game.Data
             colonyZoneLibVarID = .FindLibVar("ColonyZoneId", sPal)

@@ -717,6 +717,38 @@ Public Class EventTests
         Assert.Equal("2", world.GetData(0, 4, 2))
     End Sub
 
+    ' Hex naming before the first round: zoned sea takes the name of its zone (SE_Data 123
+    ' column 7) in its hex name row (SE_Data 382).
+    <Fact>
+    Public Sub ZonedSeaIsNamedAfterItsZone()
+        Dim g As GameClass = Game()
+        Dim rnd As Integer = NewLibrary(g, "SE_Random")
+        Dim dat As Integer = NewLibrary(g, "SE_Data")
+        Dim zones, hexname, x, y, i As Integer
+        g.DC2AIObj = New DC2AIClass(g)
+        g.Data.Round = 0
+        For Each i In New Integer() {84, 86, 132}
+            NewList(g, 30, rnd, i)
+        Next
+        For Each i In New Integer() {123, 156, 382}
+            NewList(g, 30, dat, i)
+        Next
+        zones = NewHexVar(g, dat, "zones")
+        hexname = NewHexVar(g, dat, "hexname")
+        g.Data.AddLandscapeType()
+        g.Data.LandscapeTypeObj(g.Data.LandscapeTypeCounter).IsSea = True
+        For x = 0 To g.Data.MapObj(0).MapWidth
+            For y = 0 To g.Data.MapObj(0).MapHeight
+                g.Data.MapObj(0).HexObj(x, y).LandscapeType = g.Data.LandscapeTypeCounter
+                g.Data.MapObj(0).HexObj(x, y).SetHexLibVarValue(zones, 4)
+            Next
+        Next
+        List(g, CheckListId(g, "SE_Data", 123)).AddRowWithData("4", "", "", "", "", "", "", "Gulf of Ash")
+        g.EventRelatedObj.HexNameCreation(True)
+        i = g.Data.MapObj(0).HexObj(3, 2).GetHexLibVarValue(hexname)
+        Assert.Equal("Gulf of Ash", List(g, CheckListId(g, "SE_Data", 382)).GetData(0, i, 1))
+    End Sub
+
     ' The biosphere simulation (exec 300) on one land zone with one species: a later call goes on
     ' from the production the first call stored (times 100), instead of wiping it and marking the
     ' species extinct.
