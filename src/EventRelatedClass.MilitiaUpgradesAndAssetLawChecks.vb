@@ -502,7 +502,7 @@ Partial Public Class EventRelatedClass
         Dim dynasId As Integer = 0
         Dim d As Integer
 
-        dynasId = Val(game.Data.StringListObj(vpDemo).GetData(0, CharId, 5))
+        dynasId = Val(game.Data.StringListObj(vpDemo).GetData(0, If(CharId = -1 And tDynId > -1, CInt(Val(game.Data.StringListObj(mainDyn).GetData(0, tDynId, 6))), CharId), 5))
         Dim vpListId = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 210, 0, 0))
         feudalLevel = Val(game.Data.StringListObj(vpListId).GetData2(0, dynasId, 1, "feudalLevel", 2))
 
@@ -518,7 +518,8 @@ Partial Public Class EventRelatedClass
                 End If
             End If
             ' The character is swapped for the dynasty's column-6 character only when column 16 is
-            ' positive. The feudalLevel read for the original CharId must also be positive.
+            ' positive. The feudalLevel read above (for the dynasty's column-6 character's regime
+            ' when CharId is -1) must also be positive.
             If x1 > 0 And feudalLevel > 0 Then
                 newCharId = Val(game.Data.StringListObj(mainDyn).GetData(0, tDynId, 6))
                 CharId = newCharId
@@ -534,7 +535,8 @@ Partial Public Class EventRelatedClass
         End If
         x2 = Val(game.Data.StringListObj(mainDyn).GetData(0, Vp, 16))
 
-        ' The loop needs a dynasty found for the original CharId, not the swapped one.
+        ' The loop needs the regime read above for the original CharId, or for the dynasty's
+        ' column-6 character when CharId is -1.
         If dynasId > 0 Then
             For x As Integer = 0 To game.Data.StringListObj(distributionslot2).Length
                 d = Val(game.Data.StringListObj(distributionslot2).Data(x, 0))

@@ -219,6 +219,20 @@ Public Class PoliticsTests
         Assert.Equal("Parliament replaces Senate", SL(g, "SE_Present", 79).GetData(0, "24002", 4))
     End Sub
 
+    ' A zone without assets of its own asks its dynasty (faction 7, a dynasty since round 2, led
+    ' by character 11 of feudal regime 1), whose leader holds asset 100935 on a sure core people.
+    <Fact>
+    Public Sub AZoneHasTheAssetItsDynastysLeaderHolds()
+        Dim g As GameClass = PoliticsOn(Scenario())
+        RegVar(g, "feudalLevel", 1)
+        SL(g, "SE_Data", 200).AddRowWithData("7", "", "", "1", "", "", "11", "", "", "", "", "", "", "", "", "", "2")
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1", "", "", "", "", "", "", "", "7")
+        SL(g, "SE_Data", 376).AddRowWithData("11", "100935", "900")
+        SL(g, "SE_Data", 148).AddRowWithData("31", "", "", "", "", "", "", "", "", "900", "", "100")
+        SL(g, "SE_Data", 160).AddRowWithData("32", "dynasty", "7")
+        Assert.Equal(1, g.EventRelatedObj.Helper_HasSSFasset(32, 100935))
+    End Sub
+
     ' The task priorities a council head confirms (sliders from 0 to 100) are scaled to 100; with
     ' every slider at 0 there is nothing to scale and the priorities stay as they were.
     <Fact>
