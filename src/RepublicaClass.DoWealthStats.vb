@@ -1413,7 +1413,7 @@ Partial Public Class RepublicaClass
             tempnum = Val(game.Data.StringListObj(censustool).Data(i, 5))
             tempnum2 = Val(game.Data.StringListObj(censustool).Data(i, 6))
             tempnum3 = Val(game.Data.StringListObj(censustool).Data(i, 7))
-            exit_round = Val(game.Data.StringListObj(censustool).Data(i, 26))
+            exit_round = Val(game.Data.StringListObj(censustool).Data(i, 25))
             exit_regime = Val(game.Data.StringListObj(censustool).Data(i, 26))
             If tempnum < 1 And (exit_round = game.Data.Round Or exit_round > 0 And exit_round = game.Data.Round - 1) Then
                 If exit_regime = fl_id_main Then

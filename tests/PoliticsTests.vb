@@ -329,6 +329,18 @@ Public Class PoliticsTests
         Assert.Equal("1", GetRegVar(g, "currentSystemLastVidcom"))
     End Sub
 
+    ' A leader who left regime 1 (column 26) this round (column 25) loses his SSFs when no
+    ' dynasty head takes them on.
+    <Fact>
+    Public Sub TheWealthPassDeletesTheSsfsOfALeaderWhoLeftThisRound()
+        Dim g As GameClass = Scenario()
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "0", "0", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "3", "1")
+        SL(g, "SE_Data", 377).AddRowWithData("500", "Cell", "", "", "1")
+        SL(g, "SE_Data", 376).AddRowWithData("11", "500", "900")
+        g.EventRelatedObj.republicaObj.DoWealthStats()
+        Assert.Equal(-1, SL(g, "SE_Data", 376).FindRow(0, "11"))
+    End Sub
+
     ' In mouse-over mode the card check leaves the card's requirement text.
     <Fact>
     Public Sub TheCardCheckInMouseOverModeGivesTheRequirementText()
