@@ -141,8 +141,8 @@ Partial Public Class RepublicaClass
         regsEff = New SimpleList
         For i = 0 To game.Data.StringListObj(posStrListId_zones).Length
             zoneId3 = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 0))
-            regionId = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 0)) 'region id zone is in
-            regionWeight = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 0))
+            regionId = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 2)) 'region id zone is in
+            regionWeight = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 3))
             ' Entries in another region, or with zero or negative weight, are left out and get no
             ' share.
             If regionId = regId And regionWeight > 0 Then regsEff.Add(zoneId3, regionWeight, 0, 0, 0, 0, 0, True, False) 'this region

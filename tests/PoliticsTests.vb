@@ -341,6 +341,29 @@ Public Class PoliticsTests
         Assert.Equal(-1, SL(g, "SE_Data", 376).FindRow(0, "11"))
     End Sub
 
+    ' Zone 31's workers all work at a productive building, so the zone's governor (job 10) gets
+    ' nothing and the 1000 points go to the directors (job 5) of regime 1's budgets (SE_Data 184:
+    ' id, type, regime, percent) by percent: 60 of 80 takes 750, then 20 of 80 of the rest 63.
+    <Fact>
+    Public Sub ZoneWorkersProfitTheDirectorsOfTheRegimesBudgets()
+        Dim g As GameClass = Scenario()
+        Dim res As SimpleList
+        SL(g, "SE_Data", 148).AddRowWithData("31", "40")
+        SL(g, "SE_Data", 144).AddRowWithData("40", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "5")
+        SL(g, "SE_Data", 147).AddRowWithData("40", "1", "bp")
+        SL(g, "SE_Data", 145).AddRowWithData("40", "3", "workerPoints", "100")
+        SL(g, "SE_Data", 184).AddRowWithData("5", "1", "1", "60")
+        SL(g, "SE_Data", 184).AddRowWithData("6", "1", "2", "40")
+        SL(g, "SE_Data", 184).AddRowWithData("7", "1", "1", "20")
+        For Each c As String() In New String()() {New String() {"10", "10", "31"}, New String() {"11", "5", "5"}, New String() {"12", "5", "6"}, New String() {"13", "5", "7"}}
+            SL(g, "SE_Data", 196).AddRowWithData(c(0), "", "", "", "", "1", c(1), c(2))
+        Next
+        res = g.EventRelatedObj.republicaObj.GetOligarchsThatProfitFromZoneWorkers(31, 1)
+        Assert.Equal(2, res.Counter)
+        Assert.Equal(New Integer() {10, 11, 13}, New Integer() {res.Id(0), res.Id(1), res.Id(2)})
+        Assert.Equal(New Integer() {0, 750, 63}, New Integer() {res.Weight(0), res.Weight(1), res.Weight(2)})
+    End Sub
+
     ' In mouse-over mode the card check leaves the card's requirement text.
     <Fact>
     Public Sub TheCardCheckInMouseOverModeGivesTheRequirementText()
