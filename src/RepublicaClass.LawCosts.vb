@@ -14,7 +14,7 @@ Partial Public Class RepublicaClass
         Dim regimeSLstring As String = "SE_Politics"
         Dim dataSLstring As String = "SE_Data"
         Dim myRegimeID As Integer = game.Data.RegimeObj(game.Data.Turn).id
-        Dim statSL As Integer
+        Dim statSL As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 156, 0, 0))
         Dim dataSL As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID(dataSLstring, 200, 0, 0))
         Dim cyclesSL As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID(dataSLstring, 143, 0, 0))
         Dim poptaskSL As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID(dataSLstring, 210, 0, 0))
@@ -385,7 +385,7 @@ Partial Public Class RepublicaClass
         Dim myFactor As Single
         Dim prevFunds As Integer
         Dim chgFunds As Integer
-        Dim statSL As Integer
+        Dim statSL As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 156, 0, 0))
 
         Dim regimeSLstring As String = "SE_Politics"
         Dim dataSLstring As String = "SE_Data"

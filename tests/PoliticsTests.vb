@@ -108,6 +108,22 @@ Public Class PoliticsTests
         Assert.Equal("0", SL(g, "SE_Politics", 573).Data(0, 10))
     End Sub
 
+    ' A credit law (type 3, quantity 1: 10 halved to 5%) would take 50 of 1000 credits, but the
+    ' floor of 40 per law is scaled by the root of row 51 of the setup list in thousands: 4000
+    ' doubles it to 80.
+    <Fact>
+    Public Sub TheCreditLawFloorFollowsTheSetupListsStat()
+        Dim g As GameClass = Scenario()
+        SL(g, "SE_Politics", 572).AddRowWithData("7", "1", "", "", "", "", "", "", "", "", "", "3", "1")
+        SL(g, "SE_Politics", 573).AddRowWithData("7", "1", "1")
+        SL(g, "SE_Data", 156).AddRowWithData("51", "", "4000")
+        RegVar(g, "credits", 1000)
+        Assert.Equal(80, g.EventRelatedObj.republicaObj.Helper_GetMinimumLawCost(7))
+        g.EventRelatedObj.republicaObj.ChargeCostsForLaws()
+        Assert.Equal("80", GetRegVar(g, "lawcost_crd"))
+        Assert.Equal("920", GetRegVar(g, "credits"))
+    End Sub
+
     <Fact>
     Public Sub InternalVotesGoToTheFavouriteOfTheFactionsActiveMembers()
         Dim g As GameClass = Scenario()
