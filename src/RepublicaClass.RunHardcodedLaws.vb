@@ -49,6 +49,7 @@ Partial Public Class RepublicaClass
         ConditionData = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 169, 0, 0))
         FactionData = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 168, 0, 0))
         PoliticsData = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 388, 0, 0))
+        ImpData = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 156, 0, 0))
         Dim DemocracyVal As Integer = Val(game.Data.StringListObj(PoliticsData).FindRow2(1, 11, 0, RegimeID))
         Dim ConstitutionVal As Integer = Val(game.Data.StringListObj(PoliticsData).FindRow2(1, 28, 0, RegimeID))
         Dim LawEnablerVal As Integer = Val(game.Data.StringListObj(PoliticsData).FindRow2(1, 29, 0, RegimeID))
@@ -92,7 +93,7 @@ Partial Public Class RepublicaClass
         If SenatePossible Then AssemblyNumberMax = Math.Ceiling(AssemblyNumberMax / 2)
         If PolitburoPossible Then AssemblyNumberMax = Math.Ceiling(AssemblyNumberMax / 4)
         If game.Data.RegimeObj(game.Data.Turn).AI Then
-            ' Lower civil liberties allow a computer-run nation a larger cap.
+            ' A lower difficulty level allows a computer-run nation a larger cap.
             If CivilLibertiesVal <= 10 Then
                 AssemblyNumberMax = Math.Min(11, AssemblyNumberMax)
             ElseIf CivilLibertiesVal <= 20 Then

@@ -81,6 +81,19 @@ Public Class PoliticsTests
         Assert.Equal("0", GetRegVar(g, "voteLaw"))
     End Sub
 
+    ' A computer-run nation's law cap (4 + admin level 20 / 2 = 14) is held to 7 at difficulty
+    ' 30 (row 42 of the setup list).
+    <Fact>
+    Public Sub AComputerRunNationsLawCapFollowsTheDifficulty()
+        Dim g As GameClass = PoliticsOn(Scenario())
+        g.Data.RegimeObj(0).AI = True
+        RegVar(g, "adminLevel", 20)
+        RegVar(g, "virtus", 900)
+        SL(g, "SE_Data", 156).AddRowWithData("42", "", "30")
+        g.EventRelatedObj.republicaObj.RunHardcodedLaws(True)
+        Assert.Equal("7", GetRegVar(g, "maxLaws"))
+    End Sub
+
     <Fact>
     Public Sub LawCostsAreChargedFromTheRegimesFunds()
         Dim g As GameClass = Scenario()
