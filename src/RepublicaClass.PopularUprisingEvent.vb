@@ -241,6 +241,7 @@ Partial Public Class RepublicaClass
 
         r_SE_Agenda_misc_Scripts_Minutes = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libNameData, 123, 0, 0))
         r_SE_d_HistoricalUnitDefinitions = game.HandyFunctionsObj.GetStringListByID(TGame.EventRelatedObj.CheckStringlistID(libNameData, 376, 0, 0))
+        r_Politics_Rules = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libNameData, 156, 0, 0))
 
         remainsRegimeID = CInt(Val(game.Data.StringListObj(r_SE_d_Culture).GetData(0, regId, 11)))
         ' The stored chance is reset first, so every early exit leaves 0 rather than a previous

@@ -393,6 +393,28 @@ Public Class PoliticsTests
         Assert.Equal(New Integer() {0, 750, 63}, New Integer() {res.Weight(0), res.Weight(1), res.Weight(2)})
     End Sub
 
+    ' Under autocracy a computer-run nation's leaders have their stored uprising support forced
+    ' to 100 by chance (80% at difficulty 30, row 42 of the setup list); their own is far lower.
+    <Fact>
+    Public Sub AtDifficulty30AComputerRunNationsLeadersMostlyBackAnUprising()
+        Dim g As GameClass = Scenario()
+        Dim id As Integer
+        Dim backers As Integer = 0
+        g.Data.RegimeObj(0).AI = True
+        DrawMod.RandyNumber = New Random(1)
+        SL(g, "SE_Data", 143).AddRowWithData("1", "", "", "", "", "", "", "", "", "", "", "2")   ' remains regime 2
+        SL(g, "SE_Data", 388).AddRowWithData("1", "29")
+        SL(g, "SE_Data", 156).AddRowWithData("42", "", "30")
+        For id = 11 To 20
+            SL(g, "SE_Data", 196).AddRowWithData(id.ToString, "", "", "", "", "1", "1")
+        Next
+        g.EventRelatedObj.republicaObj.PopularUprisingEvent(1)
+        For id = 11 To 20
+            If SL(g, "SE_Data", 340).GetData2(0, id.ToString, 1, "uprisingPCS", 2) = "100" Then backers += 1
+        Next
+        Assert.InRange(backers, 5, 10)
+    End Sub
+
     ' In mouse-over mode the card check leaves the card's requirement text.
     <Fact>
     Public Sub TheCardCheckInMouseOverModeGivesTheRequirementText()
