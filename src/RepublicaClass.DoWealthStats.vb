@@ -178,6 +178,8 @@ Partial Public Class RepublicaClass
 
         lookup_list_s_var = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(facID_main, 123, 0, 0))
 
+        dynasty_list_s_var = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(facID_main, 160, 0, 0))
+
         categoryID_SSP = TGame.HandyFunctionsObj.GetStringListByID(TGame.EventRelatedObj.CheckStringlistID("SE_Politics", 593, 0, 0))
 
         facID_base = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(facID_main, 388, 0, 0))

@@ -370,6 +370,34 @@ Public Class PoliticsTests
         Assert.Equal(-1, SL(g, "SE_Data", 376).FindRow(0, "11"))
     End Sub
 
+    ' Under a feudal level, the head (13) of the dynasty that holds zone 31 (its "dynasty" in
+    ' SE_Data 160, head in column 6 of SE_Data 200) buys out the category-2 SSF a leader holds on
+    ' an asset of that zone.
+    <Fact>
+    Public Sub UnderFeudalPressureTheZonesDynastyHeadLiquidatesALeadersSsf()
+        Dim g As GameClass = Scenario()
+        Dim c As Integer
+        ' the census reads leaders' columns up to 86; the salary list
+        For c = 1 To 30
+            SL(g, "SE_Data", 196).AddCol(SL(g, "SE_Data", 196).Width, "c")
+        Next
+        EventTests.NewList(g, 60, g.Data.FindLibrary("SE_Data"), 364)
+        RegVar(g, "feudalLevel", 1)
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1")
+        SL(g, "SE_Data", 196).AddRowWithData("13", "", "", "", "", "2")
+        SL(g, "SE_Data", 196).SetData(0, "13", 23, "100", False)   ' buy allocation
+        SL(g, "SE_Data", 196).SetData(0, "13", 40, "100", False)   ' credits
+        SL(g, "SE_Data", 376).AddRowWithData("11", "500", "900")
+        SL(g, "SE_Data", 377).AddRowWithData("500", "Cell", "", "", "2", "", "", "", "", "31", "", "2", "0")
+        SL(g, "SE_Data", 148).AddRowWithData("31", "", "", "", "", "", "", "", "", "900")
+        SL(g, "SE_Data", 160).AddRowWithData("31", "dynasty", "7")
+        SL(g, "SE_Data", 200).AddRowWithData("7", "", "", "", "", "", "13")
+        g.EventRelatedObj.republicaObj.DoWealthStats()
+        ' half the price (500 * 31 / 100 = 155) is 78, of which each side gets or pays half
+        Assert.Equal(-1, SL(g, "SE_Data", 376).FindRow(0, "11"))
+        Assert.Equal("61", SL(g, "SE_Data", 196).GetData(0, "13", 40))
+    End Sub
+
     ' Zone 31's workers all work at a productive building, so the zone's governor (job 10) gets
     ' nothing and the 1000 points go to the directors (job 5) of regime 1's budgets (SE_Data 184:
     ' id, type, regime, percent) by percent: 60 of 80 takes 750, then 20 of 80 of the rest 63.
