@@ -391,6 +391,7 @@ Partial Public Class RepublicaClass
             coupMCP = 0
             coupRebelStrength = 0
             coupRebelStrengthCounter = 0
+            soldierNumListPointer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(seData, 156, 0, 0))
             coupSoldierNum = Val(game.Data.StringListObj(soldierNumListPointer).GetData(0, 42, 2))
             Dim leaderProfile As String
             Dim leaderId As Integer

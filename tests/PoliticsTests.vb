@@ -443,6 +443,28 @@ Public Class PoliticsTests
         Assert.InRange(backers, 5, 10)
     End Sub
 
+    ' In a democracy a computer-run nation's military leaders who hold a democratic profile are
+    ' not ready for a coup, but each is made fully ready by chance (80% at difficulty 30, row 42
+    ' of the setup list), so the readiness (MCP) of the ready ones is 100.
+    <Fact>
+    Public Sub AtDifficulty30AComputerRunNationsGeneralsAreMadeReadyForACoup()
+        Dim g As GameClass = Scenario()
+        Dim id, u As Integer
+        g.Data.RegimeObj(0).AI = True
+        DrawMod.RandyNumber = New Random(1)
+        g.Data.AddSFType()
+        g.Data.SFTypeObj(0).PowerPts = 1
+        SL(g, "SE_Data", 388).AddRowWithData("1", "11")
+        SL(g, "SE_Data", 156).AddRowWithData("42", "", "30")
+        For id = 11 To 13
+            u = SEScenario.AddTroops(g, 0, id, 1, 0, 10)
+            SL(g, "SE_Data", 196).AddRowWithData(id.ToString, "", "", "", "", "1", "3", g.Data.HistoricalUnitObj(g.Data.UnitObj(u).Historical).ID.ToString)
+            SL(g, "SE_Data", 197).AddRowWithData(id.ToString, "democracy", "4")
+        Next
+        g.EventRelatedObj.republicaObj.MilitaryCoupEvent(1)
+        Assert.Equal("100", GetRegVar(g, "coupMCP"))
+    End Sub
+
     ' In mouse-over mode the card check leaves the card's requirement text.
     <Fact>
     Public Sub TheCardCheckInMouseOverModeGivesTheRequirementText()
