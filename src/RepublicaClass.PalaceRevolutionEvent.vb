@@ -367,6 +367,7 @@ Partial Public Class RepublicaClass
         ' already stored.
         If capitalLocNr < 0 Then GoTo AN
         Dim zoneLibVar As Integer = game.Data.FindLibVar("Zones", seData)
+        slotSettings = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(seData, 156, 0, 0))
         Dim aiLevel As Integer = Val(game.Data.StringListObj(slotSettings).GetData(0, 42, 2))
         Dim hqNr, hqHistorical, weight, zoneValue As Integer
         For idx = 0 To game.Data.UnitCounter

@@ -465,6 +465,43 @@ Public Class PoliticsTests
         Assert.Equal("100", GetRegVar(g, "coupMCP"))
     End Sub
 
+    ' In a palace revolution the units under the HQ of the top-ranked leader (here the only one)
+    ' stay loyal and go to the rebel regime, but a computer-run nation's units are won for the
+    ' revolution by chance (80% at difficulty 30, row 42 of the setup list) and stay.
+    <Fact>
+    Public Sub AtDifficulty30MostOfAComputerRunNationsUnitsJoinAPalaceRevolution()
+        Dim g As GameClass = Scenario()
+        Dim zones, x, hq, u As Integer
+        Dim stay As Integer = 0
+        g.Data.RegimeObj(0).AI = True
+        DrawMod.RandyNumber = New Random(1)
+        g.Data.AddSFType()
+        g.Data.SFTypeObj(0).PowerPts = 1
+        zones = EventTests.NewHexVar(g, g.Data.FindLibrary("SE_Data"), "Zones")
+        For x = 0 To 10
+            g.Data.MapObj(0).HexObj(x, 1).SetHexLibVarValue(zones, 31)
+        Next
+        g.Data.AddLoc(0, 1, 0)
+        ' rebel regime 2 and capital location; the capital zone 31 of regime 1
+        SL(g, "SE_Data", 143).AddRowWithData("1", "", "", "", "", "", "", "", "", "", "", "2", g.Data.LocObj(0).ID.ToString)
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", g.Data.LocObj(0).ID.ToString, "Capital", "1")
+        SL(g, "SE_Data", 156).AddRowWithData("42", "", "30")
+        RegVar(g, "virtus", 666)
+        RegVar(g, "palaceBDL", 10000)
+        hq = SEScenario.AddTroops(g, 0, 1, 1, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1", "4", g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).ID.ToString)
+        For x = 2 To 10
+            u = SEScenario.AddTroops(g, 0, x, 1, 0, 10)
+            g.Data.UnitObj(u).HQ = hq
+        Next
+        Assert.True(g.EventRelatedObj.republicaObj.PalaceRevolutionEvent(1))
+        For u = 0 To g.Data.UnitCounter
+            If g.Data.UnitObj(u).Regime = 0 Then stay += 1
+        Next
+        Assert.InRange(stay, 5, 10)
+    End Sub
+
     ' In mouse-over mode the card check leaves the card's requirement text.
     <Fact>
     Public Sub TheCardCheckInMouseOverModeGivesTheRequirementText()
