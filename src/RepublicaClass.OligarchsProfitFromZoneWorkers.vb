@@ -141,7 +141,7 @@ Partial Public Class RepublicaClass
         regsEff = New SimpleList
         For i = 0 To game.Data.StringListObj(posStrListId_zones).Length
             zoneId3 = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 0))
-            regionId = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 2)) 'region id zone is in
+            regionId = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 2)) 'regime id the entry belongs to
             regionWeight = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 3))
             ' Entries in another region, or with zero or negative weight, are left out and get no
             ' share.
