@@ -143,7 +143,7 @@ Partial Public Class RepublicaClass
             zoneId3 = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 0))
             regionId = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 2)) 'regime id the entry belongs to
             regionWeight = Val(game.Data.StringListObj(posStrListId_zones).Data(i, 3))
-            ' Entries in another region, or with zero or negative weight, are left out and get no
+            ' Entries of another regime, or with zero or negative weight, are left out and get no
             ' share.
             If regionId = regId And regionWeight > 0 Then regsEff.Add(zoneId3, regionWeight, 0, 0, 0, 0, 0, True, False) 'this region
         Next
