@@ -152,10 +152,8 @@ Partial Public Class CustomBitmapClass
         Do Until Threading.Monitor.TryEnter(TGame)
             Threading.Thread.Sleep(1)
         Loop
-        TGame.se1ThreadBlock = True
     End Sub
     Sub ThreadRelease()
-        TGame.se1ThreadBlock = False
         Threading.Monitor.Exit(TGame)
     End Sub
 

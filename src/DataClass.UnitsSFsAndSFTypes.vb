@@ -614,10 +614,8 @@ ContUnitChange:
         ' that holds it may take it again; each ThreadBlock is ended by one ThreadRelease.
         Do While Not Threading.Monitor.TryEnter(DrawMod.TGame)
         Loop
-        DrawMod.TGame.se1ThreadBlock = True
     End Sub
     Sub ThreadRelease()
-        DrawMod.TGame.se1ThreadBlock = False
         Threading.Monitor.Exit(DrawMod.TGame)
     End Sub
 

@@ -105,10 +105,6 @@ Public Class GameClass
     Public UserDebugAct5 As Integer = 0
     Public Steam_playerId As ULong = 0
     Public se1Running As Boolean = False
-    ''' <summary>
-    ''' Held while one thread changes data another thread may draw.
-    ''' </summary>
-    Public se1ThreadBlock As Boolean = False
     Public AIRunning As Boolean = False
     Public AIThreadRunning As Boolean = False
     Public delegateRunning As Boolean = False
