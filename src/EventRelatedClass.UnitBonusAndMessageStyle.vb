@@ -385,12 +385,16 @@ Partial Public Class EventRelatedClass
                     temp2int = Val(tempstring)
 
                     ' For a historical unit the commander's name is used. Otherwise the unit's own
-                    ' Name is used instead.
-                    If game.Data.UnitObj(temp2int).Historical > -1 Then
-                        temp2int = game.Data.UnitObj(temp2int).Historical
-                        tempstring2 = game.Data.HistoricalUnitObj(temp2int).CommanderName
+                    ' Name is used instead, and a negative unit index gives "Commander".
+                    If temp2int > -1 Then
+                        If game.Data.UnitObj(temp2int).Historical > -1 Then
+                            temp2int = game.Data.UnitObj(temp2int).Historical
+                            tempstring2 = game.Data.HistoricalUnitObj(temp2int).CommanderName
+                        Else
+                            tempstring2 = game.Data.UnitObj(temp2int).Name
+                        End If
                     Else
-                        tempstring2 = game.Data.UnitObj(temp2int).Name
+                        tempstring2 = "Commander"
                     End If
 
                     tempString3 = Left(datastring, temp - 1) + tempstring2 + Mid(datastring, temp2 + Len("[/commander]"))
@@ -503,8 +507,8 @@ Partial Public Class EventRelatedClass
 
 
     ''' <summary>
-    ''' Uses the same tag replacement as Execmessagestyle, with one difference in [commander]. It
-    ''' stores the result in MessageNote2 and leaves MessageStyle unchanged.
+    ''' Uses the same tag replacement as Execmessagestyle. It stores the result in MessageNote2 and
+    ''' leaves MessageStyle unchanged.
     ''' </summary>
     Public Sub Execmessagenote2(ByVal style As Integer, ByVal moddy As Integer, ByVal ppl As Integer, ByVal sftypegroup As Integer, ByVal datastring As String)
         'Deprecated: now using [MESSAGENOTE][/MESSAGENOTE]
@@ -630,7 +634,7 @@ Partial Public Class EventRelatedClass
                 If temp2 > temp And temp2 > 0 Then
                     tempstring = Mid(datastring, temp + Len("[commander]"), temp2 - (temp + Len("[commander]")))
                     temp2int = Val(tempstring)
-                    ' Unlike Execmessagestyle, a negative unit index gives the literal "Commander"
+                    ' As in Execmessagestyle, a negative unit index gives the literal "Commander"
                     ' instead of indexing UnitObj.
                     If temp2int > -1 Then
                         If game.Data.UnitObj(temp2int).Historical > -1 Then

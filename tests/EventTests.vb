@@ -794,4 +794,18 @@ Public Class EventTests
         Assert.Equal("0", List(g, CheckListId(g, "SE_Random", 104)).Data(0, 17))
     End Sub
 
+    ' Exec 103 (messagestyle) with a commander tag whose unit index comes out -1, as when no
+    ' unit was found: the note reads "Commander" instead of failing.
+    <Fact>
+    Public Sub MessageStyleNamesAMissingCommanderCommander()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "style")
+        SetVar(g, ev, 1, 5, 1, "-1")
+        Exec(g, ev, 103, 2)
+        g.Data.EventObj(ev).CommandList(1).DataString = "[commander][tempvar]5[/tempvar][/commander] reports"
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(2, g.EditObj.MessageStyle)
+        Assert.Equal("Commander reports", g.EditObj.MessageNote)
+    End Sub
+
 End Class
