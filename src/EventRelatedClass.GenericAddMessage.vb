@@ -161,11 +161,16 @@ Partial Public Class EventRelatedClass
                 If hh2 > hh1 And hh2 > 0 Then
                     foundnr = Mid(datastring, hh1 + Len("[commander]"), hh2 - (hh1 + Len("[commander]")))
                     nr = Val(foundnr)
-                    If game.Data.UnitObj(nr).Historical > -1 Then
-                        nr = game.Data.UnitObj(nr).Historical
-                        foundnr1 = (game.Data.HistoricalUnitObj(nr).CommanderName)
+                    ' A negative unit index gives "Commander", as in Execmessagenote2.
+                    If nr > -1 Then
+                        If game.Data.UnitObj(nr).Historical > -1 Then
+                            nr = game.Data.UnitObj(nr).Historical
+                            foundnr1 = (game.Data.HistoricalUnitObj(nr).CommanderName)
+                        Else
+                            foundnr1 = (game.Data.UnitObj(nr).Name)
+                        End If
                     Else
-                        foundnr1 = (game.Data.UnitObj(nr).Name)
+                        foundnr1 = "Commander"
                     End If
                     dataf = Left(datastring, hh1 - 1) + foundnr1 + Mid(datastring, hh2 + Len("[/commander]"))
                     datastring = dataf

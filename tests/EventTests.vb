@@ -808,4 +808,18 @@ Public Class EventTests
         Assert.Equal("Commander reports", g.EditObj.MessageNote)
     End Sub
 
+    ' Exec 11 (message2) with a commander tag whose unit index comes out -1: the regime gets the
+    ' message with "Commander" in it instead of the event failing.
+    <Fact>
+    Public Sub MessageNamesAMissingCommanderCommander()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "message")
+        g.Data.AddRegime()
+        SetVar(g, ev, 1, 5, 1, "-1")
+        Exec(g, ev, 11, 0, -1, 0, -1)
+        g.Data.EventObj(ev).CommandList(1).DataString = "[commander][tempvar]5[/tempvar][/commander] reports"
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal("Commander reports", g.Data.RegimeObj(0).MessString(g.Data.RegimeObj(0).MessCounter))
+    End Sub
+
 End Class
