@@ -458,9 +458,9 @@ Partial Public Class EventRelatedClass
                 SC_percentage = CInt(Val(game.Data.StringListObj(SLbudget1stL).Data(SC_number, 3)))
 
                 SC_zoneType = CInt(Val(game.Data.StringListObj(SLorgzonesL).GetData(0, SC_zoneId, 2)))
-                SC_councillor = CInt(Val(game.Data.StringListObj(SLorgzonesL).GetData(0, SC_zoneId, 2)))
+                SC_councillor = CInt(Val(game.Data.StringListObj(SLorgzonesL).GetData(0, SC_zoneId, 3)))
 
-                If SC_regimeId = regId And SC_zoneType = 2 And SC_councillor = counter Then
+                If SC_regimeId = regId And SC_zoneType = 2 And SC_councillor = step3 Then
                     ' Each entered value is clamped at 0 and stored with its row index.
                     SC_budget_old = CInt(Val(CheckUDSKey(("BUDGET" & SC_orgId.ToString), "", 0, 0)))
                     SC_totalBasis += SC_percentage

@@ -286,6 +286,32 @@ Public Class PoliticsTests
         Assert.Equal("50", SL(g, "SE_Data", 185).Data(1, 2))
     End Sub
 
+    ' A council head's budget screen (SE_Data 184: id, area, regime, percent) shows the rows whose
+    ' area (SE_Data 188: id, name, type, parent) is of type 2 under the head's own area; the
+    ' confirmed sliders are written to those rows.
+    <Fact>
+    Public Sub ConfirmingACouncilBudgetSetsItsTasksShares()
+        Dim g As GameClass = Scenario()
+        ' the decision data and portrait lists the decision reads
+        For Each id As Integer In New Integer() {186, 310}
+            EventTests.NewList(g, 60, g.Data.FindLibrary("SE_Data"), id)
+        Next
+        SL(g, "SE_Data", 184).AddRowWithData("5", "100", "1", "0")
+        SL(g, "SE_Data", 184).AddRowWithData("6", "101", "1", "60")
+        SL(g, "SE_Data", 184).AddRowWithData("7", "102", "1", "40")
+        SL(g, "SE_Data", 188).AddRowWithData("100", "Industry", "1", "0")
+        SL(g, "SE_Data", 188).AddRowWithData("101", "Mines", "2", "100")
+        SL(g, "SE_Data", 188).AddRowWithData("102", "Docks", "2", "100")
+        g.EditObj.UDSClearInput()
+        g.EditObj.UDSAddInput("CONFIRM", "1")
+        g.EditObj.UDSAddInput("INSTANCE1ID", "5")
+        g.EditObj.UDSAddInput("BUDGET6", "70")
+        g.EditObj.UDSAddInput("BUDGET7", "30")
+        g.EventRelatedObj.ExecHardcodedDecision_SetBudgetCouncil(7)
+        Assert.Equal("70", SL(g, "SE_Data", 184).Data(1, 3))
+        Assert.Equal("30", SL(g, "SE_Data", 184).Data(2, 3))
+    End Sub
+
     ' The weather library's superset: a cold round (temperature type above 3; higher types are
     ' colder) raises the cumulative freeze, and at 500 a river of type 0 freezes to type 4.
     <Fact>
