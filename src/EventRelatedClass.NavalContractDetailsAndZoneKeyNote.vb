@@ -112,8 +112,8 @@ Partial Public Class EventRelatedClass
             useRow = valInputContract
 
             tZone1 = Val(game.data.StringListObj(slContracts_Id).Data(useRow, 0))
-            ' Greed is looked up in the contract list by zone, using the "greed" field.
-            tGreed = Val(game.data.StringListObj(slContracts_Id).GetData2(0, tZone1, 1, "greed", 2))
+            ' Greed is the trade house's "greed" field, looked up by zone like its leader below.
+            tGreed = Val(game.data.StringListObj(slStrongholdCaravanLeaders_Id).GetData2(0, tZone1, 1, "greed", 2))
             tCol1 = Val(game.data.StringListObj(slContracts_Id).Data(useRow, 1))
             tCol2 = Val(game.data.StringListObj(slContracts_Id).Data(useRow, 2))
             tStartHex0 = Val(game.data.StringListObj(slContracts_Id).Data(useRow, 3))

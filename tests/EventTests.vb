@@ -499,6 +499,25 @@ Public Class EventTests
         Assert.Equal("3", PoliticsTests.SL(g, "SE_Data", 210).GetData2(0, "1", 1, "lastSpeech", 2))
     End Sub
 
+    ' Cancelling a transport contract (SE_Navy 555: house, ..., paid, first and last round)
+    ' refunds half the unused rounds' share, less the trade house's greed (SE_Trade 550) over 200:
+    ' 1000 paid over rounds 1 to 10 leaves 7 rounds at round 3, so 350, and greed 50 takes 88.
+    <Fact>
+    Public Sub CancellingAContractRefundsLessTheTradeHousesGreed()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        NewList(g, 60, NewLibrary(g, "SE_Navy"), 555)
+        NewList(g, 60, g.Data.FindLibrary("SE_Data"), 310)
+        PoliticsTests.SL(g, "SE_Navy", 555).AddRowWithData("7", "", "", "", "", "1000", "1", "10")
+        PoliticsTests.SL(g, "SE_Trade", 252).AddRowWithData("7", "10000")
+        PoliticsTests.SL(g, "SE_Trade", 550).AddRowWithData("7", "greed", "50")
+        PoliticsTests.SL(g, "SE_Data", 210).AddRowWithData("1", "credits", "0")
+        g.EditObj.UDSClearInput()
+        g.EditObj.UDSAddInput("CONTRACT", "0")
+        g.EditObj.UDSAddInput("CANCELCONTRACT", "1")
+        g.EventRelatedObj.Hardcoded_Gui_Naval_Contract_Details(0)
+        Assert.Equal("262", PoliticsTests.SL(g, "SE_Data", 210).GetData2(0, "1", 1, "credits", 2))
+    End Sub
+
     ' The Discovery Focus screen offers a kind 3 tech group (list 190, weight in column 10) that
     ' our regime holds with a positive value (list 187), besides No Discovery Focus.
     <Fact>
