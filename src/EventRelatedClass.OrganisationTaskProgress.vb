@@ -1257,7 +1257,7 @@ Partial Public Class EventRelatedClass
                                                     For cnt3 = 0 To game.Data.StringListObj(SL_TF).Length
                                                         tempint19 = CInt(Val(game.Data.StringListObj(SL_TF).Data(cnt3, 1)))
                                                         templong16 = CInt(Val(game.Data.StringListObj(SL_SD).GetData(0, tempint19, prodType))) 'how much does this type produce?
-                                                        If templong16 > 0 Then
+                                                        If templong16 > 0 And CInt(Val(game.Data.StringListObj(SL_TF).Data(cnt3, 0))) = CInt(Val(game.Data.StringListObj(SL_MT).Data(cnt2, 0))) Then
 
                                                             templong2 += templong16
                                                         End If

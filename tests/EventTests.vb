@@ -518,6 +518,29 @@ Public Class EventTests
         Assert.Equal("262", PoliticsTests.SL(g, "SE_Data", 210).GetData2(0, "1", 1, "credits", 2))
     End Sub
 
+    ' A production task (type 3 output of asset type 40, SE_Data 144) measures its asset base
+    ' over the assets (SE_Data 148: zone, type) in the regime's zones (SE_Data 123, regime in
+    ' column 8): one asset of 100 in each of two zones gives 200, so 100 BP make 12, halved
+    ' without a director to 6.
+    <Fact>
+    Public Sub ProductionCountsEachAssetOfTheRegimesZonesOnce()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        For Each i As Integer In New Integer() {186, 187, 190, 225, 228, 236, 238, 243}
+            NewList(g, 60, g.Data.FindLibrary("SE_Data"), i)
+        Next
+        ' organisation 5 of group 1 puts 100 BP on task 20, which makes "steel" from type 3 output
+        PoliticsTests.SL(g, "SE_Data", 184).AddRowWithData("5", "1")
+        PoliticsTests.SL(g, "SE_Data", 185).AddRowWithData("5", "20", "0", "100", "0")
+        PoliticsTests.SL(g, "SE_Data", 189).AddRowWithData("20", "Steelworks", "1", "", "steel", "3")
+        PoliticsTests.SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "", "", "1")
+        PoliticsTests.SL(g, "SE_Data", 123).AddRowWithData("32", "", "", "", "", "", "", "", "1")
+        PoliticsTests.SL(g, "SE_Data", 148).AddRowWithData("31", "40")
+        PoliticsTests.SL(g, "SE_Data", 148).AddRowWithData("32", "40")
+        PoliticsTests.SL(g, "SE_Data", 144).AddRowWithData("40", "", "", "100")
+        g.EventRelatedObj.ExecHardcodedStory_Rules_OrganisationTaskProgress(0, 5, 0)
+        Assert.Equal("6", PoliticsTests.SL(g, "SE_Data", 210).GetData2(0, "1", 1, "steel", 2))
+    End Sub
+
     ' The Discovery Focus screen offers a kind 3 tech group (list 190, weight in column 10) that
     ' our regime holds with a positive value (list 187), besides No Discovery Focus.
     <Fact>
