@@ -472,10 +472,10 @@ Partial Public Class EventRelatedClass
 
             Next
 
-            ' The scale factor is the sum of the entered values over the sum of the old shares.
-            ' Example: entries 60 and 90 against old shares totalling 100 give 1.5, so the weights
-            ' become 90 and 135.
-            If SC_totalBasis > 0 Then SC_budgetSharePercentage = SC_desiredBudgetSum / SC_totalBasis Else SC_budgetSharePercentage = 1
+            ' The scale factor is the sum of the old shares over the sum of the entered values, so
+            ' the shares keep their old total. Example: entries 60 and 90 against old shares
+            ' totalling 100 give 0.667, so the weights become 40 and 60.
+            If SC_totalBasis > 0 And SC_desiredBudgetSum > 0 Then SC_budgetSharePercentage = SC_totalBasis / SC_desiredBudgetSum Else SC_budgetSharePercentage = 1
             SC_desiredBudgetSum = 0
 
             For SC_counter = 0 To sortList.Counter

@@ -312,6 +312,30 @@ Public Class PoliticsTests
         Assert.Equal("30", SL(g, "SE_Data", 184).Data(2, 3))
     End Sub
 
+    ' Confirmed council sliders are scaled to the tasks' old total: raising one task from 60 to 80
+    ' with the other left at 40 gives 67 and 33, 80 and 40 of 120 times the old 100.
+    <Fact>
+    Public Sub ACouncilBudgetKeepsTheSlidersProportions()
+        Dim g As GameClass = Scenario()
+        For Each id As Integer In New Integer() {186, 310}
+            EventTests.NewList(g, 60, g.Data.FindLibrary("SE_Data"), id)
+        Next
+        SL(g, "SE_Data", 184).AddRowWithData("5", "100", "1", "0")
+        SL(g, "SE_Data", 184).AddRowWithData("6", "101", "1", "60")
+        SL(g, "SE_Data", 184).AddRowWithData("7", "102", "1", "40")
+        SL(g, "SE_Data", 188).AddRowWithData("100", "Industry", "1", "0")
+        SL(g, "SE_Data", 188).AddRowWithData("101", "Mines", "2", "100")
+        SL(g, "SE_Data", 188).AddRowWithData("102", "Docks", "2", "100")
+        g.EditObj.UDSClearInput()
+        g.EditObj.UDSAddInput("CONFIRM", "1")
+        g.EditObj.UDSAddInput("INSTANCE1ID", "5")
+        g.EditObj.UDSAddInput("BUDGET6", "80")
+        g.EditObj.UDSAddInput("BUDGET7", "40")
+        g.EventRelatedObj.ExecHardcodedDecision_SetBudgetCouncil(7)
+        Assert.Equal("67", SL(g, "SE_Data", 184).Data(1, 3))
+        Assert.Equal("33", SL(g, "SE_Data", 184).Data(2, 3))
+    End Sub
+
     ' The weather library's superset: a cold round (temperature type above 3; higher types are
     ' colder) raises the cumulative freeze, and at 500 a river of type 0 freezes to type 4.
     <Fact>
