@@ -25,10 +25,10 @@ Public Class SimpleListLONG
         Me.MaxCounter = 10
     End Sub
 
-    Function Clone() As SimpleList
+    Function Clone() As SimpleListLONG
         ' An empty list is returned as a new instance without going through serialization.
         If Me.Counter = -1 Then
-            Clone = New SimpleList
+            Clone = New SimpleListLONG
         Else
             Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
             Dim memStream As New System.IO.MemoryStream()
@@ -36,7 +36,7 @@ Public Class SimpleListLONG
 
             ' The stream must be rewound before Deserialize reads it back.
             memStream.Position = 0
-            Return DirectCast(formatter.Deserialize(memStream), SimpleList)
+            Return DirectCast(formatter.Deserialize(memStream), SimpleListLONG)
         End If
     End Function
 

@@ -38,4 +38,14 @@ Public Class SimpleListTests
         Assert.Equal(-1, New SimpleList().GetRandomIdbasedOnWeightWithSeed(1))
     End Sub
 
+    <Fact>
+    Public Sub LongListCloneCopiesItsRecords()
+        Dim l As New SimpleListLONG
+        l.Add(5000000000L, 7, 3)
+        Dim c = l.Clone()
+        Assert.Equal(0, c.Counter)
+        Assert.Equal(5000000000L, c.Id(0))
+        Assert.Equal(7L, c.Weight(0))
+    End Sub
+
 End Class
