@@ -2804,15 +2804,16 @@ end1:
             Next routine1
         End While
         ' This second pass visits every hex of map 0, not only the filled ones. For each hex, the
-        ' bounds start at newHeight and are tightened by the six neighbours, each of which allows
-        ' at most 3 levels of difference. A hex is written only when the bounds lie wholly above
-        ' or wholly below newHeight. Example: with newHeight 5 and a neighbour at 10, lowest
-        ' becomes 7, so that hex is set to 7.
+        ' bounds start at its own height and are tightened by the six neighbours, each of which
+        ' allows at most 3 levels of difference. A hex is written only when the bounds lie wholly
+        ' above or wholly below its own height. Example: a hex at 5 with a neighbour at 10 gets a
+        ' lowest of 7, so that hex is set to 7.
         For routine1 = 0 To game.Data.MapObj(0).MapWidth
             For routine2 = 0 To game.Data.MapObj(0).MapHeight
-                Dim lowestlevel, highestlevel As Integer
-                lowestlevel = newHeight
-                highestlevel = newHeight
+                Dim lowestlevel, highestlevel, ownlevel As Integer
+                ownlevel = game.Data.MapObj(0).HexObj(routine1, routine2).HeightLevel
+                lowestlevel = ownlevel
+                highestlevel = ownlevel
                 For hh As Integer = 1 To 6
                     Dim newhex As Coordinate = game.HandyFunctionsObj.HexNeighbour(routine1, routine2, 0, hh)
                     If newhex.onmap Then
@@ -2821,10 +2822,10 @@ end1:
 
                     End If
                 Next hh
-                If lowestlevel > newHeight Then
+                If lowestlevel > ownlevel Then
                     game.Data.MapObj(game.EditObj.MapSelected).HexObj(routine1, routine2).HeightLevel = lowestlevel
 
-                ElseIf highestlevel < newHeight Then
+                ElseIf highestlevel < ownlevel Then
                     game.Data.MapObj(game.EditObj.MapSelected).HexObj(routine1, routine2).HeightLevel = highestlevel
 
                 End If

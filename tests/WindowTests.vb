@@ -725,6 +725,43 @@ Public Class WindowTests
         Assert.Equal(Color.FromArgb(255, 200, 180, 40).ToArgb(), s.WindowList(s.WindowCounter).SubPartList(0).OwnBitmap.GetPixel(p.X, p.Y).ToArgb())
     End Sub
 
+    ''' <summary>
+    ''' A height fill from hex 0,0 (height 0, its neighbours at 3) to height 1 leaves the rest of the
+    ''' map alone: column 3 at 5 and column 4 at 7 already keep within 3 of every neighbour.
+    ''' </summary>
+    <Fact>
+    Public Sub HeightFillLeavesHexesThatFitTheirNeighboursAlone()
+        Dim w As MapWindowClass
+        Dim p As Point
+        Dim x, y As Integer
+        TwoRegimes()
+        g.Data.Round = 0
+        For x = 0 To 4
+            For y = 0 To 4
+                g.Data.MapObj(0).HexObj(x, y).HeightLevel = 3
+            Next
+        Next
+        For y = 0 To 4
+            g.Data.MapObj(0).HexObj(3, y).HeightLevel = 5
+            g.Data.MapObj(0).HexObj(4, y).HeightLevel = 7
+        Next
+        g.Data.MapObj(0).HexObj(0, 0).HeightLevel = 0
+        g.EditObj.Zoom = 0
+        g.CornerX = 0
+        g.CornerY = 0
+        w = New MapWindowClass(g)
+        g.EditObj.PencilType = 12
+        g.EditObj.PencilMode = 1
+        g.EditObj.PencilData1 = 0
+        g.EditObj.PencilData2 = 1
+        p = HexCentre(0, 0)
+        w.HandleMouseClick(p.X, p.Y, 1)
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(0, 0).HeightLevel)
+        Assert.Equal(3, g.Data.MapObj(0).HexObj(1, 1).HeightLevel)
+        Assert.Equal(5, g.Data.MapObj(0).HexObj(3, 2).HeightLevel)
+        Assert.Equal(7, g.Data.MapObj(0).HexObj(4, 2).HeightLevel)
+    End Sub
+
     <Fact>
     Public Sub SimpleEditorRegimesTabAddsAndReordersARegime()
         Dim s As SimpleEditScreenClass
