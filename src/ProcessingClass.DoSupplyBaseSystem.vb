@@ -280,8 +280,8 @@ Partial Public Class ProcessingClass
         Next
 
         ' Source mode starts a new round for sources and units. It clears the source counters,
-        ' the units' request fields, and the supply hex (supplyX/Y = -1, meaning unset) before
-        ' the phases fill them again.
+        ' the units' request and received fields, and the supply hex (supplyX/Y = -1, meaning
+        ' unset) before the phases fill them again.
         If supplySourceMode = True Then
             'reset supply sources
             For Counter = 0 To game.Data.LocCounter
@@ -319,14 +319,12 @@ Partial Public Class ProcessingClass
                 If game.Data.UnitObj(Counter).Regime = game.Data.Turn And game.Data.UnitObj(Counter).PreDef = -1 Then
 
                     ' Units that are not given have SupplyConsume cleared unless RuleVar(434)
-                    ' is 1 or more. Given units instead have their received supply and fuel
-                    ' cleared.
+                    ' is 1 or more. Every unit has its received supply and fuel cleared.
                     If game.Data.UnitObj(Counter).UnitIsGiven = False Then
                         If game.Data.RuleVar(434) < 1 Then game.Data.UnitObj(Counter).SupplyConsume = 0
-                    Else
-                        game.Data.UnitObj(Counter).SupplyIn = 0
-                        game.Data.UnitObj(Counter).FuelReceived = 0
                     End If
+                    game.Data.UnitObj(Counter).SupplyIn = 0
+                    game.Data.UnitObj(Counter).FuelReceived = 0
 
                 End If
 

@@ -494,4 +494,19 @@ Public Class TurnTests
         Assert.Equal(6, d.SFObj(d.UnitObj(u).SFList(1)).Qty)
     End Sub
 
+    ''' <summary>
+    ''' The supply source pass starts the turn's count of what each unit receives afresh: with no
+    ''' source to draw on, unit 1 of regime 0 received nothing this turn, whatever it got the turn
+    ''' before.
+    ''' </summary>
+    <Fact>
+    Public Sub SupplySourcePassCountsOnlyThisTurnsDeliveries()
+        Dim g As GameClass = MakeScenario()
+        g.Data.UnitObj(1).SupplyIn = 40
+        g.Data.UnitObj(1).FuelReceived = 15
+        g.ProcessingObj.DoSupplyBaseSystem(False, False, False, False, True)
+        Assert.Equal(0, g.Data.UnitObj(1).SupplyIn)
+        Assert.Equal(0, g.Data.UnitObj(1).FuelReceived)
+    End Sub
+
 End Class
