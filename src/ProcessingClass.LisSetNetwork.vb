@@ -1030,7 +1030,7 @@ Partial Public Class ProcessingClass
                                             tmpD = CInt(Val(game.Data.StringListObj(id_AssetTab4).GetData(0, tmpA, 5)))
                                             assetDivider = 1
                                             If game.Data.StringListObj(id_AssetTab4).Width >= 32 Then
-                                                assetDivider = CInt(Val(game.Data.StringListObj(id_AssetTab4).GetData(0, tmpA, 5)))
+                                                assetDivider = CInt(Val(game.Data.StringListObj(id_AssetTab4).GetData(0, tmpA, 32)))
                                                 If assetDivider < 1 Then
                                                     assetDivider = 1
                                                 End If

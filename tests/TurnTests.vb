@@ -509,4 +509,32 @@ Public Class TurnTests
         Assert.Equal(0, g.Data.UnitObj(1).FuelReceived)
     End Sub
 
+    ''' <summary>
+    ''' The logistics network's asset pull (LIS_SetNetwork): an asset of regime 0's zone on (3, 2),
+    ''' of a type worth 7 with a divider of 2 in column 32 of the asset type list, pulls
+    ''' Floor(7 / 2) x 100 = 300 points to its hex.
+    ''' </summary>
+    <Fact>
+    Public Sub AssetPullIsTheAssetTypesValueOverItsDivider()
+        Dim g As GameClass = MakeScenario()
+        Dim types As StringListClass = SEScenario.List(g, 144)
+        Dim c As Integer
+        For c = 30 To 32
+            types.AddCol(c, "c" & c.ToString)
+        Next
+        types.AddRowWithData("1", "", "7", "", "", "1")
+        types.Data(0, 32) = "2"
+        SEScenario.List(g, 123).AddRowWithData("1", "Zone", "", "", "", "", g.Data.LocObj(0).ID.ToString, "", g.Data.RegimeObj(0).id.ToString)
+        SEScenario.List(g, 148).AddRowWithData("1", "1", "1", "3", "2", "0")
+        g.Data.Designer = "100"
+        ' As LoadGameNow leaves a loaded game.
+        g.HandyFunctionsObj.RedimTempValue(9999)
+        g.HandyFunctionsObj.RedimTempCameFrom()
+        g.HandyFunctionsObj.RedimTempValueSpecial(0)
+
+        g.ProcessingObj.LIS_SetNetwork(False)
+
+        Assert.Equal(300, g.Data.MapObj(0).HexObj(3, 2).LISpull(1))
+    End Sub
+
 End Class
