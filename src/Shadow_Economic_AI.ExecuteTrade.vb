@@ -821,7 +821,7 @@ Partial Public Class Shadow_Economic_AI
 
                                             data.StringListObj(slotTraders).SetData(0, iCostDifference, 1, iTraderCredits, False)
 
-                                            data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits, False)
+                                            data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits + lContractCreditsSpare, False)
                                             lHasTradedItem(ItemId) = True
 
                                             AI.AddLog("Just bought " & LimitWeight.ToString & "x " & itemName(ItemId) & " for " & iFinalCost.ToString & " credits.")
@@ -932,7 +932,7 @@ Partial Public Class Shadow_Economic_AI
 
                                                     data.StringListObj(slotTraders).SetData(0, iCostDifference, 1, iTraderCredits, False)
 
-                                                    data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits, False)
+                                                    data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, iAvailableCredits + lContractCreditsSpare, False)
 
                                                     AI.AddLog("Just bought " & iWsEconomyResources.ToString & "x rare for " & iFinalCost.ToString & " credits.")
                                                     If slotTradeLog > 0 Then

@@ -627,4 +627,43 @@ Public Class DC2AITests
         Assert.Equal(-1, g.Data.MapObj(0).HexObj(0, 5).RoadType(side))
     End Sub
 
+    ''' <summary>
+    ''' A trade pass with the navy on (setup row 61, so 1000 credits are held back for contracts):
+    ''' the order of battle pool asks for 50 metal, which the zone's trader sells at 100 per 100
+    ''' units, and nothing is sold after. The regime pays 50 of its 3000 credits and keeps the rest,
+    ''' the held-back 1000 included.
+    ''' </summary>
+    <Fact>
+    Public Sub TradeWithContractsKeepsTheHeldBackCreditsAfterABuy()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim shq As Integer = MakeZone(g)
+        Dim regId As Integer = g.Data.RegimeObj(0).id
+        Dim eco As Shadow_Economic_AI
+        Dim j As Integer
+        g.AddDLC(2)
+        SEScenario.List(g, 156).AddRowWithData("61", "", "1")
+        SEScenario.List(g, 210).AddRowWithData(regId.ToString, "credits", "3000")
+        SEScenario.List(g, 252, "SE_Trade").AddRowWithData("1", "0")
+        SEScenario.List(g, 253, "SE_Trade").AddRowWithData("1", "1")
+        SEScenario.List(g, 254, "SE_Trade").AddRowWithData("1", "2", "", "400", "100")
+        g.DC2AIObj = New DC2AIClass(g)
+        eco = New Shadow_Economic_AI(g.DC2AIObj, New Shadow_Strategic_AI(g.DC2AIObj))
+        eco.shqUnitNr = shq
+        eco.shqName = "SHQ"
+        eco.zoneList = New SimpleList
+        eco.zoneList.Add(1, 1)
+        For j = 1 To eco.poolCounter
+            eco.poolRequest(j) = New SimpleList
+            eco.poolItems(j) = New SimpleList
+        Next
+        eco.poolPreferedOob(7) = 1
+        eco.poolImportance(7) = 100
+        eco.poolRequest(7).Add(CInt(Item.Metal), 50)
+
+        eco.ExecuteTrade(eco.shqName)
+
+        Assert.Equal(50, g.Data.UnitObj(shq).items.list.FindWeight(CInt(Item.Metal)))
+        Assert.Equal("2950", SEScenario.List(g, 210).GetData2(0, regId, 1, "credits", 2))
+    End Sub
+
 End Class
