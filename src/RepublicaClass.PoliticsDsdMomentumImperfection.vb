@@ -157,7 +157,7 @@ Partial Public Class RepublicaClass
 
         Dim rList As New SimpleList
 
-        If RuleMorScore < 0 And RuleMorScore >= 300 Then
+        If RuleMorScore >= 300 Then
             tVal = 100
 
             ' A zone belongs to this regime when column 8 equals RegId. Column 0 holds the zone ID
