@@ -190,7 +190,7 @@ Partial Public Class RepublicaClass
             Next
         End If
 
-        If RuleWellScore < -5 And RuleWellScore >= 300 Then
+        If RuleWellScore >= 300 Then
             tVal = 100
             For popsRow = 0 To game.Data.StringListObj(tIdSE_ZONES).Length
                 tZId = CInt(Val(game.Data.StringListObj(tIdSE_ZONES).Data(popsRow, 8)))

@@ -590,4 +590,18 @@ Public Class PoliticsTests
         Assert.Equal("Peace movement protests in <ZONENAME>", SL(g, "SE_Data", 191).GetData(1, "1", 2))
     End Sub
 
+    ' A wellbeing score of 1000 gives a 20% chance of unrest over living standards in its zone;
+    ' with this seed the roll passes.
+    <Fact>
+    Public Sub AHighWellbeingScoreCanBringLivingStandardsUnrest()
+        Dim g As GameClass = Scenario()
+        g.Data.Round = 5
+        DrawMod.RandyNumber = New Random(14)
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "", "", "1")   ' zone 31 of regime 1
+        SL(g, "SE_Data", 160).AddRowWithData("31", "pop", "100")
+        RegVar(g, "wellbeingScore", 1000)
+        g.EventRelatedObj.republicaObj.MakePoliticsDSD_Momentum_Imperfection(1)
+        Assert.Equal("Living standards in <ZONENAME>", SL(g, "SE_Data", 191).GetData(1, "1", 2))
+    End Sub
+
 End Class
