@@ -216,7 +216,7 @@ Partial Public Class RepublicaClass
             Next
         End If
 
-        If RuleAscScore < -5 And RuleAscScore >= 100 Then
+        If RuleAscScore >= 100 Then
             tVal = 100
             For popsRow = 0 To game.Data.StringListObj(tIdSE_ZONES).Length
                 tZId = CInt(Val(game.Data.StringListObj(tIdSE_ZONES).Data(popsRow, 8)))

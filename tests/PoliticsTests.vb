@@ -604,4 +604,18 @@ Public Class PoliticsTests
         Assert.Equal("Living standards in <ZONENAME>", SL(g, "SE_Data", 191).GetData(1, "1", 2))
     End Sub
 
+    ' An ascendency score of 1000 gives a 20% chance that the troops lose faith; with this seed
+    ' the roll passes.
+    <Fact>
+    Public Sub AHighAscendencyScoreCanMakeTheTroopsLoseFaith()
+        Dim g As GameClass = Scenario()
+        g.Data.Round = 5
+        DrawMod.RandyNumber = New Random(14)
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "", "", "1")   ' zone 31 of regime 1
+        SL(g, "SE_Data", 160).AddRowWithData("31", "pop", "100")
+        RegVar(g, "ascendencyScore", 1000)
+        g.EventRelatedObj.republicaObj.MakePoliticsDSD_Momentum_Imperfection(1)
+        Assert.Equal("Troops are losing faith", SL(g, "SE_Data", 191).GetData(1, "1", 2))
+    End Sub
+
 End Class
