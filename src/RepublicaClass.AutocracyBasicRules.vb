@@ -250,9 +250,9 @@ Partial Public Class RepublicaClass
                         If charTech > 100 Then charTech = 100
                         game.Data.StringListObj(listCharacters).Data(i, 48) = charTech.ToString()
                     Else
-                        If charTech < 80 Then
+                        If fanaticScore < 80 Then
                             fanaticScore += DrawMod.RandyNumber.Next(5, 15)
-                        ElseIf charTech < 90 Then
+                        ElseIf fanaticScore < 90 Then
                             fanaticScore += DrawMod.RandyNumber.Next(1, 5)
                         End If
                         If fanaticScore > 100 Then fanaticScore = 100

@@ -618,4 +618,25 @@ Public Class PoliticsTests
         Assert.Equal("Troops are losing faith", SL(g, "SE_Data", 191).GetData(1, "1", 2))
     End Sub
 
+    ' A character of a rebellious faction (100960) scores the highest band under autocracy, so the
+    ' trait he gains is fanaticism (column 49); his low fanaticism of 10 rises although his tech
+    ' (column 48) is 95. With this seed the 60% gain roll passes.
+    <Fact>
+    Public Sub ARebelWithHighTechButLowFanaticismGainsFanaticism()
+        Dim g As GameClass = Scenario()
+        Dim c As Integer
+        ' the rules read leaders' columns up to 82
+        For c = 1 To 30
+            SL(g, "SE_Data", 196).AddCol(SL(g, "SE_Data", 196).Width, "c")
+        Next
+        DrawMod.RandyNumber = New Random(1)
+        RegVar(g, "tyrannyScore", 100)
+        SL(g, "SE_Data", 376).AddRowWithData("11", "100960")
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1", "5")
+        SL(g, "SE_Data", 196).Data(0, 48) = "95"
+        SL(g, "SE_Data", 196).Data(0, 49) = "10"
+        g.EventRelatedObj.republicaObj.Autocracy_BasicRules(1)
+        Assert.InRange(CInt(SL(g, "SE_Data", 196).Data(0, 49)), 15, 24)
+    End Sub
+
 End Class
