@@ -461,7 +461,7 @@ Partial Public Class RepublicaClass
                                         If targetLeaderProfile.ToLower = "autocracy" AndAlso targetLeaderProfileValue > 0 AndAlso targetLeaderProfileValue < 6 Then
                                             profileIsRemoved = True
                                             targetLeaderProfileValue += 1
-                                            game.Data.StringListObj(profilePointer).RemoveRow(targetLeaderCounter)
+                                            game.Data.StringListObj(profilePointer).Data(targetLeaderCounter, 2) = targetLeaderProfileValue.ToString
                                             game.EventRelatedObj.AddLeaderLog(leaderId, "Profile 'autocracy' increased due to high OPL.")
                                         End If
                                     End If

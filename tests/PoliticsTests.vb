@@ -639,4 +639,20 @@ Public Class PoliticsTests
         Assert.InRange(CInt(SL(g, "SE_Data", 196).Data(0, 49)), 15, 24)
     End Sub
 
+    ' In a democracy a general (job 3) of virtus 101 always passes the roll against a coup
+    ' pressure (OPL) of 10000, which falls to 8000 this round; holding no democratic profile, his
+    ' autocracy profile of 4 rises to 5.
+    <Fact>
+    Public Sub UnderHighCoupPressureAGeneralsAutocracyProfileRises()
+        Dim g As GameClass = Scenario()
+        DrawMod.RandyNumber = New Random(1)
+        SL(g, "SE_Data", 388).AddRowWithData("1", "11")
+        RegVar(g, "coupOPL", 10000)
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1", "3")
+        SL(g, "SE_Data", 196).Data(0, 46) = "101"
+        SL(g, "SE_Data", 197).AddRowWithData("11", "autocracy", "4")
+        g.EventRelatedObj.republicaObj.MilitaryCoupEvent(1)
+        Assert.Equal("5", SL(g, "SE_Data", 197).GetData2(0, "11", 1, "autocracy", 2))
+    End Sub
+
 End Class
