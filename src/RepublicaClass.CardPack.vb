@@ -265,6 +265,7 @@ Partial Public Class RepublicaClass
                 For z = 0 To game.Data.StringListObj(cardlist_PoPs).Length
                     Rel_Comp = Val(game.Data.StringListObj(cardlist_PoPs).Data(z, 8))
                     If Rel_Comp = regimeid Then
+                        cardlist01 = Val(game.Data.StringListObj(cardlist_PoPs).Data(z, 0))
                         unrest = Val(game.Data.StringListObj(territory_data).GetData2(0, cardlist01, 1, "unrest", 2))
                         workers = Val(game.Data.StringListObj(territory_data).GetData2(0, cardlist01, 1, "worker", 2))
                         pops = Val(game.Data.StringListObj(territory_data).GetData2(0, cardlist01, 1, "pop", 2))

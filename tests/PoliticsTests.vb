@@ -655,4 +655,21 @@ Public Class PoliticsTests
         Assert.Equal("5", SL(g, "SE_Data", 197).GetData2(0, "11", 1, "autocracy", 2))
     End Sub
 
+    ' Under system 7 the card pack rates the regime by the unrest of its zones, weighted by head
+    ' count: unrest 25 and 5 over 100 heads each average 15, which rates 100 - 5 * (15 - 5) = 50.
+    <Fact>
+    Public Sub UnderSystem7TheCardPackRatesTheAverageUnrestOfTheZones()
+        Dim g As GameClass = Scenario()
+        RegVar(g, "currentSystem", 7)
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "", "", "1")
+        SL(g, "SE_Data", 123).AddRowWithData("32", "", "", "", "", "", "", "", "1")
+        SL(g, "SE_Data", 160).AddRowWithData("31", "unrest", "25")
+        SL(g, "SE_Data", 160).AddRowWithData("31", "pop", "100")
+        SL(g, "SE_Data", 160).AddRowWithData("32", "unrest", "5")
+        SL(g, "SE_Data", 160).AddRowWithData("32", "pop", "100")
+        Dim res As SimpleStringList = g.EventRelatedObj.republicaObj.CheckRepublicaCard_CardPack(True)
+        Assert.Equal("Unrest", res.Id(0))
+        Assert.Equal("50", res.Id(1))
+    End Sub
+
 End Class
