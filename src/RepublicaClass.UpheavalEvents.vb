@@ -365,7 +365,7 @@ Partial Public Class RepublicaClass
         Dim politics_ConflictsId As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(manageData, 372, 0, 0))
         Dim politics_GovernmentId As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(manageData, 255, 0, 0))
 
-        Dim politics_RegimeRelationsID As Integer
+        Dim politics_RegimeRelationsID As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(manageData, 275, 0, 0))
         Dim politics_ZoneInfluencesID As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(manageData, 123, 0, 0))
         Dim politics_PopulationId As Integer = game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(manageData, 160, 0, 0))
 

@@ -672,4 +672,37 @@ Public Class PoliticsTests
         Assert.Equal("50", res.Id(1))
     End Sub
 
+    ' A crusade weighs the neighbouring enemies (ids above 2, here both at war and equally
+    ' strong) by bordering zones and by our relation to them (SE_Data 275): Ardan borders twice
+    ' but is liked (relation 90), Belor once and hated (0), so the vows are renewed on Belor.
+    <Fact>
+    Public Sub ACrusadeTargetsTheEnemyWeRelateToWorst()
+        Dim g As GameClass = Scenario()
+        Dim r As Integer
+        For r = 1 To 3
+            g.Data.AddRegime()
+        Next
+        g.Data.RegimeObj(3).Name = "Ardan"
+        g.Data.RegimeObj(4).Name = "Belor"
+        g.Data.AddSFType()
+        g.Data.SFTypeObj(0).PowerPts = 1
+        SEScenario.AddTroops(g, 3, 1, 1, 0, 10)
+        SEScenario.AddTroops(g, 4, 2, 1, 0, 10)
+        EventTests.NewList(g, 60, g.Data.FindLibrary("SE_Data"), 157)
+        RegVar(g, "crusade", 3)
+        SL(g, "SE_Data", 388).AddRowWithData("1", "29")
+        For Each z As String() In New String()() {New String() {"31", "1"}, New String() {"32", "4"}, New String() {"33", "4"}, New String() {"34", "5"}}
+            SL(g, "SE_Data", 123).AddRowWithData(z(0), "", "", "", "", "", "", "", z(1))
+        Next
+        SL(g, "SE_Data", 157).AddRowWithData("31", "32")
+        SL(g, "SE_Data", 157).AddRowWithData("31", "33")
+        SL(g, "SE_Data", 157).AddRowWithData("31", "34")
+        SL(g, "SE_Data", 143).AddRowWithData("4", "1")
+        SL(g, "SE_Data", 143).AddRowWithData("5", "1")
+        SL(g, "SE_Data", 275).AddRowWithData("1", "4", "relation", "90")
+        SL(g, "SE_Data", 275).AddRowWithData("1", "5", "relation", "0")
+        g.EventRelatedObj.republicaObj.UpheavalEvent_Crusade(1)
+        Assert.Contains("renewed our vows of obliteration on Belor.", SL(g, "SE_Data", 211).Data(0, 3))
+    End Sub
+
 End Class
