@@ -258,10 +258,10 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
         If blockJoiningAreas = False Then
             For x = 0 To totalThreatList.Counter
                 ' Only sectors with at most mutp front hexes merge here. Weight -2 marks an entry
-                ' already absorbed, so the > -1 test skips it.
+                ' already absorbed, so the > -1 tests skip it, and x stops once it is absorbed.
                 If totalThreatList.Weight(x) <= mutp And totalThreatList.Weight(x) > -1 Then
                     For y = 0 To totalThreatList.Counter
-                        If totalThreatList.Weight(y) <= mutp And totalThreatList.Weight(y) > -1 Then
+                        If totalThreatList.Weight(y) <= mutp And totalThreatList.Weight(y) > -1 And totalThreatList.Weight(x) > -1 Then
                             If x <> y Then
                                 If borderThreatBorderList.FindNr(totalThreatList.Id(x), totalThreatList.Id(y), -1, -1, -1, -1) > -1 Or borderThreatBorderList.FindNr(totalThreatList.Id(y), totalThreatList.Id(x), -1, -1, -1, -1) > -1 Then
                                     area1 = 0

@@ -315,4 +315,52 @@ Public Class AiTests
         Assert.Equal(2, area(1).unitCounter)
     End Sub
 
+    ''' <summary>
+    ''' The sand table of three corps HQs, each on one front hex, the three hexes touching one
+    ''' another ((3,2), (4,2), (4,3); every other hex no one's, each hex keeping its owner). The
+    ''' small sectors merge: the first joins the stronger second, and the weakest third stays a
+    ''' sector of its own. AutoSetup puts every HQ in a sand area.
+    ''' </summary>
+    <Fact>
+    Public Sub SandTableGivesEachOfThreeSmallCorpsSectorsAnArea()
+        Dim g As GameClass = SEScenario.MakeWar(7, 5)
+        Dim sand As SandAIClass
+        Dim hq(2) As Integer
+        Dim x, y, i, a As Integer
+        Dim found As Boolean
+        For x = 0 To 7
+            For y = 0 To 5
+                g.Data.MapObj(0).HexObj(x, y).Regime = -1
+            Next
+        Next
+        g.Data.MapObj(0).HexObj(2, 2).Regime = 1
+        g.Data.MapObj(0).HexObj(5, 1).Regime = 1
+        g.Data.MapObj(0).HexObj(5, 3).Regime = 1
+        g.Data.LandscapeTypeObj(0).FuzzyOwnerAssured = True
+        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQs must not be unit 0.
+        SEScenario.AddTroops(g, 1, 5, 1, 0, 1)
+        hq(0) = SEScenario.AddTroops(g, 0, 3, 2, 0, 1)
+        hq(1) = SEScenario.AddTroops(g, 0, 4, 2, 0, 1)
+        hq(2) = SEScenario.AddTroops(g, 0, 4, 3, 0, 1)
+        For i = 0 To 2
+            g.Data.MapObj(0).HexObj(g.Data.UnitObj(hq(i)).X, g.Data.UnitObj(hq(i)).Y).Regime = 0
+            g.Data.UnitObj(hq(i)).IsHQ = True
+            g.Data.HistoricalUnitObj(g.Data.UnitObj(hq(i)).Historical).Type = 5
+        Next
+        ' The strengths AutoSetup compares the sectors by, as an earlier AI pass left them.
+        g.Data.UnitObj(hq(0)).TempUnitPowerAbs = 20
+        g.Data.UnitObj(hq(1)).TempUnitPowerAbs = 30
+        g.Data.UnitObj(hq(2)).TempUnitPowerAbs = 10
+        g.Data.RegimeObj(0).AI = True
+        sand = New SandAIClass(False)
+        sand.AutoSetup(5)
+        For i = 0 To 2
+            found = False
+            For a = 0 To sand.sandState.sandAreaCounter
+                If sand.sandState.sandArea(a).HasUnit(hq(i)) Then found = True
+            Next
+            Assert.True(found, "HQ " & hq(i).ToString & " is in no area")
+        Next
+    End Sub
+
 End Class
