@@ -43,7 +43,7 @@ Partial Public Class NewAIClass
         Next
 
         '1) Maps that already contain groups should have those groups IDs imported from current regime memory
-        If game.Data.RegimeObj(game.Data.Turn).AIGroupCounter > 0 Then
+        If game.Data.RegimeObj(game.Data.Turn).AIGroupCounter > -1 Then
             ' The counter is the highest index, so the arrays hold GroupCounter + 1 groups. For
             ' example, a counter of 3 means groups 0 to 3.
             GroupCounter = game.Data.RegimeObj(game.Data.Turn).AIGroupCounter

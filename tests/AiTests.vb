@@ -363,4 +363,26 @@ Public Class AiTests
         Next
     End Sub
 
+    ''' <summary>
+    ''' Inertia (RuleVar 832) for a regime with one HQ, so one group: in round 2 its group plans to
+    ''' attack area 2 and keeps its orders with the regime. Had it last attacked area 1 (the enemy
+    ''' city), the round-3 plan keeps that attack for the group's units.
+    ''' </summary>
+    <Fact>
+    Public Sub AiGroupOfASingleHqKeepsItsLastAttack()
+        Dim g As GameClass = MakeFront()
+        Dim r As RegimeClass = g.Data.RegimeObj(1)
+
+        g.Data.RuleVar(832) = 1
+        g.Data.Round = 2
+        InitAI(g)
+        Assert.Equal(0, r.AIGroupCounter)
+        Assert.Equal(2, r.AIGroupLastAttack(0))
+        r.AIGroupLastAttack(0) = 1
+        g.Data.Round = 3
+        InitAI(g)
+        Assert.Equal(1, g.Data.UnitObj(2).AIAttack)
+        Assert.Equal(1, g.Data.UnitObj(3).AIAttack)
+    End Sub
+
 End Class
