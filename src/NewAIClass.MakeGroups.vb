@@ -376,10 +376,10 @@ Partial Public Class NewAIClass
                             If histno > -1 Then
                                 If game.Data.HistoricalUnitObj(histno).Type = 2 Then 'subcorps
                                     tstring(j) = 1
-                                    ' j2 counts this unit plus every own unit of the same group
-                                    ' with the same historical number. The result becomes the
+                                    ' j2 counts every own unit of the same group with the same
+                                    ' historical number, this one included. The result becomes the
                                     ' entry's weight.
-                                    j2 = 1
+                                    j2 = 0
                                     For k = 0 To game.Data.UnitCounter
                                         If game.Data.UnitObj(k).PreDef = -1 And game.Data.UnitObj(k).X > -1 And game.Data.UnitObj(k).PreDef = -1 And Me.GetRegime(game.Data.UnitObj(k).Regime) = Me.GetGameDataTurn AndAlso game.Data.UnitObj(k).AIGroup = i AndAlso histno = game.Data.UnitObj(k).Historical Then
                                             tstring(k) = 1

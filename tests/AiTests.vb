@@ -385,4 +385,24 @@ Public Class AiTests
         Assert.Equal(1, g.Data.UnitObj(3).AIAttack)
     End Sub
 
+    ''' <summary>
+    ''' Subcorps groups (RuleVar 889) under regime 1's HQ made a corps (historical type 5): the
+    ''' infantry at (7, 4) is a subcorps of one unit, the two at (7, 3) and (7, 5) one subcorps
+    ''' (historical type 2). The AI splits off a group for the two-unit subcorps only.
+    ''' </summary>
+    <Fact>
+    Public Sub AiSplitsOffOnlyASubcorpsOfMoreThanOneUnit()
+        Dim g As GameClass = MakeFront()
+        Dim r As RegimeClass = g.Data.RegimeObj(1)
+
+        g.Data.RuleVar(889) = 1
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(2).Historical).Type = 5
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(3).Historical).Type = 2
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(4).Historical).Type = 2
+        g.Data.UnitObj(5).Historical = g.Data.UnitObj(4).Historical
+        InitAI(g)
+        Assert.Equal(1, r.AIGroupCounter)
+        Assert.Equal(g.Data.UnitObj(4).Historical, r.AIGroupHis(1))
+    End Sub
+
 End Class
