@@ -632,12 +632,13 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
         If blockJoiningAreas = False Then
             For x = 0 To totalThreatList.Counter
                 ' Shallow, non-delegated live sectors merge into one neighbour. The chosen
-                ' neighbour is the one with the lowest front weight * 1000 divided by its depth.
+                ' neighbour is the live one with the lowest front weight * 1000 divided by its
+                ' depth; a neighbour already merged away (weight -2) is passed over.
                 If totalThreatList.Data1(x) < 1 And totalThreatList.Weight(x) > 0 And stackUnitGroupAverageValue(totalThreatList.Id(x)) < removeUnitGroupBelowStackValue Then
                     area1 = -1
                     area2 = 999999
                     For y = 0 To borderThreatBorderList.counter
-                        If borderThreatBorderList.Id(y) = totalThreatList.Id(x) AndAlso totalThreatList.FindData(borderThreatBorderList.Data1(y), 1) < 1 Then
+                        If borderThreatBorderList.Id(y) = totalThreatList.Id(x) AndAlso totalThreatList.FindData(borderThreatBorderList.Data1(y), 1) < 1 AndAlso totalThreatList.FindWeight(borderThreatBorderList.Data1(y), -1, -1, -1, -1, -1) > -1 Then
                             tempy1 = totalThreatList.FindWeight(borderThreatBorderList.Data1(y), -1, -1, -1, -1, -1) * 1000
                             If stackUnitGroupAverageValue(borderThreatBorderList.Data1(y)) > 0 Then
                                 tempy1 = tempy1 / stackUnitGroupCID(borderThreatBorderList.Data1(y))

@@ -316,51 +316,72 @@ Public Class AiTests
     End Sub
 
     ''' <summary>
-    ''' The sand table of three corps HQs, each on one front hex, the three hexes touching one
-    ''' another ((3,2), (4,2), (4,3); every other hex no one's, each hex keeping its owner). The
-    ''' small sectors merge: the first joins the stronger second, and the weakest third stays a
-    ''' sector of its own. AutoSetup puts every HQ in a sand area.
+    ''' AutoSetup of regime 0's sand table on MakeWar(w, w) with three corps HQs (units 1 to 3),
+    ''' each on one front hex, the three hexes touching one another ((3,2), (4,2), (4,3)) and each
+    ''' facing one enemy hex ((2,2), (5,1), (5,3)); every other hex is no one's and each hex keeps
+    ''' its owner. The HQs' strengths are 20, 30 and 10.
     ''' </summary>
-    <Fact>
-    Public Sub SandTableGivesEachOfThreeSmallCorpsSectorsAnArea()
-        Dim g As GameClass = SEScenario.MakeWar(7, 5)
+    Private Shared Function SetUpThreeCorps(ByVal w As Integer, ByVal vp As Integer) As SandAIClass
+        Dim g As GameClass = SEScenario.MakeWar(w, w)
         Dim sand As SandAIClass
-        Dim hq(2) As Integer
-        Dim x, y, i, a As Integer
-        Dim found As Boolean
-        For x = 0 To 7
-            For y = 0 To 5
+        Dim x, y, i, hq As Integer
+        For x = 0 To w
+            For y = 0 To w
                 g.Data.MapObj(0).HexObj(x, y).Regime = -1
             Next
         Next
         g.Data.MapObj(0).HexObj(2, 2).Regime = 1
         g.Data.MapObj(0).HexObj(5, 1).Regime = 1
         g.Data.MapObj(0).HexObj(5, 3).Regime = 1
+        g.Data.MapObj(0).HexObj(5, 1).VP = vp
         g.Data.LandscapeTypeObj(0).FuzzyOwnerAssured = True
         ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQs must not be unit 0.
         SEScenario.AddTroops(g, 1, 5, 1, 0, 1)
-        hq(0) = SEScenario.AddTroops(g, 0, 3, 2, 0, 1)
-        hq(1) = SEScenario.AddTroops(g, 0, 4, 2, 0, 1)
-        hq(2) = SEScenario.AddTroops(g, 0, 4, 3, 0, 1)
         For i = 0 To 2
-            g.Data.MapObj(0).HexObj(g.Data.UnitObj(hq(i)).X, g.Data.UnitObj(hq(i)).Y).Regime = 0
-            g.Data.UnitObj(hq(i)).IsHQ = True
-            g.Data.HistoricalUnitObj(g.Data.UnitObj(hq(i)).Historical).Type = 5
+            hq = SEScenario.AddTroops(g, 0, {3, 4, 4}(i), {2, 2, 3}(i), 0, 1)
+            g.Data.MapObj(0).HexObj(g.Data.UnitObj(hq).X, g.Data.UnitObj(hq).Y).Regime = 0
+            g.Data.UnitObj(hq).IsHQ = True
+            g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+            ' The strength AutoSetup compares the sectors by, as an earlier AI pass left it.
+            g.Data.UnitObj(hq).TempUnitPowerAbs = {20, 30, 10}(i)
         Next
-        ' The strengths AutoSetup compares the sectors by, as an earlier AI pass left them.
-        g.Data.UnitObj(hq(0)).TempUnitPowerAbs = 20
-        g.Data.UnitObj(hq(1)).TempUnitPowerAbs = 30
-        g.Data.UnitObj(hq(2)).TempUnitPowerAbs = 10
         g.Data.RegimeObj(0).AI = True
         sand = New SandAIClass(False)
         sand.AutoSetup(5)
-        For i = 0 To 2
+        Return sand
+    End Function
+
+    Private Shared Sub AssertEveryHqHasAnArea(ByVal sand As SandAIClass)
+        Dim a, hq As Integer
+        Dim found As Boolean
+        For hq = 1 To 3
             found = False
             For a = 0 To sand.sandState.sandAreaCounter
-                If sand.sandState.sandArea(a).HasUnit(hq(i)) Then found = True
+                If sand.sandState.sandArea(a).HasUnit(hq) Then found = True
             Next
-            Assert.True(found, "HQ " & hq(i).ToString & " is in no area")
+            Assert.True(found, "HQ " & hq.ToString & " is in no area")
         Next
+    End Sub
+
+    ''' <summary>
+    ''' The sand table of three small corps sectors side by side (SetUpThreeCorps): the first joins
+    ''' the stronger second, and the weakest third stays a sector of its own. Every HQ is in a
+    ''' sand area.
+    ''' </summary>
+    <Fact>
+    Public Sub SandTableGivesEachOfThreeSmallCorpsSectorsAnArea()
+        AssertEveryHqHasAnArea(SetUpThreeCorps(7, 0))
+    End Sub
+
+    ''' <summary>
+    ''' Three small corps sectors (SetUpThreeCorps) on a map of 41 x 41 hexes, where sectors this
+    ''' shallow are joined to a neighbour, and VP 1 on the enemy hex by the second HQ, which keeps
+    ''' its sector: the first sector joins the second, then the third, shallow and weaker than
+    ''' the first, joins the second too. Every HQ is in a sand area.
+    ''' </summary>
+    <Fact>
+    Public Sub SandTableJoinsAShallowCorpsSectorToALiveNeighbour()
+        AssertEveryHqHasAnArea(SetUpThreeCorps(40, 1))
     End Sub
 
     ''' <summary>
