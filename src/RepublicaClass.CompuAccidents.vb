@@ -165,6 +165,7 @@ Partial Public Class RepublicaClass
                     Dim ownerAgencyRow As Integer
                     Dim ownerAgencyMinisterRow As Integer
                     Dim ownerAgencyAgentRow As Integer
+                    cityId = loyalId
                     ownerAgencyRow = Val(game.Data.StringListObj(inventoryId).FindRow2(0, cityId, 1, 100902))
                     ownerAgencyMinisterRow = Val(game.Data.StringListObj(inventoryId).FindRow2(0, cityId, 1, 100959))
                     ownerAgencyAgentRow = Val(game.Data.StringListObj(inventoryId).FindRow2(0, cityId, 1, 100960))
@@ -188,7 +189,7 @@ Partial Public Class RepublicaClass
 
                     If isDissident = True Then suspicionDefense -= 100
 
-                    ' Agency rows found for the city reduce the defense.
+                    ' The leader's own agency rows reduce the defense.
                     If ownerAgencyRow > -1 Then suspicionDefense -= 50
                     If ownerAgencyMinisterRow > -1 Then suspicionDefense -= 25
 

@@ -672,6 +672,21 @@ Public Class PoliticsTests
         Assert.Equal("50", res.Id(1))
     End Sub
 
+    ' The computer (complex level 10) reviews leader 11 of regime 1 and lowers his defense by 50
+    ' for his own agency row (100902 in SE_Data 376): with this seed it is 77 without the row.
+    <Fact>
+    Public Sub TheComputersReviewLowersTheDefenseOfALeaderWithAnAgencyRow()
+        Dim g As GameClass = Scenario()
+        DrawMod.RandyNumber = New Random(1)
+        EventTests.NewList(g, 60, g.Data.FindLibrary("SE_Data"), 204)   ' portraits for the cinematic
+        RegVar(g, "compuLevel", 10)
+        SL(g, "SE_Data", 196).AddRowWithData("10", "", "", "", "", "1", "", "", "21")   ' the servant
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1", "2")
+        SL(g, "SE_Data", 376).AddRowWithData("11", "100902")
+        g.EventRelatedObj.republicaObj.CompuAccidents(1)
+        Assert.Equal("27", SL(g, "SE_Data", 340).GetData2(0, "11", 1, "compuProfileCheck", 2))
+    End Sub
+
     ' A crusade weighs the neighbouring enemies (ids above 2, here both at war and equally
     ' strong) by bordering zones and by our relation to them (SE_Data 275): Ardan borders twice
     ' but is liked (relation 90), Belor once and hated (0), so the vows are renewed on Belor.
