@@ -687,6 +687,29 @@ Public Class PoliticsTests
         Assert.Equal("27", SL(g, "SE_Data", 340).GetData2(0, "11", 1, "compuProfileCheck", 2))
     End Sub
 
+    ' Leaders 11 and 13 (level 100) resist the computer's persuasion, so it stages accidents,
+    ' harder by the capital's city level (SE_Data 143 column 12 gives its location, SE_Data 123
+    ' its zone, SE_Data 160 the level) or the biohazard (row 2 of SE_Data 156). With this seed 11
+    ' meets sabotage, 500 + 5 + 10 * 10 * 2, and 13 critters, 500 + 32 + 10 * 10 * 10 * 2.
+    <Fact>
+    Public Sub AStagedAccidentIsHarderInALargerCapitalAndUnderAHigherBiohazard()
+        Dim g As GameClass = Scenario()
+        DrawMod.RandyNumber = New Random(1)
+        EventTests.NewList(g, 60, g.Data.FindLibrary("SE_Data"), 204)   ' portraits for the cinematic
+        RegVar(g, "compuLevel", 10)
+        SL(g, "SE_Data", 196).AddRowWithData("10", "", "", "", "", "1", "", "", "21")   ' the servant
+        SL(g, "SE_Data", 196).AddRowWithData("11", "100", "", "", "", "1", "2")
+        SL(g, "SE_Data", 196).AddRowWithData("12", "", "", "", "", "1", "8")   ' the secretary
+        SL(g, "SE_Data", 196).AddRowWithData("13", "100", "", "", "", "1", "2")
+        SL(g, "SE_Data", 156).AddRowWithData("2", "", "10")
+        SL(g, "SE_Data", 143).AddRowWithData("1", "", "", "", "", "", "", "", "", "", "", "", "77")
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "77")
+        SL(g, "SE_Data", 160).AddRowWithData("31", "city", "10")
+        g.EventRelatedObj.republicaObj.CompuAccidents(1)
+        Assert.EndsWith("(Technician Skill Roll = 75 vs Difficulty =705)", SL(g, "SE_Data", 211).GetData(1, "11", 3))
+        Assert.EndsWith("(Ecology Skill Roll = 29 vs Difficulty =2532)", SL(g, "SE_Data", 211).GetData(1, "13", 3))
+    End Sub
+
     ' A crusade weighs the neighbouring enemies (ids above 2, here both at war and equally
     ' strong) by bordering zones and by our relation to them (SE_Data 275): Ardan borders twice
     ' but is liked (relation 90), Belor once and hated (0), so the vows are renewed on Belor.
