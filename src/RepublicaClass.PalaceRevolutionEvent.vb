@@ -462,7 +462,7 @@ Partial Public Class RepublicaClass
                 Next
 
                 'add defense power
-                tempA += Val(game.Data.StringListObj(slotZoneVars).GetData2(0, zoneValue, 1, "worker", 2))
+                tempA += Val(game.Data.StringListObj(slotZoneVars).GetData2(0, tempC, 1, "worker", 2))
                 'now check revolutionary and loyalist power
                 weight = 0
                 ' The revolution wins ties, zones without loyalist strength, and always the
