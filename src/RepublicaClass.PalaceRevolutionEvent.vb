@@ -452,7 +452,7 @@ Partial Public Class RepublicaClass
                             ' A weight 50 unit of power 40 adds 20 to the revolutionary side and
                             ' 10 to the loyalist side. Weight 0 adds all 40 to the loyalists.
                             tempA += CInt(unitList.Data3(idx2) * weight / 100)
-                            If weight < 50 Then
+                            If weight <= 50 Then
                                 tempB += CInt(unitList.Data3(idx2) * 25 / 100)
                             End If
                         Else

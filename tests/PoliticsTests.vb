@@ -581,6 +581,40 @@ Public Class PoliticsTests
         Assert.Equal("1", SL(g, "SE_Data", 123).GetData(0, "32", 8))
     End Sub
 
+    ' In a palace revolution a half-loyal unit (its HQ leader ranked in the middle third) gives a
+    ' quarter of its strength to the loyalists: 20 gives 10 against 5 + 8 in zone 32, which is lost.
+    <Fact>
+    Public Sub AHalfLoyalUnitAddsAQuarterOfItsStrengthToTheLoyalistsOfAPalaceRevolution()
+        Dim g As GameClass = Scenario()
+        Dim zones, hq, hq2, u As Integer
+        g.Data.RegimeObj(0).AI = True
+        g.Data.RegimeObj(1).AI = True
+        g.Data.AddSFType()
+        g.Data.SFTypeObj(0).PowerPts = 1
+        zones = EventTests.NewHexVar(g, g.Data.FindLibrary("SE_Data"), "Zones")
+        g.Data.MapObj(0).HexObj(1, 1).SetHexLibVarValue(zones, 32)
+        g.Data.MapObj(0).HexObj(2, 1).SetHexLibVarValue(zones, 31)
+        g.Data.AddLoc(3, 1, 0)
+        SL(g, "SE_Data", 143).AddRowWithData("1", "", "", "", "", "", "", "", "", "", "", "2", "1")
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "1", "Capital", "1")
+        SL(g, "SE_Data", 123).AddRowWithData("32", "", "", "", "", "", "", "Province", "1")
+        RegVar(g, "virtus", 666)
+        RegVar(g, "palaceBDL", 10000)
+        hq = SEScenario.AddTroops(g, 0, 1, 1, 0, 20)
+        hq2 = SEScenario.AddTroops(g, 0, 1, 1, 0, 8)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(hq2).IsHQ = True
+        ' leader 12 outranks leader 11 (autocracy 4), so their HQs' units back the revolution by
+        ' 0 and 50
+        SL(g, "SE_Data", 196).AddRowWithData("11", "", "", "", "", "1", "4", g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).ID.ToString)
+        SL(g, "SE_Data", 196).AddRowWithData("12", "", "", "", "", "1", "4", g.Data.HistoricalUnitObj(g.Data.UnitObj(hq2).Historical).ID.ToString)
+        SL(g, "SE_Data", 197).AddRowWithData("12", "autocracy", "4")
+        u = SEScenario.AddTroops(g, 0, 2, 1, 0, 1)
+        g.Data.UnitObj(u).HQ = hq
+        Assert.True(g.EventRelatedObj.republicaObj.PalaceRevolutionEvent(1))
+        Assert.Equal("2", SL(g, "SE_Data", 123).GetData(0, "32", 8))
+    End Sub
+
     ' In mouse-over mode the card check leaves the card's requirement text.
     <Fact>
     Public Sub TheCardCheckInMouseOverModeGivesTheRequirementText()
