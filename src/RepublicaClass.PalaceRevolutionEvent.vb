@@ -385,7 +385,7 @@ Partial Public Class RepublicaClass
                     tempB = 4
                     If game.Data.HistoricalUnitObj(hqHistorical).Type = 5 Then tempB = 3
                     tempA = game.EventRelatedObj.CheckHardcoded_JobLeader(tempB, game.Data.HistoricalUnitObj(hqHistorical).ID, regId)
-                    If tempA > -1 Then
+                    If tempA > 0 Then
                         tempC = leaderRanking.FindWeight(tempA, -1, -1, -1, -1, -1)
                         ' Rank 33 or less backs the revolution fully (100), up to 66 backs it by
                         ' half (50), and above that or with no job leader the unit stays loyalist

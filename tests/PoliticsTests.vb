@@ -615,6 +615,33 @@ Public Class PoliticsTests
         Assert.Equal("2", SL(g, "SE_Data", 123).GetData(0, "32", 8))
     End Sub
 
+    ' In a palace revolution a unit whose HQ has no job leader stays loyal, so zone 32, held by
+    ' such an HQ alone, is lost.
+    <Fact>
+    Public Sub AUnitWhoseHQHasNoLeaderStaysLoyalInAPalaceRevolution()
+        Dim g As GameClass = Scenario()
+        Dim zones, hq, u As Integer
+        g.Data.RegimeObj(0).AI = True
+        g.Data.RegimeObj(1).AI = True
+        g.Data.AddSFType()
+        g.Data.SFTypeObj(0).PowerPts = 1
+        zones = EventTests.NewHexVar(g, g.Data.FindLibrary("SE_Data"), "Zones")
+        g.Data.MapObj(0).HexObj(1, 1).SetHexLibVarValue(zones, 32)
+        g.Data.MapObj(0).HexObj(2, 1).SetHexLibVarValue(zones, 31)
+        g.Data.AddLoc(3, 1, 0)
+        SL(g, "SE_Data", 143).AddRowWithData("1", "", "", "", "", "", "", "", "", "", "", "2", "1")
+        SL(g, "SE_Data", 123).AddRowWithData("31", "", "", "", "", "", "1", "Capital", "1")
+        SL(g, "SE_Data", 123).AddRowWithData("32", "", "", "", "", "", "", "Province", "1")
+        RegVar(g, "virtus", 666)
+        RegVar(g, "palaceBDL", 10000)
+        hq = SEScenario.AddTroops(g, 0, 1, 1, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        u = SEScenario.AddTroops(g, 0, 2, 1, 0, 10)
+        g.Data.UnitObj(u).HQ = hq
+        Assert.True(g.EventRelatedObj.republicaObj.PalaceRevolutionEvent(1))
+        Assert.Equal("2", SL(g, "SE_Data", 123).GetData(0, "32", 8))
+    End Sub
+
     ' In mouse-over mode the card check leaves the card's requirement text.
     <Fact>
     Public Sub TheCardCheckInMouseOverModeGivesTheRequirementText()
