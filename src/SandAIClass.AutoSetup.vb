@@ -549,14 +549,14 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
 
                 For bx = 0 To msx
                     For by = 0 To msy
-                        If borderThreatMapOrig.Value(bx, by) > 0 Then
+                        If borderThreatMapOrig.Value(bx, by) = joiningAreaList.Id(x) Then
                             ty = 1
                             If centerStackUnit.Value(bx, by) > 0 Then
                                 tempy1 = game.Data.UnitObj(centerStackUnit.Value(bx, by)).Historical
                                 If tempy1 > -1 Then
                                     ' Hexes held by units of historical type above 5 keep their
-                                    ' current owner. All other snapshot hexes go back to their
-                                    ' original HQ.
+                                    ' current owner. The joining area's other snapshot hexes go
+                                    ' back to it.
                                     If game.Data.HistoricalUnitObj(tempy1).Type > 5 Then
                                         ty = 0
                                     End If

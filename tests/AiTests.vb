@@ -385,6 +385,28 @@ Public Class AiTests
     End Sub
 
     ''' <summary>
+    ''' The sand table of three small corps sectors (SetUpThreeCorps), set up again with a fourth corps
+    ''' HQ at (0, 7), on an own hex far from the front, so it joins as an area without front hexes.
+    ''' Every hex of the sand table belongs to an area that exists.
+    ''' </summary>
+    <Fact>
+    Public Sub SandTableWithAJoiningAreaKeepsMergedSectorsMerged()
+        Dim sand As SandAIClass = SetUpThreeCorps(7, 0)
+        Dim g As GameClass = sand.game
+        Dim hq, x, y As Integer
+        hq = SEScenario.AddTroops(g, 0, 0, 7, 0, 1)
+        g.Data.MapObj(0).HexObj(0, 7).Regime = 0
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+        sand.AutoSetup(5)
+        For x = 0 To 7
+            For y = 0 To 7
+                If sand.sandState.sandAreaMatrix.Value(x, y) > 0 Then Assert.NotNull(sand.sandState.FindArea(sand.sandState.sandAreaMatrix.Value(x, y)))
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Inertia (RuleVar 832) for a regime with one HQ, so one group: in round 2 its group plans to
     ''' attack area 2 and keeps its orders with the regime. Had it last attacked area 1 (the enemy
     ''' city), the round-3 plan keeps that attack for the group's units.
