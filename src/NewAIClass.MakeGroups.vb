@@ -392,7 +392,7 @@ Partial Public Class NewAIClass
                         End If
                     Next
 
-                    If tarea.Counter > 0 Then
+                    If tarea.Counter > -1 Then
                         For j = 0 To tarea.Counter
                             histno = tarea.Id(j)
                             ' A subcorps group is split out only when its weight exceeds 1.

@@ -448,4 +448,20 @@ Public Class AiTests
         Assert.Equal(g.Data.UnitObj(4).Historical, r.AIGroupHis(1))
     End Sub
 
+    ''' <summary>
+    ''' Subcorps groups (RuleVar 889) under regime 1's HQ made a corps: its only subcorps is the two
+    ''' infantry at (7, 3) and (7, 5). The AI splits off a group for it.
+    ''' </summary>
+    <Fact>
+    Public Sub AiSplitsOffTheOnlySubcorpsOfACorps()
+        Dim g As GameClass = MakeFront()
+
+        g.Data.RuleVar(889) = 1
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(2).Historical).Type = 5
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(4).Historical).Type = 2
+        g.Data.UnitObj(5).Historical = g.Data.UnitObj(4).Historical
+        InitAI(g)
+        Assert.Equal(1, g.Data.RegimeObj(1).AIGroupCounter)
+    End Sub
+
 End Class
