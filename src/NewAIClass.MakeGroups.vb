@@ -114,8 +114,17 @@ Partial Public Class NewAIClass
                         GroupFallBack(j) = GroupFallBack(j + 1)
                         GroupFollowUp(j) = GroupFollowUp(j + 1)
                         GroupHis(j) = GroupHis(j + 1)
+                        CorpsTopGroup(j) = CorpsTopGroup(j + 1)
                     Next
                     GroupCounter -= 1
+                    ' Top-group links follow the shift too. A link to the removed group is dropped.
+                    For j = 0 To GroupCounter
+                        If CorpsTopGroup(j) = i Then
+                            CorpsTopGroup(j) = -1
+                        ElseIf CorpsTopGroup(j) > i Then
+                            CorpsTopGroup(j) -= 1
+                        End If
+                    Next
                     ' Every own unit whose group index is at or above i is lowered by one, so the
                     ' index follows the shift.
                     For j = 0 To game.Data.UnitCounter

@@ -464,4 +464,37 @@ Public Class AiTests
         Assert.Equal(1, g.Data.RegimeObj(1).AIGroupCounter)
     End Sub
 
+    ''' <summary>
+    ''' Subcorps groups (RuleVar 889): regime 1 plans in round 2 with a group for its HQ, one for a
+    ''' second HQ made a corps at (9, 8) and one for the corps' subcorps, the two units at (9, 7)
+    ''' and (9, 9). The first HQ and its units are then destroyed: in round 3 the subcorps, now
+    ''' group 1, still has the corps, now group 0, as its top group.
+    ''' </summary>
+    <Fact>
+    Public Sub AiSubcorpsKeepsItsCorpsWhenAnEarlierGroupIsRemoved()
+        Dim g As GameClass = MakeFront()
+        Dim hq, u, y As Integer
+
+        g.Data.RuleVar(889) = 1
+        hq = SEScenario.AddTroops(g, 1, 9, 8, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(hq).Historical).Type = 5
+        For y = 7 To 9 Step 2
+            u = SEScenario.AddTroops(g, 1, 9, y, 0, 10)
+            g.Data.UnitObj(u).HQ = hq
+        Next
+        g.Data.UnitObj(u).Historical = g.Data.UnitObj(hq + 1).Historical
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(u).Historical).Type = 2
+        g.Data.Round = 2
+        InitAI(g)
+        Assert.Equal(1, g.Data.RegimeObj(1).AICorpsTopGroup(2))
+        For u = 2 To 5
+            g.Data.RemoveUnit(2, g)
+        Next
+        g.Data.Round = 3
+        InitAI(g)
+        Assert.Equal(1, g.Data.RegimeObj(1).AIGroupCounter)
+        Assert.Equal(0, g.Data.RegimeObj(1).AICorpsTopGroup(1))
+    End Sub
+
 End Class
