@@ -125,11 +125,15 @@ Partial Public Class NewAIClass
                             CorpsTopGroup(j) -= 1
                         End If
                     Next
-                    ' Every own unit whose group index is at or above i is lowered by one, so the
-                    ' index follows the shift.
+                    ' Every own unit whose group index is above i is lowered by one, so the index
+                    ' follows the shift. A unit still in group i (off the map) is reset to -1.
                     For j = 0 To game.Data.UnitCounter
                         If game.Data.UnitObj(j).PreDef = -1 AndAlso game.Data.UnitObj(j).AIGroup >= i And Me.GetRegime(game.Data.UnitObj(j).Regime) = Me.GetGameDataTurn Then
-                            game.Data.UnitObj(j).AIGroup = game.Data.UnitObj(j).AIGroup - 1
+                            If game.Data.UnitObj(j).AIGroup = i Then
+                                game.Data.UnitObj(j).AIGroup = -1
+                            Else
+                                game.Data.UnitObj(j).AIGroup = game.Data.UnitObj(j).AIGroup - 1
+                            End If
                         End If
                     Next
                 End If

@@ -497,4 +497,29 @@ Public Class AiTests
         Assert.Equal(0, g.Data.RegimeObj(1).AICorpsTopGroup(1))
     End Sub
 
+    ''' <summary>
+    ''' MakeGroups in round 3 for a regime that planned in round 2 with a group for its HQ and one
+    ''' for a second HQ at (9, 9) and its unit at (9, 8). That unit then boards the first HQ
+    ''' (LoadUnit) and the second HQ is destroyed: its group goes and the unit aboard is left
+    ''' without a group, not put in the first HQ's.
+    ''' </summary>
+    <Fact>
+    Public Sub AiUnitAboardLeavesTheGroupOfItsDestroyedHq()
+        Dim g As GameClass = MakeFront()
+        Dim u, hq As Integer
+
+        u = SEScenario.AddTroops(g, 1, 9, 8, 0, 10)
+        hq = SEScenario.AddTroops(g, 1, 9, 9, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(u).HQ = hq
+        g.Data.Round = 2
+        InitAI(g)
+        Assert.Equal(1, g.Data.UnitObj(u).AIGroup)
+        g.ProcessingObj.LoadUnit(u, 2)
+        g.Data.RemoveUnit(hq, g)
+        g.Data.Round = 3
+        InitAI(g)
+        Assert.Equal(-1, g.Data.UnitObj(u).AIGroup)
+    End Sub
+
 End Class
