@@ -50,10 +50,10 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
         Dim borderThreatMapFuzzy As AIMatrix
         borderThreatMapFuzzy = New AIMatrix(ai)
 
-        ' Indexed by unit number. It holds the summed TempUnitPowerAbs credited to each HQ, and
-        ' both merge passes use it to decide which of two sectors keeps its id.
+        ' Indexed by sector id (HQ unit number + 1). It holds the summed TempUnitPowerAbs credited
+        ' to each HQ, and both merge passes use it to decide which of two sectors keeps its id.
         Dim totalSum() As Integer
-        ReDim totalSum(game.Data.UnitCounter)
+        ReDim totalSum(game.Data.UnitCounter + 1)
 
         For x = 0 To msx
             For y = 0 To msy
@@ -92,8 +92,8 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                             If tz = autoSetupLevel Then
 
                                 tempy1 = data.UnitObj(realBx).TempUnitPowerAbs
-                                subOrder.AddWeight(cy, tempy1, 0, 0, 0, 0, 0, True, False, False)
-                                totalSum(cy) += tempy1
+                                subOrder.AddWeight(cy + 1, tempy1, 0, 0, 0, 0, 0, True, False, False)
+                                totalSum(cy + 1) += tempy1
                             End If
                         End If
                     Next
@@ -103,8 +103,8 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                     ' most power in this hex.
                     If subOrder.Counter > 0 Then subOrder.ReverseSortHighSpeed(False)
                     If subOrder.Counter > -1 Then
-                        ' Hex values here are unit indexes and every later test uses > 0, so a
-                        ' value of 0 always means unclaimed.
+                        ' Hex values here are sector ids, the HQ's unit index + 1, and every later
+                        ' test uses > 0, so a value of 0 always means unclaimed, even for unit 0.
                         centerStackUnit.Value(x, y) = subOrder.Id(0)
                         centerStackUnitPower.Value(x, y) = subOrder.Weight(0)
                     End If
@@ -494,7 +494,7 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                                                     Dim tempType1 As Integer
                                                     tempType1 = -1
                                                     If tempUnit1 > 0 Then
-                                                        tx = game.Data.UnitObj(tempUnit1).Historical
+                                                        tx = game.Data.UnitObj(tempUnit1 - 1).Historical
                                                         If tx > -1 Then
                                                             tempType1 = game.Data.HistoricalUnitObj(tx).Type
                                                         End If
@@ -523,11 +523,11 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                                         attachDistList.SortHighSpeed()
                                         tx = attachDistList.Data1(0)
                                         ty = attachDistList.Data2(0)
-                                        centerStackUnit.Value(tx, ty) = realBx
+                                        centerStackUnit.Value(tx, ty) = realBx + 1
                                         ' Data1 = 1 marks a delegated higher-HQ sector. Those
                                         ' entries are left out of the depth threshold, and the
                                         ' second merge never picks them as merge partners.
-                                        totalThreatList.Add(realBx, 1, 1, 0, 0, 0, 0, True, False)
+                                        totalThreatList.Add(realBx + 1, 1, 1, 0, 0, 0, 0, True, False)
                                     End If
 
 
@@ -552,7 +552,7 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                         If borderThreatMapOrig.Value(bx, by) = joiningAreaList.Id(x) Then
                             ty = 1
                             If centerStackUnit.Value(bx, by) > 0 Then
-                                tempy1 = game.Data.UnitObj(centerStackUnit.Value(bx, by)).Historical
+                                tempy1 = game.Data.UnitObj(centerStackUnit.Value(bx, by) - 1).Historical
                                 If tempy1 > -1 Then
                                     ' Hexes held by units of historical type above 5 keep their
                                     ' current owner. The joining area's other snapshot hexes go
@@ -577,9 +577,9 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
         ' Final fill so every remaining hex gets a sector, road-connected hexes first.
         centerStackUnit.ExpandValueForAnyRegimeOverRoadOnly(1, 999, -1)
         centerStackUnit.ExpandValueForAnyRegime(999, -1, False)
-        Dim stackUnitGroupAverageValue(game.Data.UnitCounter) As Integer
-        Dim stackUnitGroupCID(game.Data.UnitCounter) As Integer
-        Dim stackUnitGroupVP(game.Data.UnitCounter) As Integer
+        Dim stackUnitGroupAverageValue(game.Data.UnitCounter + 1) As Integer
+        Dim stackUnitGroupCID(game.Data.UnitCounter + 1) As Integer
+        Dim stackUnitGroupVP(game.Data.UnitCounter + 1) As Integer
         For x = 0 To msx
             For y = 0 To msy
                 If borderThreatMap.Value(x, y) > 0 Then
@@ -621,7 +621,7 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
         ' an Integer.
         If ty > 0 Then removeUnitGroupBelowStackValue = Math.Max(Math.Max(1, CInt(Math.Min(map.MapWidth, map.MapHeight) / 20)), CInt(Math.Ceiling(tx / ty) * 0.2))
         removeUnitGroupBelowStackValue = removeUnitGroupBelowStackValue * 0.75
-        For bx = 0 To game.Data.UnitCounter
+        For bx = 0 To game.Data.UnitCounter + 1
             ' Sectors with no VP target have their depth halved, so they fall under the threshold
             ' more easily.
             If stackUnitGroupAverageValue(bx) > 0 AndAlso stackUnitGroupVP(bx) < 1 Then
@@ -702,9 +702,9 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
             For y = 0 To msy
                 If centerStackUnit.Value(x, y) > 0 Then
                     bx = centerStackUnit.Value(x, y)
-                    ' Unit indexes are translated to historical IDs here. centerStackUnitTemp
+                    ' Sector ids are translated to historical IDs here. centerStackUnitTemp
                     ' holds these IDs, and they match sar.id in the cleanup below.
-                    tx = game.Data.UnitObj(bx).Historical
+                    tx = game.Data.UnitObj(bx - 1).Historical
                     ty = game.Data.HistoricalUnitObj(tx).ID
                     sandState.sandAreaMatrix.Value(x, y) = ty
                     centerStackUnitTemp.Value(x, y) = ty
@@ -751,7 +751,7 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                 ' And binds tighter than Or, so round 1 handles live sectors and round 2 handles
                 ' only merged (-2) entries.
                 If totalThreatList.Weight(x) > 0 And queue = 1 Or totalThreatList.Weight(x) = -2 And queue = 2 Then
-                    y = totalThreatList.Id(x)
+                    y = totalThreatList.Id(x) - 1
                     Dim sar As SandAreaClass
                     If totalThreatList.Weight(x) > 0 Then
                         sar = New SandAreaClass
@@ -764,7 +764,7 @@ Partial Public Class SandAIClass : Implements System.Runtime.Serialization.ISeri
                         Dim frontlineAverageNr As Integer = 0
                         For bx = 0 To msx
                             For by = 0 To msy
-                                If centerStackUnit.Value(bx, by) = y Then
+                                If centerStackUnit.Value(bx, by) = y + 1 Then
                                     ' Only opposing front hexes in the sector count. The
                                     ' best-scoring location among them names the area, scored as
                                     ' VP * 20 + 1 + cityLevel * 2.

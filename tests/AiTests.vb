@@ -247,7 +247,6 @@ Public Class AiTests
         Dim g As GameClass = SEScenario.MakeWar(10, 6)
         Dim sand As SandAIClass
         Dim hq, unr, aboard As Integer
-        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQ must not be unit 0.
         SEScenario.AddTroops(g, 1, 9, 5, 0, 1)
         hq = SEScenario.AddTroops(g, 0, 2, 1, 0, 1)
         g.Data.UnitObj(hq).IsHQ = True
@@ -335,7 +334,6 @@ Public Class AiTests
         g.Data.MapObj(0).HexObj(5, 3).Regime = 1
         g.Data.MapObj(0).HexObj(5, 1).VP = vp
         g.Data.LandscapeTypeObj(0).FuzzyOwnerAssured = True
-        ' Sand areas are keyed by HQ unit number, 0 meaning none: the HQs must not be unit 0.
         SEScenario.AddTroops(g, 1, 5, 1, 0, 1)
         For i = 0 To 2
             hq = SEScenario.AddTroops(g, 0, {3, 4, 4}(i), {2, 2, 3}(i), 0, 1)
@@ -520,6 +518,28 @@ Public Class AiTests
         g.Data.Round = 3
         InitAI(g)
         Assert.Equal(-1, g.Data.UnitObj(u).AIGroup)
+    End Sub
+
+    ''' <summary>
+    ''' The sand table of a regime whose corps HQ (historical type 5) is unit 0, with one unit under it
+    ''' facing the enemy: AutoSetup gives the corps its area, with that unit in it.
+    ''' </summary>
+    <Fact>
+    Public Sub SandTableSetsUpACorpsWhoseHqIsUnitZero()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim sand As SandAIClass
+        Dim unr As Integer
+        SEScenario.AddTroops(g, 0, 2, 1, 0, 1)
+        g.Data.UnitObj(0).IsHQ = True
+        g.Data.HistoricalUnitObj(g.Data.UnitObj(0).Historical).Type = 5
+        unr = SEScenario.AddTroops(g, 0, 4, 1, 0, 4)
+        g.Data.UnitObj(unr).HQ = 0
+        SEScenario.AddTroops(g, 1, 6, 1, 0, 4)
+        g.Data.RegimeObj(0).AI = True
+        sand = New SandAIClass(False)
+        sand.AutoSetup(5)
+        Assert.Equal(0, sand.sandState.sandAreaCounter)
+        Assert.True(sand.sandState.sandArea(0).HasUnit(unr))
     End Sub
 
 End Class
