@@ -666,4 +666,30 @@ Public Class DC2AITests
         Assert.Equal("2950", SEScenario.List(g, 210).GetData2(0, regId, 1, "credits", 2))
     End Sub
 
+    ''' <summary>
+    ''' A trade pass whose zone's trader sells water at 70 per 100 units: a price between 60 and 90
+    ''' buys 80 percent of a need of 100, not the 10 percent meant for the dearest water.
+    ''' </summary>
+    <Fact>
+    Public Sub WaterAtAModeratePriceBuysMostOfTheNeed()
+        Dim g As GameClass = SEScenario.MakeWar(10, 6)
+        Dim shq As Integer = MakeZone(g)
+        Dim eco As Shadow_Economic_AI
+        SEScenario.List(g, 210).AddRowWithData(g.Data.RegimeObj(0).id.ToString, "credits", "3000")
+        SEScenario.List(g, 252, "SE_Trade").AddRowWithData("1", "0")
+        SEScenario.List(g, 253, "SE_Trade").AddRowWithData("1", "1")
+        SEScenario.List(g, 254, "SE_Trade").AddRowWithData("1", CInt(Item.Water).ToString, "", "400", "70")
+        g.DC2AIObj = New DC2AIClass(g)
+        eco = New Shadow_Economic_AI(g.DC2AIObj, New Shadow_Strategic_AI(g.DC2AIObj))
+        eco.shqUnitNr = shq
+        eco.shqName = "SHQ"
+        eco.zoneList = New SimpleList
+        eco.zoneList.Add(1, 1)
+        eco.itemNeed(CInt(Item.Water)) = 100
+
+        eco.ExecuteTrade(eco.shqName)
+
+        Assert.Equal(80, g.Data.UnitObj(shq).items.list.FindWeight(CInt(Item.Water)))
+    End Sub
+
 End Class
