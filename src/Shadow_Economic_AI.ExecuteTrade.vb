@@ -483,16 +483,16 @@ Partial Public Class Shadow_Economic_AI
             ElseIf iSupWeight < 60 Then
                 lTraderSharePercentMulti = 1
 
-            ElseIf iSupWeight > 90 Then
+            ElseIf iSupWeight < 90 Then
                 lTraderSharePercentMulti = 0.6
 
-            ElseIf iSupWeight > 150 Then
+            ElseIf iSupWeight < 150 Then
                 lTraderSharePercentMulti = 0.4
 
-            ElseIf iSupWeight > 300 Then
+            ElseIf iSupWeight < 300 Then
                 lTraderSharePercentMulti = 0.2
 
-            ElseIf iSupWeight > 500 Then
+            ElseIf iSupWeight < 500 Then
                 lTraderSharePercentMulti = 0.1
 
             Else

@@ -667,11 +667,12 @@ Public Class DC2AITests
     End Sub
 
     ''' <summary>
-    ''' A trade pass whose zone's trader sells water at 70 per 100 units: a price between 60 and 90
-    ''' buys 80 percent of a need of 100, not the 10 percent meant for the dearest water.
+    ''' A trade pass whose zone's trader sells water and fuel at 70 per 100 units: a price between
+    ''' 60 and 90 buys 80 percent of a water need of 100 and 60 percent of a fuel need of 100, not
+    ''' the 10 and 2 percent meant for the dearest.
     ''' </summary>
     <Fact>
-    Public Sub WaterAtAModeratePriceBuysMostOfTheNeed()
+    Public Sub WaterAndFuelAtAModeratePriceBuyMostOfTheNeed()
         Dim g As GameClass = SEScenario.MakeWar(10, 6)
         Dim shq As Integer = MakeZone(g)
         Dim eco As Shadow_Economic_AI
@@ -679,6 +680,7 @@ Public Class DC2AITests
         SEScenario.List(g, 252, "SE_Trade").AddRowWithData("1", "0")
         SEScenario.List(g, 253, "SE_Trade").AddRowWithData("1", "1")
         SEScenario.List(g, 254, "SE_Trade").AddRowWithData("1", CInt(Item.Water).ToString, "", "400", "70")
+        SEScenario.List(g, 254, "SE_Trade").AddRowWithData("1", CInt(Item.Oil).ToString, "", "400", "70")
         g.DC2AIObj = New DC2AIClass(g)
         eco = New Shadow_Economic_AI(g.DC2AIObj, New Shadow_Strategic_AI(g.DC2AIObj))
         eco.shqUnitNr = shq
@@ -686,10 +688,12 @@ Public Class DC2AITests
         eco.zoneList = New SimpleList
         eco.zoneList.Add(1, 1)
         eco.itemNeed(CInt(Item.Water)) = 100
+        eco.itemNeed(CInt(Item.Oil)) = 100
 
         eco.ExecuteTrade(eco.shqName)
 
         Assert.Equal(80, g.Data.UnitObj(shq).items.list.FindWeight(CInt(Item.Water)))
+        Assert.Equal(60, g.Data.UnitObj(shq).items.list.FindWeight(CInt(Item.Oil)))
     End Sub
 
 End Class
