@@ -498,9 +498,7 @@ Partial Public Class ProcessingClass
             Dim cfIsSea As Boolean = game.HandyFunctionsObj.IsHexSea(cf.x, cf.y, 0)
             Dim mycoordIsSea As Boolean = game.HandyFunctionsObj.IsHexSea(mycoord.x, mycoord.y, 0)
             If navalCostDivider > 1 And baseWeight <= 1 Then			'de kost is afhankelijk van baseweight
-                ' Assigning the quotient to an Integer rounds it rather than flooring it. For
-                ' example, 7 / 4 gives 2, not 1.
-                myValue3 = pts / navalCostDivider
+                myValue3 = Floor(pts / navalCostDivider)
                 If pts Mod navalCostDivider = 2 - 1 Then
                     If RandyNumber.Next(0, 100) < extraPointThreshold Then
                         myValue3 += 1

@@ -537,4 +537,33 @@ Public Class TurnTests
         Assert.Equal(300, g.Data.MapObj(0).HexObj(3, 2).LISpull(1))
     End Sub
 
+    ''' <summary>
+    ''' A human regime's logistics removal along a sea path (the cached path, naval cost divider 4):
+    ''' 7 points over the step from the sea hex (3, 4) to the land hex (2, 4) cost Floor(7 / 4) = 1
+    ''' there, the remainder's extra point not drawn.
+    ''' </summary>
+    <Fact>
+    Public Sub SeaStepRemovesThePointsOverTheDividerRoundedDown()
+        Dim g As GameClass = MakeScenario()
+        Dim d As DataClass = g.Data
+        Dim c As Coordinate
+        d.Designer = "200"
+        d.AddLandscapeType()
+        d.LandscapeTypeObj(2).IsSea = True
+        d.MapObj(0).HexObj(3, 4).LandscapeType = 2
+        d.MapObj(0).HexObj(2, 4).LISpoints(6) = 100
+        g.HandyFunctionsObj.RedimTempCameFrom()
+        c.x = 2
+        c.y = 4
+        c.onmap = True
+        g.EditObj.TempCameFrom(0).Value(3, 4) = c
+        g.ProcessingObj.SEuseMidcore = True
+        ' The first roll of this seed (72) is the extra point's threshold, the second (81) misses it.
+        DrawMod.RandyNumber = New Random(0)
+
+        g.ProcessingObj.LIS_RemovePointsFromTrajectory(3, 4, 7, -1, 4, 1)
+
+        Assert.Equal(99, d.MapObj(0).HexObj(2, 4).LISpoints(6))
+    End Sub
+
 End Class
