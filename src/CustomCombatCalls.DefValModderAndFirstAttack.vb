@@ -192,9 +192,9 @@ Partial Public Class CustomCombatCalls
                                                     test = cc.IList(defnr).IEntrench
                                                     test2 = CInt(test * val_pct / 100)
                                                     ' The added amount scales with the entrenchment
-                                                    ' level. Example: defval 200 at IEntrench 40 adds
-                                                    ' 80.
-                                                    entrenchDefBonus = CInt(defval * test / 100)
+                                                    ' level times the feat's percentage. Example:
+                                                    ' defval 200 at IEntrench 40 and 50% adds 40.
+                                                    entrenchDefBonus = CInt(defval * test2 / 100)
                                                     defval += entrenchDefBonus
 
                                                     s9 = unitFeatName & " provided " & entrenchDefBonus.ToString & "% extra defensive points. "
