@@ -239,9 +239,9 @@ Partial Public Class CustomBitmapClass
                         If h < 0 Then h = 0
 
                         If ShowHisNationCol = True Then
-                            DrawSimplePart2(g2, game.Data.RegimeObj(o).TempCountersmallHigh, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
+                            DrawSimplePart2(g2, game.Data.RegimeObj(unituseregime).TempCountersmallHigh, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
                         Else
-                            DrawSimplePart2(g2, game.Data.RegimeObj(o).TempCountersmall, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
+                            DrawSimplePart2(g2, game.Data.RegimeObj(unituseregime).TempCountersmall, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
                         End If
 
                         'paint the attacker square if appropriate
@@ -264,9 +264,9 @@ Partial Public Class CustomBitmapClass
                         If g < 0 Then g = 0
                         If h < 0 Then h = 0
                         If ShowHisNationCol = True Then
-                            DrawSimplePart2(g2, game.Data.RegimeObj(o).TempCountersmallHigh, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
+                            DrawSimplePart2(g2, game.Data.RegimeObj(unituseregime).TempCountersmallHigh, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
                         Else
-                            DrawSimplePart2(g2, game.Data.RegimeObj(o).TempCountersmall, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
+                            DrawSimplePart2(g2, game.Data.RegimeObj(unituseregime).TempCountersmall, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
                         End If
 
                         'paint the attacker square if appropriate
@@ -280,7 +280,7 @@ Partial Public Class CustomBitmapClass
                     End If
                 Else
                     If a = False Then
-                        DrawSimplePart2(g2, game.Data.RegimeObj(o).TempCountersmall, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
+                        DrawSimplePart2(g2, game.Data.RegimeObj(unituseregime).TempCountersmall, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
                         'paint the attacker square if appropriate
                         If attacker = True And ShowAttacker = True Then
                             DrawRectangle(g2, tx, ty, 19, 19, 255, 255, 255, 255, 1)
@@ -289,7 +289,7 @@ Partial Public Class CustomBitmapClass
                             DrawRectangle(g2, tx + 1, ty + 1, 18, 18, 0, 0, 0, 255, 1)
                         End If
                     Else
-                        DrawSimplePart2(g2, game.Data.RegimeObj(o).TempCountersmallHigh, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
+                        DrawSimplePart2(g2, game.Data.RegimeObj(unituseregime).TempCountersmallHigh, New Rectangle(19 * z, 0, 19, 19), New Rectangle(tx, ty, 19, 19))
                         'paint the attacker square if appropriate
                         If attacker = True And ShowAttacker = True Then
                             DrawRectangle(g2, tx, ty, 19, 19, 255, 255, 255, 255, 1)

@@ -352,6 +352,19 @@ Public Class GraphicsTests
         End Try
     End Sub
 
+    ' A unit whose people take regime 1's colours (RegCol) is drawn on regime 1's counter
+    ' background, although its owner's sheet was never built.
+    <Fact>
+    Public Sub CounterOfAUnitWhosePeopleLendAnotherRegimesColourHasThatRegimesBackground()
+        Dim u As Integer = SmallScenario()
+        Dim b As Bitmap
+        g.Data.AddRegime()
+        g.Data.RegimeObj(1).Blue = 200
+        g.Data.PeopleObj(0).RegCol = 1
+        b = g.CustomBitmapObj.DrawUnitSmall(u)
+        Assert.Equal(Color.FromArgb(255, 0, 0, 200).ToArgb(), b.GetPixel(9, 9).ToArgb())
+    End Sub
+
     Private Function LightPixels(ByVal b As Bitmap, ByVal r As Rectangle) As Integer
         Dim n As Integer
         For x As Integer = r.X To r.Right - 1
