@@ -257,10 +257,10 @@ Partial Public Class CustomBitmapClass
                         ' not.
                         If regimeislight Then
 
-                            DrawSimplePart2(g2, game.Data.RegimeObj(regimeid).TempCounterHigh, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
+                            DrawSimplePart2(g2, game.Data.RegimeObj(usedcolourreg).TempCounterHigh, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
                         Else
 
-                            DrawSimplePart2(g2, game.Data.RegimeObj(regimeid).TempCounter, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
+                            DrawSimplePart2(g2, game.Data.RegimeObj(usedcolourreg).TempCounter, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
                         End If
                         ' Two 1-pixel frames, white outside and black one pixel inside, mark units
                         ' already chosen for the current multi-unit order.
@@ -278,9 +278,9 @@ Partial Public Class CustomBitmapClass
                         If 0 > bx Then bx = 0
                         If regimeislight Then
 
-                            DrawSimplePart2(g2, game.Data.RegimeObj(regimeid).TempCounterHigh, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
+                            DrawSimplePart2(g2, game.Data.RegimeObj(usedcolourreg).TempCounterHigh, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
                         Else
-                            DrawSimplePart2(g2, game.Data.RegimeObj(regimeid).TempCounterHigh, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
+                            DrawSimplePart2(g2, game.Data.RegimeObj(usedcolourreg).TempCounterHigh, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
                         End If
                         If defends = True And ShowAttacker = True Then DrawRectangle(g2, tx, ty, 38, 38, 255, 255, 255, 255, 1)
                         If defends = True And ShowAttacker = True Then DrawRectangle(g2, tx + 1, ty + 1, 37, 37, 0, 0, 0, 255, 1)
@@ -288,11 +288,11 @@ Partial Public Class CustomBitmapClass
 
                 Else
                     If isselected = False Then
-                        DrawSimplePart2(g2, game.Data.RegimeObj(regimeid).TempCounter, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
+                        DrawSimplePart2(g2, game.Data.RegimeObj(usedcolourreg).TempCounter, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
                         If defends = True And ShowAttacker = True Then DrawRectangle(g2, tx, ty, 38, 38, 255, 255, 255, 255, 1)
                         If defends = True And ShowAttacker = True Then DrawRectangle(g2, tx + 1, ty + 1, 37, 37, 0, 0, 0, 255, 1)
                     Else
-                        DrawSimplePart2(g2, game.Data.RegimeObj(regimeid).TempCounterHigh, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
+                        DrawSimplePart2(g2, game.Data.RegimeObj(usedcolourreg).TempCounterHigh, New Rectangle(38 * tc2, 0, 38, 38), New Rectangle(tx, ty, 38, 38))
                         If defends = True And ShowAttacker = True Then DrawRectangle(g2, tx, ty, 38, 38, 255, 255, 255, 255, 1)
                         If defends = True And ShowAttacker = True Then DrawRectangle(g2, tx + 1, ty + 1, 37, 37, 0, 0, 0, 255, 1)
                     End If
@@ -321,7 +321,7 @@ Partial Public Class CustomBitmapClass
                     Dim area As Integer = 0
                     If game.Data.UnitObj(nr).X > -1 Then area = game.Data.MapObj(0).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType
 
-                    DrawSimplePart2ColouredNew(g2, game.Data.RegimeObj(regimeid).TempCounterHigh, New Rectangle(38 * area, 0, 38, 38), New Rectangle(tx, ty, 38, 38), red1 / 255, green1 / 255, blue1 / 255, 0.5)
+                    DrawSimplePart2ColouredNew(g2, game.Data.RegimeObj(usedcolourreg).TempCounterHigh, New Rectangle(38 * area, 0, 38, 38), New Rectangle(tx, ty, 38, 38), red1 / 255, green1 / 255, blue1 / 255, 0.5)
 
                     DrawBlockGradient2(g2, tx, ty + 1, 37, 35, Color.FromArgb(0, red1, green1, blue1), Color.FromArgb(255, red1, green1, blue1))
 

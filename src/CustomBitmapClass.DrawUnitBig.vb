@@ -337,9 +337,9 @@ Partial Public Class CustomBitmapClass
                             b1 = 0
                         End If
                         If R3 = True Then
-                            DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeHIS).TempCounterBigHigh, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
+                            DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeALT).TempCounterBigHigh, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
                         Else
-                            DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeHIS).TempCounterBig, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
+                            DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeALT).TempCounterBig, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
                         End If
 
                         ' Two nested outlines, white at 74x74 and black one pixel inside at
@@ -370,20 +370,20 @@ Partial Public Class CustomBitmapClass
                             b1 = 0
                         End If
                         If R3 = True Then
-                            DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeHIS).TempCounterBigHigh, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
+                            DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeALT).TempCounterBigHigh, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
                         Else
-                            DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeHIS).TempCounterBig, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
+                            DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeALT).TempCounterBig, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
                         End If
                         If DrawEnemyRange And ShowAttacker Then DrawMod.DrawRectangle(g2, tx, ty, 74, 74, 255, 255, 255, 255, 1)
                         If DrawEnemyRange And ShowAttacker Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 72, 72, 0, 0, 0, 255, 1)
                     End If
                 Else
                     If targetcol = False Then
-                        DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeHIS).TempCounterBig, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
+                        DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeALT).TempCounterBig, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
                         If DrawEnemyRange And ShowAttacker Then DrawMod.DrawRectangle(g2, tx, ty, 74, 74, 255, 255, 255, 255, 1)
                         If DrawEnemyRange And ShowAttacker Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 72, 72, 0, 0, 0, 255, 1)
                     Else
-                        DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeHIS).TempCounterBig, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
+                        DrawMod.DrawSimplePart2(g2, game.Data.RegimeObj(regimeALT).TempCounterBig, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76))
                         If DrawEnemyRange And ShowAttacker Then DrawMod.DrawRectangle(g2, tx, ty, 74, 74, 255, 255, 255, 255, 1)
                         If DrawEnemyRange And ShowAttacker Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 72, 72, 0, 0, 0, 255, 1)
                     End If
@@ -423,7 +423,7 @@ Partial Public Class CustomBitmapClass
                 ' The background is tinted with that colour as 0..1 factors at strength 0.5. A
                 ' gradient in the same colour, from alpha 0 to alpha 255, is then laid over
                 ' the counter.
-                DrawMod.DrawSimplePart2ColouredNew(g2, game.Data.RegimeObj(regimeHIS).TempCounterBigHigh, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76), slotHistoricalItemText2 / 255, slotHistoricalItemBorderR / 255, slotHistoricalItemBorderG / 255, 0.5)
+                DrawMod.DrawSimplePart2ColouredNew(g2, game.Data.RegimeObj(regimeALT).TempCounterBigHigh, New Rectangle(76 * landscapetype, 0, 76, 76), New Rectangle(tx, ty, 76, 76), slotHistoricalItemText2 / 255, slotHistoricalItemBorderR / 255, slotHistoricalItemBorderG / 255, 0.5)
                 DrawMod.DrawBlockGradient2(g2, tx, ty + 1, 75, 73, Color.FromArgb(0, slotHistoricalItemText2, slotHistoricalItemBorderR, slotHistoricalItemBorderG), Color.FromArgb(255, slotHistoricalItemText2, slotHistoricalItemBorderR, slotHistoricalItemBorderG))
                 If historicalDesignationSmall Then
                     DrawMod.DrawTextColouredConsoleCenter(g2, "H*", game.BradatroFont4, tx + 66, ty + 2, Color.FromArgb(228, 255, 55, 55))

@@ -353,7 +353,7 @@ Public Class GraphicsTests
     End Sub
 
     ' A unit whose people take regime 1's colours (RegCol) is drawn on regime 1's counter
-    ' background, although its owner's sheet was never built.
+    ' background at every counter size, although its owner's sheets were never built.
     <Fact>
     Public Sub CounterOfAUnitWhosePeopleLendAnotherRegimesColourHasThatRegimesBackground()
         Dim u As Integer = SmallScenario()
@@ -363,6 +363,10 @@ Public Class GraphicsTests
         g.Data.PeopleObj(0).RegCol = 1
         b = g.CustomBitmapObj.DrawUnitSmall(u)
         Assert.Equal(Color.FromArgb(255, 0, 0, 200).ToArgb(), b.GetPixel(9, 9).ToArgb())
+        b = g.CustomBitmapObj.DrawUnit(u)
+        Assert.Equal(Color.FromArgb(255, 0, 0, 200).ToArgb(), b.GetPixel(19, 19).ToArgb())
+        b = g.CustomBitmapObj.DrawUnitBig(u)
+        Assert.Equal(Color.FromArgb(255, 0, 0, 200).ToArgb(), b.GetPixel(38, 38).ToArgb())
     End Sub
 
     Private Function LightPixels(ByVal b As Bitmap, ByVal r As Rectangle) As Integer
