@@ -857,8 +857,8 @@ Partial Public Class EventRelatedClass
                     If list = -1 Then int_temp = num1 * (num3 * -1)
                     If list = 0 Then int_temp = num1 * num3
                     ' Division rounds toward negative infinity, so -7/2 gives -4. A zero
-                    ' divisor gives an infinite or NaN quotient, which CInt cannot convert, so
-                    ' it throws OverflowException.
+                    ' divisor is treated as 1, as the event SetVar division does.
+                    If list = 1 And num3 = 0 Then num3 = 1
                     If list = 1 Then int_temp = CInt(Math.Floor(num1 / num3))
                     If list = 4 Then int_temp = num1 + num3
                     ' +- subtracts: 5+-2 gives 3.

@@ -667,6 +667,18 @@ Public Class EventTests
         Assert.Equal(4, g.Data.TempVar(3))
     End Sub
 
+    ' A logic string that divides by zero divides by 1, as SetVar does: 10/0 is 10.
+    <Fact>
+    Public Sub LogicStringDividingByZeroDividesByOne()
+        Dim g As GameClass = Game()
+        Dim ev As Integer = NewEvent(g, "logic")
+        Dim c As CommandClass = Line(g, ev, 4)
+        c.Data(0, 1) = "1" : c.Data(0, 2) = "1" : c.Data(1, 1) = "1"
+        CheckFn(c, 2, 247, NewList(g, 3), NewList(g, 3), "10/0", 0)
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(10, g.Data.TempVar(1))
+    End Sub
+
     ' Every roll comes out at the top of its range.
     Private Class HighRolls
         Inherits Random
