@@ -994,8 +994,8 @@ Partial Public Class EventRelatedClass
 
         For i = 0 To game.Data.MapObj(0).MapWidth
             For j = 0 To game.Data.MapObj(0).MapHeight
-                ' Regime index 0 is skipped. The hex owner is matched by regime id, not by index.
-                If game.Data.MapObj(0).HexObj(i, j).Regime > 0 Then
+                ' Unowned hexes are skipped. The hex owner is matched by regime id, not by index.
+                If game.Data.MapObj(0).HexObj(i, j).Regime > -1 Then
                     If game.Data.RegimeObj(game.Data.MapObj(0).HexObj(i, j).Regime).id = regId Then
                         zId = game.Data.MapObj(0).HexObj(i, j).GetHexLibVarValue(slZoneBase)
                         If (zId = zoneNr) Then

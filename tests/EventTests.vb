@@ -679,6 +679,20 @@ Public Class EventTests
         Assert.Equal(10, g.Data.TempVar(1))
     End Sub
 
+    ' Hardcoded check 49 finds an undiscovered mine site with ease above 1 in zone 5 of the
+    ' human regime id 1, which sits at regime index 0.
+    <Fact>
+    Public Sub MineExtendCheckFindsTheSitesOfTheRegimeAtIndexZero()
+        Dim g As GameClass = PoliticsTests.Scenario()
+        Dim lb As Integer = g.Data.FindLibrary("SE_Data")
+        Dim h As HexClass = g.Data.MapObj(0).HexObj(1, 1)
+        h.Regime = 0
+        h.SetHexLibVarValue(NewHexVar(g, lb, "Zones"), 5)
+        h.SetHexLibVarValue(NewHexVar(g, lb, "MiningType"), 1)
+        h.SetHexLibVarValue(NewHexVar(g, lb, "MiningEase"), 2)
+        Assert.Equal(1, g.EventRelatedObj.checkHardcodedIF(49, 5, 1, 0))
+    End Sub
+
     ' Every roll comes out at the top of its range.
     Private Class HighRolls
         Inherits Random
