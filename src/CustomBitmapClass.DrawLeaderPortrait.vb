@@ -169,10 +169,10 @@ Partial Public Class CustomBitmapClass
             s = New System.IO.FileStream(game.AppPath & "graphics/shadow/portraits/" & portraitGfxFile, System.IO.FileMode.Open, System.IO.FileAccess.Read)
             bmp = Drawing.Image.FromStream(s)
             bmp.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
+            DrawMod.DrawSimple(g2, bmp, 0, 0)
             s.Close()
             s.Dispose()
             s = Nothing
-            DrawMod.DrawSimple(g2, bmp, 0, 0)
             bmp.Dispose()
             bmp = Nothing
             isARREAnimation = True
