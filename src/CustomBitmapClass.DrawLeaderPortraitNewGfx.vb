@@ -745,15 +745,15 @@ Partial Public Class CustomBitmapClass
             fs = New FileStream(game.AppPath & "graphics/shadow/newgfx/portraits/" & leaderCharacterText, FileMode.Open, FileAccess.Read)
             tmpBitmap = Image.FromStream(fs)
             tmpBitmap.SetResolution(DPIx, DPIy)
-            fs.Close()
-            fs.Dispose()
-            fs = Nothing
             portrait = New Bitmap(200, 280, PixelFormat.Format32bppPArgb)
             portrait.SetResolution(DPIx, DPIy)
             g = Graphics.FromImage(portrait)
             g.Clear(Color.Transparent)
 
             DrawMod.DrawSimple(g, tmpBitmap, 0, 0)
+            fs.Close()
+            fs.Dispose()
+            fs = Nothing
             tmpBitmap.Dispose()
             tmpBitmap = Nothing
             basePortrait = portrait.Clone
