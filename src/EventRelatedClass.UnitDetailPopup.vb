@@ -132,9 +132,9 @@ Partial Public Class EventRelatedClass
                     If game.Data.UnitObj(unit_to_show).HQ > -1 Then overrideUnitID = game.Data.UnitObj(unit_to_show).HQ
                 End If
                 'Now do the search of all other units that should be changed as well
-                If Me.Helper_AirEnabled() = True Then
-                    ' The intercept flag is written only when air is enabled. Otherwise the unit
-                    ' keeps its previous value.
+                If Me.Helper_AirEnabled() = True And Me.CheckUDSKey("INTERCEPTFLAG", "", 0, 0) <> "KEY_NOT_FOUND" Then
+                    ' The intercept flag is written only when air is enabled and the flag was
+                    ' posted. Otherwise the unit keeps its previous value.
                     game.Data.UnitObj(unit_to_show).SOInterceptRdnStop = flagIntercept
                 End If
                 ' The shown unit always takes the new percentage, even if it fails the type and

@@ -464,6 +464,23 @@ Public Class EventTests
         Assert.Equal(5, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Qty)
     End Sub
 
+    ' UPDATE on the unit popup's quality tab, which draws no intercept flag, writes the quality
+    ' flags and keeps the unit's intercept order with air enabled (setup key 55 and DLC 1).
+    <Fact>
+    Public Sub UnitPopupQualityUpdateKeepsTheInterceptOrder()
+        Dim g As GameClass = SEScenario.MakeWar(4, 4)
+        Dim u As Integer = SEScenario.AddTroops(g, 0, 1, 1, 0, 5)
+        SEScenario.List(g, 156).AddRowWithData("55", "", "1")
+        g.AddDLC(1)
+        g.Data.UnitObj(u).SOInterceptRdnStop = 75
+        g.EditObj.UDSAddInput("UNIT", u.ToString)
+        g.EditObj.UDSAddInput("FLAGUPDATE", "1")
+        g.EditObj.UDSAddInput("FLAG3", "10")
+        g.EventRelatedObj.Hardcoded_Gui_Unit_Detail_Popup(0)
+        Assert.Equal(10, g.Data.HistoricalUnitObj(g.Data.UnitObj(u).Historical).GiveHisVarValue(43))
+        Assert.Equal(75, g.Data.UnitObj(u).SOInterceptRdnStop)
+    End Sub
+
     ' The law vote screen of a regime whose only faction with seats has no leader (column 6 is
     ' -1): no leader speaks, and the table and the sway buttons are still drawn.
     <Fact>
