@@ -2168,7 +2168,7 @@ Partial Public Class EventRelatedClass
                     hisUnit = game.Data.UnitObj(ai).Historical
                     ' Militia homed in this zone and militia standing in it both receive
                     ' supplies.
-                    If game.Data.HistoricalUnitObj(hisUnit).Type < tHistUnitType.OHQ And game.Data.HistoricalUnitObj(hisUnit).GiveHisVarValue(11) > 0 Then
+                    If hisUnit > -1 AndAlso game.Data.HistoricalUnitObj(hisUnit).Type < tHistUnitType.OHQ AndAlso game.Data.HistoricalUnitObj(hisUnit).GiveHisVarValue(11) > 0 Then
                         homeZone = game.Data.HistoricalUnitObj(hisUnit).GiveHisVarValue(51)
                         hexZone = hed.zones.Value(game.Data.UnitObj(ai).X, game.Data.UnitObj(ai).Y)
                         If homeZone = hed.zoneId Or (hexZone = hed.zoneId And hexZone > 0) Then
@@ -2263,7 +2263,7 @@ Partial Public Class EventRelatedClass
             If game.Data.UnitObj(ai).PreDef = -1 And game.Data.UnitObj(ai).Regime = hed.reg Then
                 hisUnit = game.Data.UnitObj(ai).Historical
                 unitNr = ai
-                If game.Data.HistoricalUnitObj(hisUnit).Type < tHistUnitType.OHQ And game.Data.HistoricalUnitObj(hisUnit).GiveHisVarValue(11) > 0 Then
+                If hisUnit > -1 AndAlso game.Data.HistoricalUnitObj(hisUnit).Type < tHistUnitType.OHQ AndAlso game.Data.HistoricalUnitObj(hisUnit).GiveHisVarValue(11) > 0 Then
                     homeZone2 = game.Data.HistoricalUnitObj(hisUnit).GiveHisVarValue(51)
                     hexZone2 = hed.zones.Value(game.Data.UnitObj(ai).X, game.Data.UnitObj(ai).Y)
                     If homeZone2 = hed.zoneId Then

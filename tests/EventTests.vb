@@ -481,6 +481,22 @@ Public Class EventTests
         Assert.Equal(75, g.Data.UnitObj(u).SOInterceptRdnStop)
     End Sub
 
+    ' The militia pass of zone 5 (regime id 1, culture 1, hex 1,1) after round 1 runs through
+    ' its supply and household steps past a unit of the regime that has no historical unit.
+    <Fact>
+    Public Sub MilitiaPassOfAZoneSkipsAUnitWithoutAHistoricalUnit()
+        Dim g As GameClass = SEScenario.MakeWar(4, 4)
+        Dim hed As HelperEconomyData
+        Dim u As Integer = SEScenario.AddTroops(g, 0, 1, 1, 0, 5)
+        g.Data.UnitObj(u).Historical = -1
+        g.Data.Round = 2
+        SEScenario.List(g, 123).AddRowWithData("5", "", "", "", "", "", "", "Zone", "1", "1", "1", "1")
+        hed = New HelperEconomyData(g, "SE_Data")
+        hed.zoneId = 5
+        hed.Input(-1)
+        g.EventRelatedObj.ZoneEconomy_Militia_and_Minors(hed, "SE_Data")
+    End Sub
+
     ' The law vote screen of a regime whose only faction with seats has no leader (column 6 is
     ' -1): no leader speaks, and the table and the sway buttons are still drawn.
     <Fact>
